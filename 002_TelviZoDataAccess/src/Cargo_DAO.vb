@@ -1,0 +1,164 @@
+Imports System.Data
+Imports Microsoft.Practices.EnterpriseLibrary.Data.Sql
+Imports System.Data.Common
+Imports TelviZo.BusinessEntities
+Imports TelviZo.BusinessEntities.Mantenimiento_BE
+
+
+Public Class Cargo_DAO
+
+    Public Shared Function Listar_Todos(ByVal filtro As String) As DataTable
+        Dim db = New SqlDatabase(General.Conexion)
+        Dim query As String = "SELECT IDCARGO, CARGO FROM M_PERSONAS_TRABAJADOR_CARGO where 1=1 "
+        If filtro <> "" Then
+            query &= " and  " & filtro
+        End If
+        Dim dbCmd As DbCommand = db.GetSqlStringCommand(query)
+        Try
+            dbCmd.CommandTimeout = 100000000
+            Return db.ExecuteDataSet(dbCmd).Tables(0)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+    End Function
+
+    Public Shared Function Contar_Registro() As Integer
+        Dim query As String = "SELECT COUNT(IDCARGO) FROM M_PERSONAS_TRABAJADOR_CARGO "
+
+        Dim db = New SqlDatabase(General.Conexion)
+        Dim dbCmd As DbCommand = db.GetSqlStringCommand(query)
+
+        Try
+            dbCmd.CommandTimeout = 100000000
+            Return CInt(db.ExecuteScalar(dbCmd))
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+    End Function
+
+    Public Shared Function Nuevo(ByVal BE As CargoBE) As Boolean
+        Dim db = New SqlDatabase(General.Conexion)
+        Dim query As String = ""
+        Dim dbCmd As DbCommand
+        Dim Id As Integer = 0
+
+        Try
+            Using cn As DbConnection = db.CreateConnection
+                cn.Open()
+                Dim tr As DbTransaction = cn.BeginTransaction
+                Try
+                    query = "INSERT INTO M_PERSONAS_TRABAJADOR_CARGO (CARGO) VALUES (@CARGO)"
+                    dbCmd = db.GetSqlStringCommand(query)
+                    db.AddInParameter(dbCmd, "@CARGO", DbType.String, If(BE.Cargo, ""))
+                    dbCmd.CommandTimeout = 100000000
+                    Dim ok As Boolean = (db.ExecuteNonQuery(dbCmd, tr) = 1)
+                    If ok Then
+                        tr.Commit()
+                        Return True
+                    Else
+                        tr.Rollback()
+                        Return False
+                    End If
+                Catch ex As Exception
+                    tr.Rollback()
+                    Throw New Exception(ex.Message)
+                End Try
+            End Using
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+    End Function
+
+    Public Shared Function Obtener(ByVal idCargo As Integer) As CargoBE
+        Dim db = New SqlDatabase(General.Conexion)
+        Dim query As String = "SELECT IDCARGO, CARGO " & _
+                            " FROM M_PERSONAS_TRABAJADOR_CARGO" & _
+                            " WHERE IDCARGO='" & idCargo & "' "
+
+        Dim dbCmd As DbCommand = db.GetSqlStringCommand(query)
+        Dim oC As New CargoBE
+        Try
+            dbCmd.CommandTimeout = 100000000
+            Using dr As DbDataReader = db.ExecuteReader(dbCmd)
+                If dr.HasRows Then
+                    While dr.Read
+                        oC.IdCargo = IIf(IsDBNull(dr.Item("IDCARGO")), 0, dr.Item("IDCARGO"))
+                        oC.Cargo = IIf(IsDBNull(dr.Item("CARGO")), "", dr.Item("CARGO"))
+                    End While
+                    Return oC
+                End If
+            End Using
+            Return oC
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+    End Function
+
+    Public Shared Function Actualiza(ByVal BE As CargoBE) As Boolean
+        Dim db = New SqlDatabase(General.Conexion)
+        Dim query As String = ""
+        Dim dbCmd As DbCommand
+        Try
+            Using cn As DbConnection = db.CreateConnection()
+                cn.Open()
+                Dim tr As DbTransaction = cn.BeginTransaction
+                Try
+                    query = "UPDATE M_PERSONAS_TRABAJADOR_CARGO SET " & _
+                                "CARGO=@CARGO " & _
+                                "WHERE IDCARGO='" & BE.IdCargo & "'"
+
+                    dbCmd = db.GetSqlStringCommand(query)
+                    db.AddInParameter(dbCmd, "@CARGO", DbType.String, If(BE.Cargo, ""))
+                    dbCmd.CommandTimeout = 100000000
+                    Dim ok As Boolean = (db.ExecuteNonQuery(dbCmd, tr) = 1)
+                    If ok Then
+                        tr.Commit()
+                        Return True
+                    Else
+                        tr.Rollback()
+                        Return False
+                    End If
+                Catch ex As Exception
+                    tr.Rollback()
+                    Throw New Exception(ex.Message)
+                End Try
+            End Using
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+    End Function
+
+    Public Shared Function Eliminar(ByVal idCargo As Integer) As Boolean
+
+        Dim db = New SqlDatabase(General.Conexion)
+        Dim query As String = ""
+        Dim dbCmd As DbCommand
+        Dim Id As Integer = 0
+
+        Try
+            Using cn As DbConnection = db.CreateConnection
+                cn.Open()
+                Dim tr As DbTransaction = cn.BeginTransaction
+                Try
+                    query = "delete M_PERSONAS_TRABAJADOR_CARGO where IDCARGO = '" & idCargo & "'"
+                    dbCmd = db.GetSqlStringCommand(query)
+                    dbCmd.CommandTimeout = 100000000
+                    Dim ok As Boolean = (db.ExecuteNonQuery(dbCmd, tr) = 1)
+                    If ok Then
+                        tr.Commit()
+                        Return True
+                    Else
+                        tr.Rollback()
+                        Return False
+                    End If
+                Catch ex As Exception
+                    tr.Rollback()
+                    Throw New Exception(ex.Message)
+                End Try
+            End Using
+        Catch ex As Exception
+            Throw New Exception("No se puede eliminar este registro, esta siendo usado")
+        End Try
+    End Function
+
+End Class

@@ -1,0 +1,151 @@
+Imports TelviZo.BusinessEntities
+Imports TelviZo.BusinessEntities.Mantenimiento_BE
+Imports System.Data.Common
+Imports Microsoft.Practices.EnterpriseLibrary.Data
+Imports Microsoft.Practices.EnterpriseLibrary.Common
+Imports Microsoft.Practices.EnterpriseLibrary.Data.Sql
+Public Class Gerencia_DAO
+    Public Shared Function Listar_Todos(ByVal filtro As String) As DataTable
+        Dim sql As String
+
+        Dim db As New SqlDatabase(General.Conexion)
+        Dim dbCommand As DbCommand
+        Dim dataTable As DataTable
+
+        sql = "SELECT IDGERENCIA, GERENCIA FROM M_PERSONAS_TRABAJADOR_GERENCIA where 1=1 "
+        If filtro <> "" Then
+            sql = sql & " and  " & filtro
+        End If
+        dbCommand = db.GetSqlStringCommand(sql)
+
+        Try
+            dbCommand.CommandTimeout = 100000000
+            dataTable = db.ExecuteDataSet(dbCommand).Tables(0)
+            Return dataTable
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+    End Function
+    Public Shared Function Contar_Registro() As Integer
+        Dim strSQL As String = "SELECT COUNT(IDGERENCIA) FROM M_PERSONAS_TRABAJADOR_GERENCIA "
+        Dim db As New SqlDatabase(General.Conexion)
+        Dim dbCommand As DbCommand = db.GetSqlStringCommand(strSQL)
+        Try
+            dbCommand.CommandTimeout = 100000000
+            Return CType(db.ExecuteScalar(dbCommand), Integer)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+    End Function
+    Public Shared Function Nuevo(ByVal BE As GerenciaBE) As Boolean
+        Dim db As New SqlDatabase(General.Conexion)
+        Dim strSQL As String = ""
+        Dim registros As Integer = 0
+        Try
+            Using cn As DbConnection = db.CreateConnection
+                cn.Open()
+                Dim tx As DbTransaction = cn.BeginTransaction
+                Try
+                    strSQL = "INSERT INTO M_PERSONAS_TRABAJADOR_GERENCIA (GERENCIA) VALUES (@GERENCIA)"
+                    Dim dbCommand As DbCommand = db.GetSqlStringCommand(strSQL)
+                    db.AddInParameter(dbCommand, "@GERENCIA", DbType.String, If(BE.Gerencia, ""))
+                    dbCommand.CommandTimeout = 100000000
+                    Dim retorno As Boolean = db.ExecuteNonQuery(dbCommand, tx) = 1
+                    If retorno = True Then
+                        tx.Commit()
+                        Return True
+                    Else
+                        tx.Rollback()
+                        Return False
+                    End If
+                Catch ex As Exception
+                    tx.Rollback()
+                    Throw New Exception(ex.Message)
+                End Try
+            End Using
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+    End Function
+    Public Shared Function Obtener(ByVal idGerencia As Integer) As GerenciaBE
+        Dim strSQL As String = "SELECT IDGERENCIA, GERENCIA  FROM M_PERSONAS_TRABAJADOR_GERENCIA WHERE IDGERENCIA='" & idGerencia & "' "
+        Dim db As New SqlDatabase(General.Conexion)
+        Dim dbCommand As DbCommand = db.GetSqlStringCommand(strSQL)
+        Dim BE As New GerenciaBE
+        Dim dr As DbDataReader
+        Try
+            dbCommand.CommandTimeout = 100000000
+            dr = db.ExecuteReader(dbCommand)
+            Using dr
+                If dr.HasRows Then
+                    While dr.Read
+                        BE.IdGerencia = IIf(IsDBNull(dr("IDGERENCIA")), 0, dr("IDGERENCIA"))
+                        BE.Gerencia = IIf(IsDBNull(dr("GERENCIA")), "", dr("GERENCIA"))
+                    End While
+                End If
+            End Using
+            Return BE
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+    End Function
+    Public Shared Function Actualiza(ByVal BE As GerenciaBE) As Boolean
+        Dim strSQL As String = ""
+        Dim db As New SqlDatabase(General.Conexion)
+        Try
+            Using cn As DbConnection = db.CreateConnection
+                cn.Open()
+                Dim tx As DbTransaction = cn.BeginTransaction
+                Try
+                    strSQL = "UPDATE M_PERSONAS_TRABAJADOR_GERENCIA SET GERENCIA=@GERENCIA WHERE IDGERENCIA='" & BE.IdGerencia & "'"
+                    Dim dbCommand As DbCommand = db.GetSqlStringCommand(strSQL)
+                    db.AddInParameter(dbCommand, "@GERENCIA", DbType.String, If(BE.Gerencia, ""))
+                    dbCommand.CommandTimeout = 100000000
+                    Dim retorno As Boolean = db.ExecuteNonQuery(dbCommand, tx) = 1
+                    If retorno = True Then
+                        tx.Commit()
+                        Return True
+                    Else
+                        tx.Rollback()
+                        Return False
+                    End If
+                Catch ex As Exception
+                    tx.Rollback()
+                    Throw New Exception(ex.Message)
+                End Try
+            End Using
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+    End Function
+    Public Shared Function Eliminar(ByVal idGerencia As Integer) As Boolean
+        Dim db As New SqlDatabase(General.Conexion)
+        Dim strSQL As String = ""
+        Dim registros As Integer = 0
+
+        Try
+            Using cn As DbConnection = db.CreateConnection
+                cn.Open()
+                Dim tx As DbTransaction = cn.BeginTransaction
+                Try
+                    strSQL = "delete M_PERSONAS_TRABAJADOR_GERENCIA where IDGERENCIA='" & idGerencia & "'"
+                    Dim dbCommand As DbCommand = db.GetSqlStringCommand(strSQL)
+                    dbCommand.CommandTimeout = 100000000
+                    Dim retorno As Boolean = db.ExecuteNonQuery(dbCommand, tx) = 1
+                    If retorno = True Then
+                        tx.Commit()
+                        Return True
+                    Else
+                        tx.Rollback()
+                        Return False
+                    End If
+                Catch ex As Exception
+                    tx.Rollback()
+                    Throw New Exception(ex.Message)
+                End Try
+            End Using
+        Catch ex As Exception
+            Throw New Exception("No se puede eliminar este registro, esta siendo usado")
+        End Try
+    End Function
+End Class
