@@ -1,0 +1,2 @@
+Public Class ActualizacionDatos_BE
+End Class

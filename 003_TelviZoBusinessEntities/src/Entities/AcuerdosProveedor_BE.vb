@@ -1,0 +1,5 @@
+Public Class AcuerdosProveedor_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

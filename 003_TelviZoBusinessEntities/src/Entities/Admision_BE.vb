@@ -1,0 +1,2 @@
+Public Class Admision_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Agente_Percepcion_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Agente_Retencion_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Almacen_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Archivo_Ubicacion_Almacen_BE
+End Class

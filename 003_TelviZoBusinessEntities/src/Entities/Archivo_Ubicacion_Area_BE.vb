@@ -1,0 +1,2 @@
+Public Class Archivo_Ubicacion_Area_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Archivo_Ubicacion_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Archivo_Ubicacion_Fila_BE
+End Class

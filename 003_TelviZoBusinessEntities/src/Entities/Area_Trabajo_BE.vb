@@ -1,0 +1,2 @@
+Public Class Area_Trabajo_BE
+End Class

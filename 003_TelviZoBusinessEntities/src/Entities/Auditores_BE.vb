@@ -1,0 +1,2 @@
+Public Class Auditores_BE
+End Class

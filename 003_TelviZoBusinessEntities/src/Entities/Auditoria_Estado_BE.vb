@@ -1,0 +1,2 @@
+Public Class Auditoria_Estado_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Auxiliar_BE
+End Class

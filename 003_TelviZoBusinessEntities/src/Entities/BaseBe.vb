@@ -1,0 +1,2 @@
+Public Class BaseBe
+End Class

@@ -1,0 +1,2 @@
+Public Class Buen_Contribuyente_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Busqueda_Nuevo_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Caja_Banco_BE
+End Class

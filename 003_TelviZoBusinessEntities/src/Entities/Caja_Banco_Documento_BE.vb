@@ -1,0 +1,2 @@
+Public Class Caja_Banco_Documento_BE
+End Class

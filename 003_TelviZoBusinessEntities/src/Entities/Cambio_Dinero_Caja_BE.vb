@@ -1,0 +1,2 @@
+Public Class Cambio_Dinero_Caja_BE
+End Class

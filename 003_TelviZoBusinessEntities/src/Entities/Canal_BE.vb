@@ -1,0 +1,2 @@
+Public Class Canal_BE
+End Class

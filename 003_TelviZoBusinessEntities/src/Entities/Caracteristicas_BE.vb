@@ -1,0 +1,5 @@
+Public Class Caracteristicas_BE
+
+    Public Class ItemBE
+    End Class
+End Class

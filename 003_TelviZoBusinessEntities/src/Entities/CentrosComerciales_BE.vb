@@ -1,0 +1,2 @@
+Public Class CentrosComerciales_BE
+End Class

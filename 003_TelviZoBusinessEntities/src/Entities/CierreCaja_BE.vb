@@ -1,0 +1,2 @@
+Public Class CierreCaja_BE
+End Class

@@ -1,0 +1,5 @@
+Public Class Cierre_Diario_Pos_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

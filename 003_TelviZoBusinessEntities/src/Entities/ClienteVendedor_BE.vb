@@ -1,0 +1,2 @@
+Public Class ClienteVendedor_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Colecciones_BE
+End Class

@@ -1,0 +1,5 @@
+Public Class Comodato_BE
+
+    Public Class detalleBE
+    End Class
+End Class

@@ -1,0 +1,5 @@
+Public Class Compensacion_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

@@ -1,0 +1,2 @@
+Public Class Compra_Orden_Dist_Tienda_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Compras_Orden_Detalle_Dist_Unidades_BE
+End Class

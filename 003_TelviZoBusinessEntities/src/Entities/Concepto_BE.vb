@@ -1,0 +1,2 @@
+Public Class Concepto_BE
+End Class

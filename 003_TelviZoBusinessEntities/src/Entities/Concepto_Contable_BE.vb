@@ -1,0 +1,5 @@
+Public Class Concepto_Contable_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

@@ -1,0 +1,2 @@
+Public Class ConceptosImportaciones_BE
+End Class

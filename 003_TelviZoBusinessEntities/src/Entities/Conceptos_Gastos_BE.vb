@@ -1,0 +1,2 @@
+Public Class Conceptos_Gastos_BE
+End Class

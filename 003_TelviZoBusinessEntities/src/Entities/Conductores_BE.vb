@@ -1,0 +1,2 @@
+Public Class Conductores_BE
+End Class

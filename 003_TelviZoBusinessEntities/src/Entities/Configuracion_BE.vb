@@ -1,0 +1,2 @@
+Public Class Configuracion_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class ConsignacionParametros_BE
+End Class

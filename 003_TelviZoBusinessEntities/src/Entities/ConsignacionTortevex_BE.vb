@@ -1,0 +1,5 @@
+Public Class ConsignacionTortevex_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

@@ -1,0 +1,2 @@
+Public Class Contratros_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Credito_BE
+End Class

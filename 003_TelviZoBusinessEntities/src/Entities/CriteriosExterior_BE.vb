@@ -1,0 +1,2 @@
+Public Class CriteriosExterior_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Cuenta_Banco_POS_BE
+End Class

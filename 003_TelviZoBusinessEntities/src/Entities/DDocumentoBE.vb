@@ -1,0 +1,2 @@
+Public Class DDocumentoBE
+End Class

@@ -1,0 +1,5 @@
+Public Class Despachos_BE
+
+    Public Class DetelleBE
+    End Class
+End Class

@@ -1,0 +1,2 @@
+Public Class DetalleColaPlanBA_BE
+End Class

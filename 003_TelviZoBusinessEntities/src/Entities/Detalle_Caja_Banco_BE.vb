@@ -1,0 +1,5 @@
+Public Class Detalle_Caja_Banco_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

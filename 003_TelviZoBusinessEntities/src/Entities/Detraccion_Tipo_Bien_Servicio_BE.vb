@@ -1,0 +1,2 @@
+Public Class Detraccion_Tipo_Bien_Servicio_BE
+End Class

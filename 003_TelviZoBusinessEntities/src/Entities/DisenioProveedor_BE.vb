@@ -1,0 +1,2 @@
+Public Class DisenioProveedor_BE
+End Class

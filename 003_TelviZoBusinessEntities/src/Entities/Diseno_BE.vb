@@ -1,0 +1,2 @@
+Public Class Diseno_BE
+End Class

@@ -1,0 +1,8 @@
+Public Class Documento_Caja_BE
+
+    Public Class DetalleBE
+    End Class
+
+    Public Class MovimientoBE
+    End Class
+End Class

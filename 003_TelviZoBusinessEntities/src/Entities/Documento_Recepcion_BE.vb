@@ -1,0 +1,5 @@
+Public Class Documento_Recepcion_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

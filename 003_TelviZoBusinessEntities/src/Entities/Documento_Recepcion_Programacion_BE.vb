@@ -1,0 +1,2 @@
+Public Class Documento_Recepcion_Programacion_BE
+End Class

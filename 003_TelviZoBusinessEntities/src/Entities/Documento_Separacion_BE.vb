@@ -1,0 +1,2 @@
+Public Class Documento_Separacion_BE
+End Class

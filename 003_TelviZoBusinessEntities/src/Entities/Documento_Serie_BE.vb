@@ -1,0 +1,2 @@
+Public Class Documento_Serie_BE
+End Class

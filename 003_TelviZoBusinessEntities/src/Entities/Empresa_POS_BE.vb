@@ -1,0 +1,2 @@
+Public Class Empresa_POS_BE
+End Class

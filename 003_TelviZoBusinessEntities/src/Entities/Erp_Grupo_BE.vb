@@ -1,0 +1,5 @@
+Public Class Erp_Grupo_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

@@ -1,0 +1,2 @@
+Public Class Estado_BE
+End Class

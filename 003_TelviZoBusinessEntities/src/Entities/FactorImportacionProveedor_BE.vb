@@ -1,0 +1,2 @@
+Public Class FactorImportacionProveedor_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Familia_Categoria_BE
+End Class

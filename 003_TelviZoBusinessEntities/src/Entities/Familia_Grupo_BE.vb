@@ -1,0 +1,2 @@
+Public Class Familia_Grupo_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Familia_Linea_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Familia_SegmentoSUNAT_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Familia_SubLinea_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Fase_Responsable_BE
+End Class

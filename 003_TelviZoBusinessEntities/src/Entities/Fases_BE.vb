@@ -1,0 +1,8 @@
+Public Class Fases_BE
+
+    Public Class DetalleBE
+    End Class
+
+    Public Class Fases_Movimientos
+    End Class
+End Class

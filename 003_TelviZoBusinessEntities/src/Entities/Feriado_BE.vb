@@ -1,0 +1,2 @@
+Public Class Feriado_BE
+End Class

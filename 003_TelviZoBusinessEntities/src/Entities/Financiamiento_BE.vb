@@ -1,0 +1,8 @@
+Public Class Financiamiento_BE
+
+    Public Class CuotaBE
+    End Class
+
+    Public Class DetalleBE
+    End Class
+End Class

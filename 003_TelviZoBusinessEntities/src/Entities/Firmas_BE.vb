@@ -1,0 +1,2 @@
+Public Class Firmas_BE
+End Class

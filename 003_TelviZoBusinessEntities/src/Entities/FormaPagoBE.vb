@@ -1,0 +1,2 @@
+Public Class FormaPagoBE
+End Class

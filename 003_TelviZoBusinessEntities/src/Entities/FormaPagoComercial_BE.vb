@@ -1,0 +1,2 @@
+Public Class FormaPagoComercial_BE
+End Class

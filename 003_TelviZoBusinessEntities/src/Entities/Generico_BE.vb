@@ -1,0 +1,2 @@
+Public Class Generico_BE
+End Class

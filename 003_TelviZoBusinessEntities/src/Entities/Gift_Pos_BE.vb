@@ -1,0 +1,5 @@
+Public Class Gift_Pos_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

@@ -1,0 +1,2 @@
+Public Class GrupoBE
+End Class

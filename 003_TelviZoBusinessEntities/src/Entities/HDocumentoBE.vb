@@ -1,0 +1,2 @@
+Public Class HDocumentoBE
+End Class

@@ -1,0 +1,2 @@
+Public Class Horario_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Impresoras_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Incidencias_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class IncidenteTicket_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Incidentes_BE
+End Class

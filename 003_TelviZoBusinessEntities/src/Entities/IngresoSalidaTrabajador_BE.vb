@@ -1,0 +1,2 @@
+Public Class IngresoSalidaTrabajador_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Interfaces_BE
+End Class

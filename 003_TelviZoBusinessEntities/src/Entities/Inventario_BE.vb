@@ -1,0 +1,5 @@
+Public Class Inventario_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

@@ -1,0 +1,5 @@
+Public Class Kardex_POS_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

@@ -1,0 +1,2 @@
+Public Class Libro_Contable_Cierre_Anio_BE
+End Class

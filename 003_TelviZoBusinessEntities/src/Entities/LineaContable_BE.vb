@@ -1,0 +1,5 @@
+Public Class LineaContable_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

@@ -1,0 +1,2 @@
+Public Class Liquidaciones_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class ListaPrecio_BE
+End Class

@@ -1,0 +1,5 @@
+Public Class Lista_Precio_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

@@ -1,0 +1,2 @@
+Public Class Localizacion_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class LugarEntrega_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Maquinarias_BE
+End Class

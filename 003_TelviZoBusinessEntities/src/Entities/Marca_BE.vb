@@ -1,0 +1,2 @@
+Public Class Marca_BE
+End Class

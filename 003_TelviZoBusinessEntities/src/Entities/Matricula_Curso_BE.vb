@@ -1,0 +1,2 @@
+Public Class Matricula_Curso_BE
+End Class

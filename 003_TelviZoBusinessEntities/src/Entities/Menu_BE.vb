@@ -1,0 +1,2 @@
+Public Class Menu_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Mesa_BE
+End Class

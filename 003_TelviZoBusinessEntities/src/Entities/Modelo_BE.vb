@@ -1,0 +1,2 @@
+Public Class Modelo_BE
+End Class

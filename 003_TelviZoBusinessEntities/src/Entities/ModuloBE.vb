@@ -1,0 +1,2 @@
+Public Class ModuloBE
+End Class

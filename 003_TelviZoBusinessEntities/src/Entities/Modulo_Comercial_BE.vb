@@ -1,0 +1,2 @@
+Public Class Modulo_Comercial_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Moneda_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class MotorPromocionesCategoriasLineas2_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class MotorPromocionesCategoriasLineas_BE
+End Class

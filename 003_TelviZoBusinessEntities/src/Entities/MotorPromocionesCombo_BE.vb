@@ -1,0 +1,2 @@
+Public Class MotorPromocionesCombo_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class MotorPromocionesConvenio_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class MotorPromocionesDNI_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class MotorPromocionesGlobalCantidadTicket_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class MotorPromocionesManuales_BE
+End Class

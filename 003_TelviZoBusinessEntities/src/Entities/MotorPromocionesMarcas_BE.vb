@@ -1,0 +1,2 @@
+Public Class MotorPromocionesMarcas_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class MotorPromocionesParametrosCaracteristicas_BE
+End Class

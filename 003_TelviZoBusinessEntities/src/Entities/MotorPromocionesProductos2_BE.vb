@@ -1,0 +1,2 @@
+Public Class MotorPromocionesProductos2_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class MotorPromocionesProductos_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class MotorPromociones_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class MovimientoCajaVenta_BE
+End Class

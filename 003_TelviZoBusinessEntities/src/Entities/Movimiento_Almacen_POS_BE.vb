@@ -1,0 +1,2 @@
+Public Class Movimiento_Almacen_POS_BE
+End Class

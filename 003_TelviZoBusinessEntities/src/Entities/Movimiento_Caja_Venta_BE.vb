@@ -1,0 +1,2 @@
+Public Class Movimiento_Caja_Venta_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Mozo_BE
+End Class

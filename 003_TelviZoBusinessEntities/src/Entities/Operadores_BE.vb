@@ -1,0 +1,2 @@
+Public Class Operadores_BE
+End Class

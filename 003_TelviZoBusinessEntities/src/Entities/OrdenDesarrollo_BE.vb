@@ -1,0 +1,2 @@
+Public Class OrdenDesarrollo_BE
+End Class

@@ -1,0 +1,5 @@
+Public Class OrdenDistribucion_BE
+
+    Public Class ChequesBE
+    End Class
+End Class

@@ -1,0 +1,2 @@
+Public Class PackingList_BE
+End Class

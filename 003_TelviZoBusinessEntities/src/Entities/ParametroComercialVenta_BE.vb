@@ -1,0 +1,2 @@
+Public Class ParametroComercialVenta_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class ParametroMaximo_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Parametro_Operaciones_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Parametro_POS_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Parametro_Punto_Venta_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class ParametrosCompras_BE
+End Class

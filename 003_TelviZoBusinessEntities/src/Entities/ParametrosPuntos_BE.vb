@@ -1,0 +1,2 @@
+Public Class ParametrosPuntos_BE
+End Class

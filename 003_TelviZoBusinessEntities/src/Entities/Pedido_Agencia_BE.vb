@@ -1,0 +1,2 @@
+Public Class Pedido_Agencia_BE
+End Class

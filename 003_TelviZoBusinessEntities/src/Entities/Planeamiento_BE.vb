@@ -1,0 +1,2 @@
+Public Class Planeamiento_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class PlantillaERP_BE
+End Class

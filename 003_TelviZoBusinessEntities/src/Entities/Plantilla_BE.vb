@@ -1,0 +1,2 @@
+Public Class Plantilla_BE
+End Class

@@ -1,0 +1,5 @@
+Public Class Presupuesto_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

@@ -1,0 +1,2 @@
+Public Class Producto_POS_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Programa_BE
+End Class

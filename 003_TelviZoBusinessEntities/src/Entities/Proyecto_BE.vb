@@ -1,0 +1,2 @@
+Public Class Proyecto_BE
+End Class

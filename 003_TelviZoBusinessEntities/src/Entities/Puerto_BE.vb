@@ -1,0 +1,2 @@
+Public Class Puerto_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Puntos_Chic_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Rango_Horas_Venta_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class RegistroDocumentos_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class ReposicionesCubicajeLocal_BE
+End Class

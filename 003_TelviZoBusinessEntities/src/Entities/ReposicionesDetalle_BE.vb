@@ -1,0 +1,2 @@
+Public Class ReposicionesDetalle_BE
+End Class

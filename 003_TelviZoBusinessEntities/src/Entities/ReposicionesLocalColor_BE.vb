@@ -1,0 +1,2 @@
+Public Class ReposicionesLocalColor_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class ReposicionesLocalCuota_BE
+End Class

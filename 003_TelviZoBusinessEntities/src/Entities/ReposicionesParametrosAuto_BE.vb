@@ -1,0 +1,2 @@
+Public Class ReposicionesParametrosAuto_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class ReposicionesPlantillaCurvas_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Reposiciones_Canal_BE
+End Class

@@ -1,0 +1,5 @@
+Public Class Requerimiento_Kardex_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

@@ -1,0 +1,2 @@
+Public Class Retencion_BE
+End Class

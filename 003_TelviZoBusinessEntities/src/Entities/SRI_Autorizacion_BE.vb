@@ -1,0 +1,2 @@
+Public Class SRI_Autorizacion_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class SRI_Concepto_Retencion_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class SRI_Sustento_Comprobante_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class SaldosIniciales_BE
+End Class

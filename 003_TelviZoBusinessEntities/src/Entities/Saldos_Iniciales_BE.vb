@@ -1,0 +1,2 @@
+Public Class Saldos_Iniciales_BE
+End Class

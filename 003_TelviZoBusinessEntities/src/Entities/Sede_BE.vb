@@ -1,0 +1,2 @@
+Public Class Sede_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Sede_Central_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class SeparacionStock_BE
+End Class

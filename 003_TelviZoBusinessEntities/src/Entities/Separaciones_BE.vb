@@ -1,0 +1,5 @@
+Public Class Separaciones_BE
+
+    Public Class DetallesBE
+    End Class
+End Class

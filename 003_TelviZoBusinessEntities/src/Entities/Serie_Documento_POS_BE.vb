@@ -1,0 +1,2 @@
+Public Class Serie_Documento_POS_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class SkuCliente_BE
+End Class

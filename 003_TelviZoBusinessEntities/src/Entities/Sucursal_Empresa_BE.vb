@@ -1,0 +1,2 @@
+Public Class Sucursal_Empresa_BE
+End Class

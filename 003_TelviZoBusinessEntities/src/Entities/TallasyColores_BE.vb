@@ -1,0 +1,2 @@
+Public Class TallasyColores_BE
+End Class

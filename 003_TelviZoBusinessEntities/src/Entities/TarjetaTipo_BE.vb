@@ -1,0 +1,2 @@
+Public Class TarjetaTipo_BE
+End Class

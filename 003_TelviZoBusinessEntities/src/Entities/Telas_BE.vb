@@ -1,0 +1,2 @@
+Public Class Telas_BE
+End Class

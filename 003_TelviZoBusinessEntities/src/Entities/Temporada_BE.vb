@@ -1,0 +1,2 @@
+Public Class Temporada_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class TipoEmbarque_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class TipoLocalizacion_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class TipoPrecio_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Tipo_Cambio_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Tipo_Identidad_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Tipo_Movimiento_Caja_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Transferencia_Banco_BE
+End Class

@@ -1,0 +1,5 @@
+Public Class TransformacionesBE
+
+    Public Class DetalleBE
+    End Class
+End Class

@@ -1,0 +1,2 @@
+Public Class Transportista_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Ubicacion_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class UsuarioBE
+End Class

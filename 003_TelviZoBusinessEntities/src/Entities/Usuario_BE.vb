@@ -1,0 +1,2 @@
+Public Class Usuario_BE
+End Class

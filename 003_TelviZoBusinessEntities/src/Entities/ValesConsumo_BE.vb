@@ -1,0 +1,2 @@
+Public Class ValesConsumo_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class ValesMotivo_BE
+End Class

@@ -1,0 +1,2 @@
+Public Class Vendedor_BE
+End Class

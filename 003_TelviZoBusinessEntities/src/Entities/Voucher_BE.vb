@@ -1,0 +1,5 @@
+Public Class Voucher_BE
+
+    Public Class DetalleBE
+    End Class
+End Class

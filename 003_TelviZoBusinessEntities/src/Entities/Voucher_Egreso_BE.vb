@@ -1,0 +1,2 @@
+Public Class Voucher_Egreso_BE
+End Class

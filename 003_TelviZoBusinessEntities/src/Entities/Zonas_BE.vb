@@ -1,0 +1,2 @@
+Public Class Zonas_BE
+End Class

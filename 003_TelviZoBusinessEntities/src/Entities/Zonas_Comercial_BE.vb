@@ -1,0 +1,2 @@
+Public Class Zonas_Comercial_BE
+End Class

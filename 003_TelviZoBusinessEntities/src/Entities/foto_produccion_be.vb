@@ -1,0 +1,2 @@
+Public Class foto_produccion_be
+End Class
