@@ -78,8 +78,8 @@ Public Class BusinessEntitiesTests
     ''' </summary>
     <Fact>
     Public Sub ConexionDevuelveLaCadenaDelNombre()
-        Assert.Contains("Initial Catalog=prueba_central", General.Conexion("CENTRAL"))
-        Assert.Contains("Initial Catalog=prueba_local", General.Conexion())
+        Assert.Contains("Initial Catalog=torberio_central;", General.Conexion("CENTRAL"))
+        Assert.Contains("Initial Catalog=torberio;", General.Conexion())
         Dim Falla As Exception = Assert.ThrowsAny(Of Exception)(Function() General.Conexion("NO_EXISTE"))
         Assert.Contains("NO_EXISTE", Falla.Message)
     End Sub

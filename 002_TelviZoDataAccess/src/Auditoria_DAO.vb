@@ -217,7 +217,7 @@ Public Class Auditoria_DAO
     ''' inserted. Secuencia counts per audit: the highest existing value plus one, so existing 1, 2,
     ''' 3 gives 4, and the first movement gets 1.
     ''' </summary>
-    Public Shared Function Nuevo_Movimientos(ByVal IdAuditoria As Integer, ByVal IdEstado As Integer, ByVal Glosa As String, ByVal transaction As DbTransaction) As Boolean
+    Public Shared Function Nuevo_Movimientos(ByVal IdAuditoria As Integer, ByVal IdEstado As Integer, Optional ByVal Glosa As String = "", Optional ByVal transaction As DbTransaction = Nothing) As Boolean
         Dim db As New SqlDatabase(BusinessEntities.General.Conexion)
         Dim Secuencia As Integer = 0
         Try

@@ -244,7 +244,7 @@ Public Class ConsignacionTortevex_DAO
             command.CommandTimeout = 100000000
             command.Parameters.Add(New SqlParameter("@1", SqlDbType.Int))
             command.Parameters("@1").Value = id
-            Using dr As IDataReader = Db.ExecuteReader(command)
+            Using dr As DbDataReader = Db.ExecuteReader(command)
                 If dr.HasRows Then
                     Do While dr.Read
                         BE.IDLIQCONRIPLEY = IIf(IsDBNull(dr("idliqconripley")), 0, dr("idliqconripley"))

@@ -1132,7 +1132,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
                                                 ' movements are recorded only for non-credit-note
                                                 ' sales and positive amounts.
                                                 d.Descripcion = $"{d.Descripcion} - {BE.Numero_Serie.ToString("000")}-{BE.Numero_Documento.ToString("0000000")}"
-                                                Dim newr1 = Movimiento_Cuenta_Banco_DAO.Nuevo2(BE, tr)
+                                                Dim newr1 = Movimiento_Cuenta_Banco_DAO.Nuevo2(d, BE, tr)
                                             End If
 
                                         End If
@@ -1199,7 +1199,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
 
                                         ' When the document counter cannot be updated, nothing
                                         ' else runs and control reaches the rollback at the end.
-                                        If (Documento_Serie_DAO.Actualiza_Numero_Actual2(BE.Numero_Serie, BE.Codigo_Documento, CInt(BE.Documento), tr, Nothing, "", BE.idSucursal)) Then
+                                        If (Documento_Serie_DAO.Actualiza_Numero_Actual(BE.Numero_Serie, BE.Codigo_Documento, CInt(BE.Documento), tr, Nothing, "", BE.idSucursal)) Then
 
                                             Dim reg4 As Boolean = NuevoFacturaElectronica(BE, db, tr)
 

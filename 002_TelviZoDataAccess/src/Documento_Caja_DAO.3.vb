@@ -45,10 +45,10 @@ Partial Public Class Documento_Caja_DAO
 
 
                     sqlCommand = db.GetSqlStringCommand(sql)
-                    db.AddInValue(sqlCommand, "@codigo_auxiliar", DbType.String, If(BE.Codigo_Auxiliar, ""))
-                    db.AddInValue(sqlCommand, "@descripcion_auxiliar", DbType.String, If(BE.Descripcion_Auxiliar, ""))
-                    db.AddInValue(sqlCommand, "@identidad_auxiliar", DbType.String, If(BE.Identidad_Auxiliar, ""))
-                    db.AddInValue(sqlCommand, "@documento", DbType.String, If(BE.Documento, ""))
+                    db.AddInParameter(sqlCommand, "@codigo_auxiliar", DbType.String, If(BE.Codigo_Auxiliar, ""))
+                    db.AddInParameter(sqlCommand, "@descripcion_auxiliar", DbType.String, If(BE.Descripcion_Auxiliar, ""))
+                    db.AddInParameter(sqlCommand, "@identidad_auxiliar", DbType.String, If(BE.Identidad_Auxiliar, ""))
+                    db.AddInParameter(sqlCommand, "@documento", DbType.String, If(BE.Documento, ""))
                     sqlCommand.CommandTimeout = 100000000
                     If db.ExecuteNonQuery(sqlCommand, trans) = 1 Then
                         sql = "DELETE FROM movimiento_documento_caja WHERE codigo_movimiento_caja='" & BE.Codigo_Movimiento_Caja & "' AND codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "'"

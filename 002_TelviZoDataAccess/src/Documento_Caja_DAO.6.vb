@@ -79,7 +79,7 @@ Partial Public Class Documento_Caja_DAO
                      & "@Codigo_Banco," _
                      & "@Cuenta_Banco," _
                      & "'" & Definiciones.MiFecha(Now) & "','" _
-                     & Configuration.ConfigurationManager.AppSettings("usuario_id") & "','" _
+                     & ConfigurationManager.AppSettings("usuario_id") & "','" _
                      & Definiciones.Maquina & "'," _
                      & "'" & BE.Tipo_Cambio & "','" _
                      & BE.Porcentaje_Descuento & "'," _
@@ -141,7 +141,7 @@ Partial Public Class Documento_Caja_DAO
                                        & item.Importe_Impuesto & "','" _
                                        & item.Importe_Total & "','" _
                                        & Definiciones.MiFecha(Now) & "','" _
-                                       & Configuration.ConfigurationManager.AppSettings("usuario_id") & "','" _
+                                       & ConfigurationManager.AppSettings("usuario_id") & "','" _
                                        & Definiciones.Maquina & "','" _
                                        & item.Cantidad_Regalo & "','" _
                                        & item.Precio_Unitario_Real & "','" _

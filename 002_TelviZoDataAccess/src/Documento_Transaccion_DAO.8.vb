@@ -12,7 +12,7 @@ Partial Public Class Documento_Transaccion_DAO
         If BE.isFacturaElectronica = "1" Then
 
             Dim ds As New DataSet
-            Dim h As New Helper
+            Dim h As New SPM.Helper
             Dim strFROMMONEDA As String = String.Empty
             Dim strMONEDA As String = BE.Codigo_Moneda_SUNAT
             ds = h.DefineDatasetSUNAT()
@@ -134,7 +134,7 @@ Partial Public Class Documento_Transaccion_DAO
             Else
                 row("vcImporteTotal") = BE.Importe_Total
             End If
-            Dim NLetra As New NumLetra
+            Dim NLetra As New SPM.NumLetra
             row("MontoLetra") = NLetra.Convertir(BE.Importe_Total.ToString, True, "PEN")
             If BE.RucCliente = System.Configuration.ConfigurationManager.AppSettings("doc_auxiliar_pos") Then
                 row("cTipoDocumentoAdquiriente") = "0"

@@ -68,7 +68,7 @@ Public Class Erp_Grupo_DAO
                             DbComando = DB.GetSqlStringCommand(Sql)
                             DbComando.CommandTimeout = 100000000
 
-                            Using oReader As IDataReader = DB.ExecuteReader(DbComando, transaction)
+                            Using oReader As DbDataReader = DB.ExecuteReader(DbComando, transaction)
                                 If oReader.HasRows() Then
                                     While oReader.Read()
                                         Id = oReader("idgrupo") + 1
@@ -127,7 +127,7 @@ Public Class Erp_Grupo_DAO
         Dim BE As New Erp_Grupo_BE
         Try
             DbComando.CommandTimeout = 100000000
-            Using oReader As IDataReader = DB.ExecuteReader(DbComando)
+            Using oReader As DbDataReader = DB.ExecuteReader(DbComando)
                 If oReader.HasRows() Then
                     While oReader.Read()
                         BE.IdGrupo = IIf(IsDBNull(oReader("idgrupo")), 0, oReader("idgrupo"))

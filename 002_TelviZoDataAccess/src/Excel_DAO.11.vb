@@ -70,7 +70,7 @@ Partial Public Class Excel_DAO
 
                 ' Reading stops at the first row with an empty column A. Rows after such a gap are
                 ' never loaded, even if they have data.
-                If hoja("A" & fila).Value = Nothing Then Exit Do
+                If hoja.Range("A" & fila).Value = Nothing Then Exit Do
 
                 'llenamos el dt
                 dr = dt.NewRow
@@ -80,21 +80,21 @@ Partial Public Class Excel_DAO
                 dr.Item("ok") = True
 
 
-                If Not hoja("A" & fila).Value Is Nothing Then
-                    dr.Item("proveedor") = hoja("A" & fila).Value.ToString.ToUpper
+                If Not hoja.Range("A" & fila).Value Is Nothing Then
+                    dr.Item("proveedor") = hoja.Range("A" & fila).Value.ToString.ToUpper
                 End If
 
-                If Not hoja("B" & fila).Value Is Nothing Then
-                    dr.Item("embarque") = hoja("B" & fila).Value.ToString.ToUpper
+                If Not hoja.Range("B" & fila).Value Is Nothing Then
+                    dr.Item("embarque") = hoja.Range("B" & fila).Value.ToString.ToUpper
                 End If
 
 
-                If Not hoja("C" & fila).Value Is Nothing Then
-                    dr.Item("puerto") = hoja("C" & fila).Value.ToString.ToUpper
+                If Not hoja.Range("C" & fila).Value Is Nothing Then
+                    dr.Item("puerto") = hoja.Range("C" & fila).Value.ToString.ToUpper
                 End If
 
-                If Not hoja("D" & fila).Value Is Nothing Then
-                    dr.Item("factor") = hoja("D" & fila).Value.ToString.ToUpper
+                If Not hoja.Range("D" & fila).Value Is Nothing Then
+                    dr.Item("factor") = hoja.Range("D" & fila).Value.ToString.ToUpper
                 End If
 
                 dt.Rows.Add(dr)

@@ -623,4 +623,27 @@ Public Class Gift_Card_Sede_Central_DAO
 
 #End Region
 
+    ''' <summary>
+    ''' Nuevo_Detalle for a sale received through the asynchronous queue: the gift card
+    ''' movements of BE.DetalleGiftCard.
+    ''' </summary>
+    Public Shared Function Nuevo_Detalle2(ByVal BE As BusinessEntities.DocumentoVentaAsincrono_BE, ByVal Flag_SC As Boolean, Optional ByVal transaccion As DbTransaction = Nothing) As Boolean
+        Dim GiftCard As New BusinessEntities.Gift_Card_Sede_Central_BE
+        GiftCard.Detalles = New List(Of BusinessEntities.Gift_Card_Sede_Central_BE.DetalleBE)
+        For Each d As BusinessEntities.DocumentoVentaAsincrono_BE.DetalleGiftCardBE In BE.DetalleGiftCard
+            Dim Detalle As New BusinessEntities.Gift_Card_Sede_Central_BE.DetalleBE
+            Detalle.Codigo_Gift = d.Codigo_Gift
+            Detalle.Fecha = d.Fecha
+            Detalle.idsucursal = d.idsucursal
+            Detalle.DocRefer = d.DocRefer
+            Detalle.idtransaccion = d.idtransaccion
+            Detalle.Codigo_Moneda = d.Codigo_Moneda
+            Detalle.Importe = d.Importe
+            Detalle.Factor = d.Factor
+            Detalle.Codigo_Estado = d.Codigo_Estado
+            GiftCard.Detalles.Add(Detalle)
+        Next
+        Return Nuevo_Detalle(GiftCard, Flag_SC, transaccion)
+    End Function
+
 End Class

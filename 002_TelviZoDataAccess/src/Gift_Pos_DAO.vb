@@ -211,4 +211,23 @@ Public Class Gift_Pos_DAO
 
     End Function
 
+    ''' <summary>
+    ''' Nuevo for a sale received through the asynchronous queue: each gift sold (BE.GiftPOS).
+    ''' </summary>
+    Public Shared Function Nuevo2(BE As DocumentoVentaAsincrono_BE, idtransaccion As Integer, Optional transaccion As DbTransaction = Nothing) As Boolean
+        For Each g As DocumentoVentaAsincrono_BE.GiftPOSBE In BE.GiftPOS
+            Dim Gift As New Gift_Pos_BE
+            Gift.Codigo_Moneda = g.Codigo_Moneda
+            Gift.Fecha = g.Fecha
+            Gift.Importe = g.Importe
+            Gift.Nombre = g.Nombre
+            Gift.Tipo_Cambio = g.Tipo_Cambio
+            Gift.Gift_Card = g.Gift_Card
+            Gift.idvendedor = g.idvendedor
+            Gift.idsucursal = g.idsucursal
+            If Not Nuevo(Gift, idtransaccion, transaccion) Then Return False
+        Next
+        Return True
+    End Function
+
 End Class

@@ -2,7 +2,6 @@ Imports System.Data
 Imports System.Data.SqlClient
 Imports Microsoft.Practices.EnterpriseLibrary.Data
 Imports Microsoft.VisualBasic
-Imports System.Data.DbType
 Imports Microsoft.Practices.EnterpriseLibrary.Data.Sql
 Imports System.Configuration
 Imports System.Linq
@@ -43,7 +42,7 @@ Partial Public Class Kardex_DAO
         dbBase.AddInParameter(sCommand, "@idmovimiento", DbType.String, IdMovimiento)
         dbBase.AddInParameter(sCommand, "@codigo_producto", DbType.String, If(Codigo_Producto, ""))
         sCommand.CommandTimeout = 100000000
-        Using DR As IDataReader = dbBase.ExecuteReader(sCommand)
+        Using DR As Common.DbDataReader = dbBase.ExecuteReader(sCommand)
             If DR.HasRows Then
                 While DR.Read
                     Detalle = New TelviZo.BusinessEntities.RabbitMQ_BE.DetalleColaBE
@@ -112,7 +111,7 @@ Partial Public Class Kardex_DAO
         dbBase.AddInParameter(sCommand, "@idalmacen", DbType.String, BE.IdAlmacen)
         dbBase.AddInParameter(sCommand, "@idmovimiento", DbType.String, BE.IdMovimiento)
         sCommand.CommandTimeout = 100000000
-        Using DR As IDataReader = dbBase.ExecuteReader(sCommand)
+        Using DR As Common.DbDataReader = dbBase.ExecuteReader(sCommand)
             If DR.HasRows Then
                 While DR.Read
                     DetalleQueueAuto = New BusinessEntities.RabbitMQ_BE.DetalleColaAutoBE
@@ -189,7 +188,7 @@ Partial Public Class Kardex_DAO
         sSQL = "SELECT * FROM VW_TRANSFERENCIAS WHERE IDREPOSICION= " & IDTRANSACCION
         sCommand = dbBase.GetSqlStringCommand(sSQL)
         sCommand.CommandTimeout = 100000000
-        Using DR As IDataReader = dbBase.ExecuteReader(sCommand)
+        Using DR As Common.DbDataReader = dbBase.ExecuteReader(sCommand)
             If DR.HasRows Then
                 While DR.Read
                     Detalle = New TelviZo.BusinessEntities.RabbitMQ_BE.DetalleColaBE

@@ -57,7 +57,7 @@ Partial Public Class Kardex_DAO
                         AgregarParametro(oDbCommand, "@codigo_documento", BE.Codigo_Documento)
                         ' A company id of 0 means the configured default company, here and in the
                         ' header insert.
-                        AgregarParametro(oDbCommand, "@idempresa", IIf(BE.idempresa = 0, Configuration.ConfigurationManager.AppSettings("idempresa"), BE.idempresa))
+                        AgregarParametro(oDbCommand, "@idempresa", IIf(BE.idempresa = 0, ConfigurationManager.AppSettings("idempresa"), BE.idempresa))
                         oDbCommand.CommandTimeout = 100000000
                         Numero_documento = db.ExecuteScalar(oDbCommand, transaction)
                     Else
@@ -106,10 +106,10 @@ Partial Public Class Kardex_DAO
                     AgregarParametro(oDbCommand, "@codigo_moneda", BE.Codigo_Moneda)
                     AgregarParametro(oDbCommand, "@idmovimiento", BE.IdMovimiento)
                     AgregarParametro(oDbCommand, "@idauditoria", BE.IdAuditoria)
-                    AgregarParametro(oDbCommand, "@idempresa", IIf(BE.idempresa = 0, Configuration.ConfigurationManager.AppSettings("idempresa"), BE.idempresa))
+                    AgregarParametro(oDbCommand, "@idempresa", IIf(BE.idempresa = 0, ConfigurationManager.AppSettings("idempresa"), BE.idempresa))
                     AgregarParametro(oDbCommand, "@idalmacen", BE.IdAlmacen)
                     AgregarParametro(oDbCommand, "@idtransaccion", IIf(IdTransaccion = 0, DBNull.Value, IdTransaccion))
-                    AgregarParametro(oDbCommand, "@usuario_creacion", Configuration.ConfigurationManager.AppSettings("usuario_id"))
+                    AgregarParametro(oDbCommand, "@usuario_creacion", ConfigurationManager.AppSettings("usuario_id"))
                     AgregarParametro(oDbCommand, "@maquina_creacion", TelviZo.BusinessEntities.Definiciones.Maquina)
                     AgregarParametro(oDbCommand, "@flag_consignacion", BE.Flag_consignacion)
                     AgregarParametro(oDbCommand, "@glosa", BE.Glosa)

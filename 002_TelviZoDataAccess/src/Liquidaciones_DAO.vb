@@ -319,7 +319,7 @@ Public Class Liquidaciones_DAO
             cmd.Parameters("@1").Value = id
 
             TB = db.ExecuteDataSet(cmd).Tables(0)
-            BE = llenaEntidad(BE, TB)
+            BE = Util.llenaEntidad(BE, TB)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try

@@ -122,6 +122,25 @@ Partial Public Class MotorPromociones_DAO
 
     End Function
 
+    ''' <summary>
+    ''' The vouchers the promotion engine answers for (view VW_VALES_ARROW_ON: NUMERO_VALE,
+    ''' IDMOTOR, FLAG_GENERICO, PORC_VALE), with the further condition filtro when given.
+    ''' </summary>
+    Public Function TraerDatosVistaValesArrowON(Optional ByVal filtro As String = "") As DataTable
+        Dim db1 As New SqlDatabase(General.Conexion())
+        Dim query As String = "select * from VW_VALES_ARROW_ON (NOLOCK) WHERE 1=1 "
+        If filtro <> "" Then
+            query = query & filtro
+        End If
+        Dim sqlStringCommand1 As System.Data.Common.DbCommand = db1.GetSqlStringCommand(query)
+        Try
+            sqlStringCommand1.CommandTimeout = 100000000
+            Return db1.ExecuteDataSet(sqlStringCommand1).Tables(0)
+        Catch ew As Exception
+            Throw New Exception(ew.Message)
+        End Try
+    End Function
+
     Public Function TraerDatosReporteMotorVentas(Optional ByVal filtro As String = "") As DataTable
         Dim db1 As New SqlDatabase(General.Conexion())
         Dim query As String

@@ -148,4 +148,54 @@ Partial Public Class Movimiento_Cuenta_Banco_DAO
         Return Replace(CStr(valor), "'", "''")
     End Function
 
+    ''' <summary>
+    ''' Nuevo for a sale received through the asynchronous queue: the bank movement Mov with its
+    ''' lines, the entries of BE.MovimientoCuentaBancoDetalle under the same bank, account and
+    ''' movement number. Returns the new movement number, 0 when it was not recorded.
+    ''' </summary>
+    Public Shared Function Nuevo2(ByVal Mov As DocumentoVentaAsincrono_BE.MovimientoCuentaBancoBE, ByVal BE As DocumentoVentaAsincrono_BE, ByVal transaction As Data.Common.DbTransaction) As Integer
+        Dim Movimiento As New Movimiento_Cuenta_Banco_BE
+        Movimiento.Codigo_Banco = Mov.Codigo_Banco
+        Movimiento.Cuenta_Banco = Mov.Cuenta_Banco
+        Movimiento.Fecha = Mov.Fecha
+        Movimiento.Ingreso_Egreso = Mov.Ingreso_Egreso
+        Movimiento.Descripcion = Mov.Descripcion
+        Movimiento.Tipo_Cambio = Mov.Tipo_Cambio
+        Movimiento.Importe = Mov.Importe
+        Movimiento.Codigo_Concepto_Movimiento = Mov.Codigo_Concepto_Movimiento
+        Movimiento.Codigo_Documento = Mov.Codigo_Documento
+        Movimiento.Documento = Mov.Documento
+        Movimiento.Flag_Inicial = Mov.Flag_Inicial
+        Movimiento.Automatico = Mov.Automatico
+        Movimiento.Codigo_Moneda = Mov.Codigo_Moneda
+        Movimiento.Tipo_Persona = Mov.Tipo_Persona
+        Movimiento.IdPersona = Mov.IdPersona
+        Movimiento.Responsable = Mov.Responsable
+        Movimiento.Fecha_Documento_Caja = Mov.Fecha_Documento_Caja
+        Movimiento.Idtransaccion = Mov.Idtransaccion
+        Movimiento.Detalles = New List(Of Movimiento_Cuenta_Banco_BE.DetalleBE)
+        For Each d As DocumentoVentaAsincrono_BE.MovimientoCuentaBancoDetalleBE In BE.MovimientoCuentaBancoDetalle
+            If d.Codigo_Banco = Mov.Codigo_Banco AndAlso d.Cuenta_Banco = Mov.Cuenta_Banco AndAlso d.Movimiento = Mov.Movimiento Then
+                Dim Detalle As New Movimiento_Cuenta_Banco_BE.DetalleBE
+                Detalle.Secuencia = d.Secuencia
+                Detalle.Cuenta = d.Cuenta
+                Detalle.Codigo_Concepto = d.Codigo_Concepto
+                Detalle.Tipo_Persona = d.Tipo_Persona
+                Detalle.IdPersona = d.IdPersona
+                Detalle.Glosa = d.Glosa
+                Detalle.Codigo_Moneda = d.Codigo_Moneda
+                Detalle.Codigo_Documento = d.Codigo_Documento
+                Detalle.DH = d.DH
+                Detalle.Importe = d.Importe
+                Detalle.Importe_Soles = d.Importe_Soles
+                Detalle.Importe_Dolares = d.Importe_Dolares
+                Detalle.Fecha_Emision = d.Fecha_Emision
+                Detalle.Fecha_Vence = d.Fecha_Vence
+                Detalle.Analitico_Contable = d.Analitico_Contable
+                Movimiento.Detalles.Add(Detalle)
+            End If
+        Next
+        Return Nuevo(Movimiento, transaction)
+    End Function
+
 End Class

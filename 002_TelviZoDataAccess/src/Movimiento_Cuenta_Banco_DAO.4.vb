@@ -17,7 +17,7 @@ Partial Public Class Movimiento_Cuenta_Banco_DAO
     ''' Returns the new movement number, or 0 when a row count differs from what was expected.
     ''' Rollback is left to the caller.
     ''' </summary>
-    Public Overloads Shared Function Nuevo(ByVal BE As Movimiento_Cuenta_Banco_BE, ByVal Cheque As Integer, ByVal Chequera As Boolean, ByVal transaction As DbTransaction) As Integer
+    Public Shared Function Nuevo(ByVal BE As Movimiento_Cuenta_Banco_BE, ByVal Cheque As Integer, ByVal Chequera As Boolean, ByVal transaction As DbTransaction) As Integer
         Dim db As New SqlDatabase(TelviZo.BusinessEntities.General.Conexion)
         Dim Comando As DbCommand, Comando2 As DbCommand
         Dim Correlativo As Integer : Correlativo = 0 : Dim Correlativo2 As Integer = 0

@@ -20,7 +20,6 @@ Public Class ParametrosCompras_DAO
         Dim db As New SqlDatabase(General.Conexion())
         Dim sql As String
         Dim dcParams As System.Data.Common.DbCommand
-        Dim dr As Data.Common.DbDataReader
         Dim oBE As ParametrosCompras_BE
         sql = "select  flag_verdetalleSC " & _
                   ",flag_verdetalleOC " & _
@@ -214,7 +213,6 @@ Public Class ParametrosCompras_DAO
             Dim db As New SqlDatabase(General.Conexion())
             Dim sql As String
             Dim dcParams As System.Data.Common.DbCommand
-            Dim dr As Data.Common.DbDataReader
 
             ' Next id is the highest existing one plus one: a highest id of 7 gives 8, and an
             ' empty table gives 1.

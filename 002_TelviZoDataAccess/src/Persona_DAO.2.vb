@@ -155,7 +155,7 @@ Partial Public Class Persona_DAO
         Dim Sentencia As String
         Dim oDatabase As Database
         Dim oDbCommand As DbCommand
-        Dim oDataReader As IDataReader
+        Dim oDataReader As DbDataReader
         Dim oClienteVendedor As New Persona_BE.clienteVendedoresBE
         Sentencia = "Select idvendedor FROM m_personas_clientes_vendedores with (nolock) WHERE idpersona=" & IdPersona
         oDatabase = New SqlDatabase(BusinessEntities.General.Conexion)

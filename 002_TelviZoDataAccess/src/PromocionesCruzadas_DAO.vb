@@ -389,7 +389,7 @@ Public Class PromocionesCruzadas_DAO
             cmd.Parameters.Add(New System.Data.SqlClient.SqlParameter("@1", SqlDbType.Int))
             cmd.Parameters("@1").Value = id
             tbl = db.ExecuteDataSet(cmd).Tables(0)
-            BE = llenaEntidad(BE, tbl)
+            BE = Util.llenaEntidad(BE, tbl)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -418,7 +418,7 @@ Public Class PromocionesCruzadas_DAO
             cmd.Parameters.Add(New System.Data.SqlClient.SqlParameter("@1", SqlDbType.VarChar))
             cmd.Parameters("@1").Value = id
             tbl = db.ExecuteDataSet(cmd).Tables(0)
-            BE = llenaEntidad(BE, tbl)
+            BE = Util.llenaEntidad(BE, tbl)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try

@@ -69,7 +69,7 @@ Public Class ReposicionesPlantillaCurvas_DAO
 		Dim _Entidad As New ReposicionesPlantillaCurvas_BE
 		Try
 			dbCommand.CommandTimeout = 100000000
-			Using dr As IDataReader = db.ExecuteReader(dbCommand)
+			Using dr As Common.DbDataReader = db.ExecuteReader(dbCommand)
 				If dr.HasRows Then
 					While dr.Read
 						_Entidad.IdCurva = idcurva

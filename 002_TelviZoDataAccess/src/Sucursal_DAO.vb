@@ -916,6 +916,24 @@ Public Class Sucursal_DAO
     End Function
 
     ''' <summary>
+    ''' The branch type as an entity: TraerTipoSucursal's row with the zone flag, "N" when empty.
+    ''' </summary>
+    Public Shared Function TraerTipoSucursalBE(ByVal IdTipo_Sucursal As Integer) As Sucursal_BE.SucursalesTipo_BE
+        Dim be As New Sucursal_BE.SucursalesTipo_BE
+        Dim db As New SqlDatabase(General.Conexion)
+        Dim cmd As System.Data.Common.DbCommand = db.GetSqlStringCommand("SELECT IDTIPO_SUCURSAL,TIPO_SUCURSAL,ISNULL(FLAG_PREDOMINA_ZONA,'N') AS FLAG_PREDOMINA_ZONA FROM M_SUCURSALES_TIPO with (nolock) WHERE IDTIPO_SUCURSAL = @1")
+        Try
+            cmd.CommandTimeout = 100000000
+            cmd.Parameters.Add(New SqlParameter("@1", SqlDbType.Int))
+            cmd.Parameters("@1").Value = IdTipo_Sucursal
+            Util.llenaEntidad(be, db.ExecuteDataSet(cmd).Tables(0))
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+        Return be
+    End Function
+
+    ''' <summary>
     ''' Every value is sent as VarChar, and Nothing becomes an empty string, so this helper never
     ''' sends a database NULL.
     ''' </summary>

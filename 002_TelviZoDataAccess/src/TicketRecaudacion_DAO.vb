@@ -97,7 +97,7 @@ Public Class TicketRecaudacion_DAO
 
 		Dim strSQL As String = "SELECT A.IDTICKET, A.IDSUCURSAL, B.PERSONA, A.IMPORTE, A.IDPERSONA, A.IDVENDEDOR, A.FECHA " & _
 								"FROM TICKET_RECAUDACION_CABECERA A WITH (NOLOCK) INNER JOIN M_PERSONAS B WITH (NOLOCK) ON A.IDPERSONA = B.IDPERSONA " & _
-								"WHERE A.IDSUCURSAL = " & Configuration.ConfigurationManager.AppSettings("idsucursal")
+								"WHERE A.IDSUCURSAL = " & ConfigurationManager.AppSettings("idsucursal")
 
 		If Not todos Then strSQL &= " AND A.CODIGO_ESTADO = '03' "
 

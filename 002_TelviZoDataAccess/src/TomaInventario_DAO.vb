@@ -66,7 +66,7 @@ Public Class TomaInventario_DAO
                 Dim dbTransaction As DbTransaction = dbConnection.BeginTransaction
                 Try
                     dbCommand.CommandTimeout = 100000000
-                    Using dataReader As IDataReader = db.ExecuteReader(dbCommand, dbTransaction)
+                    Using dataReader As DbDataReader = db.ExecuteReader(dbCommand, dbTransaction)
                         If dataReader.HasRows Then
                             Do While dataReader.Read
                                 idVenta = dataReader.Item("idinventario") + 1
@@ -154,7 +154,7 @@ Public Class TomaInventario_DAO
 
         Try
             dbCommand.CommandTimeout = 100000000
-            Using reader As IDataReader = db.ExecuteReader(dbCommand)
+            Using reader As DbDataReader = db.ExecuteReader(dbCommand)
                 If reader.HasRows Then
                     Do While reader.Read
                         MinvBE.Codigo_Inventario = IIf(IsDBNull(reader.Item("idinventario")), 0, reader.Item("idinventario"))

@@ -462,4 +462,30 @@ Public Class ValesConsumo_DAO
 
 
 
+    ''' <summary>
+    ''' nuevo for a sale received through the asynchronous queue: each voucher the sale issued
+    ''' (BE.ValesConsumidos) is recorded for the new sale. Returns how many were recorded.
+    ''' </summary>
+    Public Shared Function nuevo2(ByVal BE As BusinessEntities.DocumentoVentaAsincrono_BE, ByVal idtransaccion As Integer, Optional ByVal trans As DbTransaction = Nothing) As Integer
+        Dim Registrados As Integer = 0
+        For Each v As BusinessEntities.DocumentoVentaAsincrono_BE.ValesConsumidosBE In BE.ValesConsumidos
+            Dim Vale As New BusinessEntities.ValesConsumo_BE
+            Vale.idpersona = v.idpersona
+            Vale.acreedor = v.acreedor
+            Vale.importe = v.importe
+            Vale.idmotivo = v.idmotivo
+            Vale.codigo_moneda = v.codigo_moneda
+            Vale.codigo_estado = v.codigo_estado
+            Vale.fecha_emision = v.fecha_emision
+            Vale.fecha_caducidad = v.fecha_caducidad
+            Vale.idtransaccion = idtransaccion
+            Vale.flag_automatico = v.flag_automatico
+            Vale.idpromocion_cruzada = v.idpromocion_cruzada
+            Vale.porc_vale = v.porc_vale
+            nuevo(Vale, trans)
+            Registrados += 1
+        Next
+        Return Registrados
+    End Function
+
 End Class

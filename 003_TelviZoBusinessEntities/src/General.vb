@@ -134,9 +134,8 @@ Public Module General
     Public PromocionesOnomastico_promProdTable2 As DataTable
     Public PromocionesOnomastico_promTable As DataTable
 
-    ''' <summary>
-    ''' Audit movement kinds (auditoria_movimientos.idestado): 1 new, 2 change.
-    ''' </summary>
+    ' Audit movement kinds (auditoria_movimientos.idestado) of Accion, TipoTransaccion,
+    ' Estado_Auditoria and eTipoCambio: 1 new, 2 change, 5 annulment.
     Public Enum Accion
         Nuevo = 1
         Modificacion = 2
@@ -144,6 +143,10 @@ Public Module General
 
     Public Enum TipoTransaccion
         ActualizarOperacion = 2
+    End Enum
+
+    Public Enum Estado_Auditoria
+        Anula = 5
     End Enum
 
     Public Enum eTipoCambio

@@ -1,2 +1,7 @@
 Public Class Fase_Responsable_BE
+
+    Public Property codigo_estado As String
+    Public Property idauditoria As Integer
+    Public Property idresponsable As String
+    Public Property responsable As String
 End Class

@@ -1,2 +1,7 @@
 Public Class Modelo_BE
+
+    Public Property Abreviado As String
+    Public Property Codigo_Estado As String
+    Public Property Codigo_Modelo As Integer
+    Public Property Modelo As String
 End Class

@@ -1,2 +1,6 @@
 Public Class Sede_Central_BE
+
+    Public Property PWD As String
+    Public Property Server As String
+    Public Property Usuario As String
 End Class

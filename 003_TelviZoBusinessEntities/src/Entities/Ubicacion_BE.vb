@@ -1,2 +1,8 @@
 Public Class Ubicacion_BE
+
+    Public Property Abreviado As String
+    Public Property Codigo_Estado As String
+    Public Property Codigo_Ubicacion As Integer
+    Public Property Puerto_Impresion As String
+    Public Property Ubicacion As String
 End Class

@@ -1,0 +1,2 @@
+Public Class Puntos_BE
+End Class
