@@ -521,4 +521,44 @@ Public Class ValeAutomatico_DAO
         End Try
     End Function
 
+    'CUANDO EL VALE ESTA EN SIEMBRA
+    Function ValesAutomaticosSiembraCategoria(ByVal idsucursal As Integer) As DataTable
+        Dim cmdTraer As Common.DbCommand
+        Dim strsql As String
+        ' Same rows as ValesAutomaticosAplicacionCategoria, for the campaigns in their seeding
+        ' window fecha_inicio..fecha_fin (the window of ValesAutomaticosVigentes) instead of the
+        ' redemption window.
+        strsql = "select a.idvaleauto,c.idcategoria from promocion_vale_automatico a with (nolock) left join promocion_vale_automatico_marca b with (nolock) on a.idvaleauto = b.idvaleauto left join promocion_vale_automatico_categoria c with (nolock) on a.idvaleauto = c.idvaleauto where CONVERT (char(10), getdate(), 112) >=fecha_inicio and CONVERT (char(10), getdate(), 112)<=fecha_fin and codigo_estado='01' and b.codigo_marca=(select codigo_marca from m_sucursales with (nolock) where idsucursal=@idsucursal) order by  a.idvaleauto desc"
+
+        Dim BaseDeDatos As New SqlDatabase(General.Conexion)
+        cmdTraer = BaseDeDatos.GetSqlStringCommand(strsql)
+        Try
+            cmdTraer.CommandTimeout = 100000000
+            cmdTraer.Parameters.Add(New SqlClient.SqlParameter("@idsucursal", SqlDbType.Int))
+            cmdTraer.Parameters("@idsucursal").Value = idsucursal
+            Return BaseDeDatos.ExecuteDataSet(cmdTraer).Tables(0)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+    End Function
+
+    Function ValesAutomaticosSiembraTemporada(ByVal idsucursal As Integer) As DataTable
+        Dim cmdTraer As Common.DbCommand
+        Dim strsql As String
+        ' Same rows as ValesAutomaticosAplicacionTemporada, for the campaigns in their seeding
+        ' window fecha_inicio..fecha_fin.
+        strsql = "select a.idvaleauto,c.idtemporada from promocion_vale_automatico a with (nolock) left join promocion_vale_automatico_marca b with (nolock) on a.idvaleauto = b.idvaleauto left join promocion_vale_automatico_temporada c with (nolock) on a.idvaleauto = c.idvaleauto where CONVERT (char(10), getdate(), 112) >=fecha_inicio and CONVERT (char(10), getdate(), 112)<=fecha_fin and codigo_estado='01' and b.codigo_marca=(select codigo_marca from m_sucursales with (nolock) where idsucursal=@idsucursal) order by  a.idvaleauto desc"
+
+        Dim BaseDeDatos As New SqlDatabase(General.Conexion)
+        cmdTraer = BaseDeDatos.GetSqlStringCommand(strsql)
+        Try
+            cmdTraer.CommandTimeout = 100000000
+            cmdTraer.Parameters.Add(New SqlClient.SqlParameter("@idsucursal", SqlDbType.Int))
+            cmdTraer.Parameters("@idsucursal").Value = idsucursal
+            Return BaseDeDatos.ExecuteDataSet(cmdTraer).Tables(0)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
+        End Try
+    End Function
+
 End Class

@@ -37,10 +37,10 @@ Friend Class SesionSql
     Public Sub New(nombre As String, Optional creando As Boolean = False)
         BaseDatos = nombre
         If Not creando Then Catalogo.Asegurar(nombre)
-        cn = New SqliteConnection("Data Source=" & Catalogo.Ruta(nombre) & ";Version=3;Pooling=False")
+        ' WAL lets sessions read while another one writes. Named here because Open otherwise sets
+        ' journal_mode=Delete, which waits for every other session that has the file open.
+        cn = New SqliteConnection("Data Source=" & Catalogo.Ruta(nombre) & ";Version=3;Pooling=False;Journal Mode=WAL")
         cn.Open()
-        ' WAL lets sessions read while another one writes; it stays set in the file.
-        If creando Then Escalar("PRAGMA journal_mode=WAL")
         Escalar("PRAGMA busy_timeout=30000")
         For Each vista As String In VistasSistema()
             Ejecutar(vista)

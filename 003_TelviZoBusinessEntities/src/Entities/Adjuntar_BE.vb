@@ -1,6 +1,6 @@
 Public Class Adjuntar_BE
 
-    Public Property Detalles As New List(Of Adjuntar_BE.DetalleBE)
+    Public Property Detalles As List(Of Adjuntar_BE.DetalleBE)
     Public Property IdAdjuntar As Integer
     Public Property IdAuditoria As Integer
     Public Property Tabla As String

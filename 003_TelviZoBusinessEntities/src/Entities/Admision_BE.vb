@@ -3,7 +3,7 @@ Public Class Admision_BE
     Public Property Apellido_Materno As String
     Public Property Apellido_Paterno As String
     Public Property Centro_Laboral_Estudio As String
-    Public Property Codigo_Admision As Integer
+    Public Property Codigo_Admision As String
     Public Property Codigo_Alumno As String
     Public Property Codigo_Estado As String
     Public Property Codigo_Ubigeo As Integer

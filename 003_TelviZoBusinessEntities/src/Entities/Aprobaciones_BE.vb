@@ -1,8 +1,8 @@
 Public Class Aprobaciones_BE
 
-    Public Property Codigo_estado As Integer
+    Public Property Codigo_estado As String
     Public Property Codigo_moneda As String
-    Public Property Cuentas_contables As New List(Of Aprobaciones_BE.AprobacionCuentaContable_BE)
+    Public Property Cuentas_contables As List(Of Aprobaciones_BE.AprobacionCuentaContable_BE)
     Public Property Detalles As List(Of Aprobaciones_BE.AprobacionesDetalle_BE)
     Public Property Flag_ppto As String
     Public Property Flag_secuencia As String

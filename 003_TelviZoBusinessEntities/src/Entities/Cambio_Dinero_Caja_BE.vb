@@ -1,7 +1,7 @@
 Public Class Cambio_Dinero_Caja_BE
 
     Public Property Codigo_Banco As String
-    Public Property Codigo_Cambio As Integer
+    Public Property Codigo_Cambio As String
     Public Property Cuenta_Banco As String
     Public Property Fecha As Date
     Public Property Glosa As String

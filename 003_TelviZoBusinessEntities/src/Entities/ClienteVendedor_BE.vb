@@ -2,7 +2,7 @@ Public Class ClienteVendedor_BE
 
     Public Property Abreviado As String
     Public Property Codigo_Estado As String
-    Public Property Codigo_Vendedor As Integer
+    Public Property Codigo_Vendedor As String
     Public Property Documento_Identidad As String
     Public Property flag_mayorista As String
     Public Property idarea As Integer

@@ -4,9 +4,9 @@ Public Class DescuentosPreferenciales_BE
     Public Property flag_por_tienda As String
     Public Property idauditoria As Integer
     Public Property idpersona As Integer
-    Public Property marca_categoria As New List(Of DescuentosPreferenciales_BE.MarcaCategoriaBE)
-    Public Property marca_categoria_item As New List(Of DescuentosPreferenciales_BE.MarcasCategoriaItemBE)
-    Public Property marcas As New List(Of DescuentosPreferenciales_BE.MarcasBE)
+    Public Property marca_categoria As List(Of DescuentosPreferenciales_BE.MarcaCategoriaBE)
+    Public Property marca_categoria_item As List(Of DescuentosPreferenciales_BE.MarcasCategoriaItemBE)
+    Public Property marcas As List(Of DescuentosPreferenciales_BE.MarcasBE)
     Public Property porc_descuento As Decimal
 
     Public Class MarcaCategoriaBE

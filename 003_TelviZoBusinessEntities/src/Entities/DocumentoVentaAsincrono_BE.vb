@@ -69,10 +69,10 @@ Public Class DocumentoVentaAsincrono_BE
     Public Property Importe_Descuento As Decimal
     Public Property IMPORTE_ICBPER As Decimal
     Public Property Importe_igv As Decimal
-    Public Property Importe_Impuesto As String
-    Public Property Importe_InAfecto As String
+    Public Property Importe_Impuesto As Decimal
+    Public Property Importe_InAfecto As Decimal
     Public Property Importe_Redondeo As Decimal
-    Public Property Importe_SubTotal As String
+    Public Property Importe_SubTotal As Decimal
     Public Property Importe_Total As Decimal
     Public Property Maquina_Actualiza As String
     Public Property Maquina_creacion As String
@@ -116,7 +116,7 @@ Public Class DocumentoVentaAsincrono_BE
     Public Class CabeceraGiftCardBE
 
         Public Property codigo_empresa As String
-        Public Property Codigo_Estado As Integer
+        Public Property Codigo_Estado As String
         Public Property Egresos As Integer
         Public Property Fecha_Creacion As Date
         Public Property Gift_Card As Integer
@@ -186,9 +186,9 @@ Public Class DocumentoVentaAsincrono_BE
 
         Public Property Beneficiario As String
         Public Property codigo_empresa As String
-        Public Property Codigo_Estado As Integer
-        Public Property Codigo_Gift As Integer
-        Public Property Codigo_Moneda As Integer
+        Public Property Codigo_Estado As String
+        Public Property Codigo_Gift As String
+        Public Property Codigo_Moneda As String
         Public Property DocRefer As Integer
         Public Property Factor As Decimal
         Public Property Fecha As Date
@@ -225,9 +225,9 @@ Public Class DocumentoVentaAsincrono_BE
     Public Class GiftPOSBE
 
         Public Property codigo_empresa As String
-        Public Property Codigo_Estado As Integer
-        Public Property Codigo_Gift As Integer
-        Public Property Codigo_Moneda As Integer
+        Public Property Codigo_Estado As String
+        Public Property Codigo_Gift As String
+        Public Property Codigo_Moneda As String
         Public Property Fecha As Date
         Public Property Flag_Enviado As String
         Public Property Gift_Card As Integer
@@ -298,7 +298,7 @@ Public Class DocumentoVentaAsincrono_BE
         Public Property Codigo_banco As String
         Public Property Codigo_Forma_PagoVenta As String
         Public Property Codigo_Moneda As String
-        Public Property Codigo_Movimiento_Caja_Ref As Integer
+        Public Property Codigo_Movimiento_Caja_Ref As String
         Public Property Codigo_Transaccion_Ref As Integer
         Public Property Cuenta_banco As String
         Public Property Fecha As Date
@@ -333,7 +333,7 @@ Public Class DocumentoVentaAsincrono_BE
         Public Property centro_costo As String
         Public Property Codigo_Estado As String
         Public Property codigo_forpag As String
-        Public Property Codigo_Pais As Integer
+        Public Property Codigo_Pais As String
         Public Property Contacto As String
         Public Property cumpleanio As String
         Public Property Direccion As String

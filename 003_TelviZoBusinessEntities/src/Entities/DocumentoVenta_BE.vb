@@ -1,13 +1,13 @@
 Public Class DocumentoVenta_BE
 
     Public Property Abreviado_documento As String
-    Public Property Codigo_Auxiliar As Integer
+    Public Property Codigo_Auxiliar As String
     Public Property Codigo_Banco As String
     Public Property Codigo_Documento As String
     Public Property Codigo_documento_pos As String
     Public Property Codigo_Documento_Ref As String
     Public Property Codigo_Estado As String
-    Public Property Codigo_Gift As Integer
+    Public Property Codigo_Gift As String
     Public Property Codigo_Moneda As String
     Public Property Codigo_Movimiento_Caja As Integer
     Public Property Codigo_Movimiento_Caja_Ref As Integer
@@ -17,7 +17,7 @@ Public Class DocumentoVenta_BE
     Public Property Codigo_Vendedor_Caja As Integer
     Public Property Cuenta_Banco As String
     Public Property Descripcion_Auxiliar As String
-    Public Property Descuentos As New List(Of DocumentoVenta_BE.CabeceraDocumentoDetalleDescuento)
+    Public Property Descuentos As List(Of DocumentoVenta_BE.CabeceraDocumentoDetalleDescuento)
     Public Property Detalles As List(Of DocumentoVenta_BE.DetalleBE)
     Public Property Direccion_Entrega As String
     Public Property Documento As String
@@ -66,7 +66,7 @@ Public Class DocumentoVenta_BE
     Public Property Importe_Total2 As Decimal
     Public Property Motivo_Anulacion As String
     Public Property Motivo_Sunat As String
-    Public Property Movimientos As New List(Of DocumentoVenta_BE.MovimientoBE)
+    Public Property Movimientos As List(Of DocumentoVenta_BE.MovimientoBE)
     Public Property Nombre As String
     Public Property Numero_Documento As Integer
     Public Property Numero_Serie As Integer
@@ -75,7 +75,7 @@ Public Class DocumentoVenta_BE
     Public Property Porc_impuesto As Decimal
     Public Property Porcentaje_Descuento As Decimal
     Public Property Porcentaje_Impuesto As Decimal
-    Public Property PromocionCruzadaBE As New PromocionesCruzadas_BE
+    Public Property PromocionCruzadaBE As PromocionesCruzadas_BE
     Public Property Puntos_consumidos As String
     Public Property Puntos_ganados As Decimal
     Public Property PuntosAplicados As Decimal

@@ -5,12 +5,12 @@ Public Class Documento_Caja_BE
     Public Property Codigo_Documento As String
     Public Property Codigo_Documento_Ref As String
     Public Property Codigo_Estado As String
-    Public Property Codigo_Gift As Integer
+    Public Property Codigo_Gift As String
     Public Property Codigo_Moneda As String
     Public Property Codigo_Movimiento_Caja As Integer
     Public Property Codigo_Movimiento_Caja_Ref As Integer
     Public Property Codigo_Movimiento_Sep As Integer
-    Public Property Codigo_Transaccion As Integer
+    Public Property Codigo_Transaccion As String
     Public Property Codigo_Transaccion_Ref As Integer
     Public Property Codigo_Vendedor_Caja As Integer
     Public Property Cuenta_Banco As String

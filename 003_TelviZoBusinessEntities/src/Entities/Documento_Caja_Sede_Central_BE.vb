@@ -1,6 +1,6 @@
 Public Class Documento_Caja_Sede_Central_BE
 
-    Public Property Codigo_Auxiliar As Integer
+    Public Property Codigo_Auxiliar As String
     Public Property Codigo_Documento As String
     Public Property Codigo_Documento_Pos As String
     Public Property Codigo_Estado As String

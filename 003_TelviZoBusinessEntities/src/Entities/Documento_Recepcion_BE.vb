@@ -7,7 +7,7 @@ Public Class Documento_Recepcion_BE
     Public Property Codigo_Documento As String
     Public Property Codigo_ForPag As String
     Public Property Codigo_Moneda As String
-    Public Property Codigo_Recepcion As Integer
+    Public Property Codigo_Recepcion As String
     Public Property Detalles As List(Of Documento_Recepcion_BE.DetalleBE)
     Public Property Detraccion_Dolares As Decimal
     Public Property Detraccion_Soles As Decimal

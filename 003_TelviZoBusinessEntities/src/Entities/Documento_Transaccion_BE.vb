@@ -176,9 +176,9 @@ Public Class Documento_Transaccion_BE
         Public Property iddistribucion As Integer
         Public Property idtransaccion As Integer
         Public Property idtransaccion_notacredito As Integer
-        Public Property importe As String
+        Public Property importe As Decimal
         Public Property importe_me As Decimal
-        Public Property importe_mn As String
+        Public Property importe_mn As Decimal
         Public Property movimiento As String
         Public Property numero_cheque As String
         Public Property redondeo As Decimal

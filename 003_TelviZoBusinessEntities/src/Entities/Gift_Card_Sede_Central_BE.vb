@@ -2,7 +2,7 @@ Public Class Gift_Card_Sede_Central_BE
 
     Public Property centro_costos As String
     Public Property Codigo_Estado As String
-    Public Property Detalles As New List(Of Gift_Card_Sede_Central_BE.DetalleBE)
+    Public Property Detalles As List(Of Gift_Card_Sede_Central_BE.DetalleBE)
     Public Property Egresos As Decimal
     Public Property Fecha_Creacion As Date
     Public Property Gift_Card As String

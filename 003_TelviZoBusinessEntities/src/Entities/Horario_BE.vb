@@ -1,6 +1,6 @@
 Public Class Horario_BE
 
-    Public Property Codigo_Horario As Integer
+    Public Property Codigo_Horario As String
     Public Property CodigoEstado As String
     Public Property DomAct As Boolean
     Public Property DomIng As Date

@@ -58,7 +58,7 @@ Public Class Kardex_BE
     Public Property Idtransaccion As Integer
     Public Property Idtransformacion As Integer
     Public Property Idvendedor As Integer
-    Public Property idvoucher As String
+    Public Property idvoucher As Integer
     Public Property kardexEstados As List(Of Kardex_BE.DetalleIdKardexEstadosBE)
     Public Property MaquinaCreacion As String
     Public Property Modo_impresion As Integer

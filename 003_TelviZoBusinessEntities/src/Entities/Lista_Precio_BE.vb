@@ -2,7 +2,7 @@ Public Class Lista_Precio_BE
 
     Public Property Abreviado As String
     Public Property Codigo_Almacen As String
-    Public Property Codigo_Lista As Integer
+    Public Property Codigo_Lista As String
     Public Property codigo_moneda As String
     Public Property Detalles As List(Of Lista_Precio_BE.DetalleBE)
     Public Property Flag_Descuento_Editable As String

@@ -3,7 +3,7 @@ Public Class Matricula_Curso_BE
     Public Property Codigo_Admision As Integer
     Public Property Codigo_Curso As Integer
     Public Property Codigo_Estado As String
-    Public Property Codigo_Matricula As Integer
+    Public Property Codigo_Matricula As String
     Public Property Codigo_Programa As Integer
     Public Property Codigo_Sede As Integer
     Public Property Codigo_Ubicacion As Integer

@@ -2,13 +2,13 @@ Public Class Membresia_BE
 
     Public Property Asistencias As List(Of Membresia_BE.AsistenciaBE)
     Public Property Clases_Mes As Integer
-    Public Property Codigo_Admision As Integer
+    Public Property Codigo_Admision As String
     Public Property Codigo_Banco As String
     Public Property Codigo_Documento As String
     Public Property Codigo_Estado As String
-    Public Property Codigo_Horario As Integer
-    Public Property Codigo_Matricula As Integer
-    Public Property Codigo_Membresia As Integer
+    Public Property Codigo_Horario As String
+    Public Property Codigo_Matricula As String
+    Public Property Codigo_Membresia As String
     Public Property Codigo_Moneda As String
     Public Property Cuenta_Banco As String
     Public Property Descripcion_Auxiliar As String

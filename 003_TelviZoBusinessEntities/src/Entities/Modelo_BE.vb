@@ -2,6 +2,6 @@ Public Class Modelo_BE
 
     Public Property Abreviado As String
     Public Property Codigo_Estado As String
-    Public Property Codigo_Modelo As Integer
+    Public Property Codigo_Modelo As String
     Public Property Modelo As String
 End Class

@@ -12,7 +12,7 @@ Public Class Movimiento_Caja_Venta_BE
     Public Property Importe As String
     Public Property Indicador As String
     Public Property Lista As List(Of Movimiento_Caja_Venta_BE)
-    Public Property Secuencia_MovimientoCaja As String
+    Public Property Secuencia_MovimientoCaja As Integer
     Public Property Tipo_Cambio As String
     Public Property Transferencia_Codigo_Banco As String
     Public Property Transferencia_Cuenta_Banco As String

@@ -3,8 +3,8 @@ Public Class OrdenDesarrollo_BE
     Public Property ANCHO_TELA As Decimal
     Public Property codigo As String
     Public Property codigo_estado As String
-    Public Property CODIGO_MARCA As Integer
-    Public Property CODIGO_PATRONISTA As Integer
+    Public Property CODIGO_MARCA As String
+    Public Property CODIGO_PATRONISTA As String
     Public Property CODIGO_TELA As String
     Public Property COMPOSICION As String
     Public Property descripcion As String

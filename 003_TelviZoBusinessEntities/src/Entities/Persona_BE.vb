@@ -1,22 +1,22 @@
 Public Class Persona_BE
 
     Public Property Abreviado As String
-    Public Property Afiliados As New List(Of Persona_BE.AfiliadoBE)
+    Public Property Afiliados As List(Of Persona_BE.AfiliadoBE)
     Public Property Apellido_Materno As String
     Public Property Apellido_Paterno As String
-    Public Property CanalVenta As New List(Of Persona_BE.ClienteCanalVenta)
+    Public Property CanalVenta As List(Of Persona_BE.ClienteCanalVenta)
     Public Property centro_costo As Integer
-    Public Property ClienteVendedores As New List(Of Persona_BE.clienteVendedoresBE)
+    Public Property ClienteVendedores As List(Of Persona_BE.clienteVendedoresBE)
     Public Property Codigo_Estado As String
     Public Property Codigo_forpag As String
     Public Property Codigo_Pais As Integer
-    Public Property Codigo_ubigeo_ciudad As Integer
-    Public Property codigo_ubigeo_Departamento As Integer
-    Public Property Codigo_ubigeo_distrito As Integer
-    Public Property Codigo_ubigeo_pais As Integer
+    Public Property Codigo_ubigeo_ciudad As String
+    Public Property codigo_ubigeo_Departamento As String
+    Public Property Codigo_ubigeo_distrito As String
+    Public Property Codigo_ubigeo_pais As String
     Public Property Contacto As String
-    Public Property Contactos As New List(Of Persona_BE.ContactoBE)
-    Public Property CuentasBancos As New List(Of Persona_BE.CuentaBancoBE)
+    Public Property Contactos As List(Of Persona_BE.ContactoBE)
+    Public Property CuentasBancos As List(Of Persona_BE.CuentaBancoBE)
     Public Property Cumpleanio As String
     Public Property Cumpleanio_dia As String
     Public Property Cumpleanio_mes As String
@@ -41,8 +41,8 @@ Public Class Persona_BE
     Public Property IdPersona As Integer
     Public Property Idsucursal As Integer
     Public Property idzona As String
-    Public Property Legales As New List(Of Persona_BE.LegalBE)
-    Public Property Locales As New List(Of Persona_BE.LocalesBE)
+    Public Property Legales As List(Of Persona_BE.LegalBE)
+    Public Property Locales As List(Of Persona_BE.LocalesBE)
     Public Property Minicodigo As String
     Public Property Movil As String
     Public Property Nombre_Comercial As String
@@ -51,8 +51,8 @@ Public Class Persona_BE
     Public Property observacion As String
     Public Property Pagina_WEB As String
     Public Property Persona As String
-    Public Property PersonasRs As New List(Of RsBE)
-    Public Property Proveedores As New List(Of Persona_BE.ProveedorBE)
+    Public Property PersonasRs As List(Of RsBE)
+    Public Property Proveedores As List(Of Persona_BE.ProveedorBE)
     Public Property Referencia As String
     Public Property Sexo As String
     Public Property Telefono As String
@@ -115,7 +115,7 @@ Public Class Persona_BE
 
     Public Class LegalBE
 
-        Public Property Codigo_Ubigeo As Integer
+        Public Property Codigo_Ubigeo As String
         Public Property Direccion As String
         Public Property Movil As String
         Public Property Nextel As String
@@ -167,7 +167,7 @@ Public Class Persona_BE
 
     Public Class TrabajadorBE
 
-        Public Property Codigo_Marca As Integer
+        Public Property Codigo_Marca As String
         Public Property CodigoEstado As String
         Public Property Division As String
         Public Property FechaEgreso As Date

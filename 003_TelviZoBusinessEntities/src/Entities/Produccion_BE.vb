@@ -2,12 +2,12 @@ Public Class Produccion_BE
 
     Public Property ANIO As Integer
     Public Property Auxiliar As String
-    Public Property CODIGO_AUXILIAR As Integer
+    Public Property CODIGO_AUXILIAR As String
     Public Property CODIGO_EMPRESA As String
     Public Property CODIGO_ESTADO As String
     Public Property CODIGO_MARCA As String
     Public Property CODIGO_PLANTA As String
-    Public Property CODIGO_PRODUCCION As Integer
+    Public Property CODIGO_PRODUCCION As String
     Public Property CODIGO_TIPO_PRODUCCION As String
     Public Property COSTO_DIRECTO As Decimal
     Public Property COSTO_DIRECTO_ME As Decimal

@@ -17,7 +17,7 @@ Public Class Producto_BE
     Public Property Comision As Decimal
     Public Property Compras As List(Of Producto_BE.CompraBE)
     Public Property Factor As Decimal
-    Public Property FichaTecnica As New Producto_BE.FichaTecnicaBE
+    Public Property FichaTecnica As Producto_BE.FichaTecnicaBE
     Public Property flag_automatico As String
     Public Property flag_donacion As String
     Public Property flag_gratuita As String
@@ -36,7 +36,7 @@ Public Class Producto_BE
     Public Property Idcategoria As Integer
     Public Property Idgrupo As Long
     Public Property Idlinea As Integer
-    Public Property Idpersona As Long
+    Public Property Idpersona As Integer
     Public Property Idproducto As String
     Public Property Idsublinea As Integer
     Public Property listaImagenes As List(Of Producto_BE.GaleriaBE)
@@ -66,7 +66,7 @@ Public Class Producto_BE
 
         Public Property Ancho As String
         Public Property Codigo_generico As String
-        Public Property Codigo_insumos_linea_proveedor As Integer
+        Public Property Codigo_insumos_linea_proveedor As String
         Public Property Densidad As String
         Public Property Observacion As String
         Public Property Rendimiento As String

@@ -11,7 +11,7 @@ Public Class Producto_POS_BE
     Public Property Codigo_Marca As Integer
     Public Property Codigo_Producto As String
     Public Property Codigo_SubLinea As String
-    Public Property Codigo_Ubicacion As Integer
+    Public Property Codigo_Ubicacion As String
     Public Property Codigo_UniMed As String
     Public Property CodigoTemporada As Integer
     Public Property Color As String

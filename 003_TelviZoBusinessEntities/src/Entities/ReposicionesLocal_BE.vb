@@ -3,7 +3,7 @@ Public Class ReposicionesLocal_BE
     Public Property Abreviado As String
     Public Property Almacen As String
     Public Property Codigo As String
-    Public Property Codigo_Marca As Integer
+    Public Property Codigo_Marca As String
     Public Property Cubicaje As Integer
     Public Property Curva_Maxima As Integer
     Public Property Curva_Minima As Integer

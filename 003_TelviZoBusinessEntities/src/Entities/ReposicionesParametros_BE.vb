@@ -1,10 +1,10 @@
 Public Class ReposicionesParametros_BE
 
-    Public Property Categorias As New List(Of ReposicionesParametros_BE.Categoria)
+    Public Property Categorias As List(Of ReposicionesParametros_BE.Categoria)
     Public Property IdCaracteristica_Color As Integer
     Public Property IdCaracteristica_Talla As Integer
     Public Property IdParametro As Integer
-    Public Property Lineas As New List(Of ReposicionesParametros_BE.Linea)
+    Public Property Lineas As List(Of ReposicionesParametros_BE.Linea)
     Public Property Marcas As List(Of ReposicionesParametros_BE.Marca)
 
     Public Class Categoria

@@ -1,6 +1,6 @@
 Public Class Separaciones_BE
 
-    Public Property CODIGO_ESTADO As Integer
+    Public Property CODIGO_ESTADO As String
     Public Property Detalles As List(Of Separaciones_BE.DetallesBE)
     Public Property FECHA As Date
     Public Property GLOSA As String

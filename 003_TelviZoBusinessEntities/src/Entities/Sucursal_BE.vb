@@ -44,7 +44,7 @@ Public Class Sucursal_BE
         Public Property idoperador As Integer
         Public Property idPais As String
         Public Property idprovincias As String
-        Public Property idZona As String
+        Public Property idZona As Integer
         Public Property ubigeo As String
     End Class
 

@@ -1,7 +1,7 @@
 Public Class TomaInventario_BE
 
     Public Property Codigo_Almacen As String
-    Public Property Codigo_Inventario As Integer
+    Public Property Codigo_Inventario As String
     Public Property Detalles As List(Of TomaInventario_BE.DetalleBE)
     Public Property Fecha As Date
     Public Property Glosa As String

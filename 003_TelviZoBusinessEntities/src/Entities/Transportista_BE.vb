@@ -1,6 +1,6 @@
 Public Class Transportista_BE
 
-    Public Property Codigo_transportista As Integer
+    Public Property Codigo_transportista As String
     Public Property Conductor As String
     Public Property Constancia_inscripcion As String
     Public Property Direccion As String

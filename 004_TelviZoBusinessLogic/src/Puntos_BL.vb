@@ -1,0 +1,2 @@
+Public Class Puntos_BL
+End Class
