@@ -87,7 +87,8 @@ Partial Public Class Main_Pos_Oline
             ' CurrentVersion is only available for ClickOnce installs, so the version is appended
             ' only then.
             If My.Application.IsNetworkDeployed Then
-                BarStaticItem1.Caption = BarStaticItem1.Caption & " - " & My.Application.Deployment.CurrentVersion.ToString()
+                ' Late bound, so that this method also runs where System.Deployment has no ClickOnce (Mono).
+                BarStaticItem1.Caption = BarStaticItem1.Caption & " - " & CObj(My.Application).Deployment.CurrentVersion.ToString()
             End If
 
             gNombreUsuario.Caption = My.Settings.usuario_nombre

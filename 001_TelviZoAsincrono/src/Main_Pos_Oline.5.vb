@@ -14,8 +14,9 @@ Partial Public Class Main_Pos_Oline
     ' ENVÍO AUTOMÁTICO DE VENTAS QUEUE_MQ HACIA API CENTRAL
     '============================================================
 
-    Private Const API_URL_VENTAS As String = "https://api.central.example/api/v1/consultaoutside/insert_queue_mq"
-    Private Const API_URL_GUIAS As String = "https://api.central.example/api/v1/consultaoutside/insert_queue_mq_guias"
+    ' The central API addresses come from the settings (app.config), their defaults the central API.
+    Private ReadOnly API_URL_VENTAS As String = My.Settings.API_URL_VENTAS
+    Private ReadOnly API_URL_GUIAS As String = My.Settings.API_URL_GUIAS
 
 
     ''' <summary>

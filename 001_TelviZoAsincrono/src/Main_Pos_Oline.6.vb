@@ -13,9 +13,6 @@ Imports Mantenimientos.Win
 Partial Public Class Main_Pos_Oline
     Inherits RibbonForm
 
-    Private Property TimerEnvioGuias As System.Windows.Forms.Timer
-    Private Property TimerEnvioVentas As System.Windows.Forms.Timer
-
     Private Sub IniciarColasLocales()
         servicioColasLocal = New ColasVentasLocal(
             General.Conexion("ASINCRONO"),

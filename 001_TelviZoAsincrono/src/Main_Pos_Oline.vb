@@ -83,8 +83,6 @@ Partial Public Class Main_Pos_Oline
     ''' giving 60 × 1000 = 60000.
     ''' </summary>
     Private Const INTERVALO_SEGUNDOS As Integer = 60
-    Private Const API_URL_VENTAS As String = "https://api.example/api/v1/consultaoutside/insert_queue_mq"
-    Private Const API_URL_GUIAS As String = "https://api.example/api/v1/consultaoutside/insert_queue_mq_guias"
     ''' <summary>
     ''' The path has no trailing separator, so file names should be joined with Path.Combine rather
     ''' than concatenated.

@@ -483,7 +483,7 @@ Public Class UsuarioDAO
         If ConfigurationManager.AppSettings("usuario_id") = "Q" Then
             Return True
         Else
-            Return True
+            Return EsAccesible(Programa)
         End If
     End Function
     Public Shared Function EsAccesible(ByVal Programa As BusinessEntities.General.ePrograma) As Boolean
