@@ -124,6 +124,15 @@ CREATE TABLE [dbo].[sys_parametros] (
     [anio] [int] NOT NULL,
     [mes] [int] NOT NULL,
     [tasa_igv] [decimal](5, 2) NULL,
+    [UIT] [decimal](12, 2) NULL,
+    [TASA_RENTA_4TA] [decimal](5, 2) NULL,
+    [TASA_RETENCION_IGV] [decimal](5, 2) NULL,
+    [BASE_RETENCION_IGV] [decimal](12, 2) NULL,
+    [TASA_ITF] [decimal](8, 4) NULL,
+    [BASE_PERCEPCION] [decimal](12, 2) NULL,
+    [PORC_PERCEPCION_NORMAL] [decimal](5, 2) NULL,
+    [PORC_PERCEPCION_AGENTE] [decimal](5, 2) NULL,
+    [IDAUDITORIA] [int] NULL,
     CONSTRAINT [PK_sys_parametros] PRIMARY KEY CLUSTERED ([anio] ASC, [mes] ASC)
 )
 CREATE TABLE [dbo].[sys_parametros_comercial] (
@@ -688,6 +697,9 @@ CREATE TABLE [dbo].[MOVIMIENTO_CUENTA_BANCO] (
     [USUARIO_CREACION] [varchar](30) NULL,
     [MAQUINA_CREACION] [varchar](50) NULL,
     [FECHA_CREACION] [datetime] NULL,
+    [IDAUDITORIA] [int] NULL,
+    [IDPROYECTO] [int] NULL,
+    [ANTICIPO_REGULARIZACION] [char](1) NULL,
     CONSTRAINT [PK_MOVIMIENTO_CUENTA_BANCO] PRIMARY KEY CLUSTERED ([IDEMPRESA] ASC, [CODIGO_BANCO] ASC, [CUENTA_BANCO] ASC, [MOVIMIENTO] ASC)
 )
 CREATE TABLE [dbo].[MOVIMIENTO_CUENTA_BANCO_DETALLE] (
@@ -711,6 +723,10 @@ CREATE TABLE [dbo].[MOVIMIENTO_CUENTA_BANCO_DETALLE] (
     [IDPERSONA] [int] NULL,
     [TIPO_PERSONA] [int] NULL,
     [CODIGO_CONCEPTO] [varchar](10) NULL,
+    [PARTIDA] [varchar](20) NULL,
+    [DOCUMENTO] [varchar](50) NULL,
+    [CENTRO_COSTO] [varchar](20) NULL,
+    [IDANEXO] [int] NULL,
     CONSTRAINT [PK_MOVIMIENTO_CUENTA_BANCO_DETALLE] PRIMARY KEY CLUSTERED ([IDEMPRESA] ASC, [CODIGO_BANCO] ASC, [CUENTA_BANCO] ASC, [MOVIMIENTO] ASC, [SECUENCIA] ASC)
 )
 CREATE TABLE [dbo].[CABECERA_DOCUMENTO_DETALLE_DESCUENTO] (
@@ -775,7 +791,7 @@ CREATE TABLE [dbo].[GIFT_POS] (
     CONSTRAINT [PK_GIFT_POS] PRIMARY KEY CLUSTERED ([IDEMPRESA] ASC, [CODIGO_GIFT] ASC)
 )
 CREATE TABLE [dbo].[CABECERA_KARDEX] (
-    [IDKARDEX] [int] NOT NULL,
+    [IDKARDEX] [int] IDENTITY(1,1) NOT NULL,
     [IDEMPRESA] [int] NULL,
     [IDALMACEN] [int] NULL,
     [IDMOVIMIENTO] [int] NULL,
@@ -872,4 +888,679 @@ CREATE TABLE [dbo].[QUEUE_MQ] (
     [fechaproceso] [datetime] NULL,
     CONSTRAINT [PK_QUEUE_MQ] PRIMARY KEY CLUSTERED ([secuencial] ASC)
 )
+GO
+
+-- Library jobs 17 to 24 (users, POS sales, queue control, inventory, products, price lists,
+-- persons, purchase orders): the tables and columns their DAO calls read and write. Types as the
+-- schema-upgrade routines create them (Actualizar_BD_DAO / EntityMapper), else as the entities hold them.
+CREATE TABLE [dbo].[erp_usuario_proyecto] (
+    [codigo_usuario] [varchar](15) NULL,
+    [idproyecto] [int] NULL
+)
+CREATE TABLE [AUDITORIA_TABLA]( [IDAUDITORIA] [int] NOT NULL,[TABLA] [varchar](100) NULL,CONSTRAINT [XPKAUDITORIA_TABLA] PRIMARY KEY NONCLUSTERED ( [IDAUDITORIA] ASC ) )
+CREATE TABLE [AUDITORIA_MOVIMIENTOS]( [IDAUDITORIA] [int] NOT NULL,[IDESTADO] [int] NULL,[USUARIO] [varchar](80) NULL,[MAQUINA] [varchar](80) NULL,[FECHA] [datetime] NULL,[GLOSA] [varchar](100) NULL,[SECUENCIA] [int] NOT NULL,[VERSION] [varchar](50) NULL,CONSTRAINT [XPKAUDITORIA_MOVIMIENTOS] PRIMARY KEY NONCLUSTERED ( [IDAUDITORIA] ASC,[SECUENCIA] ASC ) )
+CREATE TABLE [dbo].[m_estados] (
+    [codigo_estado] [char](2) NOT NULL,
+    [estado] [varchar](50) NULL,
+    CONSTRAINT [PK_m_estados] PRIMARY KEY CLUSTERED ([codigo_estado] ASC)
+)
+GO
+
+-- Point-of-sale documents of the cash register (DocumentoVentaDAO.Nuevo, ListaCabecera) and the
+-- stock exits they post (Kardex_POS_DAO).
+CREATE TABLE [dbo].[m_caja_banco_documento] (
+    [codigo_empresa] [char](2) NOT NULL,
+    [codigo_banco] [varchar](3) NOT NULL,
+    [cuenta_banco] [varchar](10) NOT NULL,
+    [codigo_documento] [char](3) NOT NULL,
+    [serie] [varchar](4) NOT NULL,
+    [numero_actual] [int] NULL,
+    [predeterminado] [char](1) NULL,
+    [codigo_estado] [char](2) NULL,
+    CONSTRAINT [PK_m_caja_banco_documento] PRIMARY KEY CLUSTERED ([codigo_empresa] ASC, [codigo_banco] ASC, [cuenta_banco] ASC, [codigo_documento] ASC, [serie] ASC)
+)
+CREATE TABLE [dbo].[cabecera_documento_caja] (
+    [codigo_empresa] [char](2) NOT NULL,
+    [codigo_movimiento_caja] [int] NOT NULL,
+    [codigo_transaccion] [int] NULL,
+    [fecha] [datetime] NULL,
+    [codigo_documento] [char](3) NULL,
+    [documento] [varchar](20) NULL,
+    [tipo_auxiliar] [char](2) NULL,
+    [igv_adelantado] [decimal](12, 2) NULL,
+    [codigo_auxiliar] [int] NULL,
+    [descripcion_auxiliar] [varchar](200) NULL,
+    [identidad_auxiliar] [varchar](20) NULL,
+    [codigo_moneda] [char](2) NULL,
+    [porcentaje_impuesto] [decimal](5, 2) NULL,
+    [importe_subtotal] [decimal](12, 2) NULL,
+    [importe_impuesto] [decimal](12, 2) NULL,
+    [importe_descuento] [decimal](12, 2) NULL,
+    [importe_total] [decimal](12, 2) NULL,
+    [importe_acuenta] [decimal](12, 2) NULL,
+    [codigo_estado] [char](2) NULL,
+    [codigo_banco] [varchar](3) NULL,
+    [cuenta_banco] [varchar](10) NULL,
+    [tipo_cambio] [decimal](12, 6) NULL,
+    [porcentaje_descuento] [decimal](5, 2) NULL,
+    [flag_otrolocal] [char](1) NULL,
+    [flag_docmanual] [char](1) NULL,
+    [total_afecto] [decimal](12, 2) NULL,
+    [total_inafecto] [decimal](12, 2) NULL,
+    [importe_inafecto] [decimal](12, 2) NULL,
+    [importe_afecto] [decimal](12, 2) NULL,
+    [flag_adelanto] [char](1) NULL,
+    [flag_venta_personal] [char](1) NULL,
+    [flag_enviado] [char](1) NULL,
+    [codigo_vendedor_caja] [int] NULL,
+    [codigo_movimiento_caja_ref] [int] NULL,
+    [codigo_transaccion_ref] [int] NULL,
+    [codigo_documento_ref] [char](3) NULL,
+    [documento_ref] [varchar](20) NULL,
+    [flag_delivery] [char](1) NULL,
+    [flag_dscto_precio] [char](1) NULL,
+    [idauditoria] [int] NULL,
+    [flag_venta_credito] [char](1) NULL,
+    [codigo_movimiento_sep] [int] NULL,
+    [fecha_creacion] [datetime] NULL,
+    [usuario_creacion] [varchar](30) NULL,
+    [maquina_creacion] [varchar](50) NULL,
+    CONSTRAINT [PK_cabecera_documento_caja] PRIMARY KEY CLUSTERED ([codigo_empresa] ASC, [codigo_movimiento_caja] ASC)
+)
+CREATE TABLE [dbo].[detalle_documento_caja] (
+    [codigo_empresa] [char](2) NOT NULL,
+    [codigo_movimiento_caja] [int] NOT NULL,
+    [codigo_detalle] [int] NOT NULL,
+    [codigo_producto] [varchar](20) NULL,
+    [cantidad] [decimal](12, 2) NULL,
+    [precio_unitario] [decimal](12, 4) NULL,
+    [porcentaje_descuento] [decimal](5, 2) NULL,
+    [importe_subtotal] [decimal](12, 2) NULL,
+    [importe_impuesto] [decimal](12, 2) NULL,
+    [importe_total] [decimal](12, 2) NULL,
+    [cantidad_regalo] [decimal](12, 2) NULL,
+    [precio_unitario_real] [decimal](12, 4) NULL,
+    [porc_descuento_real] [decimal](5, 2) NULL,
+    [glosa_descuento] [varchar](200) NULL,
+    [flag_enviado] [char](1) NULL,
+    [codigo_vendedor] [int] NULL,
+    [fecha_creacion] [datetime] NULL,
+    [usuario_creacion] [varchar](30) NULL,
+    [maquina_creacion] [varchar](50) NULL,
+    CONSTRAINT [PK_detalle_documento_caja] PRIMARY KEY CLUSTERED ([codigo_empresa] ASC, [codigo_movimiento_caja] ASC, [codigo_detalle] ASC)
+)
+CREATE TABLE [dbo].[movimiento_documento_caja] (
+    [codigo_empresa] [char](2) NOT NULL,
+    [codigo_movimiento_caja] [int] NOT NULL,
+    [secuencia_movimiento] [int] NOT NULL,
+    [fecha] [datetime] NULL,
+    [tipo_cambio] [decimal](12, 6) NULL,
+    [codigo_movimiento_caja_ref] [int] NULL,
+    [codigo_transaccion_ref] [int] NULL,
+    [flag_nc_otro_pos] [char](1) NULL,
+    [flag_enviado] [char](1) NULL,
+    [gift_card] [varchar](20) NULL,
+    [gift_saldo] [decimal](12, 2) NULL,
+    [gift_fecha] [datetime] NULL,
+    [nc_saldo] [decimal](12, 2) NULL,
+    [nc_documento] [varchar](20) NULL,
+    [nc_fecha] [datetime] NULL,
+    [nc_origen] [varchar](50) NULL,
+    [tarjeta_cuotas] [int] NULL,
+    [codigo_forma_pagoventa] [char](3) NULL,
+    [codigo_moneda] [char](2) NULL,
+    [importe_total] [decimal](12, 2) NULL,
+    [fecha_creacion] [datetime] NULL,
+    [usuario_creacion] [varchar](30) NULL,
+    [maquina_creacion] [varchar](50) NULL,
+    CONSTRAINT [PK_movimiento_documento_caja] PRIMARY KEY CLUSTERED ([codigo_empresa] ASC, [codigo_movimiento_caja] ASC, [secuencia_movimiento] ASC)
+)
+CREATE TABLE [dbo].[m_auxiliares] (
+    [codigo_empresa] [char](2) NOT NULL,
+    [tipo_auxiliar] [char](2) NOT NULL,
+    [codigo_auxiliar] [int] NOT NULL,
+    [auxiliar] [varchar](200) NULL,
+    [numero_identidad] [varchar](20) NULL,
+    [direccion] [varchar](200) NULL,
+    [telefono] [varchar](20) NULL,
+    [email1] [varchar](100) NULL,
+    [flag_multiple] [char](1) NULL,
+    CONSTRAINT [PK_m_auxiliares] PRIMARY KEY CLUSTERED ([codigo_empresa] ASC, [tipo_auxiliar] ASC, [codigo_auxiliar] ASC)
+)
+CREATE TABLE [dbo].[m_vendedores] (
+    [codigo_empresa] [char](2) NOT NULL,
+    [codigo_vendedor] [int] NOT NULL,
+    [vendedor] [varchar](100) NULL,
+    [documento_identidad] [varchar](20) NULL,
+    CONSTRAINT [PK_m_vendedores] PRIMARY KEY CLUSTERED ([codigo_empresa] ASC, [codigo_vendedor] ASC)
+)
+CREATE TABLE [dbo].[m_almacenes] (
+    [codigo_empresa] [char](2) NOT NULL,
+    [codigo_almacen] [char](2) NOT NULL,
+    [almacen] [varchar](100) NULL,
+    [num_ingreso] [int] NULL,
+    [num_salida] [int] NULL,
+    CONSTRAINT [PK_m_almacenes] PRIMARY KEY CLUSTERED ([codigo_empresa] ASC, [codigo_almacen] ASC)
+)
+ALTER TABLE [dbo].[CABECERA_KARDEX] ADD [codigo_empresa] [char](2) NULL, [codigo_almacen] [char](2) NULL, [codigo_guia_almacen] [int] NULL,
+    [codigo_movimiento_caja] [int] NULL, [codigo_movimiento] [varchar](3) NULL, [flag_pos] [char](1) NULL, [flag_diferido] [char](1) NULL,
+    [flag_rapido] [char](1) NULL, [id_pos] [int] NULL, [alm_pos] [varchar](20) NULL, [documento_pos] [varchar](20) NULL, [fecha_pos] [datetime] NULL,
+    [almacen_pos] [varchar](20) NULL, [tipo_auxiliar] [char](2) NULL, [codigo_auxiliar] [int] NULL
+ALTER TABLE [dbo].[DETALLE_KARDEX] ADD [codigo_empresa] [char](2) NULL, [codigo_almacen] [char](2) NULL, [codigo_guia_almacen] [int] NULL,
+    [codigo_movimiento] [varchar](3) NULL, [valor_manual] [char](1) NULL, [usuario_creacion] [varchar](30) NULL, [maquina_creacion] [varchar](50) NULL,
+    [fecha_creacion] [datetime] NULL
+GO
+
+-- Queue control of the RabbitMQ runs (RabbitMQ_DAO.EstadoEjecucionColas / CambiarEjecucionColas).
+CREATE TABLE [dbo].[QUEUE_ACCESO_BD] (
+    [SECUENCIA] [int] NOT NULL,
+    [ESTADO] [char](1) NULL,
+    [MAQUINA] [varchar](100) NULL,
+    [FECHA] [datetime] NULL,
+    [HORA_RENOVACION] [int] NULL,
+    [NUEVA_SESSION] [datetime] NULL,
+    [ACTIVAR_SESSION] [char](1) NULL,
+    CONSTRAINT [PK_QUEUE_ACCESO_BD] PRIMARY KEY CLUSTERED ([SECUENCIA] ASC)
+)
+GO
+
+-- Warehouses and stock movements (Kardex_DAO.Nuevo, Listar_Todos_Detalles, Almacen_DAO).
+CREATE TABLE [ALMACENES]( [IDALMACEN] [int] NOT NULL,[IDEMPRESA] [int] NULL,[ALMACEN] [varchar](100) NULL,[ABREVIADO] [varchar](50) NULL,[NUM_INGRESO] [int] NULL,[NUM_SALIDA] [int] NULL,[DIRECCION] [varchar](100) NULL,[FLAG_POS] [FLAG] NULL,[FLAG_BLOQUEO] [FLAG] NULL, [FLAG_CERO] [FLAG] NULL,[FLAG_REMOTO] [char](1) NULL,[FLAG_NOREPORTES] [char](1) NULL,[FLAG_AJUSTE] [char](1) NULL,[FLAG_NOSTOCK] [char](1) NULL,[FLAG_SURTIDO] [char](1) NULL,[CODIGO_ESTADO] [char](2) NULL,[IDAUDITORIA] [int] NULL,[FLAG_COLAS] [char](1) NULL,CONSTRAINT [XPKALMACENES] PRIMARY KEY NONCLUSTERED ( [IDALMACEN] ASC ) )
+CREATE TABLE [dbo].[ALMACENES_EMPRESAS]( [IDALMACEN] [int] NOT NULL, [IDEMPRESA] [int] NOT NULL, [NUM_INGRESO] [int] NULL, [NUM_SALIDA] [int] NULL, CONSTRAINT [XPKALMACENES_EMPRESAS] PRIMARY KEY CLUSTERED ( [IDALMACEN] ASC, [IDEMPRESA] ASC ) )
+CREATE TABLE [ALMACENES_MOVIMIENTOS]( [IDMOVIMIENTO] [int] NOT NULL,[MOVIMIENTO_ALMACEN] [varchar](100) NULL,[ABREVIADO] [varchar](50) NULL,[ENTRADA_SALIDA] [char](1) NULL,[IDMOVIMIENTO_INVERSO] [int] NULL,[FLAG_AUXILIAR] [FLAG] NULL,[TIPO_PERSONA] [int] NULL,[FLAG_VALORIZAR] [FLAG] NULL,[FLAG_DOCREF] [FLAG] NULL,[FLAG_TRANSFERENCIA] [FLAG] NULL,[FLAG_CONVERSION] [FLAG] NULL,[FLAG_CERO] [FLAG] NULL,[FLAG_SUCURSAL] [char](1) NULL,[FLAG_AUTOMATICO] [char](1) NULL,[FLAG_INVERSO_SUCURSAL] [char](1) NULL,[FLAG_EMPRESA_REFERENCIA] [char](1) NULL,[FLAG_AJUSTE] [char](1) NULL,[FLAG_TRANSFORMACIONES] [char](1) NULL,[CODIGO_ESTADO] [char](2) NULL,[IDAUDITORIA] [int] NULL,[FLAG_REQUIERE_COSTO] [char](1) NULL,CONSTRAINT [XPKALMACENES_MOVIMIENTOS] PRIMARY KEY NONCLUSTERED ( [IDMOVIMIENTO] Asc ) )
+CREATE TABLE [ALMACENES_SALDOS]( [CODIGO_PRODUCTO] [varchar](20) NOT NULL,[IDALMACEN] [int] NOT NULL,[IDEMPRESA] [int] NOT NULL,[STOCK_FECHA] [decimal](18, 4) NULL,[FECHA_ULTIMO_MOVIMIENTO] [datetime] NULL,[FECHA_ULTIMO_RECALCULO] [datetime] NULL,CONSTRAINT [XPKALMACENES_SALDOS] PRIMARY KEY NONCLUSTERED ( [CODIGO_PRODUCTO] ASC,[IDALMACEN] ASC,[IDEMPRESA] ASC ) )
+CREATE TABLE [dbo].[DETALLE_KARDEX_MOVIMIENTO]( [idkardex] [int] NOT NULL, [secuencia] [int] IDENTITY(1,1) NOT NULL, [codigo_producto] [varchar](20) NOT NULL, [cantidad] [decimal](18, 8) NULL, [idkardex_referencia] [int] NULL, [idtransaccion_referencia] [int] NULL )
+CREATE TABLE PEDIDO_CABECERA ( IDPEDIDO integer IDENTITY (1,1), IDEMPRESA integer NULL, NUMERO_SERIE integer NULL, NUMERO_PEDIDO integer NULL, CODIGO_DOCUMENTO dbo.CODIGO3, IDPERSONA integer NULL, IDALMACEN integer NULL, CODIGO_ESTADO char(2) NULL, IDAUDITORIA integer NULL, IDORDER int NULL )
+CREATE TABLE PEDIDO_DETALLE ( IDPEDIDO integer NOT NULL, SECUENCIA integer NOT NULL, CODIGO_PRODUCTO varchar(20) NULL, CANTIDAD decimal(18,8) NULL, CANTIDAD_ATENDIDA decimal(18,8) NULL, CODIGO_ESTADO char(2) NULL )
+CREATE TABLE [PLAN_CONTABLE_EMPRESA_ANIO]( [IDPLANCONTABLE] [int] NOT NULL,[IDEMPRESA] [int] NOT NULL,[ANIO] [int] NOT NULL,CONSTRAINT [XPKPLAN_CONTABLE_EMPRESA_ANIO] PRIMARY KEY NONCLUSTERED ( [IDPLANCONTABLE] ASC,[IDEMPRESA] ASC,[ANIO] ASC ) )
+CREATE TABLE [dbo].[M_TIPO_PRODUCTO_CUENTA_ANIO] (
+    [tipo_producto] [int] NOT NULL,
+    [idplancontable] [int] NOT NULL,
+    [cuenta_consumo] [varchar](20) NULL,
+    [cuenta_costo] [varchar](20) NULL
+)
+CREATE TABLE [dbo].[m_unidadmedida] (
+    [codigo_unimed] [varchar](3) NOT NULL,
+    [unidad_medida] [varchar](50) NULL,
+    [abreviado] [varchar](10) NULL,
+    [codigo_sunat] [varchar](5) NULL,
+    CONSTRAINT [PK_m_unidadmedida] PRIMARY KEY CLUSTERED ([codigo_unimed] ASC)
+)
+ALTER TABLE [dbo].[CABECERA_KARDEX] ADD [flag_recepcionado] char(1) NULL, [codigo_documento_factura] [char](3) NULL, [numero_documento_factura] [varchar](20) NULL,
+    [idtransportista] int NULL, [idmaquinaria] int NULL, [iddistribucion] int NULL, [direccion_entrega] [varchar](200) NULL, [idkardex_origen] int NULL,
+    [idalmacen_destino] int NULL, [idkardex_destino] int NULL, [idobra] int NULL, [flag_separacion] char(1) NULL, [codigo_produccion] int NULL,
+    [fecha_traslado] [datetime] NULL, [idsucursal_referencia] int NULL, [modo_impresion] int NULL, [codigo_punto_emision_referencia] int NULL,
+    [idpersona_referencia] int NULL, [idtransformacion] int NULL, [idliqconripley] INT NULL, [idpersona_referencia2] INTEGER NULL, [idlocal] INTEGER NULL,
+    [idalmacen_origen] INTEGER NULL, [IDOT] INTEGER NULL, [idvoucher] INT NULL, [IDKARDEX_ORIGEN_TRANSITO] int NULL, [IDKARDEX_ORIGEN_TRANSITO_IDKARDEXORIGEN] int NULL,
+    [idreposicion] int NULL, [folio] varchar(20) NULL, [FLAG_ELECTRONICO] [char](1) NULL, [PREFIJO_SERIE] [varchar](4) NULL, [CODIGO_UBIGEO_ENTREGA] int NULL,
+    [PESO_BRUTO] [decimal](18, 4) NULL
+ALTER TABLE [dbo].[DETALLE_KARDEX] ADD [precio_venta] [decimal](12, 4) NULL, [idorden] int NULL, [cantidad_atendida_orden_compra] decimal(12,2) NULL,
+    [idrequerimiento] int NULL, [cantidad_atendida_requerimiento] decimal(12,2) NULL, [partida] varchar(30) NULL, [idsolicitud] int NULL, [idmaquinaria] int NULL,
+    [codigo_producto_conversion] [varchar](20) NULL, [flag_inafecto] char(1) NULL, [glosa_detalle] varchar(250) NULL, [idpedido] INTEGER NULL,
+    [iditem_frente] INT NULL, [numero_lote] [varchar](30) NULL, [idguia] int NULL, [porc_descuento] decimal(12,2) NULL, [importe_subtotal] decimal(12,2) NULL,
+    [importe_impuesto] decimal(12,2) NULL, [importe_total] decimal(12,2) NULL
+ALTER TABLE [dbo].[CABECERA_DOCUMENTO] ADD [FLAG_CONSIGNACION] char(1) NULL
+GO
+
+-- Products, characteristics, purchase codes and list prices (Producto_DAO.Nuevo / Obtener).
+ALTER TABLE [dbo].[PRODUCTOS] ADD [PRODUCTO2] [varchar](150) NULL, [CODIGO_BARRAS] [varchar](20) NULL, [CODIGO_PADRE] [varchar](20) NULL, [CODIGO_MARCA] [int] NULL,
+    [FLAG_INAFECTO] [FLAG] NULL, [FLAG_PERCEPCION] [char](1) NULL, [SECUENCIA_PRODUCTO] [int] NULL, [TIPO_PRODUCTO] [int] NULL, [FLAG_NO_KARDEX] [char](1) NULL,
+    [FLAG_CONSIGNACION] [char](1) NULL, [FLAG_PADRE] [char](1) NULL, [IDAUDITORIA] [int] NULL, [idcategoria] int NULL, [idlinea] int NULL, [idsublinea] int NULL,
+    [idempresa] int NULL, [codigo_botella] varchar(20) NULL, [codigo_caja] varchar(20) NULL, [flag_retornable] char(1) NULL, [factor] decimal(18,4) NULL,
+    [flag_maquinaria] char(1) NULL, [comision] decimal(12,2) NULL, [idpersona] int NULL, [tolerancia_ingreso] decimal(12,8) NULL, [idgrupo] INTEGER NULL,
+    [flag_requiere_lote] CHAR(1) NULL, [peso_bruto] DECIMAL(18,8) NULL, [peso_neto] DECIMAL(18,8) NULL, [coleccion] [varchar](50) NULL,
+    [nombre_producto] [varchar](150) NULL, [flag_donacion] Char(1) NULL, [FLAG_ICBPER] [char](1) NULL, [codigo_amarre] [varchar](20) NULL,
+    [flag_gratuita] [char](1) NULL, [flag_planificacion] char(1) NULL, [idproducto] [int] NULL
+CREATE TABLE [dbo].[productos_compras] (
+    [codigo_producto] [varchar](20) NOT NULL,
+    [codigo_compra] [varchar](30) NULL
+)
+CREATE TABLE [dbo].[caracteristicas] (
+    [idcaracteristica] [int] NOT NULL,
+    [caracteristica] [varchar](100) NULL,
+    [identificador] [varchar](50) NULL,
+    CONSTRAINT [PK_caracteristicas] PRIMARY KEY CLUSTERED ([idcaracteristica] ASC)
+)
+CREATE TABLE [dbo].[caracteristicas_items] (
+    [iditem] [int] NOT NULL,
+    [idcaracteristica] [int] NULL,
+    [item] [varchar](100) NULL,
+    CONSTRAINT [PK_caracteristicas_items] PRIMARY KEY CLUSTERED ([iditem] ASC)
+)
+CREATE TABLE [dbo].[productos_caracteristicas] (
+    [codigo_producto] [varchar](20) NOT NULL,
+    [iditem] [int] NOT NULL,
+    CONSTRAINT [PK_productos_caracteristicas] PRIMARY KEY CLUSTERED ([codigo_producto] ASC, [iditem] ASC)
+)
+CREATE TABLE [dbo].[lista_precios_detalle] (
+    [idlista] [int] NOT NULL,
+    [codigo_producto] [varchar](20) NOT NULL,
+    CONSTRAINT [PK_lista_precios_detalle] PRIMARY KEY CLUSTERED ([idlista] ASC, [codigo_producto] ASC)
+)
+CREATE TABLE [dbo].[lista_precios_detalle_item] (
+    [idlista] [int] NOT NULL,
+    [idprecio] [int] NOT NULL,
+    [codigo_producto] [varchar](20) NOT NULL,
+    [precio] [decimal](18, 4) NULL,
+    [porc_descuento] [decimal](5, 2) NULL,
+    CONSTRAINT [PK_lista_precios_detalle_item] PRIMARY KEY CLUSTERED ([idlista] ASC, [idprecio] ASC, [codigo_producto] ASC)
+)
+CREATE TABLE [dbo].[PRODUCTOS_IMAGENES]( [CODIGO_PRODUCTO] [varchar](20) NOT NULL, [SECUENCIA] [int] IDENTITY(1,1) NOT NULL, [IMAGEN] [image] NOT NULL )
+GO
+
+-- Price lists of the company (Lista_Precio_DAO.Nuevo / Obtener_Cabecera).
+CREATE TABLE [dbo].[cabecera_lista_precios] (
+    [codigo_empresa] [char](2) NOT NULL,
+    [codigo_lista] [int] NOT NULL,
+    [lista] [varchar](100) NULL,
+    [abreviado] [varchar](20) NULL,
+    [codigo_estado] [char](2) NULL,
+    [flag_precio_imponible] [char](1) NULL,
+    [flag_autorizado] [char](1) NULL,
+    [flag_generico] [char](1) NULL,
+    [codigo_moneda] [char](2) NULL,
+    [flag_vigente] [char](1) NULL,
+    [flag_precio_editable] [char](1) NULL,
+    [flag_descuento_editable] [char](1) NULL,
+    [flag_puntoventa] [char](1) NULL,
+    [flag_exportacion] [char](1) NULL,
+    [codigo_almacen] [char](2) NULL,
+    [fecha_creacion] [datetime] NULL,
+    [usuario_creacion] [varchar](30) NULL,
+    [maquina_creacion] [varchar](50) NULL,
+    CONSTRAINT [PK_cabecera_lista_precios] PRIMARY KEY CLUSTERED ([codigo_empresa] ASC, [codigo_lista] ASC)
+)
+CREATE TABLE [dbo].[detalle_lista_precios] (
+    [codigo_empresa] [char](2) NOT NULL,
+    [codigo_lista] [int] NOT NULL,
+    [secuencia] [int] NOT NULL,
+    [codigo_producto] [varchar](20) NULL,
+    [codigo_generico] [varchar](20) NULL,
+    [codigo_estado] [char](2) NULL,
+    [flag_precio_editable] [char](1) NULL,
+    [flag_descuento_editable] [char](1) NULL,
+    [precio_unitario] [decimal](18, 4) NULL,
+    [porc_descuento] [decimal](5, 2) NULL,
+    [flag_oferta_distribuidor] [char](1) NULL,
+    [precio_oferta_distribuidor] [decimal](18, 4) NULL,
+    [precio_unitario_me] [decimal](18, 4) NULL,
+    [precio_unitario_mn] [decimal](18, 4) NULL,
+    [precio_oferta_distribuidor_me] [decimal](18, 4) NULL,
+    [precio_publico] [decimal](18, 4) NULL,
+    [porc_descuento_publico] [decimal](5, 2) NULL,
+    [flag_precio_oferta] [char](1) NULL,
+    [precio_oferta] [decimal](18, 4) NULL,
+    [precio_publico_me] [decimal](18, 4) NULL,
+    [precio_oferta_me] [decimal](18, 4) NULL,
+    [flag_descuento_publico_fijo] [char](1) NULL,
+    [flag_descuento_distribuidor_fijo] [char](1) NULL,
+    [fecha_creacion] [datetime] NULL,
+    [usuario_creacion] [varchar](30) NULL,
+    [maquina_creacion] [varchar](50) NULL,
+    CONSTRAINT [PK_detalle_lista_precios] PRIMARY KEY CLUSTERED ([codigo_empresa] ASC, [codigo_lista] ASC, [secuencia] ASC)
+)
+CREATE TABLE [dbo].[lista_precios_descuentos_linea] (
+    [codigo_empresa] [char](2) NOT NULL,
+    [codigo_lista] [int] NOT NULL,
+    [codigo_categoria] [char](2) NOT NULL,
+    [codigo_linea] [char](3) NOT NULL,
+    [porc_descuento] [decimal](5, 2) NULL,
+    [porc_descuento_publico] [decimal](5, 2) NULL,
+    [fecha_creacion] [datetime] NULL,
+    [usuario_creacion] [varchar](30) NULL,
+    [maquina_creacion] [varchar](50) NULL
+)
+CREATE TABLE [dbo].[lista_precios_descuentos_temporada] (
+    [codigo_empresa] [char](2) NOT NULL,
+    [codigo_lista] [int] NOT NULL,
+    [codigotemporada] [varchar](10) NOT NULL
+)
+GO
+
+-- Persons: clients and their types (Persona_DAO.Nuevo / Obtener).
+ALTER TABLE [dbo].[M_PERSONAS] ADD [observacion] [varchar](200) NULL, [idzona] [int] NULL, [idarea] [int] NULL, [idmodulo] [int] NULL,
+    [idsucursal_referencia] [int] NULL, [usuario_creacion] [varchar](30) NULL, [maquina_creacion] [varchar](50) NULL, [fecha_creacion] [datetime] NULL,
+    [IDAGENCIA] [int] NULL
+CREATE TABLE [dbo].[m_personas_tipo] (
+    [idpersona] [int] NOT NULL,
+    [tipo_persona] [int] NOT NULL,
+    CONSTRAINT [PK_m_personas_tipo] PRIMARY KEY CLUSTERED ([idpersona] ASC, [tipo_persona] ASC)
+)
+CREATE TABLE [dbo].[m_personas_clientes] (
+    [idpersona] [int] NOT NULL,
+    CONSTRAINT [PK_m_personas_clientes] PRIMARY KEY CLUSTERED ([idpersona] ASC)
+)
+CREATE TABLE [dbo].[M_UBICACION_GEOGRAFICA] (
+    [CODIGO_UBIGEO] [int] NOT NULL,
+    [CODIGO_UBIGEO_REAL] [varchar](6) NULL,
+    [UBIGEO] [varchar](100) NULL,
+    [TIPO_UBIGEO] [int] NULL,
+    [CODIGO_PAIS] [int] NULL,
+    CONSTRAINT [PK_M_UBICACION_GEOGRAFICA] PRIMARY KEY CLUSTERED ([CODIGO_UBIGEO] ASC)
+)
+GO
+
+-- Purchase orders (Compra_Orden_DAO.Nuevo / Listar_Todos_Detalles).
+CREATE TABLE [COMPRAS_ORDEN_CABECERA]( [IDORDEN] [int] NOT NULL,[IDEMPRESA] [int] NULL,[NUMERO_ORDEN] [int] NULL,[TIPO_PERSONA] [int] NULL,[IDPERSONA] [int] NULL,[FECHA_EMISION] [datetime] NULL,[FECHA_ENTREGA] [datetime] NULL,[FECHA_VENCIMIENTO] [datetime] NULL,[CODIGO_FORPAG] [CODIGO3] NULL,[CODIGO_MONEDA] [CODIGO2] NULL,[CONDICION_PAGO] [varchar](80) NULL,[DIRECCION_ENTREGA] [varchar](200) NULL,[TIPO_CAMBIO] [decimal](12, 6) NULL,[PORC_IMPUESTO] [PORCENTAJE] NULL,[IMPORTE_SUBTOTAL] [decimal](18, 2) NULL,[IMPORTE_INAFECTO] [decimal](18, 2) NULL,[IMPORTE_DESCUENTO] [decimal](18, 2) NULL,[IMPORTE_IMPUESTO] [decimal](18, 2) NULL,[IMPORTE_TOTAL] [decimal](18, 2) NULL,[OBSERVACION] [varchar](200) NULL,[IMPORTE_AJUSTE] [decimal](18, 2) NULL,[INCLUYE_IMPUESTO] [char](1) NULL,[LOCAL_EXTERIOR] [char](1) NULL,[IDAUDITORIA] [int] NULL,[CODIGO_ESTADO] [char](2) NULL,
+    [flag_aprobado] char(1) NULL, [titulo_uso] varchar(30) NULL, [referencia] varchar(30) NULL, [area_trabajo] varchar(2) NULL, [importe_descuento_global] decimal(18,2) NULL,
+    [flag_comparativo] char(1) NULL, [idproyecto] int NULL, [mes_gasto] int NULL, [flag_ppto] char(1) NULL, [codigo_documento] char(3) NULL,
+    [importe_percepcion] DECIMAL(18,2) NULL, [porc_retencion] decimal(8,2) NULL, [importe_retencion] decimal(18,2) NULL, [flag_predistribuida] CHAR(1) NULL,
+    [IdOrden_Origen] [int] NULL, [flag_sin_interface] [char](1) NULL, [flag_complementaria] [char](1) NULL, [solicitante] [varchar](100) NULL,
+    [porcentaje] [decimal](18, 2) NULL, [idtipo_costeo_importacion] [int] NULL, [idtipo_embarque] [int] NULL, [idadjuntar] INT NULL,
+    [usuario_aprobacion] varchar(30) NULL, [idbandeja] int NULL, [flag_enviado_dinet] [char](1) NULL,
+    CONSTRAINT [XPKCOMPRAS_ORDEN_CABECERA] PRIMARY KEY CLUSTERED ( [IDORDEN] ASC ) )
+CREATE TABLE [dbo].[COMPRAS_ORDEN_DETALLE]( [IDORDEN] [int] NOT NULL, [SECUENCIA] [int] IDENTITY(1,1) NOT NULL, [CODIGO_PRODUCTO] [varchar](20) NOT NULL, [IDALMACEN] [int] NOT NULL, [DESCRIPCION_ARTICULO] [varchar](200) NULL, [MARCA] [varchar](50) NULL, [FLAG_INAFECTO] [char](1) NULL, [CANTIDAD] [decimal](18, 4) NULL, [PRECIO_UNITARIO] [decimal](18, 8) NULL, [PORC_DESCUENTO] [dbo].[PORCENTAJE] NULL, [PRECIO_TOTAL] [decimal](18, 2) NULL, [CANTIDAD_ATENDIDA] [decimal](18, 4) NULL, [IMPORTE_AJUSTE] [decimal](18, 4) NULL, [OBS] [text] NULL, [CODIGO_UNIMED] [dbo].[CODIGO2] NULL, [CODIGO_ESTADO] [char](2) NULL, [IDPROFORMA] [int] NULL, [IDSOLICITUD] [int] NOT NULL, [CODIGO_PRESENTACION] [int] NULL, [CANTIDAD_ATENDIDA_SOLICITUD] [decimal](18, 4) NULL, [CANTIDAD_ATENDIDA_PROFORMA] [decimal](18, 4) NULL, [fecha_entrega] [datetime] NULL, [centro_costo] [varchar](100) NULL, [partida] [varchar](30) NULL, [flag_complementarios] [char](1) NULL, [cuenta] [varchar](20) NULL,
+    [numero_solicitud] int NULL, [idmaquinaria] int NULL, [flag_acuerdo] char(1) NULL, [idproyecto] INT NULL, [flag_inventario] CHAR(1) NULL,
+    CONSTRAINT [XPKCOMPRAS_ORDEN_DETALLE] PRIMARY KEY NONCLUSTERED ( [IDORDEN] ASC, [CODIGO_PRODUCTO] ASC, [IDALMACEN] ASC, [IDSOLICITUD] ASC ) )
+CREATE TABLE [COMPRAS_SOLICITUD_CABECERA] ([IDSOLICITUD] [int] NOT NULL,[IDEMPRESA] [int] NULL,[NUMERO_SOLICITUD] [int] NULL,[IDPERSONA] [int] NULL,[FECHA_SOLICITUD] [datetime] NULL,[FECHA_ENTREGA] [datetime] NULL,[OBS] [text] NULL,[CODIGO_ESTADO] [char](2) NULL,[IDAUDITORIA] [int] NULL,[FLAG_APROBADO] [FLAG] NULL,CONSTRAINT [XPKCOMPRAS_SOLICITUD_CABECERA] PRIMARY KEY CLUSTERED ( [IDSOLICITUD] ASC ) )
+CREATE TABLE [COMPRAS_PROFORMA_CABECERA]( [IDPROFORMA] [int] NOT NULL,[NUMERO_PROFORMA] [int] NULL,[IDEMPRESA] [int] NULL,[IDAUDITORIA] [int] NULL,[CODIGO_ESTADO] [char](2) NULL,CONSTRAINT [XPKCOMPRAS_PROFORMA_CABECERA] PRIMARY KEY CLUSTERED ( [IDPROFORMA] ASC ) )
+CREATE TABLE [M_PARTIDAS]([PARTIDA] [varchar](30) NOT NULL,[PARTIDA_NOMBRE] [varchar](100) NULL,[PARTIDA_PADRE] [varchar](30) NULL,[NIVEL] [NUMERO_ENTERO] NULL,[INGRESO_EGRESO] [FLAG] NULL,[CODIGO_ESTADO] [char](2) NULL, PRIMARY KEY NONCLUSTERED([PARTIDA] ASC))
+CREATE TABLE [dbo].[m_formapago] (
+    [codigo_forpag] [char](3) NOT NULL,
+    [forma_pago] [varchar](100) NULL,
+    CONSTRAINT [PK_m_formapago] PRIMARY KEY CLUSTERED ([codigo_forpag] ASC)
+)
+CREATE TABLE [dbo].[COMPRAS_ORDEN_DETALLE_DIST_UNIDADES] (
+    [IDORDEN] [int] NOT NULL,
+    [CODIGO_PRODUCTO] [varchar](20) NOT NULL,
+    [IDALMACEN] [int] NULL,
+    [CANTIDAD] [decimal](18, 4) NULL
+)
+GO
+
+-- Library jobs 25 to 32 (orders, cash and bank, accounting, reports, production, settings,
+-- help desk). Audit states, and the columns the orders carry beyond those of the tables created
+-- above.
+CREATE TABLE [dbo].[AUDITORIA_ESTADOS] (
+    [IDESTADO] [int] NOT NULL,
+    [ESTADO] [varchar](100) NULL,
+    CONSTRAINT [XPKAUDITORIA_ESTADOS] PRIMARY KEY NONCLUSTERED ([IDESTADO] ASC)
+)
+GO
+
+-- Orders (Pedidos_DAO: nuevo, actualizar, traerPedidoPorId, traerDetallePorId, Obtener_Cabecera)
+ALTER TABLE [dbo].[PEDIDO_CABECERA] ADD
+    [CODIGO_MONEDA] [dbo].[CODIGO2] NULL,
+    [CODIGO_FORPAG] [dbo].[CODIGO3] NULL,
+    [IDVENDEDOR] [int] NULL,
+    [IDSUCURSAL] [int] NULL,
+    [IDLISTA] [int] NULL,
+    [PORCENTAJE_IMPUESTO] [dbo].[PORCENTAJE] NULL,
+    [IMPORTE_NETO] [decimal](18, 2) NULL,
+    [IMPORTE_DESCUENTO] [decimal](18, 2) NULL,
+    [IMPORTE_IMPUESTO] [decimal](18, 2) NULL,
+    [IMPORTE_TOTAL] [decimal](18, 8) NULL,
+    [CODIGO_DOCUMENTO_GENERAR] [dbo].[CODIGO3] NULL,
+    [IMPORTE_INAFECTO] [decimal](18, 2) NULL,
+    [COMENTARIO] [varchar](150) NULL,
+    [FLAG_APROBADO] [char](1) NULL DEFAULT 'N',
+    [ORDEN_CLIENTE] [varchar](20) NULL,
+    [FECHA] [datetime] NULL,
+    [FECHA_VENCIMIENTO] [date] NULL,
+    [IDLOCAL] [int] NULL,
+    [DESCUENTO_IMPORTE] [decimal](18, 8) NULL,
+    [FLAG_PRECIO_IMPONIBLE] [char](1) NULL,
+    [FLAG_RECHAZADO] [char](1) NULL,
+    [USUARIO_APROBACION] [varchar](30) NULL,
+    [OBS_RECHAZADO] [varchar](150) NULL,
+    [IDPERSONA_CAJERO] [int] NULL,
+    [TIPO_CAMBIO] [decimal](12, 5) NULL,
+    [UBIGEO_DINET] [varchar](10) NULL,
+    [IDAGENCIA] [int] NULL,
+    [IDPEDIDO_TIPO] [int] NULL,
+    [IDINTERFACE_PEDIDO] [int] NULL,
+    [IDTIPO_TRANSFERENCIA] [int] NULL,
+    [FLAG_CANJE_LETRAS] [char](1) NULL,
+    [IDECOMMERCE] [int] NULL,
+    [IDPERSONA_LOCAL] [int] NULL,
+    [IMPORTE_FLETE] [decimal](18, 2) NULL,
+    [FLAG_CLIENTE] [char](1) NULL,
+    [FLAG_VENDEDOR] [char](1) NULL,
+    [FLAG_COLA] [char](1) NULL,
+    [PORC_DESCUENTO] [decimal](12, 2) NULL,
+    [METODO_PAGO] [varchar](100) NULL,
+    [PAYMENT_GATEWAY] [varchar](100) NULL,
+    [VALES] [varchar](500) NULL,
+    [CODIGO_COMPRADOR] [varchar](20) NULL,
+    [CANTIDADLETRA] [decimal](18, 2) NULL,
+    [FRECUENCIA] [decimal](18, 2) NULL,
+    [DIAS] [decimal](18, 2) NULL,
+    [QUEUE] [varchar](100) NULL,
+    [NRO_TELEFONO] [varchar](20) NULL,
+    [EMAIL_CONTACTO] [varchar](100) NULL,
+    [DNI_CONTACTO] [varchar](20) NULL,
+    [NOM_CONTACTO] [varchar](200) NULL,
+    [CONTACTO_NOMBRE] [varchar](200) NULL,
+    [CONTACTO_EMAIL] [varchar](100) NULL,
+    [DIRECCION_ENTREGA] [varchar](500) NULL
+ALTER TABLE [dbo].[PEDIDO_DETALLE] ADD
+    [PRECIO_UNITARIO] [decimal](18, 8) NULL,
+    [PORCENTAJE_DESCUENTO] [dbo].[PORCENTAJE] NULL,
+    [IMPORTE] [decimal](18, 8) NULL,
+    [PRECIO_BRUTO] [decimal](18, 8) NULL,
+    [DESCUENTO] [decimal](18, 8) NULL,
+    [FLAG_INAFECTO] [dbo].[FLAG] NULL DEFAULT 'N',
+    [PRECIO_UNITARIO_NC] [decimal](18, 8) NULL,
+    [SKU_CLIENTE] [varchar](20) NULL,
+    [PRECIO_PUBLICO] [decimal](18, 8) NULL,
+    [IDEMPRESA] [int] NULL,
+    [FLAG_TITULO] [char](1) NULL,
+    [PRECIO_TITULO] [decimal](18, 8) NULL,
+    [IDOFERTA] [int] NULL,
+    [OBS] [varchar](200) NULL,
+    [PORCENTAJE_IMPUESTO] [dbo].[PORCENTAJE] NULL,
+    [IMPORTE_NETO] [decimal](18, 8) NULL,
+    [IMPORTE_IMPUESTO] [decimal](18, 8) NULL,
+    [IMPORTE_TOTAL] [decimal](18, 8) NULL
+ALTER TABLE [dbo].[DETALLE_DOCUMENTO] ADD [IDPEDIDO] [int] NULL
+ALTER TABLE [dbo].[CABECERA_DOCUMENTO] ADD [FLAG_SALDO_ANTERIOR] [char](1) NULL
+GO
+
+-- Chart of accounts (Plan_Contable_DAO)
+CREATE TABLE [dbo].[PLAN_CONTABLE] (
+    [IDPLANCONTABLE] [int] NOT NULL,
+    [CUENTA] [varchar](20) NOT NULL,
+    [DESCRIPCION] [varchar](200) NULL,
+    [MONETARIA] [char](1) NULL,
+    [CC_OBLIGATORIO] [char](1) NULL,
+    [AUXILIAR_OBLIGATORIO] [char](1) NULL,
+    [DOCUMENTO_OBLIGATORIO] [char](1) NULL,
+    [CODIGO_FUNCION] [char](6) NULL,
+    [CODIGO_NATURALEZA] [char](6) NULL,
+    [FLAG_ULTIMONIVEL] [char](1) NULL,
+    [FECVEN_OBLIGATORIO] [char](1) NULL,
+    [MONEDA] [char](1) NULL,
+    [CODIGO_MONEDA] [dbo].[CODIGO2] NULL,
+    [CUENTA_PDT] [varchar](15) NULL,
+    [CUENTA_PADRE] [varchar](15) NULL,
+    [FLAG_AUTOMATICO] [char](1) NULL,
+    [TIPO_CUENTA] [int] NULL,
+    [IDAUDITORIA] [int] NULL,
+    [DEBE_AUTO] [varchar](20) NULL,
+    [HABER_AUTO] [varchar](20) NULL,
+    [ANEXO_OBLIGATORIO] [char](1) NULL,
+    [IDTIPOANEXO] [int] NULL,
+    CONSTRAINT [XPKPLAN_CONTABLE] PRIMARY KEY NONCLUSTERED ([CUENTA] ASC, [IDPLANCONTABLE] ASC)
+)
+CREATE TABLE [dbo].[CONCEPTO_CONTABLE] (
+    [CODIGO_CONCEPTO] [int] NOT NULL,
+    [DESCRIPCION] [varchar](100) NULL,
+    [CODIGO_ESTADO] [char](2) NULL,
+    CONSTRAINT [XPKCONCEPTO_CONTABLE] PRIMARY KEY NONCLUSTERED ([CODIGO_CONCEPTO] ASC)
+)
+CREATE TABLE [dbo].[PLAN_CONTABLE_ANEXO] (
+    [IDTIPOANEXO] [int] NOT NULL,
+    [ANEXO] [varchar](200) NULL,
+    [ABREVIADO] [varchar](40) NULL,
+    [CODIGO_ESTADO] [char](2) NULL,
+    [IDAUDITORIA] [int] NULL,
+    [IDANEXO] [int] IDENTITY(1,1) NOT NULL,
+    CONSTRAINT [XPKPLAN_CONTABLE_ANEXO] PRIMARY KEY CLUSTERED ([IDANEXO] ASC)
+)
+GO
+
+-- Replenishment transfers (Reposiciones_DAO), also read by the order lines (Pedidos_DAO.traerDetallePorId)
+CREATE TABLE [dbo].[REPOSICIONES_CABECERA] (
+    [IDREPOSICION] [int] NOT NULL,
+    [FECHA_EMISION] [datetime] NULL,
+    [FECHA_VENCE] [datetime] NULL,
+    [IDALMACEN_ORIGEN] [int] NULL,
+    [IDALMACEN_DESTINO] [int] NULL,
+    [IDLOCAL] [int] NULL,
+    [FLAG_AUTOMATICO] [char](1) NULL,
+    [IDTIPO] [int] NULL,
+    [CODIGO_ESTADO] [char](2) NULL,
+    [IDAUDITORIA] [int] NULL,
+    [IDEMPRESA] [int] NULL,
+    [IDREQUERIMIENTO] [int] NULL,
+    [IDINTERFACE] [int] NULL,
+    [SECUENCIA] [int] NULL,
+    [GLOSA] [varchar](500) NULL,
+    [IDREPOSICION_ORIGEN] [int] NULL,
+    [UBIGEO_DINET] [varchar](10) NULL,
+    [IDPEDIDO] [int] NULL,
+    [IDKARDEX_ORIGEN] [int] NULL,
+    [USUARIO_CREACION] [varchar](30) NULL,
+    [MAQUINA_CREACION] [varchar](50) NULL,
+    [FECHA_CREACION] [datetime] NULL,
+    CONSTRAINT [PK_REPOSICIONES_CABECERA] PRIMARY KEY CLUSTERED ([IDREPOSICION] ASC)
+)
+CREATE TABLE [dbo].[REPOSICIONES_DETALLE] (
+    [IDREPOSICION] [int] NOT NULL,
+    [IDITEM] [int] NOT NULL,
+    [CODIGO_PRODUCTO] [varchar](20) NULL,
+    [CANTIDAD] [decimal](18, 4) NULL,
+    [CANTIDAD_ATENDIDA] [decimal](18, 4) NULL,
+    [CANTIDAD_ASIGNADA] [decimal](18, 4) NULL,
+    [CANTIDAD_ENTREGADA] [decimal](18, 4) NULL,
+    [CANTIDAD_DESPACHADA] [decimal](18, 4) NULL,
+    CONSTRAINT [PK_REPOSICIONES_DETALLE] PRIMARY KEY CLUSTERED ([IDREPOSICION] ASC, [IDITEM] ASC)
+)
+GO
+
+-- Production orders (Produccion_DAO: nuevo, traerPorID, traerDetallePorID)
+CREATE TABLE [dbo].[CABECERA_PRODUCCION] (
+    [IDOT] [int] IDENTITY(1,1) NOT NULL,
+    [CODIGO_PRODUCCION] [int] NULL,
+    [CODIGO_EMPRESA] [varchar](3) NULL,
+    [TIPO_AUXILIAR] [char](2) NULL,
+    [CODIGO_AUXILIAR] [varchar](20) NULL,
+    [FECHA_INICIO] [datetime] NULL,
+    [FECHA_CIERRE] [datetime] NULL,
+    [COSTO_DIRECTO] [decimal](18, 2) NULL,
+    [COSTO_INDIRECTO] [decimal](18, 2) NULL,
+    [PRODUCCION] [varchar](50) NULL,
+    [GLOSA] [varchar](200) NULL,
+    [CODIGO_ESTADO] [char](2) NULL,
+    [IDFASE] [int] NULL,
+    [FECHA_INICIO_FASE] [datetime] NULL,
+    [NUMERO_LOTES] [varchar](20) NULL,
+    [TIPO_CAMBIO] [decimal](8, 3) NULL,
+    [IMPRESION] [varchar](50) NULL,
+    [GASTOS_MENSUALES_MN] [decimal](18, 2) NULL,
+    [GASTOS_MENSUALES_ME] [decimal](18, 2) NULL,
+    [COSTO_DIRECTO_ME] [decimal](18, 2) NULL,
+    [COSTO_INDIRECTO_ME] [decimal](18, 2) NULL,
+    [FECHA_TERMINO_PROYECTADO] [datetime] NULL,
+    [OBS] [varchar](500) NULL,
+    [COSTO_DIRECTO_MN] [decimal](18, 2) NULL,
+    [COSTO_INDIRECTO_MN] [decimal](18, 2) NULL,
+    [CODIGO_MARCA] [varchar](10) NULL,
+    [CODIGO_PLANTA] [varchar](10) NULL,
+    [ANIO] [int] NULL,
+    [ORDEN] [int] NULL,
+    [CODIGO_TIPO_PRODUCCION] [varchar](10) NULL,
+    [USUARIO_CIERRE] [varchar](30) NULL,
+    [MAQUINA_CIERRE] [varchar](50) NULL,
+    [FECHA_CIERRE_USER] [datetime] NULL,
+    [USUARIO_EXTORNO] [varchar](30) NULL,
+    [MAQUINA_EXTORNO] [varchar](50) NULL,
+    [FECHA_EXTORNO] [datetime] NULL,
+    [FLAG_GASTOFABRIL] [char](1) NULL,
+    [IDPERSONA] [int] NULL,
+    [IDEMPRESA] [int] NULL,
+    [IDAUDITORIA] [int] NULL,
+    [IDRESPONSABLE] [int] NULL,
+    [USUARIO_CREACION] [varchar](30) NULL,
+    [FECHA_CREACION] [datetime] NULL,
+    CONSTRAINT [PK_CABECERA_PRODUCCION] PRIMARY KEY CLUSTERED ([IDOT] ASC)
+)
+CREATE TABLE [dbo].[PRODUCCION_PRODUCTOS] (
+    [IDOT] [int] NOT NULL,
+    [CODIGO_PRODUCCION] [int] NULL,
+    [CODIGO_EMPRESA] [varchar](3) NULL,
+    [CODIGO_PRODUCTO] [varchar](20) NOT NULL,
+    [PRODUCCION] [varchar](50) NULL,
+    CONSTRAINT [PK_PRODUCCION_PRODUCTOS] PRIMARY KEY CLUSTERED ([IDOT] ASC, [CODIGO_PRODUCTO] ASC)
+)
+GO
+
+-- Help-desk tickets (IncidenteTicket_DAO)
+CREATE TABLE [dbo].[MANTENIMIENTO_TICKETS] (
+    [TICKET] [int] IDENTITY(1,1) NOT NULL,
+    [IDINCIDENTE] [int] NULL,
+    [IDSUCURSAL] [int] NULL,
+    [IDPERSONA_EMPLEADO] [int] NULL,
+    [TECNICO] [varchar](100) NULL,
+    [ESTADO] [char](2) NULL,
+    [FECHA_EMISION] [datetime] NULL,
+    [DESCRIPCION_FECHA_EMISION] [varchar](500) NULL,
+    [FECHA_ESTIMADA_FIN] [datetime] NULL,
+    [FECHA_FIN_TECNICO] [datetime] NULL,
+    [DESCRIPCION_FIN_TECNICO] [varchar](500) NULL,
+    [FECHA_ACEPTACION_SOLIC] [datetime] NULL,
+    [DESCRIPCION_ACEPTACION_SOLIC] [varchar](500) NULL,
+    [IDAUDITORIA] [int] NULL,
+    [IDEMPRESA] [int] NULL,
+    [CODIGO_USUARIO] [varchar](30) NULL,
+    CONSTRAINT [PK_MANTENIMIENTO_TICKETS] PRIMARY KEY CLUSTERED ([TICKET] ASC)
+)
+GO
+
+-- Point-of-sale window: the sales list, the gift card list and the credit-note document lookup
+-- (ConsultasVentasCaja_DAO.ListaVentas, Gift_Pos_DAO.Listar_Todos, DocumentoVentaDAO.ObtenerCabecera_Documento).
+CREATE TABLE [dbo].[clientes_vendedores] (
+    [idvendedor] [int] NOT NULL,
+    [vendedor] [varchar](100) NULL,
+    [abreviado] [varchar](50) NULL,
+    [documento_identidad] [varchar](20) NULL,
+    [codigo_estado] [char](2) NULL,
+    [idpersona] [int] NULL,
+    [telefono] [varchar](50) NULL,
+    CONSTRAINT [PK_clientes_vendedores] PRIMARY KEY CLUSTERED ([idvendedor] ASC)
+)
+CREATE TABLE [dbo].[CIERRE_CAJA_CABECERA] (
+    [IDCIERRE] [int] NOT NULL,
+    [FECHA_CIERRE] [datetime] NULL,
+    [CODIGO_BANCO] [char](3) NULL,
+    [CUENTA_BANCO] [varchar](50) NULL,
+    [FECHA_DEPOSITO] [datetime] NULL,
+    [VENTA_EFECTIVO_SOLES] [decimal](12, 2) NULL,
+    [VENTA_EFECTIVO_DOLARES] [decimal](12, 2) NULL,
+    [VENTA_NOEFECTIVO_TARJETAS] [decimal](12, 2) NULL,
+    [VENTA_NOEFECTIVO_OTROS] [decimal](12, 2) NULL,
+    [FONDO_CAJA] [decimal](12, 2) NULL,
+    [SALDO_CAJA_CHICA] [decimal](12, 2) NULL,
+    [CODIGO_ESTADO] [char](2) NULL,
+    [OBSERVACION] [varchar](500) NULL,
+    [TIPO_CAMBIO_COMERCIAL] [decimal](8, 3) NULL,
+    [IDEMPRESA] [int] NULL,
+    [IDSUCURSAL] [int] NULL,
+    [FECHA_CREACION] [datetime] NULL,
+    [MAQUINA_CREACION] [varchar](50) NULL,
+    [USUARIO_CREACION] [varchar](30) NULL,
+    [FECHA_MODIFICACION] [datetime] NULL,
+    [MAQUINA_MODIFICACION] [varchar](50) NULL,
+    [USUARIO_MODIFICACION] [varchar](30) NULL,
+    CONSTRAINT [PK_CIERRE_CAJA_CABECERA] PRIMARY KEY CLUSTERED ([IDCIERRE] ASC)
+)
+CREATE TABLE [dbo].[TICKET_RECAUDACION_CABECERA] (
+    [IDTRANSACCION] [int] NOT NULL,
+    [NRO_TRX] [int] NULL,
+    CONSTRAINT [PK_TICKET_RECAUDACION_CABECERA] PRIMARY KEY CLUSTERED ([IDTRANSACCION] ASC)
+)
+ALTER TABLE [dbo].[CABECERA_DOCUMENTO] ADD [CODIGO_VENDEDOR] [int] NULL
+ALTER TABLE [dbo].[CABECERA_DOCUMENTO] ADD [FLAG_ADELANTO] [char](1) NULL
+ALTER TABLE [dbo].[MOVIMIENTO_DOCUMENTO] ADD [FLAG_DEVOLUCION_DINERO] [char](1) NULL
+ALTER TABLE [dbo].[GIFT_POS] ADD [CODIGO_MOVIMIENTO_CAJA] [int] NULL
 GO

@@ -5,6 +5,7 @@ Imports TelviZo.BusinessEntities
 Imports TelviZo.BusinessLogic
 Imports Xunit
 
+<Collection("Programa")>
 Public Class MantenimientosWinTests
 
     ''' <summary>

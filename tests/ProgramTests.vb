@@ -8,6 +8,7 @@ Imports Xunit
 ''' <summary>
 ''' Sign-in (jobs.md item 1) through the program's own Login_p, against the SQL Server stand-in.
 ''' </summary>
+<Collection("Programa")>
 Public Class ProgramTests
 
     Public Sub New()

@@ -543,3 +543,14 @@ Friend Class FnDbId
         Return If(Catalogo.Existe(Txt(args(0))), CObj(CLng(Math.Abs(Txt(args(0)).ToLowerInvariant().GetHashCode() Mod 30000) + 5)), DBNull.Value)
     End Function
 End Class
+
+' dbo.FormatNum(number, mask) of the product's databases, which the library's queries call to
+' print document numbers: the number written with the mask, e.g. (42, '000000') gives '000042'.
+<SqliteFunction(Name:="formatnum", Arguments:=2, FuncType:=FunctionType.Scalar)>
+Friend Class FnFormatNum
+    Inherits SqliteFunction
+    Public Overrides Function Invoke(args As Object()) As Object
+        If Nulo(args(0)) OrElse Nulo(args(1)) Then Return DBNull.Value
+        Return CDec(Num(args(0))).ToString(Txt(args(1)), CultureInfo.InvariantCulture)
+    End Function
+End Class

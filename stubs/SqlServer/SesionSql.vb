@@ -62,7 +62,10 @@ Friend Class SesionSql
             "CREATE TEMP VIEW information_schema_columns AS SELECT '" & bd & "' AS TABLE_CATALOG, 'dbo' AS TABLE_SCHEMA, m.name COLLATE TSQL AS TABLE_NAME, " &
             "p.name COLLATE TSQL AS COLUMN_NAME, p.cid + 1 AS ORDINAL_POSITION, p.dflt_value AS COLUMN_DEFAULT, CASE WHEN p.""notnull"" THEN 'NO' ELSE 'YES' END AS IS_NULLABLE, " &
             "lower(CASE WHEN instr(p.type, '(') > 0 THEN substr(p.type, 1, instr(p.type, '(') - 1) ELSE p.type END) AS DATA_TYPE " &
-            "FROM main.sqlite_master m JOIN pragma_table_info(m.name) p WHERE" & filtro}
+            "FROM main.sqlite_master m JOIN pragma_table_info(m.name) p WHERE" & filtro,
+            "CREATE TEMP VIEW sysidentity_columns AS SELECT substr(g.name, length(g.tbl_name) + 14) COLLATE TSQL AS name, m.rowid AS object_id, " &
+            "1 AS is_identity, 1 AS seed_value, 1 AS increment_value, 0 AS is_not_for_replication, NULL AS last_value " &
+            "FROM main.sqlite_master g JOIN main.sqlite_master m ON m.type = 'table' AND m.name = g.tbl_name WHERE g.type = 'trigger' AND g.name LIKE '!_!_identidad!_%' ESCAPE '!'"}
     End Function
 
     ' ---------------------------------------------------------------- SQLite helpers
@@ -257,28 +260,43 @@ Friend Class SesionSql
 
     ' ---------------------------------------------------------------- transactions
 
+    ' SQLite's transaction (and its write lock) begins with the first statement that writes: until
+    ' then the reads see what is committed, as READ COMMITTED does, and other sessions can still
+    ' write while this one only holds an open transaction.
+    Private escribiendo As Boolean
+
     Public Sub IniciarTransaccion()
         If EnTransaccion Then Throw New ErrorSql(3910, "Transaction context in use by another session.")
         AdjuntarTodas()
-        Ejecutar("BEGIN IMMEDIATE")
         EnTransaccion = True
+        escribiendo = False
         puntos.Clear()
+    End Sub
+
+    Private Sub AsegurarEscritura()
+        If EnTransaccion AndAlso Not escribiendo Then
+            Ejecutar("BEGIN IMMEDIATE")
+            escribiendo = True
+        End If
     End Sub
 
     Public Sub ConfirmarTransaccion()
         If Not EnTransaccion Then Throw New ErrorSql(3902, "The COMMIT TRANSACTION request has no corresponding BEGIN TRANSACTION.")
-        Ejecutar("COMMIT")
+        If escribiendo Then Ejecutar("COMMIT")
         EnTransaccion = False
+        escribiendo = False
     End Sub
 
     Public Sub RevertirTransaccion()
         If Not EnTransaccion Then Throw New ErrorSql(3903, "The ROLLBACK TRANSACTION request has no corresponding BEGIN TRANSACTION.")
-        Ejecutar("ROLLBACK")
+        If escribiendo Then Ejecutar("ROLLBACK")
         EnTransaccion = False
+        escribiendo = False
     End Sub
 
     Public Sub PuntoGuardado(nombre As String)
         If Not EnTransaccion Then Throw New ErrorSql(628, "Cannot issue SAVE TRANSACTION when there is no active transaction.")
+        AsegurarEscritura()
         Ejecutar("SAVEPOINT [" & nombre.Replace("]", "]]") & "]")
         puntos.Add(nombre)
     End Sub
@@ -450,6 +468,8 @@ Friend Class SesionSql
 
     Private Sub EjecutarSentencia(s As List(Of Token), res As List(Of Resultado))
         Dim p As Token = s(0)
+        If Not p.EsAlguna("SELECT", "(", "DECLARE", "SET", "PRINT", "USE", "GO", "RETURN", "RAISERROR", "THROW", "BEGIN", "COMMIT", "ROLLBACK", "SAVE", "ELSE") OrElse
+           s.Any(Function(x) x.Es("INTO")) Then AsegurarEscritura()
         Select Case p.Mayus
             Case "SELECT", "WITH", "("
                 If p.Es("SELECT") AndAlso s.Count > 2 AndAlso s(1).Tipo = TipoToken.Variable AndAlso (s(2).EsSimbolo("=") OrElse s(2).EsSimbolo("+=")) Then

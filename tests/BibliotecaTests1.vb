@@ -1,0 +1,298 @@
+Imports System.Configuration
+Imports TelviZo.BusinessEntities
+Imports TelviZo.DataAccess
+Imports Xunit
+
+''' <summary>
+''' Library jobs 17 to 24 (jobs.md) through the DAO calls their callers make, against the SQL
+''' Server stand-in. The company settings they read are process-wide, hence the collection.
+''' </summary>
+<Collection("Programa")>
+Public Class BibliotecaTests1
+    Implements IDisposable
+
+    Private ReadOnly azar As New Random()
+    Private ReadOnly previos As New Dictionary(Of String, String)
+
+    Public Sub New()
+        SqlServerStandIn.Iniciar()
+        For Each clave As String In {"usuario_id", "idsucursal", "idempresa", "codigo_empresa", "tipo_cambio_pos"}
+            previos(clave) = ConfigurationManager.AppSettings(clave)
+        Next
+        ConfigurationManager.AppSettings.Set("usuario_id", "PRUEBAS")
+        ConfigurationManager.AppSettings.Set("idsucursal", "1")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        For Each previo In previos
+            ConfigurationManager.AppSettings.Set(previo.Key, previo.Value)
+        Next
+    End Sub
+
+    Private Shared empresas As Integer = 60
+
+    ''' <summary>A company of its own for each test, so the per-company counters start empty.</summary>
+    Private Function NuevaEmpresa() As Integer
+        Dim idempresa As Integer = Threading.Interlocked.Increment(empresas)
+        ConfigurationManager.AppSettings.Set("idempresa", CStr(idempresa))
+        ConfigurationManager.AppSettings.Set("codigo_empresa", CStr(idempresa))
+        Return idempresa
+    End Function
+
+    ' Job 17: a new user is written with its groups, companies and projects, and read back.
+    <Fact>
+    Public Sub UsuarioDAO_Nuevo_graba_el_usuario_con_sus_grupos()
+        Dim codigo As String = "N" & azar.Next(100000, 999999)
+        Dim proyectos As New DataTable
+        proyectos.Columns.Add("marca", GetType(Boolean))
+        proyectos.Columns.Add("idproyecto", GetType(Integer))
+        proyectos.Rows.Add(True, 3)
+        proyectos.Rows.Add(False, 4)
+        Dim usuario As New UsuarioBE With {.Codigo_Usuario = codigo, .Nombre = "Cajera", .Clave = "secreta", .Cargo = "Caja",
+                                           .Grupos = New List(Of Integer) From {2, 9}, .Empresas = New List(Of Integer) From {1}}
+
+        Assert.True(UsuarioDAO.Nuevo(usuario, proyectos))
+
+        Dim leido As UsuarioBE = UsuarioDAO.Leer(codigo)
+        Assert.Equal("Cajera", leido.Nombre)
+        Assert.Equal("01", leido.Codigo_Estado)
+        Assert.Equal(New List(Of Integer) From {2, 9}, leido.Grupos.OrderBy(Function(g) g).ToList())
+        Assert.Equal(codigo, UsuarioDAO.Verificar(codigo, "secreta").Codigo_Usuario)
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM erp_usuario_proyecto WHERE codigo_usuario=@c AND idproyecto=3", "@c", codigo)))
+    End Sub
+
+    ''' <summary>Quick sale of one line paid in cash.</summary>
+    Private Function VentaRapida(ByVal producto As String) As DocumentoVenta_BE
+        Dim venta As New DocumentoVenta_BE With {.Fecha = Today, .Codigo_Documento = "002", .Codigo_Banco = "01", .Cuenta_Banco = "CAJA1",
+            .Flag_DocManual = "N", .Codigo_Moneda = "01", .Descripcion_Auxiliar = "CLIENTES VARIOS", .Porcentaje_Impuesto = 18D,
+            .Importe_SubTotal = 100D, .Importe_Impuesto = 18D, .Importe_Total = 118D, .Tipo_Cambio = 3.7D, .Flag_Venta_Personal = "N", .Flag_Dscto_Precio = "N",
+            .Detalles = New List(Of DocumentoVenta_BE.DetalleBE) From {
+                New DocumentoVenta_BE.DetalleBE With {.Codigo_Detalle = "1", .Codigo_Producto = producto, .Cantidad = 2D, .Precio_Unitario = 59D,
+                                                      .Importe_SubTotal = 100D, .Importe_Impuesto = 18D, .Importe_Total = 118D, .Precio_Unitario_Real = 59D}},
+            .Movimientos = New List(Of DocumentoVenta_BE.MovimientoBE) From {
+                New DocumentoVenta_BE.MovimientoBE With {.Secuencia_Movimiento = 1, .Fecha = Today, .Tipo_Cambio = 3.7D, .Flag_NC_Otro_Pos = "N",
+                                                         .Codigo_Forma_PagoVenta = "001", .Codigo_Moneda = "01", .Importe_Total = 118D}}}
+        Return venta
+    End Function
+
+    Private Function SalidaPos(ByVal almacen As String, ByVal producto As String) As Kardex_POS_BE
+        Return New Kardex_POS_BE With {.Codigo_Almacen = almacen, .Codigo_Documento = "002", .Fecha = Today, .Nombre = "CLIENTES VARIOS", .Glosa = "VENTA ",
+            .Tipo_Mov_I_S = "S", .Detalles = New List(Of Kardex_POS_BE.DetalleBE) From {
+                New Kardex_POS_BE.DetalleBE With {.Secuencia = 1, .Codigo_Movimiento = "12", .Codigo_Producto = producto, .Cantidad = 2D, .Precio_Unitario = 59D}}}
+    End Function
+
+    ''' <summary>The cash register's default boleta series 001 at number 41, and warehouse "almacen".</summary>
+    Private Sub PrepararCaja(ByVal empresa As String, ByVal almacen As String, ByVal conAlmacen As Boolean)
+        SqlServerStandIn.Ejecutar("INSERT INTO m_caja_banco_documento (codigo_empresa,codigo_banco,cuenta_banco,codigo_documento,serie,numero_actual,predeterminado,codigo_estado) VALUES (@e,'01','CAJA1','002','001',41,'S','01')", "@e", empresa)
+        If conAlmacen Then SqlServerStandIn.Ejecutar("INSERT INTO m_almacenes (codigo_empresa,codigo_almacen,almacen,num_ingreso,num_salida) VALUES (@e,@a,'TIENDA',0,7)", "@e", empresa, "@a", almacen)
+    End Sub
+
+    ' Job 18: a quick sale takes the next number of its series, writes header, line, payment and the
+    ' stock exit of the warehouse, and the sales list shows it.
+    <Fact>
+    Public Sub DocumentoVentaDAO_Nuevo_graba_la_venta_rapida_con_su_numero()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim almacen As String = "01"
+        PrepararCaja(empresa, almacen, True)
+
+        Dim numero As String = DocumentoVentaDAO.Nuevo(VentaRapida("P001"), SalidaPos(almacen, "P001"), Nothing, Nothing, Nothing, False)
+
+        Assert.Equal("001-0000042", numero)
+        Assert.Equal(42, CInt(SqlServerStandIn.Ejecutar("SELECT numero_actual FROM m_caja_banco_documento WHERE codigo_empresa=@e", "@e", empresa)))
+        Assert.Equal(8, CInt(SqlServerStandIn.Ejecutar("SELECT num_salida FROM m_almacenes WHERE codigo_empresa=@e", "@e", empresa)))
+        Dim lista As DataTable = DocumentoVentaDAO.ListaCabecera(0, "", Today, Today)
+        Dim fila As DataRow = lista.Rows.Cast(Of DataRow)().Single()
+        Assert.Equal("BV 001-0000042", fila("documento"))
+        Assert.Equal(42, CInt(fila("numero_documento")))
+        Assert.Equal(118D, CDec(fila("importe_total")))
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_documento_caja WHERE codigo_empresa=@e AND cantidad=2", "@e", empresa)))
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM movimiento_documento_caja WHERE codigo_empresa=@e AND importe_total=118", "@e", empresa)))
+    End Sub
+
+    ' Job 18: when the stock exit cannot be written (the warehouse has no counter) the whole sale is
+    ' rolled back: no header, and the series keeps its number.
+    <Fact>
+    Public Sub DocumentoVentaDAO_Nuevo_sin_salida_de_almacen_no_graba_nada()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim almacen As String = "01"
+        PrepararCaja(empresa, almacen, False)
+
+        Assert.Equal("", DocumentoVentaDAO.Nuevo(VentaRapida("P001"), SalidaPos(almacen, "P001"), Nothing, Nothing, Nothing, False))
+
+        Assert.Equal(41, CInt(SqlServerStandIn.Ejecutar("SELECT numero_actual FROM m_caja_banco_documento WHERE codigo_empresa=@e", "@e", empresa)))
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM cabecera_documento_caja WHERE codigo_empresa=@e", "@e", empresa)))
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_documento_caja WHERE codigo_empresa=@e", "@e", empresa)))
+    End Sub
+
+    ' Job 19: the queue run is taken by one machine only: the free control row is claimed and a
+    ' second claim is refused until it is freed.
+    <Fact>
+    Public Sub RabbitMQ_DAO_toma_la_ejecucion_de_colas_una_sola_vez()
+        Dim mq As String = General.ConexionMQ()
+        Using cn As New SqlClient.SqlConnection(mq)
+            cn.Open()
+            Using cmd As New SqlClient.SqlCommand("DELETE FROM QUEUE_ACCESO_BD; INSERT INTO QUEUE_ACCESO_BD (SECUENCIA,ESTADO,HORA_RENOVACION,ACTIVAR_SESSION) VALUES (1,'N',2,'S')", cn)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+
+        Assert.True(RabbitMQ_DAO.EstadoEjecucionColas())
+        Assert.False(RabbitMQ_DAO.EstadoEjecucionColas())
+
+        Using cn As New SqlClient.SqlConnection(mq)
+            cn.Open()
+            Using cmd As New SqlClient.SqlCommand("SELECT NUEVA_SESSION FROM QUEUE_ACCESO_BD WHERE SECUENCIA=1 AND ESTADO='S'", cn)
+                Assert.InRange(CDate(cmd.ExecuteScalar()), DateTime.Now.AddHours(2).AddMinutes(-1), DateTime.Now.AddHours(2).AddMinutes(1))
+            End Using
+        End Using
+        Assert.Equal("S", CStr(General.Activar_Session_RabbitMQ))
+        Assert.True(RabbitMQ_DAO.CambiarEjecucionColas("N"))
+        Assert.True(RabbitMQ_DAO.EstadoEjecucionColas())
+    End Sub
+
+    ''' <summary>Warehouse of the company with entry counter 7.</summary>
+    Private Function PrepararAlmacen(ByVal idempresa As Integer) As Integer
+        Dim idalmacen As Integer = azar.Next(1000, 100000)
+        SqlServerStandIn.Ejecutar("INSERT INTO almacenes (idalmacen,almacen,codigo_estado,flag_colas) VALUES (@a,'CENTRAL','01','N')", "@a", idalmacen)
+        SqlServerStandIn.Ejecutar("INSERT INTO almacenes_empresas (idalmacen,idempresa,num_ingreso,num_salida) VALUES (@a,@e,7,0)", "@a", idalmacen, "@e", idempresa)
+        Return idalmacen
+    End Function
+
+    Private Function Ingreso(ByVal idalmacen As Integer, ByVal idmovimiento As Integer) As Kardex_BE
+        Return New Kardex_BE With {.IdAlmacen = idalmacen, .IdMovimiento = idmovimiento, .Codigo_Documento = "009", .Numero_Serie = "1", .Fecha = Today,
+            .Codigo_Moneda = "01", .Nombre = "PROVEEDOR", .Glosa = "INGRESO", .Direccion_entrega = "", .flag_voucher = "N",
+            .Detalles = New List(Of Kardex_BE.DetalleBE) From {
+                New Kardex_BE.DetalleBE With {.Secuencia = 1, .Codigo_Producto = "P001", .Cantidad = 5D, .Precio_Unitario = 10D},
+                New Kardex_BE.DetalleBE With {.Secuencia = 2, .Codigo_Producto = "P002", .Cantidad = 3D, .Precio_Unitario = 4D}}}
+    End Function
+
+    ' Job 20: a stock entry takes the warehouse's next entry number and its lines are listed back.
+    <Fact>
+    Public Sub Kardex_DAO_Nuevo_graba_el_ingreso_con_el_numero_del_almacen()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idmovimiento As Integer = azar.Next(1000, 100000)
+        SqlServerStandIn.Ejecutar("INSERT INTO almacenes_movimientos (idmovimiento,movimiento_almacen,entrada_salida,flag_requiere_costo) VALUES (@m,'INGRESO POR COMPRA','I','S')", "@m", idmovimiento)
+        Dim idalmacen As Integer = PrepararAlmacen(idempresa)
+
+        Dim idkardex As Integer = Kardex_DAO.Nuevo(Ingreso(idalmacen, idmovimiento))
+
+        Assert.True(idkardex > 0)
+        Assert.Equal(8, CInt(SqlServerStandIn.Ejecutar("SELECT numero_documento FROM cabecera_kardex WHERE idkardex=@k", "@k", idkardex)))
+        Assert.Equal(8, CInt(SqlServerStandIn.Ejecutar("SELECT num_ingreso FROM almacenes_empresas WHERE idalmacen=@a", "@a", idalmacen)))
+        Dim lineas As DataTable = Kardex_DAO.Listar_Todos_Detalles(idkardex, idalmacen)
+        Assert.Equal({"P001", "P002"}, lineas.Rows.Cast(Of DataRow)().Select(Function(f) CStr(f("codigo_producto"))).ToArray())
+        Assert.Equal(5D, CDec(lineas.Rows(0)("cantidad")))
+    End Sub
+
+    ' Job 20: a movement that is not defined fails and leaves neither the entry nor a used number.
+    <Fact>
+    Public Sub Kardex_DAO_Nuevo_con_movimiento_inexistente_revierte_todo()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idmovimiento As Integer = azar.Next(100000, 200000)
+        Dim idalmacen As Integer = PrepararAlmacen(idempresa)
+
+        Assert.ThrowsAny(Of Exception)(Function() Kardex_DAO.Nuevo(Ingreso(idalmacen, idmovimiento)))
+
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM cabecera_kardex WHERE idalmacen=@a", "@a", idalmacen)))
+        Assert.Equal(7, CInt(SqlServerStandIn.Ejecutar("SELECT num_ingreso FROM almacenes_empresas WHERE idalmacen=@a", "@a", idalmacen)))
+    End Sub
+
+    ' Job 21: a new product is written with its purchase code, characteristic and list price, and read back.
+    <Fact>
+    Public Sub Producto_DAO_Nuevo_graba_el_producto_y_sus_precios()
+        NuevaEmpresa()
+        Dim codigo As String = "PR" & azar.Next(100000, 999999)
+        Dim producto As New Producto_BE With {.Codigo_Producto = codigo, .Producto = "POLO BASICO", .Codigo_Estado = "01", .Codigo_UniMed = "UND",
+            .Idcategoria = 1, .Idlinea = 2, .Idsublinea = 3, .Codigo_Marca = 4, .Tipo_Producto = 1, .Flag_Inafecto = "N", .Flag_Percepcion = "N",
+            .Flag_No_Kardex = "N", .Flag_Padre = "N", .Codigo_Barras = "775" & codigo,
+            .Compras = New List(Of Producto_BE.CompraBE) From {New Producto_BE.CompraBE With {.Codigo_Compra = "C-" & codigo}},
+            .Caracteristicas = New List(Of Producto_BE.CaracteristicasBE) From {New Producto_BE.CaracteristicasBE With {.Iditem = 11}},
+            .ListaPrecios = New List(Of Producto_BE.ListaPreciosBE) From {New Producto_BE.ListaPreciosBE With {.Idlista = 1, .Idprecio = 1, .Precio = 39.9D}}}
+
+        Assert.True(Producto_DAO.Nuevo(producto))
+
+        Dim leido As Producto_BE = Producto_DAO.Obtener(codigo)
+        Assert.Equal("POLO BASICO", leido.Producto)
+        Assert.Equal(2, leido.Idlinea)
+        Assert.Equal(4, leido.Codigo_Marca)
+        Assert.Equal("775" & codigo, leido.Codigo_Barras)
+        Assert.Equal(39.9D, CDec(SqlServerStandIn.Ejecutar("SELECT precio FROM lista_precios_detalle_item WHERE codigo_producto=@c AND idlista=1", "@c", codigo)))
+        Assert.Equal("C-" & codigo, SqlServerStandIn.Ejecutar("SELECT codigo_compra FROM productos_compras WHERE codigo_producto=@c", "@c", codigo))
+        Assert.Equal(11, CInt(SqlServerStandIn.Ejecutar("SELECT iditem FROM productos_caracteristicas WHERE codigo_producto=@c", "@c", codigo)))
+    End Sub
+
+    Private Shared Function PreciosDeProducto(ByVal codigo As String, ByVal precio As Decimal) As DataTable
+        Dim tabla As New DataTable
+        For Each columna As String In {"codigo", "precio_unitario", "porc_descuento", "flag_oferta_distribuidor", "precio_oferta_distribuidor",
+                                       "precio_publico", "porc_descuento_publico", "flag_precio_oferta", "precio_oferta"}
+            tabla.Columns.Add(columna, If(columna = "codigo" OrElse columna.StartsWith("flag"), GetType(String), GetType(Decimal)))
+        Next
+        tabla.Rows.Add(codigo, precio, 0D, "N", precio, precio, 0D, "N", precio)
+        Return tabla
+    End Function
+
+    ' Job 22: a new price list in soles takes the company's next code, and its product price is kept in
+    ' soles and, at the POS exchange rate, in dollars.
+    <Fact>
+    Public Sub Lista_Precio_DAO_Nuevo_graba_la_lista_con_sus_precios()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        ConfigurationManager.AppSettings.Set("tipo_cambio_pos", "4")
+        Dim lista As New Lista_Precio_BE With {.Lista = "TIENDAS", .Abreviado = "TDA", .Codigo_Moneda = "01", .Flag_Vigente = "S",
+            .Flag_Precio_Editable = "N", .Flag_Descuento_Editable = "N", .Flag_PuntoVenta = "S", .Flag_Exportacion = "N", .Codigo_Almacen = "01"}
+
+        Assert.True(Lista_Precio_DAO.Nuevo(lista, PreciosDeProducto("P001", 50D), Nothing, Nothing, Nothing))
+        Assert.True(Lista_Precio_DAO.Nuevo(lista, PreciosDeProducto("P002", 20D), Nothing, Nothing, Nothing))
+
+        Dim leida As Lista_Precio_BE = Lista_Precio_DAO.Obtener_Cabecera(2)
+        Assert.Equal("TIENDAS", leida.Lista)
+        Assert.Equal("S", leida.Flag_PuntoVenta)
+        Assert.Equal(20D, CDec(SqlServerStandIn.Ejecutar("SELECT precio_unitario_mn FROM detalle_lista_precios WHERE codigo_empresa=@e AND codigo_lista=2", "@e", empresa)))
+        Assert.Equal(5D, CDec(SqlServerStandIn.Ejecutar("SELECT precio_unitario_me FROM detalle_lista_precios WHERE codigo_empresa=@e AND codigo_lista=2", "@e", empresa)))
+    End Sub
+
+    ' Job 23: a new client is written with its contacts and read back by its new id.
+    <Fact>
+    Public Sub Persona_DAO_Nuevo_graba_el_cliente_con_sus_contactos()
+        Dim dni As String = CStr(azar.Next(10000000, 99999999))
+        Dim persona As New Persona_BE With {.Persona = "Quispe Rojas Ana", .Abreviado = "ANA", .Apellido_Paterno = "Quispe", .Apellido_Materno = "Rojas",
+            .Nombres = "Ana", .Flag_PNatural = "S", .Tipo_Identidad = "01", .Numero_Identidad = dni, .Direccion = "AV. SOL 123", .Direccion_entrega = "Av. Sol 123",
+            .Codigo_Estado = "01", .Flag_Multiple = "N", .Flag_Extranjero = "N", .Ubigeo = "", .Cumpleanio = "", .idzona = "0", .idarea = "0", .idmodulo = "0",
+            .flag_mailing = "S", .Contactos = New List(Of Persona_BE.ContactoBE) From {
+                New Persona_BE.ContactoBE With {.Secuencia = 1, .Contacto = "JUAN", .Email1 = "juan@example.com"},
+                New Persona_BE.ContactoBE With {.Secuencia = 2, .Contacto = "ROSA"}}}
+
+        Dim idpersona As Integer = Persona_DAO.Nuevo(persona, 1)
+
+        Assert.True(idpersona > 0)
+        Dim leida As Persona_BE = Persona_DAO.Obtener(idpersona)
+        Assert.Equal("QUISPE ROJAS ANA", leida.Persona)
+        Assert.Equal(dni, leida.Numero_Identidad)
+        Assert.Equal("AV. SOL 123", leida.Direccion_entrega)
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM m_personas_contacto WHERE idpersona=@p", "@p", idpersona)))
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM m_personas_clientes WHERE idpersona=@p", "@p", idpersona)))
+    End Sub
+
+    ' Job 24: a purchase order is numbered for the company and its lines are listed back.
+    <Fact>
+    Public Sub Compra_Orden_DAO_Nuevo_graba_la_orden_con_sus_lineas()
+        NuevaEmpresa()
+        Dim orden As New Compra_Orden_BE With {.IdPersona = 7, .Fecha_Emision = Today, .Fecha_Vencimiento = Today.AddDays(30), .Fecha_Entrega = Today.AddDays(10),
+            .Codigo_ForPag = "", .Codigo_Moneda = "01", .Condicion_Pago = "CREDITO 30", .Direccion_Entrega = "ALMACEN CENTRAL", .Observacion = "REPOSICION",
+            .Tipo_Cambio = 3.7D, .Porc_Impuesto = 18D, .Importe_SubTotal = 100D, .Importe_Impuesto = 18D, .Importe_Total = 118D, .Local_Exterior = "L",
+            .Incluye_Impuesto = "N", .titulo_uso = "", .referencia = "", .area_trabajo = "", .Codigo_documento = "013", .Flag_PreDistribuida = "N",
+            .Detalles = New List(Of Compra_Orden_BE.DetalleBE) From {
+                New Compra_Orden_BE.DetalleBE With {.Codigo_Producto = "P001", .idalmacen = 1, .Descripcion_Articulo = "POLO", .Marca = "", .Flag_Inafecto = "N",
+                                                    .Cantidad = 10D, .Precio_Unitario = 10D, .Precio_Total = 100D, .Codigo_UniMed = "UND", .Obs = "", .fecha_entrega = Today,
+                                                    .Distribuciones = New List(Of Compra_Orden_BE.DetalleBE.DetalleDistribucionBE)}}}
+
+        Dim idorden As Integer = Compra_Orden_DAO.Nuevo(orden)
+        Dim segunda As Integer = Compra_Orden_DAO.Nuevo(orden)
+
+        Assert.Equal(idorden + 1, segunda)
+        Assert.Equal(100001, CInt(SqlServerStandIn.Ejecutar("SELECT numero_orden FROM compras_orden_cabecera WHERE idorden=@o", "@o", segunda)))
+        Dim lineas As DataTable = Compra_Orden_DAO.Listar_Todos_Detalles(idorden)
+        Assert.Equal("P001", lineas.Rows.Cast(Of DataRow)().Single()("codigo_producto"))
+        Assert.Equal(100D, CDec(lineas.Rows(0)("importe_total")))
+    End Sub
+
+End Class

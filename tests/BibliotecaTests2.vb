@@ -1,0 +1,234 @@
+Imports System.Configuration
+Imports TelviZo.BusinessEntities
+Imports TelviZo.DataAccess
+Imports Xunit
+
+''' <summary>
+''' The library's jobs 25 to 32 (jobs.md) through the DAO calls their callers make, against the
+''' SQL Server stand-in. The DAOs read the company from the idempresa setting, so the class joins
+''' the collection of the tests that touch process-wide settings.
+''' </summary>
+<Collection("Programa")>
+Public Class BibliotecaTests2
+
+    Private Shared ReadOnly azar As New Random()
+
+    Public Sub New()
+        SqlServerStandIn.Iniciar()
+        ConfigurationManager.AppSettings.Set("idempresa", "1")
+        ConfigurationManager.AppSettings.Set("usuario_id", "PRUEBAS")
+    End Sub
+
+    Private Shared Function Clave(Optional ByVal desde As Integer = 100000, Optional ByVal hasta As Integer = 999999) As Integer
+        SyncLock azar
+            Return azar.Next(desde, hasta)
+        End SyncLock
+    End Function
+
+    ' Job 25: an order is created (header), then saved with its lines, and read back with the
+    ' line amounts split at the 18% tax the detail query applies.
+    <Fact>
+    Public Sub Pedidos_DAO_graba_el_pedido_y_lo_lee_con_sus_lineas()
+        Dim dao As New Pedidos_DAO
+        Dim pedido As New Pedidos_BE With {.IDEMPRESA = 1, .IDPEDIDO_TIPO = 1, .IDPERSONA = Clave(), .IDALMACEN = 3, .IDSUCURSAL = 2,
+            .FECHA = New Date(2031, 5, 10), .FECHA_VENCIMIENTO = New Date(2031, 5, 20), .CODIGO_MONEDA = "01", .CODIGO_FORPAG = "001",
+            .CODIGO_DOCUMENTO_GENERAR = "067", .PORCENTAJE_IMPUESTO = 18D, .COMENTARIO = "pedido mayorista", .FLAG_APROBADO = "N",
+            .Detalles = New List(Of Pedidos_BE.DetalleBE)}
+        Assert.True(dao.nuevo(pedido))
+        Assert.True(pedido.IDPEDIDO > 0)
+
+        pedido.IMPORTE_TOTAL = 354D
+        pedido.Detalles = New List(Of Pedidos_BE.DetalleBE) From {
+            New Pedidos_BE.DetalleBE With {.CODIGO_PRODUCTO = "P" & Clave(), .CANTIDAD = 2D, .PRECIO_UNITARIO = 59D, .IMPORTE = 118D, .FLAG_INAFECTO = "N", .CODIGO_ESTADO = "01", .flag_titulo = "N"},
+            New Pedidos_BE.DetalleBE With {.CODIGO_PRODUCTO = "P" & Clave(), .CANTIDAD = 4D, .PRECIO_UNITARIO = 59D, .IMPORTE = 236D, .FLAG_INAFECTO = "N", .CODIGO_ESTADO = "01", .flag_titulo = "N"}}
+        Assert.True(dao.actualizar(pedido))
+
+        Dim leido As Pedidos_BE = dao.traerPedidoPorId(pedido.IDPEDIDO)
+        Assert.Equal(pedido.NUMERO_PEDIDO, leido.NUMERO_PEDIDO)
+        Assert.Equal("10", leido.CODIGO_ESTADO)
+        Assert.Equal(354D, leido.IMPORTE_TOTAL)
+        Assert.Equal(New Date(2031, 5, 10), leido.FECHA)
+        Dim lineas As DataTable = dao.traerDetallePorId(pedido.IDPEDIDO)
+        Assert.Equal(2, lineas.Rows.Count)
+        Dim segunda As DataRow = lineas.Select("secuencia = 2")(0)
+        Assert.Equal(200D, Math.Round(CDec(segunda("importes")), 2))
+        Assert.Equal(36D, Math.Round(CDec(segunda("IMPORTE_IMPUESTO")), 2))
+        Assert.Equal(4D, CDec(segunda("cantidad")))
+    End Sub
+
+    ' Job 25: a company's orders are numbered from 10000 on, one after the other.
+    <Fact>
+    Public Sub Pedidos_DAO_numera_los_pedidos_de_la_empresa_desde_10000()
+        Dim dao As New Pedidos_DAO
+        Dim empresa As Integer = Clave()
+        Dim numeros As New List(Of Integer)
+        For i As Integer = 1 To 2
+            Dim pedido As New Pedidos_BE With {.IDEMPRESA = empresa, .IDPEDIDO_TIPO = 1, .IDSUCURSAL = 2, .FECHA = New Date(2031, 5, 10),
+                .FECHA_VENCIMIENTO = New Date(2031, 5, 20), .Detalles = New List(Of Pedidos_BE.DetalleBE)}
+            Assert.True(dao.nuevo(pedido))
+            numeros.Add(CInt(SqlServerStandIn.Ejecutar("SELECT numero_pedido FROM pedido_cabecera WHERE idpedido=@id AND idempresa=@e", "@id", pedido.IDPEDIDO, "@e", empresa)))
+        Next
+
+        Assert.Equal({10000, 10001}, numeros)
+    End Sub
+
+    ' Job 26: a bank movement is saved with its detail lines under the next number of the account
+    ' and read back.
+    <Fact>
+    Public Sub Movimiento_Cuenta_Banco_DAO_graba_el_movimiento_con_sus_lineas()
+        Dim cuenta As String = "C" & Clave()
+        Dim primero As Integer = Movimiento_Cuenta_Banco_DAO.Nuevo(Movimiento(cuenta, 1, 2), Nothing, Nothing)
+        Dim segundo As Integer = Movimiento_Cuenta_Banco_DAO.Nuevo(Movimiento(cuenta, 1, 2), Nothing, Nothing)
+
+        Assert.Equal(1, primero)
+        Assert.Equal(2, segundo)
+        Dim leido As Movimiento_Cuenta_Banco_BE = Movimiento_Cuenta_Banco_DAO.Obtener_Cabecera("002", cuenta, segundo)
+        Assert.Equal("E", leido.Ingreso_Egreso)
+        Assert.Equal(250.5D, leido.Importe)
+        Assert.Equal("PAGO A PROVEEDOR", leido.Descripcion)
+        Assert.Equal(New Date(2031, 4, 2), leido.Fecha)
+        Dim lineas As DataTable = Movimiento_Cuenta_Banco_DAO.Listar_Todos_Detalles("002", cuenta, segundo)
+        Assert.Equal(2, lineas.Rows.Count)
+        Assert.Equal("CUENTA", lineas.Select("secuencia = 1")(0)("tipo"))
+        Assert.Equal("421101", lineas.Select("secuencia = 1")(0)("codigo"))
+    End Sub
+
+    ' Job 26: a detail line that cannot be written undoes the whole movement.
+    <Fact>
+    Public Sub Movimiento_Cuenta_Banco_DAO_no_deja_la_cabecera_si_falla_una_linea()
+        Dim cuenta As String = "C" & Clave()
+
+        Assert.ThrowsAny(Of Exception)(Function() Movimiento_Cuenta_Banco_DAO.Nuevo(Movimiento(cuenta, 1, 1), Nothing, Nothing))
+
+        Assert.Equal(0, Movimiento_Cuenta_Banco_DAO.Obtener_Cabecera("002", cuenta, 1).Movimiento)
+    End Sub
+
+    Private Shared Function Movimiento(ByVal cuenta As String, ByVal secuencia1 As Integer, ByVal secuencia2 As Integer) As Movimiento_Cuenta_Banco_BE
+        Dim linea = Function(secuencia As Integer, importe As Decimal) New Movimiento_Cuenta_Banco_BE.DetalleBE With {
+            .Secuencia = secuencia, .Cuenta = "421101", .DH = "D", .Glosa = "FACTURA", .Codigo_Moneda = "01", .Importe = importe,
+            .Importe_Soles = importe, .Importe_Dolares = importe / 3.8D, .Fecha_Emision = New Date(2031, 4, 2), .Fecha_Vence = New Date(2031, 4, 2)}
+        Return New Movimiento_Cuenta_Banco_BE With {.Codigo_Banco = "002", .Cuenta_Banco = cuenta, .Fecha = New Date(2031, 4, 2),
+            .Fecha_Documento_Caja = New Date(2031, 4, 2), .Ingreso_Egreso = "E", .Descripcion = "PAGO A PROVEEDOR", .Tipo_Cambio = 3.8D,
+            .Importe = 250.5D, .Codigo_Moneda = "01", .Automatico = "N", .Flag_Inicial = "N", .Anticipo_regularizacion = "N", .Responsable = "TESORERIA",
+            .Detalles = New List(Of Movimiento_Cuenta_Banco_BE.DetalleBE) From {linea(secuencia1, 200D), linea(secuencia2, 50.5D)}}
+    End Function
+
+    ' Job 27: an account saved under its parent turns the parent into a non-last-level account.
+    <Fact>
+    Public Sub Plan_Contable_DAO_graba_la_cuenta_y_la_padre_deja_de_ser_ultimo_nivel()
+        Dim plan As Integer = Clave()
+        Assert.True(Plan_Contable_DAO.Nuevo(Cuenta(plan, "42", ""), 0))
+        Assert.True(Plan_Contable_DAO.Nuevo(Cuenta(plan, "421", "42"), 0))
+
+        Dim padre As Plan_Contable_BE = Plan_Contable_DAO.Obtener("42", plan)
+        Dim hija As Plan_Contable_BE = Plan_Contable_DAO.Obtener("421", plan)
+        Assert.Equal("N", padre.Flag_UltimoNivel)
+        Assert.Equal("S", hija.Flag_UltimoNivel)
+        Assert.Equal("42", hija.Cuenta_Padre)
+        Assert.Equal("CUENTA 421", hija.Descripcion)
+        Assert.True(hija.IdAuditoria > 0)
+    End Sub
+
+    ' Job 27: with a parent that does not exist the new account is rolled back.
+    <Fact>
+    Public Sub Plan_Contable_DAO_no_graba_la_cuenta_sin_su_padre()
+        Dim plan As Integer = Clave()
+
+        Assert.False(Plan_Contable_DAO.Nuevo(Cuenta(plan, "601", "60"), 0))
+
+        Assert.Equal(0, Plan_Contable_DAO.Contar_Registro("601", plan))
+    End Sub
+
+    Private Shared Function Cuenta(ByVal plan As Integer, ByVal numero As String, ByVal padre As String) As Plan_Contable_BE
+        Return New Plan_Contable_BE With {.IdPlanContable = plan, .Cuenta = numero, .Cuenta_Padre = padre, .Descripcion = "CUENTA " & numero,
+            .Flag_UltimoNivel = "S", .Monetaria = "N", .Documento_Obligatorio = "N", .Auxiliar_Obligatorio = "N", .CC_Obligatorio = "N",
+            .FecVen_Obligatorio = "N", .Moneda = "S", .Codigo_Moneda = "01", .Cuenta_PDT = numero, .Flag_Automatico = "N", .Tipo_Cuenta = 1,
+            .Anexo_Obligatorio = "N", .Debe_Auto = "", .Haber_Auto = "", .Codigo_Funcion = "", .Codigo_Naturaleza = ""}
+    End Function
+
+    ' Job 28: the sales summary report sums the lines of each document of the company in the
+    ' period, and its layout comes empty under the report's table name.
+    <Fact>
+    Public Sub resumenVentaDAO_suma_las_lineas_de_cada_documento()
+        Dim empresa As Integer = Clave()
+        SqlServerStandIn.Ejecutar("INSERT INTO empresas (idempresa,empresa,ruc) VALUES (@e,'EMPRESA REPORTE','20100000001')", "@e", empresa)
+        Dim transaccion As Integer = CInt(SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento (idempresa,codigo_documento,numero_documento,fecha_documento,nombre,codigo_estado) " &
+                                  "VALUES (@e,'067',15,@f,'CLIENTE UNO','01'); SELECT CAST(SCOPE_IDENTITY() AS int)", "@e", empresa, "@f", New Date(2031, 6, 3)))
+        For i As Integer = 1 To 2
+            SqlServerStandIn.Ejecutar("INSERT INTO detalle_documento (idtransaccion,secuencia,codigo_producto,cantidad,importe_subtotal,importe_impuesto,importe_total) VALUES (@t,@s,'P1',1,100,18,118)",
+                                      "@t", transaccion, "@s", i)
+        Next
+
+        Dim filas As DataTable = resumenVentaDAO.listaVentasPorFecha(New Date(2031, 6, 1), New Date(2031, 6, 30), empresa, 0)
+
+        Assert.Equal(1, filas.Rows.Count)
+        Assert.Equal("EMPRESA REPORTE", filas.Rows(0)("empresa"))
+        Assert.Equal(200D, CDec(filas.Rows(0)("subtotal")))
+        Assert.Equal(36D, CDec(filas.Rows(0)("iva")))
+        Assert.Equal(236D, CDec(filas.Rows(0)("total")))
+        Dim diseno As DataSet = resumenVentaDAO.resumenVenta()
+        Assert.Equal("resumenVentas", diseno.Tables(0).TableName)
+        Assert.Equal(0, diseno.Tables(0).Rows.Count)
+        Assert.True(diseno.Tables(0).Columns.Contains("total"))
+    End Sub
+
+    ' Job 29: a production order is saved with its products and read back.
+    <Fact>
+    Public Sub Produccion_DAO_graba_la_orden_con_sus_productos()
+        Dim dao As New Produccion_DAO
+        Dim orden As New Produccion_BE With {.TIPO_AUXILIAR = "01", .CODIGO_AUXILIAR = "A" & Clave(), .FECHA_INICIO = New Date(2031, 3, 1),
+            .FECHA_CIERRE = New Date(2031, 3, 31), .PRODUCCION = "150", .GLOSA = "POLOS TEMPORADA", .CODIGO_ESTADO = "01", .IdFase = 1,
+            .Fecha_Inicio_Fase = "20310301", .NUMERO_LOTES = "3", .TIPO_CAMBIO = 3.8D, .FECHA_TERMINO_PROYECTADO = "20310325",
+            .FECHA_CIERRE_USER = "20310331", .FECHA_EXTORNO = "20310331", .CODIGO_MARCA = "01", .ANIO = 2031, .ORDEN = 1, .FLAG_GASTOFABRIL = "N",
+            .DETALLES = New List(Of Produccion_BE.DetalleBE) From {
+                New Produccion_BE.DetalleBE With {.CODIGO_PRODUCTO = "POLO-S", .PRODUCCION = "100"},
+                New Produccion_BE.DetalleBE With {.CODIGO_PRODUCTO = "POLO-M", .PRODUCCION = "50"}}}
+
+        Dim idot As Integer = dao.nuevo(orden)
+
+        Assert.True(idot > 0)
+        Dim leida As Produccion_BE = dao.traerPorID(idot)
+        Assert.Equal(idot, leida.IDOT)
+        Assert.Equal("POLOS TEMPORADA", leida.GLOSA)
+        Assert.Equal("150", leida.PRODUCCION)
+        Assert.Equal(New Date(2031, 3, 1), leida.FECHA_INICIO)
+        Assert.Equal(1, leida.IdFase)
+        Dim productos As DataTable = dao.traerDetallePorID(idot)
+        Assert.Equal(2, productos.Rows.Count)
+        Assert.Equal("50", productos.Select("codigo_producto = 'POLO-M'")(0)("produccion"))
+    End Sub
+
+    ' Job 31: a year without tax rates takes the previous year's rates the first time one is read.
+    <Fact>
+    Public Sub Parametro_DAO_copia_las_tasas_del_anio_anterior()
+        Dim anio As Integer = Clave(3000, 9000)
+        For mes As Integer = 1 To 2
+            SqlServerStandIn.Ejecutar("INSERT INTO sys_parametros (anio,mes,tasa_igv,uit) VALUES (@a,@m,18,@u)", "@a", anio - 1, "@m", mes, "@u", 5000 + mes)
+        Next
+
+        Assert.Equal(5002D, Parametro_DAO.Obtener_Variable(anio, 2, "uit"))
+
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM sys_parametros WHERE anio=@a", "@a", anio)))
+        Assert.Equal(18D, Parametro_DAO.Obtener_Variable(anio, 1, "tasa_igv"))
+    End Sub
+
+    ' Job 32: a help-desk ticket is opened with its audit record and read back.
+    <Fact>
+    Public Sub IncidenteTicket_DAO_abre_el_ticket_y_lo_lee()
+        Dim usuario As String = "T" & Clave()
+        Dim ticket As New IncidenteTicket_BE With {.IdIncidente = 4, .IdSucursal = 12, .IdPersonaEmpleado = 7, .Tecnico = "SOPORTE",
+            .Estado = "06", .FechaEmision = New Date(2031, 2, 1, 9, 30, 0), .DescripcionFechaEmision = "NO IMPRIME LA TICKETERA",
+            .FechaEstimadaFin = New Date(2031, 2, 3), .FechaFinTecnico = New Date(2031, 2, 2), .FechaAceptacionSolic = New Date(2031, 2, 2),
+            .IdEmpresa = 1, .Codigo_Usuario = usuario}
+
+        Assert.True(IncidenteTicket_DAO.Nuevo(ticket, New DataTable()))
+
+        Dim numero As Integer = CInt(SqlServerStandIn.Ejecutar("SELECT ticket FROM mantenimiento_tickets WHERE codigo_usuario=@u", "@u", usuario))
+        Dim leido As IncidenteTicket_BE = IncidenteTicket_DAO.Obtener(numero)
+        Assert.Equal("NO IMPRIME LA TICKETERA", leido.DescripcionFechaEmision)
+        Assert.Equal(New Date(2031, 2, 1, 9, 30, 0), leido.FechaEmision)
+        Assert.Equal(12, leido.IdSucursal)
+        Assert.True(leido.IdAuditoria > 0)
+    End Sub
+
+End Class
