@@ -21,6 +21,8 @@ Public Module SqlServerStandIn
     Public Sub Iniciar()
         SyncLock candado
             If proceso IsNot Nothing Then Return
+            ' The program writes its files (send log, certificate) under the working folder: keep them in bin.
+            Environment.CurrentDirectory = AppDomain.CurrentDomain.BaseDirectory
             ' SqlServer.exe and its schema.sql come into the test output with the project reference.
             Dim carpeta As String = AppDomain.CurrentDomain.BaseDirectory
             Dim oyente As New TcpListener(IPAddress.Loopback, 0)
