@@ -74,7 +74,9 @@ Public Class TiendaDePrueba
         Ejecutar("INSERT INTO m_promociones_cruzadas_sucursales (idpromocion_cruzada,idsucursal) VALUES (@n,@n)", "@n", n)
 
         ' Shared by every store of the run.
-        Ejecutar("INSERT INTO m_cajabanco (codigo_banco,caja_banco,codigo_estado) SELECT 'CJ1','CAJA','01' WHERE NOT EXISTS (SELECT 1 FROM m_cajabanco WHERE codigo_banco='CJ1')")
+        For Each Banco As String In {"CJ1", "000"}
+            Ejecutar("INSERT INTO m_cajabanco (codigo_banco,caja_banco,codigo_estado) SELECT @b,'CAJA','01' WHERE NOT EXISTS (SELECT 1 FROM m_cajabanco WHERE codigo_banco=@b)", "@b", Banco)
+        Next
         Ejecutar("INSERT INTO sys_parametros (anio,mes,tasa_igv) SELECT @a,@m,18 WHERE NOT EXISTS (SELECT 1 FROM sys_parametros WHERE anio=@a AND mes=@m)", "@a", Now.Year, "@m", Now.Month)
         Ejecutar("INSERT INTO libro_contable_automatico (concepto,codigo_libro,codigo_estado) SELECT 'REGISTRO DE VENTAS','14','01' WHERE NOT EXISTS (SELECT 1 FROM libro_contable_automatico WHERE concepto='REGISTRO DE VENTAS')")
         Ejecutar("INSERT INTO tipo_cambio (codigo_moneda,fecha,codigo_moneda_cambio,tc_compra,tc_venta,tipo_cambio_comercial) SELECT '02',@f,'01',3.7,3.85,3.8 WHERE NOT EXISTS (SELECT 1 FROM tipo_cambio WHERE codigo_moneda='02' AND fecha=@f)",
@@ -262,9 +264,9 @@ Public Class PuntoVentaTests
         End Using
     End Sub
 
-    ''' <summary>Job 6: with no register the alert says so and the register window opens.</summary>
+    ''' <summary>Job 6: with no register the alert says so and the register window opens, where one is set up; the next opening takes it.</summary>
     <Fact>
-    Public Sub SinCajaAvisaYAbreLasCajas()
+    Public Sub SinCajaAvisaYEnLasCajasSeCreaUna()
         Dim Tienda As New TiendaDePrueba(0, {}, {})
         Dim F As Main_Pos_Oline = Nothing
         Using Vigia As New TiendaDePrueba.Vigia
@@ -275,7 +277,22 @@ Public Class PuntoVentaTests
                 Assert.Equal("No ha inicializado ninguna Caja", Alerta.Controls.OfType(Of Label)().Single().Text)
                 Dim Cajas As Form = Application.OpenForms.Cast(Of Form)().Single(Function(v) v.GetType() Is GetType(Man_Caja_Registradora))
                 Alerta.Close()
+                Dim Campos As TextBox() = Cajas.Controls.OfType(Of FlowLayoutPanel)().Single().Controls.OfType(Of TextBox)().ToArray()
+                Campos(0).Text = "CAJA NUEVA"
+                Campos(1).Text = "7"
+                Campos(4).Text = "COM9"
+                Cajas.Controls.OfType(Of FlowLayoutPanel)().Single().Controls.OfType(Of Button)().Single(Function(b) b.Text = "Grabar").PerformClick()
+                Dim Grilla As DataGridView = Cajas.Controls.OfType(Of DataGridView)().Single()
+                Assert.Equal(1, Grilla.Rows.Count)
+                Dim Cuenta As String = Grilla.Rows(0).Cells("cuenta_banco").Value
                 Cajas.Close()
+                TiendaDePrueba.CerrarPuntoVenta(F)
+
+                F = Abrir()
+                Assert.Equal(Cuenta, ConfigurationManager.AppSettings("cuenta_banco"))
+                Assert.Equal("7", ConfigurationManager.AppSettings("serie_documento"))
+                Assert.Equal("COM9", ConfigurationManager.AppSettings("puerto_impresion_pos"))
+                Assert.Empty(Application.OpenForms.Cast(Of Form)().Where(Function(v) v.Text = "Error"))
                 Assert.True(Vigia.Mensajes.Count = 0, String.Join(" / ", Vigia.Mensajes))
             Finally
                 If F IsNot Nothing Then TiendaDePrueba.CerrarPuntoVenta(F)

@@ -9,6 +9,7 @@ Public Class Man_Caja_Registradora_CB
 
     Public Sub New()
         Text = "Seleccione la Caja Registradora"
+        PanelNuevo.Visible = False
         Controls.Add(btnAceptar)
     End Sub
 

@@ -4,5 +4,5 @@ Public Class Firmas_BE
     Public Property Idauditoria As Integer
     Public Property Idempresa As Integer
     Public Property Idfirma As Integer
-    Public Property Imagen As String
+    Public Property Imagen As Byte()
 End Class
