@@ -55,6 +55,7 @@ INSERT INTO m_forma_pagoventa (codigo_forma_pagoventa, forma_pagoventa, abreviad
     VALUES ('002', 'VISA', 'VISA', 0x89504E470D0A1A0A0000000D4948445200000018000000100802000000834628C20000001A49444154789C6390922FA40A62183568D4A05183460DA20C01005C1BFF01807E5B700000000049454E44AE426082, 'S', 'S', '01')
 INSERT INTO m_forma_pagoventa (codigo_forma_pagoventa, forma_pagoventa, abreviado, flag_gift_card, codigo_estado) VALUES ('003', 'GIFT CARD', 'GIFT', 'S', '01')
 INSERT INTO m_cajabanco (codigo_banco, caja_banco, codigo_estado) VALUES ('001', 'CAJA', '01')
+INSERT INTO m_cajabanco (codigo_banco, caja_banco, codigo_estado) VALUES ('000', 'CAJAS POS', '01')
 INSERT INTO m_cuentabanco (idempresa, codigo_banco, cuenta_banco, idsucursal, descripcion, codigo_moneda, flag_pos, flag_touch_panel, serie_documento, numero_actual, observacion_documentos, codigo_estado)
     VALUES (1, '001', 'CAJA 01', 1, 'CAJA 01', '01', 'S', 'N', '1', 0, 'GRACIAS POR SU COMPRA', '01')
 GO
