@@ -453,10 +453,15 @@ Public Class PuntoVentaTests
         End Using
     End Sub
 
-    ''' <summary>Job 13: the gift card button opens Tran_GiftCard inside the window and the campaign button opens the data update.</summary>
+    ''' <summary>Job 13: the gift card button opens Tran_GiftCard inside the window and the campaign button opens the data update, which saves the customer and enrols it in the brand's campaign.</summary>
     <Fact>
     Public Sub GiftCardYCampanaAbrenSusVentanas()
         Dim Tienda As New TiendaDePrueba(1, {}, {})
+        Dim Dni As String = "4" & Tienda.IdEmpresa
+        TiendaDePrueba.Ejecutar("INSERT INTO PROMOCION_MOTOR_CABECERA (DESCRIPCION,FECHA_INICIO,FECHA_FIN,CODIGO_ESTADO) VALUES (@d,@desde,@hasta,'01')",
+                                "@d", "ACTUALIZACION DE DATOS MARCA" & Tienda.IdEmpresa, "@desde", Now.Date.AddDays(-1), "@hasta", Now.Date.AddDays(30))
+        Dim Motor As Integer = TiendaDePrueba.Ejecutar("SELECT IDMOTOR FROM PROMOCION_MOTOR_CABECERA WHERE DESCRIPCION=@d", "@d", "ACTUALIZACION DE DATOS MARCA" & Tienda.IdEmpresa)
+        TiendaDePrueba.Ejecutar("INSERT INTO PROMOCION_MOTOR_DNI (IDMOTOR,SECUENCIA,NUMERO_IDENTIDAD,DESCUENTO) VALUES (@m,1,'00000000',20)", "@m", Motor)
         Dim F As Main_Pos_Oline = Nothing
         Dim Campana As Boolean
         Using Vigia As New TiendaDePrueba.Vigia
@@ -465,7 +470,13 @@ Public Class PuntoVentaTests
                 TiendaDePrueba.AlAbrir(Function(v) TypeOf v Is ActualizacionDatos,
                                        Sub(v)
                                            Campana = v.Modal
-                                           v.Close()
+                                           Dim Textos As TextBox() = v.Controls.OfType(Of TableLayoutPanel)().Single().Controls.OfType(Of TextBox)().ToArray()
+                                           Textos(0).Text = "marca" & Tienda.IdEmpresa
+                                           Textos(1).Text = Dni
+                                           Textos(2).Text = "ANA"
+                                           Textos(3).Text = "PEREZ"
+                                           Textos(8).Text = "ana@correo.pe"
+                                           v.Controls.OfType(Of Button)().Single(Function(b) b.Text = "Grabar").PerformClick()
                                        End Sub)
 
                 TiendaDePrueba.Pulsar(F.btnGiftCard)
@@ -475,7 +486,9 @@ Public Class PuntoVentaTests
                 Assert.Equal(30, Gift.idmodulo)
                 Assert.True(Gift.Visible)
                 Assert.True(Campana)
-                Assert.True(Vigia.Mensajes.Count = 0, String.Join(" / ", Vigia.Mensajes))
+                Assert.Equal({"Campaña de Actualización de Datos: Datos actualizados"}, Vigia.Mensajes)
+                Dim Persona As Integer = TiendaDePrueba.Ejecutar("SELECT IDPERSONA FROM M_PERSONAS WHERE NUMERO_IDENTIDAD=@n AND PERSONA='PEREZ ANA' AND CORREO_VENTA_ELECTRONICA='ana@correo.pe'", "@n", Dni)
+                Assert.Equal(20D, CDec(TiendaDePrueba.Ejecutar("SELECT DESCUENTO FROM PROMOCION_MOTOR_DNI WHERE IDMOTOR=@m AND NUMERO_IDENTIDAD=@n AND IDPERSONA=@p", "@m", Motor, "@n", Dni, "@p", Persona)))
             Finally
                 If F IsNot Nothing Then TiendaDePrueba.CerrarPuntoVenta(F)
             End Try
