@@ -239,7 +239,7 @@ CREATE TABLE [dbo].[puntos_parametros] (
     [bienvenida_asunto] [varchar](200) NULL,
     [bienvenida_mensaje] [varchar](max) NULL,
     [smtp_servidor_saliente] [varchar](100) NULL,
-    [smtp_puerto] [int] NULL,
+    [smtp_puerto] [varchar](10) NULL,
     [smtp_usuario] [varchar](100) NULL,
     [smtp_clave] [varchar](100) NULL,
     [smtp_flag_autenticacion_ssl] [char](1) NULL,
@@ -835,7 +835,7 @@ CREATE TABLE [dbo].[DETALLE_KARDEX] (
 )
 CREATE TABLE [dbo].[VALES_CONSUMO] (
     [IDVALE] [int] NOT NULL,
-    [NUMERO_VALE] [int] NULL,
+    [NUMERO_VALE] [varchar](20) NULL,
     [IDEMPRESA] [int] NULL,
     [IDPERSONA] [int] NULL,
     [ACREEDOR] [varchar](100) NULL,
@@ -857,7 +857,7 @@ CREATE TABLE [dbo].[VALES_CONSUMO] (
 CREATE TABLE [dbo].[VALES_UTILIZADOS] (
     [IDVALE] [int] NOT NULL,
     [IDTRANSACCION] [int] NOT NULL,
-    [NUMERO_VALE] [int] NULL,
+    [NUMERO_VALE] [varchar](20) NULL,
     [IMPORTE_APLICADO] [decimal](12, 2) NULL,
     [IDTRANSACCION_APLICACION] [int] NULL,
     CONSTRAINT [PK_VALES_UTILIZADOS] PRIMARY KEY CLUSTERED ([IDVALE] ASC, [IDTRANSACCION] ASC)
