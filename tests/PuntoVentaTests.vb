@@ -317,6 +317,86 @@ Public Class PuntoVentaTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' What a sale of the store needs: two products priced in its list, the generic customer, the
+    ''' receipt series of its register and its warehouse, cash as payment form.
+    ''' </summary>
+    Private Shared Sub DatosDeVenta(ByVal Tienda As TiendaDePrueba)
+        Dim n As Integer = Tienda.IdEmpresa
+        TiendaDePrueba.Ejecutar("UPDATE M_SUCURSALES SET IDPRECIO=1 WHERE IDSUCURSAL=@n", "@n", n)
+        TiendaDePrueba.Ejecutar("UPDATE comercial_parametros SET codigo_almacen='01' WHERE idempresa=@n", "@n", n)
+        TiendaDePrueba.Ejecutar("INSERT INTO m_moneda (codigo_moneda,moneda,abreviado,codigo_estado) SELECT '01','SOLES','S/','01' WHERE NOT EXISTS (SELECT 1 FROM m_moneda WHERE codigo_moneda='01')")
+        TiendaDePrueba.Ejecutar("INSERT INTO m_forma_pagoventa (codigo_forma_pagoventa,forma_pagoventa,flag_efectivo,codigo_estado) SELECT '001','EFECTIVO','S','01' WHERE NOT EXISTS (SELECT 1 FROM m_forma_pagoventa WHERE codigo_forma_pagoventa='001')")
+        For Each Producto As Object() In {({"A" & n, 59.9D}), ({"B" & n, 20D})}
+            TiendaDePrueba.Ejecutar("INSERT INTO PRODUCTOS (CODIGO_PRODUCTO,PRODUCTO,CODIGO_ESTADO) VALUES (@c,'POLO','01')", "@c", Producto(0))
+            TiendaDePrueba.Ejecutar("INSERT INTO lista_precios_detalle_item (idlista,idprecio,codigo_producto,precio,porc_descuento) VALUES (@n,1,@c,@p,0)", "@n", n, "@c", Producto(0), "@p", Producto(1))
+        Next
+        TiendaDePrueba.Ejecutar("INSERT INTO m_auxiliares (codigo_empresa,tipo_auxiliar,codigo_auxiliar,auxiliar,numero_identidad,flag_multiple) VALUES (@n,'01',1,'CLIENTES VARIOS','','S')", "@n", n)
+        TiendaDePrueba.Ejecutar("INSERT INTO m_caja_banco_documento (codigo_empresa,codigo_banco,cuenta_banco,codigo_documento,serie,numero_actual,predeterminado,codigo_estado) VALUES (@n,'CJ1','CAJA 1','03','B001',41,'S','01')", "@n", n)
+        TiendaDePrueba.Ejecutar("INSERT INTO m_almacenes (codigo_empresa,codigo_almacen,almacen,num_ingreso,num_salida) VALUES (@n,'01','PRINCIPAL',0,0)", "@n", n)
+    End Sub
+
+    ''' <summary>Opens the quick sale window from its button, fills the lines and presses Grabar; returns what the window said.</summary>
+    Private Shared Function VenderRapido(ByVal F As Main_Pos_Oline, ByVal Vigia As TiendaDePrueba.Vigia, ParamArray Lineas As Object()) As String
+        TiendaDePrueba.Pulsar(F.btnVentaRapida)
+        Dim Rapida As VentaRapidaRetail = Application.OpenForms.OfType(Of VentaRapidaRetail)().Single(Function(v) v.GetType() Is GetType(VentaRapidaRetail))
+        Dim Grilla As DataGridView = Rapida.Controls.OfType(Of DataGridView)().Single()
+        For i As Integer = 0 To Lineas.Length - 1 Step 2
+            Grilla.Rows.Add(Lineas(i), Lineas(i + 1))
+        Next
+        Rapida.Controls.OfType(Of ComboBox)().Single().SelectedValue = "001"
+        Rapida.Controls.OfType(Of Button)().Single(Function(b) b.Text = "Grabar").PerformClick()
+        Rapida.Close()
+        Return String.Join(" / ", Vigia.Mensajes)
+    End Function
+
+    ''' <summary>Job 10: a quick sale of two lines paid in cash is recorded with its number, lines, payment and stock out.</summary>
+    <Fact>
+    Public Sub LaVentaRapidaGrabaLaVenta()
+        Dim Tienda As New TiendaDePrueba(1, {}, {})
+        DatosDeVenta(Tienda)
+        Dim n As Integer = Tienda.IdEmpresa
+        Dim F As Main_Pos_Oline = Nothing
+        Using Vigia As New TiendaDePrueba.Vigia
+            Try
+                F = Abrir()
+
+                Assert.Equal("Venta Rápida - Marca " & n & ": Venta grabada: B001-0000042", VenderRapido(F, Vigia, "A" & n, 2, "B" & n, 1))
+                Dim Venta As Integer = TiendaDePrueba.Ejecutar("SELECT codigo_movimiento_caja FROM cabecera_documento_caja WHERE codigo_empresa=@n AND documento='B001-0000042' AND codigo_documento='03' AND importe_total=139.8 AND codigo_auxiliar=1", "@n", n)
+                Assert.Equal(2, TiendaDePrueba.Ejecutar("SELECT COUNT(*) FROM detalle_documento_caja WHERE codigo_empresa=@n AND codigo_movimiento_caja=@v", "@n", n, "@v", Venta))
+                Assert.Equal(139.8D, CDec(TiendaDePrueba.Ejecutar("SELECT importe_total FROM movimiento_documento_caja WHERE codigo_empresa=@n AND codigo_movimiento_caja=@v AND codigo_forma_pagoventa='001'", "@n", n, "@v", Venta)))
+                Assert.Equal(3D, CDec(TiendaDePrueba.Ejecutar("SELECT SUM(d.cantidad) FROM cabecera_kardex c JOIN detalle_kardex d ON d.idkardex=c.idkardex WHERE c.codigo_empresa=@n AND c.codigo_movimiento_caja=@v AND c.codigo_almacen='01'", "@n", n, "@v", Venta)))
+                Assert.Equal(42, TiendaDePrueba.Ejecutar("SELECT numero_actual FROM m_caja_banco_documento WHERE codigo_empresa=@n", "@n", n))
+                ' The next sale takes the next movement and number.
+                Vigia.Mensajes.Clear()
+                Assert.Equal("Venta Rápida - Marca " & n & ": Venta grabada: B001-0000043", VenderRapido(F, Vigia, "B" & n, 1))
+                Assert.Equal(Venta + 1, TiendaDePrueba.Ejecutar("SELECT codigo_movimiento_caja FROM cabecera_documento_caja WHERE codigo_empresa=@n AND documento='B001-0000043'", "@n", n))
+            Finally
+                If F IsNot Nothing Then TiendaDePrueba.CerrarPuntoVenta(F)
+            End Try
+        End Using
+    End Sub
+
+    ''' <summary>Job 10: a product code the price list does not hold is said and nothing is written.</summary>
+    <Fact>
+    Public Sub UnCodigoDeProductoErradoSeDiceYNoGraba()
+        Dim Tienda As New TiendaDePrueba(1, {}, {})
+        DatosDeVenta(Tienda)
+        Dim n As Integer = Tienda.IdEmpresa
+        Dim F As Main_Pos_Oline = Nothing
+        Using Vigia As New TiendaDePrueba.Vigia
+            Try
+                F = Abrir()
+
+                Assert.Equal("Venta Rápida - Marca " & n & ": El producto X" & n & " no existe en la lista de precios", VenderRapido(F, Vigia, "A" & n, 1, "X" & n, 1))
+                Assert.Equal(0, TiendaDePrueba.Ejecutar("SELECT COUNT(*) FROM cabecera_documento_caja WHERE codigo_empresa=@n", "@n", n))
+                Assert.Equal(41, TiendaDePrueba.Ejecutar("SELECT numero_actual FROM m_caja_banco_documento WHERE codigo_empresa=@n", "@n", n))
+            Finally
+                If F IsNot Nothing Then TiendaDePrueba.CerrarPuntoVenta(F)
+            End Try
+        End Using
+    End Sub
+
     ''' <summary>Job 11: each list button opens its list as the one MDI child of its kind, however often it is pressed.</summary>
     <Fact>
     Public Sub LasListasDeVentasSonUnaSolaVentanaHija()
@@ -349,13 +429,20 @@ Public Class PuntoVentaTests
         End Using
     End Sub
 
-    ''' <summary>Job 12: the credit note chain for a sale of this store reaches the new note with the document chosen.</summary>
+    ''' <summary>Job 12: the credit note chain for a sale of this store reaches the new note with the document chosen, which issues it with the sale's lines.</summary>
     <Fact>
-    Public Sub LaNotaDeCreditoLocalLlegaConElDocumentoDeReferencia()
+    Public Sub LaNotaDeCreditoLocalLlegaConElDocumentoDeReferenciaYSeEmite()
         Dim Tienda As New TiendaDePrueba(1, {}, {})
+        DatosDeVenta(Tienda)
+        Dim n As Integer = Tienda.IdEmpresa
         TiendaDePrueba.Ejecutar("INSERT INTO documentos (codigo_documento,documento,abreviado,flag_venta,codigo_estado) SELECT '03','BOLETA','BV','S','01' WHERE NOT EXISTS (SELECT 1 FROM documentos WHERE codigo_documento='03')")
-        TiendaDePrueba.Ejecutar("INSERT INTO CABECERA_DOCUMENTO (idempresa,idsucursal,codigo_documento,numero_serie,numero_documento,fecha_documento,importe_total,codigo_estado) VALUES (@n,@n,'03',7,4521,GETDATE(),100,'01')", "@n", Tienda.IdEmpresa)
-        Dim IdTransaccion As Integer = TiendaDePrueba.Ejecutar("SELECT idtransaccion FROM CABECERA_DOCUMENTO WHERE idempresa=@n", "@n", Tienda.IdEmpresa)
+        TiendaDePrueba.Ejecutar("INSERT INTO CABECERA_DOCUMENTO (idempresa,idsucursal,codigo_documento,numero_serie,numero_documento,fecha_documento,codigo_moneda,nombre,identidad,porc_impuesto,importe_total,codigo_estado) " &
+                                "VALUES (@n,@n,'03',7,4521,GETDATE(),'01','ANA RUIZ','40404040',18,139.8,'01')", "@n", n)
+        Dim IdTransaccion As Integer = TiendaDePrueba.Ejecutar("SELECT idtransaccion FROM CABECERA_DOCUMENTO WHERE idempresa=@n", "@n", n)
+        For Each Linea As Object() In {({1, "A" & n, 2, 59.9D}), ({2, "B" & n, 1, 20D})}
+            TiendaDePrueba.Ejecutar("INSERT INTO DETALLE_DOCUMENTO (idtransaccion,secuencia,codigo_producto,cantidad,precio_unitario,importe_total) VALUES (@t,@s,@c,@q,@p,@q*@p)",
+                                    "@t", IdTransaccion, "@s", Linea(0), "@c", Linea(1), "@q", Linea(2), "@p", Linea(3))
+        Next
         Dim F As Main_Pos_Oline = Nothing
         Dim Nota As VentaRapidaNuevaNCLocal = Nothing
         Using Vigia As New TiendaDePrueba.Vigia
@@ -379,7 +466,8 @@ Public Class PuntoVentaTests
                 TiendaDePrueba.AlAbrir(Function(v) TypeOf v Is VentaRapidaNuevaNCLocal,
                                        Sub(v)
                                            Nota = v
-                                           v.Close()
+                                           v.Controls.OfType(Of Button)().Single(Function(b) b.Text = "Emitir").PerformClick()
+                                           If v.Visible Then v.Close()
                                        End Sub)
 
                 TiendaDePrueba.Pulsar(F.btnNotaCredito)
@@ -394,7 +482,11 @@ Public Class PuntoVentaTests
                 Assert.Equal("S", Nota.Flag_Origen_NC)
                 Assert.Equal("LOCAL", Nota.Origen_NC)
                 Assert.Equal("03", Nota.Codigo_Doc)
-                Assert.True(Vigia.Mensajes.Count = 0, String.Join(" / ", Vigia.Mensajes))
+                Assert.Equal("Nota de Crédito: Nota de crédito emitida: B001-0000042", String.Join(" / ", Vigia.Mensajes))
+                Dim NotaCredito As Integer = TiendaDePrueba.Ejecutar("SELECT codigo_movimiento_caja FROM cabecera_documento_caja WHERE codigo_empresa=@n AND documento='B001-0000042' AND codigo_transaccion_ref=@t AND documento_ref='007-0004521' AND importe_total=139.8 AND descripcion_auxiliar='ANA RUIZ'",
+                                                                    "@n", n, "@t", IdTransaccion)
+                Assert.Equal(3D, CDec(TiendaDePrueba.Ejecutar("SELECT SUM(cantidad) FROM detalle_documento_caja WHERE codigo_empresa=@n AND codigo_movimiento_caja=@v", "@n", n, "@v", NotaCredito)))
+                Assert.Equal(3D, CDec(TiendaDePrueba.Ejecutar("SELECT SUM(d.cantidad) FROM cabecera_kardex c JOIN detalle_kardex d ON d.codigo_guia_almacen=c.codigo_guia_almacen AND d.codigo_empresa=c.codigo_empresa WHERE c.codigo_empresa=@n AND c.codigo_movimiento_caja=@v", "@n", n, "@v", NotaCredito)))
             Finally
                 If F IsNot Nothing Then TiendaDePrueba.CerrarPuntoVenta(F)
             End Try

@@ -43,13 +43,13 @@ Partial Public Class DocumentoVentaDAO
 
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, "VENTA RAPIDA", transaction) Then
 
-                            ' The next transaction id is the highest idtransaccion for this
-                            ' company plus one. For example, 1520 becomes 1521, and an empty table
-                            ' gives 1. The filter reads the idempresa setting, while the inserts
-                            ' below use codigo_empresa.
-                            queryString = "SELECT TOP 1 idtransaccion FROM cabecera_documento WHERE idempresa='" & Configuration.ConfigurationManager.AppSettings("idempresa") & "' ORDER BY idtransaccion DESC"
+                            ' The next movement is the highest codigo_movimiento_caja of the
+                            ' table written below for this company plus one, as NuevoNotaCredito
+                            ' numbers. For example, 1520 becomes 1521, and an empty table gives 1.
+                            queryString = "SELECT TOP 1 codigo_movimiento_caja AS idtransaccion FROM cabecera_documento_caja WHERE codigo_empresa=@codigo_empresa ORDER BY codigo_movimiento_caja DESC"
 
                             comm = db.GetSqlStringCommand(queryString)
+                            db.AddInParameter(comm, "@codigo_empresa", DbType.String, Configuration.ConfigurationManager.AppSettings("codigo_empresa"))
                             comm.CommandTimeout = 100000000
 
                             ' The read runs inside the transaction, so rows written earlier in
