@@ -5,7 +5,9 @@
 --   company 1 and its branch 1 (the idempresa/idsucursal/idlista of app.config), their commercial
 --   parameters, price list 1, one cash register, the documents, currencies, the exchange rate of
 --   the day the database is made, the IGV rate of each month of that year, the sales books, and
---   the payment forms (a credit card with its image).
+--   the payment forms (a credit card with its image); for the quick sale: two products priced in
+--   list 1, the generic customer and one with a DNI, the ticket series of the register and its
+--   warehouse.
 
 -- Sign-in and accesses
 INSERT INTO sys_usuarios (codigo_usuario, nombre, cargo, codigo_estado, clave) VALUES ('admin', 'ADMINISTRADOR', 'CAJERO', '01', 'uptkh')
@@ -24,8 +26,8 @@ GO
 -- Company, branch and their parameters
 INSERT INTO empresas (idempresa, empresa, abreviado, ruc, direccion, telefono, cabecera_reporte, flag_default, codigo_estado, idsucursal_fiscal, idsucursal_cd)
     VALUES (1, 'TELVIZO DEMO S.A.C.', 'TELVIZO', '20123456789', 'AV. PRINCIPAL 123, LIMA', '01-5550000', 'TELVIZO DEMO S.A.C.', 'S', '01', 1, 1)
-INSERT INTO M_SUCURSALES (IDSUCURSAL, IDEMPRESA, SUCURSAL, ABREVIADO, NOMBRE_TIENDA, DIRECCION1, IDALMACEN, IDLISTA, CODIGO_MARCA, FLAG_FILTRO_MARCA, IDTIPO_SUCURSAL, CODIGO_ESTADO)
-    VALUES (1, 1, 'TIENDA PRINCIPAL', 'PRINCIPAL', 'TIENDA PRINCIPAL', 'AV. PRINCIPAL 123, LIMA', 1, 1, 1, 'N', 1, '01')
+INSERT INTO M_SUCURSALES (IDSUCURSAL, IDEMPRESA, SUCURSAL, ABREVIADO, NOMBRE_TIENDA, DIRECCION1, IDALMACEN, IDLISTA, IDPRECIO, CODIGO_MARCA, FLAG_FILTRO_MARCA, IDTIPO_SUCURSAL, CODIGO_ESTADO)
+    VALUES (1, 1, 'TIENDA PRINCIPAL', 'PRINCIPAL', 'TIENDA PRINCIPAL', 'AV. PRINCIPAL 123, LIMA', 1, 1, 1, 1, 'N', 1, '01')
 INSERT INTO comercial_parametros (idempresa, nombre_tienda, razon_social, ruc, direccion1, idlista, idalmacen, codigo_almacen, motivo_anulacion,
     doc_ticket_factura, doc_ticket_boleta, doc_ticket_notacredito, flag_pago_puntos, flag_central)
     VALUES (1, 'TIENDA PRINCIPAL', 'TELVIZO DEMO S.A.C.', '20123456789', 'AV. PRINCIPAL 123, LIMA', 1, 1, '1', 'ERROR EN LA EMISION', '001', '002', '003', 'N', 'N')
@@ -57,4 +59,16 @@ INSERT INTO m_forma_pagoventa (codigo_forma_pagoventa, forma_pagoventa, abreviad
 INSERT INTO m_cajabanco (codigo_banco, caja_banco, codigo_estado) VALUES ('001', 'CAJA', '01')
 INSERT INTO m_cuentabanco (idempresa, codigo_banco, cuenta_banco, idsucursal, descripcion, codigo_moneda, flag_pos, flag_touch_panel, serie_documento, numero_actual, observacion_documentos, codigo_estado)
     VALUES (1, '001', 'CAJA 01', 1, 'CAJA 01', '01', 'S', 'N', '1', 0, 'GRACIAS POR SU COMPRA', '01')
+GO
+
+-- Quick sale: products and their prices (IGV included), customers, ticket series and warehouse
+INSERT INTO PRODUCTOS (CODIGO_PRODUCTO, PRODUCTO, CODIGO_UNIMED, CODIGO_ESTADO) VALUES ('P001', 'POLO BASICO', 'NIU', '01')
+INSERT INTO PRODUCTOS (CODIGO_PRODUCTO, PRODUCTO, CODIGO_UNIMED, CODIGO_ESTADO) VALUES ('P002', 'GORRA', 'NIU', '01')
+INSERT INTO lista_precios_detalle_item (idlista, idprecio, codigo_producto, precio, porc_descuento) VALUES (1, 1, 'P001', 59.90, 0)
+INSERT INTO lista_precios_detalle_item (idlista, idprecio, codigo_producto, precio, porc_descuento) VALUES (1, 1, 'P002', 20.00, 0)
+INSERT INTO m_auxiliares (codigo_empresa, tipo_auxiliar, codigo_auxiliar, auxiliar, numero_identidad, flag_multiple, codigo_estado) VALUES ('1', '01', 1, 'CLIENTES VARIOS', '', 'S', '01')
+INSERT INTO m_auxiliares (codigo_empresa, tipo_auxiliar, codigo_auxiliar, auxiliar, numero_identidad, flag_multiple, codigo_estado) VALUES ('1', '01', 2, 'ANA RUIZ', '40404040', 'N', '01')
+INSERT INTO m_caja_banco_documento (codigo_empresa, codigo_banco, cuenta_banco, codigo_documento, serie, numero_actual, predeterminado, codigo_estado) VALUES ('1', '001', 'CAJA 01', '001', 'F001', 0, 'S', '01')
+INSERT INTO m_caja_banco_documento (codigo_empresa, codigo_banco, cuenta_banco, codigo_documento, serie, numero_actual, predeterminado, codigo_estado) VALUES ('1', '001', 'CAJA 01', '002', 'B001', 0, 'S', '01')
+INSERT INTO m_almacenes (codigo_empresa, codigo_almacen, almacen, num_ingreso, num_salida) VALUES ('1', '1', 'PRINCIPAL', 0, 0)
 GO
