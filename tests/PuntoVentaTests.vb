@@ -58,8 +58,8 @@ Public Class TiendaDePrueba
             Ejecutar("INSERT INTO m_cuentabanco (idempresa,codigo_banco,cuenta_banco,idsucursal,descripcion,codigo_moneda,flag_pos,serie_documento,puerto_impresion,observacion_documentos,codigo_estado) " &
                      "VALUES (@n,'CJ1',@cuenta,@n,'CAJA','01','S',@serie,@puerto,'GRACIAS','01')", "@n", n, "@cuenta", "CAJA " & Caja, "@serie", CStr(Caja), "@puerto", "COM" & Caja)
         Next
-        Ejecutar("INSERT INTO m_forma_pagoventa (codigo_forma_pagoventa,forma_pagoventa,imagen,flag_credito,flag_tarjeta_credito,codigo_estado) " &
-                 "SELECT @t,'VISA',@img,'S','S','01' WHERE NOT EXISTS (SELECT 1 FROM m_forma_pagoventa WHERE codigo_forma_pagoventa=@t)", "@t", Tarjeta, "@img", New Byte() {255, 216, 255, 224})
+        Ejecutar("INSERT INTO m_forma_pagoventa (codigo_forma_pagoventa,forma_pagoventa,abreviado,imagen,flag_credito,flag_tarjeta_credito,codigo_estado) " &
+                 "SELECT @t,'VISA','VISA',@img,'S','S','01' WHERE NOT EXISTS (SELECT 1 FROM m_forma_pagoventa WHERE codigo_forma_pagoventa=@t)", "@t", Tarjeta, "@img", New Byte() {255, 216, 255, 224})
         Ejecutar("INSERT INTO promocion_campania (idcampania,descripcion,fecha_inicio,fecha_fin,porc_descuento,tipo_aplicacion,codigo_estado) VALUES (@n,'VERANO',@desde,@hasta,15,'T','01')",
                  "@n", n, "@desde", Now.Date.AddDays(-10), "@hasta", Now.Date.AddDays(10))
         Ejecutar("INSERT INTO promocion_liquidaciones (idliquidacion,descripcion,abreviado,fecha_inicio,fecha_fin,codigo_estado) VALUES (@n,'FIN DE TEMPORADA','FT',@desde,@hasta,'01')",
@@ -419,8 +419,8 @@ Public Class PuntoVentaTests
     Public Sub LasListasDeVentasSonUnaSolaVentanaHija()
         Dim Tienda As New TiendaDePrueba(1, {}, {})
         TiendaDePrueba.Ejecutar("INSERT INTO m_forma_pagoventa (codigo_forma_pagoventa,forma_pagoventa,abreviado,codigo_estado) SELECT '001','EFECTIVO','EF','01' WHERE NOT EXISTS (SELECT 1 FROM m_forma_pagoventa WHERE codigo_forma_pagoventa='001')")
-        TiendaDePrueba.Ejecutar("INSERT INTO CABECERA_DOCUMENTO (idempresa,idsucursal,codigo_documento,numero_serie,numero_documento,fecha_documento,importe_total,codigo_estado,codigo_banco,cuenta_banco,fecha_creacion) " &
-                                "VALUES (@n,@n,'002',1,88,@hoy,59.9,'01','CJ1','CAJA 1',GETDATE())", "@n", Tienda.IdEmpresa, "@hoy", Now.Date)
+        TiendaDePrueba.Ejecutar("INSERT INTO cabecera_documento_caja (codigo_empresa,codigo_movimiento_caja,codigo_documento,documento,fecha,importe_total,codigo_estado,codigo_banco,cuenta_banco,fecha_creacion) " &
+                                "VALUES (@n,1,'002','001-000088',@hoy,59.9,'01','CJ1','CAJA 1',GETDATE())", "@n", Tienda.IdEmpresa, "@hoy", Now.Date)
         Dim F As Main_Pos_Oline = Nothing
         Using Vigia As New TiendaDePrueba.Vigia
             Try

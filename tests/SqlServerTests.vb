@@ -90,6 +90,7 @@ Public Module SqlServerStandIn
     End Function
 End Module
 
+<Collection("Programa")>
 Public Class SqlServerTests
 
     Public Sub New()
@@ -144,6 +145,7 @@ Public Class SqlServerTests
     ' leaves the table alone.
     <Fact>
     Public Sub EntityMapper_agrega_la_columna_una_sola_vez()
+        SqlServerStandIn.Ejecutar("ALTER TABLE CABECERA_KARDEX DROP COLUMN CODIGO_INVENTARIO")
         Assert.Equal(0, EntityMapper.Existe_Campo("CODIGO_INVENTARIO", "CABECERA_KARDEX"))
 
         Assert.True(EntityMapper.Campo_Add_Codigo_Inventario_Cabecera_Kardex())
