@@ -295,4 +295,67 @@ Public Class BibliotecaTests1
         Assert.Equal(100D, CDec(lineas.Rows(0)("importe_total")))
     End Sub
 
+    ' Job 31: a configuration item is written into soluflex_cpe..Configuracion inside a transaction, even when
+    ' that database is first reached there, and read back.
+    <Fact>
+    Public Sub Configuracion_DAO_Nuevo_graba_en_la_otra_base_y_se_lee()
+        Dim valor As String = "V" & azar.Next(100000, 999999)
+
+        Assert.True(Configuracion_DAO.Nuevo(New Configuracion_BE With {.IdTabla = 7, .IdItem = 1, .vcValor = valor, .vcAbreviatura = "CFG", .bEstado = "1"}))
+
+        Assert.Single(Configuracion_DAO.Listar_Todas_Configuraciones().Select("vcValor = '" & valor & "'"))
+    End Sub
+
+    ''' <summary>An empty table with the columns of a database table in their order: the DAOs' bulk copies
+    ''' match the caller's columns to the table's by position.</summary>
+    Private Shared Function ComoTabla(ByVal nombre As String) As DataTable
+        Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
+        Return db.ExecuteDataSet(db.GetSqlStringCommand("SELECT * FROM " & nombre & " WHERE 1 = 0")).Tables(0)
+    End Function
+
+    ' Job 22: a new price list is written with its products and prices (SqlBulkCopy) and they read back.
+    <Fact>
+    Public Sub ListaPrecio_DAO_nuevo_graba_los_precios_de_la_lista()
+        Dim productos As DataTable = ComoTabla("lista_precios_detalle")
+        productos.Rows.Add(productos.NewRow())
+        productos.Rows(0)("codigo_producto") = "LP1"
+        ' the grid's 11 descriptive columns (8 to 18), which nuevo removes before the copy
+        Dim precios As DataTable = ComoTabla("lista_precios_detalle_item")
+        For i As Integer = 8 To 18
+            precios.Columns.Add("descriptiva" & i).SetOrdinal(i)
+        Next
+        Dim fila As DataRow = precios.NewRow()
+        fila("idprecio") = 1 : fila("codigo_producto") = "LP1" : fila("precio") = 45.5D : fila("porc_descuento") = 10D
+        precios.Rows.Add(fila)
+
+        Assert.True(ListaPrecio_DAO.nuevo(New ListaPrecio_BE With {.Lista = "OUTLET", .Codigo_Moneda = "01", .Flag_Maestro = "N"}, precios, productos))
+
+        Dim idlista As Integer = CInt(precios.Rows(0)("idlista"))
+        Assert.Equal(45.5D, CDec(SqlServerStandIn.Ejecutar("SELECT precio FROM lista_precios_detalle_item WHERE idlista = @l AND codigo_producto = 'LP1'", "@l", idlista)))
+        Assert.Equal("LP1", SqlServerStandIn.Ejecutar("SELECT codigo_producto FROM lista_precios_detalle WHERE idlista = @l", "@l", idlista))
+    End Sub
+
+    ' Job 22: a new liquidation is written with its lines and branches (SqlBulkCopy) and its lines read back.
+    <Fact>
+    Public Sub Liquidaciones_DAO_nuevo_graba_las_lineas_de_la_liquidacion()
+        Dim lineas As DataTable = ComoTabla("promocion_liquidaciones_detalle")
+        lineas.Columns.Add("producto")
+        lineas.Columns.Add("ACTIVO")
+        Dim fila As DataRow = lineas.NewRow()
+        fila("codigo_producto") = "LQ1" : fila("precio") = 19.9D : fila("porc_descuento") = 30D
+        lineas.Rows.Add(fila)
+        Dim sucursales As DataTable = ComoTabla("promocion_liquidaciones_sucursal")
+        sucursales.Rows.Add(sucursales.NewRow())
+        sucursales.Rows(0)("idsucursal") = 1
+        Dim dao As New Liquidaciones_DAO
+
+        Assert.True(dao.nuevo(New Liquidaciones_BE With {.descripcion = "FIN DE TEMPORADA", .abreviado = "FT", .codigo_estado = "01",
+                                                          .fecha_inicio = Today, .fecha_fin = Today.AddDays(7)}, lineas, sucursales))
+
+        Dim id As Integer = CInt(lineas.Rows(0)("idliquidacion"))
+        Dim leidas As DataTable = dao.traerDetalle(id)
+        Assert.Equal("LQ1", leidas.Rows(0)("codigo_producto"))
+        Assert.Equal(19.9D, CDec(leidas.Rows(0)("precio")))
+        Assert.Single(dao.traerSucursales(id).Rows)
+    End Sub
 End Class

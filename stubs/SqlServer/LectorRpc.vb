@@ -1,5 +1,6 @@
 ' Stand-in for SQL Server: reads an RPC request (procedure name or id, then the parameters with
-' their TDS type info and values) as SqlClient sends it for parameterised commands.
+' their TDS type info and values) as SqlClient sends it for parameterised commands, and the
+' rows of a bulk-load message (SqlBulkCopy).
 
 Friend Class ParametroRpc
     Public Nombre As String
@@ -76,122 +77,172 @@ Friend Class LectorRpc
     End Function
 
     Private Sub LeerTipoYValor(par As ParametroRpc)
-        Dim tipo As Integer = U8()
-        Dim maxLargo As Integer
-        Dim enc As Encoding = EscritorTds.Cp1252
-        Select Case tipo
+        Dim t As TipoTds = LeerTipo(par.Nombre)
+        par.Tipo = t.Tipo
+        par.Valor = LeerValor(t)
+    End Sub
+
+    ''' <summary>A bulk-load message (SqlBulkCopy, after INSERT BULK): COLMETADATA, then ROW
+    ''' tokens up to DONE. Returns the column names and fills filas.</summary>
+    Public Function LeerCarga(filas As List(Of Object())) As List(Of String)
+        Dim nombres As New List(Of String)
+        Dim tipos As New List(Of TipoTds)
+        If U8() <> &H81 Then Throw New ErrorSql(4804, "The bulk load data has no column metadata.")
+        Dim n As Integer = U16()
+        For i As Integer = 1 To n
+            I32() ' user type
+            U16() ' flags
+            Dim t As TipoTds = LeerTipo("")
+            If t.Codigo = &H23 OrElse t.Codigo = &H63 OrElse t.Codigo = &H22 Then Ucs2(U16()) ' table name
+            tipos.Add(t)
+            nombres.Add(Ucs2(U8()))
+        Next
+        While p < d.Length AndAlso d(p) = &HD1
+            p += 1
+            filas.Add(tipos.Select(Function(t) LeerValor(t)).ToArray())
+        End While
+        Return nombres
+    End Function
+
+    Private Class TipoTds
+        Public Codigo As Integer
+        Public Largo As Integer
+        Public Escala As Integer
+        Public Tipo As TipoSql
+    End Class
+
+    ''' <summary>TYPE_INFO of a parameter or column.</summary>
+    Private Function LeerTipo(nombre As String) As TipoTds
+        Dim t As New TipoTds With {.Codigo = U8()}
+        Select Case t.Codigo
             ' fixed-length types
-            Case &H1F : par.Tipo = New TipoSql("int") : par.Valor = DBNull.Value
-            Case &H30 : par.Tipo = New TipoSql("tinyint") : par.Valor = CByte(U8())
-            Case &H32 : par.Tipo = New TipoSql("bit") : par.Valor = U8() <> 0
-            Case &H34 : par.Tipo = New TipoSql("smallint") : par.Valor = BitConverter.ToInt16(Bytes(2), 0)
-            Case &H38 : par.Tipo = New TipoSql("int") : par.Valor = I32()
-            Case &H7F : par.Tipo = New TipoSql("bigint") : par.Valor = BitConverter.ToInt64(Bytes(8), 0)
-            Case &H3B : par.Tipo = New TipoSql("real") : par.Valor = BitConverter.ToSingle(Bytes(4), 0)
-            Case &H3E : par.Tipo = New TipoSql("float") : par.Valor = BitConverter.ToDouble(Bytes(8), 0)
-            Case &H3C : par.Tipo = New TipoSql("money", 0, 19, 4) : par.Valor = Dinero(8)
-            Case &H7A : par.Tipo = New TipoSql("money", 0, 10, 4) : par.Valor = Dinero(4)
-            Case &H3D : par.Tipo = New TipoSql("datetime") : par.Valor = FechaHora(8)
-            Case &H3A : par.Tipo = New TipoSql("smalldatetime") : par.Valor = FechaHora(4)
+            Case &H1F : t.Tipo = New TipoSql("int")
+            Case &H30 : t.Tipo = New TipoSql("tinyint")
+            Case &H32 : t.Tipo = New TipoSql("bit")
+            Case &H34 : t.Tipo = New TipoSql("smallint")
+            Case &H38 : t.Tipo = New TipoSql("int")
+            Case &H7F : t.Tipo = New TipoSql("bigint")
+            Case &H3B : t.Tipo = New TipoSql("real")
+            Case &H3E : t.Tipo = New TipoSql("float")
+            Case &H3C : t.Tipo = New TipoSql("money", 0, 19, 4)
+            Case &H7A : t.Tipo = New TipoSql("money", 0, 10, 4)
+            Case &H3D : t.Tipo = New TipoSql("datetime")
+            Case &H3A : t.Tipo = New TipoSql("smalldatetime")
             ' byte-length types
             Case &H26, &H68, &H6D, &H6E, &H6F, &H24
-                maxLargo = U8()
-                Dim n As Integer = U8()
-                Select Case tipo
-                    Case &H26 : par.Tipo = New TipoSql(If(maxLargo = 1, "tinyint", If(maxLargo = 2, "smallint", If(maxLargo = 8, "bigint", "int"))))
-                    Case &H68 : par.Tipo = New TipoSql("bit")
-                    Case &H6D : par.Tipo = New TipoSql(If(maxLargo = 4, "real", "float"))
-                    Case &H6E : par.Tipo = New TipoSql("money", 0, 19, 4)
-                    Case &H6F : par.Tipo = New TipoSql(If(maxLargo = 4, "smalldatetime", "datetime"))
-                    Case Else : par.Tipo = New TipoSql("uniqueidentifier")
-                End Select
-                If n = 0 Then par.Valor = DBNull.Value : Return
-                Select Case tipo
-                    Case &H26
-                        Select Case n
-                            Case 1 : par.Valor = CByte(U8())
-                            Case 2 : par.Valor = BitConverter.ToInt16(Bytes(2), 0)
-                            Case 4 : par.Valor = I32()
-                            Case Else : par.Valor = BitConverter.ToInt64(Bytes(8), 0)
-                        End Select
-                    Case &H68 : par.Valor = U8() <> 0
-                    Case &H6D : par.Valor = If(n = 4, CDbl(BitConverter.ToSingle(Bytes(4), 0)), BitConverter.ToDouble(Bytes(8), 0))
-                    Case &H6E : par.Valor = Dinero(n)
-                    Case &H6F : par.Valor = FechaHora(n)
-                    Case Else : par.Valor = New Guid(Bytes(16))
+                t.Largo = U8()
+                Select Case t.Codigo
+                    Case &H26 : t.Tipo = New TipoSql(If(t.Largo = 1, "tinyint", If(t.Largo = 2, "smallint", If(t.Largo = 8, "bigint", "int"))))
+                    Case &H68 : t.Tipo = New TipoSql("bit")
+                    Case &H6D : t.Tipo = New TipoSql(If(t.Largo = 4, "real", "float"))
+                    Case &H6E : t.Tipo = New TipoSql("money", 0, 19, 4)
+                    Case &H6F : t.Tipo = New TipoSql(If(t.Largo = 4, "smalldatetime", "datetime"))
+                    Case Else : t.Tipo = New TipoSql("uniqueidentifier")
                 End Select
             Case &H6A, &H6C ' decimal / numeric
-                maxLargo = U8()
+                t.Largo = U8()
                 Dim precision As Integer = U8()
-                Dim escala As Integer = U8()
-                par.Tipo = New TipoSql("decimal", 0, precision, escala)
-                Dim n As Integer = U8()
-                If n = 0 Then par.Valor = DBNull.Value : Return
-                Dim signo As Integer = U8()
-                Dim mag As Byte() = Bytes(n - 1)
-                Dim entero As New Numerics.BigInteger(mag.Concat(New Byte() {0}).ToArray())
-                Dim v As Decimal = CDec(entero.ToString()) / CDec(Math.Pow(10, escala))
-                par.Valor = If(signo = 0, -v, v)
+                t.Escala = U8()
+                t.Tipo = New TipoSql("decimal", 0, precision, t.Escala)
             Case &H28 ' date
-                par.Tipo = New TipoSql("date")
-                Dim n As Integer = U8()
-                If n = 0 Then par.Valor = DBNull.Value : Return
-                par.Valor = DateTime.MinValue.AddDays(Dias3())
+                t.Tipo = New TipoSql("date")
             Case &H29, &H2A, &H2B ' time, datetime2, datetimeoffset
-                Dim escala As Integer = U8()
-                par.Tipo = If(tipo = &H29, New TipoSql("varchar", 16), New TipoSql("datetime"))
-                Dim n As Integer = U8()
-                If n = 0 Then par.Valor = DBNull.Value : Return
-                Dim largoHora As Integer = If(escala <= 2, 3, If(escala <= 4, 4, 5))
-                Dim hb As Byte() = Bytes(largoHora).Concat(New Byte(7 - largoHora) {}).ToArray()
-                Dim unidades As Long = BitConverter.ToInt64(hb, 0)
-                Dim hora As TimeSpan = TimeSpan.FromTicks(CLng(unidades * Math.Pow(10, 7 - escala)))
-                If tipo = &H29 Then
-                    par.Valor = hora.ToString()
-                Else
-                    Dim f As DateTime = DateTime.MinValue.AddDays(Dias3()).Add(hora)
-                    If tipo = &H2B Then
-                        Dim minutos As Integer = BitConverter.ToInt16(Bytes(2), 0)
-                        f = f.AddMinutes(minutos)
-                    End If
-                    par.Valor = f
-                End If
+                t.Escala = U8()
+                t.Tipo = If(t.Codigo = &H29, New TipoSql("varchar", 16), New TipoSql("datetime"))
             Case &HA7, &HAF, &HE7, &HEF, &HA5, &HAD ' varchar, char, nvarchar, nchar, varbinary, binary
-                maxLargo = U16()
-                Dim unicode As Boolean = (tipo = &HE7 OrElse tipo = &HEF)
-                Dim binario As Boolean = (tipo = &HA5 OrElse tipo = &HAD)
+                t.Largo = U16()
+                Dim unicode As Boolean = (t.Codigo = &HE7 OrElse t.Codigo = &HEF)
+                Dim binario As Boolean = (t.Codigo = &HA5 OrElse t.Codigo = &HAD)
                 If Not binario Then p += 5 ' collation
                 Dim nombreTipo As String = If(binario, "varbinary", If(unicode, "nvarchar", "varchar"))
-                par.Tipo = New TipoSql(nombreTipo, If(maxLargo = &HFFFF, -1, If(unicode, maxLargo \ 2, maxLargo)))
+                t.Tipo = New TipoSql(nombreTipo, If(t.Largo = &HFFFF, -1, If(unicode, t.Largo \ 2, t.Largo)))
+            Case &H23, &H63, &H22 ' text, ntext, image
+                t.Largo = I32()
+                If t.Codigo <> &H22 Then p += 5
+                t.Tipo = New TipoSql(If(t.Codigo = &H22, "varbinary", If(t.Codigo = &H63, "nvarchar", "varchar")), -1)
+            Case Else
+                Throw New ErrorSql(8016, "The incoming RPC parameter " & nombre & " has a type (" & t.Codigo & ") this server does not support.")
+        End Select
+        Return t
+    End Function
+
+    ''' <summary>One value in the format of its TYPE_INFO.</summary>
+    Private Function LeerValor(t As TipoTds) As Object
+        Dim enc As Encoding = EscritorTds.Cp1252
+        Select Case t.Codigo
+            Case &H1F : Return DBNull.Value
+            Case &H30 : Return CByte(U8())
+            Case &H32 : Return U8() <> 0
+            Case &H34 : Return BitConverter.ToInt16(Bytes(2), 0)
+            Case &H38 : Return I32()
+            Case &H7F : Return BitConverter.ToInt64(Bytes(8), 0)
+            Case &H3B : Return BitConverter.ToSingle(Bytes(4), 0)
+            Case &H3E : Return BitConverter.ToDouble(Bytes(8), 0)
+            Case &H3C : Return Dinero(8)
+            Case &H7A : Return Dinero(4)
+            Case &H3D : Return FechaHora(8)
+            Case &H3A : Return FechaHora(4)
+            Case &H26, &H68, &H6D, &H6E, &H6F, &H24
+                Dim n As Integer = U8()
+                If n = 0 Then Return DBNull.Value
+                Select Case t.Codigo
+                    Case &H26
+                        Select Case n
+                            Case 1 : Return CByte(U8())
+                            Case 2 : Return BitConverter.ToInt16(Bytes(2), 0)
+                            Case 4 : Return I32()
+                            Case Else : Return BitConverter.ToInt64(Bytes(8), 0)
+                        End Select
+                    Case &H68 : Return U8() <> 0
+                    Case &H6D : Return If(n = 4, CDbl(BitConverter.ToSingle(Bytes(4), 0)), BitConverter.ToDouble(Bytes(8), 0))
+                    Case &H6E : Return Dinero(n)
+                    Case &H6F : Return FechaHora(n)
+                    Case Else : Return New Guid(Bytes(16))
+                End Select
+            Case &H6A, &H6C
+                Dim n As Integer = U8()
+                If n = 0 Then Return DBNull.Value
+                ' SqlClient always sends the sign and four 32-bit words, even where the length it
+                ' gives first (that of the column in a bulk load) is shorter.
+                Dim signo As Integer = U8()
+                Dim mag As Byte() = Bytes(16)
+                Dim entero As New Numerics.BigInteger(mag.Concat(New Byte() {0}).ToArray())
+                Dim v As Decimal = CDec(entero.ToString()) / CDec(Math.Pow(10, t.Escala))
+                Return If(signo = 0, -v, v)
+            Case &H28
+                If U8() = 0 Then Return DBNull.Value
+                Return DateTime.MinValue.AddDays(Dias3())
+            Case &H29, &H2A, &H2B
+                If U8() = 0 Then Return DBNull.Value
+                Dim largoHora As Integer = If(t.Escala <= 2, 3, If(t.Escala <= 4, 4, 5))
+                Dim hb As Byte() = Bytes(largoHora).Concat(New Byte(7 - largoHora) {}).ToArray()
+                Dim unidades As Long = BitConverter.ToInt64(hb, 0)
+                Dim hora As TimeSpan = TimeSpan.FromTicks(CLng(unidades * Math.Pow(10, 7 - t.Escala)))
+                If t.Codigo = &H29 Then Return hora.ToString()
+                Dim f As DateTime = DateTime.MinValue.AddDays(Dias3()).Add(hora)
+                If t.Codigo = &H2B Then
+                    Dim minutos As Integer = BitConverter.ToInt16(Bytes(2), 0)
+                    f = f.AddMinutes(minutos)
+                End If
+                Return f
+            Case &HA7, &HAF, &HE7, &HEF, &HA5, &HAD
                 Dim datos As Byte()
-                If maxLargo = &HFFFF Then
+                If t.Largo = &HFFFF Then
                     datos = Plp()
                 Else
                     Dim n As Integer = U16()
                     datos = If(n = &HFFFF, Nothing, Bytes(n))
                 End If
-                If datos Is Nothing Then
-                    par.Valor = DBNull.Value
-                ElseIf binario Then
-                    par.Valor = datos
-                Else
-                    par.Valor = If(unicode, Encoding.Unicode.GetString(datos), enc.GetString(datos))
-                End If
-            Case &H23, &H63, &H22 ' text, ntext, image
-                maxLargo = I32()
-                If tipo <> &H22 Then p += 5
-                par.Tipo = New TipoSql(If(tipo = &H22, "varbinary", If(tipo = &H63, "nvarchar", "varchar")), -1)
+                If datos Is Nothing Then Return DBNull.Value
+                If t.Codigo = &HA5 OrElse t.Codigo = &HAD Then Return datos
+                Return If(t.Codigo = &HE7 OrElse t.Codigo = &HEF, Encoding.Unicode.GetString(datos), enc.GetString(datos))
+            Case Else ' text, ntext, image
                 Dim n As Integer = I32()
-                If n = -1 Then
-                    par.Valor = DBNull.Value
-                Else
-                    Dim datos As Byte() = Bytes(n)
-                    par.Valor = If(tipo = &H22, CObj(datos), If(tipo = &H63, Encoding.Unicode.GetString(datos), enc.GetString(datos)))
-                End If
-            Case Else
-                Throw New ErrorSql(8016, "The incoming RPC parameter " & par.Nombre & " has a type (" & tipo & ") this server does not support.")
+                If n = -1 Then Return DBNull.Value
+                Dim datos As Byte() = Bytes(n)
+                Return If(t.Codigo = &H22, CObj(datos), If(t.Codigo = &H63, Encoding.Unicode.GetString(datos), enc.GetString(datos)))
         End Select
-    End Sub
+    End Function
 
     Private Function Plp() As Byte()
         Dim total As Long = BitConverter.ToInt64(Bytes(8), 0)

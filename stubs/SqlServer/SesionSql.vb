@@ -21,6 +21,7 @@ Friend Class SesionSql
     Public ReadOnly BaseDatos As String
     Public EnTransaccion As Boolean
     Public NoCount As Boolean
+    Public FmtOnly As Boolean
     Public FilasAfectadas As Long
     Private ReadOnly cn As SqliteConnection
     Private ReadOnly adjuntas As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
@@ -237,13 +238,18 @@ Friend Class SesionSql
         If clave.Equals(Path.GetFileNameWithoutExtension(Catalogo.Ruta(BaseDatos)), StringComparison.OrdinalIgnoreCase) Then Return "main"
         If adjuntas.Contains(clave) Then Return clave
         Catalogo.Asegurar(nombre)
-        If EnTransaccion Then Throw New ErrorSql(911, "Database '" & nombre & "' cannot be opened inside this transaction (stand-in: it is attached when a transaction begins).")
+        ' SQLite attaches only outside its transaction: one that has written nothing yet (its first
+        ' write is the statement naming this database) is begun again after the attach.
+        Dim reabrir As Boolean = escribiendo
+        If reabrir AndAlso Not sinCambios Then Throw New ErrorSql(911, "Database '" & nombre & "' cannot be opened inside this transaction (stand-in: it is attached when a transaction begins or before its first write).")
+        If reabrir Then TerminarEscritura("ROLLBACK")
         Using cmd As SqliteCommand = cn.CreateCommand()
             cmd.CommandText = "ATTACH DATABASE @ruta AS [" & clave & "]"
             cmd.Parameters.Add(New SqliteParameter("@ruta", Catalogo.Ruta(nombre)))
             cmd.ExecuteNonQuery()
         End Using
         adjuntas.Add(clave)
+        If reabrir Then AsegurarEscritura()
         Return clave
     End Function
 
@@ -264,6 +270,7 @@ Friend Class SesionSql
     ' then the reads see what is committed, as READ COMMITTED does, and other sessions can still
     ' write while this one only holds an open transaction.
     Private escribiendo As Boolean
+    Private sinCambios As Boolean
 
     Public Sub IniciarTransaccion()
         If EnTransaccion Then Throw New ErrorSql(3910, "Transaction context in use by another session.")
@@ -277,26 +284,31 @@ Friend Class SesionSql
         If EnTransaccion AndAlso Not escribiendo Then
             Ejecutar("BEGIN IMMEDIATE")
             escribiendo = True
+            sinCambios = True
         End If
+    End Sub
+
+    Private Sub TerminarEscritura(sql As String)
+        If escribiendo Then Ejecutar(sql)
+        escribiendo = False
     End Sub
 
     Public Sub ConfirmarTransaccion()
         If Not EnTransaccion Then Throw New ErrorSql(3902, "The COMMIT TRANSACTION request has no corresponding BEGIN TRANSACTION.")
-        If escribiendo Then Ejecutar("COMMIT")
+        TerminarEscritura("COMMIT")
         EnTransaccion = False
-        escribiendo = False
     End Sub
 
     Public Sub RevertirTransaccion()
         If Not EnTransaccion Then Throw New ErrorSql(3903, "The ROLLBACK TRANSACTION request has no corresponding BEGIN TRANSACTION.")
-        If escribiendo Then Ejecutar("ROLLBACK")
+        TerminarEscritura("ROLLBACK")
         EnTransaccion = False
-        escribiendo = False
     End Sub
 
     Public Sub PuntoGuardado(nombre As String)
         If Not EnTransaccion Then Throw New ErrorSql(628, "Cannot issue SAVE TRANSACTION when there is no active transaction.")
         AsegurarEscritura()
+        sinCambios = False
         Ejecutar("SAVEPOINT [" & nombre.Replace("]", "]]") & "]")
         puntos.Add(nombre)
     End Sub
@@ -311,6 +323,7 @@ Friend Class SesionSql
     ''' open transaction was rolled back.</summary>
     Public Function Reiniciar(conservarTransaccion As Boolean) As Boolean
         NoCount = False
+        FmtOnly = False
         If EnTransaccion AndAlso Not conservarTransaccion Then
             Try
                 RevertirTransaccion()
@@ -440,6 +453,7 @@ Friend Class SesionSql
         End If
         If s.Count = 1 AndAlso (s(0).Es("END") OrElse s(0).Es("GO")) Then Return i + 1
         EjecutarSentencia(s, res)
+        If escribiendo Then sinCambios = False
         Return i + 1
     End Function
 
@@ -480,7 +494,12 @@ Friend Class SesionSql
                     res.Add(Consulta(s))
                 End If
             Case "INSERT", "UPDATE", "DELETE", "MERGE"
-                res.Add(Dml(s))
+                If s.Count > 2 AndAlso s(1).Es("BULK") Then
+                    InsertBulk(s)
+                    res.Add(New Resultado())
+                Else
+                    res.Add(Dml(s))
+                End If
             Case "CREATE"
                 Ddl.Crear(Me, s)
                 Versionar()
@@ -588,6 +607,7 @@ Friend Class SesionSql
         Catch ex As SqliteException
             Throw ErrorDe(ex, sql)
         End Try
+        If FmtOnly Then r.Filas.Clear()
         FilasAfectadas = r.Filas.Count
         r.Conteo = If(NoCount, -1, r.Filas.Count)
         Return r
@@ -797,6 +817,61 @@ Friend Class SesionSql
         Return New Resultado With {.Conteo = If(NoCount, -1, n), .Comando = comandoTds}
     End Function
 
+    ' ---------------------------------------------------------------- bulk copy
+
+    ' SqlBulkCopy reads the table's columns (SET FMTONLY ON select * from t) and their collations
+    ' (sp_tablecollations_100), sends INSERT BULK t (...) and then the rows in a bulk-load message.
+    Private destinoBulk As String
+
+    Private Function Colaciones(tabla As String) As Resultado
+        Dim nombre As String = tabla.Split("."c).Last().Trim("["c, "]"c)
+        Dim r As New Resultado With {.Comando = &HC1, .Columnas = New List(Of ColumnaSql) From {
+            New ColumnaSql("colid", New TipoSql("int")), New ColumnaSql("name", New TipoSql("nvarchar", 128)),
+            New ColumnaSql("tds_collation", New TipoSql("binary", 5)), New ColumnaSql("collation_name", New TipoSql("nvarchar", 128))}}
+        Dim esquema As String = If(nombre.StartsWith("#"), "temp", "main")
+        For Each c In NombresColumnas(esquema, nombre)
+            Dim tipo As TipoSql = TipoColumna(esquema, nombre, c)
+            Dim texto As Boolean = tipo IsNot Nothing AndAlso tipo.EsTexto
+            r.Filas.Add({r.Filas.Count + 1, c, If(texto, CObj(New Byte() {&H9, &H4, &HD0, &H0, &H34}), DBNull.Value),
+                         If(texto, CObj("SQL_Latin1_General_CP1_CI_AS"), DBNull.Value)})
+        Next
+        If r.Filas.Count = 0 Then Throw New ErrorSql(208, "Invalid object name '" & tabla & "'.")
+        r.Conteo = r.Filas.Count
+        Return r
+    End Function
+
+    Private Sub InsertBulk(s As List(Of Token))
+        Dim fin As Integer = s.FindIndex(2, Function(x) x.EsSimbolo("("))
+        Dim tr As New Traductor(Me, s.GetRange(2, If(fin < 0, s.Count, fin) - 2))
+        tr.Preparar()
+        destinoBulk = Lexico.Texto(tr.Tokens)
+    End Sub
+
+    ''' <summary>Inserts the rows of a bulk load into the table of the last INSERT BULK.</summary>
+    Public Function CargarFilas(columnas As List(Of String), filas As List(Of Object())) As Long
+        If destinoBulk Is Nothing Then Throw New ErrorSql(4804, "The bulk load data came without INSERT BULK.")
+        Dim sql As String = "INSERT INTO " & destinoBulk & " (" & String.Join(", ", columnas.Select(Function(c) "[" & c.Replace("]", "]]") & "]")) &
+            ") VALUES (" & String.Join(", ", columnas.Select(Function(c, i) "@p" & i)) & ")"
+        destinoBulk = Nothing
+        AsegurarEscritura()
+        Try
+            Using cmd As SqliteCommand = cn.CreateCommand()
+                cmd.CommandText = sql
+                For Each fila In filas
+                    cmd.Parameters.Clear()
+                    For i As Integer = 0 To fila.Length - 1
+                        cmd.Parameters.Add(New SqliteParameter("@p" & i, ParaSqlite(fila(i))))
+                    Next
+                    cmd.ExecuteNonQuery()
+                Next
+            End Using
+        Catch ex As SqliteException
+            Throw ErrorDe(ex, sql)
+        End Try
+        If escribiendo Then sinCambios = False
+        Return filas.Count
+    End Function
+
     ' ---------------------------------------------------------------- variables
 
     Private Sub Declarar(s As List(Of Token))
@@ -831,6 +906,7 @@ Friend Class SesionSql
             Return
         End If
         If s.Count > 2 AndAlso s(1).Es("NOCOUNT") Then NoCount = s(2).Es("ON")
+        If s.Count > 2 AndAlso s(1).Es("FMTONLY") Then FmtOnly = s(2).Es("ON")
         ' other SET options (ANSI_NULLS, QUOTED_IDENTIFIER, DATEFORMAT, ...) change nothing here
     End Sub
 
@@ -845,8 +921,16 @@ Friend Class SesionSql
             End Try
             Return
         End If
-        Dim nombre As String = If(s.Count > 1, s(1).Texto, "")
+        Dim k As Integer = 1
+        While k + 1 < s.Count AndAlso (s(k).EsSimbolo(".") OrElse s(k + 1).EsSimbolo("."))
+            k += 1
+        End While
+        Dim nombre As String = If(k < s.Count, s(k).Texto, "")
         If s.Count > 3 AndAlso s(2).EsSimbolo("=") Then nombre = s(3).Texto
+        If nombre.StartsWith("sp_tablecollations", StringComparison.OrdinalIgnoreCase) AndAlso k + 1 < s.Count Then
+            res.Add(Colaciones(Convert.ToString(ValorExpresion(s.GetRange(k + 1, s.Count - k - 1)))))
+            Return
+        End If
         ' rules and bound defaults are not kept by the stand-in
         If nombre.Equals("sp_bindefault", StringComparison.OrdinalIgnoreCase) OrElse nombre.Equals("sp_bindrule", StringComparison.OrdinalIgnoreCase) OrElse
            nombre.Equals("sp_unbindefault", StringComparison.OrdinalIgnoreCase) OrElse nombre.Equals("sp_unbindrule", StringComparison.OrdinalIgnoreCase) Then Return

@@ -1,6 +1,7 @@
 ' Stand-in for SQL Server: one client connection speaking TDS 7.4 as System.Data.SqlClient does:
 ' PRELOGIN (no encryption offered), LOGIN7, SQL batches, RPC (sp_executesql and procedures by
-' name), transaction manager requests (begin, commit, rollback, save) and attention.
+' name), bulk loads (SqlBulkCopy), transaction manager requests (begin, commit, rollback, save)
+' and attention.
 Imports System.Net.Sockets
 
 Friend Class SesionTds
@@ -32,6 +33,7 @@ Friend Class SesionTds
                     Case &H10 : Login(datos)
                     Case &H1 : Lote(datos)
                     Case &H3 : Rpc(datos)
+                    Case &H7 : Carga(datos)
                     Case &HE : Transaccion(datos)
                     Case &H6 : Atencion()
                     Case Else
@@ -231,6 +233,20 @@ Friend Class SesionTds
             Next
             w.Done(&HFE, 0, 0, 0)
         End If
+        Enviar(w)
+    End Sub
+
+    ''' <summary>The rows of SqlBulkCopy, after its INSERT BULK.</summary>
+    Private Sub Carga(datos As Byte())
+        Dim w As New EscritorTds()
+        Try
+            Dim filas As New List(Of Object())
+            Dim columnas As List(Of String) = New LectorRpc(datos, 0).LeerCarga(filas)
+            w.Done(&HFD, &H10, &HC3, sesion.CargarFilas(columnas, filas))
+        Catch ex As ErrorSql
+            w.ErrorToken(ex.Numero, ex.Clase, ex.Message)
+            w.Done(&HFD, 2, 0, 0)
+        End Try
         Enviar(w)
     End Sub
 
