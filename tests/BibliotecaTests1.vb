@@ -358,4 +358,21 @@ Public Class BibliotecaTests1
         Assert.Equal(19.9D, CDec(leidas.Rows(0)("precio")))
         Assert.Single(dao.traerSucursales(id).Rows)
     End Sub
+
+    ' Job 24: approving a supplier agreement writes its state on a second connection while the transaction of
+    ' its audit movement is open; the write goes through at once and both stay.
+    <Fact>
+    Public Sub AcuerdoProveedor_DAO_aprobarOC_aprueba_el_acuerdo_al_instante()
+        Dim acuerdo As New AcuerdosProveedor_BE With {.IdEmpresa = 1, .IdProveedor = 5, .Codigo_moneda = "01", .Titulo = "TEMPORADA", .Fecha_inicio = Today,
+            .Fecha_caducidad = Today.AddMonths(6), .Fecha_registro = Today, .Detalles = New List(Of AcuerdosProveedor_BE.DetalleBE) From {
+                New AcuerdosProveedor_BE.DetalleBE With {.Codigo_producto = "AP1", .Codigo_unimed = "UND", .Importe = 12D, .Producto = "POLO"}}}
+        Dim id As Integer = AcuerdoProveedor_DAO.nuevo(acuerdo)
+        Dim reloj As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+
+        Assert.True(AcuerdoProveedor_DAO.aprobarOC(id, acuerdo.IdAuditoria))
+
+        Assert.InRange(reloj.Elapsed.TotalSeconds, 0, 5)
+        Assert.Equal("25", SqlServerStandIn.Ejecutar("SELECT codigo_estado FROM acuerdo_proveedor_cabecera WHERE idacuerdo = @i", "@i", id))
+        Assert.Equal("APROBACION DE AC", SqlServerStandIn.Ejecutar("SELECT glosa FROM auditoria_movimientos WHERE idauditoria = @a AND idestado = 2", "@a", acuerdo.IdAuditoria))
+    End Sub
 End Class

@@ -23,7 +23,7 @@ Friend Class SesionSql
     Public NoCount As Boolean
     Public FmtOnly As Boolean
     Public FilasAfectadas As Long
-    Private ReadOnly cn As SqliteConnection
+    Private cn As SqliteConnection
     Private ReadOnly adjuntas As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly puntos As New List(Of String)
     Private variables As New Dictionary(Of String, Variable)(StringComparer.OrdinalIgnoreCase)
@@ -42,6 +42,8 @@ Friend Class SesionSql
         ' journal_mode=Delete, which waits for every other session that has the file open.
         cn = New SqliteConnection("Data Source=" & Catalogo.Ruta(nombre) & ";Version=3;Pooling=False;Journal Mode=WAL")
         cn.Open()
+        recolector = propias
+        AddHandler cn.Update, Sub(o, e) If escribiendo Then recolector.Add(e.Database & "|" & e.Table & "|" & e.RowId)
         Escalar("PRAGMA busy_timeout=30000")
         For Each vista As String In VistasSistema()
             Ejecutar(vista)
@@ -74,6 +76,7 @@ Friend Class SesionSql
     Private Function Ejecutar(sql As String) As Integer
         Using cmd As SqliteCommand = cn.CreateCommand()
             cmd.CommandText = sql
+            If callado Then cmd.CommandTimeout = 0
             Return cmd.ExecuteNonQuery()
         End Using
     End Function
@@ -100,7 +103,7 @@ Friend Class SesionSql
     Private Function Comando(tokens As List(Of Token)) As SqliteCommand
         Dim cmd As SqliteCommand = cn.CreateCommand()
         cmd.CommandText = Lexico.Texto(tokens)
-        cmd.CommandTimeout = 30
+        cmd.CommandTimeout = If(callado, 0, 30)
         Dim vistos As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each tk In tokens
             If tk.Tipo = TipoToken.Variable AndAlso Not tk.Texto.StartsWith("@@") AndAlso vistos.Add(tk.Texto) Then
@@ -118,7 +121,7 @@ Friend Class SesionSql
     Private Shared Function ErrorDe(ex As SqliteException, sql As String) As ErrorSql
         Dim lineas As String() = ex.Message.Split(ChrW(10))
         Dim m As String = lineas(lineas.Length - 1).Trim()
-        Console.Error.WriteLine("SqlServer (stand-in): " & m & " <- " & sql)
+        If Not callado Then Console.Error.WriteLine("SqlServer (stand-in): " & m & " <- " & sql)
         Dim r As Text.RegularExpressions.Match
         r = Text.RegularExpressions.Regex.Match(m, "UNIQUE constraint failed: (\w+)\.")
         If r.Success Then Return New ErrorSql(2627, "Violation of PRIMARY KEY constraint 'PK_" & r.Groups(1).Value & "'. Cannot insert duplicate key in object 'dbo." & r.Groups(1).Value & "'.", 14)
@@ -274,6 +277,7 @@ Friend Class SesionSql
 
     Public Sub IniciarTransaccion()
         If EnTransaccion Then Throw New ErrorSql(3910, "Transaction context in use by another session.")
+        Devolver()
         AdjuntarTodas()
         EnTransaccion = True
         escribiendo = False
@@ -283,14 +287,31 @@ Friend Class SesionSql
     Private Sub AsegurarEscritura()
         If EnTransaccion AndAlso Not escribiendo Then
             Ejecutar("BEGIN IMMEDIATE")
+            propias.Clear()
             escribiendo = True
             sinCambios = True
+            SyncLock escritoras
+                escritoras.Add(Me)
+            End SyncLock
         End If
     End Sub
 
     Private Sub TerminarEscritura(sql As String)
-        If escribiendo Then Ejecutar(sql)
+        If Not escribiendo Then Return
         escribiendo = False
+        Try
+            Ejecutar(sql)
+            If sql = "ROLLBACK" AndAlso ajenas.Count > 0 Then
+                Ejecutar("BEGIN IMMEDIATE")
+                Reaplicar()
+                Ejecutar("COMMIT")
+            End If
+        Finally
+            ajenas.Clear()
+            SyncLock escritoras
+                escritoras.Remove(Me)
+            End SyncLock
+        End Try
     End Sub
 
     Public Sub ConfirmarTransaccion()
@@ -316,8 +337,124 @@ Friend Class SesionSql
     Public Function RevertirAPunto(nombre As String) As Boolean
         If Not puntos.Contains(nombre) Then Return False
         Ejecutar("ROLLBACK TO [" & nombre.Replace("]", "]]") & "]")
+        Reaplicar()
         Return True
     End Function
+
+    ' ---------------------------------------------------------------- writes beside another transaction
+
+    ' SQL Server locks rows: a write of a connection without a transaction goes through at once
+    ' while another connection's transaction holds other rows, and stays whether that transaction
+    ' commits or rolls back. SQLite has one writer a database, so such a write runs inside the open
+    ' transaction, on its connection (for the rest of the batch), and the rows it leaves are kept
+    ' to be written again if that transaction rolls back. A write to a row that the transaction
+    ' itself wrote is undone and waits for its end, as the row lock makes it wait.
+    Private Shared ReadOnly escritoras As New List(Of SesionSql)
+    <ThreadStatic> Private Shared callado As Boolean
+    Private ReadOnly propias As New HashSet(Of String)
+    Private recolector As HashSet(Of String)
+    Private ReadOnly ajenas As New Dictionary(Of String, String)
+    Private prestamista As SesionSql
+    Private propia As SqliteConnection
+    Private alLado As Boolean
+    Private nivel As Integer
+
+    Private Function EscribirAlLado(s As List(Of Token), res As List(Of Resultado)) As Boolean
+        Dim antes As Integer = res.Count
+        If prestamista Is Nothing Then
+            Dim a As SesionSql
+            SyncLock escritoras
+                a = escritoras.FirstOrDefault(Function(e) e IsNot Me AndAlso Catalogo.Ruta(e.BaseDatos) = Catalogo.Ruta(BaseDatos))
+            End SyncLock
+            If a Is Nothing Then Return False
+            ' a write that does not need the database (a temporary table) goes on without waiting
+            Ejecutar("PRAGMA busy_timeout=0")
+            callado = True
+            alLado = True
+            Try
+                EjecutarSentencia(s, res)
+                Return True
+            Catch ex As ErrorSql When ex.Numero = 1222
+                res.RemoveRange(antes, res.Count - antes)
+            Finally
+                callado = False
+                alLado = False
+                Ejecutar("PRAGMA busy_timeout=30000")
+            End Try
+            Threading.Monitor.Enter(a)
+            If Not a.escribiendo Then
+                Threading.Monitor.Exit(a)
+                Return False
+            End If
+            prestamista = a
+            propia = cn
+            cn = a.cn
+        End If
+        Dim p As SesionSql = prestamista
+        Dim mias As New HashSet(Of String)
+        p.recolector = mias
+        alLado = True
+        Ejecutar("SAVEPOINT __al_lado")
+        Try
+            EjecutarSentencia(s, res)
+        Catch
+            Ejecutar("ROLLBACK TO __al_lado")
+            Ejecutar("RELEASE __al_lado")
+            Throw
+        Finally
+            p.recolector = p.propias
+            alLado = False
+        End Try
+        If mias.Overlaps(p.propias) Then
+            Ejecutar("ROLLBACK TO __al_lado")
+            Ejecutar("RELEASE __al_lado")
+            res.RemoveRange(antes, res.Count - antes)
+            Devolver()
+            Dim limite As DateTime = DateTime.Now.AddSeconds(30)
+            While p.escribiendo
+                If DateTime.Now > limite Then Throw New ErrorSql(1222, "Lock request time out period exceeded.")
+                Threading.Thread.Sleep(20)
+            End While
+            Return False
+        End If
+        Ejecutar("RELEASE __al_lado")
+        For Each clave In mias
+            p.ajenas(clave) = Imagen(clave)
+        Next
+        Return True
+    End Function
+
+    ''' <summary>The INSERT that writes the row again as it is now, or Nothing when it is gone.</summary>
+    Private Function Imagen(clave As String) As String
+        Dim partes As String() = clave.Split("|"c)
+        Dim tabla As String = "[" & partes(0) & "].[" & partes(1) & "]"
+        Dim cols As List(Of String) = NombresColumnas(partes(0), partes(1))
+        Dim r As Object = Escalar("SELECT 'INSERT INTO " & tabla & " (rowid" & String.Concat(cols.Select(Function(c) ", [" & c & "]")) & ") VALUES (' || rowid" &
+                                  String.Concat(cols.Select(Function(c) " || ', ' || quote([" & c & "])")) & " || ')' FROM " & tabla & " WHERE rowid = " & partes(2))
+        Return If(TypeOf r Is String, CStr(r), Nothing)
+    End Function
+
+    Private Sub Reaplicar()
+        Dim guardado As HashSet(Of String) = recolector
+        recolector = New HashSet(Of String)
+        Try
+            For Each fila In ajenas
+                Dim partes As String() = fila.Key.Split("|"c)
+                Ejecutar("DELETE FROM [" & partes(0) & "].[" & partes(1) & "] WHERE rowid = " & partes(2))
+                If fila.Value IsNot Nothing Then Ejecutar(fila.Value)
+            Next
+        Finally
+            recolector = guardado
+        End Try
+    End Sub
+
+    ''' <summary>Back to this session's own connection after a batch that wrote beside another transaction.</summary>
+    Private Sub Devolver()
+        If prestamista Is Nothing Then Return
+        cn = propia
+        Threading.Monitor.Exit(prestamista)
+        prestamista = Nothing
+    End Sub
 
     ''' <summary>sp_reset_connection: a pooled connection is handed out again. Returns True when an
     ''' open transaction was rolled back.</summary>
@@ -358,6 +495,7 @@ Friend Class SesionSql
             Next
         End If
         Dim sentencias = Lexico.Dividir(Lexico.Tokenizar(texto))
+        nivel += 1
         Try
             EjecutarRango(sentencias, 0, sentencias.Count, resultados)
         Catch ex As Retorno
@@ -369,6 +507,8 @@ Friend Class SesionSql
             Console.Error.WriteLine("SqlServer (stand-in): " & ex.ToString() & " <- " & texto)
             Throw New ErrorSql(50000, ex.Message)
         Finally
+            nivel -= 1
+            If nivel = 0 Then Devolver()
             If parametros IsNot Nothing Then
                 For Each p In parametros
                     Dim v As Variable = Nothing
@@ -482,8 +622,10 @@ Friend Class SesionSql
 
     Private Sub EjecutarSentencia(s As List(Of Token), res As List(Of Resultado))
         Dim p As Token = s(0)
-        If Not p.EsAlguna("SELECT", "(", "DECLARE", "SET", "PRINT", "USE", "GO", "RETURN", "RAISERROR", "THROW", "BEGIN", "COMMIT", "ROLLBACK", "SAVE", "ELSE") OrElse
-           s.Any(Function(x) x.Es("INTO")) Then AsegurarEscritura()
+        Dim escribe As Boolean = Not p.EsAlguna("SELECT", "(", "DECLARE", "SET", "PRINT", "USE", "GO", "RETURN", "RAISERROR", "THROW", "BEGIN", "COMMIT", "ROLLBACK", "SAVE", "ELSE") OrElse
+           s.Any(Function(x) x.Es("INTO"))
+        If escribe Then AsegurarEscritura()
+        If escribe AndAlso Not EnTransaccion AndAlso Not alLado AndAlso Not p.EsAlguna("EXEC", "EXECUTE") AndAlso EscribirAlLado(s, res) Then Return
         Select Case p.Mayus
             Case "SELECT", "WITH", "("
                 If p.Es("SELECT") AndAlso s.Count > 2 AndAlso s(1).Tipo = TipoToken.Variable AndAlso (s(2).EsSimbolo("=") OrElse s(2).EsSimbolo("+=")) Then

@@ -24,31 +24,39 @@ Friend Class SesionTds
                 Dim tipo As Byte, estado As Byte
                 Dim datos As Byte() = LeerMensaje(tipo, estado)
                 If datos Is Nothing Then Exit Do
-                ' RESETCONNECTION / RESETCONNECTIONSKIPTRAN: a pooled connection is reused.
-                If (estado And &H18) <> 0 AndAlso sesion IsNot Nothing Then
-                    If sesion.Reiniciar((estado And &H10) <> 0) Then descriptor = 0
-                End If
-                Select Case tipo
-                    Case &H12 : Prelogin()
-                    Case &H10 : Login(datos)
-                    Case &H1 : Lote(datos)
-                    Case &H3 : Rpc(datos)
-                    Case &H7 : Carga(datos)
-                    Case &HE : Transaccion(datos)
-                    Case &H6 : Atencion()
-                    Case Else
-                        Dim w As New EscritorTds()
-                        w.ErrorToken(50000, 20, "Tipo de paquete TDS no soportado: " & tipo)
-                        w.Done(&HFD, 2, 0, 0)
-                        Enviar(w)
-                End Select
+                ' the session is held while it works: a write of another session may run on its
+                ' connection, inside its transaction (SesionSql.EscribirAlLado)
+                SyncLock If(CObj(sesion), Me)
+                    ' RESETCONNECTION / RESETCONNECTIONSKIPTRAN: a pooled connection is reused.
+                    If (estado And &H18) <> 0 AndAlso sesion IsNot Nothing Then
+                        If sesion.Reiniciar((estado And &H10) <> 0) Then descriptor = 0
+                    End If
+                    Select Case tipo
+                        Case &H12 : Prelogin()
+                        Case &H10 : Login(datos)
+                        Case &H1 : Lote(datos)
+                        Case &H3 : Rpc(datos)
+                        Case &H7 : Carga(datos)
+                        Case &HE : Transaccion(datos)
+                        Case &H6 : Atencion()
+                        Case Else
+                            Dim w As New EscritorTds()
+                            w.ErrorToken(50000, 20, "Tipo de paquete TDS no soportado: " & tipo)
+                            w.Done(&HFD, 2, 0, 0)
+                            Enviar(w)
+                    End Select
+                End SyncLock
             Loop
         Catch ex As IOException
         Catch ex As ObjectDisposedException
         Catch ex As Exception
             Console.Error.WriteLine("SqlServer (stand-in): " & ex.ToString())
         Finally
-            If sesion IsNot Nothing Then sesion.Cerrar()
+            If sesion IsNot Nothing Then
+                SyncLock sesion
+                    sesion.Cerrar()
+                End SyncLock
+            End If
             cliente.Close()
         End Try
     End Sub
