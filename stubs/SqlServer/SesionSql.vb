@@ -964,6 +964,7 @@ Friend Class SesionSql
     ' SqlBulkCopy reads the table's columns (SET FMTONLY ON select * from t) and their collations
     ' (sp_tablecollations_100), sends INSERT BULK t (...) and then the rows in a bulk-load message.
     Private destinoBulk As String
+    Private conservarNulos As Boolean
 
     Private Function Colaciones(tabla As String) As Resultado
         Dim nombre As String = tabla.Split("."c).Last().Trim("["c, "]"c)
@@ -987,21 +988,26 @@ Friend Class SesionSql
         Dim tr As New Traductor(Me, s.GetRange(2, If(fin < 0, s.Count, fin) - 2))
         tr.Preparar()
         destinoBulk = Lexico.Texto(tr.Tokens)
+        conservarNulos = s.Any(Function(x) x.Es("KEEP_NULLS"))
     End Sub
 
-    ''' <summary>Inserts the rows of a bulk load into the table of the last INSERT BULK.</summary>
+    ''' <summary>Inserts the rows of a bulk load into the table of the last INSERT BULK. Without
+    ''' KEEP_NULLS a null value leaves the column to its default, as in SQL Server.</summary>
     Public Function CargarFilas(columnas As List(Of String), filas As List(Of Object())) As Long
         If destinoBulk Is Nothing Then Throw New ErrorSql(4804, "The bulk load data came without INSERT BULK.")
-        Dim sql As String = "INSERT INTO " & destinoBulk & " (" & String.Join(", ", columnas.Select(Function(c) "[" & c.Replace("]", "]]") & "]")) &
-            ") VALUES (" & String.Join(", ", columnas.Select(Function(c, i) "@p" & i)) & ")"
+        Dim destino As String = destinoBulk
         destinoBulk = Nothing
         AsegurarEscritura()
+        Dim sql As String = ""
         Try
             Using cmd As SqliteCommand = cn.CreateCommand()
-                cmd.CommandText = sql
                 For Each fila In filas
+                    Dim usadas As List(Of Integer) = Enumerable.Range(0, fila.Length).Where(Function(i) conservarNulos OrElse Not TypeOf fila(i) Is DBNull).ToList()
+                    sql = "INSERT INTO " & destino & If(usadas.Count = 0, " DEFAULT VALUES", " (" & String.Join(", ", usadas.Select(Function(i) "[" & columnas(i).Replace("]", "]]") & "]")) &
+                        ") VALUES (" & String.Join(", ", usadas.Select(Function(i) "@p" & i)) & ")")
+                    cmd.CommandText = sql
                     cmd.Parameters.Clear()
-                    For i As Integer = 0 To fila.Length - 1
+                    For Each i In usadas
                         cmd.Parameters.Add(New SqliteParameter("@p" & i, ParaSqlite(fila(i))))
                     Next
                     cmd.ExecuteNonQuery()
