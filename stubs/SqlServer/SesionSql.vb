@@ -23,7 +23,7 @@ Friend Class SesionSql
     Public NoCount As Boolean
     Public FmtOnly As Boolean
     Public FilasAfectadas As Long
-    Private cn As SqliteConnection
+    Private ReadOnly cn As SqliteConnection
     Private ReadOnly adjuntas As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly puntos As New List(Of String)
     Private variables As New Dictionary(Of String, Variable)(StringComparer.OrdinalIgnoreCase)
@@ -42,8 +42,7 @@ Friend Class SesionSql
         ' journal_mode=Delete, which waits for every other session that has the file open.
         cn = New SqliteConnection("Data Source=" & Catalogo.Ruta(nombre) & ";Version=3;Pooling=False;Journal Mode=WAL")
         cn.Open()
-        recolector = propias
-        AddHandler cn.Update, Sub(o, e) If escribiendo Then recolector.Add(e.Database & "|" & e.Table & "|" & e.RowId)
+        AddHandler cn.Update, Sub(o, e) If recolector IsNot Nothing Then recolector.Add(e.Database & "|" & e.Table & "|" & e.RowId)
         Escalar("PRAGMA busy_timeout=30000")
         For Each vista As String In VistasSistema()
             Ejecutar(vista)
@@ -76,7 +75,6 @@ Friend Class SesionSql
     Private Function Ejecutar(sql As String) As Integer
         Using cmd As SqliteCommand = cn.CreateCommand()
             cmd.CommandText = sql
-            If callado Then cmd.CommandTimeout = 0
             Return cmd.ExecuteNonQuery()
         End Using
     End Function
@@ -103,7 +101,7 @@ Friend Class SesionSql
     Private Function Comando(tokens As List(Of Token)) As SqliteCommand
         Dim cmd As SqliteCommand = cn.CreateCommand()
         cmd.CommandText = Lexico.Texto(tokens)
-        cmd.CommandTimeout = If(callado, 0, 30)
+        cmd.CommandTimeout = 30
         Dim vistos As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         For Each tk In tokens
             If tk.Tipo = TipoToken.Variable AndAlso Not tk.Texto.StartsWith("@@") AndAlso vistos.Add(tk.Texto) Then
@@ -121,7 +119,7 @@ Friend Class SesionSql
     Private Shared Function ErrorDe(ex As SqliteException, sql As String) As ErrorSql
         Dim lineas As String() = ex.Message.Split(ChrW(10))
         Dim m As String = lineas(lineas.Length - 1).Trim()
-        If Not callado Then Console.Error.WriteLine("SqlServer (stand-in): " & m & " <- " & sql)
+        Console.Error.WriteLine("SqlServer (stand-in): " & m & " <- " & sql)
         Dim r As Text.RegularExpressions.Match
         r = Text.RegularExpressions.Regex.Match(m, "UNIQUE constraint failed: (\w+)\.")
         If r.Success Then Return New ErrorSql(2627, "Violation of PRIMARY KEY constraint 'PK_" & r.Groups(1).Value & "'. Cannot insert duplicate key in object 'dbo." & r.Groups(1).Value & "'.", 14)
@@ -277,7 +275,6 @@ Friend Class SesionSql
 
     Public Sub IniciarTransaccion()
         If EnTransaccion Then Throw New ErrorSql(3910, "Transaction context in use by another session.")
-        Devolver()
         AdjuntarTodas()
         EnTransaccion = True
         escribiendo = False
@@ -288,8 +285,10 @@ Friend Class SesionSql
         If EnTransaccion AndAlso Not escribiendo Then
             Ejecutar("BEGIN IMMEDIATE")
             propias.Clear()
+            recolector = propias
             escribiendo = True
             sinCambios = True
+            conEsquema = False
             SyncLock escritoras
                 escritoras.Add(Me)
             End SyncLock
@@ -299,15 +298,10 @@ Friend Class SesionSql
     Private Sub TerminarEscritura(sql As String)
         If Not escribiendo Then Return
         escribiendo = False
+        recolector = Nothing
         Try
             Ejecutar(sql)
-            If sql = "ROLLBACK" AndAlso ajenas.Count > 0 Then
-                Ejecutar("BEGIN IMMEDIATE")
-                Reaplicar()
-                Ejecutar("COMMIT")
-            End If
         Finally
-            ajenas.Clear()
             SyncLock escritoras
                 escritoras.Remove(Me)
             End SyncLock
@@ -337,91 +331,68 @@ Friend Class SesionSql
     Public Function RevertirAPunto(nombre As String) As Boolean
         If Not puntos.Contains(nombre) Then Return False
         Ejecutar("ROLLBACK TO [" & nombre.Replace("]", "]]") & "]")
-        Reaplicar()
         Return True
     End Function
 
     ' ---------------------------------------------------------------- writes beside another transaction
 
     ' SQL Server locks rows: a write of a connection without a transaction goes through at once
-    ' while another connection's transaction holds other rows, and stays whether that transaction
-    ' commits or rolls back. SQLite has one writer a database, so such a write runs inside the open
-    ' transaction, on its connection (for the rest of the batch), and the rows it leaves are kept
-    ' to be written again if that transaction rolls back. A write to a row that the transaction
-    ' itself wrote is undone and waits for its end, as the row lock makes it wait.
+    ' while another connection's transaction holds other rows. SQLite has one writer a database, so
+    ' the open transaction steps aside: its rows are read as they stand, it is rolled back, the write
+    ' runs and commits on its own connection, and the transaction begins again with its rows written
+    ' back. A write that meets a row of that transaction is undone and waits for its end, as the row
+    ' lock makes it wait. A transaction that changed the schema or holds a save point does not step
+    ' aside: the write waits.
     Private Shared ReadOnly escritoras As New List(Of SesionSql)
-    <ThreadStatic> Private Shared callado As Boolean
     Private ReadOnly propias As New HashSet(Of String)
     Private recolector As HashSet(Of String)
-    Private ReadOnly ajenas As New Dictionary(Of String, String)
-    Private prestamista As SesionSql
-    Private propia As SqliteConnection
+    Private conEsquema As Boolean
     Private alLado As Boolean
-    Private nivel As Integer
 
     Private Function EscribirAlLado(s As List(Of Token), res As List(Of Resultado)) As Boolean
+        Dim a As SesionSql
+        SyncLock escritoras
+            a = escritoras.FirstOrDefault(Function(e) e IsNot Me AndAlso Catalogo.Ruta(e.BaseDatos) = Catalogo.Ruta(BaseDatos))
+        End SyncLock
+        If a Is Nothing Then Return False
         Dim antes As Integer = res.Count
-        If prestamista Is Nothing Then
-            Dim a As SesionSql
-            SyncLock escritoras
-                a = escritoras.FirstOrDefault(Function(e) e IsNot Me AndAlso Catalogo.Ruta(e.BaseDatos) = Catalogo.Ruta(BaseDatos))
-            End SyncLock
-            If a Is Nothing Then Return False
-            ' a write that does not need the database (a temporary table) goes on without waiting
-            Ejecutar("PRAGMA busy_timeout=0")
-            callado = True
-            alLado = True
+        Dim choca As Boolean
+        SyncLock a
+            If Not a.escribiendo OrElse a.conEsquema OrElse a.puntos.Count > 0 Then Return False
+            Dim filas As Dictionary(Of String, String) = a.propias.ToDictionary(Function(k) k, Function(k) a.Imagen(k))
+            a.Ejecutar("ROLLBACK")
             Try
-                EjecutarSentencia(s, res)
-                Return True
-            Catch ex As ErrorSql When ex.Numero = 1222
-                res.RemoveRange(antes, res.Count - antes)
+                Dim mias As New HashSet(Of String)
+                Ejecutar("BEGIN IMMEDIATE")
+                recolector = mias
+                alLado = True
+                Try
+                    EjecutarSentencia(s, res)
+                Catch
+                    Ejecutar("ROLLBACK")
+                    Throw
+                Finally
+                    recolector = Nothing
+                    alLado = False
+                End Try
+                choca = mias.Overlaps(filas.Keys)
+                Ejecutar(If(choca, "ROLLBACK", "COMMIT"))
             Finally
-                callado = False
-                alLado = False
-                Ejecutar("PRAGMA busy_timeout=30000")
+                a.Ejecutar("BEGIN IMMEDIATE")
+                a.Reaplicar(filas)
             End Try
-            Threading.Monitor.Enter(a)
-            If Not a.escribiendo Then
-                Threading.Monitor.Exit(a)
-                Return False
+        End SyncLock
+        If Not choca Then Return True
+        res.RemoveRange(antes, res.Count - antes)
+        Dim limite As DateTime = DateTime.Now.AddSeconds(30)
+        While a.escribiendo
+            If DateTime.Now > limite Then
+                Console.Error.WriteLine("SqlServer (stand-in): row lock wait timed out <- " & Lexico.Texto(s))
+                Throw New ErrorSql(1222, "Lock request time out period exceeded.")
             End If
-            prestamista = a
-            propia = cn
-            cn = a.cn
-        End If
-        Dim p As SesionSql = prestamista
-        Dim mias As New HashSet(Of String)
-        p.recolector = mias
-        alLado = True
-        Ejecutar("SAVEPOINT __al_lado")
-        Try
-            EjecutarSentencia(s, res)
-        Catch
-            Ejecutar("ROLLBACK TO __al_lado")
-            Ejecutar("RELEASE __al_lado")
-            Throw
-        Finally
-            p.recolector = p.propias
-            alLado = False
-        End Try
-        If mias.Overlaps(p.propias) Then
-            Ejecutar("ROLLBACK TO __al_lado")
-            Ejecutar("RELEASE __al_lado")
-            res.RemoveRange(antes, res.Count - antes)
-            Devolver()
-            Dim limite As DateTime = DateTime.Now.AddSeconds(30)
-            While p.escribiendo
-                If DateTime.Now > limite Then Throw New ErrorSql(1222, "Lock request time out period exceeded.")
-                Threading.Thread.Sleep(20)
-            End While
-            Return False
-        End If
-        Ejecutar("RELEASE __al_lado")
-        For Each clave In mias
-            p.ajenas(clave) = Imagen(clave)
-        Next
-        Return True
+            Threading.Thread.Sleep(20)
+        End While
+        Return False
     End Function
 
     ''' <summary>The INSERT that writes the row again as it is now, or Nothing when it is gone.</summary>
@@ -434,26 +405,12 @@ Friend Class SesionSql
         Return If(TypeOf r Is String, CStr(r), Nothing)
     End Function
 
-    Private Sub Reaplicar()
-        Dim guardado As HashSet(Of String) = recolector
-        recolector = New HashSet(Of String)
-        Try
-            For Each fila In ajenas
-                Dim partes As String() = fila.Key.Split("|"c)
-                Ejecutar("DELETE FROM [" & partes(0) & "].[" & partes(1) & "] WHERE rowid = " & partes(2))
-                If fila.Value IsNot Nothing Then Ejecutar(fila.Value)
-            Next
-        Finally
-            recolector = guardado
-        End Try
-    End Sub
-
-    ''' <summary>Back to this session's own connection after a batch that wrote beside another transaction.</summary>
-    Private Sub Devolver()
-        If prestamista Is Nothing Then Return
-        cn = propia
-        Threading.Monitor.Exit(prestamista)
-        prestamista = Nothing
+    Private Sub Reaplicar(filas As Dictionary(Of String, String))
+        For Each fila In filas
+            Dim partes As String() = fila.Key.Split("|"c)
+            Ejecutar("DELETE FROM [" & partes(0) & "].[" & partes(1) & "] WHERE rowid = " & partes(2))
+            If fila.Value IsNot Nothing Then Ejecutar(fila.Value)
+        Next
     End Sub
 
     ''' <summary>sp_reset_connection: a pooled connection is handed out again. Returns True when an
@@ -495,7 +452,6 @@ Friend Class SesionSql
             Next
         End If
         Dim sentencias = Lexico.Dividir(Lexico.Tokenizar(texto))
-        nivel += 1
         Try
             EjecutarRango(sentencias, 0, sentencias.Count, resultados)
         Catch ex As Retorno
@@ -507,8 +463,6 @@ Friend Class SesionSql
             Console.Error.WriteLine("SqlServer (stand-in): " & ex.ToString() & " <- " & texto)
             Throw New ErrorSql(50000, ex.Message)
         Finally
-            nivel -= 1
-            If nivel = 0 Then Devolver()
             If parametros IsNot Nothing Then
                 For Each p In parametros
                     Dim v As Variable = Nothing
@@ -701,6 +655,7 @@ Friend Class SesionSql
     End Sub
 
     Private Sub Versionar()
+        If escribiendo Then conEsquema = True
         Threading.Interlocked.Increment(Catalogo.VersionEsquema)
     End Sub
 
