@@ -24,8 +24,8 @@ Friend Class SesionTds
                 Dim tipo As Byte, estado As Byte
                 Dim datos As Byte() = LeerMensaje(tipo, estado)
                 If datos Is Nothing Then Exit Do
-                ' the session is held while it works: a write of another session may run on its
-                ' connection, inside its transaction (SesionSql.EscribirAlLado)
+                ' the session is held while it works: a write of another session may make its
+                ' open transaction step aside, on its connection (SesionSql.EscribirAlLado)
                 SyncLock If(CObj(sesion), Me)
                     ' RESETCONNECTION / RESETCONNECTIONSKIPTRAN: a pooled connection is reused.
                     If (estado And &H18) <> 0 AndAlso sesion IsNot Nothing Then
