@@ -340,9 +340,9 @@ Friend Class SesionSql
     ' while another connection's transaction holds other rows. SQLite has one writer a database, so
     ' the open transaction steps aside: its rows are read as they stand, it is rolled back, the write
     ' runs and commits on its own connection, and the transaction begins again with its rows written
-    ' back. A write that meets a row of that transaction is undone and waits for its end, as the row
-    ' lock makes it wait. A transaction that changed the schema or holds a save point does not step
-    ' aside: the write waits.
+    ' back. A write that meets a row of that transaction is undone and waits
+    ' for its end, as the row lock makes it wait. A transaction that changed the schema or holds a
+    ' save point does not step aside: the write waits.
     Private Shared ReadOnly escritoras As New List(Of SesionSql)
     Private ReadOnly propias As New HashSet(Of String)
     Private recolector As HashSet(Of String)
@@ -364,6 +364,12 @@ Friend Class SesionSql
             Try
                 Dim mias As New HashSet(Of String)
                 Ejecutar("BEGIN IMMEDIATE")
+                ' the rows the transaction added are there while the write runs, so that new rows
+                ' take the next ids, and are not committed with it
+                Dim nuevas As List(Of String) = filas.Keys.Where(Function(k) filas(k) IsNot Nothing AndAlso Imagen(k) Is Nothing).ToList()
+                For Each k In nuevas
+                    Ejecutar(filas(k))
+                Next
                 recolector = mias
                 alLado = True
                 Try
@@ -376,6 +382,7 @@ Friend Class SesionSql
                     alLado = False
                 End Try
                 choca = mias.Overlaps(filas.Keys)
+                If Not choca Then Reaplicar(nuevas.ToDictionary(Function(k) k, Function(k) CStr(Nothing)))
                 Ejecutar(If(choca, "ROLLBACK", "COMMIT"))
             Finally
                 a.Ejecutar("BEGIN IMMEDIATE")
