@@ -21,6 +21,7 @@ Friend Class SesionSql
     Public ReadOnly BaseDatos As String
     Public EnTransaccion As Boolean
     Public NoCount As Boolean
+    Public FmtOnly As Boolean
     Public FilasAfectadas As Long
     Private ReadOnly cn As SqliteConnection
     Private ReadOnly adjuntas As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
@@ -41,6 +42,7 @@ Friend Class SesionSql
         ' journal_mode=Delete, which waits for every other session that has the file open.
         cn = New SqliteConnection("Data Source=" & Catalogo.Ruta(nombre) & ";Version=3;Pooling=False;Journal Mode=WAL")
         cn.Open()
+        AddHandler cn.Update, Sub(o, e) If recolector IsNot Nothing Then recolector.Add(e.Database & "|" & e.Table & "|" & e.RowId)
         Escalar("PRAGMA busy_timeout=30000")
         For Each vista As String In VistasSistema()
             Ejecutar(vista)
@@ -237,13 +239,18 @@ Friend Class SesionSql
         If clave.Equals(Path.GetFileNameWithoutExtension(Catalogo.Ruta(BaseDatos)), StringComparison.OrdinalIgnoreCase) Then Return "main"
         If adjuntas.Contains(clave) Then Return clave
         Catalogo.Asegurar(nombre)
-        If EnTransaccion Then Throw New ErrorSql(911, "Database '" & nombre & "' cannot be opened inside this transaction (stand-in: it is attached when a transaction begins).")
+        ' SQLite attaches only outside its transaction: one that has written nothing yet (its first
+        ' write is the statement naming this database) is begun again after the attach.
+        Dim reabrir As Boolean = escribiendo
+        If reabrir AndAlso Not sinCambios Then Throw New ErrorSql(911, "Database '" & nombre & "' cannot be opened inside this transaction (stand-in: it is attached when a transaction begins or before its first write).")
+        If reabrir Then TerminarEscritura("ROLLBACK")
         Using cmd As SqliteCommand = cn.CreateCommand()
             cmd.CommandText = "ATTACH DATABASE @ruta AS [" & clave & "]"
             cmd.Parameters.Add(New SqliteParameter("@ruta", Catalogo.Ruta(nombre)))
             cmd.ExecuteNonQuery()
         End Using
         adjuntas.Add(clave)
+        If reabrir Then AsegurarEscritura()
         Return clave
     End Function
 
@@ -264,6 +271,7 @@ Friend Class SesionSql
     ' then the reads see what is committed, as READ COMMITTED does, and other sessions can still
     ' write while this one only holds an open transaction.
     Private escribiendo As Boolean
+    Private sinCambios As Boolean
 
     Public Sub IniciarTransaccion()
         If EnTransaccion Then Throw New ErrorSql(3910, "Transaction context in use by another session.")
@@ -276,27 +284,46 @@ Friend Class SesionSql
     Private Sub AsegurarEscritura()
         If EnTransaccion AndAlso Not escribiendo Then
             Ejecutar("BEGIN IMMEDIATE")
+            propias.Clear()
+            recolector = propias
             escribiendo = True
+            sinCambios = True
+            conEsquema = False
+            SyncLock escritoras
+                escritoras.Add(Me)
+            End SyncLock
         End If
+    End Sub
+
+    Private Sub TerminarEscritura(sql As String)
+        If Not escribiendo Then Return
+        escribiendo = False
+        recolector = Nothing
+        Try
+            Ejecutar(sql)
+        Finally
+            SyncLock escritoras
+                escritoras.Remove(Me)
+            End SyncLock
+        End Try
     End Sub
 
     Public Sub ConfirmarTransaccion()
         If Not EnTransaccion Then Throw New ErrorSql(3902, "The COMMIT TRANSACTION request has no corresponding BEGIN TRANSACTION.")
-        If escribiendo Then Ejecutar("COMMIT")
+        TerminarEscritura("COMMIT")
         EnTransaccion = False
-        escribiendo = False
     End Sub
 
     Public Sub RevertirTransaccion()
         If Not EnTransaccion Then Throw New ErrorSql(3903, "The ROLLBACK TRANSACTION request has no corresponding BEGIN TRANSACTION.")
-        If escribiendo Then Ejecutar("ROLLBACK")
+        TerminarEscritura("ROLLBACK")
         EnTransaccion = False
-        escribiendo = False
     End Sub
 
     Public Sub PuntoGuardado(nombre As String)
         If Not EnTransaccion Then Throw New ErrorSql(628, "Cannot issue SAVE TRANSACTION when there is no active transaction.")
         AsegurarEscritura()
+        sinCambios = False
         Ejecutar("SAVEPOINT [" & nombre.Replace("]", "]]") & "]")
         puntos.Add(nombre)
     End Sub
@@ -307,10 +334,97 @@ Friend Class SesionSql
         Return True
     End Function
 
+    ' ---------------------------------------------------------------- writes beside another transaction
+
+    ' SQL Server locks rows: a write of a connection without a transaction goes through at once
+    ' while another connection's transaction holds other rows. SQLite has one writer a database, so
+    ' the open transaction steps aside: its rows are read as they stand, it is rolled back, the write
+    ' runs and commits on its own connection, and the transaction begins again with its rows written
+    ' back. A write that meets a row of that transaction is undone and waits
+    ' for its end, as the row lock makes it wait. A transaction that changed the schema or holds a
+    ' save point does not step aside: the write waits.
+    Private Shared ReadOnly escritoras As New List(Of SesionSql)
+    Private ReadOnly propias As New HashSet(Of String)
+    Private recolector As HashSet(Of String)
+    Private conEsquema As Boolean
+    Private alLado As Boolean
+
+    Private Function EscribirAlLado(s As List(Of Token), res As List(Of Resultado)) As Boolean
+        Dim a As SesionSql
+        SyncLock escritoras
+            a = escritoras.FirstOrDefault(Function(e) e IsNot Me AndAlso Catalogo.Ruta(e.BaseDatos) = Catalogo.Ruta(BaseDatos))
+        End SyncLock
+        If a Is Nothing Then Return False
+        Dim antes As Integer = res.Count
+        Dim choca As Boolean
+        SyncLock a
+            If Not a.escribiendo OrElse a.conEsquema OrElse a.puntos.Count > 0 Then Return False
+            Dim filas As Dictionary(Of String, String) = a.propias.ToDictionary(Function(k) k, Function(k) a.Imagen(k))
+            a.Ejecutar("ROLLBACK")
+            Try
+                Dim mias As New HashSet(Of String)
+                Ejecutar("BEGIN IMMEDIATE")
+                ' the rows the transaction added are there while the write runs, so that new rows
+                ' take the next ids, and are not committed with it
+                Dim nuevas As List(Of String) = filas.Keys.Where(Function(k) filas(k) IsNot Nothing AndAlso Imagen(k) Is Nothing).ToList()
+                For Each k In nuevas
+                    Ejecutar(filas(k))
+                Next
+                recolector = mias
+                alLado = True
+                Try
+                    EjecutarSentencia(s, res)
+                Catch
+                    Ejecutar("ROLLBACK")
+                    Throw
+                Finally
+                    recolector = Nothing
+                    alLado = False
+                End Try
+                choca = mias.Overlaps(filas.Keys)
+                If Not choca Then Reaplicar(nuevas.ToDictionary(Function(k) k, Function(k) CStr(Nothing)))
+                Ejecutar(If(choca, "ROLLBACK", "COMMIT"))
+            Finally
+                a.Ejecutar("BEGIN IMMEDIATE")
+                a.Reaplicar(filas)
+            End Try
+        End SyncLock
+        If Not choca Then Return True
+        res.RemoveRange(antes, res.Count - antes)
+        Dim limite As DateTime = DateTime.Now.AddSeconds(30)
+        While a.escribiendo
+            If DateTime.Now > limite Then
+                Console.Error.WriteLine("SqlServer (stand-in): row lock wait timed out <- " & Lexico.Texto(s))
+                Throw New ErrorSql(1222, "Lock request time out period exceeded.")
+            End If
+            Threading.Thread.Sleep(20)
+        End While
+        Return False
+    End Function
+
+    ''' <summary>The INSERT that writes the row again as it is now, or Nothing when it is gone.</summary>
+    Private Function Imagen(clave As String) As String
+        Dim partes As String() = clave.Split("|"c)
+        Dim tabla As String = "[" & partes(0) & "].[" & partes(1) & "]"
+        Dim cols As List(Of String) = NombresColumnas(partes(0), partes(1))
+        Dim r As Object = Escalar("SELECT 'INSERT INTO " & tabla & " (rowid" & String.Concat(cols.Select(Function(c) ", [" & c & "]")) & ") VALUES (' || rowid" &
+                                  String.Concat(cols.Select(Function(c) " || ', ' || quote([" & c & "])")) & " || ')' FROM " & tabla & " WHERE rowid = " & partes(2))
+        Return If(TypeOf r Is String, CStr(r), Nothing)
+    End Function
+
+    Private Sub Reaplicar(filas As Dictionary(Of String, String))
+        For Each fila In filas
+            Dim partes As String() = fila.Key.Split("|"c)
+            Ejecutar("DELETE FROM [" & partes(0) & "].[" & partes(1) & "] WHERE rowid = " & partes(2))
+            If fila.Value IsNot Nothing Then Ejecutar(fila.Value)
+        Next
+    End Sub
+
     ''' <summary>sp_reset_connection: a pooled connection is handed out again. Returns True when an
     ''' open transaction was rolled back.</summary>
     Public Function Reiniciar(conservarTransaccion As Boolean) As Boolean
         NoCount = False
+        FmtOnly = False
         If EnTransaccion AndAlso Not conservarTransaccion Then
             Try
                 RevertirTransaccion()
@@ -440,6 +554,7 @@ Friend Class SesionSql
         End If
         If s.Count = 1 AndAlso (s(0).Es("END") OrElse s(0).Es("GO")) Then Return i + 1
         EjecutarSentencia(s, res)
+        If escribiendo Then sinCambios = False
         Return i + 1
     End Function
 
@@ -468,8 +583,10 @@ Friend Class SesionSql
 
     Private Sub EjecutarSentencia(s As List(Of Token), res As List(Of Resultado))
         Dim p As Token = s(0)
-        If Not p.EsAlguna("SELECT", "(", "DECLARE", "SET", "PRINT", "USE", "GO", "RETURN", "RAISERROR", "THROW", "BEGIN", "COMMIT", "ROLLBACK", "SAVE", "ELSE") OrElse
-           s.Any(Function(x) x.Es("INTO")) Then AsegurarEscritura()
+        Dim escribe As Boolean = Not p.EsAlguna("SELECT", "(", "DECLARE", "SET", "PRINT", "USE", "GO", "RETURN", "RAISERROR", "THROW", "BEGIN", "COMMIT", "ROLLBACK", "SAVE", "ELSE") OrElse
+           s.Any(Function(x) x.Es("INTO"))
+        If escribe Then AsegurarEscritura()
+        If escribe AndAlso Not EnTransaccion AndAlso Not alLado AndAlso Not p.EsAlguna("EXEC", "EXECUTE") AndAlso EscribirAlLado(s, res) Then Return
         Select Case p.Mayus
             Case "SELECT", "WITH", "("
                 If p.Es("SELECT") AndAlso s.Count > 2 AndAlso s(1).Tipo = TipoToken.Variable AndAlso (s(2).EsSimbolo("=") OrElse s(2).EsSimbolo("+=")) Then
@@ -480,7 +597,12 @@ Friend Class SesionSql
                     res.Add(Consulta(s))
                 End If
             Case "INSERT", "UPDATE", "DELETE", "MERGE"
-                res.Add(Dml(s))
+                If s.Count > 2 AndAlso s(1).Es("BULK") Then
+                    InsertBulk(s)
+                    res.Add(New Resultado())
+                Else
+                    res.Add(Dml(s))
+                End If
             Case "CREATE"
                 Ddl.Crear(Me, s)
                 Versionar()
@@ -540,6 +662,7 @@ Friend Class SesionSql
     End Sub
 
     Private Sub Versionar()
+        If escribiendo Then conEsquema = True
         Threading.Interlocked.Increment(Catalogo.VersionEsquema)
     End Sub
 
@@ -588,6 +711,7 @@ Friend Class SesionSql
         Catch ex As SqliteException
             Throw ErrorDe(ex, sql)
         End Try
+        If FmtOnly Then r.Filas.Clear()
         FilasAfectadas = r.Filas.Count
         r.Conteo = If(NoCount, -1, r.Filas.Count)
         Return r
@@ -797,6 +921,67 @@ Friend Class SesionSql
         Return New Resultado With {.Conteo = If(NoCount, -1, n), .Comando = comandoTds}
     End Function
 
+    ' ---------------------------------------------------------------- bulk copy
+
+    ' SqlBulkCopy reads the table's columns (SET FMTONLY ON select * from t) and their collations
+    ' (sp_tablecollations_100), sends INSERT BULK t (...) and then the rows in a bulk-load message.
+    Private destinoBulk As String
+    Private conservarNulos As Boolean
+
+    Private Function Colaciones(tabla As String) As Resultado
+        Dim nombre As String = tabla.Split("."c).Last().Trim("["c, "]"c)
+        Dim r As New Resultado With {.Comando = &HC1, .Columnas = New List(Of ColumnaSql) From {
+            New ColumnaSql("colid", New TipoSql("int")), New ColumnaSql("name", New TipoSql("nvarchar", 128)),
+            New ColumnaSql("tds_collation", New TipoSql("binary", 5)), New ColumnaSql("collation_name", New TipoSql("nvarchar", 128))}}
+        Dim esquema As String = If(nombre.StartsWith("#"), "temp", "main")
+        For Each c In NombresColumnas(esquema, nombre)
+            Dim tipo As TipoSql = TipoColumna(esquema, nombre, c)
+            Dim texto As Boolean = tipo IsNot Nothing AndAlso tipo.EsTexto
+            r.Filas.Add({r.Filas.Count + 1, c, If(texto, CObj(New Byte() {&H9, &H4, &HD0, &H0, &H34}), DBNull.Value),
+                         If(texto, CObj("SQL_Latin1_General_CP1_CI_AS"), DBNull.Value)})
+        Next
+        If r.Filas.Count = 0 Then Throw New ErrorSql(208, "Invalid object name '" & tabla & "'.")
+        r.Conteo = r.Filas.Count
+        Return r
+    End Function
+
+    Private Sub InsertBulk(s As List(Of Token))
+        Dim fin As Integer = s.FindIndex(2, Function(x) x.EsSimbolo("("))
+        Dim tr As New Traductor(Me, s.GetRange(2, If(fin < 0, s.Count, fin) - 2))
+        tr.Preparar()
+        destinoBulk = Lexico.Texto(tr.Tokens)
+        conservarNulos = s.Any(Function(x) x.Es("KEEP_NULLS"))
+    End Sub
+
+    ''' <summary>Inserts the rows of a bulk load into the table of the last INSERT BULK. Without
+    ''' KEEP_NULLS a null value leaves the column to its default, as in SQL Server.</summary>
+    Public Function CargarFilas(columnas As List(Of String), filas As List(Of Object())) As Long
+        If destinoBulk Is Nothing Then Throw New ErrorSql(4804, "The bulk load data came without INSERT BULK.")
+        Dim destino As String = destinoBulk
+        destinoBulk = Nothing
+        AsegurarEscritura()
+        Dim sql As String = ""
+        Try
+            Using cmd As SqliteCommand = cn.CreateCommand()
+                For Each fila In filas
+                    Dim usadas As List(Of Integer) = Enumerable.Range(0, fila.Length).Where(Function(i) conservarNulos OrElse Not TypeOf fila(i) Is DBNull).ToList()
+                    sql = "INSERT INTO " & destino & If(usadas.Count = 0, " DEFAULT VALUES", " (" & String.Join(", ", usadas.Select(Function(i) "[" & columnas(i).Replace("]", "]]") & "]")) &
+                        ") VALUES (" & String.Join(", ", usadas.Select(Function(i) "@p" & i)) & ")")
+                    cmd.CommandText = sql
+                    cmd.Parameters.Clear()
+                    For Each i In usadas
+                        cmd.Parameters.Add(New SqliteParameter("@p" & i, ParaSqlite(fila(i))))
+                    Next
+                    cmd.ExecuteNonQuery()
+                Next
+            End Using
+        Catch ex As SqliteException
+            Throw ErrorDe(ex, sql)
+        End Try
+        If escribiendo Then sinCambios = False
+        Return filas.Count
+    End Function
+
     ' ---------------------------------------------------------------- variables
 
     Private Sub Declarar(s As List(Of Token))
@@ -831,6 +1016,7 @@ Friend Class SesionSql
             Return
         End If
         If s.Count > 2 AndAlso s(1).Es("NOCOUNT") Then NoCount = s(2).Es("ON")
+        If s.Count > 2 AndAlso s(1).Es("FMTONLY") Then FmtOnly = s(2).Es("ON")
         ' other SET options (ANSI_NULLS, QUOTED_IDENTIFIER, DATEFORMAT, ...) change nothing here
     End Sub
 
@@ -845,8 +1031,16 @@ Friend Class SesionSql
             End Try
             Return
         End If
-        Dim nombre As String = If(s.Count > 1, s(1).Texto, "")
+        Dim k As Integer = 1
+        While k + 1 < s.Count AndAlso (s(k).EsSimbolo(".") OrElse s(k + 1).EsSimbolo("."))
+            k += 1
+        End While
+        Dim nombre As String = If(k < s.Count, s(k).Texto, "")
         If s.Count > 3 AndAlso s(2).EsSimbolo("=") Then nombre = s(3).Texto
+        If nombre.StartsWith("sp_tablecollations", StringComparison.OrdinalIgnoreCase) AndAlso k + 1 < s.Count Then
+            res.Add(Colaciones(Convert.ToString(ValorExpresion(s.GetRange(k + 1, s.Count - k - 1)))))
+            Return
+        End If
         ' rules and bound defaults are not kept by the stand-in
         If nombre.Equals("sp_bindefault", StringComparison.OrdinalIgnoreCase) OrElse nombre.Equals("sp_bindrule", StringComparison.OrdinalIgnoreCase) OrElse
            nombre.Equals("sp_unbindefault", StringComparison.OrdinalIgnoreCase) OrElse nombre.Equals("sp_unbindrule", StringComparison.OrdinalIgnoreCase) Then Return

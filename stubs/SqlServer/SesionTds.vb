@@ -1,6 +1,7 @@
 ' Stand-in for SQL Server: one client connection speaking TDS 7.4 as System.Data.SqlClient does:
 ' PRELOGIN (no encryption offered), LOGIN7, SQL batches, RPC (sp_executesql and procedures by
-' name), transaction manager requests (begin, commit, rollback, save) and attention.
+' name), bulk loads (SqlBulkCopy), transaction manager requests (begin, commit, rollback, save)
+' and attention.
 Imports System.Net.Sockets
 
 Friend Class SesionTds
@@ -23,30 +24,39 @@ Friend Class SesionTds
                 Dim tipo As Byte, estado As Byte
                 Dim datos As Byte() = LeerMensaje(tipo, estado)
                 If datos Is Nothing Then Exit Do
-                ' RESETCONNECTION / RESETCONNECTIONSKIPTRAN: a pooled connection is reused.
-                If (estado And &H18) <> 0 AndAlso sesion IsNot Nothing Then
-                    If sesion.Reiniciar((estado And &H10) <> 0) Then descriptor = 0
-                End If
-                Select Case tipo
-                    Case &H12 : Prelogin()
-                    Case &H10 : Login(datos)
-                    Case &H1 : Lote(datos)
-                    Case &H3 : Rpc(datos)
-                    Case &HE : Transaccion(datos)
-                    Case &H6 : Atencion()
-                    Case Else
-                        Dim w As New EscritorTds()
-                        w.ErrorToken(50000, 20, "Tipo de paquete TDS no soportado: " & tipo)
-                        w.Done(&HFD, 2, 0, 0)
-                        Enviar(w)
-                End Select
+                ' the session is held while it works: a write of another session may make its
+                ' open transaction step aside, on its connection (SesionSql.EscribirAlLado)
+                SyncLock If(CObj(sesion), Me)
+                    ' RESETCONNECTION / RESETCONNECTIONSKIPTRAN: a pooled connection is reused.
+                    If (estado And &H18) <> 0 AndAlso sesion IsNot Nothing Then
+                        If sesion.Reiniciar((estado And &H10) <> 0) Then descriptor = 0
+                    End If
+                    Select Case tipo
+                        Case &H12 : Prelogin()
+                        Case &H10 : Login(datos)
+                        Case &H1 : Lote(datos)
+                        Case &H3 : Rpc(datos)
+                        Case &H7 : Carga(datos)
+                        Case &HE : Transaccion(datos)
+                        Case &H6 : Atencion()
+                        Case Else
+                            Dim w As New EscritorTds()
+                            w.ErrorToken(50000, 20, "Tipo de paquete TDS no soportado: " & tipo)
+                            w.Done(&HFD, 2, 0, 0)
+                            Enviar(w)
+                    End Select
+                End SyncLock
             Loop
         Catch ex As IOException
         Catch ex As ObjectDisposedException
         Catch ex As Exception
             Console.Error.WriteLine("SqlServer (stand-in): " & ex.ToString())
         Finally
-            If sesion IsNot Nothing Then sesion.Cerrar()
+            If sesion IsNot Nothing Then
+                SyncLock sesion
+                    sesion.Cerrar()
+                End SyncLock
+            End If
             cliente.Close()
         End Try
     End Sub
@@ -231,6 +241,20 @@ Friend Class SesionTds
             Next
             w.Done(&HFE, 0, 0, 0)
         End If
+        Enviar(w)
+    End Sub
+
+    ''' <summary>The rows of SqlBulkCopy, after its INSERT BULK.</summary>
+    Private Sub Carga(datos As Byte())
+        Dim w As New EscritorTds()
+        Try
+            Dim filas As New List(Of Object())
+            Dim columnas As List(Of String) = New LectorRpc(datos, 0).LeerCarga(filas)
+            w.Done(&HFD, &H10, &HC3, sesion.CargarFilas(columnas, filas))
+        Catch ex As ErrorSql
+            w.ErrorToken(ex.Numero, ex.Clase, ex.Message)
+            w.Done(&HFD, 2, 0, 0)
+        End Try
         Enviar(w)
     End Sub
 
