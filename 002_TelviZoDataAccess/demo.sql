@@ -72,4 +72,6 @@ INSERT INTO m_auxiliares (codigo_empresa, tipo_auxiliar, codigo_auxiliar, auxili
 INSERT INTO m_caja_banco_documento (codigo_empresa, codigo_banco, cuenta_banco, codigo_documento, serie, numero_actual, predeterminado, codigo_estado) VALUES ('1', '001', 'CAJA 01', '001', 'F001', 0, 'S', '01')
 INSERT INTO m_caja_banco_documento (codigo_empresa, codigo_banco, cuenta_banco, codigo_documento, serie, numero_actual, predeterminado, codigo_estado) VALUES ('1', '001', 'CAJA 01', '002', 'B001', 0, 'S', '01')
 INSERT INTO m_almacenes (codigo_empresa, codigo_almacen, almacen, num_ingreso, num_salida) VALUES ('1', '1', 'PRINCIPAL', 0, 0)
+INSERT INTO PROMOCION_MOTOR_CABECERA (DESCRIPCION, FECHA_INICIO, FECHA_FIN, CODIGO_ESTADO) VALUES ('ACTUALIZACION DE DATOS TELVIZO', '20260101', '20301231', '01')
+INSERT INTO PROMOCION_MOTOR_DNI (IDMOTOR, SECUENCIA, NUMERO_IDENTIDAD, DESCUENTO) VALUES (1, 1, '00000000', 20)
 GO
