@@ -1176,7 +1176,6 @@ CREATE TABLE [dbo].[CABECERA_KARDEX] (
     [flag_precio_imponible] [char](1) NULL,
     [i] [varchar](100) NULL,
     [idconsignacion] [int] NULL,
-    [idguia] [int] NULL,
     [idinventario] [int] NULL,
     [idkardex_consignacion] [int] NULL,
     [idreposicion_origen] [int] NULL,
@@ -1728,7 +1727,6 @@ CREATE TABLE [dbo].[caracteristicas_items] (
     [item] [varchar](100) NULL,
     [abreviado] [varchar](20) NULL,
     [codigo_estado] [char](2) NULL,
-    [codigo_producto] [varchar](20) NULL,
     [importe_total] [decimal](12,2) NULL,
     [flag_inafecto] [char](1) NULL,
     CONSTRAINT [PK_caracteristicas_items] PRIMARY KEY CLUSTERED ([iditem] ASC)
@@ -2383,19 +2381,19 @@ CREATE TABLE [dbo].[CIERRE_CAJA_CABECERA] (
     CONSTRAINT [PK_CIERRE_CAJA_CABECERA] PRIMARY KEY CLUSTERED ([IDCIERRE] ASC)
 )
 CREATE TABLE [dbo].[TICKET_RECAUDACION_CABECERA] (
-    [IDTRANSACCION] [int] NOT NULL,
+    [IDTICKET] [int] NOT NULL,
+    [IDTRANSACCION] [int] NULL,
     [NRO_TRX] [int] NULL,
     [codigo_estado] [char](2) NULL,
     [ean] [varchar](100) NULL,
     [fecha] [datetime] NULL,
     [idpersona] [int] NULL,
     [idsucursal] [int] NULL,
-    [idticket] [int] NULL,
     [idvendedor] [int] NULL,
     [importe] [decimal](18, 4) NULL,
     [nro_caja] [varchar](100) NULL,
     [tipo] [varchar](100) NULL,
-    CONSTRAINT [PK_TICKET_RECAUDACION_CABECERA] PRIMARY KEY CLUSTERED ([IDTRANSACCION] ASC)
+    CONSTRAINT [PK_TICKET_RECAUDACION_CABECERA] PRIMARY KEY CLUSTERED ([IDTICKET] ASC)
 )
 ALTER TABLE [dbo].[CABECERA_DOCUMENTO] ADD [CODIGO_VENDEDOR] [int] NULL
 ALTER TABLE [dbo].[CABECERA_DOCUMENTO] ADD [FLAG_ADELANTO] [char](1) NULL
@@ -4053,7 +4051,6 @@ CREATE TABLE [dbo].[m_marcas] (
     [marca] [varchar](100) NULL,
     [FLAG_MARCA_TIENDA] [char](1) NULL,
     [idcategoria] [int] NULL,
-    [categoria] [varchar](100) NULL,
     [flag_categoria_comercial] [char](1) NULL,
     [idlinea] [int] NULL,
     [linea] [varchar](100) NULL
@@ -7282,9 +7279,11 @@ CREATE TABLE [dbo].[vista_talleres] (
 )
 GO
 
--- Library jobs (schema, issue 14): tables and columns that the DAO classes Q..Z name (RabbitMQ_DAO, Reposiciones*,
--- Rpt_*, RPTComercial_DAO, Seguridad_DAO, Separaciones/SeparacionStock, Sucursal_DAO, TomaInventario_DAO, Tipo_Cambio_DAO,
--- Usuario_DAO, UsuarioDAO, Venta_DAO, ValesConsumo_DAO, Voucher_DAO, Zona*), with every column the library's SQL names for them.
+-- Library jobs 17-29, 31, 32: tables and columns that the DAO classes Q..Z name, each with every column the library's SQL
+-- names for it (RabbitMQ_DAO, Reposiciones*, Requerimiento_Kardex_DAO, Rpt_*, RPTComercial_DAO, RPT_Produccion_DAO, SRI_*, Saldos*,
+-- Sede*, Seguridad_DAO, Separaciones_DAO, SeparacionStock_DAO, Serie*, SkuClientes_DAO, Sucursal*, TRANSFORMACIONES_DAO, TarjetaTipo_DAO,
+-- Telas_DAO, Temporada_DAO, TicketRecaudacion_DAO, Tipo*, TomaInventario_DAO, Transferencia_Banco_DAO, Transportista_DAO, Ubicacion_DAO,
+-- UsuarioDAO, Usuario_DAO, VTEX_ALMACENES_WHITELABELS_DAO, Vale*, Varios_DAO, Vendedor_DAO, Venta_DAO, Voucher*, Zona*, Zonificacion_DAO).
 CREATE TABLE [dbo].[DISTRIBUCION_MODULOS] (
     [idmodulo] [int] NULL,
     [modulo] [varchar](200) NULL,

@@ -50,7 +50,7 @@ Public Class Usuario_DAO
                     If BE.IdAuditoria > 0 Then
                         Dim resultado As Boolean = Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, SPM_Cls.SPM_Enumerados.AccionMovAuditoria.Nuevo, BE.Nombre, trans)
                         If resultado Then
-                            dt = Erp_Grupo_DAO.Listar_Todos_Cabecera("codigo_usuario='" + Texto_Sql(BE.Codigo_Usuario) + "'")
+                            dt = Erp_Grupo_DAO.Listar_Todos_Cabecera("b.codigo_usuario='" + Texto_Sql(BE.Codigo_Usuario) + "'")
 
                             sSQL = "INSERT INTO sys_usuarios (codigo_usuario,clave,nombre,cargo,codigo_estado,email,idauditoria) VALUES (" + _
                                         "@codigo_usuario," + _
@@ -142,7 +142,7 @@ Public Class Usuario_DAO
                     If BE.IdAuditoria > 0 Then
                         Dim resultado As Boolean = Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, SPM_Cls.SPM_Enumerados.AccionMovAuditoria.Modificacion, BE.Nombre, trans)
                         If resultado Then
-                            dt = Erp_Grupo_DAO.Listar_Todos_Cabecera("codigo_usuario='" + Texto_Sql(BE.Codigo_Usuario) + "'")
+                            dt = Erp_Grupo_DAO.Listar_Todos_Cabecera("b.codigo_usuario='" + Texto_Sql(BE.Codigo_Usuario) + "'")
                             sSQL = "UPDATE sys_usuarios SET clave=@clave,nombre=@nombre,cargo=@cargo,codigo_estado=@codigo_estado,email=@email,idauditoria='" & BE.IdAuditoria & "' WHERE codigo_usuario=@codigo_usuario"
                             cmd = db.GetSqlStringCommand(sSQL)
                             db.AddInParameter(cmd, "@clave", DbType.String, If(BE.Clave, ""))

@@ -17,5 +17,5 @@ Public Class FormaPagoComercial_BE
     Public Property Flag_Venta_Personal As String
     Public Property Forma_PagoVenta As String
     Public Property IdAuditoria As Integer
-    Public Property Imagen As String
+    Public Property Imagen As Byte()
 End Class

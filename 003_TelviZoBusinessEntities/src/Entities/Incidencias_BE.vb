@@ -4,7 +4,7 @@ Public Class Incidencias_BE
     Public Property Data As String
     Public Property Email As String
     Public Property Idmodulo As Integer
-    Public Property imagen As String
+    Public Property imagen As Byte()
     Public Property inner_exception As String
     Public Property IP As String
     Public Property maquina As String

@@ -75,7 +75,7 @@ Public Class Producto_BE
 
     Public Class GaleriaBE
 
-        Public Property imagen As String
+        Public Property imagen As Byte()
     End Class
 
     Public Class HijosBE
