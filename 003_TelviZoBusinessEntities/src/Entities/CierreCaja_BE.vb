@@ -11,7 +11,7 @@ Public Class CierreCaja_BE
     Public Property CUENTA_BANCO_SOLES As String
     Public Property FECHA_CIERRE As Date
     Public Property FECHA_DEPOSITO As Date
-    Public Property FONDO_CAJA As String
+    Public Property FONDO_CAJA As Decimal
     Public Property IDEMPRESA As Integer
     Public Property IDSUCURSAL As Integer
     Public Property IMPORTES_DOLARES As Decimal
