@@ -221,7 +221,14 @@ Friend Module Ddl
         If t(j).EsAlguna("WITH") Then j += 2 ' WITH CHECK / WITH NOCHECK
         Dim accion As Token = t(j)
         If accion.Es("ADD") Then
-            If j + 1 < t.Count AndAlso t(j + 1).EsAlguna("CONSTRAINT", "PRIMARY", "FOREIGN", "UNIQUE", "CHECK", "DEFAULT", "INDEX") Then Return
+            ' ADD [CONSTRAINT nombre] DEFAULT (expr) FOR columna
+            Dim d As Integer = If(j + 3 < t.Count AndAlso t(j + 1).Es("CONSTRAINT"), j + 3, j + 1)
+            If d < t.Count AndAlso t(d).Es("DEFAULT") Then
+                Dim para As Integer = t.FindLastIndex(Function(x) x.Es("FOR"))
+                If para > d AndAlso para + 1 < t.Count Then PonerDefecto(s, esquema, tabla, t(para + 1).Texto, t.GetRange(d + 1, para - d - 1))
+                Return
+            End If
+            If j + 1 < t.Count AndAlso t(j + 1).EsAlguna("CONSTRAINT", "PRIMARY", "FOREIGN", "UNIQUE", "CHECK", "INDEX") Then Return
             Dim numero As Integer = 0
             For Each el In Lexico.PartirComas(t, j + 1, t.Count)
                 numero += 1
@@ -243,7 +250,7 @@ Friend Module Ddl
         ElseIf accion.Es("ALTER") AndAlso j + 2 < t.Count AndAlso t(j + 1).Es("COLUMN") Then
             CambiarTipo(s, t, esquema, tabla, j + 2)
         End If
-        ' CHECK/NOCHECK CONSTRAINT, DROP CONSTRAINT, ...: constraints are not kept by the stand-in
+        ' CHECK/NOCHECK CONSTRAINT, DROP CONSTRAINT, ...: constraints other than defaults are not kept by the stand-in
     End Sub
 
     ''' <summary>ALTER COLUMN: the declared type is rewritten in the stored table definition.</summary>
@@ -252,12 +259,48 @@ Friend Module Ddl
         Dim identidad As Boolean
         Dim nuevaDef As String = Columna(s, t, j, t.Count, 1, True, identidad)
         Dim esq As String = Q(If(esquema, "main"))
-        Dim sql As Object = s.ConsultarSqlite("SELECT sql FROM " & esq & ".sqlite_master WHERE type = 'table' AND name = '" & tabla.Replace("'", "''") & "' COLLATE NOCASE")
-        If sql Is Nothing OrElse TypeOf sql Is DBNull Then Throw New ErrorSql(4902, "Cannot find the object """ & tabla & """ because it does not exist or you do not have permissions.")
+        Dim sql As String = Definicion(s, esq, tabla)
         Dim patron As String = "\[" & Regex.Escape(columnaNombre.Replace("]", "]]")) & "\] [A-Z]+(\(-?\d+(,\d+)?\))?( COLLATE TSQL)?( NOT NULL)?"
         Dim re As New Regex(patron, RegexOptions.IgnoreCase)
-        If Not re.IsMatch(CStr(sql)) Then Throw New ErrorSql(4924, "ALTER TABLE ALTER COLUMN failed because column '" & columnaNombre & "' does not exist in table '" & tabla & "'.")
-        Dim nuevoSql As String = re.Replace(CStr(sql), nuevaDef.Replace("$", "$$"), 1)
+        If Not re.IsMatch(sql) Then Throw New ErrorSql(4924, "ALTER TABLE ALTER COLUMN failed because column '" & columnaNombre & "' does not exist in table '" & tabla & "'.")
+        GuardarDefinicion(s, esq, tabla, re.Replace(sql, nuevaDef.Replace("$", "$$"), 1))
+    End Sub
+
+    ''' <summary>ALTER TABLE ADD DEFAULT (expr) FOR columna: the default goes into the stored table
+    ''' definition (in place of the column's former one), so new rows take it.</summary>
+    Private Sub PonerDefecto(s As SesionSql, esquema As String, tabla As String, columnaNombre As String, expr As List(Of Token))
+        Dim esq As String = Q(If(esquema, "main"))
+        Dim sql As String = Definicion(s, esq, tabla)
+        Dim m As Match = Regex.Match(sql, "\[" & Regex.Escape(columnaNombre.Replace("]", "]]")) & "\] [A-Z]+(\(-?\d+(,\d+)?\))?( COLLATE TSQL)?( NOT NULL)?( PRIMARY KEY)?( UNIQUE)?", RegexOptions.IgnoreCase)
+        If Not m.Success Then Throw New ErrorSql(1752, "Column '" & columnaNombre & "' in table '" & tabla & "' is invalid for creating a default constraint.")
+        Dim fin As Integer = m.Index + m.Length
+        If String.Compare(sql, fin, " DEFAULT ", 0, 9, StringComparison.OrdinalIgnoreCase) = 0 Then
+            ' the former default: a literal or a parenthesized expression
+            Dim k As Integer = fin + 9, nivel As Integer = 0, comillas As Boolean = False
+            While k < sql.Length
+                Dim c As Char = sql(k)
+                If c = "'"c Then comillas = Not comillas
+                If Not comillas AndAlso c = "("c Then nivel += 1
+                If Not comillas AndAlso c = ")"c Then
+                    If nivel = 0 Then Exit While
+                    nivel -= 1
+                End If
+                If Not comillas AndAlso nivel = 0 AndAlso (c = ","c OrElse c = " "c) Then Exit While
+                k += 1
+            End While
+            sql = sql.Remove(fin, k - fin)
+        End If
+        Dim tr As New Traductor(s, expr)
+        GuardarDefinicion(s, esq, tabla, sql.Insert(fin, " DEFAULT (" & tr.Traducir(False) & ")"))
+    End Sub
+
+    Private Function Definicion(s As SesionSql, esq As String, tabla As String) As String
+        Dim sql As Object = s.ConsultarSqlite("SELECT sql FROM " & esq & ".sqlite_master WHERE type = 'table' AND name = '" & tabla.Replace("'", "''") & "' COLLATE NOCASE")
+        If sql Is Nothing OrElse TypeOf sql Is DBNull Then Throw New ErrorSql(4902, "Cannot find the object """ & tabla & """ because it does not exist or you do not have permissions.")
+        Return CStr(sql)
+    End Function
+
+    Private Sub GuardarDefinicion(s As SesionSql, esq As String, tabla As String, nuevoSql As String)
         Dim version As Long = Convert.ToInt64(s.ConsultarSqlite("PRAGMA " & esq & ".schema_version"))
         s.EjecutarSqlite("PRAGMA " & esq & ".writable_schema = ON")
         s.EjecutarSqlite("UPDATE " & esq & ".sqlite_master SET sql = '" & nuevoSql.Replace("'", "''") & "' WHERE type = 'table' AND name = '" & tabla.Replace("'", "''") & "' COLLATE NOCASE")

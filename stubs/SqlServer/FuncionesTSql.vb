@@ -60,7 +60,7 @@ Friend Module FuncionesTSql
     Private ReadOnly formatoGuardado As New Text.RegularExpressions.Regex("^\d{4}-\d{2}-\d{2} \d{2}:\d{2}:\d{2}\.\d{3}$")
 
     ''' <summary>CONVERT(tipo, valor[, estilo]) and CAST(valor AS tipo).</summary>
-    Public Function Convertir(tipoTexto As String, valor As Object, estilo As Object) As Object
+    Public Function Convertir(tipoTexto As String, valor As Object, estilo As Object, Optional escalaOrigen As Object = Nothing) As Object
         If Nulo(valor) Then Return DBNull.Value
         Dim tp As TipoSql = TipoSql.Parsear(tipoTexto)
         If tp Is Nothing Then Return valor
@@ -75,6 +75,8 @@ Friend Module FuncionesTSql
                     Dim e As Integer = CInt(Num(estilo))
                     Dim f As DateTime = Fecha(valor)
                     s = If(estilos.ContainsKey(e), f.ToString(estilos(e), inv), TipoSql.FormatoFecha(f))
+                ElseIf Not Nulo(escalaOrigen) AndAlso (TypeOf valor Is Double OrElse TypeOf valor Is Long) Then
+                    s = Num(valor).ToString("F" & CInt(Num(escalaOrigen)), inv)
                 ElseIf TypeOf valor Is Double Then
                     s = CDbl(valor).ToString("0.##############", inv)
                 Else
@@ -198,7 +200,7 @@ End Class
 Friend Class FnConvert
     Inherits SqliteFunction
     Public Overrides Function Invoke(args As Object()) As Object
-        Return FuncionesTSql.Convertir(Txt(args(0)), args(1), If(args.Length > 2, args(2), Nothing))
+        Return FuncionesTSql.Convertir(Txt(args(0)), args(1), If(args.Length > 2, args(2), Nothing), If(args.Length > 3, args(3), Nothing))
     End Function
 End Class
 

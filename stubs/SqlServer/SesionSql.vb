@@ -26,6 +26,7 @@ Friend Class SesionSql
     Private ReadOnly adjuntas As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly puntos As New List(Of String)
     Private variables As New Dictionary(Of String, Variable)(StringComparer.OrdinalIgnoreCase)
+    Private tablasVariables As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Private cacheVersion As Integer = -1
     Private ReadOnly cacheColumnas As New Dictionary(Of String, Dictionary(Of String, TipoSql))(StringComparer.OrdinalIgnoreCase)
     Private cacheGlobal As Dictionary(Of String, TipoSql)
@@ -53,7 +54,8 @@ Friend Class SesionSql
         Dim bd As String = BaseDatos.Replace("'", "''")
         Return {
             "CREATE TEMP VIEW sysobjects AS SELECT m.name COLLATE TSQL AS name, m.rowid AS id, CASE m.type WHEN 'table' THEN 'U' ELSE 'V' END AS xtype, " &
-            "CASE m.type WHEN 'table' THEN 'U' ELSE 'V' END AS type, 1 AS uid, m.rowid AS object_id, 1 AS schema_id FROM main.sqlite_master m WHERE" & filtro,
+            "CASE m.type WHEN 'table' THEN 'U' ELSE 'V' END AS type, 1 AS uid, m.rowid AS object_id, 1 AS schema_id FROM main.sqlite_master m WHERE" & filtro &
+            " UNION ALL SELECT 'FormatNum', -1, 'FN', 'FN', 1, -1, 1",
             "CREATE TEMP VIEW syscolumns AS SELECT p.name COLLATE TSQL AS name, m.rowid AS id, m.rowid AS object_id, p.cid + 1 AS colid, p.cid + 1 AS column_id " &
             "FROM main.sqlite_master m JOIN pragma_table_info(m.name) p WHERE" & filtro,
             "CREATE TEMP VIEW systables AS SELECT name, object_id, type, schema_id FROM sysobjects WHERE xtype = 'U'",
@@ -345,6 +347,8 @@ Friend Class SesionSql
             Next
         End If
         Dim sentencias = Lexico.Dividir(Lexico.Tokenizar(texto))
+        Dim tablasFuera = tablasVariables
+        tablasVariables = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
         Try
             EjecutarRango(sentencias, 0, sentencias.Count, resultados)
         Catch ex As Retorno
@@ -356,6 +360,10 @@ Friend Class SesionSql
             Console.Error.WriteLine("SqlServer (stand-in): " & ex.ToString() & " <- " & texto)
             Throw New ErrorSql(50000, ex.Message)
         Finally
+            For Each tv In tablasVariables
+                Ejecutar("DROP TABLE IF EXISTS temp.[#" & tv.Replace("]", "]]") & "]")
+            Next
+            tablasVariables = tablasFuera
             If parametros IsNot Nothing Then
                 For Each p In parametros
                     Dim v As Variable = Nothing
@@ -439,6 +447,7 @@ Friend Class SesionSql
             Return FinBloque(st, i + 1)
         End If
         If s.Count = 1 AndAlso (s(0).Es("END") OrElse s(0).Es("GO")) Then Return i + 1
+        If tablasVariables.Count > 0 Then s = s.Select(Function(x) If(x.Tipo = TipoToken.Variable AndAlso tablasVariables.Contains(x.Texto), New Token(TipoToken.Nombre, "#" & x.Texto), x)).ToList()
         EjecutarSentencia(s, res)
         Return i + 1
     End Function
@@ -810,7 +819,16 @@ Friend Class SesionSql
                 If s(j).EsSimbolo("=") Then igual = j : Exit For
             Next
             Dim finTipo As Integer = If(igual < 0, b, igual)
-            If k < finTipo AndAlso s(k).Es("TABLE") Then Throw New ErrorSql(50000, "Variables de tabla no soportadas por el stand-in.")
+            If k < finTipo AndAlso s(k).Es("TABLE") Then
+                ' a table variable is a temporary table of the session until the batch ends
+                Dim crear As New List(Of Token)(Lexico.Tokenizar("CREATE TABLE"))
+                crear.Add(New Token(TipoToken.Nombre, "#" & nombre))
+                crear.AddRange(s.GetRange(k + 1, b - k - 1))
+                Ddl.Crear(Me, crear)
+                Versionar()
+                tablasVariables.Add(nombre)
+                Continue For
+            End If
             Dim textoTipo As String = Lexico.Texto(s, k, finTipo)
             Dim tipo As TipoSql = BuscarTipo(textoTipo, s(finTipo - 1).Texto)
             If tipo Is Nothing Then Throw New ErrorSql(2715, "Column, parameter, or variable #1: Cannot find data type " & textoTipo & ".")

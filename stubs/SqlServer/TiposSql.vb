@@ -190,11 +190,12 @@ Friend Class TipoSql
         Return Convert.ToDateTime(valor, CultureInfo.InvariantCulture)
     End Function
 
+    ' Text with the month first, as SQL Server's default language (us_english, DATEFORMAT mdy) reads it.
     Private Shared ReadOnly formatosFecha As String() = {
         "yyyy-MM-dd HH:mm:ss.FFFFFFF", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-ddTHH:mm:ss.FFFFFFF", "yyyy-MM-ddTHH:mm:ss", "yyyy-MM-dd", "yyyyMMdd",
-        "yyyyMMdd HH:mm:ss.FFFFFFF", "yyyyMMdd HH:mm:ss", "yyyyMMdd HH:mm", "dd/MM/yyyy HH:mm:ss",
-        "yyyy-MM-dd HH:mm", "yyyy/MM/dd", "yyyy/MM/dd HH:mm:ss.FFFFFFF", "dd/MM/yyyy", "dd/MM/yyyy HH:mm:ss.FFFFFFF", "dd/MM/yyyy HH:mm",
-        "dd-MM-yyyy", "yyyy-MM-ddTHH:mm:ss.FFFFFFFK", "yyyy-MM-dd HH:mm:ss.FFFFFFFK"}
+        "yyyyMMdd HH:mm:ss.FFFFFFF", "yyyyMMdd HH:mm:ss", "yyyyMMdd HH:mm", "M/d/yyyy H:mm:ss", "M/d/yyyy h:mm:ss tt", "M/d/yyyy h:mm tt",
+        "yyyy-MM-dd HH:mm", "yyyy/MM/dd", "yyyy/MM/dd HH:mm:ss.FFFFFFF", "M/d/yyyy", "M/d/yyyy H:mm:ss.FFFFFFF", "M/d/yyyy H:mm",
+        "M-d-yyyy", "M.d.yyyy", "yyyy-MM-ddTHH:mm:ss.FFFFFFFK", "yyyy-MM-dd HH:mm:ss.FFFFFFFK"}
 
     Public Shared Function LeerFecha(texto As String, ByRef f As DateTime) As Boolean
         Return DateTime.TryParseExact(texto.Trim(), formatosFecha, CultureInfo.InvariantCulture, DateTimeStyles.AllowWhiteSpaces, f)

@@ -44,6 +44,7 @@ Friend Class Traductor
 
     ''' <summary>First passes: hints, names and the alias map.</summary>
     Public Sub Preparar()
+        PartesCompuestas()
         QuitarSugerencias()
         NormalizarNombres()
         ConstruirAlias()
@@ -199,6 +200,11 @@ Friend Class Traductor
             Dim r As TipoSql = s.TipoColumna(tablasAlias(calificador)(0), tablasAlias(calificador)(1), columna)
             If r IsNot Nothing Then Return r
         End If
+        If calificador IsNot Nothing AndAlso Not tablasAlias.ContainsKey(calificador) Then
+            Dim encontrado As Boolean
+            Dim r As TipoSql = TipoDerivada(calificador, columna, encontrado)
+            If encontrado Then Return r
+        End If
         If calificador Is Nothing Then
             For Each par In tablasAlias.Values
                 Dim r As TipoSql = s.TipoColumna(par(0), par(1), columna)
@@ -206,6 +212,36 @@ Friend Class Traductor
             Next
         End If
         Return s.BuscarColumna(columna)
+    End Function
+
+    Private profundidad As Integer
+
+    ''' <summary>Type of a column of the derived table "(SELECT ...) [AS] nombreAlias", read from the
+    ''' item of its select list that gives the column its name.</summary>
+    Private Function TipoDerivada(nombreAlias As String, columna As String, ByRef encontrado As Boolean) As TipoSql
+        encontrado = False
+        If profundidad > 8 Then Return Nothing
+        For j As Integer = 1 To t.Count - 2
+            Dim k As Integer = If(t(j + 1).Es("AS") AndAlso j + 2 < t.Count, j + 2, j + 1)
+            If Not t(j).EsSimbolo(")") OrElse Not EsParteNombre(t(k)) OrElse Not t(k).Texto.Equals(nombreAlias, StringComparison.OrdinalIgnoreCase) Then Continue For
+            Dim ap As Integer = Lexico.Apertura(t, j)
+            If ap < 0 OrElse Not t(ap + 1).Es("SELECT") Then Continue For
+            Dim inicio As Integer = InicioLista(ap + 1)
+            For Each it In Lexico.PartirComas(t, inicio, FinLista(inicio))
+                Dim sep = SepararAlias(it(0), it(1))
+                Dim nombre As String = If(sep.Item3, t(sep.Item2 - 1).Texto)
+                If nombre.Equals(columna, StringComparison.OrdinalIgnoreCase) Then
+                    encontrado = True
+                    profundidad += 1
+                    Try
+                        Return InferirTipo(sep.Item1, sep.Item2)
+                    Finally
+                        profundidad -= 1
+                    End Try
+                End If
+            Next
+        Next
+        Return Nothing
     End Function
 
     Private Function EsFinOperando(tk As Token) As Boolean
@@ -533,6 +569,55 @@ Friend Class Traductor
         Next
         t.RemoveRange(inicio, fin - inicio)
         t.InsertRange(inicio, nueva)
+        ' the other parts of a UNION: "nombre = expr" items become "expr AS nombre"
+        Dim partes As New List(Of Integer)
+        Dim nivel As Integer = 0
+        For j As Integer = inicio + nueva.Count To t.Count - 1
+            If t(j).EsSimbolo("(") Then nivel += 1
+            If t(j).EsSimbolo(")") Then nivel -= 1
+            If nivel = 0 AndAlso t(j).Es("SELECT") AndAlso t(j - 1).EsAlguna("UNION", "ALL", "EXCEPT", "INTERSECT") Then partes.Add(j)
+        Next
+        For p As Integer = partes.Count - 1 To 0 Step -1
+            Dim desde As Integer = InicioLista(partes(p))
+            Dim otros = Lexico.PartirComas(t, desde, FinLista(desde))
+            For q As Integer = otros.Count - 1 To 0 Step -1
+                Dim a As Integer = otros(q)(0), b As Integer = otros(q)(1)
+                If b - a >= 3 AndAlso (EsParteNombre(t(a)) OrElse t(a).Tipo = TipoToken.Cadena) AndAlso t(a + 1).EsSimbolo("=") Then
+                    Dim nombre As New Token(TipoToken.Nombre, t(a).Texto)
+                    t.RemoveRange(a, 2)
+                    t.InsertRange(b - 2, {New Token(TipoToken.Palabra, "AS"), nombre})
+                End If
+            Next
+        Next
+    End Sub
+
+    ''' <summary>"(SELECT ...) UNION (SELECT ...)": SQLite takes no parentheses around the parts of a
+    ''' compound query, so they go; a part with its own TOP or ORDER BY becomes "SELECT * FROM (part)".</summary>
+    Private Sub PartesCompuestas()
+        Dim i As Integer = 0
+        While i < t.Count - 1
+            If t(i).EsSimbolo("(") AndAlso t(i + 1).Es("SELECT") AndAlso (i = 0 OrElse t(i - 1).EsAlguna("UNION", "ALL", "EXCEPT", "INTERSECT")) Then
+                Dim c As Integer = Lexico.Cierre(t, i)
+                Dim propia As Boolean = t(i + 2).Es("TOP") OrElse (t(i + 2).EsAlguna("DISTINCT", "ALL") AndAlso t(i + 3).Es("TOP"))
+                Dim nivel As Integer = 0
+                For k As Integer = i + 1 To c - 1
+                    If t(k).EsSimbolo("(") Then nivel += 1
+                    If t(k).EsSimbolo(")") Then nivel -= 1
+                    If nivel = 0 AndAlso t(k).Es("ORDER") Then propia = True
+                Next
+                If propia Then
+                    t.InsertRange(i, Lexico.Tokenizar("SELECT * FROM"))
+                    t.Insert(c + 4, New Token(TipoToken.Nombre, "__parte" & i))
+                    i = c + 5
+                Else
+                    t.RemoveAt(c)
+                    t.RemoveAt(i)
+                    i = c - 1
+                End If
+            Else
+                i += 1
+            End If
+        End While
     End Sub
 
     ' ---------------------------------------------------------------- operators
@@ -733,6 +818,15 @@ Friend Class Traductor
         {"STRING_AGG", "group_concat"}, {"CHAR", "char"}, {"NCHAR", "char"}, {"ASCII", "unicode"}, {"SQUARE", "tsql_square"},
         {"SQRT", "tsql_sqrt"}, {"ROUND", "tsql_round"}, {"UPPER", "tsql_upper"}, {"LOWER", "tsql_lower"}, {"PATINDEX", "tsql_patindex"}, {"REVERSE", "tsql_reverse"}, {"SIGN", "sign"}}
 
+    ''' <summary>A decimal written as text keeps its scale (money two decimals), as in SQL Server:
+    ''' the scale of the source a..b-1 goes to tsql_convert as a fourth argument (these tokens).</summary>
+    Private Function EscalaOrigen(tipo As String, a As Integer, b As Integer, sinEstilo As Boolean) As List(Of Token)
+        Dim destino As TipoSql = TipoSql.Parsear(tipo)
+        Dim origen As TipoSql = InferirTipo(a, b)
+        If destino Is Nothing OrElse Not destino.EsTexto OrElse origen Is Nothing OrElse Not origen.EsDecimal Then Return New List(Of Token)
+        Return Lexico.Tokenizar(If(sinEstilo, ", NULL", "") & ", " & If(origen.Base = "money", 2, origen.Escala))
+    End Function
+
     Private Sub TraducirFunciones()
         Dim i As Integer = 0
         While i < t.Count
@@ -808,6 +902,7 @@ Friend Class Traductor
                     Dim partes = Lexico.PartirComas(t, i + 2, cierre)
                     If partes.Count >= 2 Then
                         Dim tipo As String = Lexico.Texto(t, partes(0)(0), partes(0)(1))
+                        t.InsertRange(cierre, EscalaOrigen(tipo, partes(1)(0), partes(1)(1), partes.Count = 2))
                         t.RemoveRange(partes(0)(0), partes(0)(1) - partes(0)(0))
                         t.Insert(partes(0)(0), New Token(TipoToken.Cadena, tipo))
                         t(i) = New Token(TipoToken.Palabra, "tsql_convert")
@@ -825,6 +920,7 @@ Friend Class Traductor
                         Dim expr As List(Of Token) = t.GetRange(i + 2, asPos - i - 2)
                         Dim nuevo As New List(Of Token) From {New Token(TipoToken.Palabra, "tsql_convert"), New Token(TipoToken.Simbolo, "("), New Token(TipoToken.Cadena, tipo), New Token(TipoToken.Simbolo, ",")}
                         nuevo.AddRange(expr)
+                        nuevo.AddRange(EscalaOrigen(tipo, i + 2, asPos, True))
                         nuevo.Add(New Token(TipoToken.Simbolo, ")"))
                         t.RemoveRange(i, cierre - i + 1)
                         t.InsertRange(i, nuevo)
