@@ -231,4 +231,86 @@ Public Class BibliotecaTests2
         Assert.True(leido.IdAuditoria > 0)
     End Sub
 
+    ' Job 15: the schema upgrade creates M_TIPO_PRODUCTO with its 'N' defaults, so a new product
+    ' type reads 'N' in its flags.
+    <Fact>
+    Public Sub Actualizar_BD_DAO_crea_tipo_producto_con_sus_valores_por_defecto()
+        Dim tipo As Integer = Clave()
+        Assert.True(Actualizar_BD_DAO.Tabla_Add_M_Tipo_Producto())
+
+        SqlServerStandIn.Ejecutar("INSERT INTO m_tipo_producto (tipo_producto,descripcion) VALUES (@t,'SERVICIO')", "@t", tipo)
+
+        Assert.Equal("N", SqlServerStandIn.Ejecutar("SELECT flag_predeterminado FROM m_tipo_producto WHERE tipo_producto=@t", "@t", tipo))
+        Assert.Equal("N", SqlServerStandIn.Ejecutar("SELECT flag_requiere_proveedor FROM m_tipo_producto WHERE tipo_producto=@t", "@t", tipo))
+    End Sub
+
+    ' Job 15: FormatNum is found among the database's functions, so the upgrade does not create it again.
+    <Fact>
+    Public Sub Actualizar_BD_DAO_halla_FormatNum_y_no_la_crea_de_nuevo()
+        Assert.Equal(1, EntityMapper.Existe_Funcion("FormatNum"))
+        Assert.True(Actualizar_BD_DAO.Funcion_Add_FormatNum())
+    End Sub
+
+    ' Job 22: a campaign's label shows its discount with the two decimals of the query's decimal(9,2).
+    <Fact>
+    Public Sub PromocionesCampanias_DAO_muestra_el_descuento_con_dos_decimales()
+        Dim campania As Integer = Clave()
+        SqlServerStandIn.Ejecutar("INSERT INTO promocion_campania (idcampania,descripcion,porc_descuento,codigo_estado) VALUES (@c,'VERANO',15,'01')", "@c", campania)
+
+        Dim fila As DataRow = PromocionesCampanias_DAO.traerCampanias().Select("idcampania = " & campania)(0)
+
+        Assert.Equal("VERANO 15.00 %", fila("descripcion"))
+    End Sub
+
+    ' Job 22: the promotion engine's batch (a table variable of the promotions active today) leaves
+    ' out the branch's promotion that ended yesterday and the one of another branch.
+    <Fact>
+    Public Sub MotorPromociones_DAO_deja_fuera_las_promociones_vencidas_y_de_otra_sucursal()
+        Dim sucursal As Integer = Clave()
+        Dim vencida As Integer = Clave(), otra As Integer = vencida + 1
+        SqlServerStandIn.Ejecutar("INSERT INTO promocion_motor_tipo_promocion (idtipo_promocion,tipo_promocion,porc_descuento_minimo) VALUES (@t,'Descuento',10)", "@t", vencida)
+        For Each motor As Integer In {vencida, otra}
+            SqlServerStandIn.Ejecutar("INSERT INTO promocion_motor_cabecera (idmotor,idtipo_promocion,descripcion,codigo_estado,fecha_inicio,fecha_fin) VALUES (@m,@t,'DIA DEL PADRE','01',@i,@f)",
+                                      "@m", motor, "@t", vencida, "@i", Date.Today.AddDays(-5), "@f", Date.Today.AddDays(If(motor = vencida, -1, 1)))
+            SqlServerStandIn.Ejecutar("INSERT INTO promocion_motor_sucursales (idmotor,idempresa,idsucursal) VALUES (@m,1,@s)", "@m", motor, "@s", If(motor = vencida, sucursal, sucursal + 1))
+        Next
+
+        Assert.Empty(New MotorPromociones_DAO().TraerPromocionesDelDiaPorSucursal(1, sucursal))
+    End Sub
+
+    ' Job 28: the shop payments report finds a sale of the period whether the period is a week or
+    ' the whole month (the dates reach the server as month-first text), and gives its date as text.
+    <Fact>
+    Public Sub RPTComercial_DAO_RptPagoTienda_halla_la_venta_de_la_semana_y_del_mes()
+        Dim sucursal As Integer = Clave()
+        Dim transaccion As Integer = CInt(SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento (idempresa,idsucursal,codigo_documento,numero_serie,numero_documento,fecha_documento,importe_total,codigo_estado) " &
+                                  "VALUES (1,@s,'067',1,77,@f,118,'03'); SELECT CAST(SCOPE_IDENTITY() AS int)", "@s", sucursal, "@f", New Date(2031, 4, 10)))
+        SqlServerStandIn.Ejecutar("INSERT INTO movimiento_documento (idtransaccion,movimiento,codigo_forma_pagoventa,importe) VALUES (@t,1,'001',118)", "@t", transaccion)
+        Dim dao As New RPTComercial_DAO
+        Dim filtro As String = " AND T1.idsucursal = " & sucursal
+
+        Dim semana As DataTable = dao.RptPagoTienda(filtro, New Date(2031, 4, 5), New Date(2031, 4, 11))
+        Dim mes As DataTable = dao.RptPagoTienda(filtro, New Date(2031, 4, 1), New Date(2031, 4, 30))
+
+        Assert.Equal(1, mes.Rows.Count)
+        Assert.Equal(transaccion, Assert.Single(semana.Rows.Cast(Of DataRow)())("IDTRANSACCION"))
+        Assert.Equal("10/04/2031", semana.Rows(0)("FECHA_DOCUMENTO"))
+        Assert.Equal("F001-00000077", semana.Rows(0)("DOCUMENTO"))
+        Assert.Equal(118D, CDec(semana.Rows(0)("IMPORTE")))
+    End Sub
+
+    ' Job 32: the history of a sale lists its creation, with who made it and where.
+    <Fact>
+    Public Sub Auditoria_DAO_lista_la_creacion_de_la_venta()
+        Dim transaccion As Integer = CInt(SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento (idempresa,codigo_documento,usuario_creacion,maquina_creacion,fecha_creacion,glosa) " &
+                                  "VALUES (1,'067','CAJERO1','CAJA-01',@f,'VENTA MOSTRADOR'); SELECT CAST(SCOPE_IDENTITY() AS int)", "@f", New Date(2031, 4, 10, 9, 0, 0)))
+
+        Dim historia As DataTable = Auditoria_DAO.Listar_Todos_Movimientos_IdTransaccion(transaccion)
+
+        Dim creacion As DataRow = Assert.Single(historia.Rows.Cast(Of DataRow)())
+        Assert.Equal("CREACIÓN", creacion("estado"))
+        Assert.Equal("CAJERO1", creacion("usuario"))
+        Assert.Equal(New Date(2031, 4, 10, 9, 0, 0), creacion("fecha"))
+    End Sub
+
 End Class
