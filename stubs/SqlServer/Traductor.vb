@@ -62,6 +62,11 @@ Friend Class Traductor
     Private Sub QuitarSugerencias()
         Dim i As Integer = 0
         While i < t.Count
+            ' query hints: OPTION (FORCE ORDER), ...
+            If t(i).Es("OPTION") AndAlso i + 1 < t.Count AndAlso t(i + 1).EsSimbolo("(") Then
+                t.RemoveRange(i, Math.Min(Lexico.Cierre(t, i + 1), t.Count - 1) - i + 1)
+                Continue While
+            End If
             If t(i).EsSimbolo("(") AndAlso i + 1 < t.Count AndAlso t(i + 1).Tipo = TipoToken.Palabra AndAlso sugerencias.Contains(t(i + 1).Texto) AndAlso i > 0 Then
                 Dim fin As Integer = Lexico.Cierre(t, i)
                 Dim desde As Integer = i
