@@ -547,12 +547,15 @@ Friend Class FnDbId
 End Class
 
 ' dbo.FormatNum(number, mask) of the product's databases, which the library's queries call to
-' print document numbers: the number written with the mask, e.g. (42, '000000') gives '000042'.
+' print document numbers, as the library's upgrade defines it: RIGHT(mask + number, LEN(mask)),
+' e.g. (42, '000000') gives '000042' and (12345, '000') gives '345'.
 <SqliteFunction(Name:="formatnum", Arguments:=2, FuncType:=FunctionType.Scalar)>
 Friend Class FnFormatNum
     Inherits SqliteFunction
     Public Overrides Function Invoke(args As Object()) As Object
         If Nulo(args(0)) OrElse Nulo(args(1)) Then Return DBNull.Value
-        Return CDec(Num(args(0))).ToString(Txt(args(1)), CultureInfo.InvariantCulture)
+        Dim mascara As String = Txt(args(1))
+        Dim s As String = mascara & CLng(Math.Truncate(Num(args(0)))).ToString(CultureInfo.InvariantCulture)
+        Return s.Substring(Math.Max(0, s.Length - mascara.TrimEnd(" "c).Length))
     End Function
 End Class
