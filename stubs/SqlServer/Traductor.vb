@@ -47,6 +47,7 @@ Friend Class Traductor
         PartesCompuestas()
         QuitarSugerencias()
         NormalizarNombres()
+        AliasConIgual()
         ConstruirAlias()
     End Sub
 
@@ -574,19 +575,17 @@ Friend Class Traductor
         Next
         t.RemoveRange(inicio, fin - inicio)
         t.InsertRange(inicio, nueva)
-        ' the other parts of a UNION: "nombre = expr" items become "expr AS nombre"
-        Dim partes As New List(Of Integer)
-        Dim nivel As Integer = 0
-        For j As Integer = inicio + nueva.Count To t.Count - 1
-            If t(j).EsSimbolo("(") Then nivel += 1
-            If t(j).EsSimbolo(")") Then nivel -= 1
-            If nivel = 0 AndAlso t(j).Es("SELECT") AndAlso t(j - 1).EsAlguna("UNION", "ALL", "EXCEPT", "INTERSECT") Then partes.Add(j)
-        Next
-        For p As Integer = partes.Count - 1 To 0 Step -1
-            Dim desde As Integer = InicioLista(partes(p))
-            Dim otros = Lexico.PartirComas(t, desde, FinLista(desde))
-            For q As Integer = otros.Count - 1 To 0 Step -1
-                Dim a As Integer = otros(q)(0), b As Integer = otros(q)(1)
+    End Sub
+
+    ''' <summary>"nombre = expr" items of every select list of the statement (subqueries, derived
+    ''' tables, the parts of a UNION) become "expr AS nombre".</summary>
+    Private Sub AliasConIgual()
+        For j As Integer = t.Count - 1 To 0 Step -1
+            If Not t(j).Es("SELECT") Then Continue For
+            Dim desde As Integer = InicioLista(j)
+            Dim items = Lexico.PartirComas(t, desde, FinLista(desde))
+            For q As Integer = items.Count - 1 To 0 Step -1
+                Dim a As Integer = items(q)(0), b As Integer = items(q)(1)
                 If b - a >= 3 AndAlso (EsParteNombre(t(a)) OrElse t(a).Tipo = TipoToken.Cadena) AndAlso t(a + 1).EsSimbolo("=") Then
                     Dim nombre As New Token(TipoToken.Nombre, t(a).Texto)
                     t.RemoveRange(a, 2)
