@@ -301,7 +301,7 @@ Friend Module Lexico
             Case "SELECT"
                 If previo.EsAlguna("UNION", "ALL", "EXCEPT", "INTERSECT") OrElse previo.EsSimbolo("(") Then Return False
                 ' INSERT ... SELECT, and the SELECT of a CTE
-                If primero.Es("INSERT") AndAlso Not actual.Any(Function(x) x.Es("VALUES") OrElse x.Es("SELECT")) Then Return False
+                If primero.Es("INSERT") AndAlso Not actual.Any(Function(x) x.EsAlguna("VALUES", "SELECT", "EXEC", "EXECUTE")) Then Return False
                 If primero.Es("WITH") AndAlso Not actual.Skip(1).Any(Function(x) x.Es("SELECT")) Then Return False
                 If primero.Es("WITH") AndAlso previo.EsSimbolo(")") Then Return False
                 If primero.Es("IF") OrElse primero.Es("WHILE") Then
@@ -325,6 +325,9 @@ Friend Module Lexico
             Case "WITH"
                 ' WITH (NOLOCK) and WITH CHECK belong to the statement; a CTE starts "WITH name AS ("
                 Return siguiente IsNot Nothing AndAlso siguiente.EsIdentificador AndAlso i + 2 < tokens.Count AndAlso (tokens(i + 2).Es("AS") OrElse tokens(i + 2).EsSimbolo("(")) AndAlso Not previo.EsSimbolo(")") AndAlso Not siguiente.EsAlguna("CHECK", "NOCHECK")
+            Case "EXEC", "EXECUTE"
+                ' INSERT tabla EXEC procedimiento
+                Return Not (primero.Es("INSERT") AndAlso Not actual.Any(Function(x) x.Es("VALUES") OrElse x.Es("SELECT")))
             Case "BEGIN", "COMMIT", "ROLLBACK", "SAVE"
                 Return True
             Case "IF", "WHILE"

@@ -775,6 +775,8 @@ Friend Class SesionSql
     End Function
 
     Private Function Dml(s As List(Of Token)) As Resultado
+        Dim conExec As Integer = s.FindIndex(Function(x) x.EsAlguna("EXEC", "EXECUTE"))
+        If s(0).Es("INSERT") AndAlso conExec > 0 Then Return InsertarExec(s, conExec)
         Dim tr As New Traductor(Me, s)
         tr.Preparar()
         Dim t As List(Of Token) = tr.Tokens
@@ -804,6 +806,29 @@ Friend Class SesionSql
         End Try
         FilasAfectadas = n
         Return New Resultado With {.Conteo = If(NoCount, -1, n), .Comando = comandoTds}
+    End Function
+
+    ''' <summary>INSERT [INTO] tabla [(columnas)] EXEC ...: the rows of the first result set of the
+    ''' EXEC go into the table.</summary>
+    Private Function InsertarExec(s As List(Of Token), k As Integer) As Resultado
+        Dim salida As New List(Of Resultado)
+        Exec(s.GetRange(k, s.Count - k), salida)
+        Dim primera As Resultado = salida.FirstOrDefault(Function(r) r.Columnas IsNot Nothing)
+        Dim n As Long = 0
+        For Each fila In If(primera IsNot Nothing, primera.Filas, New List(Of Object()))
+            Dim tk As New List(Of Token)(s.Take(k))
+            tk.AddRange(Lexico.Tokenizar("VALUES ("))
+            For c As Integer = 0 To fila.Length - 1
+                If c > 0 Then tk.Add(New Token(TipoToken.Simbolo, ","))
+                variables("@__exec" & c) = New Variable(Nothing, fila(c))
+                tk.Add(New Token(TipoToken.Variable, "@__exec" & c))
+            Next
+            tk.Add(New Token(TipoToken.Simbolo, ")"))
+            Dml(tk)
+            n += 1
+        Next
+        FilasAfectadas = n
+        Return New Resultado With {.Conteo = If(NoCount, -1, n), .Comando = &HC3}
     End Function
 
     ' ---------------------------------------------------------------- variables
