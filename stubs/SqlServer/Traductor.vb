@@ -63,6 +63,10 @@ Friend Class Traductor
     Private Sub QuitarSugerencias()
         Dim i As Integer = 0
         While i < t.Count
+            ' a SQL Server collation (Modern_Spanish_CI_AS, ...) becomes the stand-in's case-insensitive one
+            If t(i).Es("COLLATE") AndAlso i + 1 < t.Count Then
+                t(i + 1) = New Token(TipoToken.Palabra, If(t(i + 1).Texto.ToUpperInvariant().Contains("_CS") OrElse t(i + 1).Texto.ToUpperInvariant().Contains("_BIN"), "BINARY", "TSQL"))
+            End If
             ' query hints: OPTION (FORCE ORDER), ...
             If t(i).Es("OPTION") AndAlso i + 1 < t.Count AndAlso t(i + 1).EsSimbolo("(") Then
                 t.RemoveRange(i, Math.Min(Lexico.Cierre(t, i + 1), t.Count - 1) - i + 1)
