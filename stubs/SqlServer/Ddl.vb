@@ -1,7 +1,8 @@
 ' Stand-in for SQL Server: CREATE/ALTER/DROP of tables, indexes, views and alias types written
 ' for SQLite. Declared T-SQL types are kept as the SQLite declared type text (MAX as -1), text
 ' columns get the case-insensitive TSQL collation, IDENTITY columns are filled by a trigger with
-' the row id, and constraints SQLite cannot add later (foreign keys, checks) are left out.
+' the row id, a default added later (ADD DEFAULT ... FOR) is written into the stored table
+' definition, and constraints SQLite cannot add later (foreign keys, checks) are left out.
 Imports System.Text.RegularExpressions
 
 Friend Module Ddl

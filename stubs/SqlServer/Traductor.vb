@@ -1,6 +1,7 @@
 ' Stand-in for SQL Server: turns the T-SQL of one statement into SQLite SQL. It adapts only what
-' the program sends: table hints, dbo. and three-part names, TOP, N'' literals, + on strings,
-' T-SQL functions (ISNULL, GETDATE, CONVERT, CAST, LEN, DATEADD, ...), dates compared with text,
+' the program sends: table and query hints, dbo. and three-part names, TOP, N'' literals, + on
+' strings, "name = expr" select items, parenthesized UNION parts, collation names, T-SQL
+' functions (ISNULL, GETDATE, CONVERT, CAST, LEN, DATEADD, ...), dates compared with text,
 ' sysobjects/syscolumns/INFORMATION_SCHEMA, and it works out the SQL Server type of each
 ' result column that is not a plain table column.
 
