@@ -812,7 +812,7 @@ CREATE TABLE [dbo].[CABECERA_DOCUMENTO] (
     [codigo_transaccion_origen] [int] NULL,
     [comprobante_detraccion] [varchar](100) NULL,
     [correo_electronico] [varchar](200) NULL,
-    [detraccion_ref] [decimal](18, 4) NULL,
+    [detraccion_ref] [varchar](20) NULL,
     [direccion] [varchar](200) NULL,
     [direccion_entrega] [varchar](200) NULL,
     [fecha_contable] [datetime] NULL,
@@ -850,7 +850,6 @@ CREATE TABLE [dbo].[CABECERA_DOCUMENTO] (
     [porc_percepcion] [decimal](18, 4) NULL,
     [porcentaje_detraccion] [decimal](18, 4) NULL,
     [porcentaje_fondo_garantia] [decimal](18, 4) NULL,
-    [serie] [varchar](20) NULL,
     [telefono] [varchar](100) NULL,
     [tipo_persona] [int] NULL,
     [version_sistema] [varchar](100) NULL,
@@ -1380,8 +1379,6 @@ CREATE TABLE [dbo].[cabecera_documento_caja] (
     [fecha_actualizacion] [datetime] NULL,
     [maquina_actualizacion] [varchar](50) NULL,
     [motivo_anulacion] [varchar](100) NULL,
-    [numero_actual] [int] NULL,
-    [serie] [varchar](20) NULL,
     [usuario_actualizacion] [varchar](50) NULL,
     [usuario_id] [varchar](50) NULL,
     CONSTRAINT [PK_cabecera_documento_caja] PRIMARY KEY CLUSTERED ([codigo_empresa] ASC, [codigo_movimiento_caja] ASC)
@@ -1516,7 +1513,6 @@ CREATE TABLE [dbo].[m_almacenes] (
     [num_ingreso] [int] NULL,
     [num_salida] [int] NULL,
     [codigo_estado] [char](2) NULL,
-    [numero_documento] [int] NULL,
     CONSTRAINT [PK_m_almacenes] PRIMARY KEY CLUSTERED ([codigo_empresa] ASC, [codigo_almacen] ASC)
 )
 ALTER TABLE [dbo].[CABECERA_KARDEX] ADD [codigo_empresa] [char](2) NULL, [codigo_almacen] [char](2) NULL, [codigo_guia_almacen] [int] NULL,
@@ -1598,24 +1594,24 @@ CREATE TABLE [dbo].[ALMACENES_MOVIMIENTOS] (
     [CODIGO_ESTADO] [char](2) NULL,
     [IDAUDITORIA] [int] NULL,
     [FLAG_REQUIERE_COSTO] [char](1) NULL,
-    [flag_permitir_compra] [char](1) NULL,
-    [flag_itinerante] [char](1) NULL,
-    [flag_consignacion] [char](1) NULL,
-    [flag_venta] [char](1) NULL,
-    [flag_proyecto] [char](1) NULL,
+    [codigo_libro_consumo] [char](3) NULL,
+    [flag_asiento_consumo] [char](1) NULL,
     [flag_cambio_codigo] [char](1) NULL,
-    [flag_usuario_referencia] [char](1) NULL,
-    [tipo_transferencia] [int] NULL,
-    [idalmacen_transito] [int] NULL,
+    [flag_consignacion] [char](1) NULL,
+    [flag_establecimiento] [char](1) NULL,
+    [flag_itinerante] [char](1) NULL,
+    [flag_partida_consumo] [char](1) NULL,
+    [flag_permitir_compra] [char](1) NULL,
+    [flag_permitir_compra_exterior] [char](1) NULL,
     [flag_requiere_aprobacion] [char](1) NULL,
+    [flag_requiere_lote] [char](1) NULL,
+    [flag_usuario_referencia] [char](1) NULL,
+    [flag_usuario_referencia2] [char](1) NULL,
+    [flag_venta] [char](1) NULL,
     [idalmacen_transferencia_transito] [int] NULL,
-    [FLAG_USUARIO_REFERENCIA2] [char](1) NULL,
-    [FLAG_ESTABLECIMIENTO] [char](1) NULL,
-    [FLAG_PERMITIR_COMPRA_EXTERIOR] [char](1) NULL,
-    [FLAG_ASIENTO_CONSUMO] [char](1) NULL,
-    [CODIGO_LIBRO_CONSUMO] [char](3) NULL,
-    [FLAG_PARTIDA_CONSUMO] [char](1) NULL,
-    [FLAG_REQUIERE_LOTE] [char](1) NULL,
+    [idalmacen_transito] [int] NULL,
+    [tipo_transferencia] [int] NULL,
+    [flag_proyecto] [char](1) NULL,
     CONSTRAINT [XPKALMACENES_MOVIMIENTOS] PRIMARY KEY NONCLUSTERED ( [IDMOVIMIENTO] Asc )
 )
 CREATE TABLE [dbo].[ALMACENES_SALDOS] (
@@ -1646,8 +1642,8 @@ CREATE TABLE [dbo].[PEDIDO_CABECERA] (
     CODIGO_ESTADO char(2) NULL,
     IDAUDITORIA integer NULL,
     IDORDER int NULL,
-    [flag_enviado] [char](1) NULL,
-    [fecha_txt_generado] [datetime] NULL
+    [fecha_txt_generado] [datetime] NULL,
+    [flag_enviado] [char](1) NULL
 )
 CREATE TABLE [dbo].[PEDIDO_DETALLE] (
     IDPEDIDO integer NOT NULL,
@@ -1921,15 +1917,15 @@ CREATE TABLE [dbo].[COMPRAS_ORDEN_CABECERA] (
     [usuario_aprobacion] varchar(30) NULL,
     [idbandeja] int NULL,
     [flag_enviado_dinet] [char](1) NULL,
-    [usuario_aprobador_ppto] [varchar](30) NULL,
-    [obs_cerrado] [varchar](150) NULL,
-    [obs_rechazado] [varchar](150) NULL,
+    [glosa] [varchar](200) NULL,
+    [idot] [int] NULL,
+    [obs_aprobado] [varchar](200) NULL,
+    [obs_cerrado] [varchar](200) NULL,
+    [obs_rechazado] [varchar](200) NULL,
+    [usuario_aprobador_ppto] [varchar](50) NULL,
     [obs_atendido] [varchar](150) NULL,
     [PORCENTAJE_AVANCE] [decimal](12,2) NULL,
     [IMPORTE_AVANCE] [decimal](12,2) NULL,
-    [idot] [int] NULL,
-    [obs_aprobado] [text] NULL,
-    [glosa] [varchar](100) NULL,
     [idalmacen] [int] NULL,
     CONSTRAINT [XPKCOMPRAS_ORDEN_CABECERA] PRIMARY KEY CLUSTERED ( [IDORDEN] ASC )
 )
@@ -1979,21 +1975,21 @@ CREATE TABLE [dbo].[COMPRAS_SOLICITUD_CABECERA] (
     [CODIGO_ESTADO] [char](2) NULL,
     [IDAUDITORIA] [int] NULL,
     [FLAG_APROBADO] [FLAG] NULL,
-    [OBS_APROBADO] [text] NULL,
-    [FLAG_RECHAZADO] [char](1) NULL,
-    [OBS_RECHAZADO] [text] NULL,
-    [FLAG_RECEPCIONADO] [char](1) NULL,
-    [OBS_RECEPCIONADO] [text] NULL,
-    [OBS_REENVIADO] [text] NULL,
-    [TIPO_PERSONA] [int] NULL,
-    [titulo_uso] [varchar](80) NULL,
-    [area_trabajo] [varchar](2) NULL,
+    [area_trabajo] [varchar](100) NULL,
+    [codigo_moneda] [char](2) NULL,
+    [flag_recepcionado] [char](1) NULL,
+    [flag_rechazado] [char](1) NULL,
+    [idmodulo] [int] NULL,
     [idproyecto] [int] NULL,
-    [IDMODULO] [int] NULL,
-    [codigo_moneda] [varchar](2) NULL,
-    [usuario_creacion] [varchar](50) NULL,
+    [obs_aprobado] [varchar](200) NULL,
+    [obs_recepcionado] [varchar](200) NULL,
+    [obs_rechazado] [varchar](200) NULL,
+    [obs_reenviado] [varchar](200) NULL,
+    [tipo_cambio] [decimal](18, 4) NULL,
+    [tipo_persona] [int] NULL,
+    [titulo_uso] [varchar](100) NULL,
     [usuario_aprobacion] [varchar](50) NULL,
-    [tipo_cambio] [decimal](12,3) NULL,
+    [usuario_creacion] [varchar](50) NULL,
     CONSTRAINT [XPKCOMPRAS_SOLICITUD_CABECERA] PRIMARY KEY CLUSTERED ( [IDSOLICITUD] ASC )
 )
 CREATE TABLE [dbo].[COMPRAS_PROFORMA_CABECERA] (
@@ -2017,17 +2013,17 @@ CREATE TABLE [dbo].[M_PARTIDAS] (
     [NIVEL] [NUMERO_ENTERO] NULL,
     [INGRESO_EGRESO] [FLAG] NULL,
     [CODIGO_ESTADO] [char](2) NULL,
+    [codigo_equivalente] [varchar](20) NULL,
+    [flag_detraccion] [char](1) NULL,
+    [flag_obra] [char](1) NULL,
+    [flag_subcontrato] [char](1) NULL,
+    [idauditoria] [int] NULL,
     [USUARIO_CREACION] [USUARIO] NULL,
     [MAQUINA_CREACION] [MAQUINA] NULL,
     [FECHA_CREACION] [datetime] NULL,
     [USUARIO_ACTUALIZA] [USUARIO] NULL,
     [MAQUINA_ACTUALIZA] [MAQUINA] NULL,
     [FECHA_ACTUALIZA] [datetime] NULL,
-    [FLAG_SUBCONTRATO] [char](1) NULL,
-    [FLAG_DETRACCION] [char](1) NULL,
-    [CODIGO_EQUIVALENTE] [varchar](30) NULL,
-    [FLAG_OBRA] [char](1) NULL,
-    [IDAUDITORIA] [int] NULL,
     PRIMARY KEY NONCLUSTERED([PARTIDA] ASC)
 )
 CREATE TABLE [dbo].[m_formapago] (
@@ -2375,9 +2371,9 @@ CREATE TABLE [dbo].[CIERRE_CAJA_CABECERA] (
     [FECHA_CREACION] [datetime] NULL,
     [MAQUINA_CREACION] [varchar](50) NULL,
     [USUARIO_CREACION] [varchar](30) NULL,
-    [FECHA_MODIFICACION] [datetime] NULL,
-    [MAQUINA_MODIFICACION] [varchar](50) NULL,
-    [USUARIO_MODIFICACION] [varchar](30) NULL,
+    [FECHA_ACTUALIZA] [datetime] NULL,
+    [MAQUINA_ACTUALIZA] [varchar](50) NULL,
+    [USUARIO_ACTUALIZA] [varchar](30) NULL,
     CONSTRAINT [PK_CIERRE_CAJA_CABECERA] PRIMARY KEY CLUSTERED ([IDCIERRE] ASC)
 )
 CREATE TABLE [dbo].[TICKET_RECAUDACION_CABECERA] (
@@ -2707,9 +2703,10 @@ CREATE TABLE [dbo].[ALMACENES_SALDO_INICIAL_ANIO] (
 )
 GO
 
--- Library job(s) 15-32: tables and columns the C* DAO classes read and write (Caja_Banco_DAO, Caja_Banco_Documento_DAO,
--- Cambio_Dinero_Caja_DAO, Centro_Costo_DAO, Chequera_DAO, Cierre*_DAO, Compra_Orden_DAO, Compra_Solicitud_DAO, Con_*_DAO,
--- Concepto*_DAO, Consultas*_DAO, CuentaBanco_DAO, Cuenta_*_DAO, ...), from every statement of the library naming them
+-- Library job(s) 6, 18, 20, 21, 23-29, 31, 32: tables and columns named by the SQL of the DAO classes C...
+-- (CuentaBanco_DAO.Nuevo of the cash-register setup, Caja_Banco*, Cambio_Dinero_Caja, Chequera, Cierre*, Compensacion,
+-- Cuenta_*, Centro_Costo, Concepto*, Con_*, Consultas*, Compra_Orden, Compra_Solicitud, Comodato, Consignacion*,
+-- Configuracion, Contratos, ...), each given every column that any statement of the library names for it
 CREATE TABLE [dbo].[cabecera_cierre_caja] (
     [codigo_cierre_caja] [int] NULL,
     [codigo_empresa] [varchar](20) NULL,
@@ -3083,7 +3080,7 @@ CREATE TABLE [dbo].[membresia_cabecera] (
     [horario_fin] [datetime] NULL,
     [horario_inicio] [datetime] NULL,
     [idauditoria] [int] NULL,
-    [identidad_auxiliar] [int] NULL,
+    [identidad_auxiliar] [varchar](100) NULL,
     [importe_acuenta] [decimal](18, 4) NULL,
     [importe_descuento] [decimal](18, 4) NULL,
     [importe_impuesto] [decimal](18, 4) NULL,
@@ -3513,8 +3510,8 @@ CREATE TABLE [dbo].[centrocosto_cabecera] (
 CREATE TABLE [dbo].[centrocosto_destino_contable] (
     [centro_costo] [varchar](20) NULL,
     [codigo_estado] [char](2) NULL,
-    [debe_auto] [decimal](18, 4) NULL,
-    [haber_auto] [decimal](18, 4) NULL,
+    [debe_auto] [varchar](20) NULL,
+    [haber_auto] [varchar](20) NULL,
     [idauditoria] [int] NULL,
     [idcc] [int] NULL,
     [idplancontable] [int] NULL
@@ -3967,7 +3964,7 @@ CREATE TABLE [dbo].[m_cuentabanco_cuenta] (
     [codigo_estado] [char](2) NULL,
     [cuenta] [varchar](20) NULL,
     [cuenta_banco] [varchar](100) NULL,
-    [cuenta_me] [decimal](18, 4) NULL,
+    [cuenta_me] [varchar](20) NULL,
     [idauditoria] [int] NULL,
     [idempresa] [int] NULL,
     [idplancontable] [int] NULL
@@ -4187,7 +4184,7 @@ CREATE TABLE [dbo].[m_personas_cuenta_banco] (
 CREATE TABLE [dbo].[m_precios] (
     [descripcion] [varchar](200) NULL,
     [idauditoria] [int] NULL,
-    [identificador] [int] NULL,
+    [identificador] [varchar](100) NULL,
     [idprecio] [int] NULL,
     [incluye_impuesto] [varchar](100) NULL
 )
@@ -5647,9 +5644,9 @@ CREATE TABLE [dbo].[queue_estados] (
 CREATE TABLE [dbo].[M_TIPO_PRODUCTO] (
     [TIPO_PRODUCTO] [int] NOT NULL,
     [DESCRIPCION] [varchar](100) NULL,
-    [FLAG_REQUIERE_PROVEEDOR] [char](1) NULL,
+    [FLAG_REQUIERE_PROVEEDOR] [char](1) NULL DEFAULT ('N'),
     [CODIGO_ESTADO] [char](2) NULL,
-    [FLAG_PREDETERMINADO] [char](1) NULL,
+    [FLAG_PREDETERMINADO] [char](1) NULL DEFAULT ('N'),
     [ABREVIADO] [varchar](20) NULL,
     [IDAUDITORIA] [int] NULL,
     [flag_contable] [char](1) NULL,
@@ -7748,5 +7745,24 @@ CREATE TABLE [dbo].[USUARIOS_VERSIONES] (
     [fecha] [datetime] NULL,
     [idsucursal] [int] NULL,
     [sistema] [varchar](200) NULL
+)
+GO
+
+-- Library jobs 21, 22: the views and staging tables read with SELECT * or loaded by SqlBulkCopy from the caller's table (MotorPromociones_DAO, Producto_DAO)
+CREATE TABLE [dbo].[VW_VALES_ARROW_ON] (
+    [NUMERO_VALE] [varchar](20) NULL,
+    [IDMOTOR] [int] NULL,
+    [FLAG_GENERICO] [char](1) NULL,
+    [PORC_VALE] [decimal](5,2) NULL
+)
+CREATE TABLE [dbo].[PRODUCTOS_CODIGOS_MASIVOS] (
+    [CODIGO_PRODUCTO] [varchar](20) NULL
+)
+CREATE TABLE [dbo].[tmp_PRODUCTOS] (
+    [CODIGO_PRODUCTO] [varchar](20) NULL
+)
+CREATE TABLE [dbo].[vw_detalle_productos] (
+    [CODIGO_PRODUCTO] [varchar](20) NULL,
+    [PRODUCTO] [varchar](150) NULL
 )
 GO
