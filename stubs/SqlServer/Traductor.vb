@@ -135,6 +135,9 @@ Friend Class Traductor
                     nuevas = New List(Of String) From {"information_schema_" & partes(1).ToLowerInvariant()}
                 ElseIf p0 = "sys" Then
                     nuevas = New List(Of String) From {"sys" & partes(1).ToLowerInvariant()}
+                ElseIf i > 0 AndAlso t(i - 1).EsAlguna("FROM", "JOIN", "INTO", "UPDATE", "TABLE") Then
+                    ' schema.table in T-SQL: the schema's tables stand beside dbo's
+                    nuevas = New List(Of String) From {NombreSistema(partes(1))}
                 End If
             End If
             If nuevas IsNot Nothing Then
