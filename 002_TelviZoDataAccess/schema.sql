@@ -1,8 +1,10 @@
--- TelviZo: tables and columns that the program's jobs read and write (sign-in and accesses,
--- companies and branches, parameters, exchange rates, payment forms, vouchers, promotions,
--- liquidations, documents and price lists, cash registers, loyalty points, the local sales
--- documents and the message queue QUEUE_MQ), and the alias types the schema-upgrade routines
--- use. Plain T-SQL; the SQL Server stand-in (stubs/SqlServer) runs it on every new database.
+-- TelviZo: every table and column that the program's and the data-access library's statements read and
+-- write (sign-in and accesses, companies and branches, parameters, exchange rates, sales documents and the
+-- register's documents, inventory, products and prices, promotions, persons, purchases, orders, cash and
+-- bank, accounting, reports, production, settings, the local sales documents and the message queue
+-- QUEUE_MQ), and the alias types the schema-upgrade routines use. A view the SQL reads is a plain table of
+-- the columns read from it. Plain T-SQL; the SQL Server stand-in (stubs/SqlServer) runs it on every new
+-- database.
 
 -- Alias types used by the CREATE TABLE statements of the schema-upgrade routines.
 CREATE TYPE [dbo].[FLAG] FROM [char](1) NULL
@@ -7116,7 +7118,9 @@ CREATE TABLE [dbo].[vw_precios_vtex] (
     [CODIGO_PADRE] [varchar](20) NULL
 )
 CREATE TABLE [dbo].[vw_transferencias] (
-    [IDREPOSICION] [int] NULL
+    [IDREPOSICION] [int] NULL,
+    [CODIGO_PRODUCTO] [varchar](20) NULL,
+    [CANTIDAD] [decimal](12,2) NULL
 )
 CREATE TABLE [dbo].[vw_vtex] (
     [IDALMACEN] [int] NULL,

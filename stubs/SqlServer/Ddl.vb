@@ -471,7 +471,7 @@ Friend Module Ddl
             If resto(r).EsSimbolo(",") Then
                 r += 1
             Else
-                While r < resto.Count AndAlso resto(r).EsAlguna("INNER", "JOIN", "CROSS")
+                While r < resto.Count AndAlso resto(r).EsAlguna("INNER", "LEFT", "OUTER", "JOIN", "CROSS")
                     r += 1
                 End While
             End If

@@ -939,7 +939,7 @@ Friend Class Traductor
                     End If
                 Case "DATEADD", "DATEDIFF", "DATEPART", "DATENAME"
                     ' the date part is a bare word: pass it as text
-                    If t(i + 2).Tipo = TipoToken.Palabra Then t(i + 2) = New Token(TipoToken.Cadena, t(i + 2).Texto)
+                    If t(i + 2).Tipo = TipoToken.Palabra OrElse t(i + 2).Tipo = TipoToken.Nombre Then t(i + 2) = New Token(TipoToken.Cadena, t(i + 2).Texto)
                     t(i) = New Token(TipoToken.Palabra, "tsql_" & nombre.ToLowerInvariant())
                 Case Else
                     If renombres.ContainsKey(nombre) Then t(i) = New Token(TipoToken.Palabra, renombres(nombre))
