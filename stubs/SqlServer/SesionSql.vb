@@ -61,6 +61,7 @@ Friend Class SesionSql
             "CREATE TEMP VIEW syscolumns AS SELECT p.name COLLATE TSQL AS name, m.rowid AS id, m.rowid AS object_id, p.cid + 1 AS colid, p.cid + 1 AS column_id " &
             "FROM main.sqlite_master m JOIN pragma_table_info(m.name) p WHERE" & filtro,
             "CREATE TEMP VIEW systables AS SELECT name, object_id, type, schema_id FROM sysobjects WHERE xtype = 'U'",
+            "CREATE TEMP VIEW sysservers AS SELECT 0 AS srvid, '' AS srvname WHERE 0",  ' master..sysservers: no linked servers
             "CREATE TEMP VIEW information_schema_tables AS SELECT '" & bd & "' AS TABLE_CATALOG, 'dbo' AS TABLE_SCHEMA, m.name COLLATE TSQL AS TABLE_NAME, " &
             "CASE m.type WHEN 'table' THEN 'BASE TABLE' ELSE 'VIEW' END AS TABLE_TYPE FROM main.sqlite_master m WHERE" & filtro,
             "CREATE TEMP VIEW information_schema_columns AS SELECT '" & bd & "' AS TABLE_CATALOG, 'dbo' AS TABLE_SCHEMA, m.name COLLATE TSQL AS TABLE_NAME, " &

@@ -119,7 +119,8 @@ Friend Class Traductor
             If partes.Count >= 4 Then partes.RemoveAt(0)
             If partes.Count = 3 Then
                 If partes(1) = "" OrElse partes(1).Equals("dbo", StringComparison.OrdinalIgnoreCase) Then
-                    If partes(0).Equals(s.BaseDatos, StringComparison.OrdinalIgnoreCase) Then
+                    If partes(0).Equals(s.BaseDatos, StringComparison.OrdinalIgnoreCase) OrElse
+                       (partes(0).Equals("master", StringComparison.OrdinalIgnoreCase) AndAlso partes(2).Equals("sysservers", StringComparison.OrdinalIgnoreCase)) Then
                         nuevas = New List(Of String) From {NombreSistema(partes(2))}
                     Else
                         nuevas = New List(Of String) From {s.Adjuntar(partes(0)), partes(2)}
