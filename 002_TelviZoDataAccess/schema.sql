@@ -4051,8 +4051,7 @@ CREATE TABLE [dbo].[m_marcas] (
     [FLAG_MARCA_TIENDA] [char](1) NULL,
     [idcategoria] [int] NULL,
     [flag_categoria_comercial] [char](1) NULL,
-    [idlinea] [int] NULL,
-    [linea] [varchar](100) NULL
+    [idlinea] [int] NULL
 )
 CREATE TABLE [dbo].[m_parametro_puntoventa] (
     [aplica_total_nc] [varchar](100) NULL,
