@@ -32,10 +32,14 @@ Public Class Man_Caja_Registradora
         Controls.Add(PanelNuevo)
     End Sub
 
+    Private Sub Listar()
+        TBCajas = CuentaBanco_BL.Lista_CB(False, "a.flag_pos='S'")
+        Grilla.DataSource = TBCajas
+    End Sub
+
     Protected Overridable Sub Man_Caja_Registradora_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         Try
-            TBCajas = CuentaBanco_BL.Lista_CB(False, "a.flag_pos='S'")
-            Grilla.DataSource = TBCajas
+            Listar()
             If PanelNuevo.Visible Then
                 cboMoneda.DataSource = Moneda_BL.traerMonedas()
                 cboMoneda.DisplayMember = "moneda"
@@ -57,7 +61,7 @@ Public Class Man_Caja_Registradora
             .Flag_Touch_Panel = IIf(chkTouch.Checked, "S", "N"), .Flag_ticket = IIf(chkTicket.Checked, "S", "N")}
         Try
             CuentaBanco_BL.Nuevo(BE)
-            Man_Caja_Registradora_Load(sender, e)
+            Listar()
         Catch ex As Exception
             MessageBox.Show(ex.Message, Text, MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
