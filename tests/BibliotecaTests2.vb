@@ -263,20 +263,27 @@ Public Class BibliotecaTests2
         Assert.Equal("VERANO 15.00 %", fila("descripcion"))
     End Sub
 
-    ' Job 22: the promotion engine's batch (a table variable of the promotions active today) leaves
-    ' out the branch's promotion that ended yesterday and the one of another branch.
+    ' Job 22: the promotion engine's batch (a table variable of the promotions active today) lists
+    ' the branch's promotion of today with its DNI list, and leaves out the one that ended yesterday
+    ' and the one of another branch.
     <Fact>
-    Public Sub MotorPromociones_DAO_deja_fuera_las_promociones_vencidas_y_de_otra_sucursal()
+    Public Sub MotorPromociones_DAO_lista_las_de_hoy_de_la_sucursal()
         Dim sucursal As Integer = Clave()
-        Dim vencida As Integer = Clave(), otra As Integer = vencida + 1
+        Dim vencida As Integer = Clave(), otra As Integer = vencida + 1, hoy As Integer = vencida + 2
         SqlServerStandIn.Ejecutar("INSERT INTO promocion_motor_tipo_promocion (idtipo_promocion,tipo_promocion,porc_descuento_minimo) VALUES (@t,'Descuento',10)", "@t", vencida)
-        For Each motor As Integer In {vencida, otra}
+        For Each motor As Integer In {vencida, otra, hoy}
             SqlServerStandIn.Ejecutar("INSERT INTO promocion_motor_cabecera (idmotor,idtipo_promocion,descripcion,codigo_estado,fecha_inicio,fecha_fin) VALUES (@m,@t,'DIA DEL PADRE','01',@i,@f)",
                                       "@m", motor, "@t", vencida, "@i", Date.Today.AddDays(-5), "@f", Date.Today.AddDays(If(motor = vencida, -1, 1)))
-            SqlServerStandIn.Ejecutar("INSERT INTO promocion_motor_sucursales (idmotor,idempresa,idsucursal) VALUES (@m,1,@s)", "@m", motor, "@s", If(motor = vencida, sucursal, sucursal + 1))
+            SqlServerStandIn.Ejecutar("INSERT INTO promocion_motor_sucursales (idmotor,idempresa,idsucursal) VALUES (@m,1,@s)", "@m", motor, "@s", If(motor = otra, sucursal + 1, sucursal))
         Next
+        SqlServerStandIn.Ejecutar("INSERT INTO promocion_motor_parametros (idmotor,idmotor_parametro,flag_categorias,flag_acumula_puntos,flag_lista_productos,flag_marca,flag_temporadas,flag_tipocompra,flag_lista_negra,flag_convenios,flag_tipo_compra,flag_global,flag_dni) " &
+                                  "VALUES (@m,@m,'N','N','N','N','N','N','N','N','N','N','S')", "@m", hoy)
+        SqlServerStandIn.Ejecutar("INSERT INTO promocion_motor_dni (idmotor,secuencia,numero_identidad,idpersona,descuento) VALUES (@m,1,'45454545',7,20)", "@m", hoy)
 
-        Assert.Empty(New MotorPromociones_DAO().TraerPromocionesDelDiaPorSucursal(1, sucursal))
+        Dim promocion As MotorPromociones_BE = Assert.Single(New MotorPromociones_DAO().TraerPromocionesDelDiaPorSucursal(1, sucursal))
+
+        Assert.Equal(hoy, promocion.IDMOTOR)
+        Assert.Equal("45454545", Assert.Single(promocion.DNI).NUMERO_IDENTIDAD)
     End Sub
 
     ' Job 28: the shop payments report finds a sale of the period whether the period is a week or

@@ -111,10 +111,9 @@ Partial Public Class MotorPromociones_DAO
                 mpItem.PARAMETROS.FLAG_VALE_GENERICO = CStr(psRow("FLAG_VALE_GENERICO"))
                 mpItem.PARAMETROS.CODIGO_VALE_GENERICO = CStr(psRow("CODIGO_VALE_GENERICO"))
 
-                ' Child rows are joined on the parameter row's IDMOTOR_PARAMETRO, not on IDMOTOR.
-                ' For example, promotion 5 with parameter 12 collects every row with
-                ' IDMOTOR_PARAMETRO 12 from tables 2 to 12. Each query scans its whole table once
-                ' per promotion, and children keep the table's row order.
+                ' The characteristics are joined on the parameter row's IDMOTOR_PARAMETRO; tables 3
+                ' to 12 carry only IDMOTOR and are joined on it. Each query scans its whole table
+                ' once per promotion, and children keep the table's row order.
                 For Each pcRow As DataRow In (From proR As DataRow In pcTable Where CInt(proR("IDMOTOR_PARAMETRO")) = CInt(psRow("IDMOTOR_PARAMETRO")) Select proR)
                     Dim pcItem As New MotorPromocionesParametrosCaracteristicas_BE()
                     pcItem.IDMOTOR_PARAMETRO = CInt(pcRow("IDMOTOR_PARAMETRO"))
@@ -122,7 +121,7 @@ Partial Public Class MotorPromociones_DAO
                     pcItem.IDENTIFICADOR = CStr(pcRow("IDENTIFICADOR"))
                     mpItem.CARACTERISTICAS.Add(pcItem)
                 Next
-                For Each csRow As DataRow In (From proR As DataRow In pclTable Where CInt(proR("IDMOTOR_PARAMETRO")) = CInt(psRow("IDMOTOR_PARAMETRO")) Select proR)
+                For Each csRow As DataRow In (From proR As DataRow In pclTable Where CInt(proR("IDMOTOR")) = mpItem.IDMOTOR Select proR)
                     Dim cItem As New MotorPromocionesCategoriasLineas_BE()
                     cItem.SECUENCIA = CInt(csRow("SECUENCIA"))
                     cItem.IDCATEGORIA = CInt(csRow("IDCATEGORIA"))
@@ -132,12 +131,12 @@ Partial Public Class MotorPromociones_DAO
                     cItem.DESCUENTO = CDec(IIf(IsDBNull(csRow("DESCUENTO")), 0, csRow("DESCUENTO")))
                     mpItem.CATEGORIASLINEAS.Add(cItem)
                 Next
-                For Each mrRow As DataRow In (From proR As DataRow In pmarcasTable Where CInt(proR("IDMOTOR_PARAMETRO")) = CInt(psRow("IDMOTOR_PARAMETRO")) Select proR)
+                For Each mrRow As DataRow In (From proR As DataRow In pmarcasTable Where CInt(proR("IDMOTOR")) = mpItem.IDMOTOR Select proR)
                     Dim mItem As New MotorPromocionesMarcas_BE()
                     mItem.CODIGO_MARCA = CInt(mrRow("CODIGO_MARCA"))
                     mpItem.MARCAS.Add(mItem)
                 Next
-                For Each prRow As DataRow In (From proR As DataRow In pprodTable Where CInt(proR("IDMOTOR_PARAMETRO")) = CInt(psRow("IDMOTOR_PARAMETRO")) Select proR)
+                For Each prRow As DataRow In (From proR As DataRow In pprodTable Where CInt(proR("IDMOTOR")) = mpItem.IDMOTOR Select proR)
                     Dim prItem As New MotorPromocionesProductos_BE()
                     prItem.CODIGO_PRODUCTO = CStr(prRow("CODIGO_PRODUCTO"))
                     prItem.FLAG_LISTA_NEGRA = CStr(prRow("FLAG_LISTA_NEGRA"))
@@ -145,7 +144,7 @@ Partial Public Class MotorPromociones_DAO
                     prItem.PRECIO_OFERTA = CDec(IIf(IsDBNull(prRow("PRECIO_OFERTA")), 0, prRow("PRECIO_OFERTA")))
                     mpItem.PRODUCTO.Add(prItem)
                 Next
-                For Each pdnRow As DataRow In (From proR As DataRow In pdnTable Where CInt(proR("IDMOTOR_PARAMETRO")) = CInt(psRow("IDMOTOR_PARAMETRO")) Select proR)
+                For Each pdnRow As DataRow In (From proR As DataRow In pdnTable Where CInt(proR("IDMOTOR")) = mpItem.IDMOTOR Select proR)
                     Dim pdnItem As New MotorPromocionesConvenio_BE()
                     pdnItem.SECUENCIA = CInt(pdnRow("SECUENCIA"))
                     pdnItem.RUC = CStr(pdnRow("RUC"))
@@ -154,7 +153,7 @@ Partial Public Class MotorPromociones_DAO
                     pdnItem.TOPEMAXIMO = CDec(IIf(IsDBNull(pdnRow("TOPEMAXIMO")), 0, pdnRow("TOPEMAXIMO")))
                     mpItem.CONVENIO.Add(pdnItem)
                 Next
-                For Each pdniRow As DataRow In (From proR As DataRow In pdniTable Where CInt(proR("IDMOTOR_PARAMETRO")) = CInt(psRow("IDMOTOR_PARAMETRO")) Select proR)
+                For Each pdniRow As DataRow In (From proR As DataRow In pdniTable Where CInt(proR("IDMOTOR")) = mpItem.IDMOTOR Select proR)
                     Dim pdniItem As New MotorPromocionesDNI_BE()
                     pdniItem.SECUENCIA = CInt(pdniRow("SECUENCIA"))
                     pdniItem.NUMERO_IDENTIDAD = CStr(pdniRow("NUMERO_IDENTIDAD"))
@@ -162,7 +161,7 @@ Partial Public Class MotorPromociones_DAO
                     pdniItem.DESCUENTO = CDec(IIf(IsDBNull(pdniRow("DESCUENTO")), 0, pdniRow("DESCUENTO")))
                     mpItem.DNI.Add(pdniItem)
                 Next
-                For Each pgRow As DataRow In (From proR As DataRow In pgTable Where CInt(proR("IDMOTOR_PARAMETRO")) = CInt(psRow("IDMOTOR_PARAMETRO")) Select proR)
+                For Each pgRow As DataRow In (From proR As DataRow In pgTable Where CInt(proR("IDMOTOR")) = mpItem.IDMOTOR Select proR)
                     Dim pgItem As New MotorPromocionesGlobalCantidadTicket_BE()
                     ' Every field here turns null into 0. IDMOTOR is copied from the row but is
                     ' not used to filter, so the row is attached through the parameter id alone.
@@ -171,7 +170,7 @@ Partial Public Class MotorPromociones_DAO
                     pgItem.CANTIDAD_TICKET_MAXIMO = CInt(IIf(IsDBNull(pgRow("CANTIDAD_TICKET_MAXIMO")), 0, pgRow("CANTIDAD_TICKET_MAXIMO")))
                     mpItem.GLOBALMAXIMO.Add(pgItem)
                 Next
-                For Each pfRow As DataRow In (From proR As DataRow In pcombTable Where CInt(proR("IDMOTOR_PARAMETRO")) = CInt(psRow("IDMOTOR_PARAMETRO")) Select proR)
+                For Each pfRow As DataRow In (From proR As DataRow In pcombTable Where CInt(proR("IDMOTOR")) = mpItem.IDMOTOR Select proR)
                     Dim pfItem As New MotorPromocionesCombo_BE()
                     ' Unlike the ticket-limit rows, combo IDMOTOR, SECUENCIA and PRODUCTO must be
                     ' non-null. PRODUCTO is converted to an integer, while the product code goes
@@ -183,7 +182,7 @@ Partial Public Class MotorPromociones_DAO
                     pfItem.PRECIO_OFERTA = CDec(IIf(IsDBNull(pfRow("PRECIO_OFERTA")), 0, pfRow("PRECIO_OFERTA")))
                     mpItem.COMBO.Add(pfItem)
                 Next
-                For Each pmanuRow As DataRow In (From proR As DataRow In pmanuTable Where CInt(proR("IDMOTOR_PARAMETRO")) = CInt(psRow("IDMOTOR_PARAMETRO")) Select proR)
+                For Each pmanuRow As DataRow In (From proR As DataRow In pmanuTable Where CInt(proR("IDMOTOR")) = mpItem.IDMOTOR Select proR)
                     Dim pmanuItem As New MotorPromocionesManuales_BE()
                     pmanuItem.IDMOTOR = CInt(pmanuRow("IDMOTOR"))
                     pmanuItem.DESCRIPCION = CStr(pmanuRow("DESCRIPCION"))
@@ -193,7 +192,7 @@ Partial Public Class MotorPromociones_DAO
                     pmanuItem.IDSUCURSAL = CInt(pmanuRow("IDSUCURSAL"))
                     mpItem.MANUALES.Add(pmanuItem)
                 Next
-                For Each pcRow2 As DataRow In (From proR As DataRow In pcTable2 Where CInt(proR("IDMOTOR_PARAMETRO")) = CInt(psRow("IDMOTOR_PARAMETRO")) Select proR)
+                For Each pcRow2 As DataRow In (From proR As DataRow In pcTable2 Where CInt(proR("IDMOTOR")) = mpItem.IDMOTOR Select proR)
                     ' This second category list also carries PRECIO_OFERTA, with null mapped to 0,
                     ' which the first list does not.
                     Dim pcItem As New MotorPromocionesCategoriasLineas2_BE()
@@ -204,7 +203,7 @@ Partial Public Class MotorPromociones_DAO
                     pcItem.PRECIO_OFERTA = CDec(IIf(IsDBNull(pcRow2("PRECIO_OFERTA")), 0, pcRow2("PRECIO_OFERTA")))
                     mpItem.CATEGORIASLINEAS2.Add(pcItem)
                 Next
-                For Each prRow2 As DataRow In (From proR As DataRow In pprodTable2 Where CInt(proR("IDMOTOR_PARAMETRO")) = CInt(psRow("IDMOTOR_PARAMETRO")) Select proR)
+                For Each prRow2 As DataRow In (From proR As DataRow In pprodTable2 Where CInt(proR("IDMOTOR")) = mpItem.IDMOTOR Select proR)
                     Dim prItem As New MotorPromocionesProductos2_BE()
                     prItem.CODIGO_PRODUCTO = CStr(prRow2("CODIGO_PRODUCTO"))
                     prItem.FLAG_LISTA_NEGRA = CStr(prRow2("FLAG_LISTA_NEGRA"))
