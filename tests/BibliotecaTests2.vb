@@ -263,6 +263,22 @@ Public Class BibliotecaTests2
         Assert.Equal("VERANO 15.00 %", fila("descripcion"))
     End Sub
 
+    ' Job 21: a new family sets its buyer on its lines in transactions of their own, beside the open
+    ' transaction of the family's insert; they go through at once and all of it stays.
+    <Fact>
+    Public Sub FamiliaCategoria_DAO_Nuevo_pone_el_comprador_en_sus_lineas_al_instante()
+        Dim familia As Integer = Clave()
+        SqlServerStandIn.Ejecutar("INSERT INTO plan_contable_empresa_anio (idplancontable,anio,idempresa) VALUES (@p,@a,1)", "@p", familia, "@a", CStr(Now.Year))
+        SqlServerStandIn.Ejecutar("INSERT INTO familia_lineas (idcategoria,idlinea,linea) VALUES (@f,1,'POLOS')", "@f", CStr(familia))
+        Dim reloj As Diagnostics.Stopwatch = Diagnostics.Stopwatch.StartNew()
+
+        Assert.Equal(CStr(familia), FamiliaCategoria_DAO.Nuevo(New Familia_Categoria_BE With {.Idcategoria = familia, .Categoria = "CABALLEROS", .Codigo_Estado = "01", .Usuario_comprador = "COMPRAS1"}, True))
+
+        Assert.InRange(reloj.Elapsed.TotalSeconds, 0, 5)
+        Assert.Equal("CABALLEROS", SqlServerStandIn.Ejecutar("SELECT categoria FROM familia_categorias WHERE idcategoria = @f", "@f", CStr(familia)))
+        Assert.Equal("COMPRAS1", SqlServerStandIn.Ejecutar("SELECT usuario_comprador FROM familia_lineas WHERE idcategoria = @f", "@f", CStr(familia)))
+    End Sub
+
     ' Job 22: the promotion engine's batch (a table variable of the promotions active today) lists
     ' the branch's promotion of today with its DNI list, and leaves out the one that ended yesterday
     ' and the one of another branch.

@@ -286,7 +286,24 @@ Friend Class SesionSql
 
     Private Sub AsegurarEscritura()
         If EnTransaccion AndAlso Not escribiendo Then
-            Ejecutar("BEGIN IMMEDIATE")
+            RetenerOtra()
+            Dim empezada As Boolean
+            Try
+                Ejecutar("BEGIN IMMEDIATE")
+                empezada = True
+                If retenida IsNot Nothing Then
+                    ' the other one's new rows are there while this one writes, so that its new
+                    ' rows take the next ids; they are taken out again before it commits
+                    nuevasRetenida = filasRetenida.Keys.Where(Function(k) filasRetenida(k) IsNot Nothing AndAlso Imagen(k) Is Nothing).ToList()
+                    For Each k In nuevasRetenida
+                        Ejecutar(filasRetenida(k))
+                    Next
+                End If
+            Catch
+                If empezada Then Ejecutar("ROLLBACK")
+                SoltarRetenida()
+                Throw
+            End Try
             propias.Clear()
             recolector = propias
             escribiendo = True
@@ -303,27 +320,32 @@ Friend Class SesionSql
         escribiendo = False
         recolector = Nothing
         Try
+            If retenida IsNot Nothing AndAlso sql = "COMMIT" Then Reaplicar(nuevasRetenida.ToDictionary(Function(k) k, Function(k) CStr(Nothing)))
             Ejecutar(sql)
         Finally
             SyncLock escritoras
                 escritoras.Remove(Me)
             End SyncLock
+            SoltarRetenida()
         End Try
     End Sub
 
     Public Sub ConfirmarTransaccion()
+        EsperarTurno()
         If Not EnTransaccion Then Throw New ErrorSql(3902, "The COMMIT TRANSACTION request has no corresponding BEGIN TRANSACTION.")
         TerminarEscritura("COMMIT")
         EnTransaccion = False
     End Sub
 
     Public Sub RevertirTransaccion()
+        EsperarTurno()
         If Not EnTransaccion Then Throw New ErrorSql(3903, "The ROLLBACK TRANSACTION request has no corresponding BEGIN TRANSACTION.")
         TerminarEscritura("ROLLBACK")
         EnTransaccion = False
     End Sub
 
     Public Sub PuntoGuardado(nombre As String)
+        EsperarTurno()
         If Not EnTransaccion Then Throw New ErrorSql(628, "Cannot issue SAVE TRANSACTION when there is no active transaction.")
         AsegurarEscritura()
         sinCambios = False
@@ -352,16 +374,23 @@ Friend Class SesionSql
     Private conEsquema As Boolean
     Private alLado As Boolean
 
-    Private Function EscribirAlLado(s As List(Of Token), res As List(Of Resultado)) As Boolean
-        Dim a As SesionSql
+    Private Function OtraEscritora() As SesionSql
         SyncLock escritoras
-            a = escritoras.FirstOrDefault(Function(e) e IsNot Me AndAlso Catalogo.Ruta(e.BaseDatos) = Catalogo.Ruta(BaseDatos))
+            Return escritoras.FirstOrDefault(Function(e) e IsNot Me AndAlso e.apartadaPor Is Nothing AndAlso Catalogo.Ruta(e.BaseDatos) = Catalogo.Ruta(BaseDatos))
         End SyncLock
+    End Function
+
+    Private Function PuedeApartarse() As Boolean
+        Return escribiendo AndAlso apartadaPor Is Nothing AndAlso retenida Is Nothing AndAlso Not conEsquema AndAlso puntos.Count = 0
+    End Function
+
+    Private Function EscribirAlLado(s As List(Of Token), res As List(Of Resultado)) As Boolean
+        Dim a As SesionSql = OtraEscritora()
         If a Is Nothing Then Return False
         Dim antes As Integer = res.Count
         Dim choca As Boolean
         SyncLock a
-            If Not a.escribiendo OrElse a.conEsquema OrElse a.puntos.Count > 0 Then Return False
+            If Not a.PuedeApartarse() Then Return False
             Dim filas As Dictionary(Of String, String) = a.propias.ToDictionary(Function(k) k, Function(k) a.Imagen(k))
             a.Ejecutar("ROLLBACK")
             Try
@@ -404,6 +433,76 @@ Friend Class SesionSql
         End While
         Return False
     End Function
+
+    ' A transaction's first write beside another connection's transaction: the other one steps
+    ' aside (as above) until this one ends, and waits meanwhile. A statement of this one that meets
+    ' a row of the other is undone and fails, as it would wait for a transaction that waits for it.
+    Private apartadaPor As SesionSql
+    Private retenida As SesionSql
+    Private filasRetenida As Dictionary(Of String, String)
+    Private nuevasRetenida As List(Of String)
+    Private vigilando As Boolean
+
+    Private Sub RetenerOtra()
+        Dim a As SesionSql = OtraEscritora()
+        If a Is Nothing Then Return
+        SyncLock a
+            If Not a.PuedeApartarse() Then Return
+            filasRetenida = a.propias.ToDictionary(Function(k) k, Function(k) a.Imagen(k))
+            a.Ejecutar("ROLLBACK")
+            a.apartadaPor = Me
+            retenida = a
+        End SyncLock
+    End Sub
+
+    Private Sub SoltarRetenida()
+        Dim a As SesionSql = retenida
+        If a Is Nothing Then Return
+        retenida = Nothing
+        SyncLock a
+            Try
+                a.Ejecutar("BEGIN IMMEDIATE")
+                a.Reaplicar(filasRetenida)
+            Finally
+                a.apartadaPor = Nothing
+                Threading.Monitor.PulseAll(a)
+            End Try
+        End SyncLock
+    End Sub
+
+    ''' <summary>Waits while another transaction holds this one aside; the caller holds the session.</summary>
+    Private Sub EsperarTurno()
+        Dim limite As DateTime = DateTime.Now.AddSeconds(30)
+        While apartadaPor IsNot Nothing
+            If DateTime.Now > limite OrElse Not Threading.Monitor.Wait(Me, limite - DateTime.Now) Then
+                Throw New ErrorSql(1222, "Lock request time out period exceeded.")
+            End If
+        End While
+    End Sub
+
+    Private Sub VigilarRetenida(s As List(Of Token), res As List(Of Resultado))
+        Dim mias As New HashSet(Of String)
+        vigilando = True
+        recolector = mias
+        Ejecutar("SAVEPOINT [__retenida]")
+        Try
+            EjecutarSentencia(s, res)
+        Catch
+            Ejecutar("RELEASE [__retenida]")
+            Throw
+        Finally
+            recolector = propias
+            vigilando = False
+        End Try
+        If mias.Overlaps(filasRetenida.Keys) Then
+            Ejecutar("ROLLBACK TO [__retenida]")
+            Ejecutar("RELEASE [__retenida]")
+            Console.Error.WriteLine("SqlServer (stand-in): row lock wait timed out <- " & Lexico.Texto(s))
+            Throw New ErrorSql(1222, "Lock request time out period exceeded.")
+        End If
+        Ejecutar("RELEASE [__retenida]")
+        propias.UnionWith(mias)
+    End Sub
 
     ''' <summary>The INSERT that writes the row again as it is now, or Nothing when it is gone.</summary>
     Private Function Imagen(clave As String) As String
@@ -454,6 +553,7 @@ Friend Class SesionSql
     ' ---------------------------------------------------------------- batches and RPC
 
     Public Sub EjecutarLote(texto As String, parametros As List(Of ParametroRpc), resultados As List(Of Resultado))
+        EsperarTurno()
         variables = New Dictionary(Of String, Variable)(StringComparer.OrdinalIgnoreCase)
         If parametros IsNot Nothing Then
             For Each p In parametros
@@ -596,6 +696,10 @@ Friend Class SesionSql
         Dim escribe As Boolean = Not p.EsAlguna("SELECT", "(", "DECLARE", "SET", "PRINT", "USE", "GO", "RETURN", "RAISERROR", "THROW", "BEGIN", "COMMIT", "ROLLBACK", "SAVE", "ELSE") OrElse
            s.Any(Function(x) x.Es("INTO"))
         If escribe Then AsegurarEscritura()
+        If escribe AndAlso retenida IsNot Nothing AndAlso Not vigilando Then
+            VigilarRetenida(s, res)
+            Return
+        End If
         If escribe AndAlso Not EnTransaccion AndAlso Not alLado AndAlso Not p.EsAlguna("EXEC", "EXECUTE") AndAlso EscribirAlLado(s, res) Then Return
         Select Case p.Mayus
             Case "SELECT", "WITH", "("
