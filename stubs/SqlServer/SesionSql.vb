@@ -406,6 +406,9 @@ Friend Class SesionSql
                 alLado = True
                 Try
                     EjecutarSentencia(s, res)
+                    choca = mias.Overlaps(filas.Keys)
+                Catch ex As Exception When ChocaConNuevas(ex, nuevas)
+                    choca = True
                 Catch
                     Ejecutar("ROLLBACK")
                     Throw
@@ -413,7 +416,6 @@ Friend Class SesionSql
                     recolector = Nothing
                     alLado = False
                 End Try
-                choca = mias.Overlaps(filas.Keys)
                 If Not choca Then Reaplicar(nuevas.ToDictionary(Function(k) k, Function(k) CStr(Nothing)))
                 Ejecutar(If(choca, "ROLLBACK", "COMMIT"))
             Finally
@@ -485,8 +487,12 @@ Friend Class SesionSql
         vigilando = True
         recolector = mias
         Ejecutar("SAVEPOINT [__retenida]")
+        Dim choca As Boolean
         Try
             EjecutarSentencia(s, res)
+            choca = mias.Overlaps(filasRetenida.Keys)
+        Catch ex As Exception When ChocaConNuevas(ex, nuevasRetenida)
+            choca = True
         Catch
             Ejecutar("RELEASE [__retenida]")
             Throw
@@ -494,7 +500,7 @@ Friend Class SesionSql
             recolector = propias
             vigilando = False
         End Try
-        If mias.Overlaps(filasRetenida.Keys) Then
+        If choca Then
             Ejecutar("ROLLBACK TO [__retenida]")
             Ejecutar("RELEASE [__retenida]")
             Console.Error.WriteLine("SqlServer (stand-in): row lock wait timed out <- " & Lexico.Texto(s))
@@ -503,6 +509,13 @@ Friend Class SesionSql
         Ejecutar("RELEASE [__retenida]")
         propias.UnionWith(mias)
     End Sub
+
+    ''' <summary>A key that one of the other transaction's new rows holds: SQL Server's key lock
+    ''' makes the statement wait for that transaction.</summary>
+    Private Shared Function ChocaConNuevas(ex As Exception, nuevas As List(Of String)) As Boolean
+        Dim r As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(ex.Message, "UNIQUE constraint failed: (\w+)\.")
+        Return r.Success AndAlso nuevas.Any(Function(k) k.Split("|"c)(1).Equals(r.Groups(1).Value, StringComparison.OrdinalIgnoreCase))
+    End Function
 
     ''' <summary>The INSERT that writes the row again as it is now, or Nothing when it is gone.</summary>
     Private Function Imagen(clave As String) As String
