@@ -1119,7 +1119,7 @@ Public Class OrdenDistribucion_DAO
                         If Auditoria_DAO.Nuevo_Movimientos(be.Idauditoria, 2, "INGRESO A CAJA", tr) Then
 
                             'CREO EL VOUCHER
-                            Voucher_DAO.Nuevo(BEVou, Nothing)
+                            Voucher_DAO.Nuevo(BEVou, tr)
 
                             'AGREGO MOVIMIENTOS
 

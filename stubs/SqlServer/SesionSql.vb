@@ -119,10 +119,12 @@ Friend Class SesionSql
         Return cmd
     End Function
 
-    Private Shared Function ErrorDe(ex As SqliteException, sql As String) As ErrorSql
+    Private Function ErrorDe(ex As SqliteException, sql As String) As ErrorSql
         Dim lineas As String() = ex.Message.Split(ChrW(10))
         Dim m As String = lineas(lineas.Length - 1).Trim()
-        Console.Error.WriteLine("SqlServer (stand-in): " & m & " <- " & sql)
+        ' beside another transaction a duplicate key is logged once it is known not to be a key
+        ' that transaction holds (ChocaConNuevas)
+        If Not (m.StartsWith("UNIQUE") AndAlso (vigilando OrElse alLado)) Then Console.Error.WriteLine("SqlServer (stand-in): " & m & " <- " & sql)
         Dim r As Text.RegularExpressions.Match
         r = Text.RegularExpressions.Regex.Match(m, "UNIQUE constraint failed: (\w+)\.")
         If r.Success Then Return New ErrorSql(2627, "Violation of PRIMARY KEY constraint 'PK_" & r.Groups(1).Value & "'. Cannot insert duplicate key in object 'dbo." & r.Groups(1).Value & "'.", 14)
@@ -407,7 +409,7 @@ Friend Class SesionSql
                 Try
                     EjecutarSentencia(s, res)
                     choca = mias.Overlaps(filas.Keys)
-                Catch ex As Exception When ChocaConNuevas(ex, nuevas)
+                Catch ex As Exception When ChocaConNuevas(ex, nuevas, s)
                     choca = True
                 Catch
                     Ejecutar("ROLLBACK")
@@ -491,7 +493,7 @@ Friend Class SesionSql
         Try
             EjecutarSentencia(s, res)
             choca = mias.Overlaps(filasRetenida.Keys)
-        Catch ex As Exception When ChocaConNuevas(ex, nuevasRetenida)
+        Catch ex As Exception When ChocaConNuevas(ex, nuevasRetenida, s)
             choca = True
         Catch
             Ejecutar("RELEASE [__retenida]")
@@ -512,9 +514,11 @@ Friend Class SesionSql
 
     ''' <summary>A key that one of the other transaction's new rows holds: SQL Server's key lock
     ''' makes the statement wait for that transaction.</summary>
-    Private Shared Function ChocaConNuevas(ex As Exception, nuevas As List(Of String)) As Boolean
-        Dim r As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(ex.Message, "UNIQUE constraint failed: (\w+)\.")
-        Return r.Success AndAlso nuevas.Any(Function(k) k.Split("|"c)(1).Equals(r.Groups(1).Value, StringComparison.OrdinalIgnoreCase))
+    Private Function ChocaConNuevas(ex As Exception, nuevas As List(Of String), s As List(Of Token)) As Boolean
+        Dim r As Text.RegularExpressions.Match = Text.RegularExpressions.Regex.Match(ex.Message, "duplicate key in object 'dbo\.(?<t>\w+)'|UNIQUE constraint failed: (?<t>\w+)\.")
+        Dim choca As Boolean = r.Success AndAlso nuevas.Any(Function(k) k.Split("|"c)(1).Equals(r.Groups("t").Value, StringComparison.OrdinalIgnoreCase))
+        If r.Success AndAlso Not choca Then Console.Error.WriteLine("SqlServer (stand-in): UNIQUE constraint failed: " & r.Groups("t").Value & " <- " & Lexico.Texto(s))
+        Return choca
     End Function
 
     ''' <summary>The INSERT that writes the row again as it is now, or Nothing when it is gone.</summary>
