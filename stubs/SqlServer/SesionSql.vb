@@ -293,14 +293,7 @@ Friend Class SesionSql
             Try
                 Ejecutar("BEGIN IMMEDIATE")
                 empezada = True
-                If retenida IsNot Nothing Then
-                    ' the other one's new rows are there while this one writes, so that its new
-                    ' rows take the next ids; they are taken out again before it commits
-                    nuevasRetenida = filasRetenida.Keys.Where(Function(k) filasRetenida(k) IsNot Nothing AndAlso Imagen(k) Is Nothing).ToList()
-                    For Each k In nuevasRetenida
-                        Ejecutar(filasRetenida(k))
-                    Next
-                End If
+                If retenida IsNot Nothing Then nuevasRetenida = PonerNuevas(filasRetenida)
             Catch
                 If empezada Then Ejecutar("ROLLBACK")
                 SoltarRetenida()
@@ -322,7 +315,7 @@ Friend Class SesionSql
         escribiendo = False
         recolector = Nothing
         Try
-            If retenida IsNot Nothing AndAlso sql = "COMMIT" Then Reaplicar(nuevasRetenida.ToDictionary(Function(k) k, Function(k) CStr(Nothing)))
+            If retenida IsNot Nothing AndAlso sql = "COMMIT" Then QuitarNuevas(nuevasRetenida)
             Ejecutar(sql)
         Finally
             SyncLock escritoras
@@ -393,17 +386,11 @@ Friend Class SesionSql
         Dim choca As Boolean
         SyncLock a
             If Not a.PuedeApartarse() Then Return False
-            Dim filas As Dictionary(Of String, String) = a.propias.ToDictionary(Function(k) k, Function(k) a.Imagen(k))
-            a.Ejecutar("ROLLBACK")
+            Dim filas As Dictionary(Of String, String) = a.Apartarse()
             Try
                 Dim mias As New HashSet(Of String)
                 Ejecutar("BEGIN IMMEDIATE")
-                ' the rows the transaction added are there while the write runs, so that new rows
-                ' take the next ids, and are not committed with it
-                Dim nuevas As List(Of String) = filas.Keys.Where(Function(k) filas(k) IsNot Nothing AndAlso Imagen(k) Is Nothing).ToList()
-                For Each k In nuevas
-                    Ejecutar(filas(k))
-                Next
+                Dim nuevas As List(Of String) = PonerNuevas(filas)
                 recolector = mias
                 alLado = True
                 Try
@@ -418,21 +405,17 @@ Friend Class SesionSql
                     recolector = Nothing
                     alLado = False
                 End Try
-                If Not choca Then Reaplicar(nuevas.ToDictionary(Function(k) k, Function(k) CStr(Nothing)))
+                If Not choca Then QuitarNuevas(nuevas)
                 Ejecutar(If(choca, "ROLLBACK", "COMMIT"))
             Finally
-                a.Ejecutar("BEGIN IMMEDIATE")
-                a.Reaplicar(filas)
+                a.Volver(filas)
             End Try
         End SyncLock
         If Not choca Then Return True
         res.RemoveRange(antes, res.Count - antes)
         Dim limite As DateTime = DateTime.Now.AddSeconds(30)
         While a.escribiendo
-            If DateTime.Now > limite Then
-                Console.Error.WriteLine("SqlServer (stand-in): row lock wait timed out <- " & Lexico.Texto(s))
-                Throw New ErrorSql(1222, "Lock request time out period exceeded.")
-            End If
+            If DateTime.Now > limite Then Throw EsperaAgotada(s)
             Threading.Thread.Sleep(20)
         End While
         Return False
@@ -452,8 +435,7 @@ Friend Class SesionSql
         If a Is Nothing Then Return
         SyncLock a
             If Not a.PuedeApartarse() Then Return
-            filasRetenida = a.propias.ToDictionary(Function(k) k, Function(k) a.Imagen(k))
-            a.Ejecutar("ROLLBACK")
+            filasRetenida = a.Apartarse()
             a.apartadaPor = Me
             retenida = a
         End SyncLock
@@ -465,8 +447,7 @@ Friend Class SesionSql
         retenida = Nothing
         SyncLock a
             Try
-                a.Ejecutar("BEGIN IMMEDIATE")
-                a.Reaplicar(filasRetenida)
+                a.Volver(filasRetenida)
             Finally
                 a.apartadaPor = Nothing
                 Threading.Monitor.PulseAll(a)
@@ -505,12 +486,44 @@ Friend Class SesionSql
         If choca Then
             Ejecutar("ROLLBACK TO [__retenida]")
             Ejecutar("RELEASE [__retenida]")
-            Console.Error.WriteLine("SqlServer (stand-in): row lock wait timed out <- " & Lexico.Texto(s))
-            Throw New ErrorSql(1222, "Lock request time out period exceeded.")
+            Throw EsperaAgotada(s)
         End If
         Ejecutar("RELEASE [__retenida]")
         propias.UnionWith(mias)
     End Sub
+
+    ''' <summary>Steps this transaction aside: the rows it wrote as they stand now (Nothing: gone),
+    ''' and its SQLite transaction rolled back.</summary>
+    Private Function Apartarse() As Dictionary(Of String, String)
+        Dim filas As Dictionary(Of String, String) = propias.ToDictionary(Function(k) k, Function(k) Imagen(k))
+        Ejecutar("ROLLBACK")
+        Return filas
+    End Function
+
+    ''' <summary>Begins this transaction again with the rows it had written.</summary>
+    Private Sub Volver(filas As Dictionary(Of String, String))
+        Ejecutar("BEGIN IMMEDIATE")
+        Reaplicar(filas)
+    End Sub
+
+    ''' <summary>Writes the rows the transaction stepped aside had added, so that this session's
+    ''' new rows take the next ids; QuitarNuevas takes them out again before it commits.</summary>
+    Private Function PonerNuevas(filas As Dictionary(Of String, String)) As List(Of String)
+        Dim nuevas As List(Of String) = filas.Keys.Where(Function(k) filas(k) IsNot Nothing AndAlso Imagen(k) Is Nothing).ToList()
+        For Each k In nuevas
+            Ejecutar(filas(k))
+        Next
+        Return nuevas
+    End Function
+
+    Private Sub QuitarNuevas(nuevas As List(Of String))
+        Reaplicar(nuevas.ToDictionary(Function(k) k, Function(k) CStr(Nothing)))
+    End Sub
+
+    Private Shared Function EsperaAgotada(s As List(Of Token)) As ErrorSql
+        Console.Error.WriteLine("SqlServer (stand-in): row lock wait timed out <- " & Lexico.Texto(s))
+        Return New ErrorSql(1222, "Lock request time out period exceeded.")
+    End Function
 
     ''' <summary>A key that one of the other transaction's new rows holds: SQL Server's key lock
     ''' makes the statement wait for that transaction.</summary>
