@@ -124,6 +124,24 @@ Public Class BibliotecaTests1
         Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_documento_caja WHERE codigo_empresa=@e", "@e", empresa)))
     End Sub
 
+    ' Job 18: a new gift card is recorded with its one movement: the card, its head-office header
+    ' and the movement line.
+    <Fact>
+    Public Sub Gift_Pos_DAO_Nuevo_graba_la_tarjeta_con_su_movimiento()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim tarjeta As New Gift_Pos_BE With {.Gift_Card = "770001", .Codigo_Moneda = "01", .Fecha = New Date(2031, 6, 1), .Importe = 150D,
+            .Nombre = "ANA RUIZ", .Tipo_Cambio = 3.7D, .idsucursal = 1, .Codigo_Estado = "01", .detalles = New List(Of Gift_Pos_BE.DetalleBE) From {
+                New Gift_Pos_BE.DetalleBE With {.Fecha = New Date(2031, 6, 1), .DocRefer = "42", .Beneficiario = "LUIS TORRES", .Codigo_Moneda = "01",
+                    .Importe = 150D, .Factor = 1D, .Codigo_Estado = "01"}}}
+
+        Assert.True(Gift_Pos_DAO.Nuevo(tarjeta, 0, Nothing))
+
+        Assert.Equal(150D, CDec(SqlServerStandIn.Ejecutar("SELECT importe FROM gift_pos WHERE idempresa=@e AND gift_card=770001", "@e", empresa)))
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM cabecera_gift_card WHERE idempresa=@e AND gift_card=770001", "@e", empresa)))
+        Assert.Equal("LUIS TORRES", SqlServerStandIn.Ejecutar("SELECT beneficiario FROM detalle_gift_card WHERE idempresa=@e AND gift_card=770001 AND secuencia=1", "@e", empresa))
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_gift_card WHERE idempresa=@e", "@e", empresa)))
+    End Sub
+
     ' Job 19: the queue run is taken by one machine only: the free control row is claimed and a
     ' second claim is refused until it is freed.
     <Fact>

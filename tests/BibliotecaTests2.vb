@@ -323,6 +323,28 @@ Public Class BibliotecaTests2
         Assert.Equal(118D, CDec(semana.Rows(0)("IMPORTE")))
     End Sub
 
+    ' Job 32: a file attached in a transaction, as the purchase order attaches its files, keeps its
+    ' bytes and its name.
+    <Fact>
+    Public Sub Adjuntar_DAO_guarda_el_archivo_y_lo_lista_igual()
+        Dim bytes As Byte() = {37, 80, 68, 70, 0, 255, 10}
+        Dim adjunto As New Adjuntar_BE With {.Detalles = New List(Of Adjuntar_BE.DetalleBE) From {
+            New Adjuntar_BE.DetalleBE With {.Secuencia = 1, .Archivo = bytes, .Nombre_Archivo = "cotizacion.pdf"}}}
+        Dim id As Integer
+        Using cn As New SqlClient.SqlConnection(General.Conexion())
+            cn.Open()
+            Using tr As SqlClient.SqlTransaction = cn.BeginTransaction()
+                id = Adjuntar_DAO.Nuevo(adjunto, "COMPRAS_ORDEN_CABECERA", tr)
+                tr.Commit()
+            End Using
+        End Using
+
+        Assert.True(id > 0)
+        Dim fila As DataRow = Assert.Single(Adjuntar_DAO.Listar_Todos_Detalles(id).Rows.Cast(Of DataRow)())
+        Assert.Equal(bytes, CType(fila("archivo"), Byte()))
+        Assert.Equal("cotizacion.pdf", fila("nombre_archivo"))
+    End Sub
+
     ' Job 32: the history of a sale lists its creation, with who made it and where.
     <Fact>
     Public Sub Auditoria_DAO_lista_la_creacion_de_la_venta()

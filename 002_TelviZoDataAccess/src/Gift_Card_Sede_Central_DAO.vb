@@ -62,7 +62,6 @@ Public Class Gift_Card_Sede_Central_DAO
                             'Secuencia Apertura
                             Dim secuencia_apertura As Integer = 1
                             For Each row As BusinessEntities.Gift_Pos_BE.DetalleBE In BE.detalles
-                                secuencia_detalle = secuencia_detalle + 1
                                 sSQL = "SELECT TOP 1 secuencia FROM detalle_gift_card WHERE gift_card=@gift_card ORDER BY secuencia DESC"
                                 cmdCommand = db1.GetSqlStringCommand(sSQL)
                                 db1.AddInParameter(cmdCommand, "@gift_card", DbType.String, "" & BE.Gift_Card)

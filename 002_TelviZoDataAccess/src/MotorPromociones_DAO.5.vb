@@ -163,8 +163,7 @@ Partial Public Class MotorPromociones_DAO
                 Next
                 For Each pgRow As DataRow In (From proR As DataRow In pgTable Where CInt(proR("IDMOTOR")) = mpItem.IDMOTOR Select proR)
                     Dim pgItem As New MotorPromocionesGlobalCantidadTicket_BE()
-                    ' Every field here turns null into 0. IDMOTOR is copied from the row but is
-                    ' not used to filter, so the row is attached through the parameter id alone.
+                    ' Every field here turns null into 0.
                     pgItem.IDMOTOR = CInt(IIf(IsDBNull(pgRow("IDMOTOR")), 0, pgRow("IDMOTOR")))
                     pgItem.CANTIDAD_TICKET = CInt(IIf(IsDBNull(pgRow("CANTIDAD_TICKET")), 0, pgRow("CANTIDAD_TICKET")))
                     pgItem.CANTIDAD_TICKET_MAXIMO = CInt(IIf(IsDBNull(pgRow("CANTIDAD_TICKET_MAXIMO")), 0, pgRow("CANTIDAD_TICKET_MAXIMO")))

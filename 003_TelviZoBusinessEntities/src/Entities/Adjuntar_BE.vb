@@ -7,7 +7,7 @@ Public Class Adjuntar_BE
 
     Public Class DetalleBE
 
-        Public Property Archivo As String
+        Public Property Archivo As Byte()
         Public Property Nombre_Archivo As String
         Public Property Secuencia As Integer
     End Class
