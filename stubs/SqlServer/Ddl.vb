@@ -429,13 +429,7 @@ Friend Module Ddl
     ''' <summary>T-SQL "UPDATE a SET ... FROM tabla a JOIN b ON c WHERE w" becomes SQLite
     ''' "UPDATE tabla AS a SET ... FROM b WHERE c AND (w)".</summary>
     Public Sub UpdateDesde(t As List(Of Token))
-        Dim nivel As Integer = 0
-        Dim desde As Integer = -1
-        For j As Integer = 1 To t.Count - 1
-            If t(j).EsSimbolo("(") Then nivel += 1
-            If t(j).EsSimbolo(")") Then nivel -= 1
-            If nivel = 0 AndAlso t(j).Es("FROM") Then desde = j : Exit For
-        Next
+        Dim desde As Integer = Lexico.EnNivelCero(t, "FROM", 1, t.Count)
         If desde < 0 Then Return
         ' target of UPDATE (one name or esquema.nombre)
         Dim finObjetivo As Integer = 2
@@ -456,13 +450,8 @@ Friend Module Ddl
         If Not (objetivo.Equals(nombreTabla, StringComparison.OrdinalIgnoreCase) OrElse objetivo.Equals(aliasTabla, StringComparison.OrdinalIgnoreCase)) Then Return
         Dim tablaTokens As List(Of Token) = t.GetRange(inicioTabla, finTabla - inicioTabla)
         ' rest of FROM: joins (first ON condition moves to WHERE) until WHERE
-        Dim finFrom As Integer = t.Count
-        nivel = 0
-        For k As Integer = j2 To t.Count - 1
-            If t(k).EsSimbolo("(") Then nivel += 1
-            If t(k).EsSimbolo(")") Then nivel -= 1
-            If nivel = 0 AndAlso t(k).Es("WHERE") Then finFrom = k : Exit For
-        Next
+        Dim finFrom As Integer = Lexico.EnNivelCero(t, "WHERE", j2, t.Count)
+        If finFrom < 0 Then finFrom = t.Count
         Dim resto As List(Of Token) = t.GetRange(j2, finFrom - j2)
         Dim condiciones As New List(Of Token)
         Dim nuevoFrom As New List(Of Token)
@@ -477,7 +466,7 @@ Friend Module Ddl
             End If
             ' first joined table up to its ON
             Dim fOn As Integer = r
-            nivel = 0
+            Dim nivel As Integer = 0
             While fOn < resto.Count AndAlso Not (nivel = 0 AndAlso resto(fOn).Es("ON"))
                 If resto(fOn).EsSimbolo("(") Then nivel += 1
                 If resto(fOn).EsSimbolo(")") Then nivel -= 1

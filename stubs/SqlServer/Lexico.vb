@@ -214,6 +214,17 @@ Friend Module Lexico
         Return tokens.Count
     End Function
 
+    ''' <summary>Index of the first keyword palabra outside parentheses in tokens(desde..hasta-1), or -1.</summary>
+    Public Function EnNivelCero(tokens As IList(Of Token), palabra As String, desde As Integer, hasta As Integer) As Integer
+        Dim nivel As Integer = 0
+        For j As Integer = desde To hasta - 1
+            If tokens(j).EsSimbolo("(") Then nivel += 1
+            If tokens(j).EsSimbolo(")") Then nivel -= 1
+            If nivel = 0 AndAlso tokens(j).Es(palabra) Then Return j
+        Next
+        Return -1
+    End Function
+
     ''' <summary>Index of the parenthesis that opens the one closing at i.</summary>
     Public Function Apertura(tokens As IList(Of Token), i As Integer) As Integer
         Dim nivel As Integer = 0

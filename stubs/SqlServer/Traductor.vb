@@ -535,13 +535,7 @@ Friend Class Traductor
 
     ''' <summary>Index of the main SELECT of the statement (after a CTE), or -1.</summary>
     Private Function SelectPrincipal() As Integer
-        Dim nivel As Integer = 0
-        For j As Integer = 0 To t.Count - 1
-            If t(j).EsSimbolo("(") Then nivel += 1
-            If t(j).EsSimbolo(")") Then nivel -= 1
-            If nivel = 0 AndAlso t(j).Es("SELECT") Then Return j
-        Next
-        Return -1
+        Return Lexico.EnNivelCero(t, "SELECT", 0, t.Count)
     End Function
 
     ''' <summary>Gives every item of the outermost select list an explicit tablasAlias (the name SQL
@@ -611,13 +605,7 @@ Friend Class Traductor
         While i < t.Count - 1
             If t(i).EsSimbolo("(") AndAlso t(i + 1).Es("SELECT") AndAlso (i = 0 OrElse t(i - 1).EsAlguna("UNION", "ALL", "EXCEPT", "INTERSECT")) Then
                 Dim c As Integer = Lexico.Cierre(t, i)
-                Dim propia As Boolean = t(i + 2).Es("TOP") OrElse (t(i + 2).EsAlguna("DISTINCT", "ALL") AndAlso t(i + 3).Es("TOP"))
-                Dim nivel As Integer = 0
-                For k As Integer = i + 1 To c - 1
-                    If t(k).EsSimbolo("(") Then nivel += 1
-                    If t(k).EsSimbolo(")") Then nivel -= 1
-                    If nivel = 0 AndAlso t(k).Es("ORDER") Then propia = True
-                Next
+                Dim propia As Boolean = t(i + 2).Es("TOP") OrElse (t(i + 2).EsAlguna("DISTINCT", "ALL") AndAlso t(i + 3).Es("TOP")) OrElse Lexico.EnNivelCero(t, "ORDER", i + 1, c) >= 0
                 If propia Then
                     t.InsertRange(i, Lexico.Tokenizar("SELECT * FROM"))
                     t.Insert(c + 4, New Token(TipoToken.Nombre, "__parte" & i))
@@ -921,13 +909,7 @@ Friend Class Traductor
                         t(i) = New Token(TipoToken.Palabra, "tsql_convert")
                     End If
                 Case "CAST", "TRY_CAST"
-                    Dim asPos As Integer = -1
-                    Dim nivel As Integer = 0
-                    For j As Integer = i + 2 To cierre - 1
-                        If t(j).EsSimbolo("(") Then nivel += 1
-                        If t(j).EsSimbolo(")") Then nivel -= 1
-                        If nivel = 0 AndAlso t(j).Es("AS") Then asPos = j
-                    Next
+                    Dim asPos As Integer = Lexico.EnNivelCero(t, "AS", i + 2, cierre)
                     If asPos > 0 Then
                         Dim tipo As String = Lexico.Texto(t, asPos + 1, cierre)
                         Dim expr As List(Of Token) = t.GetRange(i + 2, asPos - i - 2)
