@@ -436,6 +436,10 @@ Public Class Main_Inicio
     End Sub
 
     Public Sub RecibeColasValidar()
+        If Me.InvokeRequired Then
+            Me.Invoke(New MethodInvoker(AddressOf RecibeColasValidar))
+            Return
+        End If
         ' The INI value is in seconds and the timer wants milliseconds, so 30 becomes 30000. A
         ' missing key gives "", which cannot be multiplied and throws. Zero or less is rejected by
         ' Timer.Interval.
