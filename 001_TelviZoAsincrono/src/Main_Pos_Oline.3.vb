@@ -301,7 +301,10 @@ Partial Public Class Main_Pos_Oline
         ' An existing certificate file is never overwritten, so a certificate changed in the
         ' database does not replace the local copy.
         Dim Exist As Boolean = My.Computer.FileSystem.FileExists(CERTIFICADO)
-        If Exist = False Then System.IO.File.WriteAllBytes(CERTIFICADO, CertificadoPFX)
+        If Exist = False Then
+            System.IO.Directory.CreateDirectory(System.IO.Path.GetDirectoryName(System.IO.Path.GetFullPath(CERTIFICADO)))
+            System.IO.File.WriteAllBytes(CERTIFICADO, CertificadoPFX)
+        End If
 
     End Sub
 
