@@ -38,6 +38,7 @@ Partial Public Class Main_Pos_Oline
                     IniciarColasLocales()
                 Catch ex As Exception
                     Console.WriteLine("Error generando colas locales: " & ex.Message)
+                    EscribirLogColasApi("COLAS_LOCALES", "ERROR_GENERANDO_COLAS_LOCALES", detalle:=ex.ToString())
                 Finally
                     ' Cleared even after a failure, so a later call can start a new run.
                     procesoColasLocalesActivo = False
