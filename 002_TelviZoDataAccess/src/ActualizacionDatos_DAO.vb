@@ -17,6 +17,7 @@ Public Class ActualizacionDatos_DAO
         Dim maxsecuencia As Integer = 0
         Dim existepromo As Boolean = False
 
+        Try
         If cnn.State = ConnectionState.Closed Then cnn.Open()
 
         sql = "select * from [dbo].PROMOCION_MOTOR_CABECERA with(nolock) where DESCRIPCION LIKE 'ACTUALIZACION DE DATOS ' + @MARCA + '%' AND CODIGO_ESTADO='01' "
@@ -119,7 +120,9 @@ Public Class ActualizacionDatos_DAO
             cmd.ExecuteNonQuery()
         End If
 
-        cnn.Close()
+        Finally
+            cnn.Close()
+        End Try
         Return existepromo
 
     End Function
