@@ -19,7 +19,9 @@ Partial Public Class Actualizar_BD_DAO
         ' Only the table name is checked, never its columns, so an existing table with a different
         ' layout is kept as it is.
         If Existe_Tabla("COMERCIAL_PARAMETROS") > 0 Then Return True
-        Dim strCreateTable As String = "CREATE TABLE [dbo].[COMERCIAL_PARAMETROS](
+        Dim strCreateTable As String = "SET XACT_ABORT ON;
+BEGIN TRANSACTION;
+CREATE TABLE [dbo].[COMERCIAL_PARAMETROS](
 	[CODIGO_EMPRESA] [dbo].[CODIGO2] NULL,
 	[CODIGO_ALMACEN] [dbo].[CODIGO2] NULL,
 	[TIPO_AUXILIAR] [dbo].[CODIGO2] NULL,
@@ -108,12 +110,13 @@ Partial Public Class Actualizar_BD_DAO
 )WITH (PAD_INDEX = OFF, STATISTICS_NORECOMPUTE = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS = ON, ALLOW_PAGE_LOCKS = ON) ON [PRIMARY]
 ) ON [PRIMARY] TEXTIMAGE_ON [PRIMARY];
 insert into comercial_parametros(idempresa)
-values(@idempresa)"
+values(@idempresa);
+COMMIT TRANSACTION;"
         Dim instance As Database = New SqlDatabase(General.Conexion)
         Dim command As DbCommand = instance.GetSqlStringCommand(strCreateTable)
         ' The value is sent as a string into the int IDEMPRESA column and SQL Server converts it
-        ' on insert. A non-numeric value makes the insert fail. The CREATE TABLE earlier in the
-        ' batch has already run by then, so the next call finds the table and skips the insert.
+        ' on insert. A non-numeric value makes the insert fail. The batch runs in one transaction
+        ' with XACT_ABORT on, so the CREATE TABLE is rolled back too and the next call retries both.
         instance.AddInParameter(command, "@idempresa", DbType.String, System.Configuration.ConfigurationManager.AppSettings("idempresa"))
         Try
             ' CommandTimeout is in seconds; 100,000,000 s is about 1,157 days, so in practice no
