@@ -239,7 +239,7 @@ Partial Public Class Actualizar_BD_DAO
                      vbTab & "[codigo_usuario] [varchar](30) NULL, " & _
                        vbTab & "[imagen] [image] NULL, " & _
                    vbTab & "[idauditoria] [int] NULL, " & _
-                " CONSTRAINT [PK_INVENTARIOS_IMAGENES] PRIMARY KEY CLUSTERED " & _
+                " CONSTRAINT [PK_FIRMAS_IMAGENES] PRIMARY KEY CLUSTERED " & _
                    " ( " & _
                    vbTab & "[idfirma] ASC" & _
                    " )WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [PRIMARY]" & _
