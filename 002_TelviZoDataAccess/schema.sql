@@ -5432,7 +5432,8 @@ CREATE TABLE [dbo].[M_PERSONAS_LOCALES] (
     [ubigeo] [varchar](15) NULL,
     [secuencia] [int] NULL,
     [idagencia] [int] NULL,
-    [observacion] [varchar](250) NULL
+    [observacion] [varchar](250) NULL,
+    [FLAG_CONTROL_STOCK] [char](1) NULL
 )
 CREATE TABLE [dbo].[ddocumento] (
     [iddetalle] [int] NULL,
@@ -6279,9 +6280,6 @@ CREATE TABLE [dbo].[m_personas_distribucion] (
     [iddepartamento] [int] NULL,
     [latitud] [varchar](50) NULL,
     [longitud] [varchar](50) NULL
-)
-CREATE TABLE [dbo].[M_PERSONAS_LOCAL] (
-    [FLAG_CONTROL_STOCK] [char](1) NULL
 )
 CREATE TABLE [dbo].[M_SEDE_CENTRAL] (
     [CODIGO_SUCURSAL] [int] NULL,

@@ -306,8 +306,8 @@ Partial Public Class Actualizar_BD_DAO
         End Try
     End Function
     Public Shared Function Campo_add_FLAG_CONTROL_STOCK_M_PERSONAS_LOCAL() As Boolean
-        If Existe_Campo("FLAG_CONTROL_STOCK", "M_PERSONAS_LOCAL") > 0 Then Return True
-        Dim mSql As String = "alter table M_PERSONAS_LOCAL add FLAG_CONTROL_STOCK char(1)"
+        If Existe_Campo("FLAG_CONTROL_STOCK", "M_PERSONAS_LOCALES") > 0 Then Return True
+        Dim mSql As String = "alter table M_PERSONAS_LOCALES add FLAG_CONTROL_STOCK char(1)"
 
         Dim dba As New SqlDatabase(TelviZo.BusinessEntities.General.Conexion())
         Dim com As DbCommand = dba.GetSqlStringCommand(mSql)
