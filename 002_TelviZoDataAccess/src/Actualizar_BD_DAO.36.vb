@@ -234,7 +234,10 @@ Partial Public Class Actualizar_BD_DAO
             dbcommand1.Dispose()
 
             strSQLCmd1 = _
-               "ALTER TABLE COMPRAS_ORDEN_KARDEX DROP CONSTRAINT R_245" & r
+               "ALTER TABLE COMPRAS_ORDEN_KARDEX DROP CONSTRAINT R_245"
+            If r IsNot Nothing Then
+                strSQLCmd1 &= "; ALTER TABLE compras_orden_detalle_distribucion DROP CONSTRAINT " & r
+            End If
             dbcommand1 = db.GetSqlStringCommand(strSQLCmd1)
             dbcommand1.CommandTimeout = 100000000
             flag = db.ExecuteNonQuery(dbcommand1) '  devuelve el nro de filas afectadas
