@@ -227,13 +227,18 @@ Partial Public Class Actualizar_BD_DAO
     Return rpta
   End Function
   Public Shared Function Campo_add_IMPORTE_TOTAL_compras_proforma_proveedor() As Boolean
-    ' Only IMPORTE_TOTAL is checked, yet it gates all six columns in the batch below. The other
-    ' five are assumed present exactly when IMPORTE_TOTAL is.
-    If Existe_Campo("IMPORTE_TOTAL", "compras_proforma_proveedor ") > 0 Then Return True
+    ' All six columns of the batch below are checked. The method returns early only when every
+    ' one of them is present.
+    If Existe_Campo("IMPORTE_TOTAL", "compras_proforma_proveedor ") > 0 AndAlso
+      Existe_Campo("PORC_IMPUESTO", "compras_proforma_proveedor ") > 0 AndAlso
+      Existe_Campo("IMPORTE_SUBTOTAL", "compras_proforma_proveedor ") > 0 AndAlso
+      Existe_Campo("IMPORTE_IMPUESTO", "compras_proforma_proveedor ") > 0 AndAlso
+      Existe_Campo("IMPORTE_DESCUENTO", "compras_proforma_proveedor ") > 0 AndAlso
+      Existe_Campo("IMPORTE_INAFECTO", "compras_proforma_proveedor ") > 0 Then Return True
     ' The six ALTER statements go to the server as one semicolon-separated batch in a single round
     ' trip, and no transaction is opened around them. decimal(18,2) keeps 2 digits after the point
     ' and up to 16 before it, e.g. 9999999999999999.99.
-    Dim cc As String = "alter table compras_proforma_proveedor add PORC_IMPUESTO decimal(18,2);alter table compras_proforma_proveedor add IMPORTE_SUBTOTAL decimal(18,2);alter table compras_proforma_proveedor add IMPORTE_IMPUESTO decimal(18,2);alter table compras_proforma_proveedor add IMPORTE_TOTAL decimal(18,2);alter table compras_proforma_proveedor add IMPORTE_DESCUENTO decimal(18,2);alter table compras_proforma_proveedor add IMPORTE_INAFECTO decimal(18,2);"
+    Dim cc As String = "if COL_LENGTH('compras_proforma_proveedor','PORC_IMPUESTO') is null alter table compras_proforma_proveedor add PORC_IMPUESTO decimal(18,2);if COL_LENGTH('compras_proforma_proveedor','IMPORTE_SUBTOTAL') is null alter table compras_proforma_proveedor add IMPORTE_SUBTOTAL decimal(18,2);if COL_LENGTH('compras_proforma_proveedor','IMPORTE_IMPUESTO') is null alter table compras_proforma_proveedor add IMPORTE_IMPUESTO decimal(18,2);if COL_LENGTH('compras_proforma_proveedor','IMPORTE_TOTAL') is null alter table compras_proforma_proveedor add IMPORTE_TOTAL decimal(18,2);if COL_LENGTH('compras_proforma_proveedor','IMPORTE_DESCUENTO') is null alter table compras_proforma_proveedor add IMPORTE_DESCUENTO decimal(18,2);if COL_LENGTH('compras_proforma_proveedor','IMPORTE_INAFECTO') is null alter table compras_proforma_proveedor add IMPORTE_INAFECTO decimal(18,2);"
     Dim db As SqlDatabase = New SqlDatabase(General.Conexion())
     Dim comando As DbCommand = db.GetSqlStringCommand(cc)
     Dim rpta As Boolean
