@@ -497,12 +497,12 @@ Partial Public Class Actualizar_BD_DAO
         End Try
     End Function
     ''' <summary>
-    ''' Skips the ALTER and returns True only when M_PARAMETRO_PUNTOVENTA exists but has no
+    ''' Skips the ALTER and returns True only when M_PARAMETRO_PUNTOVENTA is missing or has no
     ''' PUERTO_IMPRESION column. Otherwise the ALTER runs again on every upgrade pass.
     ''' </summary>
     Public Shared Function Campo_Update_Puerto_Impresion_M_Parametro_PuntoVenta() As Boolean
 
-        If Existe_Campo("PUERTO_IMPRESION", "M_PARAMETRO_PUNTOVENTA") = 0 Then Return True
+        If Existe_Tabla("M_PARAMETRO_PUNTOVENTA") = 0 OrElse Existe_Campo("PUERTO_IMPRESION", "M_PARAMETRO_PUNTOVENTA") = 0 Then Return True
 
         ' The ALTER fails if any stored value is longer than 50 characters. Because it gives
         ' neither NULL nor NOT NULL, the column's nullability follows the session default rather
