@@ -32,7 +32,7 @@ Public Class AcuerdoProveedor_DAO
                     ' record 2, and anular records 5.
                     If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, BE.Observacion, tns) = True Then
                         'OBTENER ID PARA EL NUEVO ACUERDO
-                        sql = "SELECT TOP 1 idacuerdo FROM acuerdo_proveedor_cabecera ORDER BY idacuerdo DESC"
+                        sql = "SELECT TOP 1 idacuerdo FROM acuerdo_proveedor_cabecera WITH (UPDLOCK, HOLDLOCK) ORDER BY idacuerdo DESC"
                         cmd = db.GetSqlStringCommand(sql)
                         ' CommandTimeout is in seconds, and 100000000 s is over 1,100 days, so in
                         ' practice the command never times out. Every command in this class uses
@@ -109,8 +109,8 @@ Public Class AcuerdoProveedor_DAO
                                 idAcuerdo & "," & _
                                 "@codigo_producto" & Resultado & "," & _
                                 "@codigo_unimed" & Resultado & "," & _
-                                b2.Importe & "," & _
-                                b2.Porc_descuento & "," & _
+                                Convert.ToString(b2.Importe, System.Globalization.CultureInfo.InvariantCulture) & "," & _
+                                Convert.ToString(b2.Porc_descuento, System.Globalization.CultureInfo.InvariantCulture) & "," & _
                                 "@let_time" & Resultado & "," & _
                                 "@producto" & Resultado & "); "
                                 cmd = db.GetSqlStringCommand(sql)
@@ -316,8 +316,8 @@ Public Class AcuerdoProveedor_DAO
                                     BE.idacuerdo & "," & _
                                     "@codigo_producto" & Contador2 & "," & _
                                     "@codigo_unimed" & Contador2 & "," & _
-                                    _itemDet.Importe & "," & _
-                                    _itemDet.Porc_descuento & "," & _
+                                    Convert.ToString(_itemDet.Importe, System.Globalization.CultureInfo.InvariantCulture) & "," & _
+                                    Convert.ToString(_itemDet.Porc_descuento, System.Globalization.CultureInfo.InvariantCulture) & "," & _
                                     "@let_time" & Contador2 & "," & _
                                     "@producto" & Contador2 & "); "
                                 Next
@@ -341,6 +341,7 @@ Public Class AcuerdoProveedor_DAO
                         End If
                     End If
                 Catch ex As Exception
+                    Throw New Exception(ex.Message)
                 End Try
             End Using
         Catch ex As Exception
@@ -488,7 +489,7 @@ Public Class AcuerdoProveedor_DAO
                 If idAuditoria > 0 Then
                     If Auditoria_DAO.Nuevo_Movimientos(idAuditoria, 2, "APROBACION DE AC", tns) = True Then
                         cmd.CommandTimeout = 100000000
-                        If db.ExecuteNonQuery(cmd) = 1 Then
+                        If db.ExecuteNonQuery(cmd, tns) = 1 Then
                             Resultado = True
                             tns.Commit()
                         End If
@@ -517,7 +518,7 @@ Public Class AcuerdoProveedor_DAO
                 If idAuditoria > 0 Then
                     If Auditoria_DAO.Nuevo_Movimientos(idAuditoria, 2, "DESAPROBACION DE AC", tns) = True Then
                         cmd.CommandTimeout = 100000000
-                        If db.ExecuteNonQuery(cmd) = 1 Then
+                        If db.ExecuteNonQuery(cmd, tns) = 1 Then
                             Resultado = True
                             tns.Commit()
                         End If
