@@ -57,7 +57,7 @@ Public Class Adjuntar_DAO
                     ' The new id is the highest existing idadjuntar plus one, or 1 on an empty
                     ' table. For example, if the top id is 41, the new id is 42. The read runs on
                     ' the transaction, so it sees rows inserted earlier in it.
-                    sql = "SELECT TOP 1 idadjuntar FROM adjuntar_tabla ORDER BY idadjuntar DESC"
+                    sql = "SELECT TOP 1 idadjuntar FROM adjuntar_tabla WITH (UPDLOCK, HOLDLOCK) ORDER BY idadjuntar DESC"
                     cmd2 = SQLdb.GetSqlStringCommand(sql)
                     cmd2.CommandTimeout = 100000000
                     Using dr As DbDataReader = SQLdb.ExecuteReader(cmd2, transaction)
@@ -165,7 +165,7 @@ Public Class Adjuntar_DAO
         Try
             If IsNothing(BE) Then Exit Function
             ' Only the audit link of the header changes. The tabla column keeps its stored value.
-            If IsNothing(BE.Detalles.Count) Then Exit Function
+            If IsNothing(BE.Detalles) Then Exit Function
 
             If BE.IdAuditoria = 0 Then BE.IdAuditoria = Auditoria_DAO.Nuevo("ADJUNTAR_TABLA", transaction)
             If BE.IdAuditoria > 0 Then
