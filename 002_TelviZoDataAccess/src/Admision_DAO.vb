@@ -96,7 +96,7 @@ Public Class Admision_DAO
                                 ' one, and an empty table starts at 1. For example, if the
                                 ' highest is 57, the new record gets 58. TOP 1 means the loop
                                 ' reads at most one row.
-                                strSQL = "SELECT TOP 1 codigo_admision FROM m_admision ORDER BY codigo_admision DESC"
+                                strSQL = "SELECT TOP 1 codigo_admision FROM m_admision WITH (TABLOCKX, HOLDLOCK) ORDER BY codigo_admision DESC"
                                 myCommand = myDatabase.GetSqlStringCommand(strSQL)
                                 myCommand.CommandTimeout = 100000000
 
@@ -123,7 +123,7 @@ Public Class Admision_DAO
                                 ' one. For example, if the highest code in that month ends in
                                 ' "0007", the new counter is 8. A month with no admissions
                                 ' starts at 1, so the counter restarts every month.
-                                strSQL = "SELECT TOP 1 CAST((SUBSTRING(ISNULL(codigo_alumno,''),LEN(ISNULL(codigo_alumno,''))-3,4)) AS INT) AS codigo_alumno FROM m_admision WHERE YEAR(fecha_admision)='" & BE.Fecha_Admision.Year & "' AND MONTH(fecha_admision)='" & BE.Fecha_Admision.Month & "' ORDER BY CAST((SUBSTRING(ISNULL(codigo_alumno,''),LEN(ISNULL(codigo_alumno,''))-3,4)) AS INT) DESC"
+                                strSQL = "SELECT TOP 1 CAST((SUBSTRING(ISNULL(codigo_alumno,''),LEN(ISNULL(codigo_alumno,''))-3,4)) AS INT) AS codigo_alumno FROM m_admision WITH (UPDLOCK, HOLDLOCK) WHERE YEAR(fecha_admision)='" & BE.Fecha_Admision.Year & "' AND MONTH(fecha_admision)='" & BE.Fecha_Admision.Month & "' ORDER BY CAST((SUBSTRING(ISNULL(codigo_alumno,''),LEN(ISNULL(codigo_alumno,''))-3,4)) AS INT) DESC"
                                 myCommand = myDatabase.GetSqlStringCommand(strSQL)
                                 myCommand.CommandTimeout = 100000000
 
