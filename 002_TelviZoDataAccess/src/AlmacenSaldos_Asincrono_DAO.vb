@@ -23,6 +23,8 @@ Public Class AlmacenSaldos_Asincrono_DAO
 
         Catch ex As Exception
             Return False
+        Finally
+            cn.Dispose()
         End Try
 
     End Function
