@@ -47,10 +47,10 @@ Public Class AlmacenSaldos_DAO
                 If DT_Cantidad.Rows(0)("CANTIDAD") = 0 Then
                     InsertarProductoSaldo(CODIGO_PRODUCTO, DT_Saldos.Rows(0)("STOCK_FECHA"))
                 End If
-                ' The update runs only for a positive balance, including right after an insert. A
-                ' zero or negative balance reaches the local table only through the insert. A
+                ' The update runs for a positive balance, including right after an insert, and for
+                ' any balance when the local row already existed. A
                 ' DBNull STOCK_FECHA fails conversion and ends in the log path.
-                If CInt(DT_Saldos.Rows(0)("STOCK_FECHA")) > 0 Then
+                If CInt(DT_Saldos.Rows(0)("STOCK_FECHA")) > 0 OrElse DT_Cantidad.Rows(0)("CANTIDAD") <> 0 Then
                     ActualizarProductoSaldo(CODIGO_PRODUCTO, DT_Saldos.Rows(0)("STOCK_FECHA"))
                 End If
             End If
