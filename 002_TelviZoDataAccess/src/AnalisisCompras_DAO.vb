@@ -146,15 +146,16 @@ Public Class AnalisisCompras_DAO
                   ",a.importe from COMPRAS_ORDEN_DETALLE_CENTROCOSTO a left join productos b" & _
                   " on a.codigo_producto = b.codigo_producto left join compras_orden_cabecera c " & _
                   "on a.idorden=c.idorden left join CENTROCOSTO d on a.centro_costo=d.centro_costo and" & _
-                  " idcc=(select top 1 idcentrocosto from CENTROCOSTO_EMPRESA_ANIO where idempresa=1" & _
-                  " and anio=2012)" & _
+                  " idcc=(select top 1 idcentrocosto from CENTROCOSTO_EMPRESA_ANIO where idempresa=" & ConfigurationManager.AppSettings("idempresa") & _
+                  " and anio=year(c.fecha_emision))" & _
                   " left join familia_categorias e on" & _
                 " b.idcategoria=e.idcategoria left join familia_lineas f on b.idlinea=f.idlinea and b.idcategoria=f.idcategoria" & _
                 " left join familia_sublineas g on" & _
                 " b.idcategoria=g.idcategoria and b.idlinea=g.idlinea and b.idsublinea=g.idsublinea" & _
                 " left join m_estados h " & _
                 "on c.codigo_estado=h.codigo_estado left join m_personas i " & _
-                "on c.idpersona=i.idpersona left join m_moneda j on c.codigo_moneda = j.codigo_moneda"
+                "on c.idpersona=i.idpersona left join m_moneda j on c.codigo_moneda = j.codigo_moneda" & _
+                " where c.fecha_emision between '" & MiFecha(desde) & "' and '" & MiFecha(hasta) & "' and c.idempresa=" & ConfigurationManager.AppSettings("idempresa")
 
 
         Dim oDatabase As New SqlDatabase(General.Conexion)
@@ -217,8 +218,8 @@ Public Class AnalisisCompras_DAO
         End If
 
         _sql = _sql & " GROUP BY a.codigo_producto,b.producto,h.stock_fecha,c.categoria,d.linea,e.marca," & _
-                                        "b.codigo_barras,a.codigo_unimed,factor,j.descripcion,a.precio_total,a.cantidad  " & _
-                                      "ORDER BY " & IIf(Importe_Cantidad = "I", "a.precio_total", "a.cantidad") & " " & IIf(Asc_Desc = "A", "ASC", "DESC") & ""
+                                        "b.codigo_barras,a.codigo_unimed,factor,j.descripcion  " & _
+                                      "ORDER BY " & IIf(Importe_Cantidad = "I", "SUM(a.precio_total)", "SUM(a.cantidad)") & " " & IIf(Asc_Desc = "A", "ASC", "DESC") & ""
 
         Dim oDatabase As New SqlDatabase(General.Conexion)
         Dim oCommand As DbCommand = oDatabase.GetSqlStringCommand(_sql)
@@ -286,7 +287,7 @@ Public Class AnalisisCompras_DAO
                                              ",a.codigo_unimed ,linea_contable=j.descripcion " & _
                                              "FROM compras_orden_detalle a LEFT JOIN compras_orden_cabecera i ON a.idorden=i.idorden LEFT JOIN productos b ON a.codigo_producto=b.codigo_producto " & _
                                              "LEFT JOIN familia_categorias c ON b.idcategoria=c.idcategoria LEFT JOIN familia_lineas d ON b.idlinea=d.idlinea AND b.idcategoria=d.idcategoria LEFT JOIN m_marcas e ON b.codigo_marca=e.codigo_marca left join m_tipo_producto j on b.tipo_producto=j.tipo_producto" & _
-                                             " WHERE i.flag_aprobado='S' and isnull(a.codigo_producto,'')<>'' and i.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND i.codigo_estado<>'05' AND i.fecha_emision BETWEEN '" & Microsoft.VisualBasic.Left(MiFecha(Fecha_Inicio.Date), 8) & "' AND '" & Microsoft.VisualBasic.Left(MiFecha(Fecha_Fin.Date), 8) & "' "
+                                             " WHERE i.flag_aprobado='S' and isnull(a.codigo_producto,'')<>'' and i.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND i.codigo_estado<>'05' AND i.fecha_emision BETWEEN '" & Microsoft.VisualBasic.Left(MiFecha(Fecha_Inicio.Date), 8) & "' AND '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
 
         If filtro <> "" Then
             _sql = _sql + " and " + filtro
@@ -356,12 +357,12 @@ Public Class AnalisisCompras_DAO
                   "compras_orden_cabecera ax left join compras_orden_detalle bx on ax.idorden = bx.idorden " & _
                   "left join productos cx on bx.codigo_producto = cx.codigo_producto where " & _
                   "cx.idcategoria = b.idcategoria And cx.idlinea = b.idlinea And cx.idsublinea = b.idsublinea " & _
-                  "and ax.codigo_estado<>'05' and ax.flag_aprobado='S' and ax.fecha_emision between '" & Microsoft.VisualBasic.Left(MiFecha(desde), 8) & "' and '" & Microsoft.VisualBasic.Left(MiFecha(hasta), 8) & "') as tabla )" & _
+                  "and ax.codigo_estado<>'05' and ax.idpersona = cab.idpersona and ax.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' and ax.flag_aprobado='S' and ax.fecha_emision between '" & Microsoft.VisualBasic.Left(MiFecha(desde), 8) & "' and '" & Microsoft.VisualBasic.Left(MiFecha(hasta), 8) & "') as tabla )" & _
                   ",importe=(select sum(precio_total) from" & _
                   " compras_orden_cabecera ax left join compras_orden_detalle bx on ax.idorden=bx.idorden " & _
                   "left join productos cx on bx.codigo_producto = cx.codigo_producto where " & _
                   "cx.idcategoria = b.idcategoria And cx.idlinea = b.idlinea And cx.idsublinea = b.idsublinea " & _
-                  "and ax.codigo_estado<>'05' and ax.flag_aprobado='S' and ax.fecha_emision between '" & Microsoft.VisualBasic.Left(MiFecha(desde), 8) & "' and '" & Microsoft.VisualBasic.Left(MiFecha(hasta), 8) & "') " & _
+                  "and ax.codigo_estado<>'05' and ax.idpersona = cab.idpersona and ax.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' and ax.flag_aprobado='S' and ax.fecha_emision between '" & Microsoft.VisualBasic.Left(MiFecha(desde), 8) & "' and '" & Microsoft.VisualBasic.Left(MiFecha(hasta), 8) & "') " & _
                   "from compras_orden_cabecera cab  " & _
                  "left join compras_orden_detalle a  " & _
                  "on cab.idorden = a.idorden " & _
@@ -374,7 +375,7 @@ Public Class AnalisisCompras_DAO
                    " e.idcategoria=b.idcategoria and e.idlinea=b.idlinea and e.idsublinea=b.IDSUBLINEA" & _
                      " left join m_personas f on" & _
                      " cab.idpersona = f.idpersona " & _
-                 "where cab.codigo_estado<>'05' and cab.flag_aprobado='S' and cab.fecha_emision between '" & Microsoft.VisualBasic.Left(MiFecha(desde), 8) & "' and '" & Microsoft.VisualBasic.Left(MiFecha(hasta), 8) & "' group by persona,c.categoria,d.linea,e.sublinea,b.idcategoria,b.idlinea,b.idsublinea,cab.idpersona " & _
+                 "where cab.codigo_estado<>'05' and cab.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' and cab.flag_aprobado='S' and cab.fecha_emision between '" & Microsoft.VisualBasic.Left(MiFecha(desde), 8) & "' and '" & Microsoft.VisualBasic.Left(MiFecha(hasta), 8) & "' group by persona,c.categoria,d.linea,e.sublinea,b.idcategoria,b.idlinea,b.idsublinea,cab.idpersona " & _
                   "order by categoria,linea,sublinea asc"
 
         Dim oDatabase As New SqlDatabase(General.Conexion)
