@@ -21,7 +21,7 @@ Public Class Aprobaciones_DAO
                     If BE.Idauditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.Idauditoria, 1, "NUEVO GRUPO DE APROBACION", tx) Then
 
-                            sSQL = "SELECT TOP 1 idaprobacion FROM APROBACION_CABECERA ORDER BY idaprobacion DESC"
+                            sSQL = "SELECT TOP 1 idaprobacion FROM APROBACION_CABECERA WITH (UPDLOCK, HOLDLOCK) ORDER BY idaprobacion DESC"
                             cmd = db.GetSqlStringCommand(sSQL)
                             cmd.CommandTimeout = 100000000
                             Using dr As System.Data.Common.DbDataReader = db.ExecuteReader(cmd, tx)
@@ -479,7 +479,7 @@ Public Class Aprobaciones_DAO
                 If drs.HasRows Then
                     While drs.Read
                         be.Idtipo_aprobacion = IIf(IsDBNull(drs("idtipo_aprobador")) = True, 0, drs("idtipo_aprobador"))
-                        be.Descripcion = IIf(IsDBNull(drs("descripcion")) = True, 0, drs("descripcion"))
+                        be.Descripcion = IIf(IsDBNull(drs("descripcion")) = True, "", drs("descripcion"))
                         be.Peso = IIf(IsDBNull(drs("peso")) = True, 0, drs("peso"))
                     End While
                 End If
@@ -519,7 +519,7 @@ Public Class Aprobaciones_DAO
                 Dim tx As DbTransaction = cn.BeginTransaction()
                 Try
 
-                    sSQL = "SELECT TOP 1 idgrupo_aprobacion FROM aprobacion_grupo_cabecera ORDER BY idgrupo_aprobacion DESC"
+                    sSQL = "SELECT TOP 1 idgrupo_aprobacion FROM aprobacion_grupo_cabecera WITH (UPDLOCK, HOLDLOCK) ORDER BY idgrupo_aprobacion DESC"
                     cmd = db.GetSqlStringCommand(sSQL)
                     cmd.CommandTimeout = 100000000
                     Using dr As System.Data.Common.DbDataReader = db.ExecuteReader(cmd, tx)
@@ -641,7 +641,7 @@ Public Class Aprobaciones_DAO
                                     "@cuenta" & paramsCuentas.Count & ");"
                                 paramsCuentas.Add(New SqlParameter("@cuenta" & paramsCuentas.Count, If(bedetalleCuentas.Cuenta, "")))
                             Next
-                            If sSQL <> "" And be.Cuentas_contables.Count > 0 Then
+                            If sSQL <> "" Then
 
                                 cmd = db.GetSqlStringCommand(sSQL)
                                 cmd.CommandTimeout = 100000000
@@ -811,7 +811,7 @@ Public Class Aprobaciones_DAO
         Dim db As Database = New SqlDatabase(General.Conexion())
         Dim result As String = ""
         Try
-            Dim sSQL As String = "select top 1 grupo=c.abreviado + ' '+ cast(a.importe as varchar(10)) from aprobacion_cabecera a left join aprobacion_detalle b on a.idaprobacion = b.idaprobacion left join m_moneda c on a.codigo_moneda=c.codigo_moneda where b.idgrupo_aprobacion=@1"
+            Dim sSQL As String = "select top 1 grupo=isnull(c.abreviado,'') + ' '+ cast(a.importe as varchar(10)) from aprobacion_cabecera a left join aprobacion_detalle b on a.idaprobacion = b.idaprobacion left join m_moneda c on a.codigo_moneda=c.codigo_moneda where b.idgrupo_aprobacion=@1"
             Dim cmd As DbCommand = db.GetSqlStringCommand(sSQL)
             cmd.CommandTimeout = 100000000
             cmd.Parameters.Add(New SqlParameter("@1", SqlDbType.Int))
