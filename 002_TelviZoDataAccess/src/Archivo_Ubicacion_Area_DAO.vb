@@ -64,10 +64,10 @@ Public Class Archivo_Ubicacion_Area_DAO
                 Dim tr As DbTransaction = cn.BeginTransaction
                 Try
 
-                    sql = "select isnull(max(idubicacion_area),0)+1 from archivo_ubicacion_area  "
+                    sql = "select isnull(max(idubicacion_area),0)+1 from archivo_ubicacion_area with (updlock, holdlock) "
                     cmd = db.GetSqlStringCommand(sql)
                     cmd.CommandTimeout = 100000000
-                    secuencia = db.ExecuteScalar(cmd)
+                    secuencia = db.ExecuteScalar(cmd, tr)
                     cmd.Dispose()
 
                     sql = "INSERT INTO archivo_ubicacion_area ( idubicacion_area, ubicacion_area, abreviado) VALUES (" & secuencia & ",@ubicacion_area,@abreviado)"
@@ -193,11 +193,13 @@ Public Class Archivo_Ubicacion_Area_DAO
                     End If
                 Catch ex As Exception
                     tr.Rollback()
-                    Throw New Exception(ex.Message)
+                    Throw
                 End Try
             End Using
-        Catch ex As Exception
+        Catch ex As SqlException When ex.Number = 547
             Throw New Exception("No se puede eliminar este registro, esta siendo usado")
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
