@@ -53,10 +53,10 @@ Public Class Archivo_Ubicacion_DAO
 
                 Dim transaction As DbTransaction = connection.BeginTransaction()
                 Try
-                    sql = "select isnull(max(idubicacion),0)+1 from archivo_ubicacion  "
+                    sql = "select isnull(max(idubicacion),0)+1 from archivo_ubicacion with (updlock, holdlock) "
                     cmd = db.GetSqlStringCommand(sql)
                     cmd.CommandTimeout = 100000000
-                    resultado = CInt(db.ExecuteScalar(cmd))
+                    resultado = CInt(db.ExecuteScalar(cmd, transaction))
                     cmd.Dispose()
 
                     sql = "INSERT INTO archivo_ubicacion ( idubicacion, ubicacion, abreviado) VALUES (" & resultado & ",@ubicacion,@abreviado)"
@@ -186,11 +186,13 @@ Public Class Archivo_Ubicacion_DAO
                     Return False
                 Catch ex As Exception
                     transaction.Rollback()
-                    Throw New Exception(ex.Message)
+                    Throw
                 End Try
             End Using
-        Catch ex As Exception
+        Catch ex As SqlClient.SqlException When ex.Number = 547
             Throw New Exception("No se puede eliminar este registro, esta siendo usado")
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
 
     End Function
