@@ -54,10 +54,10 @@ Public Class Archivo_Ubicacion_Fila_DAO
 
                 Dim transaction As DbTransaction = connection.BeginTransaction()
                 Try
-                    sql = "select isnull(max(idubicacion_fila),0)+1 from archivo_ubicacion_fila  "
+                    sql = "select isnull(max(idubicacion_fila),0)+1 from archivo_ubicacion_fila with (updlock, holdlock) "
                     cmd = db.GetSqlStringCommand(sql)
                     cmd.CommandTimeout = 100000000
-                    resultado = CInt(db.ExecuteScalar(cmd))
+                    resultado = CInt(db.ExecuteScalar(cmd, transaction))
                     cmd.Dispose()
 
                     sql = "INSERT INTO archivo_ubicacion_fila ( idubicacion_fila, ubicacion_fila, abreviado) VALUES (" & resultado & ",@ubicacion_fila,@abreviado)"
@@ -187,11 +187,13 @@ Public Class Archivo_Ubicacion_Fila_DAO
                     Return False
                 Catch ex As Exception
                     transaction.Rollback()
-                    Throw New Exception(ex.Message)
+                    Throw
                 End Try
             End Using
-        Catch ex As Exception
+        Catch ex As SqlClient.SqlException When ex.Number = 547
             Throw New Exception("No se puede eliminar este registro, esta siendo usado")
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
 
     End Function
