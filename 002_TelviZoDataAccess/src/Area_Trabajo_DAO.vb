@@ -54,7 +54,7 @@ Public Class Area_Trabajo_DAO
                             ' Codes are cast to INT so they sort numerically. As text, '9' would
                             ' sort above '10'. If any stored code is not numeric, the cast throws
                             ' and the transaction rolls back.
-                            SQL = "SELECT TOP 1 CAST(area_trabajo AS INT) AS area_trabajo FROM m_area_trabajo ORDER BY CAST(area_trabajo AS INT) DESC"
+                            SQL = "SELECT TOP 1 CAST(area_trabajo AS INT) AS area_trabajo FROM m_area_trabajo WITH (UPDLOCK, HOLDLOCK) ORDER BY CAST(area_trabajo AS INT) DESC"
 
                             CMD = BD.GetSqlStringCommand(SQL)
                             CMD.CommandTimeout = 100000000
