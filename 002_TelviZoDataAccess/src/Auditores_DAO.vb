@@ -60,7 +60,7 @@ Public Class Auditores_DAO
                             Else
                                 ' Read through tx so it runs on the same connection as the insert.
                                 ' Highest code 41 gives 42; an empty table gives 1.
-                                strSQL = "SELECT TOP 1 codigo_auditor FROM m_auditores ORDER BY codigo_auditor DESC"
+                                strSQL = "SELECT TOP 1 codigo_auditor FROM m_auditores WITH (UPDLOCK, HOLDLOCK) ORDER BY codigo_auditor DESC"
                                 dbCommand = db.GetSqlStringCommand(strSQL)
                                 dbCommand.CommandTimeout = 100000000
                                 Using dr As Common.DbDataReader = db.ExecuteReader(dbCommand, tx)
