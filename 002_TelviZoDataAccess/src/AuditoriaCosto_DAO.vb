@@ -76,7 +76,7 @@ Public Class AuditoriaCosto_DAO
         Dim StrSQL As String
         StrSQL = "exec sp_updlog_auditoria_costo @marca,@categoria" &
                 " ,@linea,@codigo_producto," &
-                "@almacen," & min_costo_oc & "," & max_costo_oc & "," & costo_unit_kardex & ", '" & usuario_id & "'"
+                "@almacen," & min_costo_oc.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & max_costo_oc.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & costo_unit_kardex.ToString(System.Globalization.CultureInfo.InvariantCulture) & ", '" & usuario_id & "'"
 
         Dim obj As SqlDatabase = New SqlDatabase(General.Conexion())
         Dim cmd As DbCommand = obj.GetSqlStringCommand(StrSQL)
@@ -215,10 +215,10 @@ Public Class AuditoriaCosto_DAO
                     End If
 
                     'Obtener numeracion 
-                    StrSQL = "SELECT isnull(max(idlog_auditoria_costo),0) FROM log_auditoria_costo  "
+                    StrSQL = "SELECT isnull(max(idlog_auditoria_costo),0) FROM log_auditoria_costo WITH (UPDLOCK, HOLDLOCK) "
                     cmd = obj.GetSqlStringCommand(StrSQL)
                     cmd.CommandTimeout = 100000000
-                    Dim nro As Integer = obj.ExecuteScalar(cmd)
+                    Dim nro As Integer = obj.ExecuteScalar(cmd, transaction)
                     cmd.Dispose()
 
                     'GUARDAR DATOS ANTES DEL INSERT
@@ -266,10 +266,10 @@ Public Class AuditoriaCosto_DAO
                     Dim flag_reprocesar As String = ""
                     For Each oDr As DataRow In dtData.Rows
                         flag_reprocesar = oDr.Item("flag_reprocesar")
-                        For Each oDr2 As DataRow In dtProductos.Select("marca ='" & oDr.Item("marca") &
-                                                                        "' and categoria ='" & oDr.Item("categoria") &
-                                                                        "' and linea ='" & oDr.Item("linea") &
-                                                                        "' and codigo_producto = '" & oDr.Item("codigo_producto") &
+                        For Each oDr2 As DataRow In dtProductos.Select("marca ='" & oDr.Item("marca").ToString().Replace("'", "''") &
+                                                                        "' and categoria ='" & oDr.Item("categoria").ToString().Replace("'", "''") &
+                                                                        "' and linea ='" & oDr.Item("linea").ToString().Replace("'", "''") &
+                                                                        "' and codigo_producto = '" & oDr.Item("codigo_producto").ToString().Replace("'", "''") &
                                                                         "' and idalmacen = '" & oDr.Item("idalmacen") & "'")
 
                             'si en el inicial venia marcado flag_reprocesar = N, y se reprocesara automaticamente, significa que fue corregido por el sistema
@@ -303,6 +303,7 @@ Public Class AuditoriaCosto_DAO
                     End Using
 
                     transaction.Commit()
+                    Return True
                 Catch ex As Exception
                     transaction.Rollback()
                     Throw New Exception(ex.Message)
