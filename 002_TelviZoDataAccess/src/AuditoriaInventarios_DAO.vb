@@ -197,12 +197,12 @@ Public Class AuditoriaInventarios_DAO
         "                ,0 stock_inicial ,0 costo_inicial_mn,0 costo_inicial_me" &
         "                from detalle_kardex d with (nolock) inner join cabecera_kardex c   with (nolock) on c.idkardex=d.idkardex" &
         "                inner join almacenes_movimientos m  with (nolock) on c.idmovimiento=m.idmovimiento" &
-        "                where c.codigo_estado<>'05' and d.codigo_estado<>'05' and c.idempresa=1 and year(c.fecha)=" & periodo - 1 &
+        "                where c.codigo_estado<>'05' and d.codigo_estado<>'05' and c.idempresa=@3 and year(c.fecha)=" & periodo - 1 &
         "                group by idempresa,codigo_producto,idalmacen" &
         "                union all" &
         "                select idempresa,codigo_producto ,s.idalmacen, (stock_inicial),(costo_mn),(costo_me)  ,0 stock_inicial,0 costo_inicial_mn,0 costo_inicial_me" &
         "                from ALMACENES_SALDO_INICIAL_ANIO s with (nolock)" &
-        "                where codigo_estado<>'05' and idempresa=1" &
+        "                where codigo_estado<>'05' and idempresa=@3" &
         "                and s.anio=" & periodo - 1 &
         "                union all" &
         "                select idempresa,codigo_producto,idalmacen,0 as Stock_fecha,0 as CostoMN,0 as CostoME, (stock_inicial) as  stock_inicial ,(costo_mn) as costo_inicial_mn ,(costo_me)  as costo_inicial_me" &
@@ -308,7 +308,7 @@ Public Class AuditoriaInventarios_DAO
               "   inner join cabecera_kardex c   with (nolock) on c.idkardex=d.idkardex" &
               "   inner join almacenes_movimientos m  with (nolock) on c.idmovimiento=m.idmovimiento" &
               "  where c.codigo_estado<>'05' and d.codigo_estado<>'05' and c.idempresa=" & Configuration.ConfigurationManager.AppSettings("idempresa") &
-              "   and year(c.fecha)='" & Left(MiFecha(hasta), 8) & "'" &
+              "   and year(c.fecha)=" & hasta.Year &
               "   and c.idalmacen in (" & listaAlmacen & ")" &
               "    group by idempresa,codigo_producto,idalmacen  " &
               "  union all  " &
@@ -408,7 +408,7 @@ Public Class AuditoriaInventarios_DAO
                     "from vw_auditoria_asiento_contable_kardex a with (nolock) " &
                     "inner join EMPRESAS b with (nolock) " &
                     "on a.idempresa = b.idempresa " &
-                    "where a.idempresa = 1 "
+                    "where a.idempresa = " & Configuration.ConfigurationManager.AppSettings("idempresa") & " "
 
         vsql += filtro
 
