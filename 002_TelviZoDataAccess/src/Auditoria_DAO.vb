@@ -177,7 +177,7 @@ Public Class Auditoria_DAO
         Dim IdCabeceraPersona As Integer = 0
         Try
             '------------------------OBTENER ULTIMO ID--------------------------------
-            Dim sql As String = "SELECT TOP 1 idauditoria FROM auditoria_tabla ORDER BY idauditoria DESC"
+            Dim sql As String = "SELECT TOP 1 idauditoria FROM auditoria_tabla WITH (UPDLOCK, HOLDLOCK) ORDER BY idauditoria DESC"
             Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
             cmd.CommandTimeout = 100000000
             Using rdr As DbDataReader = db.ExecuteReader(cmd, transaction)
@@ -222,7 +222,7 @@ Public Class Auditoria_DAO
         Dim Secuencia As Integer = 0
         Try
             '------------------------OBTENER ULTIMO ID--------------------------------
-            Dim sql As String = "SELECT TOP 1 secuencia FROM auditoria_movimientos with (nolock) WHERE idauditoria='" & IdAuditoria & "' ORDER BY secuencia DESC"
+            Dim sql As String = "SELECT TOP 1 secuencia FROM auditoria_movimientos WITH (UPDLOCK, HOLDLOCK) WHERE idauditoria='" & IdAuditoria & "' ORDER BY secuencia DESC"
             Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
             cmd.CommandTimeout = 100000000
             Using rdr As DbDataReader = db.ExecuteReader(cmd, transaction)
