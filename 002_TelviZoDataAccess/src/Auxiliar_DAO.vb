@@ -288,7 +288,7 @@ Public Class Auxiliar_DAO
         ' the result as int, so "0712" gives cumpleanio_dia 7 and cumpleanio_mes 12, and an empty
         ' value gives 0 for both.
         Cadena_SQL = "SELECT codigo_auxiliar,auxiliar,tipo_identidad,numero_identidad,direccion,telefono,direccion_entrega,codigo_vendedor,codigo_estado,email1,talla_ropa,talla_calzado,ISNULL(cumpleanio,'') AS cumpleanio,cumpleanio_dia=CASE WHEN ISNULL(cumpleanio,'')='' THEN 0 ELSE SUBSTRING(cumpleanio,1,2) END,cumpleanio_mes=CASE WHEN ISNULL(cumpleanio,'')='' THEN 0 ELSE SUBSTRING(cumpleanio,3,2) END,codigo_ubigeo,apellido_paterno,apellido_materno,nombres,flag_pnatural,movil,flag_madre,obs_auxiliar,flag_nomailing,flag_multiple,flag_extranjero,codigo_pais,flag_taller,contacto,codigo_ubigeo_entrega FROM m_auxiliares " & _
-                     "WHERE codigo_empresa='" & ConfigurationManager.AppSettings.Item("codigo_empresa") & "' " & _
+                     "WHERE codigo_empresa='" & ConfigurationManager.AppSettings.Item(IIf(flag_sc, "codigo_empresa_central", "codigo_empresa")) & "' " & _
                      "AND tipo_auxiliar=@tipo_auxiliar " & _
                      "AND codigo_auxiliar='" & Codigo_Auxiliar & "'"
 
@@ -385,8 +385,9 @@ Public Class Auxiliar_DAO
 
     ''' <summary>
     ''' Updates the record identified by BE.Tipo_Auxiliar and BE.Codigo_Auxiliar in the local
-    ''' company. Returns True only when exactly one row changed. Creation columns are left as they
-    ''' were; the actualiza columns are stamped with the current time, user and machine.
+    ''' company, or with Flag_SC in the central one. Returns True only when exactly one row
+    ''' changed. Creation columns are left as they were; the actualiza columns are stamped with
+    ''' the current time, user and machine.
     ''' </summary>
     Public Shared Function Actualiza(ByVal BE As TelviZo.BusinessEntities.Auxiliar_BE, Optional ByVal Flag_SC As Boolean = False) As Boolean
         Dim Cadena_SQL As String
@@ -424,7 +425,7 @@ Public Class Auxiliar_DAO
         ' WHERE. A column added after it needs the comma moved.
         Cadena_SQL += "codigo_ubigeo_entrega=" & IIf(BE.Codigo_Ubigeo_Entrega = 0, "NULL", "'" & BE.Codigo_Ubigeo_Entrega & "'") & " "
 
-        Cadena_SQL += "WHERE codigo_empresa='" & ConfigurationManager.AppSettings.Item("codigo_empresa") & "' AND " & _
+        Cadena_SQL += "WHERE codigo_empresa='" & ConfigurationManager.AppSettings.Item(IIf(Flag_SC, "codigo_empresa_central", "codigo_empresa")) & "' AND " & _
                       "tipo_auxiliar=@tipo_auxiliar AND codigo_auxiliar='" & BE.Codigo_Auxiliar & "'"
 
         Dim db As New SqlDatabase(IIf(Flag_SC, ConfigurationManager.AppSettings.Item("conexion_central"), TelviZo.BusinessEntities.General.Conexion))
@@ -513,7 +514,7 @@ Public Class Auxiliar_DAO
             ' Server, user and password come from the head-office record returned by
             ' Sede_Central_DAO.Obtener and pass through ClaveMostrar before going into the
             ' provider string.
-            db.AddInParameter(cmd, "@provstr", DbType.String, "'DRIVER={SQL Server};SERVER=" & TelviZo.BusinessEntities.Definiciones.ClaveMostrar(sede_central_be.Server) & ";UID=" & TelviZo.BusinessEntities.Definiciones.ClaveMostrar(sede_central_be.Usuario) & ";PWD=" & TelviZo.BusinessEntities.Definiciones.ClaveMostrar(sede_central_be.PWD) & ";'")
+            db.AddInParameter(cmd, "@provstr", DbType.String, "DRIVER={SQL Server};SERVER=" & TelviZo.BusinessEntities.Definiciones.ClaveMostrar(sede_central_be.Server) & ";UID=" & TelviZo.BusinessEntities.Definiciones.ClaveMostrar(sede_central_be.Usuario) & ";PWD=" & TelviZo.BusinessEntities.Definiciones.ClaveMostrar(sede_central_be.PWD) & ";")
             ' The integer result is converted to Boolean, so any nonzero count, including -1, is
             ' taken as success. Only 0 skips the sync.
             If db.ExecuteNonQuery(cmd) Then
