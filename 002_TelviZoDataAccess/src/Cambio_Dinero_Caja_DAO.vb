@@ -52,16 +52,19 @@ Public Class Cambio_Dinero_Caja_DAO
     Public Shared Function Nuevo(ByVal BE As Cambio_Dinero_Caja_BE) As Boolean
         ' The next number is one past the highest codigo_cambio in this account. If the highest is
         ' 41 the new record gets 42, and an empty account starts at 1.
-        Dim Sql As String = "SELECT TOP 1 codigo_cambio FROM cambio_dinero_caja WHERE codigo_empresa=@codigo_empresa AND codigo_banco=@codigo_banco AND cuenta_banco=@cuenta_banco ORDER BY Codigo_Cambio DESC"
+        Dim Sql As String = "SELECT TOP 1 codigo_cambio FROM cambio_dinero_caja WITH (UPDLOCK, HOLDLOCK) WHERE codigo_empresa=@codigo_empresa AND codigo_banco=@codigo_banco AND cuenta_banco=@cuenta_banco ORDER BY Codigo_Cambio DESC"
         Dim db As New SqlDatabase(General.Conexion)
         Dim cmd As DbCommand = db.GetSqlStringCommand(Sql)
         AgregarParametro(db, cmd, "@codigo_empresa", "0" & System.Configuration.ConfigurationManager.AppSettings("idempresa"))
         AgregarParametro(db, cmd, "@codigo_banco", BE.Codigo_Banco)
         AgregarParametro(db, cmd, "@cuenta_banco", BE.Cuenta_Banco)
         Dim correlativo1 As Integer = 0
+        Dim cn As DbConnection = db.CreateConnection()
         Try
+            cn.Open()
+            Dim tx As DbTransaction = cn.BeginTransaction()
             cmd.CommandTimeout = 100000000
-            Using dr As DbDataReader = db.ExecuteReader(cmd)
+            Using dr As DbDataReader = db.ExecuteReader(cmd, tx)
                 If dr.HasRows Then
                     ' TOP 1 returns at most one row, so this loop runs once at most.
                     Do While (dr.Read())
@@ -87,18 +90,22 @@ Public Class Cambio_Dinero_Caja_DAO
             AgregarParametro(db, cmd, "@fecha", MiFecha(BE.Fecha.Date))
             AgregarParametro(db, cmd, "@moneda_origen", BE.Moneda_Origen)
             AgregarParametro(db, cmd, "@moneda_cambio", BE.Moneda_Cambio)
-            AgregarParametro(db, cmd, "@tipo_cambio", CStr(BE.Tipo_Cambio))
-            AgregarParametro(db, cmd, "@importe_origen", CStr(BE.Importe_Origen))
-            AgregarParametro(db, cmd, "@importe_cambio", CStr(BE.Importe_Cambio))
+            AgregarParametro(db, cmd, "@tipo_cambio", BE.Tipo_Cambio.ToString(System.Globalization.CultureInfo.InvariantCulture))
+            AgregarParametro(db, cmd, "@importe_origen", BE.Importe_Origen.ToString(System.Globalization.CultureInfo.InvariantCulture))
+            AgregarParametro(db, cmd, "@importe_cambio", BE.Importe_Cambio.ToString(System.Globalization.CultureInfo.InvariantCulture))
             AgregarParametro(db, cmd, "@fecha_creacion", MiFecha(Now))
             AgregarParametro(db, cmd, "@usuario_creacion", System.Configuration.ConfigurationManager.AppSettings("usuario_id"))
             AgregarParametro(db, cmd, "@maquina_creacion", Maquina())
             AgregarParametro(db, cmd, "@idempresa", System.Configuration.ConfigurationManager.AppSettings("idempresa"))
             cmd.CommandTimeout = 100000000
             ' True only when exactly one row was inserted.
-            Return db.ExecuteNonQuery(cmd) = 1
+            Dim Insertado As Boolean = db.ExecuteNonQuery(cmd, tx) = 1
+            tx.Commit()
+            Return Insertado
         Catch ex As Exception
             Throw New Exception(ex.Message)
+        Finally
+            cn.Close()
         End Try
     End Function
 
@@ -156,11 +163,11 @@ Public Class Cambio_Dinero_Caja_DAO
         Dim cmd As DbCommand = db.GetSqlStringCommand(Sql)
         AgregarParametro(db, cmd, "@glosa", BE.Glosa)
         AgregarParametro(db, cmd, "@fecha", MiFecha(BE.Fecha.Date))
-        AgregarParametro(db, cmd, "@tipo_cambio", CStr(BE.Tipo_Cambio))
+        AgregarParametro(db, cmd, "@tipo_cambio", BE.Tipo_Cambio.ToString(System.Globalization.CultureInfo.InvariantCulture))
         AgregarParametro(db, cmd, "@moneda_origen", BE.Moneda_Origen)
         AgregarParametro(db, cmd, "@moneda_cambio", BE.Moneda_Cambio)
-        AgregarParametro(db, cmd, "@importe_origen", CStr(BE.Importe_Origen))
-        AgregarParametro(db, cmd, "@importe_cambio", CStr(BE.Importe_Cambio))
+        AgregarParametro(db, cmd, "@importe_origen", BE.Importe_Origen.ToString(System.Globalization.CultureInfo.InvariantCulture))
+        AgregarParametro(db, cmd, "@importe_cambio", BE.Importe_Cambio.ToString(System.Globalization.CultureInfo.InvariantCulture))
         AgregarParametro(db, cmd, "@fecha_actualizacion", MiFecha(Now))
         AgregarParametro(db, cmd, "@usuario_actualizacion", System.Configuration.ConfigurationManager.AppSettings("usuario_id"))
         AgregarParametro(db, cmd, "@maquina_actualizacion", Maquina())
