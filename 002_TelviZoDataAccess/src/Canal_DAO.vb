@@ -30,7 +30,7 @@ Public Class Canal_DAO
                         If Auditoria_DAO.Nuevo_Movimientos(BE.Idauditoria, 1, Left("NUEVO CANAL", 100), TRAN) Then
                             ' The new id is the highest existing idcanal plus one. For example, if
                             ' the highest is 41, the new channel gets 42.
-                            SQL = "SELECT TOP 1 idcanal  FROM  CLIENTES_CANAL_VENTA ORDER BY idcanal  DESC"
+                            SQL = "SELECT TOP 1 idcanal  FROM  CLIENTES_CANAL_VENTA WITH (UPDLOCK, HOLDLOCK) ORDER BY idcanal  DESC"
                             Dim COMMAND As DbCommand = DATABASE.GetSqlStringCommand(SQL)
                             COMMAND.CommandTimeout = 100000000
                             Using rd = DATABASE.ExecuteReader(COMMAND, TRAN)
@@ -99,7 +99,7 @@ Public Class Canal_DAO
                 CONN.Open()
                 Dim TRAN As DbTransaction = CONN.BeginTransaction
                 Try
-                    If BE.Idauditoria = 0 Then BE.Idauditoria = Auditoria_DAO.Nuevo(" ", TRAN)
+                    If BE.Idauditoria = 0 Then BE.Idauditoria = Auditoria_DAO.Nuevo("CLIENTES_CANAL_VENTA", TRAN)
                     If BE.Idauditoria > 0 Then
                         ' The movement is written before the update, in the same transaction, so
                         ' it survives only if the update commits.
@@ -213,7 +213,7 @@ Public Class Canal_DAO
                 CONN.Open()
                 Dim TRAN As DbTransaction = CONN.BeginTransaction
                 Try
-                    If idauditoria = 0 Then idauditoria = Auditoria_DAO.Nuevo(" ", TRAN)
+                    If idauditoria = 0 Then idauditoria = Auditoria_DAO.Nuevo("CLIENTES_CANAL_VENTA", TRAN)
                     If idauditoria > 0 Then
                         ' The deletion movement is logged before the usage check, inside the same
                         ' transaction.
