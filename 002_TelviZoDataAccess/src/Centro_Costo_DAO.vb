@@ -122,7 +122,7 @@ Public Class Centro_Costo_DAO
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, BE.Descripcion, Transaccion) Then
 
 
-                            Sql = "SELECT TOP 1 idcc FROM centrocosto_cabecera ORDER BY idcc DESC"
+                            Sql = "SELECT TOP 1 idcc FROM centrocosto_cabecera WITH (UPDLOCK, HOLDLOCK) ORDER BY idcc DESC"
 
 
                             DBC = DB.GetSqlStringCommand(Sql)
