@@ -32,12 +32,13 @@ Public Class CentrosComerciales_DAO
     Public Shared Function Contar_Registro(idcentro_comercial As Integer) As Integer
 
         Dim strSQLString As String
-        strSQLString = "SELECT COUNT(idcentro_comercial) FROM m_centros_comerciales "
+        strSQLString = "SELECT COUNT(idcentro_comercial) FROM m_centros_comerciales WHERE idcentro_comercial = @idcentro_comercial "
 
         Dim objDatabase As New SqlDatabase(BusinessEntities.General.Conexion)
 
         Dim dbCommand As DbCommand
         dbCommand = objDatabase.GetSqlStringCommand(strSQLString)
+        objDatabase.AddInParameter(dbCommand, "@idcentro_comercial", DbType.Int32, idcentro_comercial)
 
         Try
             dbCommand.CommandTimeout = 100000000
@@ -172,11 +173,14 @@ Public Class CentrosComerciales_DAO
                     End If
                 Catch ex As Exception
                     dbTransaction.Rollback()
+                    If TypeOf ex Is System.Data.SqlClient.SqlException AndAlso CType(ex, System.Data.SqlClient.SqlException).Number = 547 Then
+                        Throw New Exception("No se puede eliminar este registro, esta siendo usado")
+                    End If
                     Throw New Exception(ex.Message)
                 End Try
             End Using
         Catch ex As Exception
-            Throw New Exception("No se puede eliminar este registro, esta siendo usado")
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
