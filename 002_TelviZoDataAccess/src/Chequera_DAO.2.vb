@@ -34,7 +34,7 @@ Partial Public Class Chequera_DAO
 
                                 'Verificar si existe otro cheque con la misma secuencia
                                 Dim sql_cheque As String = "SELECT TOP 1 cheque " &
-                                              "FROM detalle_chequera " &
+                                              "FROM detalle_chequera WITH (UPDLOCK, HOLDLOCK) " &
                                               "WHERE codigo_banco=@codigo_banco AND cuenta_banco=@cuenta_banco AND secuencia=@secuencia AND " &
                                               "idempresa=@idempresa ORDER BY cheque DESC"
 
@@ -80,7 +80,7 @@ Partial Public Class Chequera_DAO
                                                          "fecha_emision,responsable,concepto,tipo_persona,idpersona,movimiento,idvoucher" &
                                                          ") VALUES (" &
                                                          "'" & ConfigurationManager.AppSettings("idempresa") & "'," &
-                                                         "'" & BE.Codigo_Banco & "','" & BE.Cuenta_Banco & "'," &
+                                                         "@codigo_banco,@cuenta_banco," &
                                                          "'" & BE.Secuencia & "','" & cheque & "'," &
                                                          "'" & BE.Importe & "','" & BE.Tipo_Cambio & "','N','N'," &
                                                          "'S','N','N','N'," &
@@ -93,7 +93,7 @@ Partial Public Class Chequera_DAO
                                                          "" & IIf(BE.IdProyecto = 0, "NULL", "'" & BE.IdProyecto & "'") & "," &
                                                          "" & IIf(BE.Pago_Diferido = #12:00:00 AM#, "NULL", "'" & MiFecha(BE.Pago_Diferido) & "'") & "," &
                                                          "" & "'" & MiFecha(BE.Fecha_Emision.Date) & "',@responsable,@concepto," &
-                                                         "" & "'" & BE.Tipo_Persona & "','" & BE.IdPersona & "'," &
+                                                         "" & "@tipo_persona,@idpersona," &
                                                          "" & "'" & BE.Movimiento & "','" & anexo & "'" &
                                                          "); "
 
@@ -101,9 +101,14 @@ Partial Public Class Chequera_DAO
                                                     cd.CommandTimeout = 100000000
                                                     db.AddInParameter(cd, "@responsable", DbType.String, "" & BE.Responsable)
                                                     db.AddInParameter(cd, "@concepto", DbType.String, "" & BE.Concepto)
+                                                    db.AddInParameter(cd, "@codigo_banco", DbType.String, "" & BE.Codigo_Banco)
+                                                    db.AddInParameter(cd, "@cuenta_banco", DbType.String, "" & BE.Cuenta_Banco)
+                                                    db.AddInParameter(cd, "@tipo_persona", DbType.String, "" & BE.Tipo_Persona)
+                                                    db.AddInParameter(cd, "@idpersona", DbType.String, "" & BE.IdPersona)
                                                     If db.ExecuteNonQuery(cd, tr) = 1 Then
                                                         Dim si As String = ""
                                                         Dim glosas As New List(Of String)
+                                                        Dim textos As New Dictionary(Of String, String)
                                                         For Each DetBE As Chequera_BE.DetalleBE.DetalleItemBE In BE.Items
                                                             cont_d += 1
                                                             glosas.Add("" & DetBE.Glosa)
@@ -135,20 +140,20 @@ Partial Public Class Chequera_DAO
                                                                   "idanexo," &
                                                                   "idtransaccion) " &
                                                                   "VALUES ('" & ConfigurationManager.AppSettings("idempresa") & "'," &
-                                                                  "'" & BE.Codigo_Banco & "','" & BE.Cuenta_Banco & "'," &
+                                                                  Texto(textos, "@codigo_banco", BE.Codigo_Banco) & "," & Texto(textos, "@cuenta_banco", BE.Cuenta_Banco) & "," &
                                                                   "'" & BE.Secuencia & "','" & cheque & "','" & DetBE.Item & "'," &
-                                                                  "" & IIf(DetBE.Partida = "", "NULL", "'" & DetBE.Partida & "'") & "," &
+                                                                  "" & IIf(DetBE.Partida = "", "NULL", Texto(textos, "@partida" & cont_d, DetBE.Partida)) & "," &
                                                                   "" & IIf(DetBE.Codigo_Concepto = 0, "NULL", "'" & DetBE.Codigo_Concepto & "'") & "," &
-                                                                  "" & IIf(DetBE.Cuenta = "", "NULL", "'" & DetBE.Cuenta & "'") & "," &
-                                                                  "'" & DetBE.Tipo_Persona & "','" & DetBE.IdPersona & "'," &
+                                                                  "" & IIf(DetBE.Cuenta = "", "NULL", Texto(textos, "@cuenta" & cont_d, DetBE.Cuenta)) & "," &
+                                                                  Texto(textos, "@tipo_persona" & cont_d, DetBE.Tipo_Persona) & "," & Texto(textos, "@idpersona" & cont_d, DetBE.IdPersona) & "," &
                                                                   "@glosa" & cont_d & ",'" & DetBE.Tipo_Cambio & "'," &
-                                                                  "" & IIf(DetBE.Codigo_Documento = "", "NULL", "'" & DetBE.Codigo_Documento & "'") & "," &
-                                                                  "" & IIf(DetBE.Documento = "", "NULL", "'" & DetBE.Documento & "'") & "," &
-                                                                  "" & IIf(DetBE.Codigo_Banco_Ref = "", "NULL", "'" & DetBE.Codigo_Banco_Ref & "'") & "," &
-                                                                  "" & IIf(DetBE.Cuenta_Banco_Ref = "", "NULL", "'" & DetBE.Cuenta_Banco_Ref & "'") & "," &
+                                                                  "" & IIf(DetBE.Codigo_Documento = "", "NULL", Texto(textos, "@codigo_documento" & cont_d, DetBE.Codigo_Documento)) & "," &
+                                                                  "" & IIf(DetBE.Documento = "", "NULL", Texto(textos, "@documento" & cont_d, DetBE.Documento)) & "," &
+                                                                  "" & IIf(DetBE.Codigo_Banco_Ref = "", "NULL", Texto(textos, "@codigo_banco_ref" & cont_d, DetBE.Codigo_Banco_Ref)) & "," &
+                                                                  "" & IIf(DetBE.Cuenta_Banco_Ref = "", "NULL", Texto(textos, "@cuenta_banco_ref" & cont_d, DetBE.Cuenta_Banco_Ref)) & "," &
                                                                   "" & IIf(DetBE.IdProvision = 0, "NULL", "'" & DetBE.IdProvision & "'") & "," &
                                                                   "'" & DetBE.Codigo_Moneda & "','" & DetBE.Transferencia & "'," &
-                                                                  "" & IIf(DetBE.Centro_Costo = "", "NULL", "'" & DetBE.Centro_Costo & "'") & "," &
+                                                                  "" & IIf(DetBE.Centro_Costo = "", "NULL", Texto(textos, "@centro_costo" & cont_d, DetBE.Centro_Costo)) & "," &
                                                                   "'" & DetBE.DH & "','" & DetBE.Importe & "','" & DetBE.No_Registrado & "'," &
                                                                   "'" & DetBE.Adelanto & "','01'," &
                                                                   "'" & DetBE.Retencion & "','" & DetBE.Retencion_Soles & "','" & DetBE.Retencion_Dolares & "'," &
@@ -175,6 +180,9 @@ Partial Public Class Chequera_DAO
                                                             c.CommandTimeout = 100000000
                                                             For i As Integer = 0 To glosas.Count - 1
                                                                 db.AddInParameter(c, "@glosa" & (i + 1), DbType.String, glosas(i))
+                                                            Next
+                                                            For Each kv As KeyValuePair(Of String, String) In textos
+                                                                db.AddInParameter(c, kv.Key, DbType.String, kv.Value)
                                                             Next
                                                             If db.ExecuteNonQuery(c, tr) = cont_d Then
                                                                 tr.Commit()
@@ -206,6 +214,11 @@ Partial Public Class Chequera_DAO
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
+    End Function
+
+    Private Shared Function Texto(ByVal valores As Dictionary(Of String, String), ByVal nombre As String, ByVal valor As String) As String
+        valores(nombre) = "" & valor
+        Return nombre
     End Function
 
 End Class
