@@ -18,6 +18,7 @@ Partial Public Class Chequera_DAO
     ''' </summary>
     Public Shared Function Quita_Firma(ByVal Filas() As DataRow) As Boolean
         Dim Db As New SqlDatabase(General.Conexion)
+        Dim Nuevos As New List(Of DataRow)
         Dim Sql As String = ""
         Dim Cont As Integer = 0
         Dim Valores As New List(Of Object)
@@ -31,6 +32,7 @@ Partial Public Class Chequera_DAO
                         ' id is also written back into the caller's DataRow.
                         If Dr.Item("idauditoria") = 0 Then
                             Dr.Item("idauditoria") = Auditoria_DAO.Nuevo("DETALLE_CHEQUERA", Tx)
+                            Nuevos.Add(Dr)
                         End If
                         ' Every row must have a positive audit id and a recorded movement. If any
                         ' row fails, the whole batch rolls back and no UPDATE runs.
@@ -59,10 +61,10 @@ Partial Public Class Chequera_DAO
                                              "secuencia=@p" & (P + 2) & " AND " & _
                                              "cheque=@p" & (P + 3) & "; "
                             Else
-                                Tx.Rollback() : Return False
+                                Tx.Rollback() : Restaura_Auditoria(Nuevos) : Return False
                             End If
                         Else
-                            Tx.Rollback() : Return False
+                            Tx.Rollback() : Restaura_Auditoria(Nuevos) : Return False
                         End If
                     Next
                     ' An empty Filas leaves Sql empty. ADO.NET rejects empty command text, so that
@@ -88,12 +90,14 @@ Partial Public Class Chequera_DAO
                         Return True
                     Else
                         Tx.Rollback()
+                        Restaura_Auditoria(Nuevos)
                         Return False
                     End If
                 Catch ex As Exception
                     ' The rollback runs before the exception is rethrown. The rethrown Exception
                     ' keeps only the message, so callers lose the original type and stack trace.
                     Tx.Rollback()
+                    Restaura_Auditoria(Nuevos)
                     Throw New Exception(ex.Message)
                 End Try
             End Using
@@ -103,6 +107,12 @@ Partial Public Class Chequera_DAO
             Throw New Exception(ex.Message)
         End Try
     End Function
+
+    Private Shared Sub Restaura_Auditoria(ByVal Nuevos As List(Of DataRow))
+        For Each R As DataRow In Nuevos
+            R.Item("idauditoria") = 0
+        Next
+    End Sub
 
 #End Region
 
@@ -393,6 +403,7 @@ Partial Public Class Chequera_DAO
     ''' </summary>
     Public Shared Function Contabiliza(ByVal Codigo_Banco As String, ByVal Cuenta_Banco As String, ByVal Secuencia As Integer, ByVal Cheque As Integer, ByVal IdAuditoria As Integer, ByVal Be_Vou As Voucher_BE, ByVal Codigo_Estado As String) As Boolean
         Dim Db As New SqlDatabase(General.Conexion)
+        Dim IdVoucher_Previo As Integer = Be_Vou.IdVoucher
         Dim Sql As String = ""
         Try
             Using cn As DbConnection = Db.CreateConnection
@@ -406,8 +417,7 @@ Partial Public Class Chequera_DAO
                         If Auditoria_DAO.Nuevo_Movimientos(IdAuditoria, 22, "CONTABILIZACION", Tx) Then
                             ' An existing voucher (IdVoucher > 0) is updated, and otherwise a new
                             ' one is created. Either way the result is written back to
-                            ' Be_Vou.IdVoucher, so the caller's object changes even if the
-                            ' transaction later rolls back.
+                            ' Be_Vou.IdVoucher; a later rollback puts the previous value back.
                             If Be_Vou.IdVoucher > 0 Then Be_Vou.IdVoucher = Voucher_DAO.Actualiza(Be_Vou, Tx) Else Be_Vou.IdVoucher = Voucher_DAO.Nuevo(Be_Vou, 0, 0, Codigo_Banco, Cuenta_Banco, Secuencia, Cheque, 0, 0, 0, 0, 0, True, Tx)
                             ' A result of zero or less means the voucher could not be saved, and
                             ' control falls through to the rollback.
@@ -451,9 +461,11 @@ Partial Public Class Chequera_DAO
                     End If
                     ' Every path that does not commit above ends here.
                     Tx.Rollback()
+                    Be_Vou.IdVoucher = IdVoucher_Previo
                     Return False
                 Catch ex As Exception
                     Tx.Rollback()
+                    Be_Vou.IdVoucher = IdVoucher_Previo
                     Throw New Exception(ex.Message)
                 End Try
             End Using
