@@ -23,17 +23,17 @@ Public Class CierreCaja_DAO
                 Dim oTrn As DbTransaction = oCn.BeginTransaction
                 Dim Sql As String
                 Try
-                    Sql = "SELECT isnull(max(IDCIERRE),0)+1 FROM CIERRE_CAJA_CABECERA  "
+                    Sql = "SELECT isnull(max(IDCIERRE),0)+1 FROM CIERRE_CAJA_CABECERA WITH (UPDLOCK, HOLDLOCK) "
                     oCmd = db.GetSqlStringCommand(Sql)
                     oCmd.CommandTimeout = 100000000
                     Nro = db.ExecuteScalar(oCmd, oTrn)
 
-                    Sql = "SELECT isnull(max(IDSECUENCIA),0)+1 FROM CIERRE_CAJA_MOVIMIENTOS "
+                    Sql = "SELECT isnull(max(IDSECUENCIA),0)+1 FROM CIERRE_CAJA_MOVIMIENTOS WITH (UPDLOCK, HOLDLOCK) "
                     oCmd = db.GetSqlStringCommand(Sql)
                     oCmd.CommandTimeout = 100000000
                     id = db.ExecuteScalar(oCmd, oTrn)
 
-                    Sql = "SELECT isnull(max(IDSECUENCIA),0)+1 FROM CIERRE_CAJA_DEPOSITO "
+                    Sql = "SELECT isnull(max(IDSECUENCIA),0)+1 FROM CIERRE_CAJA_DEPOSITO WITH (UPDLOCK, HOLDLOCK) "
                     oCmd = db.GetSqlStringCommand(Sql)
                     oCmd.CommandTimeout = 100000000
                     contador = db.ExecuteScalar(oCmd, oTrn)
@@ -169,12 +169,14 @@ Public Class CierreCaja_DAO
                     Next
 
 
+                    If Sql <> "" Then
                     oCmd = db.GetSqlStringCommand(Sql)
                     oCmd.CommandTimeout = 100000000
                     For Each p As KeyValuePair(Of String, String) In parametros
                         db.AddInParameter(oCmd, p.Key, DbType.String, p.Value)
                     Next
                     db.ExecuteNonQuery(oCmd, oTrn)
+                    End If
 
                     oTrn.Commit()
 
@@ -536,7 +538,7 @@ Public Class CierreCaja_DAO
                     oCmd = db.GetSqlStringCommand(sql)
                     oCmd.CommandTimeout = 100000000
                     Dr = db.ExecuteReader(oCmd)
-
+                    Using Dr
                     If Dr.HasRows Then
                         Do While Dr.Read
                             rpta = True
@@ -544,6 +546,7 @@ Public Class CierreCaja_DAO
                     Else
                         rpta = False
                     End If
+                    End Using
 
                     Return rpta
 
