@@ -20,7 +20,9 @@ Public Class Cierre_Caja_DAO
 
         ' Picks the highest existing closing code for the company. The new code is that value plus
         ' one, for example 41 becomes 42, or 1 when the company has no closings yet.
-        Dim SQL As String = "select top 1 codigo_cierre_caja from cabecera_cierre_caja where codigo_empresa=@codigo_empresa order by codigo_cierre_caja desc"
+        ' The read holds its locks until the insert below commits, so two sales points cannot take
+        ' the same code.
+        Dim SQL As String = "select top 1 codigo_cierre_caja from cabecera_cierre_caja with (updlock, holdlock) where codigo_empresa=@codigo_empresa order by codigo_cierre_caja desc"
 
         Dim cmdSQL As DbCommand
         Dim db As New SqlDatabase(Con)
@@ -29,8 +31,11 @@ Public Class Cierre_Caja_DAO
         db.AddInParameter(cmdSQL, "@codigo_empresa", DbType.AnsiString, ConfigurationManager.AppSettings("codigo_empresa_central"))
 
         Try
+            Using cn As DbConnection = db.CreateConnection
+            cn.Open()
+            Dim cc As DbTransaction = cn.BeginTransaction
 
-            Dim drDatos As DbDataReader = db.ExecuteReader(cmdSQL)
+            Dim drDatos As DbDataReader = db.ExecuteReader(cmdSQL, cc)
             ' TOP 1 yields at most one row, so the loop body runs once at most.
             If drDatos.HasRows Then
                 Do While drDatos.Read
@@ -69,11 +74,13 @@ Public Class Cierre_Caja_DAO
             db.AddInParameter(cmdSQL, "@codigo_punto_emision", DbType.AnsiString, Punto_Emision)
             ' New headers always start with state '01' and both the approval and accounting flags
             ' set to 'N'.
-            If db.ExecuteNonQuery(cmdSQL) = 1 Then
+            If db.ExecuteNonQuery(cmdSQL, cc) = 1 Then
                 Nuevo = i
+                cc.Commit()
             Else
                 Nuevo = 0
             End If
+            End Using
         Catch e As Exception
             Nuevo = 0
         End Try
