@@ -23,7 +23,7 @@ Public Class Cierre_Diario_Pos_DAO
         Dim Cmd As DbCommand = CnSql.GetSqlStringCommand(Sql)
         Dim Cantidad As Integer
 
-        Agregar_Parametro(CnSql, Cmd, "@codigo_empresa", ConfigurationManager.AppSettings("idempresa"))
+        Agregar_Parametro(CnSql, Cmd, "@codigo_empresa", ConfigurationManager.AppSettings("codigo_empresa"))
         Agregar_Parametro(CnSql, Cmd, "@fecha", Definiciones.MiFecha(Fecha.Date))
 
         Try
@@ -104,6 +104,10 @@ Public Class Cierre_Diario_Pos_DAO
                             Parametros.Add(New KeyValuePair(Of String, String)("@importe_soles_" & Cont, CStr(obj.Importe_Soles)))
                             Parametros.Add(New KeyValuePair(Of String, String)("@importe_dolares_" & Cont, CStr(obj.Importe_Dolares)))
                         Next
+                        If Cont = 0 Then
+                            Tx.Commit()
+                            Return True
+                        End If
                         CmdTran2 = CnSql.GetSqlStringCommand(sqlrn)
                         ' The company, sequence and date parameters are added once and shared by
                         ' every line in the batch.
