@@ -24,11 +24,15 @@ Public Class ClienteVendedor_DAO
         Dim db As SqlDatabase = New SqlDatabase(IIf(Flag_SC, System.Configuration.ConfigurationManager.AppSettings("conexion_central"), BusinessEntities.General.Conexion))
 
         Dim Codigo As Integer
-        Dim sSql As String = "SELECT TOP 1 idvendedor FROM clientes_vendedores ORDER BY idvendedor DESC"
+        Dim sSql As String = "SELECT TOP 1 idvendedor FROM clientes_vendedores WITH (UPDLOCK, HOLDLOCK) ORDER BY idvendedor DESC"
         Dim cmd As DbCommand = db.GetSqlStringCommand(sSql)
+        Dim cn As DbConnection = db.CreateConnection()
+        Dim tr As DbTransaction = Nothing
         Try
+            cn.Open()
+            tr = cn.BeginTransaction()
             cmd.CommandTimeout = 100000000
-            Using dr As DbDataReader = db.ExecuteReader(cmd)
+            Using dr As DbDataReader = db.ExecuteReader(cmd, tr)
                 If dr.HasRows Then
                     While dr.Read
                         Codigo = dr("idvendedor") + 1
@@ -51,12 +55,16 @@ Public Class ClienteVendedor_DAO
             db.AddInParameter(cmd, "@codigo_estado", DbType.String, If(BE.Codigo_Estado, ""))
             db.AddInParameter(cmd, "@telefono", DbType.String, If(BE.Telefono, ""))
             cmd.CommandTimeout = 100000000
-            If db.ExecuteNonQuery(cmd) = 1 Then
+            If db.ExecuteNonQuery(cmd, tr) = 1 Then
+                tr.Commit()
                 Return Codigo
             End If
             Return 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
+        Finally
+            If tr IsNot Nothing Then tr.Dispose()
+            cn.Dispose()
         End Try
     End Function
 
@@ -161,6 +169,7 @@ Public Class ClienteVendedor_DAO
 
     Public Shared Function Actualiza(BE As BusinessEntities.ClienteVendedor_BE) As Boolean
         Dim sSql As String = "UPDATE clientes_vendedores SET vendedor=@vendedor," &
+                             "abreviado=@abreviado," &
                              "documento_identidad=@documento_identidad," &
                              "codigo_estado=@codigo_estado, " &
                              "telefono=@telefono, " &
@@ -176,6 +185,7 @@ Public Class ClienteVendedor_DAO
         db.AddInParameter(cmd, "@documento_identidad", DbType.String, If(BE.Documento_Identidad, ""))
         db.AddInParameter(cmd, "@codigo_estado", DbType.String, If(BE.Codigo_Estado, ""))
         db.AddInParameter(cmd, "@telefono", DbType.String, If(BE.Telefono, ""))
+        db.AddInParameter(cmd, "@abreviado", DbType.String, If(BE.Abreviado, ""))
         db.AddInParameter(cmd, "@flag_mayorista", DbType.String, If(BE.flag_mayorista, ""))
         Try
             cmd.CommandTimeout = 100000000
