@@ -119,7 +119,7 @@ Public Class Comodato_DAO
             ' the save.
             If idDetalle Then
               'ASIGNAR CORRELATIVO
-              Cadena = "SELECT TOP 1 idcomodato FROM inventarios_comodato_cabecera ORDER BY idcomodato DESC"
+              Cadena = "SELECT TOP 1 idcomodato FROM inventarios_comodato_cabecera WITH (UPDLOCK, HOLDLOCK) ORDER BY idcomodato DESC"
               cmd = DB.GetSqlStringCommand(Cadena)
               cmd.CommandTimeout = 100000000
               Using dr As DbDataReader = DB.ExecuteReader(cmd, Tx)
@@ -181,7 +181,7 @@ Public Class Comodato_DAO
                                      & ");"
 
                 Next
-                cmd = DB.GetSqlStringCommand(CadenaInsert)
+                If nFilasAfectadas > 0 Then cmd = DB.GetSqlStringCommand(CadenaInsert)
                 Dim nItem As Integer = 0
                 ' This loop must walk Detalles in the same order and from the same start as the
                 ' loop that built the batch, or values bind to the wrong lines.
@@ -194,7 +194,7 @@ Public Class Comodato_DAO
                 cmd.CommandTimeout = 100000000
                 ' The batch reports the total rows affected across all its statements, so three
                 ' lines must report at least 3.
-                If DB.ExecuteNonQuery(cmd, Tx) >= nFilasAfectadas Then
+                If nFilasAfectadas = 0 OrElse DB.ExecuteNonQuery(cmd, Tx) >= nFilasAfectadas Then
                   'ACTUALIZAR CORRELATIVO
                   If Documento_Serie_DAO.Actualiza_Numero_Actual(BE.Serie, BE.Codigo_documento, BE.Numero_documento, Tx, BE.Idempresa, "", 0) Then
                     Tx.Commit()
@@ -250,8 +250,8 @@ Public Class Comodato_DAO
                                          & "@observaciones ,idauditoria=" _
                                          & BE.Idauditoria & " ,referencia=" _
                                          & "@referencia ,iddistribucion=" _
-                                         & BE.IdOrdenDistribucion & " ,idtransaccion=" _
-                                         & BE.Idtransaccion _
+                                         & IIf(BE.IdOrdenDistribucion = 0, "NULL", BE.IdOrdenDistribucion) & " ,idtransaccion=" _
+                                         & IIf(BE.Idtransaccion = 0, "NULL", BE.Idtransaccion) _
                                          & " where idcomodato=" & BE.Idcomodato & "  and idempresa=" & ConfigurationManager.AppSettings("idempresa") & " "
               cmd = DB.GetSqlStringCommand(Cadena)
               DB.AddInParameter(cmd, "@codigo_documento", DbType.String, If(BE.Codigo_documento, ""))
@@ -289,7 +289,7 @@ Public Class Comodato_DAO
                                      & ");"
 
                 Next
-                cmd = DB.GetSqlStringCommand(CadenaInsert)
+                If nFilasAfectadas > 0 Then cmd = DB.GetSqlStringCommand(CadenaInsert)
                 Dim nItem As Integer = 0
                 For Each item As Comodato_BE.detalleBE In BE.Detalles
                   nItem = nItem + 1
@@ -298,7 +298,7 @@ Public Class Comodato_DAO
                   DB.AddInParameter(cmd, "@descripcion" & nItem, DbType.String, If(item.Descripcion, ""))
                 Next
                 cmd.CommandTimeout = 100000000
-                If DB.ExecuteNonQuery(cmd, Tx) >= nFilasAfectadas Then
+                If nFilasAfectadas = 0 OrElse DB.ExecuteNonQuery(cmd, Tx) >= nFilasAfectadas Then
                   Tx.Commit()
                   Return True
                 End If
@@ -342,9 +342,9 @@ Public Class Comodato_DAO
         cn.Open()
         Dim Tx As DbTransaction = cn.BeginTransaction
         Try
-          If idauditoria = 0 Then idauditoria = Auditoria_DAO.Nuevo("CABECERA_KARDEX", Tx)
+          If idauditoria = 0 Then idauditoria = Auditoria_DAO.Nuevo("INVENTARIOS_COMODATO_CABECERA", Tx)
           If idauditoria > 0 Then
-            Dim idDetalle As Integer = Auditoria_DAO.Nuevo_Movimientos(idauditoria, 5, "ANULACION DE UN PARTE DE ENTRADA/SALIDA", Tx)
+            Dim idDetalle As Integer = Auditoria_DAO.Nuevo_Movimientos(idauditoria, 5, "ANULACION DE UN COMODATO", Tx)
             If idDetalle Then ' AGREGAMOS DETALLE DEL MOVIMIENTO DE LA MODIFICACION
               ' State '05' marks the loan as cancelled. Both settlement queries exclude that
               ' state.
