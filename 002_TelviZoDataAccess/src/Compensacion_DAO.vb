@@ -108,18 +108,17 @@ Public Class Compensacion_DAO
                                     "'" & BE.Tipo_Persona & "','" & BE.IdPersona & "'," & _
                                     "@codigo_moneda,'N'," & _
                                     "" & _
-                                    "'" & BE.Por_Pagar & "','" & BE.Por_Cobrar & "'); "
+                                    "'" & BE.Por_Pagar & "','" & BE.Por_Cobrar & "'); " & _
+                                    "SET @idcompensacion=SCOPE_IDENTITY(); "
                                 _DbCommand = _Database.GetSqlStringCommand(SQL)
                                 _DbCommand.CommandTimeout = 100000000
                                 _Database.AddInParameter(_DbCommand, "@glosa", DbType.String, If(BE.Glosa, ""))
                                 _Database.AddInParameter(_DbCommand, "@codigo_moneda", DbType.String, If(BE.Codigo_Moneda, ""))
+                                _Database.AddOutParameter(_DbCommand, "@idcompensacion", DbType.Int32, 4)
                                 If _Database.ExecuteNonQuery(_DbCommand, _DbTransaction) = 1 Then
+                                    IdCompensacion = CInt(_Database.GetParameterValue(_DbCommand, "@idcompensacion"))
                                     _DbCommand.Dispose()
                                     SQL = ""
-                                    SQL = "SELECT IDENT_CURRENT('cabecera_compensaciones')"
-                                    _DbCommand = _Database.GetSqlStringCommand(SQL)
-                                    _DbCommand.CommandTimeout = 100000000
-                                    IdCompensacion = _Database.ExecuteScalar(_DbCommand, _DbTransaction)
 
                                     IdVoucher = Voucher_DAO.Nuevo(Be_Vou, 0, IdCompensacion, "", "", 0, 0, 0, 0, 0, 0, 0, False, _DbTransaction)
                                     If IdVoucher > 0 Then

@@ -51,6 +51,19 @@ Namespace Microsoft.Practices.EnterpriseLibrary.Data
             command.Parameters.Add(parameter)
         End Sub
 
+        Public Sub AddOutParameter(command As DbCommand, name As String, dbType As DbType, size As Integer)
+            Dim parameter As DbParameter = command.CreateParameter()
+            parameter.ParameterName = name
+            parameter.DbType = dbType
+            parameter.Size = size
+            parameter.Direction = ParameterDirection.Output
+            command.Parameters.Add(parameter)
+        End Sub
+
+        Public Function GetParameterValue(command As DbCommand, name As String) As Object
+            Return command.Parameters(name).Value
+        End Function
+
         Public Function ExecuteNonQuery(command As DbCommand) As Integer
             Using connection As DbConnection = OpenConnection(command)
                 Return command.ExecuteNonQuery()
