@@ -47,7 +47,7 @@ Partial Public Class Compra_Orden_DAO
         Dim Sql As String
 
         Sql = " SELECT p.idpersona , secuencia,p.codigo_banco,c.caja_banco as banco," +
-              "isnull(p.codigo_moneda,''),m.moneda,numero_cuenta,p.codigo_estado,ISNULL(flag_detraccion,'N') AS flag_detraccion,ISNULL(tipo_cuenta,'') AS tipo_cuenta " +
+              "isnull(p.codigo_moneda,'') as codigo_moneda,m.moneda,numero_cuenta,p.codigo_estado,ISNULL(flag_detraccion,'N') AS flag_detraccion,ISNULL(tipo_cuenta,'') AS tipo_cuenta " +
               ",flag_compras=ISNULL(flag_compras,'N') " +
               " ,ISNULL(m.codigo_sunat, '') As codigo_sunat " +
                 ",flag_proveedores=isnull(p.flag_proveedores,'N') " +
@@ -309,7 +309,7 @@ Partial Public Class Compra_Orden_DAO
               "LEFT JOIN m_moneda d ON a.codigo_moneda=d.codigo_moneda" +
               " LEFT JOIN m_estados f ON a.codigo_estado=f.codigo_estado" +
               " left join proyectos e on a.idproyecto = e.idproyecto" +
-              " LEFT JOIN auditoria_movimientos am on a.idauditoria = am.idauditoria and  am.idestado=1" +
+              " LEFT JOIN auditoria_movimientos am on a.idauditoria = am.idauditoria and  am.idestado=1 and am.secuencia=(select min(secuencia) from auditoria_movimientos where idauditoria=a.idauditoria and idestado=1)" +
               " LEft JOIN sys_usuarios su on su.codigo_usuario=am.usuario" +
               " LEFT JOIN documentos doc on a.codigo_documento=doc.codigo_documento" + _
                 " left join CABECERA_PRODUCCION x on a.idot=x.idot" + _
@@ -420,17 +420,18 @@ Partial Public Class Compra_Orden_DAO
         Dim exito As Boolean
         Sql = "update compras_orden_cabecera set" & _
             " FLAG_SIN_INTERFACE = @sin_interface," & _
-            " FECHA_ENTREGA ='" & fecha_entrega & "'" & _
+            " FECHA_ENTREGA = @fecha_entrega" & _
             " where idorden=" & idOrden & _
             " and idempresa='" & ConfigurationManager.AppSettings("idempresa") & "'"
 
         Sql = Sql & ";update compras_orden_detalle set" & _
-                " FECHA_ENTREGA ='" & fecha_entrega & "'" & _
+                " FECHA_ENTREGA = @fecha_entrega" & _
                 " where idorden=" & idOrden & ""
 
 
         DbCommand = db.GetSqlStringCommand(Sql)
         db.AddInParameter(DbCommand, "@sin_interface", DbType.String, If(sin_interface, ""))
+        db.AddInParameter(DbCommand, "@fecha_entrega", DbType.DateTime, fecha_entrega)
         exito = False
         Dim DbTransaction As DbTransaction
         Dim DbConnection As DbConnection
@@ -443,7 +444,7 @@ Partial Public Class Compra_Orden_DAO
                     If Auditoria_DAO.Nuevo_Movimientos(idAuditoria, 2, _
                               "ACTUALIZA FECHA ENTREGA - OC", DbTransaction) = True Then
                         DbCommand.CommandTimeout = 100000000
-                        If db.ExecuteNonQuery(DbCommand) >= 1 Then
+                        If db.ExecuteNonQuery(DbCommand, DbTransaction) >= 1 Then
                             exito = True
                             DbTransaction.Commit()
                         End If
