@@ -53,7 +53,7 @@ Partial Public Class Compra_Orden_DAO
                      ",obs_atendido " &
                      ",impuesto_soles=CASE WHEN a.codigo_moneda='01' THEN a.importe_impuesto ELSE a.importe_impuesto *" &
                      " (case when a.tipo_cambio=0 then 1 else a.tipo_cambio end) END," &
-                    "impuesto_dolares=CASE WHEN a.codigo_moneda='02' THEN a.importe_impuesto ELSE" &
+                    "impuesto_dolares=CASE WHEN a.codigo_moneda<>'01' THEN a.importe_impuesto ELSE" &
                      " a.importe_impuesto / (case when a.tipo_cambio=0 then 1 else a.tipo_cambio end) END " &
                     ",proyecto " &
                     ",tipo_documento=(select top 1 abreviado from documentos WITH(NOLOCK) where codigo_documento=isnull(a.codigo_documento,'013')) " &
@@ -69,7 +69,7 @@ Partial Public Class Compra_Orden_DAO
                     " LEFT JOIN m_moneda d WITH(NOLOCK) ON a.codigo_moneda=d.codigo_moneda" &
                     " LEFT JOIN m_estados f WITH(NOLOCK) ON a.codigo_estado=f.codigo_estado" &
                     " left join proyectos e WITH(NOLOCK) on a.idproyecto = e.idproyecto " &
-                    " LEFT JOIN auditoria_movimientos am WITH(NOLOCK) on a.idauditoria = am.idauditoria and  am.idestado=1" &
+                    " LEFT JOIN auditoria_movimientos am WITH(NOLOCK) on a.idauditoria = am.idauditoria and  am.idestado=1 and am.secuencia=(select min(secuencia) from auditoria_movimientos WITH(NOLOCK) where idauditoria=a.idauditoria and idestado=1)" &
                     " LEft JOIN sys_usuarios su WITH(NOLOCK) on su.codigo_usuario=am.usuario WHERE a.idempresa='" & ConfigurationManager.AppSettings.Item("idempresa") & "'" &
                     "AND A.IDORDEN IN ( SELECT IDORDEN FROM COMPRAS_ORDEN_DETALLE WITH (NOLOCK) WHERE IDALMACEN = " & IdAlmacen & ") "
 
