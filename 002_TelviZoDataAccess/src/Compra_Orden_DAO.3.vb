@@ -34,7 +34,7 @@ Partial Public Class Compra_Orden_DAO
                     If BE.IdAuditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, Microsoft.VisualBasic.Left(BE.Observacion, 100), Trans) Then
                             'buscar id 
-                            sql = "SELECT TOP 1 idorden FROM compras_orden_cabecera ORDER BY idorden DESC"
+                            sql = "SELECT TOP 1 idorden FROM compras_orden_cabecera WITH (UPDLOCK, HOLDLOCK) ORDER BY idorden DESC"
                             dr = db.GetSqlStringCommand(sql)
                             dr.CommandTimeout = 100000000
                             Using drIdMax As DbDataReader = db.ExecuteReader(dr, Trans)
@@ -50,7 +50,7 @@ Partial Public Class Compra_Orden_DAO
                             dr.Dispose()
                             sql = ""
                             'para el numero 
-                            sql = "SELECT TOP 1 numero_orden FROM compras_orden_cabecera WHERE idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' ORDER BY numero_orden DESC"
+                            sql = "SELECT TOP 1 numero_orden FROM compras_orden_cabecera WITH (UPDLOCK, HOLDLOCK) WHERE idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' ORDER BY numero_orden DESC"
                             dr = db.GetSqlStringCommand(sql)
                             dr.CommandTimeout = 100000000
                             Using drIdMax As DbDataReader = db.ExecuteReader(dr, Trans)
