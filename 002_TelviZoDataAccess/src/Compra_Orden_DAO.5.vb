@@ -156,9 +156,11 @@ Partial Public Class Compra_Orden_DAO
                                     Next dr
                                 End If
 
-                                cmd1 = db.GetSqlStringCommand(strSQLnew)
-                                cmd1.CommandTimeout = 100000000
-                                If db.ExecuteNonQuery(cmd1, oTransaction) >= indice Then
+                                If Not strSQLnew = "" Then
+                                    cmd1 = db.GetSqlStringCommand(strSQLnew)
+                                    cmd1.CommandTimeout = 100000000
+                                End If
+                                If strSQLnew = "" OrElse db.ExecuteNonQuery(cmd1, oTransaction) >= indice Then
                                     If Not strSQLdis = "" Then
                                         cmd2 = db.GetSqlStringCommand(strSQLdis)
                                         cmd2.CommandTimeout = 100000000
@@ -217,11 +219,11 @@ Partial Public Class Compra_Orden_DAO
                     Return False
                 Catch ex As Exception
                     oTransaction.Rollback()
-                    Throw New Exception(ex.Message)
+                    Throw
                 End Try
             End Using
         Catch ex As Exception
-            Throw New Exception(ex.Message)
+            Throw
         End Try
     End Function
 
