@@ -188,7 +188,7 @@ Partial Public Class Compra_Orden_DAO
                             dbCommand = db.GetSqlStringCommand(SQL)
                             db.AddInParameter(dbCommand, "@codigo_usuario", DbType.String, If(codigo_usuario, ""))
                             dbCommand.CommandTimeout = 100000000
-                            If db.ExecuteNonQuery(dbCommand) = 1 Then
+                            If db.ExecuteNonQuery(dbCommand, transaction) = 1 Then
                                 transaction.Commit()
                                 O = True
                             End If
@@ -247,7 +247,7 @@ Partial Public Class Compra_Orden_DAO
                         ' The next tray id is the highest existing idbandeja plus one, or 1 when
                         ' the table is empty; a last tray of 41 gives 42. The read runs inside
                         ' this transaction.
-                        SQL = "SELECT TOP 1 idbandeja FROM bandeja_aprobacion_cabecera ORDER BY idbandeja DESC"
+                        SQL = "SELECT TOP 1 idbandeja FROM bandeja_aprobacion_cabecera WITH (UPDLOCK, HOLDLOCK) ORDER BY idbandeja DESC"
                         Dim foredit As SqlClient.SqlCommand = db.GetSqlStringCommand(SQL)
                         foredit.CommandTimeout = 100000000
                         Dim idbandeja As Integer
@@ -316,6 +316,9 @@ Partial Public Class Compra_Orden_DAO
                                 Select Case codigo_documento
                                     Case "013"
                                         SQL = "update compras_orden_cabecera set idbandeja='" & idbandeja & "' where idorden='" & iddocumento & "' and idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "'"
+                                    Case Else
+                                        transaction.Commit()
+                                        Return True
                                 End Select
                                 insert.Dispose()
                                 insert = db.GetSqlStringCommand(SQL)
@@ -363,7 +366,7 @@ Partial Public Class Compra_Orden_DAO
                 If idAuditoria > 0 Then
                     If Auditoria_DAO.Nuevo_Movimientos(idAuditoria, 2, "APROBACION DE OC", transaction) Then
                         dbCommand.CommandTimeout = 100000000
-                        If db.ExecuteNonQuery(dbCommand) = 1 Then
+                        If db.ExecuteNonQuery(dbCommand, transaction) = 1 Then
                             bRetorno = True
                             transaction.Commit()
                         End If
@@ -393,7 +396,7 @@ Partial Public Class Compra_Orden_DAO
                 If idAuditoria > 0 Then
                     If Auditoria_DAO.Nuevo_Movimientos(idAuditoria, 2, "APROBACION PPTO DE OC", transaction) Then
                         dbCommand.CommandTimeout = 100000000
-                        If db.ExecuteNonQuery(dbCommand) = 1 Then
+                        If db.ExecuteNonQuery(dbCommand, transaction) = 1 Then
                             bRetorno = True
                             transaction.Commit()
                         End If
@@ -423,7 +426,7 @@ Partial Public Class Compra_Orden_DAO
                 If idAuditoria > 0 Then
                     If Auditoria_DAO.Nuevo_Movimientos(idAuditoria, 2, "ACTUALIZA GLOSA y CIERRA OC", transaction) Then
                         dbCommand.CommandTimeout = 100000000
-                        If db.ExecuteNonQuery(dbCommand) = 1 Then
+                        If db.ExecuteNonQuery(dbCommand, transaction) = 1 Then
                             bRetorno = True
                             transaction.Commit()
                         End If
