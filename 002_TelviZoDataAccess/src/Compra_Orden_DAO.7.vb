@@ -238,7 +238,7 @@ Partial Public Class Compra_Orden_DAO
                         cmd.CommandTimeout = 100000000
                         ' Commit happens only when exactly one header row reports as updated. With
                         ' zero or several, flag stays False and Commit is not called.
-                        If odatabase.ExecuteNonQuery(cmd) = 1 Then
+                        If odatabase.ExecuteNonQuery(cmd, mtran) = 1 Then
                             flag = True
                             mtran.Commit()
                         End If
@@ -322,7 +322,7 @@ Partial Public Class Compra_Orden_DAO
         & " a.importe_total / (select top 1  isnull(tc_compra,0) as tc_compra from tipo_cambio where codigo_moneda='02' and  fecha = a.fecha_emision) END, " _
         & "impuesto_soles=CASE WHEN a.codigo_moneda='01' THEN a.importe_impuesto ELSE " _
         & "a.importe_impuesto * (select top 1 isnull(tc_venta,0) as tc_compra from tipo_cambio where codigo_moneda='02' and  fecha = a.fecha_emision) END,impuesto_dolares=CASE WHEN a.codigo_moneda='02' THEN a.importe_impuesto ELSE " _
-        & " a.importe_impuesto / (select top 1 isnull(tc_compra,0) as tc_compra from tipo_cambio where fecha = a.fecha_emision) END ,area_trabajo=(select descripcion from m_area_trabajo where area_trabajo=a.area_trabajo and codigo_estado='01') " _
+        & " a.importe_impuesto / (select top 1 isnull(tc_compra,0) as tc_compra from tipo_cambio where codigo_moneda='02' and  fecha = a.fecha_emision) END ,area_trabajo=(select descripcion from m_area_trabajo where area_trabajo=a.area_trabajo and codigo_estado='01') " _
         & ",usuario=(select top 1 u.nombre from sys_usuarios u LEFT JOIN auditoria_movimientos am on u.codigo_usuario=am.usuario " _
         & "where am.idestado=1 and am.idauditoria = a.idauditoria  ) " _
         & ",mes_ppto=case mes_gasto when 1 then 'ENERO' when 2 then 'FEBRERO' when 3 then 'MARZO' when 4 then 'ABRIL' " _
@@ -374,7 +374,7 @@ Partial Public Class Compra_Orden_DAO
                        & " a.importe_total / (select top 1  isnull(tc_compra,0) as tc_compra from tipo_cambio with (nolock) where codigo_moneda='02' and  fecha = a.fecha_emision) END, " _
                        & "impuesto_soles=CASE WHEN a.codigo_moneda='01' THEN a.importe_impuesto ELSE " _
                        & "a.importe_impuesto * (select top 1 isnull(tc_venta,0) as tc_compra from tipo_cambio with (nolock) where codigo_moneda='02' and  fecha = a.fecha_emision) END,impuesto_dolares=CASE WHEN a.codigo_moneda='02' THEN a.importe_impuesto ELSE " _
-                       & " a.importe_impuesto / (select top 1  isnull(tc_compra,0) as tc_compra from tipo_cambio with (nolock) where fecha = a.fecha_emision) END ,area_trabajo=(select descripcion from m_area_trabajo with (nolock) where area_trabajo=a.area_trabajo and codigo_estado='01') " _
+                       & " a.importe_impuesto / (select top 1  isnull(tc_compra,0) as tc_compra from tipo_cambio with (nolock) where codigo_moneda='02' and  fecha = a.fecha_emision) END ,area_trabajo=(select descripcion from m_area_trabajo with (nolock) where area_trabajo=a.area_trabajo and codigo_estado='01') " _
                        & ",usuario=(select u.nombre from sys_usuarios u with (nolock) LEFT JOIN auditoria_movimientos am with (nolock) on u.codigo_usuario=am.usuario " _
                        & "where am.idestado=1 and am.idauditoria = a.idauditoria  ) " _
                        & ",a.idbandeja,h.requerido,h.nivel,isnull(a.flag_ppto,'N') as flag_ppto,isnull(usuario_aprobador_ppto,'') as  usuario_aprobador_ppto " _
