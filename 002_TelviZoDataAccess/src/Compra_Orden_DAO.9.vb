@@ -100,7 +100,7 @@ Partial Public Class Compra_Orden_DAO
             End Using
         Catch ex As Exception
             flagrpta = False
-            transaccion.Rollback()
+            If transaccion IsNot Nothing Then transaccion.Rollback()
             Throw New Exception(ex.Message)
         End Try
         Return flagrpta
@@ -306,7 +306,7 @@ Partial Public Class Compra_Orden_DAO
             End Using
         Catch ex As Exception
             flagrpta = False
-            transaccion.Rollback()
+            If transaccion IsNot Nothing Then transaccion.Rollback()
             Throw New Exception(ex.Message)
         End Try
         Return flagrpta
@@ -344,7 +344,7 @@ Partial Public Class Compra_Orden_DAO
             End Using
         Catch ex As Exception
             flagrpta = False
-            transaccion.Rollback()
+            If transaccion IsNot Nothing Then transaccion.Rollback()
             Throw New Exception(ex.Message)
         End Try
         Return flagrpta
