@@ -305,7 +305,7 @@ Public Class Compra_Solicitud_DAO
             If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, Left(BE.Observacion, 100), transaction) Then
 
               '---------------- VALIDA QUE EL ID NO EXISTA -----------------------
-              SQL = "SELECT TOP 1 idsolicitud FROM compras_solicitud_cabecera where idsolicitud<>0 ORDER BY idsolicitud DESC"
+              SQL = "SELECT TOP 1 idsolicitud FROM compras_solicitud_cabecera WITH (UPDLOCK, HOLDLOCK) where idsolicitud<>0 ORDER BY idsolicitud DESC"
 
               dbCommand = db.GetSqlStringCommand(SQL)
               dbCommand.CommandTimeout = 100000000
@@ -326,7 +326,7 @@ Public Class Compra_Solicitud_DAO
 
               SQL = ""
 
-              SQL = "SELECT TOP 1 numero_solicitud FROM compras_solicitud_cabecera WHERE  idsolicitud<>0 and idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' ORDER BY numero_solicitud DESC"
+              SQL = "SELECT TOP 1 numero_solicitud FROM compras_solicitud_cabecera WITH (UPDLOCK, HOLDLOCK) WHERE  idsolicitud<>0 and idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' ORDER BY numero_solicitud DESC"
               dbCommand = db.GetSqlStringCommand(SQL)
               dbCommand.CommandTimeout = 100000000
               Using dataReader As Common.DbDataReader = db.ExecuteReader(dbCommand, transaction)
@@ -674,6 +674,7 @@ Public Class Compra_Solicitud_DAO
                                ",codigo_estado" & _
                                ",cuenta" & _
                                ",partida" & _
+                               ",tipo_compra" & _
                                ") " & _
                                "VALUES (" & _
                                cont & "" & _
@@ -696,6 +697,7 @@ Public Class Compra_Solicitud_DAO
                                ",'" & Detalle.Codigo_estado & "'" & _
                                ",@cu" & cont & _
                                "," & IIf(Detalle.Partida = Nothing, "NULL", "@pa" & cont) & "" & _
+                               "," & IIf(Trim(Detalle.Tipo_compra) = "", "NULL", "@tc" & cont) & "" & _
                                "); "
 
                   For Each Distribucion As Compra_Solicitud_BE.DetalleBE.DetalleDistribucionBE In Detalle.Distribuciones
@@ -1103,7 +1105,7 @@ Public Class Compra_Solicitud_DAO
       End Using
     Catch ex As Exception
       resp = False
-      transaction.Rollback()
+      If transaction IsNot Nothing AndAlso transaction.Connection IsNot Nothing Then transaction.Rollback()
       Throw New Exception(ex.Message)
     End Try
 
@@ -1152,7 +1154,7 @@ Public Class Compra_Solicitud_DAO
       End Using
     Catch ex As Exception
       resp = False
-      transaction.Rollback()
+      If transaction IsNot Nothing AndAlso transaction.Connection IsNot Nothing Then transaction.Rollback()
       Throw New Exception(ex.Message)
     End Try
 
@@ -1289,7 +1291,7 @@ Public Class Compra_Solicitud_DAO
           If Auditoria_DAO.Nuevo_Movimientos(idAuditoria, 7, "APROBACIÓN DE SOLICITUD", transaction) Then
             dbCommand.CommandTimeout = 100000000
 
-            If db.ExecuteNonQuery(dbCommand) >= 1 Then
+            If db.ExecuteNonQuery(dbCommand, transaction) >= 1 Then
               res = True
               transaction.Commit()
             End If
@@ -1322,7 +1324,7 @@ Public Class Compra_Solicitud_DAO
           If Auditoria_DAO.Nuevo_Movimientos(idAuditoria, 2, "DESAPROBACIÓN DE SOLICITUD", transaction) Then
             dbCommand.CommandTimeout = 100000000
 
-            If db.ExecuteNonQuery(dbCommand) = 1 Then
+            If db.ExecuteNonQuery(dbCommand, transaction) = 1 Then
               res = True
               transaction.Commit()
             End If
@@ -1408,10 +1410,11 @@ Public Class Compra_Solicitud_DAO
                 "left join m_moneda f on d.codigo_moneda=f.codigo_moneda " & _
                 "LEFT JOIN m_estados g ON d.codigo_estado=g.codigo_estado " & _
                 "LEFT JOIN area_trabajo h ON d.area_trabajo=h.area_trabajo " & _
-                "WHERE d.codigo_estado = '25'"
+                "WHERE d.codigo_estado = '25' and d.idempresa=@idempresa"
 
     Dim db As SqlDatabase = New SqlDatabase(General.Conexion())
     Dim dbCommand As Common.DbCommand = db.GetSqlStringCommand(sql)
+    db.AddInParameter(dbCommand, "@idempresa", DbType.String, ConfigurationManager.AppSettings("idempresa"))
 
     Dim DT As New DataTable
     Dim dc As DataColumn = New DataColumn()
@@ -1679,7 +1682,7 @@ Public Class Compra_Solicitud_DAO
 
       End Using
     Catch ex As Exception
-      transaction.Commit()
+      If transaction IsNot Nothing AndAlso transaction.Connection IsNot Nothing Then transaction.Rollback()
       resp = False
       Throw New Exception(ex.Message)
     End Try
@@ -1890,7 +1893,7 @@ Public Class Compra_Solicitud_DAO
       End Using
     Catch ex As Exception
       resp = False
-      transaction.Rollback()
+      If transaction IsNot Nothing AndAlso transaction.Connection IsNot Nothing Then transaction.Rollback()
       Throw New Exception(ex.Message)
     End Try
 
