@@ -40,7 +40,7 @@ Public Class Con_Matricula_DAO
                 Dolares = -1
                 For Each masistencia As DataRow In filas_asistencia
                     'S/.
-                    If masistencia("codigo_membresia") = cfila("codigo_membresia") And masistencia("codigo_admision") = cfila("codigo_admision") And masistencia("codigo_moneda") = "01" Then
+                    If masistencia("codigo_membresia") = cfila("codigo_membresia") And masistencia("codigo_admision") = cfila("codigo_admision") And masistencia("codigo_moneda") = "01" And Dolares = -1 Then
                         ' The down payment amount is added, so it is taken to be negative.
                         ' Example: soles 80 and down payment -50 gives 30, and Dolares is 0.
                         If Math.Abs(cfila("importe_total")) <= masistencia("importe_total") Then
