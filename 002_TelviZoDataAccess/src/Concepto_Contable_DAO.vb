@@ -51,13 +51,16 @@ Public Class Concepto_Contable_DAO
         Dim CadenaSQL As String
         ' The new code is the highest existing code plus one. If the highest is 7, the new concept
         ' gets 8; an empty table gives 1.
-        CadenaSQL = "SELECT TOP 1 codigo_concepto FROM concepto_contable ORDER BY codigo_concepto DESC"
+        CadenaSQL = "SELECT TOP 1 codigo_concepto FROM concepto_contable WITH (UPDLOCK, HOLDLOCK) ORDER BY codigo_concepto DESC"
         Dim DaTabase As New SqlDatabase(BusinessEntities.General.Conexion)
         Dim Comando As DbCommand = DaTabase.GetSqlStringCommand(CadenaSQL)
         Dim IntPedido As Integer = 0
         Try
+            Using Conexion As DbConnection = DaTabase.CreateConnection
+                Conexion.Open()
+                Using Transaccion As DbTransaction = Conexion.BeginTransaction()
             Comando.CommandTimeout = 100000000
-            Dim Datos As DbDataReader = DaTabase.ExecuteReader(Comando)
+            Dim Datos As DbDataReader = DaTabase.ExecuteReader(Comando, Transaccion)
             Using (Datos)
                 If Datos.HasRows Then
                     Do While Datos.Read
@@ -75,7 +78,11 @@ Public Class Concepto_Contable_DAO
             DaTabase.AddInParameter(Comando, "@codigo_estado", DbType.String, If(BE.Codigo_Estado, ""))
             Comando.CommandTimeout = 100000000
             ' True only when the single row was inserted.
-            Return (DaTabase.ExecuteNonQuery(Comando) = 1)
+            Dim Insertado As Boolean = (DaTabase.ExecuteNonQuery(Comando, Transaccion) = 1)
+            Transaccion.Commit()
+            Return Insertado
+                End Using
+            End Using
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -112,6 +119,10 @@ Public Class Concepto_Contable_DAO
                         Cuentas.Add(If(DetalleX.Cuenta, ""))
                     Next
 
+                    If IntCantidad = 0 Then
+                        Transaccion.Commit()
+                        Return True
+                    End If
                     Comando = DaTabase.GetSqlStringCommand(CadenaSQL1)
                     For I As Integer = 0 To Cuentas.Count - 1
                         DaTabase.AddInParameter(Comando, "@cuenta" & (I + 1), DbType.String, Cuentas(I))
