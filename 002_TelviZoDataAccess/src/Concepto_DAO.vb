@@ -72,16 +72,19 @@ Public Class Concepto_DAO
     ''' most one row.
     ''' </summary>
     Public Shared Function Nuevo(ByVal BE As Concepto_BE) As Boolean
-        Dim Sql As String = "SELECT TOP 1 codigo_concepto FROM concepto_contable ORDER BY codigo_concepto DESC"
+        Dim Sql As String = "SELECT TOP 1 codigo_concepto FROM concepto_contable WITH (UPDLOCK, HOLDLOCK) ORDER BY codigo_concepto DESC"
         Dim obj_db As New SqlDatabase(General.Conexion)
         Dim obj_sql As DbCommand
         obj_sql = obj_db.GetSqlStringCommand(Sql)
 
         Dim Codigo_tar_credito As Integer = 0
         Try
+            Using cn = obj_db.CreateConnection
+                cn.Open()
+                Using tran = cn.BeginTransaction
             Dim dr As DbDataReader
             obj_sql.CommandTimeout = 100000000
-            dr = obj_db.ExecuteReader(obj_sql)
+            dr = obj_db.ExecuteReader(obj_sql, tran)
             Using dr
                 If dr.HasRows = True Then
                     While dr.Read
@@ -99,7 +102,11 @@ Public Class Concepto_DAO
             obj_db.AddInParameter(obj_sql, "@codigo_estado", DbType.String, If(BE.Codigo_Estado, ""))
             obj_sql.CommandTimeout = 100000000
             ' True only when exactly one row was inserted.
-            Return obj_db.ExecuteNonQuery(obj_sql) = 1
+            Dim insertado As Boolean = obj_db.ExecuteNonQuery(obj_sql, tran) = 1
+            tran.Commit()
+            Return insertado
+                End Using
+            End Using
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -136,6 +143,11 @@ Public Class Concepto_DAO
                             ' BE.Detalles in this same order, so each number binds to its own row.
                             Sql = Sql & "INSERT INTO concepto_contable_plan_cuenta (codigo_empresa,codigo_concepto,anio,cuenta) VALUES ('" & Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "','" & item.Codigo_Concepto & "','" & item.Anio & "',@cuenta" & contador & "); "
                         Next
+
+                        If contador = 0 Then
+                            tran.Commit()
+                            Return True
+                        End If
 
                         obj_sql = obj_db.GetSqlStringCommand(Sql)
                         Dim indice As Integer = 0
