@@ -29,10 +29,10 @@ Public Class ConceptosImportaciones_DAO
                         If resulAud = True Then
                             ' ISNULL makes an empty table yield 0, so the first id is 1. For
                             ' example, a max of 12 gives 13.
-                            Sql = "SELECT isnull(max(idimportacion_concepto),0) FROM importaciones_conceptos"
+                            Sql = "SELECT isnull(max(idimportacion_concepto),0) FROM importaciones_conceptos with (updlock, holdlock)"
                             cmd = db.GetSqlStringCommand(Sql)
                             cmd.CommandTimeout = 100000000
-                            lastPk = db.ExecuteScalar(cmd) + 1
+                            lastPk = db.ExecuteScalar(cmd, trans) + 1
                             cmd.Dispose()
                             Sql = ""
                             Sql = "insert into importaciones_conceptos (idimportacion_concepto,concepto,abreviado" & _
