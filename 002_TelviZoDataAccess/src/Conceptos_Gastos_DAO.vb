@@ -23,9 +23,10 @@ Public Class Conceptos_Gastos_DAO
     End Function
     Public Shared Function Contar_Registro(idconcepto As Integer) As Integer
         Dim strSQL As String
-        strSQL = "SELECT COUNT(idconcepto) FROM mantenimiento_incidentes_gastos_conceptos "
+        strSQL = "SELECT COUNT(idconcepto) FROM mantenimiento_incidentes_gastos_conceptos WHERE idconcepto = @idconcepto "
         Dim bd As SqlDatabase = New SqlDatabase(General.Conexion)            'Establece la conexión.
         Dim cmd As DbCommand = bd.GetSqlStringCommand(strSQL)
+        bd.AddInParameter(cmd, "@idconcepto", DbType.Int32, idconcepto)
         Try
             cmd.CommandTimeout = 100000000
             Contar_Registro = CInt(bd.ExecuteScalar(cmd))
