@@ -26,7 +26,7 @@ Public Class Conductores_DAO
                             ' The new key is the highest existing IDCONDUCTOR plus one, read
                             ' inside tr. An empty table gives ISNULL(NULL,0)+1 = 1; if the highest
                             ' is 41 the new driver gets 42.
-                            sql = "SELECT ISNULL(MAX(IDCONDUCTOR),0)+1 FROM FLOTA_VEHICULAR.CONDUCTORES "
+                            sql = "SELECT ISNULL(MAX(IDCONDUCTOR),0)+1 FROM FLOTA_VEHICULAR.CONDUCTORES WITH (UPDLOCK, HOLDLOCK) "
                             Dim cmd As DbCommand = conexion.GetSqlStringCommand(sql)
                             ' CommandTimeout is in seconds: 100000000 s is about 1157 days.
                             cmd.CommandTimeout = 100000000
