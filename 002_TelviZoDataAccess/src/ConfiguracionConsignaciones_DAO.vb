@@ -43,10 +43,10 @@ Public Class ConfiguracionConsignaciones_DAO
                 Try
 
 
-                    strSQL = "Select isnull(max(idsecuencia),0)+1 from CONSIGNATARIO_CLIENTE_PARAMETRO  "
+                    strSQL = "Select isnull(max(idsecuencia),0)+1 from CONSIGNATARIO_CLIENTE_PARAMETRO with (updlock, holdlock) "
                     comando = db.GetSqlStringCommand(strSQL)
                     comando.CommandTimeout = 100000000
-                    IDSECUENCIA = db.ExecuteScalar(comando)
+                    IDSECUENCIA = db.ExecuteScalar(comando, tx)
                     comando.Dispose()
 
                     strSQL = "INSERT INTO CONSIGNATARIO_CLIENTE_PARAMETRO (IDSECUENCIA,IDCLIENTE,NUMERO_IDENTIDAD,IDALMACEN ) VALUES ( @IDSECUENCIA,@IDCLIENTE,@NUMERO_IDENTIDAD,@IDALMACEN) "
