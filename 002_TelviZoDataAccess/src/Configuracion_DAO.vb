@@ -74,7 +74,7 @@ Public Class Configuracion_DAO
                           & " vcValor = @vcValor," _
                           & " vcAbreviatura = @vcAbreviatura," _
                           & " bEstado = @bEstado" _
-                          & " where IdTabla = @IdTabla"
+                          & " where IdTabla = @IdTabla and IdItem = @IdItem"
 
                     dbo = objDataBase.GetSqlStringCommand(strSQLString)
                     objDataBase.AddInParameter(dbo, "@IdItem", DbType.String, Convert.ToString(BE.IdItem))
