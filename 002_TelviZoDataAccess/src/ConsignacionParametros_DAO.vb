@@ -40,10 +40,10 @@ Public Class ConsignacionParametros_DAO
                         If Auditoria_DAO.Nuevo_Movimientos(BE.idauditoria, 1, "", Transaccion) Then
                             ' Derives the next id from the current maximum. An empty table gives
                             ' 1, and a maximum of 41 gives 42.
-                            sTsql = "SELECT isnull(max(idconsignacion_parametro),0)+1 FROM CONSIGNACION_PARAMETRO_PERSONA  "
+                            sTsql = "SELECT isnull(max(idconsignacion_parametro),0)+1 FROM CONSIGNACION_PARAMETRO_PERSONA WITH (UPDLOCK, HOLDLOCK) "
                             Command = db.GetSqlStringCommand(sTsql)
                             Command.CommandTimeout = 100000000
-                            resultado = db.ExecuteScalar(Command)
+                            resultado = db.ExecuteScalar(Command, Transaccion)
                             Command.Dispose()
 
                             sTsql = "insert into CONSIGNACION_PARAMETRO_PERSONA (idconsignacion_parametro, idpersona, porc_asegurado, flag_marca, fecha_inicio, fecha_fin, codigo_estado, idauditoria, IDTIPO_CONSIGNACION) values( '" & resultado & "', '"
@@ -233,10 +233,10 @@ Public Class ConsignacionParametros_DAO
                     ' ExecuteNonQuery returns the total across all three deletes.
                     nFilas = db.ExecuteNonQuery(Command, Transaccion)
 
-                    ' The delete commits only when more than one row was removed in total. A
+                    ' The delete commits when at least one row was removed in total. A
                     ' header with two brand rows gives 3 and commits. A header with no child rows
-                    ' gives 1 and rolls back.
-                    resultado = nFilas > 1
+                    ' gives 1 and also commits.
+                    resultado = nFilas >= 1
 
                     If resultado Then
                         Transaccion.Commit()
