@@ -12,7 +12,7 @@ Imports System.Linq
 Public Class ConsignacionTortevex_DAO
     ''' <summary>
     ''' Saves the header, its detail lines and an audit movement together. Returns the id assigned
-    ''' to the header, or 0 when the audit steps fail before any insert runs.
+    ''' to the header, or 0 when the audit steps fail before any insert runs or no detail line is saved.
     ''' </summary>
     Function nuevo(ByVal BE As ConsignacionTortevex_BE) As Integer
         Dim Db As New SqlDatabase(General.Conexion)
@@ -32,14 +32,14 @@ Public Class ConsignacionTortevex_DAO
                         ' Movement type 1 stores at most the first 100 characters of GLOSA. If
                         ' this returns False, no insert runs and the method returns 0.
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IDAUDITORIA, 1, Left(BE.GLOSA, 100), transaction) Then
-                            ' The new id is the row count plus one. For example, 41 existing rows
-                            ' give id 42.
-                            sqlCommand = "SELECT count(idliqconripley)+1  from LIQUIDACION_CONSIGNACION_TORTEVEX  "
+                            ' The new id is the highest existing id plus one, read under a lock held
+                            ' until the transaction ends. For example, a highest id of 41 gives id 42.
+                            sqlCommand = "SELECT isnull(max(idliqconripley),0)+1  from LIQUIDACION_CONSIGNACION_TORTEVEX WITH (UPDLOCK, HOLDLOCK)  "
                             command = Db.GetSqlStringCommand(sqlCommand)
                             command.CommandTimeout = 100000000
-                            ' IIf evaluates both branches, so this count query is executed twice
+                            ' IIf evaluates both branches, so this query is executed twice
                             ' and the second result is kept.
-                            id = IIf(IsDBNull(Db.ExecuteScalar(command)), 0, Db.ExecuteScalar(command))
+                            id = IIf(IsDBNull(Db.ExecuteScalar(command, transaction)), 0, Db.ExecuteScalar(command, transaction))
                             command.Dispose()
 
                             sqlCommand = "insert into LIQUIDACION_CONSIGNACION_TORTEVEX (IDLIQCONRIPLEY,NUMERO,GLOSA,FECHA_INICIO,FECHA_FINAL,idauditoria) values(@1,@2,@3,@4,@5,@6);"
@@ -101,11 +101,12 @@ Public Class ConsignacionTortevex_DAO
                                 Next
 
                                 ' An empty Detalles list rolls back the header and audit entry.
-                                ' The computed id is still returned in that case.
+                                ' 0 is returned in that case.
                                 If filas >= 1 Then
                                     transaction.Commit()
                                 Else
                                     transaction.Rollback()
+                                    id = 0
                                 End If
                             End If
                         End If
