@@ -29,7 +29,7 @@ Partial Public Class ConsultasStock_DAO
                "LEFT JOIN familia_categorias d with (nolock)  ON b.idcategoria=d.idcategoria " & _
                "LEFT JOIN familia_lineas e with (nolock)  ON b.idcategoria=e.idcategoria AND b.idlinea=e.idlinea " & _
                "LEFT JOIN m_marcas f with (nolock)  ON b.codigo_marca=f.codigo_marca " & _
-               "inner JOIN almacenes h with (nolock)  ON a.idalmacen=h.idalmacen inner join empresas i with (nolock)  on a.idempresa=i.idempresa WHERE  isnull(stock_fecha,0)<>0  "
+               "inner JOIN almacenes h with (nolock)  ON a.idalmacen=h.idalmacen inner join empresas i with (nolock)  on a.idempresa=i.idempresa WHERE  1=1  "
         If flag_corporativo = False Then
             Sql &= " and a.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' "
         End If
@@ -120,7 +120,7 @@ Partial Public Class ConsultasStock_DAO
             ",stock_fecha=(select sum(isnull(asx.stock_fecha,0)) from almacenes_saldos asx with(nolock)  where asx.codigo_producto=b.codigo_producto and asx.idalmacen=@idalmacen and asx.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "') " & _
             ",stock_anterior=0" & _
             ",salidas=(select sum(cantidad) " & _
-            "from cabecera_kardex ax  with(nolock) left join detalle_kardex bx  with(nolock) on ax.idkardex=bx.idkardex where ax.codigo_estado<>'05' and codigo_documento in ('005','008') and year(ax.fecha)='" & Left(MiFecha(stock_fecha_anterior), 4) & "' and ax.idmovimiento in ('" & CStr(Almacen_Movimiento_DAO.buscaMovimento("flag_venta", "S", "S")) & "','" & CStr(Almacen_Movimiento_DAO.buscaMovimento("flag_itinerante", "S", "S")) & "') and bx.codigo_producto=b.codigo_producto) " & _
+            "from cabecera_kardex ax  with(nolock) left join detalle_kardex bx  with(nolock) on ax.idkardex=bx.idkardex where ax.idalmacen=@idalmacen and ax.codigo_estado<>'05' and codigo_documento in ('005','008') and year(ax.fecha)='" & Left(MiFecha(stock_fecha_anterior), 4) & "' and ax.idmovimiento in ('" & CStr(Almacen_Movimiento_DAO.buscaMovimento("flag_venta", "S", "S")) & "','" & CStr(Almacen_Movimiento_DAO.buscaMovimento("flag_itinerante", "S", "S")) & "') and bx.codigo_producto=b.codigo_producto) " & _
             "FROM productos b  with (nolock)  " & _
             "LEFT JOIN m_familia_categorias d  with(nolock) ON b.codigo_categoria=d.codigo_categoria " & _
             "LEFT JOIN m_familia_lineas e  with(nolock) ON b.codigo_categoria=e.codigo_categoria AND b.codigo_linea=e.codigo_linea " & _
