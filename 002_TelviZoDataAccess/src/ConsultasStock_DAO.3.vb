@@ -210,7 +210,7 @@ Partial Public Class ConsultasStock_DAO
 
 
         If Flag_Stock_Cero_Consultas = "" Then
-            Sql = ""
+            Sql = Sql & "  "
         Else
             ' With costs shown, "S" keeps zero-stock rows; without costs, zero-stock rows are
             ' always dropped.
