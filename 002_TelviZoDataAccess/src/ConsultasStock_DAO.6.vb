@@ -23,10 +23,10 @@ Partial Public Class ConsultasStock_DAO
                 & ",movimiento= dbo.formatnum(i.idmovimiento,'000')+' - '+i.movimiento_almacen " _
                 & ",tipo_cambio=c.tipo_cambio_almacen " _
                 & ",c.idmovimiento " _
-                & ",entradas= (case when i.entrada_salida='E' then a.cantidad else 0.00 end)" _
-                & ",salidas= (case when i.entrada_salida='S' then a.cantidad else 0.00 end)" & _
-                ",costo_entrada=(case when i.entrada_salida='E' then " & IIf(codigo_moneda = "01", "isnull(a.costo_movimiento,0)", "isnull(a.costo_movimientod,0)") & " else 0.00 end)" _
-                & ",costo_salida=(case when i.entrada_salida='S' then " & IIf(codigo_moneda = "01", "isnull(a.costo_movimiento,0)", "isnull(a.costo_movimientod,0)") & " else 0.00 end)" _
+                & ",entradas= " & IIf(totalCantidades, "sum", "") & "(case when i.entrada_salida='E' then a.cantidad else 0.00 end)" _
+                & ",salidas= " & IIf(totalCantidades, "sum", "") & "(case when i.entrada_salida='S' then a.cantidad else 0.00 end)" & _
+                ",costo_entrada=" & IIf(totalCantidades, "sum", "") & "(case when i.entrada_salida='E' then " & IIf(codigo_moneda = "01", "isnull(a.costo_movimiento,0)", "isnull(a.costo_movimientod,0)") & " else 0.00 end)" _
+                & ",costo_salida=" & IIf(totalCantidades, "sum", "") & "(case when i.entrada_salida='S' then " & IIf(codigo_moneda = "01", "isnull(a.costo_movimiento,0)", "isnull(a.costo_movimientod,0)") & " else 0.00 end)" _
                 & ",almacen_destino=(select dbo.formatnum(idalmacen,'000') + ' - '+almacen from almacenes with(nolock) " _
                 & " where idalmacen=c.idalmacen_destino)" _
                 & ",almacen_origen=(select dbo.formatnum(idalmacen,'000') + ' - '+almacen from almacenes with(nolock) " _
@@ -91,7 +91,7 @@ Partial Public Class ConsultasStock_DAO
             End If
         End If
 
-        If totalCantidades = True Then Sql += " group by  a.cantidad,c.idalmacen,a.codigo_producto,b.producto,d.abreviado,e.categoria,f.linea,g.sublinea,h.tipoproducto,c.tipo_cambio_almacen,b.idproducto,c.fecha,i.movimiento_almacen,c.idmovimiento,i.entrada_salida "
+        If totalCantidades = True Then Sql += " group by  c.idalmacen,a.codigo_producto,b.producto,d.abreviado,e.categoria,f.linea,g.sublinea,h.tipoproducto,c.tipo_cambio_almacen,b.idproducto,c.fecha,i.idmovimiento,i.movimiento_almacen,c.idmovimiento,i.entrada_salida,c.idalmacen_destino,c.idalmacen_origen,a.codigo_producto_conversion,b.codigo_padre "
 
         db = New SqlDatabase(General.Conexion)
         dbComando = db.GetSqlStringCommand(Sql)
@@ -148,7 +148,7 @@ Partial Public Class ConsultasStock_DAO
             & " left join caracteristicas_items bX1  WITH (nolock) on aX1.iditem=bX1.iditem where aX1.codigo_producto like a.codigo_producto" _
             & " and BX1.idcaracteristica=(select CX1.idcaracteristica from caracteristicas CX1 with(nolock) where CX1.identificador='TEMPORADAS'))" _
             & " ,proveedor=case when c.nombre is null or c.nombre = ''" _
-            & " then ( case c.idpersona when null then ''" _
+            & " then ( case when c.idpersona is null then ''" _
             & " else ( select persona from m_personas  with(nolock) where idpersona = c.idpersona ) end )" & vbTab & "else c.nombre" _
             & " end" _
             & " ,b.codigo_unimed" _
@@ -174,9 +174,9 @@ Partial Public Class ConsultasStock_DAO
             & " (select cantidad from compras_orden_detalle WITH (nolock) where codigo_producto=a.codigo_producto and idorden = a.idorden)-(case when h.entrada_salida='E' then a.cantidad else 0 end) end" _
             & ",por_recepcionar_padre= (select sum(x1.CANTIDAD)-SUM(cantidad_atendida) from COMPRAS_ORDEN_DETALLE x1" _
             & "  with(nolock) inner join PRODUCTOS x2 on x1.CODIGO_PRODUCTO=x2.CODIGO_PRODUCTO where(x2.CODIGO_PADRE = b.codigo_padre And x1.IDORDEN = a.idorden))" _
-            & ",fecha_emision_oc=case idorden when null then '' else " _
+            & ",fecha_emision_oc=case when idorden is null then '' else " _
             & " (select convert(varchar(10),fecha_emision,103) from compras_orden_cabecera x  WITH (nolock) where x.idorden = a.idorden) end" _
-            & " ,fecha_vencimiento_oc=case idorden when null then '' else " _
+            & " ,fecha_vencimiento_oc=case when idorden is null then '' else " _
             & " (select convert(varchar(10),fecha_vencimiento,103) from compras_orden_cabecera x  WITH (nolock) where x.idorden = a.idorden) end" _
             & " ,coleccion=b.coleccion" _
             & " ,tipo_producto=(select top 1 bx.item from productos_caracteristicas ax  WITH (nolock)" _
@@ -207,7 +207,7 @@ Partial Public Class ConsultasStock_DAO
             & " left join familia_categorias d  WITH (nolock) on b.idcategoria=d.idcategoria" _
             & " left join familia_lineas e  WITH (nolock) on b.idcategoria=e.idcategoria and b.idlinea=e.idlinea" _
             & " left join familia_sublineas j  WITH (nolock) on b.idcategoria=j.idcategoria and b.idlinea=j.idlinea" _
-            & " and b.idlinea=j.idsublinea" _
+            & " and b.idsublinea=j.idsublinea" _
             & " left join m_marcas f  WITH (nolock) on b.codigo_marca=f.codigo_marca" _
             & " left join almacenes_movimientos h  WITH (nolock) on c.idmovimiento=h.idmovimiento" _
             & " left join m_partidas t  WITH (nolock) on a.partida = t.partida" _
