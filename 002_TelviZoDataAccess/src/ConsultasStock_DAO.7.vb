@@ -21,7 +21,7 @@ Partial Public Class ConsultasStock_DAO
         " left join m_marcas f  with(nolock) on b.codigo_marca=f.codigo_marca" & _
         " left join m_temporadas g  with(nolock) on b.codigotemporada=g.codigotemporada" & _
         " left join m_movimiento_almacenes h  with(nolock) on a.codigo_movimiento=h.codigo_movimiento" & _
-        " where a.codigo_estado<>'05' and z.codigo_estado<>'05' and a.fecha between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and a.codigo_empresa='" & ConfigurationManager.AppSettings("idempresa") & "' "
+        " where a.codigo_estado<>'05' and z.codigo_estado<>'05' and a.fecha >= '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and a.fecha < '" & Definiciones.MiFecha(Fecha_Fin.Date.AddDays(1)) & "' and a.codigo_empresa='" & ConfigurationManager.AppSettings("idempresa") & "' "
         If Codigo_Almacen <> "" Then cadSQL = cadSQL & "and a.codigo_almacen=@codigo_almacen "
         If Codigo_Categoria <> "" Then cadSQL = cadSQL & "and b.codigo_categoria=@codigo_categoria "
         If Codigo_Linea <> "" Then cadSQL = cadSQL & "and " & Codigo_Linea & " "
@@ -87,7 +87,7 @@ Partial Public Class ConsultasStock_DAO
         If Codigo_Marca <> "" Then cadSQL3 = cadSQL3 & "and " & Codigo_Marca & " "
         If Filtro <> "" Then cadSQL3 = cadSQL3 & "and " & Filtro & " "
 
-        cadSQL3 = cadSQL3 & "and a.codigo_producto not in ( select a.codigo_producto from detalle_kardex a  with(nolock) left join cabecera_kardex z  with(nolock) on a.codigo_empresa=z.codigo_empresa and a.codigo_guia_almacen=z.codigo_guia_almacen and a.codigo_almacen=z.codigo_almacen left join m_productos b  with(nolock) on a.codigo_producto=b.codigo_producto and a.codigo_empresa=b.codigo_empresa where a.codigo_estado<>'05' and z.codigo_estado<>'05' and a.fecha between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and a.codigo_empresa='" & ConfigurationManager.AppSettings("idempresa") & "' "
+        cadSQL3 = cadSQL3 & "and a.codigo_producto not in ( select a.codigo_producto from detalle_kardex a  with(nolock) left join cabecera_kardex z  with(nolock) on a.codigo_empresa=z.codigo_empresa and a.codigo_guia_almacen=z.codigo_guia_almacen and a.codigo_almacen=z.codigo_almacen left join m_productos b  with(nolock) on a.codigo_producto=b.codigo_producto and a.codigo_empresa=b.codigo_empresa where a.codigo_estado<>'05' and z.codigo_estado<>'05' and a.fecha >= '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and a.fecha < '" & Definiciones.MiFecha(Fecha_Fin.Date.AddDays(1)) & "' and a.codigo_empresa='" & ConfigurationManager.AppSettings("idempresa") & "' "
         If Codigo_Almacen <> "" Then cadSQL3 = cadSQL3 & "and a.codigo_almacen=@codigo_almacen "
         If Codigo_Categoria <> "" Then cadSQL3 = cadSQL3 & "and b.codigo_categoria=@codigo_categoria "
         If Codigo_Linea <> "" Then cadSQL3 = cadSQL3 & "and " & Codigo_Linea & " "
@@ -115,7 +115,7 @@ Partial Public Class ConsultasStock_DAO
         If Codigo_Marca <> "" Then cadsql33 = cadsql33 & "and " & Codigo_Marca & " "
         If Filtro <> "" Then cadsql33 = cadsql33 & "and " & Filtro & " "
 
-        cadsql33 = cadsql33 & "and a.codigo_producto not in ( select a.codigo_producto from detalle_kardex a  with(nolock) left join cabecera_kardex z  with(nolock) on a.codigo_empresa=z.codigo_empresa and a.codigo_guia_almacen=z.codigo_guia_almacen and a.codigo_almacen=z.codigo_almacen left join m_productos b  with(nolock) on a.codigo_producto=b.codigo_producto and a.codigo_empresa=b.codigo_empresa where a.codigo_estado<>'05' and z.codigo_estado<>'05' and a.fecha between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and a.codigo_empresa='" & ConfigurationManager.AppSettings("idempresa") & "' "
+        cadsql33 = cadsql33 & "and a.codigo_producto not in ( select a.codigo_producto from detalle_kardex a  with(nolock) left join cabecera_kardex z  with(nolock) on a.codigo_empresa=z.codigo_empresa and a.codigo_guia_almacen=z.codigo_guia_almacen and a.codigo_almacen=z.codigo_almacen left join m_productos b  with(nolock) on a.codigo_producto=b.codigo_producto and a.codigo_empresa=b.codigo_empresa where a.codigo_estado<>'05' and z.codigo_estado<>'05' and a.fecha >= '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and a.fecha < '" & Definiciones.MiFecha(Fecha_Fin.Date.AddDays(1)) & "' and a.codigo_empresa='" & ConfigurationManager.AppSettings("idempresa") & "' "
         If Codigo_Almacen <> "" Then cadsql33 = cadsql33 & "and a.codigo_almacen=@codigo_almacen "
         If Codigo_Categoria <> "" Then cadsql33 = cadsql33 & "and b.codigo_categoria=@codigo_categoria "
         If Codigo_Linea <> "" Then cadsql33 = cadsql33 & "and " & Codigo_Linea & " "
