@@ -157,11 +157,13 @@ Partial Public Class ConsultasStock_DAO
                   & "left join m_estados e  with(nolock) on a.codigo_estado=e.codigo_estado where " _
                   & "a.codigo_empresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' and " _
                   & "a.Codigo_Almacen=@idalmacen and " _
-                  & "a.fecha between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and "
+                  & "a.fecha >= '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and a.fecha < '" & Definiciones.MiFecha(Fecha_Fin.Date.AddDays(1)) & "' and "
         If Tipo_Mov_I_S = "I" Then 'Son Partes de Entradas
             Sql = Sql & "c.tipo_movimiento_almacen='01' "
         ElseIf Tipo_Mov_I_S = "S" Then
             Sql = Sql & "c.tipo_movimiento_almacen='02' "
+        Else
+            Sql = Sql & "1=1 "
         End If
         Sql = Sql & "group by a.codigo_guia_almacen,a.fecha,b.auxiliar,a.glosa,a.codigo_estado,e.estado,z.codigo_movimiento, c.tipo_movimiento_almacen, a.numero_documento, d.codigo_documento, d.documento"
         Dim Base_de_datos As New SqlDatabase(BusinessEntities.General.Conexion)
