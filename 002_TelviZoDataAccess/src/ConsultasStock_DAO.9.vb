@@ -131,14 +131,17 @@ Partial Public Class ConsultasStock_DAO
                             " left join torberio_faro_reporting..datamart_logistica_productos b with(nolock) on " & _
                             " a.codigo_producto collate  Modern_Spanish_CI_AS =b.codigo_producto " & _
                             " where 1=1  " & _
-                            " and isnull(idalmacen,0)=0 " & _
-                            " and b.codigo_marca in ((select codigo_marca from REPOSICIONES_LOCAL a with(nolock) " & _
+                            " and isnull(idalmacen,0)=0 "
+
+        If Not sucursales = Nothing Then
+            sql = sql & " and b.codigo_marca in ((select codigo_marca from REPOSICIONES_LOCAL a with(nolock) " & _
                             " left join REPOSICIONES_LOCAL_MARCA b  with(nolock) " & _
                             " on a.IDLOCAL = b.IDLOCAL  " & _
                             " where idalmacen in (" & sucursales & ") " & _
                             " and isnull(FLAG_CORNER,'S')='N' " & _
                             " and CODIGO_ESTADO='01' " & _
                             " group by codigo_marca)) "
+        End If
 
 
         Dim db As SqlDatabase = New SqlDatabase(General.Conexion)
@@ -158,7 +161,7 @@ Partial Public Class ConsultasStock_DAO
                 Exit For
             Next
 
-            For Each fila As DataRow In dtRPL.Select("idalmacen='100000'")
+            For Each fila As DataRow In dtRPL.Select("idalmacen is null or idalmacen=0")
                 fila("idalmacen") = idalmacen
                 fila("almacen") = almacen
             Next
@@ -233,16 +236,16 @@ Partial Public Class ConsultasStock_DAO
                              "origen=CASE WHEN LEN(LTRIM(RTRIM(b.hecho_en))) > 0 THEN b.HECHO_EN Else 'NO DEFINIDO' End,0 As guias_transito," & _
                              "(SELECT Convert(Int,IsNull(sum(cantidad),0)) " & _
                              "	FROM torberio_faro_reporting..DATAMART_VENTAS DV With(NoLock)" & _
-                             "	WHERE CONVERT(VARCHAR(10),DV.fecha_documento,103) BETWEEN CONVERT(VARCHAR(10),'" & fi0ini & "',103) " & _
-                             "AND CONVERT(VARCHAR(10),'" & fecha_now & "',103) " & _
+                             "	WHERE CONVERT(VARCHAR(8),DV.fecha_documento,112) BETWEEN '" & Convert.ToDateTime(fi0ini).ToString("yyyyMMdd") & "' " & _
+                             "AND '" & fecha_now.ToString("yyyyMMdd") & "' " & _
                              "	AND DV.codigo_producto collate SQL_Latin1_General_CP1_CI_AS = b.codigo_producto " & _
                              "	AND DV.idempresa =T1.idempresa " & _
                              "	AND DV.canal = 'MAYORISTAS'" & _
                              "	) AS sem0," & _
                              "(SELECT Convert(Int,IsNull(sum(cantidad),0)) " & _
                              "	FROM torberio_faro_reporting..DATAMART_VENTAS DV With(NoLock)" & _
-                             "	WHERE CONVERT(VARCHAR(10),DV.fecha_documento,103) BETWEEN CONVERT(VARCHAR(10),'" & fi1ini & "',103) " & _
-                             "AND CONVERT(VARCHAR(10),'" & ff0fin & "',103) " & _
+                             "	WHERE CONVERT(VARCHAR(8),DV.fecha_documento,112) BETWEEN '" & Convert.ToDateTime(fi1ini).ToString("yyyyMMdd") & "' " & _
+                             "AND '" & Convert.ToDateTime(ff0fin).ToString("yyyyMMdd") & "' " & _
                              "	AND DV.codigo_producto collate SQL_Latin1_General_CP1_CI_AS = b.codigo_producto " & _
                              "	AND DV.idempresa =T1.idempresa " & _
                              "	AND DV.canal = 'MAYORISTAS'" & _
@@ -250,8 +253,8 @@ Partial Public Class ConsultasStock_DAO
                              "	) AS sem1," & _
                              "(SELECT Convert(Int,IsNull(sum(cantidad),0)) " & _
                              "	FROM torberio_faro_reporting..DATAMART_VENTAS DV With(NoLock)" & _
-                             "	WHERE CONVERT(VARCHAR(10),DV.fecha_documento,103) BETWEEN CONVERT(VARCHAR(10),'" & fi2ini & "',103) " & _
-                             "AND CONVERT(VARCHAR(10),'" & ff1fin & "',103) " & _
+                             "	WHERE CONVERT(VARCHAR(8),DV.fecha_documento,112) BETWEEN '" & Convert.ToDateTime(fi2ini).ToString("yyyyMMdd") & "' " & _
+                             "AND '" & Convert.ToDateTime(ff1fin).ToString("yyyyMMdd") & "' " & _
                              "	AND DV.codigo_producto collate SQL_Latin1_General_CP1_CI_AS = b.codigo_producto " & _
                              "	AND DV.idempresa =T1.idempresa " & _
                              "	AND DV.canal = 'MAYORISTAS'" & _
@@ -259,8 +262,8 @@ Partial Public Class ConsultasStock_DAO
                              "	) AS sem2," & _
                              "(SELECT Convert(Int,IsNull(sum(cantidad),0)) " & _
                              "	FROM torberio_faro_reporting..DATAMART_VENTAS DV With(NoLock)" & _
-                             "	WHERE CONVERT(VARCHAR(10),DV.fecha_documento,103) BETWEEN CONVERT(VARCHAR(10),'" & fi3ini & "',103) " & _
-                             "AND  CONVERT(VARCHAR(10),'" & ff2fin & "',103) " & _
+                             "	WHERE CONVERT(VARCHAR(8),DV.fecha_documento,112) BETWEEN '" & Convert.ToDateTime(fi3ini).ToString("yyyyMMdd") & "' " & _
+                             "AND '" & Convert.ToDateTime(ff2fin).ToString("yyyyMMdd") & "' " & _
                              "	AND DV.codigo_producto collate SQL_Latin1_General_CP1_CI_AS = b.codigo_producto " & _
                              "	AND DV.idempresa =T1.idempresa " & _
                              "	AND DV.canal = 'MAYORISTAS'" & _
@@ -268,8 +271,8 @@ Partial Public Class ConsultasStock_DAO
                              "	) AS sem3," & _
                              "(SELECT Convert(Int,IsNull(sum(cantidad),0)) " & _
                              "	FROM torberio_faro_reporting..DATAMART_VENTAS DV With(NoLock)" & _
-                             "	WHERE CONVERT(VARCHAR(10),DV.fecha_documento,103) BETWEEN CONVERT(VARCHAR(10),'" & fi4ini & "',103) " & _
-                             "AND CONVERT(VARCHAR(10),'" & ff3fin & "',103) " & _
+                             "	WHERE CONVERT(VARCHAR(8),DV.fecha_documento,112) BETWEEN '" & Convert.ToDateTime(fi4ini).ToString("yyyyMMdd") & "' " & _
+                             "AND '" & Convert.ToDateTime(ff3fin).ToString("yyyyMMdd") & "' " & _
                              "	AND DV.codigo_producto collate SQL_Latin1_General_CP1_CI_AS = b.codigo_producto " & _
                              "	AND DV.idempresa =T1.idempresa " & _
                              "		AND DV.canal = 'MAYORISTAS'" & _
