@@ -204,27 +204,25 @@ Partial Public Class ConsultasStock_DAO
                         End If
                     Next
                 Catch ex As Exception
-                    If Flag_Stock_Cero_Consultas = "S" Then
-                        For Each fx As DataRow In TB_Prod.Rows
-                            Dim Fxx As DataRow = TB_Return.NewRow
-                            Fxx("codigo_producto") = fx("codigo_producto")
-                            Fxx("producto") = fx("producto")
-                            Fxx("stock_fecha") = 0.0
-                            Fxx("sucursal") = Sucursal_BE.Sucursal & " - Sin Conexion"
-                            Fxx("unidad_medida") = fx("unidad_medida")
-                            Fxx("categoria") = fx("categoria")
-                            Fxx("linea") = fx("linea")
-                            Fxx("marca") = fx("marca")
-                            Fxx("temporada") = fx("temporada")
-                            Fxx("codigo_barras") = fx("codigo_barras")
-                            Fxx("codigo_generico") = fx("codigo_generico")
-                            Fxx("generico") = fx("generico")
+                    For Each fx As DataRow In TB_Prod.Rows
+                        Dim Fxx As DataRow = TB_Return.NewRow
+                        Fxx("codigo_producto") = fx("codigo_producto")
+                        Fxx("producto") = fx("producto")
+                        Fxx("stock_fecha") = 0.0
+                        Fxx("sucursal") = Sucursal_BE.Sucursal & " - Sin Conexion"
+                        Fxx("unidad_medida") = fx("unidad_medida")
+                        Fxx("categoria") = fx("categoria")
+                        Fxx("linea") = fx("linea")
+                        Fxx("marca") = fx("marca")
+                        Fxx("temporada") = fx("temporada")
+                        Fxx("codigo_barras") = fx("codigo_barras")
+                        Fxx("codigo_generico") = fx("codigo_generico")
+                        Fxx("generico") = fx("generico")
 
-                            Fxx("diseno") = fx("diseno")
+                        Fxx("diseno") = fx("diseno")
 
-                            TB_Return.Rows.Add(Fxx)
-                        Next
-                    End If
+                        TB_Return.Rows.Add(Fxx)
+                    Next
                 End Try
             Next
 
