@@ -50,8 +50,8 @@ Partial Public Class ConsultasVentasCaja_DAO
 " 	select fecha_documento,idsucursal,IDVENDEDOR,isnull(sum(CANTIDAD)*-1,0) CANTIDAD " & vbCrLf &
 " 	from DETALLE_DOCUMENTO x1 with(nolock) " & vbCrLf &
 " 	inner join cabecera_documento x2 with(nolock) on x1.IDTRANSACCION=x2.IDTRANSACCION " & vbCrLf &
-" 	where x2.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and x2.idempresa='1' AND x2.codigo_estado<>'05' " & vbCrLf &
-" 	AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO IN ('003','004','026','069','042') " & vbCrLf &
+" 	where x2.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and x2.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND x2.codigo_estado<>'05' " & vbCrLf &
+" 	AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO IN ('003','026','069') " & vbCrLf &
 " 	group by fecha_documento,idsucursal,IDVENDEDOR " & vbCrLf &
 ") Y " & vbCrLf &
 "group by fecha_documento,idsucursal,IDVENDEDOR) ZZ on a.idsucursal=zz.idsucursal and a.IDVENDEDOR=zz.IDVENDEDOR " & _
@@ -201,8 +201,8 @@ Partial Public Class ConsultasVentasCaja_DAO
         Else
             queryy = queryy & " where x2.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
         End If
-        queryy = queryy & " 	     and x2.idempresa='1' AND x2.codigo_estado<>'05' " & vbCrLf &
-" 	    AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO IN ('003','004','026','069','042') " & vbCrLf &
+        queryy = queryy & " 	     and x2.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND x2.codigo_estado<>'05' " & vbCrLf &
+" 	    AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO IN ('003','026','069') " & vbCrLf &
 " 	    group by fecha_documento,idsucursal,IDVENDEDOR ,IDVENDEDOR ,datepart (HOUR, x2.fecha_creacion)  " & vbCrLf &
 ") Y " & vbCrLf &
 "group by fecha_documento,idsucursal,IDVENDEDOR,fecha_creacion " & vbCrLf &
