@@ -72,8 +72,8 @@ Partial Public Class ConsultasVentasCaja_DAO
         mySql += " 	select fecha_documento,idsucursal, isnull(sum(CANTIDAD)*-1,0) CANTIDAD " & vbCrLf
         mySql += " 	from DETALLE_DOCUMENTO x1 with(nolock) " & vbCrLf
         mySql += " 	inner join cabecera_documento x2 with(nolock) on x1.IDTRANSACCION=x2.IDTRANSACCION " & vbCrLf
-        mySql += " 	where x2.fecha_documento BETWEEN @FechaInicio and @FechaFin and x2.idempresa='1' AND x2.codigo_estado<>'05' " & vbCrLf
-        mySql += " 	AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO IN ('003','004','026','069','042') " & vbCrLf
+        mySql += " 	where x2.fecha_documento BETWEEN @FechaInicio and @FechaFin and x2.idempresa=@idempresa AND x2.codigo_estado<>'05' " & vbCrLf
+        mySql += " 	AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO IN ('003','026','069') " & vbCrLf
         ' This half also groups by seller, so it can yield several rows per day and branch. The
         ' outer group re-sums them into one.
         mySql += " 	group by fecha_documento,idsucursal,IDVENDEDOR " & vbCrLf
@@ -184,16 +184,16 @@ Partial Public Class ConsultasVentasCaja_DAO
         mySql += "INNER join documentos e  with(nolock) on a.codigo_documento = e.codigo_documento " & vbCrLf
         mySql += " left join (select idsucursal,IDVENDEDOR,sum(cant) as cant from ( " & vbCrLf
         mySql += " 	   select idsucursal,idvendedor, SUM(1) cant  from cabecera_documento with(nolock)  where  " & vbCrLf
-        mySql += "	   fecha_documento BETWEEN @FechaInicio and @FechaFin and idempresa='1' AND codigo_estado<>'05' AND isnull(FLAG_SALDO_ANTERIOR,'N')='N' AND CODIGO_DOCUMENTO NOT IN ('003','026','069')  " & vbCrLf
+        mySql += "	   fecha_documento BETWEEN @FechaInicio and @FechaFin and idempresa=@idempresa AND codigo_estado<>'05' AND isnull(FLAG_SALDO_ANTERIOR,'N')='N' AND CODIGO_DOCUMENTO NOT IN ('003','026','069')  " & vbCrLf
         mySql += "	   group by idvendedor,idsucursal " & vbCrLf
         mySql += "	   union all " & vbCrLf
         mySql += "	   select idsucursal,idvendedor,SUM(-1) cant  from cabecera_documento with(nolock)  where  " & vbCrLf
-        mySql += "	   fecha_documento BETWEEN @FechaInicio and @FechaFin and idempresa='1' AND codigo_estado<>'05' AND isnull(FLAG_SALDO_ANTERIOR,'N')='N' AND CODIGO_DOCUMENTO IN ('003','026','069')  " & vbCrLf
+        mySql += "	   fecha_documento BETWEEN @FechaInicio and @FechaFin and idempresa=@idempresa AND codigo_estado<>'05' AND isnull(FLAG_SALDO_ANTERIOR,'N')='N' AND CODIGO_DOCUMENTO IN ('003','026','069')  " & vbCrLf
         mySql += "	   group by idvendedor,idsucursal) x " & vbCrLf
 
         mySql += "	   group by IDVENDEDOR,idsucursal) XX on a.IDVENDEDOR=xx.IDVENDEDOR and a.idsucursal=xx.idsucursal " & vbCrLf
         mySql += " left join (select idsucursal,IDVENDEDOR,sum(IMPORTE_TOTAL)IMPORTE_TOTAL  from cabecera_documento with(nolock)    " & vbCrLf
-        mySql += "		  where fecha_documento BETWEEN @FechaInicio and @FechaFin and idempresa='1' AND codigo_estado<>'05' AND isnull(FLAG_SALDO_ANTERIOR,'N')='N'   " & vbCrLf
+        mySql += "		  where fecha_documento BETWEEN @FechaInicio and @FechaFin and idempresa=@idempresa AND codigo_estado<>'05' AND isnull(FLAG_SALDO_ANTERIOR,'N')='N'   " & vbCrLf
         mySql += "		  group by idsucursal,IDVENDEDOR) YY on a.idsucursal=yy.idsucursal and a.IDVENDEDOR=yy.IDVENDEDOR " & vbCrLf
         mySql += " left  join ( " & vbCrLf
         mySql += "	   select idsucursal,IDVENDEDOR,sum(CANTIDAD) as CANTIDAD from ( " & vbCrLf
@@ -202,14 +202,14 @@ Partial Public Class ConsultasVentasCaja_DAO
         mySql += "	   inner join cabecera_documento x2 with(nolock)   on x1.IDTRANSACCION=x2.IDTRANSACCION " & vbCrLf
         mySql += "	   where  " & vbCrLf
         mySql += "	   x2.fecha_documento BETWEEN @FechaInicio and @FechaFin "
-        mySql += " and x2.idempresa='1' AND x2.codigo_estado<>'05' AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO NOT IN ('003','026','069') " & vbCrLf
+        mySql += " and x2.idempresa=@idempresa AND x2.codigo_estado<>'05' AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO NOT IN ('003','026','069') " & vbCrLf
         mySql += "	   group by idsucursal,IDVENDEDOR " & vbCrLf
         mySql += "	   union all " & vbCrLf
         mySql += "	   select idsucursal,IDVENDEDOR,isnull(sum(CANTIDAD)*-1,0) CANTIDAD from DETALLE_DOCUMENTO x1 with(nolock)   " & vbCrLf
         mySql += "	   inner join cabecera_documento x2 with(nolock)   on x1.IDTRANSACCION=x2.IDTRANSACCION " & vbCrLf
         mySql += "	   where  " & vbCrLf
         mySql += "	   x2.fecha_documento BETWEEN @FechaInicio and @FechaFin "
-        mySql += " and x2.idempresa='1' AND x2.codigo_estado<>'05' AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO IN ('003','026','069')  " & vbCrLf
+        mySql += " and x2.idempresa=@idempresa AND x2.codigo_estado<>'05' AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO IN ('003','026','069')  " & vbCrLf
         mySql += "	   group by idsucursal,IDVENDEDOR) Y " & vbCrLf
         mySql += "	   group by idsucursal,IDVENDEDOR) ZZ on a.idsucursal=zz.idsucursal and a.IDVENDEDOR=zz.IDVENDEDOR " & vbCrLf
 
