@@ -82,7 +82,7 @@ Partial Public Class ConsultasVentasCaja_DAO
         Sql_Detalle_Documento = Sql_Detalle_Documento + " a.importe_total ELSE "
         ' Dollar documents are turned into dollars by dividing by the commercial rate of the
         ' document date. Example: 350 / 3.5 = 100.
-        Sql_Detalle_Documento = Sql_Detalle_Documento + " a.importe_total / ( select tipo_cambio_comercial from tipo_cambio with (nolock) where fecha in ( select fecha_documento from cabecera_documento with (nolock) where idtransaccion = a.idtransaccion ) ) END "
+        Sql_Detalle_Documento = Sql_Detalle_Documento + " a.importe_total / ( select tipo_cambio_comercial from tipo_cambio with (nolock) where CODIGO_MONEDA = '02' and fecha in ( select fecha_documento from cabecera_documento with (nolock) where idtransaccion = a.idtransaccion ) ) END "
         ' Takes off the importe of any movimiento_documento row dated 1900-01-01 for the same
         ' transaction. When there is no such row, ISNULL makes this 0.
         Sql_Detalle_Documento = Sql_Detalle_Documento + "- isnull((select importe from movimiento_documento with (nolock) where fecha = '19000101' and idtransaccion = a.idtransaccion),0), "
@@ -126,9 +126,8 @@ Partial Public Class ConsultasVentasCaja_DAO
         ' Both the header date and the item emission date must lie in the range.
         Sql_Detalle_Documento = Sql_Detalle_Documento & "and a.fecha BETWEEN '" + MiFecha(Fecha_Incio.Date) + "' AND '" + MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
         Sql_Detalle_Documento = Sql_Detalle_Documento & "and b.fecha_emision BETWEEN '" + MiFecha(Fecha_Incio.Date) + "' AND '" + MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
-        ' This part always filters by bank and account. With no account chosen the parameters are
-        ' empty strings, so it matches only rows whose codes equal ''.
-        Sql_Detalle_Documento = Sql_Detalle_Documento & "and a.codigo_banco = @Codigo_Banco and a.cuenta_banco = @Cuenta_Banco) "
+        ' This part filters by bank and account only when both are given, like the parts above.
+        Sql_Detalle_Documento = Sql_Detalle_Documento & "and (@Codigo_Banco = '' or @Cuenta_Banco = '' or (a.codigo_banco = @Codigo_Banco and a.cuenta_banco = @Cuenta_Banco))) "
         ' Column 9 is ORDEN. This ORDER BY sorts the whole UNION, so the detail rows come out
         ' grouped by method order, then by transaction, then by currency.
         Sql_Detalle_Documento = Sql_Detalle_Documento & "order by 9 , a.IDTRANSACCION , a.codigo_moneda  "
@@ -365,10 +364,10 @@ Partial Public Class ConsultasVentasCaja_DAO
             row("imp_d") = 0.0
             For Each MiRow As DataRow In dt_Salida_Efectivo_djh.Rows
                 If MiRow("imp_s") <> 0 Then
-                    row("imp_s") = MiRow("imp_s")
+                    row("imp_s") = row("imp_s") + MiRow("imp_s")
                 End If
                 If MiRow("imp_d") <> 0 Then
-                    row("imp_d") = MiRow("imp_d")
+                    row("imp_d") = row("imp_d") + MiRow("imp_d")
                 End If
             Next
 
@@ -382,10 +381,10 @@ Partial Public Class ConsultasVentasCaja_DAO
             row("imp_d") = 0.0
             For Each MiRow As DataRow In dt_Cambio_Moneda_Caja.Rows
                 If MiRow("imp_s") <> 0 Then
-                    row("imp_s") = MiRow("imp_s")
+                    row("imp_s") = row("imp_s") + MiRow("imp_s")
                 End If
                 If MiRow("imp_d") <> 0 Then
-                    row("imp_d") = MiRow("imp_d")
+                    row("imp_d") = row("imp_d") + MiRow("imp_d")
                 End If
             Next
 
