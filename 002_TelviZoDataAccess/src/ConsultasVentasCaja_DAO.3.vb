@@ -58,14 +58,14 @@ Partial Public Class ConsultasVentasCaja_DAO
         End If
         sSQL_1 = sSQL_1 & " )"
 
-        ' This part always filters by bank and account, so with blank values only rows stored with
-        ' those blank codes match. The ORDER BY covers the whole union and puts currency '01'
+        ' This part filters by bank and account only when both are given, like the part above.
+        ' The ORDER BY covers the whole union and puts currency '01'
         ' before '02' within each transaction, which the voucher offset below relies on.
         sSQL_1 = sSQL_1 & " union all " &
                           "(select idtransaccion = 0,b.codigo_forma_pagoventa ,forma_pagoventa=(select forma_pagoventa from m_forma_pagoventa  with (nolock) where codigo_forma_pagoventa=b.codigo_forma_pagoventa),a.codigo_moneda,a.tipo_cambio,importe_total=b.importe_soles,imp_s=CASE WHEN a.codigo_moneda='01' THEN b.importe_soles ELSE 0.0 END," &
                           "imp_d=CASE WHEN a.codigo_moneda='02' THEN b.importe_dolares ELSE 0.0 END from detalle_caja_banco a  with (nolock) " &
                           "left join detalle_caja_banco_item b  with (nolock) on a.cuenta_banco = b.cuenta_banco and a.codigo_banco=b.codigo_banco and a.cheque=b.cheque " &
-                          "where a.idempresa = @IdEmpresa and a.fecha BETWEEN @FechaInicio AND @FechaFin and b.fecha_emision BETWEEN @FechaInicio AND @FechaFin and a.codigo_banco = @CodigoBanco and a.cuenta_banco = @CuentaBanco) " &
+                          "where a.idempresa = @IdEmpresa and a.fecha BETWEEN @FechaInicio AND @FechaFin and b.fecha_emision BETWEEN @FechaInicio AND @FechaFin and (@CodigoBanco = '' or @CuentaBanco = '' or (a.codigo_banco = @CodigoBanco and a.cuenta_banco = @CuentaBanco))) " &
                           "order by a.codigo_forma_pagoventa , a.IDTRANSACCION , a.codigo_moneda  "
 
         sSQL_4 = "SELECT imp_s=CASE WHEN codigo_moneda='01' THEN SUM(ISNULL(importe,0.0)) ELSE 0.0 END," &
@@ -310,13 +310,13 @@ Partial Public Class ConsultasVentasCaja_DAO
             rowdb("imp_s") = 0.0
             rowdb("imp_d") = 0.0
             ' The refund query returns up to two rows per currency, one negated and one positive.
-            ' Only the last non-zero value per currency is kept.
+            ' The values are summed per currency.
             For Each ow As DataRow In dt_Movimiento_Banco_Egreso_Aut.Rows
                 If ow("imp_s") <> 0 Then
-                    rowdb("imp_s") = ow("imp_s")
+                    rowdb("imp_s") = rowdb("imp_s") + ow("imp_s")
                 End If
                 If ow("imp_d") <> 0 Then
-                    rowdb("imp_d") = ow("imp_d")
+                    rowdb("imp_d") = rowdb("imp_d") + ow("imp_d")
                 End If
             Next
             Dt_CierreCaja.Rows.Add(rowdb)
@@ -329,10 +329,10 @@ Partial Public Class ConsultasVentasCaja_DAO
             rowdb("imp_d") = 0.0
             For Each ow As DataRow In dt_Cambio_Moneda.Rows
                 If ow("imp_s") <> 0 Then
-                    rowdb("imp_s") = ow("imp_s")
+                    rowdb("imp_s") = rowdb("imp_s") + ow("imp_s")
                 End If
                 If ow("imp_d") <> 0 Then
-                    rowdb("imp_d") = ow("imp_d")
+                    rowdb("imp_d") = rowdb("imp_d") + ow("imp_d")
                 End If
             Next
             Dt_CierreCaja.Rows.Add(rowdb)
