@@ -188,23 +188,28 @@ Partial Public Class ConsultasVentasCaja_DAO
                 sqlbc1 = db.GetSqlStringCommand(s1)
                 sqlbc2 = db.GetSqlStringCommand(s2)
                 dr1 = db.ExecuteReader(sqlbc1)
-                ' TOP 1 gives at most one row. When none is found, the value stays "".
-                If dr1.HasRows Then
-                    Do While dr1.Read
-                        ds1 = IIf(IsDBNull(dr1("numero")), "", dr1("numero"))
-                    Loop
-                End If
-                ' Each reader is closed before the next query runs, so only one reader is open at
-                ' a time.
-                dr1.Close()
+                Try
+                    ' TOP 1 gives at most one row. When none is found, the value stays "".
+                    If dr1.HasRows Then
+                        Do While dr1.Read
+                            ds1 = IIf(IsDBNull(dr1("numero")), "", dr1("numero"))
+                        Loop
+                    End If
+                Finally
+                    ' Each reader is closed before the next query runs, so only one reader is open at
+                    ' a time.
+                    dr1.Close()
+                End Try
                 dr2 = db.ExecuteReader(sqlbc2)
-
-                If dr2.HasRows Then
-                    Do While dr2.Read
-                        ds2 = IIf(IsDBNull(dr2("numero")), "", dr2("numero"))
-                    Loop
-                End If
-                dr2.Close()
+                Try
+                    If dr2.HasRows Then
+                        Do While dr2.Read
+                            ds2 = IIf(IsDBNull(dr2("numero")), "", dr2("numero"))
+                        Loop
+                    End If
+                Finally
+                    dr2.Close()
+                End Try
                 r("numero_mayor") = ds1
                 r("numero_menor") = ds2
 
@@ -258,7 +263,7 @@ Partial Public Class ConsultasVentasCaja_DAO
                                        & " where a.codigo_estado <> '05'" _
                                        & " and convert(varchar(10),a.fecha_documento,112) between '" & Left(Definiciones.MiFecha(Fecha_Incio), 8) & "'" _
                                        & " and '" & Left(Definiciones.MiFecha(Fecha_Fin), 8) & "'" _
-                                       & " group by c.identidad, b.numero_identidad, b.persona" _
+                                       & " group by c.identidad, b.numero_identidad, b.persona, c.codigo_sunat" _
                                        & " order by b.persona"
         Dim db As New SqlDatabase(General.Conexion)
         Dim dbCommand As System.Data.Common.DbCommand = db.GetSqlStringCommand(Sql)
