@@ -171,6 +171,7 @@ Partial Public Class ConsultasVentasCaja_DAO
                             ' same transaction also has a local cash row, e.g. 10 at tipo_cambio
                             ' 3.5 becomes 35.
                             rD("importe_total") = rD("importe_total") * rD("tipo_cambio")
+                            rD("codigo_moneda") = "01"
                         End If
                         Exit For
                     End If
@@ -285,7 +286,7 @@ Partial Public Class ConsultasVentasCaja_DAO
                 For Each rowA As DataRow In oData_cabecera.Rows
                     If rw("idtransaccion") = rowA("idtransaccion") Then
                         ' '000' amounts go onto the cash total only, never into 001_S or 001_D.
-                        rowA("001") = rowA("001") + rw("importe_total")
+                        rowA("001") = IIf(IsDBNull(rowA("001")), 0.0, rowA("001")) + rw("importe_total")
                     End If
                 Next
             Next
