@@ -94,7 +94,7 @@ Partial Public Class ConsultasVentasCaja_DAO
                     column.ColumnName = dr("codigo_forma_pagoventa")
                     ' The column Namespace carries the display label, the short name when
                     ' there is one, else the full name.
-                    If dr("abreviado") <> "" Then
+                    If Not IsDBNull(dr("abreviado")) AndAlso dr("abreviado") <> "" Then
                         column.Namespace = dr("abreviado")
                     Else
                         column.Namespace = dr("forma_pagoventa")
@@ -177,14 +177,14 @@ Partial Public Class ConsultasVentasCaja_DAO
         "left join cabecera_documento_caja b on a.codigo_empresa=b.codigo_empresa and a.codigo_movimiento_caja=b.codigo_movimiento_caja " & _
         "left join m_auxiliares c on a.codigo_empresa=c.codigo_empresa and b.tipo_auxiliar=c.tipo_auxiliar and b.codigo_auxiliar=c.codigo_auxiliar " & _
         "left join m_productos d on a.codigo_empresa=d.codigo_empresa and a.codigo_producto=d.codigo_producto " & _
-        "where a.codigo_empresa=@codigo_empresa and b.codigo_estado<>'05' and a.porcentaje_descuento<>0.0 and a.fecha_creacion between @fecha_inicio and @fecha_fin "
+        "where a.codigo_empresa=@codigo_empresa and b.codigo_estado<>'05' and a.porcentaje_descuento<>0.0 and a.fecha_creacion >= @fecha_inicio and a.fecha_creacion < @fecha_fin "
 
         Dim Db As SqlDatabase = New SqlDatabase(BusinessEntities.General.Conexion)
         Dim Cmd As DbCommand = Db.GetSqlStringCommand(sql)
 
         Db.AddInParameter(Cmd, "@codigo_empresa", DbType.AnsiString, If(ConfigurationManager.AppSettings("codigo_empresa"), String.Empty))
         Db.AddInParameter(Cmd, "@fecha_inicio", DbType.AnsiString, MiFecha(Fecha_Incio.Date))
-        Db.AddInParameter(Cmd, "@fecha_fin", DbType.AnsiString, MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)))
+        Db.AddInParameter(Cmd, "@fecha_fin", DbType.AnsiString, MiFecha(Fecha_Fin.Date.AddDays(1)))
 
         Try
             Return Db.ExecuteDataSet(Cmd).Tables(0)
@@ -252,14 +252,14 @@ Partial Public Class ConsultasVentasCaja_DAO
 
         Dim sql As String = "select imp=case when a.codigo_documento='003' then - a.importe_total else a.importe_total end,cantidad=case when a.codigo_documento='003' then - sum(b.cantidad) else sum(b.cantidad) end,a.fecha_creacion as fecha " & _
         "from cabecera_documento_caja a left join detalle_documento_caja b on a.codigo_empresa=b.codigo_empresa and a.codigo_movimiento_caja=b.codigo_movimiento_caja " & _
-        "where a.codigo_empresa=@codigo_empresa and a.codigo_estado<>'05' and a.fecha_creacion between @fecha_inicio and @fecha_fin group by a.fecha_creacion,a.codigo_documento,case when a.codigo_documento='003' then - a.importe_total else a.importe_total end "
+        "where a.codigo_empresa=@codigo_empresa and a.codigo_estado<>'05' and a.fecha_creacion >= @fecha_inicio and a.fecha_creacion < @fecha_fin group by a.codigo_movimiento_caja,a.fecha_creacion,a.codigo_documento,case when a.codigo_documento='003' then - a.importe_total else a.importe_total end "
 
         Dim Db As SqlDatabase = New SqlDatabase(BusinessEntities.General.Conexion)
         Dim Cmd As DbCommand = Db.GetSqlStringCommand(sql)
 
         Db.AddInParameter(Cmd, "@codigo_empresa", DbType.AnsiString, If(ConfigurationManager.AppSettings("codigo_empresa"), String.Empty))
         Db.AddInParameter(Cmd, "@fecha_inicio", DbType.AnsiString, MiFecha(Fecha_Incio.Date))
-        Db.AddInParameter(Cmd, "@fecha_fin", DbType.AnsiString, MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)))
+        Db.AddInParameter(Cmd, "@fecha_fin", DbType.AnsiString, MiFecha(Fecha_Fin.Date.AddDays(1)))
 
         Try
             Return Db.ExecuteDataSet(Cmd).Tables(0)
