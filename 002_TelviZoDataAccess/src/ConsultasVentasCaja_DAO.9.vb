@@ -48,7 +48,7 @@ Partial Public Class ConsultasVentasCaja_DAO
                 ",c.codigo_producto " & vbCrLf &
                 ",d.producto " & vbCrLf &
                 ",sucursal=(select sucursal from m_sucursales  with(nolock) where  idempresa ='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' and idsucursal=isnull(a.idsucursal,1) ) " & vbCrLf &
-                ",Marcasucursal=(select marca from M_MARCAS m with(nolock) inner join m_sucursales s with(nolock) on m.CODIGO_MARCA = s.CODIGO_MARCA  where  s.idempresa =' " & System.Configuration.ConfigurationManager.AppSettings("idempresa") & " ' and s.idsucursal=isnull(a.idsucursal,1) ) " & vbCrLf &
+                ",Marcasucursal=(select marca from M_MARCAS m with(nolock) inner join m_sucursales s with(nolock) on m.CODIGO_MARCA = s.CODIGO_MARCA  where  s.idempresa ='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' and s.idsucursal=isnull(a.idsucursal,1) ) " & vbCrLf &
                 ",a.importe_descuento " & vbCrLf &
                 ",e.flag_notacredito, " & vbCrLf &
                 " xx.cant as trx, " & vbCrLf &
@@ -71,28 +71,28 @@ Partial Public Class ConsultasVentasCaja_DAO
                 "LEFT JOIN M_SUCURSALES_CONTADOR_PERSONAS MSCP WITH (NOLOCK) ON A.idsucursal = MSCP.IDSUCURSAL AND CAST(FECHA AS DATETIME) BETWEEN '" & MiFecha(Fecha_Incio.Date) & "' and '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' " & vbCrLf &
                 " left join (select idsucursal,IDVENDEDOR,sum(cant) as cant from ( " & vbCrLf &
                 " 	   select idsucursal,idvendedor, SUM(1) cant  from cabecera_documento with(nolock)  where  " & vbCrLf &
-                "	   fecha_documento BETWEEN '" & MiFecha(Fecha_Incio.Date) & "' and '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and idempresa='1' AND codigo_estado<>'05' AND isnull(FLAG_SALDO_ANTERIOR,'N')='N' AND CODIGO_DOCUMENTO NOT IN ('003','026','069')  " & vbCrLf &
+                "	   fecha_documento BETWEEN '" & MiFecha(Fecha_Incio.Date) & "' and '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' AND codigo_estado<>'05' AND isnull(FLAG_SALDO_ANTERIOR,'N')='N' AND CODIGO_DOCUMENTO NOT IN ('003','026','069')  " & vbCrLf &
                 "	   group by idvendedor,idsucursal " & vbCrLf &
                 "	   union all " & vbCrLf &
                 "	   select idsucursal,idvendedor,SUM(-1) cant  from cabecera_documento with(nolock)  where  " & vbCrLf &
-                "	   fecha_documento BETWEEN '" & MiFecha(Fecha_Incio.Date) & "' and '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and idempresa='1' AND codigo_estado<>'05' AND isnull(FLAG_SALDO_ANTERIOR,'N')='N' AND CODIGO_DOCUMENTO IN ('003','026','069')  " & vbCrLf &
+                "	   fecha_documento BETWEEN '" & MiFecha(Fecha_Incio.Date) & "' and '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' AND codigo_estado<>'05' AND isnull(FLAG_SALDO_ANTERIOR,'N')='N' AND CODIGO_DOCUMENTO IN ('003','026','069')  " & vbCrLf &
                 "	   group by idvendedor,idsucursal) x " & vbCrLf &
                 "	   group by IDVENDEDOR,idsucursal) XX on a.IDVENDEDOR=xx.IDVENDEDOR and a.idsucursal=xx.idsucursal " & vbCrLf &
                 " left join (select idsucursal,IDVENDEDOR,sum(IMPORTE_TOTAL)IMPORTE_TOTAL  from cabecera_documento with(nolock)    " & vbCrLf &
-                "		  where fecha_documento BETWEEN '" & MiFecha(Fecha_Incio.Date) & "' and '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and idempresa='1' AND codigo_estado<>'05' AND isnull(FLAG_SALDO_ANTERIOR,'N')='N'   " & vbCrLf &
+                "		  where fecha_documento BETWEEN '" & MiFecha(Fecha_Incio.Date) & "' and '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' AND codigo_estado<>'05' AND isnull(FLAG_SALDO_ANTERIOR,'N')='N'   " & vbCrLf &
                 "		  group by idsucursal,IDVENDEDOR) YY on a.idsucursal=yy.idsucursal and a.IDVENDEDOR=yy.IDVENDEDOR " & vbCrLf &
                 " left  join ( " & vbCrLf &
                 "	   select idsucursal,IDVENDEDOR,sum(CANTIDAD) as CANTIDAD from ( " & vbCrLf &
                 "	   select idsucursal,IDVENDEDOR,isnull(sum(CANTIDAD),0) CANTIDAD from DETALLE_DOCUMENTO x1 with(nolock)   " & vbCrLf &
                 "	   inner join cabecera_documento x2 with(nolock)   on x1.IDTRANSACCION=x2.IDTRANSACCION " & vbCrLf &
                 "	   where  " & vbCrLf &
-                "	   x2.fecha_documento BETWEEN '" & MiFecha(Fecha_Incio.Date) & "' and '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "'  and x2.idempresa='1' AND x2.codigo_estado<>'05' AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO NOT IN ('003','026','069') " & vbCrLf &
+                "	   x2.fecha_documento BETWEEN '" & MiFecha(Fecha_Incio.Date) & "' and '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "'  and x2.idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' AND x2.codigo_estado<>'05' AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO NOT IN ('003','026','069') " & vbCrLf &
                 "	   group by idsucursal,IDVENDEDOR " & vbCrLf &
                 "	   union all " & vbCrLf &
                 "	   select idsucursal,IDVENDEDOR,isnull(sum(CANTIDAD)*-1,0) CANTIDAD from DETALLE_DOCUMENTO x1 with(nolock)   " & vbCrLf &
                 "	   inner join cabecera_documento x2 with(nolock)   on x1.IDTRANSACCION=x2.IDTRANSACCION " & vbCrLf &
                 "	   where  " & vbCrLf &
-                "	   x2.fecha_documento BETWEEN '" & MiFecha(Fecha_Incio.Date) & "' and '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "'  and x2.idempresa='1' AND x2.codigo_estado<>'05' AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO IN ('003','026','069')  " & vbCrLf &
+                "	   x2.fecha_documento BETWEEN '" & MiFecha(Fecha_Incio.Date) & "' and '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "'  and x2.idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' AND x2.codigo_estado<>'05' AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO IN ('003','026','069')  " & vbCrLf &
                 "	   group by idsucursal,IDVENDEDOR) Y " & vbCrLf &
                 "	   group by idsucursal,IDVENDEDOR) ZZ on a.idsucursal=zz.idsucursal and a.IDVENDEDOR=zz.IDVENDEDOR " & vbCrLf &
                 "LEFT JOIN clientes_vendedores b  with(nolock) on a.idvendedor=b.idvendedor " & vbCrLf &
@@ -238,8 +238,8 @@ Partial Public Class ConsultasVentasCaja_DAO
                 " 	select fecha_documento,idsucursal,IDVENDEDOR,isnull(sum(CANTIDAD)*-1,0) CANTIDAD " & vbCrLf &
                 " 	from DETALLE_DOCUMENTO x1 with(nolock) " & vbCrLf &
                 " 	inner join cabecera_documento x2 with(nolock) on x1.IDTRANSACCION=x2.IDTRANSACCION " & vbCrLf &
-                " 	where x2.fecha_documento BETWEEN '" & MiFecha(Fecha_Incio.Date) & "' and '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and x2.idempresa='1' AND x2.codigo_estado<>'05' " & vbCrLf &
-                " 	AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO IN ('003','004','026','069','042') " & vbCrLf &
+                " 	where x2.fecha_documento BETWEEN '" & MiFecha(Fecha_Incio.Date) & "' and '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and x2.idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' AND x2.codigo_estado<>'05' " & vbCrLf &
+                " 	AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO IN ('003','026','069') " & vbCrLf &
                 " 	group by fecha_documento,idsucursal,IDVENDEDOR " & vbCrLf &
                 ") Y " & vbCrLf &
                 "group by fecha_documento,idsucursal,IDVENDEDOR) ZZ on a.idsucursal=zz.idsucursal and a.IDVENDEDOR=zz.IDVENDEDOR  and a.fecha_documento = zz.fecha_documento  " & vbCrLf &
