@@ -104,6 +104,8 @@ Public Class Consultas_Stock_DAO
                         Cmd.CommandTimeout = 100000000
                         TB_Aux = Conexion.ExecuteDataSet(Cmd).Tables(0)
                     Else
+                        Sucursal_BE = New Sucursal_Empresa_BE
+                        Sucursal_BE.Sucursal = Sucursal(Item_Sucursal)
                         Sucursal_BE = Sucursal_Empresa_DAO.Obtener(CInt(Sucursal(Item_Sucursal)), True)
                         Sql = "SELECT a.codigo_producto,ISNULL(a.stock_fecha,0) AS stock_fecha " & _
                             "FROM saldos_almacen a " & _
@@ -553,8 +555,8 @@ Public Class Consultas_Stock_DAO
                 Sql_Inicial_No_Kardex += "AND (a.codigo_producto LIKE '%' + @filtro + '%' OR b.producto LIKE '%' + @filtro + '%' OR b.codigo_barras LIKE '%' + @filtro + '%') "
             End If
         End If
-        Sql_Inicial_No_Kardex += "AND NOT EXISTS ( " & _
-            "SELECT TOP 1 a.codigo_producto " & _
+        Sql_Inicial_No_Kardex += "AND a.codigo_producto NOT IN ( " & _
+            "SELECT a.codigo_producto " & _
             "FROM detalle_kardex a " & _
             "LEFT JOIN cabecera_kardex z ON a.codigo_empresa=z.codigo_empresa AND a.codigo_guia_almacen=z.codigo_guia_almacen AND a.codigo_almacen=z.codigo_almacen " & _
             "LEFT JOIN m_productos b ON a.codigo_producto=b.codigo_producto AND a.codigo_empresa=b.codigo_empresa " & _
@@ -718,7 +720,7 @@ Public Class Consultas_Stock_DAO
             "left join cabecera_documento_caja q on a.codigo_empresa=q.codigo_empresa and c.codigo_movimiento_caja=q.codigo_movimiento_caja " & _
             "left join documentos r on q.codigo_documento=r.codigo_documento " & _
             "left join m_generico_productos s on b.codigo_generico=s.codigo_generico and a.codigo_empresa=s.codigo_empresa " & _
-            "where c.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' and c.codigo_estado<>'05' and i.codigo_estado='01' and c.fecha between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
+            "where c.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' and c.codigo_estado<>'05' and i.codigo_estado='01' and c.fecha >= '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and c.fecha < '" & Definiciones.MiFecha(Fecha_Fin.Date.AddDays(1)) & "' "
         If Filtro <> "" Then
             Sql += "and " & Filtro & " "
         End If
@@ -752,7 +754,7 @@ Public Class Consultas_Stock_DAO
             "left join cabecera_documento q on a.codigo_empresa=q.codigo_empresa and c.codigo_transaccion_destino=q.codigo_transaccion " & _
             "left join documentos r on q.codigo_documento=r.codigo_documento " & _
             "left join m_generico_productos s on b.codigo_generico=s.codigo_generico and a.codigo_empresa=s.codigo_empresa " & _
-            "where c.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' and c.codigo_estado<>'05' and i.codigo_estado='01' and c.fecha between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
+            "where c.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' and c.codigo_estado<>'05' and i.codigo_estado='01' and c.fecha >= '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and c.fecha < '" & Definiciones.MiFecha(Fecha_Fin.Date.AddDays(1)) & "' "
         If Filtro <> "" Then
             Sql += "and " & Filtro & " "
         End If
@@ -866,7 +868,7 @@ Public Class Consultas_Stock_DAO
             "left join m_marcas f on b.codigo_marca=f.codigo_marca " & _
             "left join m_temporadas g on b.codigotemporada=g.codigotemporada " & _
             "left join m_movimiento_almacenes h on a.codigo_movimiento=h.codigo_movimiento " & _
-            "where a.codigo_estado<>'05' and z.codigo_estado<>'05' and a.fecha between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
+            "where a.codigo_estado<>'05' and z.codigo_estado<>'05' and a.fecha >= '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and a.fecha < '" & Definiciones.MiFecha(Fecha_Fin.Date.AddDays(1)) & "' and a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
         If Codigo_Almacen <> "" Then
             Sql_Entradas += "and a.codigo_almacen=@codigo_almacen "
         End If
@@ -993,7 +995,7 @@ Public Class Consultas_Stock_DAO
             "select a.codigo_producto from detalle_kardex a " & _
             "left join cabecera_kardex z on a.codigo_empresa=z.codigo_empresa and a.codigo_guia_almacen=z.codigo_guia_almacen and a.codigo_almacen=z.codigo_almacen " & _
             "left join m_productos b on a.codigo_producto=b.codigo_producto and a.codigo_empresa=b.codigo_empresa " & _
-            "where a.codigo_estado<>'05' and z.codigo_estado<>'05' and a.fecha between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
+            "where a.codigo_estado<>'05' and z.codigo_estado<>'05' and a.fecha >= '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and a.fecha < '" & Definiciones.MiFecha(Fecha_Fin.Date.AddDays(1)) & "' and a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
         If Codigo_Almacen <> "" Then
             Sql_No_Kardex_Inicial += "and a.codigo_almacen=@codigo_almacen "
         End If
@@ -1048,7 +1050,7 @@ Public Class Consultas_Stock_DAO
             "select a.codigo_producto from detalle_kardex a " & _
             "left join cabecera_kardex z on a.codigo_empresa=z.codigo_empresa and a.codigo_guia_almacen=z.codigo_guia_almacen and a.codigo_almacen=z.codigo_almacen " & _
             "left join m_productos b on a.codigo_producto=b.codigo_producto and a.codigo_empresa=b.codigo_empresa " & _
-            "where a.codigo_estado<>'05' and z.codigo_estado<>'05' and a.fecha between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
+            "where a.codigo_estado<>'05' and z.codigo_estado<>'05' and a.fecha >= '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and a.fecha < '" & Definiciones.MiFecha(Fecha_Fin.Date.AddDays(1)) & "' and a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
         If Codigo_Almacen <> "" Then
             Sql_No_Kardex_Final += "and a.codigo_almacen=@codigo_almacen "
         End If
@@ -1328,7 +1330,7 @@ Public Class Consultas_Stock_DAO
             "left join m_movimiento_almacenes c on z.codigo_movimiento=c.codigo_movimiento " & _
             "left join cabecera_documento_caja d on a.codigo_empresa=d.codigo_empresa and a.codigo_movimiento_caja = d.codigo_movimiento_caja " & _
             "left join m_estados e on a.codigo_estado=e.codigo_estado " & _
-            "where a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' and a.Codigo_Almacen=@codigo_almacen and a.fecha between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and "
+            "where a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' and a.Codigo_Almacen=@codigo_almacen and a.fecha >= '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and a.fecha < '" & Definiciones.MiFecha(Fecha_Fin.Date.AddDays(1)) & "' and "
         If Tipo_Mov_I_S = "I" Then
             Sql += "c.tipo_movimiento_almacen='01' "
         ElseIf Tipo_Mov_I_S = "S" Then
