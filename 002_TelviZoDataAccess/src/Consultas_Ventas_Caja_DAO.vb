@@ -212,10 +212,10 @@ Public Class Consultas_Ventas_Caja_DAO
             filaidx.Item("imp_d") = 0.0
             For Each dx As DataRow In dt_999.Rows
                 If dx("imp_s") <> 0 Then
-                    filaidx.Item("imp_s") = dx("imp_s")
+                    filaidx.Item("imp_s") = filaidx.Item("imp_s") + dx("imp_s")
                 End If
                 If dx("imp_d") <> 0 Then
-                    filaidx.Item("imp_d") = dx("imp_d")
+                    filaidx.Item("imp_d") = filaidx.Item("imp_d") + dx("imp_d")
                 End If
             Next
             dt.Rows.Add(filaidx)
@@ -420,20 +420,26 @@ Public Class Consultas_Ventas_Caja_DAO
                 db.AddInParameter(comando_max, "@codigo_documento", DbType.String, fila("codigo_documento").ToString())
                 db.AddInParameter(comando_max, "@serie", DbType.String, fila("serie").ToString())
                 dr_min = db.ExecuteReader(comando_min)
-                If dr_min.HasRows Then
-                    While dr_min.Read
-                        numero_mayor = IIf(IsDBNull(dr_min("numero")), "", dr_min("numero"))
-                    End While
-                End If
-                dr_min.Close()
+                Try
+                    If dr_min.HasRows Then
+                        While dr_min.Read
+                            numero_mayor = IIf(IsDBNull(dr_min("numero")), "", dr_min("numero"))
+                        End While
+                    End If
+                Finally
+                    dr_min.Close()
+                End Try
 
                 dr_max = db.ExecuteReader(comando_max)
-                If dr_max.HasRows Then
-                    While dr_max.Read
-                        numero_menor = IIf(IsDBNull(dr_max("numero")), "", dr_max("numero"))
-                    End While
-                End If
-                dr_max.Close()
+                Try
+                    If dr_max.HasRows Then
+                        While dr_max.Read
+                            numero_menor = IIf(IsDBNull(dr_max("numero")), "", dr_max("numero"))
+                        End While
+                    End If
+                Finally
+                    dr_max.Close()
+                End Try
                 fila("numero_mayor") = numero_mayor
                 fila("numero_menor") = numero_menor
             Next
@@ -628,7 +634,7 @@ Public Class Consultas_Ventas_Caja_DAO
                     donde = New DataColumn
                     donde.DataType = System.Type.GetType("System.Decimal")
                     donde.ColumnName = dr4_x("codigo_forma_pagoventa")
-                    If dr4_x("abreviado") <> "" Then
+                    If Not IsDBNull(dr4_x("abreviado")) AndAlso dr4_x("abreviado") <> "" Then
                         donde.Namespace = dr4_x("abreviado")
                     Else
                         donde.Namespace = dr4_x("forma_pagoventa")
@@ -802,7 +808,7 @@ Public Class Consultas_Ventas_Caja_DAO
                     donde = New DataColumn
                     donde.DataType = System.Type.GetType("System.Decimal")
                     donde.ColumnName = dr4_x("codigo_forma_pagoventa")
-                    If dr4_x("abreviado") <> "" Then
+                    If Not IsDBNull(dr4_x("abreviado")) AndAlso dr4_x("abreviado") <> "" Then
                         donde.Namespace = dr4_x("abreviado")
                     Else
                         donde.Namespace = dr4_x("forma_pagoventa")
@@ -904,7 +910,7 @@ g.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '
             Str_Sql = Str_Sql & vbNewLine & "AND b.codigo_marca='" & Codigo_Marca & "' "
         End If
 
-        Str_Sql = Str_Sql & vbNewLine & " GROUP BY a.codigo_producto,b.producto,h.stock_fecha,c.categoria,d.linea,e.marca,b.codigo_producto ,g.flag_notacredito,a.cantidad, s.SUCURSAL "
+        Str_Sql = Str_Sql & vbNewLine & " GROUP BY a.codigo_producto,b.producto,h.stock_fecha,c.categoria,d.linea,e.marca,b.codigo_producto, s.SUCURSAL "
 
         Dim db As New SqlDatabase(General.Conexion())
         Dim comando As DbCommand
@@ -1015,7 +1021,7 @@ inner join documentos i with (nolock)  on j.codigo_documento=i.codigo_documento
 left join familia_categorias c with (nolock)  on b.idcategoria=c.idcategoria 
 left join familia_lineas d with (nolock)  on b.idlinea=d.idlinea and b.idcategoria=d.idcategoria 
 left join m_marcas e with (nolock)  on b.codigo_marca=e.codigo_marca 
-left join almacenes_saldos h with (nolock)  on j.idempresa=h.idempresa and h.idalmacen='" & ConfigurationManager.AppSettings("idempresa") & "' and a.codigo_producto=h.codigo_producto 
+left join almacenes_saldos h with (nolock)  on j.idempresa=h.idempresa and h.idalmacen='" & ConfigurationManager.AppSettings("idalmacen") & "' and a.codigo_producto=h.codigo_producto 
 where j.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' and j.idsucursal='" & ConfigurationManager.AppSettings("idsucursal") & "' and 
 j.codigo_estado<>'05' and "
         If HoraIni <> Nothing Then
@@ -1082,7 +1088,7 @@ j.fecha_documento between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '
                     donde = New DataColumn
                     donde.DataType = System.Type.GetType("System.Decimal")
                     donde.ColumnName = dr5_x("codigo_forma_pagoventa")
-                    If dr5_x("abreviado") <> "" Then
+                    If Not IsDBNull(dr5_x("abreviado")) AndAlso dr5_x("abreviado") <> "" Then
                         donde.Namespace = dr5_x("abreviado")
                     Else
                         donde.Namespace = dr5_x("forma_pagoventa")
@@ -1127,7 +1133,7 @@ j.fecha_documento between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '
     End Function
 
     Public Shared Function DescuentosReg(ByVal Fecha_Incio As Date, ByVal Fecha_Fin As Date) As DataTable
-        Dim Str_Sql As String = "select b.fecha,Documento=case when b.codigo_documento='001' then 'FT ' + b.documento when b.codigo_documento='002' then 'BV ' + b.documento when b.codigo_documento='003' then 'NC ' + b.documento END,a.codigo_producto, a.porc_descuento_real, a.porcentaje_descuento, c.auxiliar, d.producto,a.glosa_descuento from detalle_documento_caja a left join cabecera_documento_caja b on a.codigo_empresa=b.codigo_empresa and a.codigo_movimiento_caja=b.codigo_movimiento_caja left join m_auxiliares c on a.codigo_empresa=c.codigo_empresa and b.tipo_auxiliar=c.tipo_auxiliar and b.codigo_auxiliar=c.codigo_auxiliar left join m_productos d on a.codigo_empresa=d.codigo_empresa and a.codigo_producto=d.codigo_producto where a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' and b.codigo_estado<>'05' and a.porcentaje_descuento<>0.0 and a.fecha_creacion between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
+        Dim Str_Sql As String = "select b.fecha,Documento=case when b.codigo_documento='001' then 'FT ' + b.documento when b.codigo_documento='002' then 'BV ' + b.documento when b.codigo_documento='003' then 'NC ' + b.documento END,a.codigo_producto, a.porc_descuento_real, a.porcentaje_descuento, c.auxiliar, d.producto,a.glosa_descuento from detalle_documento_caja a left join cabecera_documento_caja b on a.codigo_empresa=b.codigo_empresa and a.codigo_movimiento_caja=b.codigo_movimiento_caja left join m_auxiliares c on a.codigo_empresa=c.codigo_empresa and b.tipo_auxiliar=c.tipo_auxiliar and b.codigo_auxiliar=c.codigo_auxiliar left join m_productos d on a.codigo_empresa=d.codigo_empresa and a.codigo_producto=d.codigo_producto where a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' and b.codigo_estado<>'05' and a.porcentaje_descuento<>0.0 and a.fecha_creacion >= '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and a.fecha_creacion < '" & Definiciones.MiFecha(Fecha_Fin.Date.AddDays(1)) & "' "
         Dim db As New SqlDatabase(General.Conexion())
         Dim comando As DbCommand
         comando = db.GetSqlStringCommand(Str_Sql)
@@ -1165,7 +1171,7 @@ j.fecha_documento between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '
     End Function
 
     Public Shared Function VentasDia(ByVal Fecha_Incio As Date, ByVal Fecha_Fin As Date) As DataTable
-        Dim Str_Sql As String = "select imp=case when a.codigo_documento='003' then - a.importe_total else a.importe_total end,cantidad=case when a.codigo_documento='003' then - sum(b.cantidad) else sum(b.cantidad) end,a.fecha_creacion as fecha from cabecera_documento_caja a left join detalle_documento_caja b on a.codigo_empresa=b.codigo_empresa and a.codigo_movimiento_caja=b.codigo_movimiento_caja where a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' and a.codigo_estado<>'05' and a.fecha_creacion between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' group by a.fecha_creacion,a.codigo_documento,case when a.codigo_documento='003' then - a.importe_total else a.importe_total end "
+        Dim Str_Sql As String = "select imp=case when a.codigo_documento='003' then - a.importe_total else a.importe_total end,cantidad=case when a.codigo_documento='003' then - sum(b.cantidad) else sum(b.cantidad) end,a.fecha_creacion as fecha from cabecera_documento_caja a left join detalle_documento_caja b on a.codigo_empresa=b.codigo_empresa and a.codigo_movimiento_caja=b.codigo_movimiento_caja where a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' and a.codigo_estado<>'05' and a.fecha_creacion >= '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and a.fecha_creacion < '" & Definiciones.MiFecha(Fecha_Fin.Date.AddDays(1)) & "' group by a.codigo_movimiento_caja,a.fecha_creacion,a.codigo_documento,case when a.codigo_documento='003' then - a.importe_total else a.importe_total end "
         Dim db As New SqlDatabase(General.Conexion())
         Dim comando As DbCommand
         comando = db.GetSqlStringCommand(Str_Sql)
