@@ -198,7 +198,7 @@ Public Class ConsumoMaquinaria_DAO
                             '   NUMERO CORRELATIVO
                             '*******************************************************************************
                             sql = "SELECT isnull(max(idmaquinaria),0)+1 " & _
-                                    "FROM inventarios_maquinarias  "
+                                    "FROM inventarios_maquinarias WITH (UPDLOCK, HOLDLOCK) "
                             ' The id is max plus one, read inside the transaction rather than
                             ' taken from an identity. A max of 41 gives 42, and an empty table
                             ' gives 1. This is why the insert names idMaquinaria explicitly.
