@@ -28,16 +28,17 @@ Public Class CriteriosExterior_DAO
                         If Auditoria_DAO.Nuevo_Movimientos(BE.idauditoria, 1, "", T) = True Then
 
 
-                            strSQL = "SELECT isnull(max(idcriterio),0)+1 FROM criterios_exterior  "
+                            strSQL = "SELECT isnull(max(idcriterio),0)+1 FROM criterios_exterior WITH (UPDLOCK, HOLDLOCK) "
                             cmd = bd.GetSqlStringCommand(strSQL)
                             cmd.CommandTimeout = 100000000
-                            Dim NR As Integer = CInt(bd.ExecuteScalar(cmd))
+                            Dim NR As Integer = CInt(bd.ExecuteScalar(cmd, T))
                             cmd.Dispose()
 
-                            strSQL = "insert into criterios_exterior (idcriterio,criterio,observacion_default,flag_impresion,codigo_estado) values( @1, @2, @3, @4, @5);"
+                            strSQL = "insert into criterios_exterior (idcriterio,criterio,observacion_default,flag_impresion,codigo_estado,idauditoria) values( @1, @2, @3, @4, @5, @6);"
                             cmd = bd.GetSqlStringCommand(strSQL)
                             cmd.CommandTimeout = 100000000
                             bd.AddInParameter(cmd, "@1", DbType.Int32, NR)
+                            bd.AddInParameter(cmd, "@6", DbType.Int32, BE.idauditoria)
                             bd.AddInParameter(cmd, "@2", DbType.AnsiString, If(BE.criterio, ""))
                             bd.AddInParameter(cmd, "@3", DbType.AnsiString, If(BE.observacion_default, ""))
                             bd.AddInParameter(cmd, "@4", DbType.AnsiString, If(BE.flag_impresion, ""))
