@@ -49,7 +49,7 @@ Public Class CuentaBanco_DAO
                     If BE.IdAuditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, "NUEVA CAJA", tx) Then
                             strSQL = "SELECT TOP 1 CAST(cuenta_banco AS INT) AS cuenta_banco FROM m_cuentabanco " _
-                                & "WHERE idempresa='" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "' AND codigo_banco='000' " _
+                                & "WHERE idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' AND codigo_banco='000' " _
                                 & "ORDER BY CAST(cuenta_banco AS INT) DESC"
                             cmd = db.GetSqlStringCommand(strSQL)
                             cmd.CommandTimeout = 100000000
@@ -90,7 +90,7 @@ Public Class CuentaBanco_DAO
                                 Resultado = True
                             Else
                                 tx.Rollback()
-                                Resultado = True
+                                Resultado = False
                             End If
                         End If
                     End If
