@@ -23,48 +23,55 @@ Public Class Cuenta_Banco_POS_DAO
 #Region "Nuevo"
     Public Shared Function Nuevo(BE As Cuenta_Banco_POS_BE) As Boolean
         Dim strSql As String
-        strSql = "SELECT TOP 1 CAST(cuenta_banco AS INT) AS cuenta_banco FROM m_cuenta_banco WHERE codigo_empresa='" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "' AND codigo_banco='000' ORDER BY CAST(cuenta_banco AS INT) DESC"
+        strSql = "SELECT TOP 1 CAST(cuenta_banco AS INT) AS cuenta_banco FROM m_cuenta_banco WITH (UPDLOCK, HOLDLOCK) WHERE codigo_empresa='" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "' AND codigo_banco='000' ORDER BY CAST(cuenta_banco AS INT) DESC"
         Dim db As New SqlDatabase(General.Conexion)
         Dim command As DbCommand = db.GetSqlStringCommand(strSql)
         Dim Cuenta_Banco_Real As String = ""
         Try
             command.CommandTimeout = 100000000
-            'Ejecuta la consulta
-            Using dr As DbDataReader = db.ExecuteReader(command)
-                If dr.HasRows Then
-                    While dr.Read
-                        Cuenta_Banco_Real = (Val(dr("cuenta_banco")) + 1).ToString("000")
-                    End While
-                Else
-                    Cuenta_Banco_Real = "001" 'se inicia en 001
-                End If
+            Using conn As DbConnection = db.CreateConnection()
+                conn.Open()
+                Using tran As DbTransaction = conn.BeginTransaction()
+                    'Ejecuta la consulta
+                    Using dr As DbDataReader = db.ExecuteReader(command, tran)
+                        If dr.HasRows Then
+                            While dr.Read
+                                Cuenta_Banco_Real = (Val(dr("cuenta_banco")) + 1).ToString("000")
+                            End While
+                        Else
+                            Cuenta_Banco_Real = "001" 'se inicia en 001
+                        End If
+                    End Using
+                    strSql = ""
+                    command.Dispose()
+                    'Crea la sentencia SQL
+                    strSql = "INSERT INTO m_cuenta_banco " &
+                            "(" &
+                            "codigo_empresa,codigo_banco,cuenta_banco,descripcion,serie_impresora,serie_documento,numero_actual,nombre_pc_caja," &
+                            "puerto_impresion,codigo_estado,flag_touch_panel,flag_recibo,flag_chequera,caja_pos,flag_pos,flag_caja_chica,flag_cheque_gerencia,fecha_creacion,usuario_creacion,maquina_creacion) " &
+                            "VALUES " &
+                            "('" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "'," &
+                            "'000'," &
+                            "'" & Cuenta_Banco_Real & "',@descripcion,@serie_impresora,@serie_documento," &
+                            "@numero_actual,@nombre_pc_caja,@puerto_impresion,@codigo_estado,@flag_touch_panel," &
+                            "'S','N','S','S','S','N','" & Definiciones.MiFecha(Now) & "','" & System.Configuration.ConfigurationManager.AppSettings("usuario_id") & "','" & Definiciones.Maquina & "')"
+                    'Crea el objeto command
+                    command = db.GetSqlStringCommand(strSql)
+                    db.AddInParameter(command, "@descripcion", DbType.String, If(BE.Descripcion, ""))
+                    db.AddInParameter(command, "@serie_impresora", DbType.String, If(BE.Serie_Impresora, ""))
+                    db.AddInParameter(command, "@serie_documento", DbType.String, If(BE.Serie_Documento, ""))
+                    db.AddInParameter(command, "@numero_actual", DbType.Int32, BE.Numero_Actual)
+                    db.AddInParameter(command, "@nombre_pc_caja", DbType.String, If(BE.Nombre_PC_Caja, ""))
+                    db.AddInParameter(command, "@puerto_impresion", DbType.String, If(BE.Puerto_Impresion, ""))
+                    db.AddInParameter(command, "@codigo_estado", DbType.String, If(BE.Codigo_Estado, ""))
+                    db.AddInParameter(command, "@flag_touch_panel", DbType.String, If(BE.Flag_Touch_Panel, ""))
+                    command.CommandTimeout = 100000000
+                    'Ejecuta la sentencia SQL
+                    Dim Resultado As Boolean = (db.ExecuteNonQuery(command, tran) = 1)
+                    tran.Commit()
+                    Return Resultado
+                End Using
             End Using
-            strSql = ""
-            command.Dispose()
-            'Crea la sentencia SQL
-            strSql = "INSERT INTO m_cuenta_banco " &
-                    "(" &
-                    "codigo_empresa,codigo_banco,cuenta_banco,descripcion,serie_impresora,serie_documento,numero_actual,nombre_pc_caja," &
-                    "puerto_impresion,codigo_estado,flag_touch_panel,flag_recibo,flag_chequera,caja_pos,flag_pos,flag_caja_chica,flag_cheque_gerencia,fecha_creacion,usuario_creacion,maquina_creacion) " &
-                    "VALUES " &
-                    "('" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "'," &
-                    "'000'," &
-                    "'" & Cuenta_Banco_Real & "',@descripcion,@serie_impresora,@serie_documento," &
-                    "@numero_actual,@nombre_pc_caja,@puerto_impresion,@codigo_estado,@flag_touch_panel," &
-                    "'S','N','S','S','S','N','" & Definiciones.MiFecha(Now) & "','" & System.Configuration.ConfigurationManager.AppSettings("usuario_id") & "','" & Definiciones.Maquina & "')"
-            'Crea el objeto command
-            command = db.GetSqlStringCommand(strSql)
-            db.AddInParameter(command, "@descripcion", DbType.String, If(BE.Descripcion, ""))
-            db.AddInParameter(command, "@serie_impresora", DbType.String, If(BE.Serie_Impresora, ""))
-            db.AddInParameter(command, "@serie_documento", DbType.String, If(BE.Serie_Documento, ""))
-            db.AddInParameter(command, "@numero_actual", DbType.Int32, BE.Numero_Actual)
-            db.AddInParameter(command, "@nombre_pc_caja", DbType.String, If(BE.Nombre_PC_Caja, ""))
-            db.AddInParameter(command, "@puerto_impresion", DbType.String, If(BE.Puerto_Impresion, ""))
-            db.AddInParameter(command, "@codigo_estado", DbType.String, If(BE.Codigo_Estado, ""))
-            db.AddInParameter(command, "@flag_touch_panel", DbType.String, If(BE.Flag_Touch_Panel, ""))
-            command.CommandTimeout = 100000000
-            'Ejecuta la sentencia SQL
-            Return (db.ExecuteNonQuery(command) = 1)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
