@@ -17,6 +17,7 @@ Public Class Despachos_DAO
     ''' </summary>
     Public Function nuevo(BE As Despachos_BE) As Boolean
         Dim ok As Boolean
+        Dim idauditoriaInicial As Integer = BE.Idauditoria
         Dim dbc As DbCommand
         Dim db As New SqlDatabase(General.Conexion)
         Dim sql As String = ""
@@ -39,7 +40,7 @@ Public Class Despachos_DAO
                             ' The next code is the current maximum plus one, so a maximum of 41
                             ' gives 42. An empty table yields NULL, which is read as 0, so the
                             ' first dispatch gets code 1.
-                            sql = "select max(codigo_despacho) from cabecera_despacho"
+                            sql = "select max(codigo_despacho) from cabecera_despacho with (updlock, holdlock)"
                             dbc = db.GetSqlStringCommand(sql)
                             dbc.CommandTimeout = 100000000
                             BE.Codigo_despacho = IIf(IsDBNull(db.ExecuteScalar(dbc, trx)), 0, db.ExecuteScalar(dbc, trx))
@@ -98,10 +99,12 @@ Public Class Despachos_DAO
                                 Else
                                     ok = False
                                     trx.Rollback()
+                                    BE.Idauditoria = idauditoriaInicial
                                 End If
                             Else
                                 ok = False
                                 trx.Rollback()
+                                BE.Idauditoria = idauditoriaInicial
                             End If
 
                         End If
@@ -278,7 +281,7 @@ Public Class Despachos_DAO
         Dim dbc As DbCommand
         ' The left joins keep dispatches without lines, and for those the cantidad sum is NULL.
         ' usuario_creador is the name of the user on an audit movement with idestado 1.
-        Dim sql As String = "select  a.codigo_despacho,fecha ,glosa ,cantidad=sum(cantidad) ,usuario_creador=(select nombre from sys_usuarios where codigo_usuario=(select top 1 usuario from auditoria_movimientos ax where ax.idauditoria=a.idauditoria and ax.idestado=1)),d.estado from cabecera_despacho a left join detalle_despacho b on a.codigo_despacho = b.codigo_despacho left join productos c on b.codigo_producto = c.codigo_producto left join m_estados d on a.codigo_estado = d.codigo_estado where a.fecha between @1 and @2 group by a.codigo_despacho,fecha,glosa,a.idauditoria,d.estado "
+        Dim sql As String = "select  a.codigo_despacho,fecha ,glosa ,cantidad=sum(cantidad) ,usuario_creador=(select nombre from sys_usuarios where codigo_usuario=(select top 1 usuario from auditoria_movimientos ax where ax.idauditoria=a.idauditoria and ax.idestado=1)),d.estado from cabecera_despacho a left join detalle_despacho b on a.codigo_despacho = b.codigo_despacho left join productos c on b.codigo_producto = c.codigo_producto left join m_estados d on a.codigo_estado = d.codigo_estado where a.fecha between @1 and @2 and a.idempresa=@3 group by a.codigo_despacho,fecha,glosa,a.idauditoria,d.estado "
         dbc = db.GetSqlStringCommand(sql)
         Try
             dbc.CommandTimeout = 100000000
@@ -286,6 +289,8 @@ Public Class Despachos_DAO
             dbc.Parameters("@1").Value = Definiciones.MiFecha(desde).Substring(0, 8)
             dbc.Parameters.Add(New SqlClient.SqlParameter("@2", SqlDbType.VarChar))
             dbc.Parameters("@2").Value = Definiciones.MiFecha(hasta).Substring(0, 8)
+            dbc.Parameters.Add(New SqlClient.SqlParameter("@3", SqlDbType.Int))
+            dbc.Parameters("@3").Value = ConfigurationManager.AppSettings("idempresa")
 
             Return db.ExecuteDataSet(dbc).Tables(0)
 
@@ -388,7 +393,7 @@ Public Class Despachos_DAO
                 Dim trx As DbTransaction = cx.BeginTransaction()
                 Try
 
-                    sql = "delete from detalle_despacho where codigo_despacho=@1;delete from cabecera_despacho where codigo_despacho=@1 and idempresa=@2"
+                    sql = "delete from detalle_despacho where codigo_despacho=@1 and exists(select 1 from cabecera_despacho where codigo_despacho=@1 and idempresa=@2);delete from cabecera_despacho where codigo_despacho=@1 and idempresa=@2"
                     dbc = db.GetSqlStringCommand(sql)
                     dbc.CommandTimeout = 100000000
                     dbc.Parameters.Add(New SqlClient.SqlParameter("@1", SqlDbType.Int))
