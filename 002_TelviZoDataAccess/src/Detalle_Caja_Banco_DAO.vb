@@ -336,7 +336,7 @@ Public Class Detalle_Caja_Banco_DAO
                     If BE.IdAuditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, Auditoria_TipoMovimiento.Nuevo, BE.Glosa, tr) Then
                             Dim Query As String = "SELECT TOP 1 cheque " _
-                                                  & "FROM detalle_caja_banco " _
+                                                  & "FROM detalle_caja_banco WITH (UPDLOCK, HOLDLOCK) " _
                                                   & "WHERE codigo_banco=@codigo_banco " _
                                                   & "AND cuenta_banco=@cuenta_banco " _
                                                   & "AND idempresa='" & Configuration.ConfigurationManager.AppSettings("idempresa") & "' " _
@@ -596,6 +596,8 @@ Public Class Detalle_Caja_Banco_DAO
                                                                     & "idauditoria='" & BE.IdAuditoria & "'," _
                                                                     & "idvoucher='" & BE.IdVoucher & "'," _
                                                                     & "flag_retencion=@flag_retencion," _
+                                                                    & "porc_retencion=@porc_retencion," _
+                                                                    & "codigo_moneda=@codigo_moneda," _
                                                                     & "importe_retencion='" & BE.Importe_Retencion & "' " _
                                                                     & "WHERE idempresa='" & Configuration.ConfigurationManager.AppSettings("idempresa") & "' AND " _
                                                                     & "codigo_banco=@codigo_banco AND cuenta_banco=@cuenta_banco AND " _
@@ -603,6 +605,8 @@ Public Class Detalle_Caja_Banco_DAO
                                                             cmd = db.GetSqlStringCommand(query)
                                                             db.AddInParameter(cmd, "@glosa", DbType.AnsiString, If(BE.Glosa, ""))
                                                             db.AddInParameter(cmd, "@flag_retencion", DbType.AnsiString, If(BE.Flag_Retencion, ""))
+                                                            db.AddInParameter(cmd, "@porc_retencion", DbType.Decimal, BE.Porc_Retencion)
+                                                            db.AddInParameter(cmd, "@codigo_moneda", DbType.AnsiString, If(BE.Codigo_Moneda, ""))
                                                             db.AddInParameter(cmd, "@codigo_banco", DbType.AnsiString, If(BE.Codigo_Banco, ""))
                                                             db.AddInParameter(cmd, "@cuenta_banco", DbType.AnsiString, If(BE.Cuenta_Banco, ""))
                                                             cmd.CommandTimeout = 100000000
@@ -630,6 +634,7 @@ Public Class Detalle_Caja_Banco_DAO
                                                                     Parametros.Add("@centro_costo" & cont, If(row.Centro_Costo, ""))
                                                                     Parametros.Add("@dh" & cont, If(row.DH, ""))
                                                                     Parametros.Add("@analitico_contable" & cont, If(row.Analitico_Contable, ""))
+                                                                    Parametros.Add("@codigo_forma_pagoventa" & cont, If(row.codigo_forma_pagoventa, ""))
                                                                     query = query _
                                                                             & "INSERT INTO detalle_caja_banco_item (" _
                                                                             & "idempresa," _
@@ -649,7 +654,7 @@ Public Class Detalle_Caja_Banco_DAO
                                                                             & "idanexo," _
                                                                             & "importe_soles,importe_dolares," _
                                                                             & "fecha_emision," _
-                                                                            & "fecha_vence) " _
+                                                                            & "fecha_vence,codigo_forma_pagoventa) " _
                                                                             & "VALUES ('" & Configuration.ConfigurationManager.AppSettings("idempresa") & "'," _
                                                                             & "@codigo_banco,@cuenta_banco," _
                                                                             & "'" & BE.Cheque & "','" & row.Item & "'," _
@@ -667,7 +672,8 @@ Public Class Detalle_Caja_Banco_DAO
                                                                             & "" & IIf(row.IdAnexo = 0, "NULL", "'" & row.IdAnexo & "'") & "," _
                                                                             & "'" & row.Importe_Soles & "','" & row.Importe_Dolares & "'," _
                                                                             & "'" & MiFecha(row.Fecha_Emision.Date) & "'," _
-                                                                            & "" & IIf(row.Fecha_Vence = Nothing, "NULL", "'" & MiFecha(row.Fecha_Vence.Date) & "'") & "); "
+                                                                            & "" & IIf(row.Fecha_Vence = Nothing, "NULL", "'" & MiFecha(row.Fecha_Vence.Date) & "'") & "" _
+                                                                            & "," & IIf(row.codigo_forma_pagoventa = Nothing, "NULL", "@codigo_forma_pagoventa" & cont) & "); "
                                                                 Next
                                                                 If query <> "" Then
                                                                     cmdd = db.GetSqlStringCommand(query)
