@@ -17,6 +17,7 @@ Public Class DisenioProveedor_DAO
         Dim dbc As DbCommand
         Dim db As New SqlDatabase(General.Conexion)
         Dim sql As String = ""
+        Dim creada As Boolean = False
         Try
             Using cx As DbConnection = db.CreateConnection()
                 cx.Open()
@@ -26,11 +27,12 @@ Public Class DisenioProveedor_DAO
                     ' dispatch methods do.
                     If BE.Idauditoria = 0 Then
                         BE.Idauditoria = Auditoria_DAO.Nuevo("M_DISENO_PROVEEDOR", trx)
+                        creada = True
                     End If
                     If BE.Idauditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.Idauditoria, 1, "", trx) Then
 
-                            sql = "insert into M_DISENO_PROVEEDOR (diseno,codigo,idpersona,idauditoria,codigo_estado,codigo_empresa) values(@1,@2,@3,@4,'01','01') "
+                            sql = "insert into M_DISENO_PROVEEDOR (diseno,codigo,idpersona,idauditoria,codigo_estado,codigo_empresa) values(@1,@2,@3,@4,'01','01'); SET @5 = SCOPE_IDENTITY() "
                             dbc = db.GetSqlStringCommand(sql)
                             dbc.CommandTimeout = 100000000
                             dbc.Parameters.Add(New SqlClient.SqlParameter("@1", SqlDbType.VarChar))
@@ -42,16 +44,16 @@ Public Class DisenioProveedor_DAO
                             dbc.Parameters("@3").Value = BE.Idpersona
                             dbc.Parameters.Add(New SqlClient.SqlParameter("@4", SqlDbType.Int))
                             dbc.Parameters("@4").Value = BE.Idauditoria
+                            dbc.Parameters.Add(New SqlClient.SqlParameter("@5", SqlDbType.Int))
+                            dbc.Parameters("@5").Direction = ParameterDirection.Output
                             If db.ExecuteNonQuery(dbc, trx) = 1 Then
 
-                                dbc.Dispose()
                                 ' The id is read on the same transaction, before the commit.
-                                sql = "SELECT IDENT_CURRENT('M_DISENO_PROVEEDOR')"
-                                dbc = db.GetSqlStringCommand(sql)
-                                dbc.CommandTimeout = 100000000
+                                BE.Iddisenio = dbc.Parameters("@5").Value
+                                dbc.Dispose()
 
-                                BE.Iddisenio = db.ExecuteScalar(dbc, trx)
                                 trx.Commit()
+                                creada = False
 
                             Else
                                 trx.Rollback()
@@ -59,10 +61,12 @@ Public Class DisenioProveedor_DAO
 
                         End If
                     End If
+                    If creada Then BE.Idauditoria = 0
                 Catch ex As Exception
                     ' Cleared before the rethrow so the entity does not keep an id from a
                     ' rolled-back insert.
                     BE.Iddisenio = 0
+                    If creada Then BE.Idauditoria = 0
                     trx.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
