@@ -100,7 +100,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
                         ecabecera_documento.Flag_Entregado = IIf(IsDBNull(dr.Item("FLAG_ENTREGADO")), "N", dr.Item("FLAG_ENTREGADO"))
                         ecabecera_documento.Flag_Venta_Personal = IIf(IsDBNull(dr.Item("FLAG_VENTA_PERSONAL")), "N", dr.Item("FLAG_VENTA_PERSONAL"))
                         ecabecera_documento.Flag_Migrado = IIf(IsDBNull(dr.Item("FLAG_MIGRADO")), "N", dr.Item("FLAG_MIGRADO"))
-                        ecabecera_documento.Flag_Imprime_Generico = IIf(IsDBNull(dr.Item("FLAG_MIGRADO")), "N", dr.Item("FLAG_MIGRADO"))
+                        ecabecera_documento.Flag_Imprime_Generico = IIf(IsDBNull(dr.Item("FLAG_GENERICO")), "N", dr.Item("FLAG_GENERICO"))
                         ecabecera_documento.Idpersona = IIf(IsDBNull(dr.Item("IDPERSONA")), 0, dr.Item("IDPERSONA"))
                         ecabecera_documento.IdAuditoria = IIf(IsDBNull(dr.Item("IDAUDITORIA")), 0, dr.Item("IDAUDITORIA"))
                         ecabecera_documento.idEmpresa = IIf(IsDBNull(dr.Item("IDEMPRESA")), 0, dr.Item("IDEMPRESA"))
