@@ -27,7 +27,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
 
     ''' <summary>
     ''' Lists messages of one queue that are not yet validated, in IDORDER order. On an error it
-    ''' returns Nothing instead of raising.
+    ''' raises the original exception.
     ''' </summary>
     Public Function ListarColasFaltante(prefijo As String) As DataTable
         Dim sqlQuery As String
@@ -41,14 +41,14 @@ Partial Public Class DocumentoVentaAsincronoDAO
             db.AddInParameter(cmd, "@queue", DbType.String, "venta_asincrona_slx" + prefijo)
             Return db.ExecuteDataSet(cmd).Tables(0)
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
 
 
     ''' <summary>
     ''' Returns "OK" when the central queue already holds a row with this IDHASH and "NO" when it
-    ''' holds none. On an error the result stays Nothing, so it is neither value. A null IDHASH is
+    ''' holds none. On an error the original exception is raised. A null IDHASH is
     ''' searched as "".
     ''' </summary>
     Public Function VerificarColaConCentral(IDHASH As String) As String
@@ -75,7 +75,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
 
             VerificarColaConCentral = ResultadoVal
         Catch ex As Exception
-
+            Throw
         End Try
     End Function
 
@@ -150,6 +150,8 @@ Partial Public Class DocumentoVentaAsincronoDAO
         Catch ex As Exception
             ' Any failure, including opening the connection, is reported only as False.
             Return False
+        Finally
+            connection.Dispose()
         End Try
     End Function
 
@@ -178,6 +180,8 @@ Partial Public Class DocumentoVentaAsincronoDAO
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            connection.Dispose()
         End Try
     End Function
     Public Function ActualizaValidacionColaEnServidor(queue As String, IDORDER As String, group As String) As Boolean
@@ -207,6 +211,8 @@ Partial Public Class DocumentoVentaAsincronoDAO
         Catch ex As Exception
             ' Callers get False on any error, with no detail about the cause.
             ActualizaValidacionColaEnServidor = False
+        Finally
+            connection.Dispose()
         End Try
     End Function
 
@@ -263,8 +269,11 @@ Partial Public Class DocumentoVentaAsincronoDAO
                         MPersonasLocal = New DocumentoVentaAsincrono_BE.MPersonasLocalBE
                         Dim Sucursal As New Sucursal_BE
 
-                        ' The branch is looked up from M_Personas as it stands before the loop
-                        ' below assigns each person from DAO.MPersonas.
+                        ' The branch is looked up from the first person in DAO.MPersonas.
+                        For Each M_Personas In DAO.MPersonas
+                            Exit For
+                        Next
+                        Dim UbicacionZona As Sucursal_BE.Sucursales_Ubicacion_BE = Nothing
                         Sucursal = Sucursal_DAO.traerSucursalPorID(M_Personas.idsucursal)
 
                         Dim Sucursal_Tipo As New Sucursal_BE.SucursalesTipo_BE
@@ -277,7 +286,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
                             Dim Ubicacion As New Sucursal_BE.Sucursales_Ubicacion_BE
                             Ubicacion = Sucursal_DAO.TraerUbicacionBE(M_Personas.idsucursal)
 
-                            M_Personas.idzona = Ubicacion.idzona
+                            UbicacionZona = Ubicacion
 
                             MPersonasLocal.UBIGEO = Ubicacion.ubigeo
                             MPersonasLocal.IDZONA = Ubicacion.idzona
@@ -286,7 +295,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
 
 
                         'idpersona
-                        SQLQuery = "SELECT TOP 1 idpersona FROM m_personas ORDER BY idpersona DESC"
+                        SQLQuery = "SELECT TOP 1 idpersona FROM m_personas WITH (UPDLOCK, HOLDLOCK) ORDER BY idpersona DESC"
                         cmd = oDatabase_Orig.GetSqlStringCommand(SQLQuery)
                         cmd.CommandTimeout = 100000000
                         Using dr As Common.DbDataReader = CType(oDatabase_Orig.ExecuteReader(cmd, tx), System.Data.Common.DbDataReader)
@@ -307,6 +316,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
                         Dim res As Integer = 0
 
                         For Each M_Personas In DAO.MPersonas
+                            If UbicacionZona IsNot Nothing Then M_Personas.idzona = UbicacionZona.idzona
                             ' observacion, idarea and idmodulo are always NULL and IDAGENCIA is
                             ' always 0. fecha_creacion takes the database server's clock, not the
                             ' caller's.
