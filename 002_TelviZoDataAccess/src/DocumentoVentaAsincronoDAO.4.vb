@@ -57,7 +57,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
                     If contador_personas = 0 Then
                         ' The new id is the highest existing idpersona plus one. For example, a
                         ' highest id of 1523 gives 1524, and an empty table gives 1.
-                        sSQL = "SELECT TOP 1 idpersona FROM m_personas ORDER BY idpersona DESC"
+                        sSQL = "SELECT TOP 1 idpersona FROM m_personas WITH (UPDLOCK, HOLDLOCK) ORDER BY idpersona DESC"
                         cmd = _Database.GetSqlStringCommand(sSQL)
                         cmd.CommandTimeout = 100000000
                         Dim readerDetalle3 As DbDataReader = _Database.ExecuteReader(cmd, Dbtransaction)
