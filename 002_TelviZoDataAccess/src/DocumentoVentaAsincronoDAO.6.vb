@@ -38,15 +38,15 @@ Partial	Public Class DocumentoVentaAsincronoDAO
         '10 nuevos codigos documentos: Lista32 catalogo12 sunat
         '19-nov-2019
         Select Case vcCodigoDocumento
-            ' The first matching Case wins. "026" and "068" are taken by the branches above, so
-            ' the credit-note branch below is reached only by "003" and "069".
+            ' The first matching Case wins. "068" is taken by the Boletas branch above, so
+            ' the credit-note branch below is reached by "026", "003" and "069".
             Case "024", "067" '    Facturas
                 Flag_serie = "F"
                 vcCodigoDocumento = "01"
             Case "025", "068" '    Boletas
                 Flag_serie = "B"
                 vcCodigoDocumento = "03"
-            Case "026", "068" '    Nota de credito
+            Case "068" '    Nota de credito
                 Flag_serie = "F"
                 vcCodigoDocumento = "07"
             Case "001" '    Facturas
@@ -114,11 +114,11 @@ Partial	Public Class DocumentoVentaAsincronoDAO
         hDocB.Porc_Impuesto = BE.Porc_impuesto
         '19-nov-2019
         '' FACTURA ELECTRONICA//
-        If (BE.Codigo_Documento = "002" Or BE.Codigo_Documento = "068") Then
+        If (BE.Codigo_Documento = "002" Or BE.Codigo_Documento = "068" Or BE.Codigo_Documento = "025" Or (vcCodigoDocumento = "07" And (BE.Codigo_Documento_Ref = "002" Or BE.Codigo_Documento_Ref = "025" Or BE.Codigo_Documento_Ref = "068"))) Then
             hDocB.cTipoDocumentoAdquiriente = "1"
         End If
 
-        If (BE.Codigo_Documento = "001" Or BE.Codigo_Documento = "067") Then
+        If (BE.Codigo_Documento = "001" Or BE.Codigo_Documento = "067" Or BE.Codigo_Documento = "024" Or (vcCodigoDocumento = "07" And (BE.Codigo_Documento_Ref = "001" Or BE.Codigo_Documento_Ref = "024" Or BE.Codigo_Documento_Ref = "067"))) Then
             hDocB.cTipoDocumentoAdquiriente = "6"
         End If
         '19-nov-2019
@@ -144,14 +144,18 @@ Partial	Public Class DocumentoVentaAsincronoDAO
         If (vcCodigoDocumento = "07" Or vcCodigoDocumento = "08") Then
             'serie ref cuando es la misma serie
             If (Flag_serie = "F") Then
-                If (BE.Codigo_Documento_Ref = "067") Then
+                If (BE.Codigo_Documento_Ref = "024" Or BE.Codigo_Documento_Ref = "067") Then
                     ' Right keeps the last seven characters. Reference series 1 and document 123
-                    ' give "F001-0000123", and longer numbers are truncated. Only a "067"
-                    ' reference gets the letter prefix; other references are stored without it.
+                    ' give "F001-0000123", and longer numbers are truncated. Only "024" and "067"
+                    ' references get the letter prefix; other references are stored without it.
                     hDocB.vcSerieNumeroDocumentoModifica = Flag_serie & BE.Numero_Serie_ref.ToString("000") & "-" & Right("0000000" & BE.Documento_Ref.ToString, 7)
                 Else
                     hDocB.vcSerieNumeroDocumentoModifica = BE.Numero_Serie_ref.ToString("000") & "-" & Right("0000000" & BE.Documento_Ref.ToString, 7)
                 End If
+            End If
+
+            If (Flag_serie = "0") Then
+                hDocB.vcSerieNumeroDocumentoModifica = Flag_serie & BE.Numero_Serie_ref.ToString("000") & "-" & Right("0000000" & BE.Documento_Ref.ToString, 7)
             End If
 
             If (Flag_serie = "B") Then
@@ -163,9 +167,9 @@ Partial	Public Class DocumentoVentaAsincronoDAO
             End If
 
             hDocB.cCodigoTipoNota = "07"
-            ' Any Flag_serie other than "F", including "0" or empty, is treated as a boleta
-            ' reference.
-            If (Flag_serie = "F") Then
+            ' A "F" series or a "001" reference is a factura reference; any other, including a
+            ' "0" series for "002" or an empty one, is treated as a boleta reference.
+            If (Flag_serie = "F" Or BE.Codigo_Documento_Ref = "001") Then
                 hDocB.vcTipoDocumentoModifica = "01"
             Else
                 hDocB.vcTipoDocumentoModifica = "03"
@@ -207,7 +211,7 @@ Partial	Public Class DocumentoVentaAsincronoDAO
         End If
 
         'tambien replicamos para estos caso
-        hDocB.cCodigoTipoMontoGravado = "1002"
+        hDocB.cCodigoTipoMontoInafecto = "1002"
         hDocB.vcMontoInafecto = BE.Importe_InAfecto
 
         hDocB.cCodigoTipoMontoGravado = "1001"
@@ -247,8 +251,7 @@ Partial	Public Class DocumentoVentaAsincronoDAO
         rowHead("IMPORTE_ICBPER") = BE.IMPORTE_ICBPER
         
         Dim ob As New SPM.NumLetra
-        ' Always converted with "PEN", whatever cTipoMoneda is.
-        rowHead("MontoLetra") = ob.Convertir(BE.Importe_Total.ToString, True, "PEN")
+        rowHead("MontoLetra") = ob.Convertir(BE.Importe_Total.ToString, True, vcCodigoMoneda)
         rowHead("vcRucAdquiriente") = BE.Identidad
 
         '19-nov-2019
@@ -266,7 +269,7 @@ Partial	Public Class DocumentoVentaAsincronoDAO
         If (vcCodigoDocumento = "07" Or vcCodigoDocumento = "08") Then
             rowHead("vcSerieNumeroDocumentoModifica") = hDocB.vcSerieNumeroDocumentoModifica
             rowHead("cCodigoTipoNota") = hDocB.cCodigoTipoNota
-            If (Flag_serie = "F") Then
+            If (Flag_serie = "F" Or BE.Codigo_Documento_Ref = "001") Then
                 rowHead("vcTipoDocumentoModifica") = "01"
             Else
                 rowHead("vcTipoDocumentoModifica") = "03"
@@ -305,8 +308,8 @@ Partial	Public Class DocumentoVentaAsincronoDAO
                 rowHead("cUbigeo") = "150103"
             ' Pipe-joined summary of fields already in the row, so it must stay after them. The
             ' hyphen in the number becomes a separator, e.g.
-            ' "<ruc>|6|F001|0000045|<igv>|<total>|<date>|<type>|<buyer>|".
-            rowHead("vcFirmaDigital") = (rowHead("cRucEmisor").ToString & "|" & "6" & "|" & rowHead("cNumeroDocumento").ToString.Replace("-", "|").ToString &
+            ' "<ruc>|01|F001|0000045|<igv>|<total>|<date>|<type>|<buyer>|".
+            rowHead("vcFirmaDigital") = (rowHead("cRucEmisor").ToString & "|" & rowHead("cTipoDocumentoEmisor").ToString & "|" & rowHead("cNumeroDocumento").ToString.Replace("-", "|").ToString &
                   "|" & rowHead("vcIGV").ToString & "|" & rowHead("vcImporteTotal").ToString & "|" & MiFechaYYYYMMDD(BE.Fecha) & "|" &
                     rowHead("cTipoDocumentoAdquiriente").ToString & "|" & rowHead("vcRucAdquiriente").ToString & "|").ToString
 
