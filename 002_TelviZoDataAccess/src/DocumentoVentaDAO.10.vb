@@ -46,7 +46,7 @@ Partial Public Class DocumentoVentaDAO
             db.AddInParameter(dbCommand, nombresCodigos(i), DbType.String, codigos(i))
         Next
         Dim BE_Comprobante As New DocumentoVenta_BE
-        Dim dr As System.Data.Common.DbDataReader
+        Dim dr As System.Data.Common.DbDataReader = Nothing
 
         Try
 
@@ -81,6 +81,8 @@ Partial Public Class DocumentoVentaDAO
             End If
         Catch ex As Exception
             Throw New Exception(ex.Message)
+        Finally
+            If dr IsNot Nothing Then dr.Close()
         End Try
 
         Return BE_Comprobante
