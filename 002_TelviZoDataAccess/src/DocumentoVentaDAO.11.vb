@@ -218,47 +218,29 @@ Partial Public Class DocumentoVentaDAO
                             If IdOut >= 0 Then
                                 If Movimiento_Caja_Venta_DAO.Anula(BE_Back.Codigo_Movimiento_Caja, BE_Back.Codigo_Banco, BE_Back.Cuenta_Banco, BE_Back.Documento, data_Transaction) Then
                                     If BE_Back.Codigo_Gift = 0 Then
-                                        data_Transaction.Commit()
-                                        If IdOut = 0 Then
-                                            If SQL_Delete = "" Then
-                                                Return True
-                                            End If
+                                        If SQL_Delete <> "" Then
                                             SQL_Queries = Coneccion.GetSqlStringCommand(SQL_Delete)
-                                            If Coneccion.ExecuteNonQuery(SQL_Queries) = Cantidad * 2 Then
-                                                Return True
+                                            If Coneccion.ExecuteNonQuery(SQL_Queries, data_Transaction) <> Cantidad * 2 Then
+                                                data_Transaction.Rollback()
+                                                Return False
                                             End If
-                                        Else
-                                            If Kardex_POS_DAO.Anula(Codigo_Almacen, IdOut) Then
-                                                If SQL_Delete = "" Then
-                                                    Return True
-                                                End If
-                                                SQL_Queries = Coneccion.GetSqlStringCommand(SQL_Delete)
-                                                If Coneccion.ExecuteNonQuery(SQL_Queries) = Cantidad * 2 Then
-                                                    Return True
-                                                End If
-                                            End If
+                                        End If
+                                        If IdOut = 0 OrElse Kardex_POS_DAO.Anula(Codigo_Almacen, IdOut, data_Transaction) Then
+                                            data_Transaction.Commit()
+                                            Return True
                                         End If
                                     Else
                                         If Gift_Pos_DAO.Anular(BE_Back.Codigo_Gift, data_Transaction) Then
-                                            data_Transaction.Commit()
-                                            If IdOut = 0 Then
-                                                If SQL_Delete = "" Then
-                                                    Return True
-                                                End If
+                                            If SQL_Delete <> "" Then
                                                 SQL_Queries = Coneccion.GetSqlStringCommand(SQL_Delete)
-                                                If Coneccion.ExecuteNonQuery(SQL_Queries) = Cantidad * 2 Then
-                                                    Return True
+                                                If Coneccion.ExecuteNonQuery(SQL_Queries, data_Transaction) <> Cantidad * 2 Then
+                                                    data_Transaction.Rollback()
+                                                    Return False
                                                 End If
-                                            Else
-                                                If Kardex_POS_DAO.Anula(Codigo_Almacen, IdOut) Then
-                                                    If SQL_Delete = "" Then
-                                                        Return True
-                                                    End If
-                                                    SQL_Queries = Coneccion.GetSqlStringCommand(SQL_Delete)
-                                                    If Coneccion.ExecuteNonQuery(SQL_Queries) = Cantidad * 2 Then
-                                                        Return True
-                                                    End If
-                                                End If
+                                            End If
+                                            If IdOut = 0 OrElse Kardex_POS_DAO.Anula(Codigo_Almacen, IdOut, data_Transaction) Then
+                                                data_Transaction.Commit()
+                                                Return True
                                             End If
                                         End If
                                     End If
