@@ -50,7 +50,7 @@ Partial Public Class DocumentoVentaDAO
                             Dim sql_MovCaja_Cuotas As String
 
                             'SELECT CON EL QUE SE INSERTA LA CABECERA
-                            sql = "select isnull(max(codigo_transaccion),0)+1 from cabecera_documento "
+                            sql = "select isnull(max(codigo_transaccion),0)+1 from cabecera_documento with (updlock, holdlock) "
                             Dim dbCmd As DbCommand = db.GetSqlStringCommand(sql)
                             ' CommandTimeout is in seconds, so this value in practice never
                             ' expires.
@@ -148,16 +148,18 @@ Partial Public Class DocumentoVentaDAO
                                 ' The identity read here becomes idtransaccion for every detail
                                 ' and movement row and is the value returned on success. It runs
                                 ' on the same connection and transaction as the header insert.
-                                sql = "SELECT IDENT_CURRENT('cabecera_documento')"
+                                sql = "SELECT @@IDENTITY"
                                 dbCmd = db.GetSqlStringCommand(sql)
                                 dbCmd.CommandTimeout = 100000000
                                 idsec = CInt(db.ExecuteScalar(dbCmd, tx))
+                                idcabecera = idsec
 
                                 sql_det = ""
                                 Dim glosas As New List(Of String)
                                 Dim productos As New List(Of String)
                                 Dim params_mov As New List(Of KeyValuePair(Of String, String))
                                 Dim params_ref As New List(Of KeyValuePair(Of String, String))
+                                Dim ult_ref As New Dictionary(Of String, Integer)
 
                                 ' Each detail line adds one INSERT to a single batch. Its
                                 ' secuencia and the suffix of @productoN and @glosaN both come
@@ -283,6 +285,11 @@ Partial Public Class DocumentoVentaDAO
                                             End Using
 
                                             dbcmd_ultimo_mov.Dispose()
+
+                                            If ult_ref.ContainsKey("" & mov.Codigo_Movimiento_Caja_Ref) AndAlso ult_ref("" & mov.Codigo_Movimiento_Caja_Ref) >= ultimo_mov Then
+                                                ultimo_mov = ult_ref("" & mov.Codigo_Movimiento_Caja_Ref) + 1
+                                            End If
+                                            ult_ref("" & mov.Codigo_Movimiento_Caja_Ref) = ultimo_mov
 
                                             ' The reference row is stored on the referenced
                                             ' transaction itself: its id goes into both
