@@ -49,7 +49,7 @@ Partial Public Class DocumentoVentaDAO
             Case "025", "068"
                 TipoDoc = "B"
                 cNroDocumento = "03"
-            Case "026", "068"
+            Case "068"
                 TipoDoc = "F"
                 cNroDocumento = "07"
             Case "001"
@@ -162,31 +162,32 @@ Partial Public Class DocumentoVentaDAO
             .vcOrdenCompra = BE.Referencia
 
             If cNroDocumento = "07" Or cNroDocumento = "08" Then
-                If TipoDoc = "F" Then
-                    If BE.Codigo_Documento_Ref = "067" Then
-                        ' The referenced number is left-padded to six digits with Right, so
-                        ' numbers longer than six digits keep only their last six. For example,
-                        ' series 1 and reference 45 give "001-000045". The prefix letter is added
-                        ' only when the reference code is 067 or 068, giving "F001-000045".
-                        .vcSerieNumeroDocumentoModifica = TipoDoc & BE.Numero_Serie_ref.ToString("000") & "-" & Right("000000" & BE.Documento_Ref.ToString, 6)
+                If TipoDoc = "F" Or TipoDoc = "0" Then
+                    If BE.Codigo_Documento_Ref = "067" Or TipoDoc = "0" Then
+                        ' The referenced number is left-padded to seven digits with PadLeft, so
+                        ' longer numbers keep all their digits. For example,
+                        ' series 1 and reference 45 give "001-0000045". The prefix is added
+                        ' when the reference code is 067 or 068, giving "F001-0000045", and for
+                        ' 001 and 002, giving "0001-0000045" as their own numbers are written.
+                        .vcSerieNumeroDocumentoModifica = TipoDoc & BE.Numero_Serie_ref.ToString("000") & "-" & BE.Documento_Ref.ToString.PadLeft(7, "0"c)
                     Else
-                        .vcSerieNumeroDocumentoModifica = BE.Numero_Serie_ref.ToString("000") & "-" & Right("000000" & BE.Documento_Ref.ToString, 6)
+                        .vcSerieNumeroDocumentoModifica = BE.Numero_Serie_ref.ToString("000") & "-" & BE.Documento_Ref.ToString.PadLeft(7, "0"c)
                     End If
 
                 End If
 
                 If TipoDoc = "B" Then
                     If BE.Codigo_Documento_Ref = "068" Then
-                        .vcSerieNumeroDocumentoModifica = TipoDoc & BE.Numero_Serie_ref.ToString("000") & "-" & Right("000000" & BE.Documento_Ref.ToString, 6)
+                        .vcSerieNumeroDocumentoModifica = TipoDoc & BE.Numero_Serie_ref.ToString("000") & "-" & BE.Documento_Ref.ToString.PadLeft(7, "0"c)
                     Else
-                        .vcSerieNumeroDocumentoModifica = BE.Numero_Serie_ref.ToString("000") & "-" & Right("000000" & BE.Documento_Ref.ToString, 6)
+                        .vcSerieNumeroDocumentoModifica = BE.Numero_Serie_ref.ToString("000") & "-" & BE.Documento_Ref.ToString.PadLeft(7, "0"c)
                     End If
 
                 End If
 
                 .cCodigoTipoNota = "07"
 
-                If TipoDoc = "F" Then
+                If TipoDoc = "F" Or BE.Codigo_Documento_Ref = "001" Then
                     .vcTipoDocumentoModifica = "01"
                 Else
                     .vcTipoDocumentoModifica = "03"
@@ -221,7 +222,7 @@ Partial Public Class DocumentoVentaDAO
             .vcMontoGratuito = "0.00"
 
             If BE.Importe_InAfecto > 0 Then
-                .cCodigoTipoMontoGravado = "1002"
+                .cCodigoTipoMontoInafecto = "1002"
                 .vcMontoInafecto = BE.Importe_InAfecto
             End If
 
@@ -270,7 +271,7 @@ Partial Public Class DocumentoVentaDAO
         newRow("vcImporteTotal") = BE.Importe_Total
         newRow("IMPORTE_ICBPER") = BE.IMPORTE_ICBPER
 
-        newRow("MontoLetra") = NumLetra.Convertir(BE.Importe_Total.ToString, True, "PEN")
+        newRow("MontoLetra") = NumLetra.Convertir(BE.Importe_Total.ToString, True, ModoC)
         newRow("vcRucAdquiriente") = BE.Identidad
 
         If BE.Codigo_Documento = "002" Or BE.Codigo_Documento = "068" Then
@@ -301,7 +302,7 @@ Partial Public Class DocumentoVentaDAO
             newRow("vcSerieNumeroDocumentoModifica") = ObjDOC.vcSerieNumeroDocumentoModifica
             newRow("cCodigoTipoNota") = ObjDOC.cCodigoTipoNota
 
-            If TipoDoc = "F" Then
+            If TipoDoc = "F" Or BE.Codigo_Documento_Ref = "001" Then
                 newRow("vcTipoDocumentoModifica") = "01"
             Else
                 newRow("vcTipoDocumentoModifica") = "03"
@@ -338,7 +339,7 @@ Partial Public Class DocumentoVentaDAO
         newRow("cUbigeo") = "150103"
 
         '|RUC-EMISOR|TipoDoc|Serie|Numerodoc|IGV|Total|Fecha Emisión|Tipo Doc Adquiriente|Doc adquiriente| 
-        newRow("vcFirmaDigital") = String.Concat(newRow("cRucEmisor").ToString, "|", "6", "|", newRow("cNumeroDocumento").ToString.Replace("-", "|").ToString, "|", newRow("vcIGV").ToString, "|", newRow("vcImporteTotal").ToString, "|", Definiciones.MiFechaYYYYMMDD(BE.Fecha), "|", newRow("cTipoDocumentoAdquiriente").ToString, "|", newRow("vcRucAdquiriente").ToString, "|").ToString
+        newRow("vcFirmaDigital") = String.Concat(newRow("cRucEmisor").ToString, "|", newRow("cTipoDocumentoEmisor").ToString, "|", newRow("cNumeroDocumento").ToString.Replace("-", "|").ToString, "|", newRow("vcIGV").ToString, "|", newRow("vcImporteTotal").ToString, "|", Definiciones.MiFechaYYYYMMDD(BE.Fecha), "|", newRow("cTipoDocumentoAdquiriente").ToString, "|", newRow("vcRucAdquiriente").ToString, "|").ToString
 
         ' The header row must be in Tables(0) before the detail loop and the file generation read
         ' the dataset.
