@@ -154,7 +154,7 @@ Partial Public Class DocumentoVentaDAO
         Dim cmd As DbCommand
         Dim rpta As Integer = 0
         Dim strSQL As String = ""
-        strSQL = strSQL & "insert into cabecera_documento_detalle_descuento (idtransaccion,idcampania,importe_descuento, codigo_producto, idmotor, cantidad, idmotor2,PROCENTAJE1,PROCENTAJE2,IMPORTE_DESCUENTO1,IMPORTE_DESCUENTO2) values(" & DescuentoDet.idtransaccion & "," & DescuentoDet.idcampania & "," & DescuentoDet.importe_descuento & ", @codigo_producto, " & DescuentoDet.idmotor & ", " & DescuentoDet.cantidad & ", " & DescuentoDet.idmotor2 & ", " & DescuentoDet.PROCENTAJE1 & ", " & DescuentoDet.PROCENTAJE2 & ", " & DescuentoDet.importe_descuento1 & ", " & DescuentoDet.importe_descuento2 & " );"
+        strSQL = strSQL & "insert into cabecera_documento_detalle_descuento (idtransaccion,idcampania,importe_descuento, codigo_producto, idmotor, cantidad, idmotor2,PROCENTAJE1,PROCENTAJE2,IMPORTE_DESCUENTO1,IMPORTE_DESCUENTO2) values(" & DescuentoDet.idtransaccion & "," & DescuentoDet.idcampania & "," & Convert.ToString(DescuentoDet.importe_descuento, InvariantCulture) & ", @codigo_producto, " & DescuentoDet.idmotor & ", " & Convert.ToString(DescuentoDet.cantidad, InvariantCulture) & ", " & DescuentoDet.idmotor2 & ", " & Convert.ToString(DescuentoDet.PROCENTAJE1, InvariantCulture) & ", " & Convert.ToString(DescuentoDet.PROCENTAJE2, InvariantCulture) & ", " & Convert.ToString(DescuentoDet.importe_descuento1, InvariantCulture) & ", " & Convert.ToString(DescuentoDet.importe_descuento2, InvariantCulture) & " );"
         cmd = db.GetSqlStringCommand(strSQL)
         ' A null product code is stored as an empty string, so the column never receives NULL from
         ' this method.
