@@ -299,7 +299,7 @@ Partial Public Class DocumentoVentaDAO
                                         estado_os = "12"
                                     End If
 
-                                    strSql_os = " UPDATE CABECERA_DOCUMENTO SET " & _
+                                    strSql_os = strSql_os & " UPDATE CABECERA_DOCUMENTO SET " & _
                                                 " IMPORTE_ACUENTA= " & importe_a_cuenta & ", " & _
                                                 " CODIGO_ESTADO = '" & estado_os & "', " & _
                                                 " FECHA_CANCELACION=GETDATE() " & _
