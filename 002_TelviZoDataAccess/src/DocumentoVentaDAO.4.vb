@@ -20,6 +20,7 @@ Partial Public Class DocumentoVentaDAO
         Dim secuencia As Integer = 0
         Dim secuencia2 As Integer = 0
         Dim sec_ref As Integer = 0
+        Dim ultimaSecRef As New Dictionary(Of String, Integer)
         Dim Sql_sec As String
         Dim Sql As String
         Dim Sql_mov As String
@@ -107,6 +108,13 @@ Partial Public Class DocumentoVentaDAO
                                 traerFila2.Close()
                             End Using
                             dbCmd2.Dispose()
+
+                            ' Counter-movements are inserted only after every read, so a document
+                            ' referenced again in this batch continues from the number given here.
+                            If ultimaSecRef.ContainsKey(CStr(mov_det.Codigo_Movimiento_Caja_Ref)) Then
+                                secuencia2 = ultimaSecRef(CStr(mov_det.Codigo_Movimiento_Caja_Ref)) + 1
+                            End If
+                            ultimaSecRef(CStr(mov_det.Codigo_Movimiento_Caja_Ref)) = secuencia2
 
                             ' The counter-movement is written under the referenced document and
                             ' points back to this one through codigo_movimiento_caja_ref. Its
