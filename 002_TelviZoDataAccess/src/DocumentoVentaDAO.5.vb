@@ -25,7 +25,7 @@ Partial Public Class DocumentoVentaDAO
 
         ' The highest existing movement code for the company, read inside the transaction; the new
         ' code is that value + 1, or 1 when the table is empty (41 gives 42).
-        sqlQuery = "select top 1 codigo_movimiento_caja from cabecera_documento_caja " _
+        sqlQuery = "select top 1 codigo_movimiento_caja from cabecera_documento_caja with (updlock, holdlock) " _
                     & "where codigo_empresa=@codigo_empresa " _
                     & "order by codigo_movimiento_caja desc"
 
@@ -40,6 +40,7 @@ Partial Public Class DocumentoVentaDAO
         Dim resultado_detalle_kardex As Boolean
         Dim dbConnection As DbConnection
         Dim dbTransaction As DbTransaction
+        Dim confirmado As Boolean = False
 
         Try
             dbConnection = db.CreateConnection()
@@ -255,6 +256,7 @@ Partial Public Class DocumentoVentaDAO
                                 resultado = Kardex_POS_DAO.NuevoVenta_Cabecera(BE_Kardex, nuevoCodigo, documento, dbTransaction)
                                 If resultado > 0 Then
                                     dbTransaction.Commit()
+                                    confirmado = True
 
                                     If resultado > 0 Then
                                         ' Kardex lines are posted only after the commit, with no
@@ -273,11 +275,11 @@ Partial Public Class DocumentoVentaDAO
                     End If
 
                     ' Any step whose row count did not match ends here with an empty result.
-                    dbTransaction.Rollback()
+                    If Not confirmado Then dbTransaction.Rollback()
                     Return ""
 
                 Catch ex As Exception
-                    dbTransaction.Rollback()
+                    If Not confirmado Then dbTransaction.Rollback()
                     ' Callers receive a plain Exception carrying only the message text.
                     Throw New Exception(ex.Message)
                 End Try
