@@ -11,10 +11,11 @@ Partial Public Class DocumentoVentaDAO
     ''' </summary>
     Public Shared Function NuevoNCManual(BE As Documento_Caja_BE, BE_Kardex As Kardex_POS_BE) As String
         Dim _Resultado As String
-        Dim _sql As String = "select top 1 codigo_movimiento_caja from cabecera_documento_caja where codigo_empresa='" & Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "' order by codigo_movimiento_caja desc"
+        Dim _sql As String = "select top 1 codigo_movimiento_caja from cabecera_documento_caja with (updlock, holdlock) where codigo_empresa='" & Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "' order by codigo_movimiento_caja desc"
         Dim db As New SqlDatabase(BusinessEntities.General.Conexion)
         Dim dbComando_max_cod As DbCommand = db.GetSqlStringCommand(_sql)
         Dim _codigo_max As Integer = 0
+        Dim confirmado As Boolean = False
         Try
             Using connection As DbConnection = db.CreateConnection
                 connection.Open()
@@ -104,6 +105,7 @@ Partial Public Class DocumentoVentaDAO
                             Dim _resultado_kardex As Integer = Kardex_POS_DAO.NuevoVenta_Cabecera(BE_Kardex, _codigo_max, BE.Documento, transaction)
                             If _resultado_kardex > 0 Then
                                 transaction.Commit()
+                                confirmado = True
 
                                 If _resultado_kardex > 0 Then
                                     ' This runs after Commit and is not passed the transaction, so
@@ -112,6 +114,7 @@ Partial Public Class DocumentoVentaDAO
                                         Return BE.Documento
                                     End If
                                 End If
+                                Return 0
                             End If
                         End If
                     End If
@@ -119,7 +122,7 @@ Partial Public Class DocumentoVentaDAO
                     transaction.Rollback()
                     Return 0
                 Catch ex As Exception
-                    transaction.Rollback()
+                    If Not confirmado Then transaction.Rollback()
                     ' Only the message is carried into the new exception. The original exception
                     ' type and stack trace are not kept.
                     Throw New Exception(ex.Message)
