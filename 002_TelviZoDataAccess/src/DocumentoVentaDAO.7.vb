@@ -28,6 +28,7 @@ Partial Public Class DocumentoVentaDAO
                     Dim sqlq2 As String = ""
                     Dim parametros As New Dictionary(Of String, Object)
                     Dim parametros2 As New Dictionary(Of String, Object)
+                    Dim secuenciasPadre As New Dictionary(Of String, Integer)
                     ' Parameter names carry the running counter (@flag1, @flag2, ...), so every
                     ' INSERT in the single batch has its own placeholders.
                     For Each M As Documento_Caja_BE.MovimientoBE In BE.Movimientos
@@ -68,8 +69,8 @@ Partial Public Class DocumentoVentaDAO
                             sqlCaja =
                             "select top 1 SECUENCIA_MOVIMIENTO from movimiento_documento_caja where codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & " ' " &
                             "and codigo_movimiento_caja='" & M.Codigo_Movimiento_Caja_Ref & "' order by SECUENCIA_MOVIMIENTO desc"
-                            ' The sequence is read before any of the batched inserts run, so two
-                            ' movements that reference the same parent receive the same number.
+                            ' The sequence is read before any of the batched inserts run, so later
+                            ' movements that reference the same parent continue from the earlier one.
                             Dim secuencia As Integer = 0
 
                             Dim sql As DbCommand = db.GetSqlStringCommand(sqlCaja)
@@ -84,6 +85,11 @@ Partial Public Class DocumentoVentaDAO
                             End If
                             dr.Close()
                             sql.Dispose()
+                            Dim clavePadre As String = M.Codigo_Movimiento_Caja_Ref.ToString()
+                            If secuenciasPadre.ContainsKey(clavePadre) AndAlso secuenciasPadre(clavePadre) >= secuencia Then
+                                secuencia = secuenciasPadre(clavePadre) + 1
+                            End If
+                            secuenciasPadre(clavePadre) = secuencia
                             ' The linked movement is filed under the referenced document and
                             ' points back to this one through codigo_movimiento_caja_ref, with
                             ' payment code '006', the same code ListaNotaCredito_Movimientos
@@ -107,18 +113,19 @@ Partial Public Class DocumentoVentaDAO
 
                     'HABILITAR PARA QUE GRABE 
                     If BE_Mov_CajaVenta.Grabar = False Then
-                        trans.Commit()
                         Dim sql As DbCommand = CrearComando(db, sqlq, parametros)
                         ' Each movement counts for two affected rows, so three movements must
                         ' report 6; any other count skips the Return and falls through to the
                         ' rollback and False.
-                        If db.ExecuteNonQuery(sql) = cont * 2 Then
+                        If db.ExecuteNonQuery(sql, trans) = cont * 2 Then
                             If Not sqlq2 = "" Then
                                 Dim sql2 As DbCommand = CrearComando(db, sqlq2, parametros2)
-                                If db.ExecuteNonQuery(sql2) = conta * 2 Then
+                                If db.ExecuteNonQuery(sql2, trans) = conta * 2 Then
+                                    trans.Commit()
                                     Return True
                                 End If
                             Else
+                                trans.Commit()
                                 Return True
 
                             End If
@@ -128,15 +135,16 @@ Partial Public Class DocumentoVentaDAO
                         ' returns True.
                         Dim exito As Boolean = Movimiento_Caja_Venta_DAO.Nuevo(BE_Mov_CajaVenta, BE.Codigo_Movimiento_Caja, trans)
                         If exito = True Then
-                            trans.Commit()
                             Dim sql As DbCommand = CrearComando(db, sqlq, parametros)
-                            If db.ExecuteNonQuery(sql) = cont * 2 Then
+                            If db.ExecuteNonQuery(sql, trans) = cont * 2 Then
                                 If Not sqlq2 = "" Then
                                     Dim sql2 As DbCommand = CrearComando(db, sqlq2, parametros2)
-                                    If db.ExecuteNonQuery(sql2) = conta * 2 Then
+                                    If db.ExecuteNonQuery(sql2, trans) = conta * 2 Then
+                                        trans.Commit()
                                         Return True
                                     End If
                                 Else
+                                    trans.Commit()
                                     Return True
 
                                 End If
