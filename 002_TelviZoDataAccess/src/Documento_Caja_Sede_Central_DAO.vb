@@ -366,7 +366,7 @@ Public Class Documento_Caja_Sede_Central_DAO
                             Dim mCodigo As Integer
                             mcmd.Dispose()
                             sql = ""
-                            sql = "SELECT IDENT_CURRENT('cabecera_documento')"
+                            sql = "SELECT @@IDENTITY"
                             mcmd = dbp.GetSqlStringCommand(sql)
                             mcmd.CommandTimeout = 100000000
                             mCodigo = dbp.ExecuteScalar(mcmd, mTransacionp)

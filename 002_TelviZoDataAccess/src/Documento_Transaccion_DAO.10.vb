@@ -45,7 +45,7 @@ Partial Public Class Documento_Transaccion_DAO
                     BE.IdAuditoria = 0
                     ' The next codigo_transaccion is the current maximum plus one. An empty table
                     ' gives 1. Header and detail rows both store this number.
-                    CadenaComando = "select isnull(max(codigo_transaccion),0)+1 from cabecera_documento with (nolock)"
+                    CadenaComando = "select isnull(max(codigo_transaccion),0)+1 from cabecera_documento with (updlock, holdlock)"
                     Dim obj As DbCommand
                     obj = db.GetSqlStringCommand(CadenaComando)
                     ' The timeout is in seconds. 100000000 is about three years, so no command
@@ -149,7 +149,7 @@ Partial Public Class Documento_Transaccion_DAO
                     If db.ExecuteNonQuery(obj, tx) >= 1 Then
                         obj.Dispose()
                         CadenaComando = ""
-                        CadenaComando = "SELECT IDENT_CURRENT('cabecera_documento')"
+                        CadenaComando = "SELECT @@IDENTITY"
                         obj = db.GetSqlStringCommand(CadenaComando)
                         obj.CommandTimeout = 100000000
                         ' The id read here becomes the key for every later step: movement,

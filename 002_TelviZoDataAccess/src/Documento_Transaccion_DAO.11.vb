@@ -52,7 +52,7 @@ Partial Public Class Documento_Transaccion_DAO
         Try
             Try
                 BE.IdAuditoria = 0
-                SQLString = "select isnull(max(codigo_transaccion),0)+1 from cabecera_documento with (nolock)"
+                SQLString = "select isnull(max(codigo_transaccion),0)+1 from cabecera_documento with (updlock, holdlock)"
                 cmdX = db.GetSqlStringCommand(SQLString)
                 cmdX.CommandTimeout = 100000000
                 MiCodigo_Transaccion = db.ExecuteScalar(cmdX, transaction)
@@ -98,7 +98,7 @@ Partial Public Class Documento_Transaccion_DAO
                 If db.ExecuteNonQuery(cmdX, transaction) >= 1 Then
                     cmdX.Dispose()
                     SQLString = ""
-                    SQLString = "SELECT IDENT_CURRENT('cabecera_documento')"
+                    SQLString = "SELECT @@IDENTITY"
                     cmdX = db.GetSqlStringCommand(SQLString)
                     cmdX.CommandTimeout = 100000000
                     Id_Indexador = db.ExecuteScalar(cmdX, transaction)

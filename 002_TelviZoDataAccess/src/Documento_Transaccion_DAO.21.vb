@@ -40,7 +40,7 @@ Partial Public Class Documento_Transaccion_DAO
                         If flag_cab_aud = True Then
                             ' Fin de inserta auditoria
 
-                            strsql = "select isnull(max(codigo_transaccion),0)+1 from cabecera_documento "
+                            strsql = "select isnull(max(codigo_transaccion),0)+1 from cabecera_documento with (updlock, holdlock) "
                             DbCommand = db.GetSqlStringCommand(strsql)
                             DbCommand.CommandTimeout = 100000000
                             Dim nCodigoTransaccion As Integer = db.ExecuteScalar(DbCommand, cm)
@@ -142,7 +142,7 @@ Partial Public Class Documento_Transaccion_DAO
                                 DbCommand.Dispose()
 
                                 strsql = ""
-                                strsql = "SELECT IDENT_CURRENT('cabecera_documento')"
+                                strsql = "SELECT @@IDENTITY"
                                 DbCommand = db.GetSqlStringCommand(strsql)
                                 DbCommand.CommandTimeout = 100000000
                                 nIdTransaccion = db.ExecuteScalar(DbCommand, cm)

@@ -193,7 +193,7 @@ Partial Public Class Documento_Transaccion_DAO
                                 dbTrans.Dispose()
 
                                 sSQL = ""
-                                sSQL = "SELECT IDENT_CURRENT('cabecera_documento')"
+                                sSQL = "SELECT @@IDENTITY"
                                 dbTrans = db.GetSqlStringCommand(sSQL)
                                 dbTrans.CommandTimeout = 100000000
                                 cAct = CInt(db.ExecuteScalar(dbTrans, dbTx))

@@ -173,7 +173,7 @@ Partial Public Class Documento_Transaccion_DAO
 
                                 cmd.Dispose()
                                 strSQL = ""
-                                strSQL = "SELECT IDENT_CURRENT('cabecera_documento')"
+                                strSQL = "SELECT @@IDENTITY"
                                 cmd = db.GetSqlStringCommand(strSQL)
                                 cmd.CommandTimeout = 100000000
                                 IdTransaccion = db.ExecuteScalar(cmd, transaction)

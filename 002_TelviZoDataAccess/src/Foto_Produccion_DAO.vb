@@ -34,9 +34,9 @@ Public Class Foto_Produccion_DAO
                     If db.ExecuteNonQuery(objComando, transaction) = 1 Then
                         objComando.Dispose()
                         _Sql = ""
-                        ' Read on the same transaction as the insert. The last identity value for
-                        ' the table becomes the returned id.
-                        _Sql = "SELECT IDENT_CURRENT('PRODUCCION_FOTOS')"
+                        ' Read on the same transaction as the insert. The identity value this
+                        ' insert generated becomes the returned id.
+                        _Sql = "SELECT @@IDENTITY"
                         objComando = db.GetSqlStringCommand(_Sql)
                         objComando.CommandTimeout = 100000000
                         Result = CInt(db.ExecuteScalar(objComando, transaction))

@@ -166,11 +166,11 @@ Public Class IncidenteTicket_DAO
                             ' demands exactly one.
                             If bd.ExecuteNonQuery(dbcomand, DirectCast(dbtrans, Common.DbTransaction)) >= 1 Then
                                 Dim TBTemp As New DataTable
-                                strsql = "SELECT IDENT_CURRENT('MANTENIMIENTO_TICKETS')"
+                                strsql = "SELECT @@IDENTITY"
                                 dbcomand = bd.GetSqlStringCommand(strsql)
                                 dbcomand.CommandTimeout = 100000000
-                                ' IDENT_CURRENT returns the last identity value generated for
-                                ' MANTENIMIENTO_TICKETS. It is taken as the new ticket number and
+                                ' @@IDENTITY returns the identity value this session last generated
+                                ' in MANTENIMIENTO_TICKETS. It is taken as the new ticket number and
                                 ' stamped on every expense line before the bulk copy.
                                 Dim INCIDENTEID = CInt(bd.ExecuteScalar(dbcomand, DirectCast(dbtrans, Common.DbTransaction)))
 

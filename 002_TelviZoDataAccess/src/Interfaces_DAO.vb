@@ -27,7 +27,7 @@ Public Class Interfaces_DAO
                     rpta = db.ExecuteNonQuery(Cmd, t1) = 1
                     If rpta = True Then
                         Cmd.Dispose()
-                        strSql = "SELECT IDENT_CURRENT('reposiciones_interfaces')" 'utlimo registro insertado
+                        strSql = "SELECT @@IDENTITY" 'utlimo registro insertado
                         Cmd = db.GetSqlStringCommand(strSql)
                         Cmd.CommandTimeout = 100000000
                         BE.IdInterfaces = CInt(db.ExecuteScalar(Cmd, t1))

@@ -95,9 +95,9 @@ Partial Public Class Kardex_DAO
 
                         Cmd.Dispose()
                         sqlCmd = ""
-                        ' The last identity value of cabecera_kardex is used as idkardex on every
+                        ' The identity value of the inserted header is used as idkardex on every
                         ' line and as the return value.
-                        sqlCmd = "SELECT IDENT_CURRENT('cabecera_kardex')"
+                        sqlCmd = "SELECT @@IDENTITY"
                         Cmd = db.GetSqlStringCommand(sqlCmd)
                         Cmd.CommandTimeout = 100000000
                         Linea = db.ExecuteScalar(Cmd, transaction)

@@ -211,7 +211,7 @@ Partial Public Class Kardex_DAO
 
                         'obtiene el ulltimo idkardex que se acaba de insertar
 
-                        SqlTotal = "SELECT IDENT_CURRENT('cabecera_kardex')"
+                        SqlTotal = "SELECT @@IDENTITY"
                         Command = db.GetSqlStringCommand(SqlTotal)
                         Command.CommandTimeout = 100000000
                         ' orden becomes this header's idkardex on every detail line and is also

@@ -115,11 +115,11 @@ Partial Public Class Kardex_DAO
                                 'insertando detalle
 
                                 sql = ""
-                                sql = "SELECT IDENT_CURRENT('cabecera_kardex')"
+                                sql = "SELECT @@IDENTITY"
                                 Dim cmdRecibeIdKardex As DbCommand = db.GetSqlStringCommand(sql)
                                 cmdRecibeIdKardex.CommandTimeout = 100000000
-                                ' IDENT_CURRENT returns the last identity value generated for
-                                ' cabecera_kardex by any session. Every detail row is linked to
+                                ' @@IDENTITY returns the identity value this session last generated,
+                                ' the header's. Every detail row is linked to
                                 ' the header through this value.
                                 idkardex = db.ExecuteScalar(cmdRecibeIdKardex, trx)
 

@@ -66,7 +66,7 @@ Partial Public Class Kardex_DAO
                         sql = ""
 
                         ' The identity value read here becomes the idkardex of every detail line.
-                        sql = "SELECT IDENT_CURRENT('cabecera_kardex')"
+                        sql = "SELECT @@IDENTITY"
 
                         cmd = db.GetSqlStringCommand(sql)
                         cmd.CommandTimeout = 100000000

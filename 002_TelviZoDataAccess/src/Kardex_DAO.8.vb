@@ -94,7 +94,7 @@ Partial Public Class Kardex_DAO
                     If db.ExecuteNonQuery(dbCommand, transaction) >= 1 Then
                         dbCommand.Dispose()
                         sql = ""
-                        sql = "SELECT IDENT_CURRENT('cabecera_kardex')"
+                        sql = "SELECT @@IDENTITY"
                         dbCommand = db.GetSqlStringCommand(sql)
                         dbCommand.CommandTimeout = 100000000
                         IdKardex = db.ExecuteScalar(dbCommand, transaction)

@@ -117,9 +117,9 @@ Partial Public Class Kardex_DAO
                     If db.ExecuteNonQuery(oDbCommand, transaction) >= 1 Then
                         oDbCommand.Dispose()
                         strSql = ""
-                        ' This reads the identity last generated for cabecera_kardex. It becomes
+                        ' This reads the identity this insert generated for cabecera_kardex. It becomes
                         ' the idkardex that links every detail line to this header.
-                        strSql = "SELECT IDENT_CURRENT('cabecera_kardex')"
+                        strSql = "SELECT @@IDENTITY"
 
 
                         oDbCommand = db.GetSqlStringCommand(strSql)

@@ -58,7 +58,7 @@ Partial Public Class Kardex_DAO
                     Return 0
                 End If
 
-                oDbCommand = db.GetSqlStringCommand("SELECT IDENT_CURRENT('cabecera_kardex')")
+                oDbCommand = db.GetSqlStringCommand("SELECT @@IDENTITY")
                 oDbCommand.CommandTimeout = 100000000
                 n_lin = db.ExecuteScalar(oDbCommand, transaction)
 

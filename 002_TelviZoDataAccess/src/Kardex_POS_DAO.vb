@@ -346,7 +346,7 @@ Public Class Kardex_POS_DAO
                 sqlcommando.Dispose()
                 sqlcommand1 = ""
 
-                sqlcommand1 = "SELECT IDENT_CURRENT('cabecera_kardex')"
+                sqlcommand1 = "SELECT @@IDENTITY"
                 sqlcommando = db.GetSqlStringCommand(sqlcommand1)
                 sqlcommando.CommandTimeout = 100000000
                 Dim idKardex As Integer = CType(db.ExecuteScalar(sqlcommando, transaction), Integer)
@@ -533,7 +533,7 @@ Public Class Kardex_POS_DAO
                 sqlcommando.Dispose()
                 sqlcommand1 = ""
 
-                sqlcommand1 = "SELECT IDENT_CURRENT('cabecera_kardex')"
+                sqlcommand1 = "SELECT @@IDENTITY"
                 sqlcommando = db.GetSqlStringCommand(sqlcommand1)
                 sqlcommando.CommandTimeout = 100000000
                 Dim idKardex As Integer = CType(db.ExecuteScalar(sqlcommando, transaction), Integer)

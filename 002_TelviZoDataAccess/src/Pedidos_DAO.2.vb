@@ -139,7 +139,7 @@ Partial Public Class Pedidos_DAO
                             cmdPedidos.Dispose()
                             sql = ""
 
-                            sql = "SELECT IDENT_CURRENT('pedido_cabecera')"
+                            sql = "SELECT @@IDENTITY"
 
                             cmdPedidos = conPedidos.GetSqlStringCommand(sql)
                             cmdPedidos.CommandTimeout = 100000000

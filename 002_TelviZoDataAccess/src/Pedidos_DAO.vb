@@ -173,17 +173,17 @@ Partial Public Class Pedidos_DAO
 
                     If db.ExecuteNonQuery(cmd, ctransx) = 1 Then
 
-                        If Not (IsNothing(BE.MOVIMIENTOS)) Then
-                            Nuevo_Movimiento(BE.MOVIMIENTOS, ctransx)
-                        End If
-
                         cmd.Dispose()
                         str = ""
-                        str = "SELECT IDENT_CURRENT('pedido_cabecera')"
+                        str = "SELECT @@IDENTITY"
                         cmd = db.GetSqlStringCommand(str)
                         cmd.CommandTimeout = 100000000
                         nropedido = db.ExecuteScalar(cmd, ctransx)
                         BE.IDPEDIDO = nropedido
+
+                        If Not (IsNothing(BE.MOVIMIENTOS)) Then
+                            Nuevo_Movimiento(BE.MOVIMIENTOS, ctransx)
+                        End If
                         str = ""
                         Dim filas As Integer = 0
                         Dim o As Pedidos_BE.DetalleBE

@@ -139,11 +139,10 @@ Public Class Produccion_DAO
                                 cmd.Dispose()
 
                                 sql = ""
-                                ' IDENT_CURRENT returns the last identity value generated for
-                                ' CABECERA_PRODUCCION by any session and scope, not only by this
-                                ' insert. The value read here becomes the idot of every product
+                                ' @@IDENTITY returns the identity value this session last generated,
+                                ' that of this insert. The value read here becomes the idot of every product
                                 ' row below and is also the method's return value.
-                                sql = "SELECT IDENT_CURRENT('cabecera_produccion')"
+                                sql = "SELECT @@IDENTITY"
                                 cmd = db.GetSqlStringCommand(sql)
                                 cmd.CommandTimeout = 100000000
                                 id = db.ExecuteScalar(cmd, dbt)

@@ -85,7 +85,7 @@ Partial Public Class Provision_DAO
                                 dbCommand.Dispose()
 
                                 Consulta = ""
-                                Consulta = "SELECT IDENT_CURRENT('cabecera_provision')"
+                                Consulta = "SELECT @@IDENTITY"
                                 dbCommand = cnx.GetSqlStringCommand(Consulta)
                                 dbCommand.CommandTimeout = 100000000
                                 NumeroDetalle = CInt(cnx.ExecuteScalar(dbCommand, transaction))

@@ -61,7 +61,7 @@ Public Class Telas_DAO
                                 dbCommand.Dispose()
                                 ' This is read inside the transaction, before Commit, and becomes
                                 ' both BE.Idtela and the return value.
-                                query = "SELECT IDENT_CURRENT('m_insumos_linea_proveedor')"
+                                query = "SELECT @@IDENTITY"
                                 dbCommand = db.GetSqlStringCommand(query)
                                 dbCommand.CommandTimeout = 100000000
                                 BE.Idtela = CInt(db.ExecuteScalar(dbCommand, AccesoDatos))

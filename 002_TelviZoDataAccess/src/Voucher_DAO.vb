@@ -176,7 +176,7 @@ Public Class Voucher_DAO
                             If db.ExecuteNonQuery(dbCommand, transaction) = 1 Then
                                 dbCommand.Dispose()
                                 Query = ""
-                                Query = "SELECT IDENT_CURRENT('cabecera_voucher')"
+                                Query = "SELECT @@IDENTITY"
                                 dbCommand = db.GetSqlStringCommand(Query)
                                 dbCommand.CommandTimeout = 100000000
                                 idvoucher = db.ExecuteScalar(dbCommand, transaction)
@@ -340,7 +340,7 @@ Public Class Voucher_DAO
                             If db.ExecuteNonQuery(dbCommand, transaction) = 1 Then
                                 dbCommand.Dispose()
                                 Query = ""
-                                Query = "SELECT IDENT_CURRENT('cabecera_voucher')"
+                                Query = "SELECT @@IDENTITY"
                                 dbCommand = db.GetSqlStringCommand(Query)
                                 dbCommand.CommandTimeout = 100000000
                                 idvoucher = db.ExecuteScalar(dbCommand, transaction)
@@ -504,7 +504,7 @@ Public Class Voucher_DAO
                             If db.ExecuteNonQuery(dbCommand, transaction) = 1 Then
                                 dbCommand.Dispose()
                                 Query = ""
-                                Query = "SELECT IDENT_CURRENT('cabecera_voucher')"
+                                Query = "SELECT @@IDENTITY"
                                 dbCommand = db.GetSqlStringCommand(Query)
                                 dbCommand.CommandTimeout = 100000000
                                 idvoucher = db.ExecuteScalar(dbCommand, transaction)
@@ -672,7 +672,7 @@ Public Class Voucher_DAO
                     If db.ExecuteNonQuery(dbCommand, transaction) = 1 Then
                         dbCommand.Dispose()
                         Query = ""
-                        Query = "SELECT IDENT_CURRENT('cabecera_voucher')"
+                        Query = "SELECT @@IDENTITY"
                         dbCommand = db.GetSqlStringCommand(Query)
                         dbCommand.CommandTimeout = 100000000
                         idvoucher = db.ExecuteScalar(dbCommand, transaction)
@@ -1351,7 +1351,7 @@ Public Class Voucher_DAO
                     If db.ExecuteNonQuery(dbCommand, transaction) = 1 Then
                         dbCommand.Dispose()
                         Query = ""
-                        Query = "SELECT IDENT_CURRENT('cabecera_voucher')"
+                        Query = "SELECT @@IDENTITY"
                         dbCommand = db.GetSqlStringCommand(Query)
                         dbCommand.CommandTimeout = 100000000
                         idvoucher = db.ExecuteScalar(dbCommand, transaction)
