@@ -155,11 +155,13 @@ Public Class Incidentes_DAO
                     End If
                 Catch exTr As Exception
                     tx.Rollback()
-                    Throw New System.Exception(exTr.Message)
+                    Throw
                 End Try
             End Using
-        Catch ex As Exception
+        Catch ex As SqlClient.SqlException When ex.Number = 547
             Throw New System.Exception("No se puede eliminar este registro, esta siendo usado")
+        Catch ex As Exception
+            Throw New System.Exception(ex.Message)
         End Try
 
     End Function

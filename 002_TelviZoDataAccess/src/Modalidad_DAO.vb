@@ -149,11 +149,13 @@ Public Class Modalidad_DAO
                     End If
                 Catch ex As Exception
                     tx.Rollback()
-                    Throw New Exception(ex.Message)
+                    Throw
                 End Try
             End Using
-        Catch ex As Exception
+        Catch ex As SqlClient.SqlException When ex.Number = 547
             Throw New Exception("No se puede eliminar este registro, esta siendo usado")
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 

@@ -180,11 +180,13 @@ Public Class Modulo_Comercial_DAO
                     End If
                 Catch ex As Exception
                     trx.Rollback()
-                    Throw New Exception(ex.Message)
+                    Throw
                 End Try
             End Using
-        Catch ex As Exception
+        Catch ex As SqlException When ex.Number = 547
             Throw New Exception("No se puede eliminar este registro, esta siendo usado")
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
 
     End Function

@@ -147,11 +147,13 @@ Public Class ParametroTiendaLinea_DAO
                     End If
                 Catch ex As Exception
                     t.Rollback()
-                    Throw New Exception(ex.Message)
+                    Throw
                 End Try
             End Using
-        Catch ex As Exception
+        Catch ex As SqlException When ex.Number = 547
             Throw New Exception("No se puede eliminar este registro, esta siendo usado")
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 End Class

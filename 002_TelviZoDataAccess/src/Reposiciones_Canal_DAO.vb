@@ -163,12 +163,14 @@ Public Class Reposiciones_Canal_DAO
 
                 Catch ex As Exception
                     dbTran.Rollback()
-                    Throw New Exception(ex.Message)
+                    Throw
 
                 End Try
             End Using
-        Catch ex As Exception
+        Catch ex As SqlException When ex.Number = 547
             Throw New Exception("No se puede eliminar este registro, esta siendo usado")
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
