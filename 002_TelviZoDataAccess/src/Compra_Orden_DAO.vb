@@ -81,7 +81,7 @@ Partial Public Class Compra_Orden_DAO
                   "LEFT JOIN m_personas b WITH(NOLOCK) ON a.idpersona=b.idpersona " & _
                   "LEFT JOIN m_moneda d WITH(NOLOCK) ON a.codigo_moneda=d.codigo_moneda LEFT JOIN m_estados f WITH(NOLOCK) ON a.codigo_estado=f.codigo_estado " & _
                   "left join proyectos e WITH(NOLOCK) on a.idproyecto = e.idproyecto " & _
-                  "LEFT JOIN auditoria_movimientos am WITH(NOLOCK) on a.idauditoria = am.idauditoria and  am.idestado=1 " & _
+                  "LEFT JOIN auditoria_movimientos am WITH(NOLOCK) on a.idauditoria = am.idauditoria and  am.idestado=1 and am.secuencia=(select min(secuencia) from auditoria_movimientos WITH(NOLOCK) where idauditoria=a.idauditoria and idestado=1) " & _
                   "LEft JOIN sys_usuarios su WITH(NOLOCK) on su.codigo_usuario=am.usuario " & _
                   "WHERE 1=1 and a.idempresa = ' " & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' "
         If Fecha_Inicio <> Nothing And Fecha_Fin <> Nothing Then
@@ -167,7 +167,7 @@ Partial Public Class Compra_Orden_DAO
                   "LEFT JOIN m_personas b WITH(NOLOCK) ON a.idpersona=b.idpersona " & _
                   "LEFT JOIN m_moneda d WITH(NOLOCK) ON a.codigo_moneda=d.codigo_moneda LEFT JOIN m_estados f WITH(NOLOCK) ON a.codigo_estado=f.codigo_estado " & _
                   "left join proyectos e WITH(NOLOCK) on a.idproyecto = e.idproyecto " & _
-                  "LEFT JOIN auditoria_movimientos am WITH(NOLOCK) on a.idauditoria = am.idauditoria and  am.idestado=1 " & _
+                  "LEFT JOIN auditoria_movimientos am WITH(NOLOCK) on a.idauditoria = am.idauditoria and  am.idestado=1 and am.secuencia=(select min(secuencia) from auditoria_movimientos WITH(NOLOCK) where idauditoria=a.idauditoria and idestado=1) " & _
                   "LEft JOIN sys_usuarios su WITH(NOLOCK) on su.codigo_usuario=am.usuario " & _
                   "WHERE 1=1 and a.idempresa = '" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' and isnull(flag_complementaria,'N') = 'N' "
 
@@ -237,7 +237,7 @@ Partial Public Class Compra_Orden_DAO
                       "LEFT JOIN m_personas b WITH(NOLOCK) ON a.idpersona=b.idpersona " & _
                       "LEFT JOIN m_moneda d WITH(NOLOCK) ON a.codigo_moneda=d.codigo_moneda LEFT JOIN m_estados f WITH(NOLOCK) ON a.codigo_estado=f.codigo_estado " & _
                       "left join proyectos e WITH(NOLOCK) on a.idproyecto = e.idproyecto " & _
-                      "LEFT JOIN auditoria_movimientos am WITH(NOLOCK) on a.idauditoria = am.idauditoria and  am.idestado=1 " & _
+                      "LEFT JOIN auditoria_movimientos am WITH(NOLOCK) on a.idauditoria = am.idauditoria and  am.idestado=1 and am.secuencia=(select min(secuencia) from auditoria_movimientos WITH(NOLOCK) where idauditoria=a.idauditoria and idestado=1) " & _
                       "LEft JOIN sys_usuarios su WITH(NOLOCK) on su.codigo_usuario=am.usuario " & _
                       "WHERE 1=1 and a.idempresa = '" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "'  and isnull(flag_complementaria,'N') = 'S'  "
 
