@@ -144,7 +144,7 @@ Partial Public Class ConsultasStock_DAO
                       "from detalle_kardex d with(nolock) " & _
                       "inner join CABECERA_KARDEX c with(nolock) on c.IDKARDEX=d.IDKARDEX " & _
                       "left join ALMACENES_MOVIMIENTOS m with(nolock) on m.IDMOVIMIENTO = c.IDMOVIMIENTO " & _
-                      "where c.CODIGO_ESTADO <> '05' and c.IDEMPRESA = 1 and c.FECHA <= @fecha and year(c.FECHA)=year(@fecha) and c.idalmacen in ( " & listaAlmacenes & " ) " & _
+                      "where c.CODIGO_ESTADO <> '05' and c.IDEMPRESA = @idempresa and c.FECHA <= @fecha and year(c.FECHA)=year(@fecha) and c.idalmacen in ( " & listaAlmacenes & " ) " & _
                       "group by d.CODIGO_PRODUCTO, idalmacen " & _
                       "union all " & _
                       "select codigo_producto, SUM(stock_inicial) As STOCK, idalmacen " & _
@@ -165,6 +165,8 @@ Partial Public Class ConsultasStock_DAO
             cmd = db.GetSqlStringCommand(cadSQL)
             cmd.Parameters.Add(New SqlParameter("@fecha", SqlDbType.VarChar))
             cmd.Parameters("@fecha").Value = Left(MiFecha(Fecha), 8)
+            cmd.Parameters.Add(New SqlParameter("@idempresa", SqlDbType.Int))
+            cmd.Parameters("@idempresa").Value = System.Configuration.ConfigurationManager.AppSettings("idempresa")
             For i As Integer = 0 To almacenes.Length - 1
                 cmd.Parameters.Add(New SqlParameter(nombresAlmacen(i), SqlDbType.VarChar))
                 cmd.Parameters(nombresAlmacen(i)).Value = Trim(almacenes(i))

@@ -225,7 +225,7 @@ Partial Public Class ConsultasStock_DAO
                                 & " left join cabecera_documento_caja q  with(nolock) on a.codigo_empresa=q.codigo_empresa and c.codigo_movimiento_caja=q.codigo_movimiento_caja" _
                                 & " left join documentos r  with(nolock) on q.codigo_documento=r.codigo_documento" _
                                 & " left join m_generico_productos s  with(nolock) on b.codigo_generico=s.codigo_generico and a.codigo_empresa=s.codigo_empresa" _
-                                & " where c.codigo_empresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' and c.codigo_estado<>'05' and i.codigo_estado='01' and c.fecha between '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
+                                & " where c.codigo_empresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' and c.codigo_estado<>'05' and i.codigo_estado='01' and c.fecha >= '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' and c.fecha < '" & Definiciones.MiFecha(Fecha_Fin.Date.AddDays(1)) & "' "
         If Filtro <> "" Then
             Consulta &= "and " & Filtro & " "
         End If
