@@ -156,7 +156,7 @@ Partial Public Class ConsultasVentasCaja_DAO
                     oDataColumn.ColumnName = fila3("codigo_forma_pagoventa")
 
 
-                    If fila3("abreviado") <> "" Then
+                    If Not IsDBNull(fila3("abreviado")) AndAlso fila3("abreviado") <> "" Then
                         oDataColumn.Namespace = fila3("abreviado")
                     Else
                         oDataColumn.Namespace = fila3("forma_pagoventa")
