@@ -46,7 +46,7 @@ Partial Public Class DocumentoVentaDAO
                             ' The next movement is the highest codigo_movimiento_caja of the
                             ' table written below for this company plus one, as NuevoNotaCredito
                             ' numbers. For example, 1520 becomes 1521, and an empty table gives 1.
-                            queryString = "SELECT TOP 1 codigo_movimiento_caja AS idtransaccion FROM cabecera_documento_caja WHERE codigo_empresa=@codigo_empresa ORDER BY codigo_movimiento_caja DESC"
+                            queryString = "SELECT TOP 1 codigo_movimiento_caja AS idtransaccion FROM cabecera_documento_caja with (updlock, holdlock) WHERE codigo_empresa=@codigo_empresa ORDER BY codigo_movimiento_caja DESC"
 
                             comm = db.GetSqlStringCommand(queryString)
                             db.AddInParameter(comm, "@codigo_empresa", DbType.String, Configuration.ConfigurationManager.AppSettings("codigo_empresa"))

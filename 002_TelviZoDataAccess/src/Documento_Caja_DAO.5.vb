@@ -15,7 +15,7 @@ Partial Public Class Documento_Caja_DAO
     ''' </summary>
     Public Shared Function NuevoNotaCredito(ByVal BE As Documento_Caja_BE, ByVal flag_numerador_caja As String, ByVal BE_Kardex As Kardex_POS_BE) As String
         Dim correlativo As Integer
-        Dim sql As String = "select top 1 codigo_movimiento_caja from cabecera_documento_caja where codigo_empresa=@codigo_empresa order by codigo_movimiento_caja desc"
+        Dim sql As String = "select top 1 codigo_movimiento_caja from cabecera_documento_caja with (updlock, holdlock) where codigo_empresa=@codigo_empresa order by codigo_movimiento_caja desc"
         Dim db As New SqlDatabase(General.Conexion)
         Dim dbCommand As DbCommand = db.GetSqlStringCommand(sql)
         ' Appending "" turns a missing app setting (Nothing) into an empty string, so the
@@ -23,6 +23,7 @@ Partial Public Class Documento_Caja_DAO
         db.AddInParameter(dbCommand, "@codigo_empresa", DbType.String, ConfigurationManager.AppSettings("codigo_empresa") & "")
         Dim filas As Integer = 0
         Dim filas_kardex As Integer = 0
+        Dim confirmado As Boolean = False
 
         Try
             Using dbConnection As DbConnection = db.CreateConnection()
@@ -218,6 +219,7 @@ Partial Public Class Documento_Caja_DAO
                                     ' The kardex detail call below does not receive this
                                     ' transaction.
                                     dbTransaction.Commit()
+                                    confirmado = True
                                     If filas_kardex > 0 Then
                                         If Kardex_POS_DAO.NuevoVenta_Detalle(BE_Kardex, filas_kardex, False) Then
                                             Return documento
@@ -229,10 +231,10 @@ Partial Public Class Documento_Caja_DAO
                     End If
                     ' Every failed row-count check reaches this point, and the caller gets an
                     ' empty string.
-                    dbTransaction.Rollback()
+                    If Not confirmado Then dbTransaction.Rollback()
                     Return ""
                 Catch ex As Exception
-                    dbTransaction.Rollback()
+                    If Not confirmado Then dbTransaction.Rollback()
                     ' Callers receive a plain Exception that carries only the message. The
                     ' original exception type and stack trace are not kept.
                     Throw New Exception(ex.Message)

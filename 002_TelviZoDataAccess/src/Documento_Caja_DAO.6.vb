@@ -17,7 +17,7 @@ Partial Public Class Documento_Caja_DAO
         Dim db As Database = New SqlDatabase(General.Conexion)
         Dim cmd As DbCommand
         ''sacando el numero maximo
-        Sql = "select top 1 codigo_movimiento_caja from cabecera_documento_caja where codigo_empresa='" & configurationManager.AppSettings("codigo_empresa") & "' order by codigo_movimiento_caja desc"
+        Sql = "select top 1 codigo_movimiento_caja from cabecera_documento_caja with (updlock, holdlock) where codigo_empresa='" & configurationManager.AppSettings("codigo_empresa") & "' order by codigo_movimiento_caja desc"
 
         cmd = db.GetSqlStringCommand(Sql)
 
@@ -25,6 +25,7 @@ Partial Public Class Documento_Caja_DAO
         ' detail line's key.
         Dim NroMax As Integer = 0
         Dim Cantidad_Filas As Integer = 0
+        Dim confirmado As Boolean = False
 
         Try
             Using cn As DbConnection = db.CreateConnection
@@ -161,6 +162,7 @@ Partial Public Class Documento_Caja_DAO
                             Dim codigo_kardex_pos As Int32 = Kardex_POS_DAO.NuevoVenta_Cabecera(BE_Kardex, NroMax, BE.Documento, tx)
                             If codigo_kardex_pos > 0 Then
                                 tx.Commit()
+                                confirmado = True
 
                                 If codigo_kardex_pos > 0 Then
                                     ' Runs after the commit and is passed no transaction.
@@ -172,13 +174,13 @@ Partial Public Class Documento_Caja_DAO
                             End If
                         End If
                     End If
-                    tx.Rollback()
+                    If Not confirmado Then tx.Rollback()
                     ' In a String function this returns "0".
                     Return 0
                 Catch ex As Exception
                     ' Only the message is kept in the new exception; the original type and stack
                     ' trace are lost.
-                    tx.Rollback()
+                    If Not confirmado Then tx.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
             End Using

@@ -135,7 +135,7 @@ Partial Public Class Documento_Transaccion_DAO
                 row("vcImporteTotal") = BE.Importe_Total
             End If
             Dim NLetra As New SPM.NumLetra
-            row("MontoLetra") = NLetra.Convertir(BE.Importe_Total.ToString, True, "PEN")
+            row("MontoLetra") = NLetra.Convertir(BE.Importe_Total.ToString, True, strMONEDA)
             If BE.RucCliente = System.Configuration.ConfigurationManager.AppSettings("doc_auxiliar_pos") Then
                 row("cTipoDocumentoAdquiriente") = "0"
                 row("vcRucAdquiriente") = ""
@@ -186,7 +186,7 @@ Partial Public Class Documento_Transaccion_DAO
             row("IMPORTE_ICBPER") = "0.00"
             row("flagAutorizado") = BE.flagAutorizado.ToString
             row("FlagTransferenciaGratuita") = IIf(BE.FlagTransferenciaGratuita = Nothing, "N", BE.FlagTransferenciaGratuita)
-            row("vcFirmaDigital") = String.Concat(row("cRucEmisor").ToString() & "|6|" & row("cNumeroDocumento").ToString().Replace("-", "|").ToString() & "|" & row("vcIGV").ToString() & "|" & row("vcImporteTotal").ToString() & "|" & Definiciones.MiFechaDDMMYYY(BE.Fecha_Documento) & "|" & row("cTipoDocumentoAdquiriente").ToString() & "|" & row("vcRucAdquiriente").ToString() & "|")
+            row("vcFirmaDigital") = String.Concat(row("cRucEmisor").ToString() & "|" & row("cTipoDocumentoEmisor").ToString() & "|" & row("cNumeroDocumento").ToString().Replace("-", "|").ToString() & "|" & row("vcIGV").ToString() & "|" & row("vcImporteTotal").ToString() & "|" & Definiciones.MiFechaDDMMYYY(BE.Fecha_Documento) & "|" & row("cTipoDocumentoAdquiriente").ToString() & "|" & row("vcRucAdquiriente").ToString() & "|")
             ds.Tables(0).Rows.Add(row)
             Try
                 Dim c As Integer = 0

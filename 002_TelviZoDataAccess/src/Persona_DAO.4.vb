@@ -28,7 +28,7 @@ Partial Public Class Persona_DAO
                 Dim trans As DbTransaction = dbConnection.BeginTransaction
 
                 Try
-                    strSQLString = "SELECT TOP 1 idpersona FROM m_personas ORDER BY idpersona DESC"
+                    strSQLString = "SELECT TOP 1 idpersona FROM m_personas WITH (UPDLOCK, HOLDLOCK) ORDER BY idpersona DESC"
                     dbCommand = db.GetSqlStringCommand(strSQLString)
                     dbCommand.CommandTimeout = 100000000
                     Using dr As DbDataReader = db.ExecuteReader(dbCommand, trans)

@@ -15,7 +15,7 @@ Partial Public Class Persona_DAO
     ''' </summary>
     Public Shared Function Nuevo(ByVal BE As Persona_BE.RsBE, ByVal transaction As IDbTransaction) As Integer
         Dim db As New SqlDatabase(General.Conexion)
-        Dim cmd As DbCommand = db.GetSqlStringCommand("SELECT ISNULL(MAX(idpersona),0)+1 FROM m_personas")
+        Dim cmd As DbCommand = db.GetSqlStringCommand("SELECT ISNULL(MAX(idpersona),0)+1 FROM m_personas WITH (UPDLOCK, HOLDLOCK)")
         cmd.CommandTimeout = 100000000
         Dim idpersona As Integer = db.ExecuteScalar(cmd, transaction)
         Dim Nombres As String = Trim(If(BE.Nombres, "")).ToUpper()
