@@ -78,7 +78,7 @@ Partial Public Class EntityMapper
             Return True
         End If
 
-        ' The primary key is named PK_INVENTARIOS_IMAGENES. Constraint names must be unique within
+        ' The primary key is named PK_FIRMAS_IMAGENES. Constraint names must be unique within
         ' the schema, so the CREATE fails if another table already uses that name.
         Dim sSql As String = "CREATE TABLE [dbo].[FIRMAS_IMAGENES]( " & _
 "	[idfirma] [int] IDENTITY(1,1) NOT NULL, " & _
@@ -86,7 +86,7 @@ Partial Public Class EntityMapper
 "	[codigo_usuario] [varchar](30) NULL, " & _
 "	[imagen] [image] NULL, " & _
 "	[idauditoria] [int] NULL, " & _
-" CONSTRAINT [PK_INVENTARIOS_IMAGENES] PRIMARY KEY CLUSTERED " & _
+" CONSTRAINT [PK_FIRMAS_IMAGENES] PRIMARY KEY CLUSTERED " & _
 "( " & _
 "	[idfirma] ASC " & _
 ")WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [PRIMARY] " & _

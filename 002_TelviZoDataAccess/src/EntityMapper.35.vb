@@ -244,11 +244,11 @@ Partial Public Class EntityMapper
     End Function
 
     Public Shared Function Campo_add_FLAG_CONTROL_STOCK_M_PERSONAS_LOCAL() As Boolean
-        If Existe_Campo("FLAG_CONTROL_STOCK", "M_PERSONAS_LOCAL") > 0 Then
+        If Existe_Campo("FLAG_CONTROL_STOCK", "M_PERSONAS_LOCALES") > 0 Then
             Return True
         End If
         Dim strSQL As String
-        strSQL = "alter table M_PERSONAS_LOCAL add FLAG_CONTROL_STOCK char(1)"
+        strSQL = "alter table M_PERSONAS_LOCALES add FLAG_CONTROL_STOCK char(1)"
         Dim db As SqlDatabase = New SqlDatabase(General.Conexion)
         Dim dbC As DbCommand = db.GetSqlStringCommand(strSQL)
         Try

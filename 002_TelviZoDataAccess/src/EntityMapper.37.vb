@@ -161,7 +161,8 @@ Partial Public Class EntityMapper
             dbCommand.Dispose()
 
             'borramos primero la llave foranea de la tabla hija:
-            sql = "ALTER TABLE COMPRAS_ORDEN_KARDEX DROP CONSTRAINT R_245" & p
+            sql = "ALTER TABLE COMPRAS_ORDEN_KARDEX DROP CONSTRAINT R_245"
+            If p IsNot Nothing Then sql &= "; ALTER TABLE compras_orden_detalle_distribucion DROP CONSTRAINT " & p
             dbCommand = db.GetSqlStringCommand(sql)
             dbCommand.CommandTimeout = 100000000
             retorno = db.ExecuteNonQuery(dbCommand) <> 0

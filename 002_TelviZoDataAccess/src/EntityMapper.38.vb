@@ -186,14 +186,17 @@ Partial Public Class EntityMapper
         End Try
     End Function
     Public Shared Function Campo_add_IMPORTE_TOTAL_compras_proforma_proveedor() As Boolean
-        ' IMPORTE_TOTAL is the only column checked, yet the batch below adds six. If IMPORTE_TOTAL
-        ' exists, none of the other five is added, even when some are missing.
-        If Existe_Campo("IMPORTE_TOTAL", "compras_proforma_proveedor ") > 0 Then Return True
+        ' All six columns of the batch below are checked; it is skipped only when all are there.
+        If Existe_Campo("IMPORTE_TOTAL", "compras_proforma_proveedor ") > 0 AndAlso
+          Existe_Campo("PORC_IMPUESTO", "compras_proforma_proveedor ") > 0 AndAlso
+          Existe_Campo("IMPORTE_SUBTOTAL", "compras_proforma_proveedor ") > 0 AndAlso
+          Existe_Campo("IMPORTE_IMPUESTO", "compras_proforma_proveedor ") > 0 AndAlso
+          Existe_Campo("IMPORTE_DESCUENTO", "compras_proforma_proveedor ") > 0 AndAlso
+          Existe_Campo("IMPORTE_INAFECTO", "compras_proforma_proveedor ") > 0 Then Return True
         Dim strSQL As String
-        ' The batch assumes none of the six columns exists yet. If one is already there, SQL
-        ' Server raises a duplicate-column error and the method throws. Statements before the
-        ' failing one may already be applied, because no transaction wraps the batch.
-        strSQL = "alter table compras_proforma_proveedor add PORC_IMPUESTO decimal(18,2);alter table compras_proforma_proveedor add IMPORTE_SUBTOTAL decimal(18,2);alter table compras_proforma_proveedor add IMPORTE_IMPUESTO decimal(18,2);alter table compras_proforma_proveedor add IMPORTE_TOTAL decimal(18,2);alter table compras_proforma_proveedor add IMPORTE_DESCUENTO decimal(18,2);alter table compras_proforma_proveedor add IMPORTE_INAFECTO decimal(18,2);"
+        ' Each of the six columns is added only when it is missing, so a column already there
+        ' (or left by an earlier run that stopped partway) does not make the batch fail.
+        strSQL = "if COL_LENGTH('compras_proforma_proveedor','PORC_IMPUESTO') is null alter table compras_proforma_proveedor add PORC_IMPUESTO decimal(18,2);if COL_LENGTH('compras_proforma_proveedor','IMPORTE_SUBTOTAL') is null alter table compras_proforma_proveedor add IMPORTE_SUBTOTAL decimal(18,2);if COL_LENGTH('compras_proforma_proveedor','IMPORTE_IMPUESTO') is null alter table compras_proforma_proveedor add IMPORTE_IMPUESTO decimal(18,2);if COL_LENGTH('compras_proforma_proveedor','IMPORTE_TOTAL') is null alter table compras_proforma_proveedor add IMPORTE_TOTAL decimal(18,2);if COL_LENGTH('compras_proforma_proveedor','IMPORTE_DESCUENTO') is null alter table compras_proforma_proveedor add IMPORTE_DESCUENTO decimal(18,2);if COL_LENGTH('compras_proforma_proveedor','IMPORTE_INAFECTO') is null alter table compras_proforma_proveedor add IMPORTE_INAFECTO decimal(18,2);"
         Dim db As New SqlDatabase(General.Conexion)
         Dim dbCommand As System.Data.Common.DbCommand = db.GetSqlStringCommand(strSQL)
         Try

@@ -296,9 +296,9 @@ Partial Public Class EntityMapper
     End Function
 
     Public Shared Function Campo_Update_Puerto_Impresion_M_Parametro_PuntoVenta() As Boolean
-        ' Inverse test: skipped only when Existe_Campo returns 0. Otherwise PUERTO_IMPRESION
-        ' is converted to varchar(50), the same width as in M_UBICACIONES.
-        If Existe_Campo("PUERTO_IMPRESION", "M_PARAMETRO_PUNTOVENTA") = 0 Then Return True
+        ' Inverse test: skipped when the table is missing or Existe_Campo returns 0. Otherwise
+        ' PUERTO_IMPRESION is converted to varchar(50), the same width as in M_UBICACIONES.
+        If Existe_Tabla("M_PARAMETRO_PUNTOVENTA") = 0 OrElse Existe_Campo("PUERTO_IMPRESION", "M_PARAMETRO_PUNTOVENTA") = 0 Then Return True
 
         Dim db As New SqlDatabase(General.Conexion())
 
