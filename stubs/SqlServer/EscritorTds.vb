@@ -129,7 +129,7 @@ Friend Class EscritorTds
         Raw(New Byte() {&H9, &H4, &HD0, &H0, &H34})
     End Sub
 
-    Private Shared Function LargoDecimal(precision As Integer) As Integer
+    Friend Shared Function LargoDecimal(precision As Integer) As Integer
         If precision <= 9 Then Return 5
         If precision <= 19 Then Return 9
         If precision <= 28 Then Return 13

@@ -21,6 +21,7 @@ Friend Class SesionSql
     Public ReadOnly BaseDatos As String
     Public EnTransaccion As Boolean
     Public NoCount As Boolean
+    Public XactAbort As Boolean
     Public FmtOnly As Boolean
     Public FilasAfectadas As Long
     Private ReadOnly cn As SqliteConnection
@@ -556,6 +557,7 @@ Friend Class SesionSql
     ''' open transaction was rolled back.</summary>
     Public Function Reiniciar(conservarTransaccion As Boolean) As Boolean
         NoCount = False
+        XactAbort = False
         FmtOnly = False
         If EnTransaccion AndAlso Not conservarTransaccion Then
             Try
@@ -594,9 +596,12 @@ Friend Class SesionSql
         Dim sentencias = Lexico.Dividir(Lexico.Tokenizar(texto))
         Dim tablasFuera = tablasVariables
         tablasVariables = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+        Dim acabado As Boolean = False
         Try
             EjecutarRango(sentencias, 0, sentencias.Count, resultados)
+            acabado = True
         Catch ex As Retorno
+            acabado = True
         Catch ex As ErrorSql
             Throw
         Catch ex As SqliteException
@@ -605,6 +610,8 @@ Friend Class SesionSql
             Console.Error.WriteLine("SqlServer (stand-in): " & ex.ToString() & " <- " & texto)
             Throw New ErrorSql(50000, ex.Message)
         Finally
+            ' SET XACT_ABORT ON: an error rolls back the open transaction
+            If Not acabado AndAlso XactAbort AndAlso EnTransaccion Then RevertirTransaccion()
             For Each tv In tablasVariables
                 Ejecutar("DROP TABLE IF EXISTS temp.[#" & tv.Replace("]", "]]") & "]")
             Next
@@ -1195,6 +1202,7 @@ Friend Class SesionSql
         End If
         If s.Count > 2 AndAlso s(1).Es("NOCOUNT") Then NoCount = s(2).Es("ON")
         If s.Count > 2 AndAlso s(1).Es("FMTONLY") Then FmtOnly = s(2).Es("ON")
+        If s.Count > 2 AndAlso s(1).Es("XACT_ABORT") Then XactAbort = s(2).Es("ON")
         ' other SET options (ANSI_NULLS, QUOTED_IDENTIFIER, DATEFORMAT, ...) change nothing here
     End Sub
 

@@ -473,7 +473,7 @@ Friend Class Traductor
                 Dim r As TipoSql = If(args.Count > 2, InferirTipo(args(2)(0), args(2)(1)), Nothing)
                 Return If(r IsNot Nothing AndAlso r.EsFecha, r, New TipoSql("datetime"))
             Case "DATEDIFF", "DATEPART", "YEAR", "MONTH", "DAY", "LEN", "CHARINDEX", "DATALENGTH", "ISNUMERIC", "PATINDEX",
-                 "ASCII", "OBJECT_ID", "DB_ID", "UNICODE", "SIGN"
+                 "ASCII", "OBJECT_ID", "DB_ID", "UNICODE", "SIGN", "COL_LENGTH"
                 Return New TipoSql("int")
             Case "SUBSTRING", "LEFT", "RIGHT", "REPLACE", "STUFF"
                 Return If(arg0 IsNot Nothing AndAlso arg0.EsTexto, New TipoSql(If(arg0.Base.StartsWith("n"), "nvarchar", "varchar"), arg0.Longitud), New TipoSql("varchar", 8000))
@@ -894,6 +894,17 @@ Friend Class Traductor
                     Dim arg As List(Of Token) = t.GetRange(primero(0), primero(1) - primero(0))
                     Dim nuevo As List(Of Token) = Lexico.Tokenizar("(SELECT rowid FROM main.sqlite_master WHERE type IN ('table','view') AND name = tsql_objname(")
                     nuevo.AddRange(arg)
+                    nuevo.AddRange(Lexico.Tokenizar(") COLLATE NOCASE)"))
+                    t.RemoveRange(i, cierre - i + 1)
+                    t.InsertRange(i, nuevo)
+                Case "COL_LENGTH"
+                    ' COL_LENGTH(table, column): the bytes of the column's type, NULL when the table has no
+                    ' such column
+                    Dim partes As List(Of Integer()) = Lexico.PartirComas(t, i + 2, cierre)
+                    Dim nuevo As List(Of Token) = Lexico.Tokenizar("(SELECT tsql_col_length(p.type) FROM pragma_table_info(tsql_objname(")
+                    nuevo.AddRange(t.GetRange(partes(0)(0), partes(0)(1) - partes(0)(0)))
+                    nuevo.AddRange(Lexico.Tokenizar(")) p WHERE p.name = ("))
+                    nuevo.AddRange(t.GetRange(partes(1)(0), partes(1)(1) - partes(1)(0)))
                     nuevo.AddRange(Lexico.Tokenizar(") COLLATE NOCASE)"))
                     t.RemoveRange(i, cierre - i + 1)
                     t.InsertRange(i, nuevo)
