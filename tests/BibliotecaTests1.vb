@@ -124,6 +124,39 @@ Public Class BibliotecaTests1
         Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_documento_caja WHERE codigo_empresa=@e", "@e", empresa)))
     End Sub
 
+    ' Job 18: the cash closing adds up the day's currency exchanges both ways: 100 dollars bought for
+    ' 350 soles and 180 soles sold for 50 dollars leave 170 soles and -50 dollars.
+    <Fact>
+    Public Sub ConsultasVentasCaja_DAO_Listar_Cierre_Caja_suma_los_cambios_en_ambos_sentidos()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim dia As New Date(2031, 5, 6)
+        For Each cambio In {({"02", 100D, 350D}), ({"01", 180D, 50D})}
+            SqlServerStandIn.Ejecutar("INSERT INTO cambio_dinero_caja (codigo_empresa,codigo_estado,fecha,moneda_origen,importe_origen,importe_cambio) VALUES (@e,'01',@f,@m,@o,@c)",
+                                      "@e", "0" & empresa, "@f", dia, "@m", cambio(0), "@o", cambio(1), "@c", cambio(2))
+        Next
+
+        Dim cierre As DataTable = ConsultasVentasCaja_DAO.Listar_Cierre_Caja("", "", empresa, "1", dia, dia)
+
+        Dim fila As DataRow = cierre.Select("codigo_forma_pagoventa='999'").Single()
+        Assert.Equal(170D, CDec(fila("imp_s")))
+        Assert.Equal(-50D, CDec(fila("imp_d")))
+    End Sub
+
+    ' Job 18: two movements of one cash document that pay with the same earlier document each file
+    ' their counter-movement under it with a sequence of its own.
+    <Fact>
+    Public Sub DocumentoVentaDAO_Nuevo_Movimiento_numera_cada_contramovimiento_del_mismo_documento()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        SqlServerStandIn.Ejecutar("INSERT INTO movimiento_documento_caja (codigo_empresa,codigo_movimiento_caja,secuencia_movimiento,importe_total) VALUES (@e,40,1,-50)", "@e", empresa)
+        Dim pago = Function(secuencia As Integer) New Documento_Caja_BE.MovimientoBE With {.Secuencia_Movimiento = secuencia, .Fecha = Today, .Tipo_Cambio = 3.7D,
+            .Codigo_Movimiento_Caja_Ref = 40, .Flag_NC_Otro_Pos = "N", .Codigo_Forma_PagoVenta = "006", .Codigo_Moneda = "01", .Importe_Total = 20D}
+        Dim documento As New Documento_Caja_BE With {.Codigo_Movimiento_Caja = 50, .Movimientos = New List(Of Documento_Caja_BE.MovimientoBE) From {pago(1), pago(2)}}
+
+        Assert.True(DocumentoVentaDAO.Nuevo_Movimiento(documento, Nothing, Nothing))
+
+        Assert.Equal(3, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(DISTINCT secuencia_movimiento) FROM movimiento_documento_caja WHERE codigo_empresa=@e AND codigo_movimiento_caja=40", "@e", empresa)))
+    End Sub
+
     ' Job 18: a new gift card is recorded with its one movement: the card, its head-office header
     ' and the movement line.
     <Fact>
@@ -215,6 +248,19 @@ Public Class BibliotecaTests1
         Assert.Equal(7, CInt(SqlServerStandIn.Ejecutar("SELECT num_ingreso FROM almacenes_empresas WHERE idalmacen=@a", "@a", idalmacen)))
     End Sub
 
+    ' Job 20: with no movement type chosen, the warehouse notes of every type are listed.
+    <Fact>
+    Public Sub ConsultasStock_DAO_PartesAlmacen_sin_tipo_lista_todos_los_partes()
+        Dim idempresa As Integer = NuevaEmpresa()
+        SqlServerStandIn.Ejecutar("INSERT INTO cabecera_kardex (codigo_empresa,codigo_almacen,codigo_guia_almacen,fecha,glosa,codigo_estado,numero_documento) VALUES (@e,'01',1,@f,'PARTE','01',1)", "@e", CStr(idempresa), "@f", Today.AddHours(12))
+        SqlServerStandIn.Ejecutar("INSERT INTO detalle_kardex (secuencia,codigo_empresa,codigo_almacen,codigo_guia_almacen,codigo_movimiento,cantidad) VALUES (1,@e,'01',1,'01',4)", "@e", CStr(idempresa))
+
+        Dim partes As DataTable = ConsultasStock_DAO.PartesAlmacen("01", "", Today, Today)
+
+        Assert.Equal("PARTE", partes.Rows.Cast(Of DataRow)().Single()("glosa"))
+        Assert.Equal(4D, CDec(partes.Rows(0)("cantidad")))
+    End Sub
+
     ' Job 21: a new product is written with its purchase code, characteristic and list price, and read back.
     <Fact>
     Public Sub Producto_DAO_Nuevo_graba_el_producto_y_sus_precios()
@@ -290,6 +336,17 @@ Public Class BibliotecaTests1
         Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM m_personas_clientes WHERE idpersona=@p", "@p", idpersona)))
     End Sub
 
+    ' Job 23: a seller's edited abbreviation is saved with the rest of its data.
+    <Fact>
+    Public Sub ClienteVendedor_DAO_Actualiza_graba_el_abreviado()
+        Dim vendedor As New ClienteVendedor_BE With {.Vendedor = "ANA QUISPE", .Abreviado = "ANA", .Codigo_Estado = "01", .Documento_Identidad = "", .Telefono = ""}
+        vendedor.Codigo_Vendedor = CStr(ClienteVendedor_DAO.Nuevo(vendedor))
+        vendedor.Abreviado = "AQUISPE"
+
+        Assert.True(ClienteVendedor_DAO.Actualiza(vendedor))
+        Assert.Equal("AQUISPE", ClienteVendedor_DAO.Obtener(CInt(vendedor.Codigo_Vendedor)).Abreviado)
+    End Sub
+
     ' Job 24: a purchase order is numbered for the company and its lines are listed back.
     <Fact>
     Public Sub Compra_Orden_DAO_Nuevo_graba_la_orden_con_sus_lineas()
@@ -313,6 +370,24 @@ Public Class BibliotecaTests1
         Assert.Equal(100D, CDec(lineas.Rows(0)("importe_total")))
     End Sub
 
+    ' Job 24: a purchase request keeps its lines' purchase type when it is edited.
+    <Fact>
+    Public Sub Compra_Solicitud_DAO_Actualiza_conserva_el_tipo_de_compra()
+        NuevaEmpresa()
+        Dim solicitud As New Compra_Solicitud_BE With {.Fecha_Solicitud = Today, .Fecha_entrega = Today.AddDays(7), .Observacion = "UTILES", .Codigo_moneda = "01",
+            .Tipo_cambio = 3.7D, .Titulo_uso = "", .Area_trabajo = "",
+            .Detalles = New List(Of Compra_Solicitud_BE.DetalleBE) From {
+                New Compra_Solicitud_BE.DetalleBE With {.Codigo_Producto = "P001", .IdAlmacen = 1, .Descripcion_Articulo = "PAPEL", .Flag_InAfecto = "N",
+                                                        .Cantidad_Solicitada = 5D, .Precio_Referencial = 2D, .Importe_total = 10D, .Codigo_UniMed = "UND", .Centro_costo = "",
+                                                        .Obs_Item = "", .Fecha_Entrega = Today, .Codigo_estado = "03", .Cuenta = "", .Tipo_compra = "02",
+                                                        .Distribuciones = New List(Of Compra_Solicitud_BE.DetalleBE.DetalleDistribucionBE)}}}
+        solicitud.IdSolicitud = Compra_Solicitud_DAO.Nuevo(solicitud, Nothing)
+        solicitud.Observacion = "UTILES DE OFICINA"
+
+        Assert.True(Compra_Solicitud_DAO.Actualiza(solicitud))
+        Assert.Equal("02", Convert.ToString(Compra_Solicitud_DAO.Listar_Todos_Detalles(solicitud.IdSolicitud).Rows.Cast(Of DataRow)().Single()("tipo_compra")))
+    End Sub
+
     ' Job 31: a configuration item is written into soluflex_cpe..Configuracion inside a transaction, even when
     ' that database is first reached there, and read back.
     <Fact>
@@ -322,6 +397,20 @@ Public Class BibliotecaTests1
         Assert.True(Configuracion_DAO.Nuevo(New Configuracion_BE With {.IdTabla = 7, .IdItem = 1, .vcValor = valor, .vcAbreviatura = "CFG", .bEstado = "1"}))
 
         Assert.Single(Configuracion_DAO.Listar_Todas_Configuraciones().Select("vcValor = '" & valor & "'"))
+    End Sub
+
+    ' Job 31: changing one item of a configuration table that holds two items changes that item alone.
+    <Fact>
+    Public Sub Configuracion_DAO_Actualiza_cambia_solo_su_item()
+        Dim tabla As Integer = azar.Next(1000, 999999)
+        For item As Integer = 1 To 2
+            Assert.True(Configuracion_DAO.Nuevo(New Configuracion_BE With {.IdTabla = tabla, .IdItem = item, .vcValor = "V" & item, .vcAbreviatura = "CFG", .bEstado = "1"}))
+        Next
+
+        Assert.True(Configuracion_DAO.Actualiza(New Configuracion_BE With {.IdTabla = tabla, .IdItem = 2, .vcValor = "NUEVO", .vcAbreviatura = "CFG", .bEstado = "1"}))
+
+        Dim items As DataRow() = Configuracion_DAO.Listar_Todas_Configuraciones().Select("IdTabla = " & tabla, "IdItem")
+        Assert.Equal({"V1", "NUEVO"}, items.Select(Function(f) CStr(f("vcValor"))).ToArray())
     End Sub
 
     ''' <summary>An empty table with the columns of a database table in their order: the DAOs' bulk copies
@@ -377,8 +466,7 @@ Public Class BibliotecaTests1
         Assert.Single(dao.traerSucursales(id).Rows)
     End Sub
 
-    ' Job 24: approving a supplier agreement writes its state on a second connection while the transaction of
-    ' its audit movement is open; the write goes through at once and both stay.
+    ' Job 24: approving a supplier agreement writes its state in the transaction of its audit movement; both stay.
     <Fact>
     Public Sub AcuerdoProveedor_DAO_aprobarOC_aprueba_el_acuerdo_al_instante()
         Dim acuerdo As New AcuerdosProveedor_BE With {.IdEmpresa = 1, .IdProveedor = 5, .Codigo_moneda = "01", .Titulo = "TEMPORADA", .Fecha_inicio = Today,
@@ -392,5 +480,23 @@ Public Class BibliotecaTests1
         Assert.InRange(reloj.Elapsed.TotalSeconds, 0, 5)
         Assert.Equal("25", SqlServerStandIn.Ejecutar("SELECT codigo_estado FROM acuerdo_proveedor_cabecera WHERE idacuerdo = @i", "@i", id))
         Assert.Equal("APROBACION DE AC", SqlServerStandIn.Ejecutar("SELECT glosa FROM auditoria_movimientos WHERE idauditoria = @a AND idestado = 2", "@a", acuerdo.IdAuditoria))
+    End Sub
+
+    ' Job 24: on a machine whose culture writes decimals with a comma, a line with a fractional amount is saved as it is.
+    <Fact>
+    Public Sub AcuerdoProveedor_DAO_nuevo_guarda_los_decimales_en_cualquier_cultura()
+        Dim cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Try
+            Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("es-ES")
+            Dim acuerdo As New AcuerdosProveedor_BE With {.IdEmpresa = 1, .IdProveedor = 5, .Codigo_moneda = "01", .Titulo = "TEMPORADA", .Fecha_inicio = Today,
+                .Fecha_caducidad = Today.AddMonths(6), .Fecha_registro = Today, .Detalles = New List(Of AcuerdosProveedor_BE.DetalleBE) From {
+                    New AcuerdosProveedor_BE.DetalleBE With {.Codigo_producto = "AP2", .Codigo_unimed = "UND", .Importe = 12.5D, .Porc_descuento = 2.5D, .Producto = "POLO"}}}
+
+            Dim id As Integer = AcuerdoProveedor_DAO.nuevo(acuerdo)
+
+            Assert.Equal(12.5D, CDec(SqlServerStandIn.Ejecutar("SELECT importe FROM acuerdo_proveedor_detalle WHERE idacuerdo = @i", "@i", id)))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
     End Sub
 End Class

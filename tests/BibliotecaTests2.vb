@@ -72,6 +72,25 @@ Public Class BibliotecaTests2
         Assert.Equal({10000, 10001}, numeros)
     End Sub
 
+    ' Job 25: a dispatch of another company cannot be deleted from this one: its lines stay.
+    <Fact>
+    Public Sub Despachos_DAO_eliminar_no_borra_las_lineas_de_otra_empresa()
+        Dim dao As New Despachos_DAO
+        Dim despacho As New Despachos_BE With {.Fecha = New Date(2031, 5, 10), .Glosa = "DESPACHO A TIENDA", .Detalles = New List(Of Despachos_BE.DetelleBE) From {
+            New Despachos_BE.DetelleBE With {.Secuencia = 1, .Codigo_producto = "P" & Clave(), .Cantidad = 3D, .idempresa = 2, .glosa_detalle = ""}}}
+        Try
+            ConfigurationManager.AppSettings.Set("idempresa", "2")
+            Assert.True(dao.nuevo(despacho))
+            ConfigurationManager.AppSettings.Set("idempresa", "1")
+
+            Assert.False(dao.eliminar(despacho.Codigo_despacho))
+
+            Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_despacho WHERE codigo_despacho=@d", "@d", despacho.Codigo_despacho)))
+        Finally
+            ConfigurationManager.AppSettings.Set("idempresa", "1")
+        End Try
+    End Sub
+
     ' Job 26: a bank movement is saved with its detail lines under the next number of the account
     ' and read back.
     <Fact>
@@ -243,6 +262,16 @@ Public Class BibliotecaTests2
 
         Assert.Equal("N", SqlServerStandIn.Ejecutar("SELECT flag_predeterminado FROM m_tipo_producto WHERE tipo_producto=@t", "@t", tipo))
         Assert.Equal("N", SqlServerStandIn.Ejecutar("SELECT flag_requiere_proveedor FROM m_tipo_producto WHERE tipo_producto=@t", "@t", tipo))
+    End Sub
+
+    ' Job 15: a proforma table that already has five of the six amount columns gets the sixth.
+    <Fact>
+    Public Sub Actualizar_BD_DAO_agrega_a_la_proforma_la_columna_que_le_falta()
+        SqlServerStandIn.Ejecutar("ALTER TABLE compras_proforma_proveedor DROP COLUMN IMPORTE_TOTAL")
+
+        Assert.True(Actualizar_BD_DAO.Campo_add_IMPORTE_TOTAL_compras_proforma_proveedor())
+
+        Assert.Equal(1, EntityMapper.Existe_Campo("IMPORTE_TOTAL", "compras_proforma_proveedor"))
     End Sub
 
     ' Job 15: FormatNum is found among the database's functions, so the upgrade does not create it again.

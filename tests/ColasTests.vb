@@ -56,6 +56,19 @@ Public Class ColasTests
         Assert.Equal(publicado, Mensajes(cola, True))
     End Sub
 
+    ' The published sale carries its generic-print flag (FLAG_GENERICO), not the migrated flag.
+    <Fact>
+    Public Sub ColasAsincronasPublicaElFlagDeImpresionGenericaDeLaVenta()
+        Dim cn As String = General.Conexion("ASINCRONO")
+        Ejecutar(cn, "INSERT INTO CABECERA_DOCUMENTO (idempresa,fecha_documento,codigo_documento,numero_serie,numero_documento,idsucursal,identidad,idpersona,codigo_estado,FLAG_GENERACION_COLAS,FLAG_GENERICO,FLAG_MIGRADO) " &
+                     "VALUES (1,GETDATE(),'03',7,@numero,1,'12345678',0,'01','NO','S','N')", numero)
+
+        Call New Main_Inicio().ColasAsincronas()
+
+        Dim venta As DocumentoVentaAsincrono_BE = Mensajes("venta_asincrona_slx" & prefijo, True).Select(Function(m) New JavaScriptSerializer().Deserialize(Of DocumentoVentaAsincrono_BE)(m)).Single(Function(v) v.Numero_Documento = numero)
+        Assert.Equal("S N", venta.Flag_Imprime_Generico & " " & venta.Flag_Migrado)
+    End Sub
+
     ' EnviarColasValidacion asks, for each pending record, that its sale be validated, and records
     ' the request as done.
     <Fact>

@@ -1,3 +1,4 @@
+Imports System.Configuration
 Imports System.Data.SqlClient
 Imports System.Diagnostics
 Imports System.IO
@@ -131,6 +132,28 @@ Public Class EnvioApiTests
             Assert.Contains("PROCESO=" & proceso.ToUpper() & " | EVENTO=WATCHDOG_LIBERA_PROCESO ", LineasDelLog())
             Assert.Equal("OK", Validado(fila))
         Next
+    End Sub
+
+    ' Job 7 beside job 8: when the local queue cannot start (the store's database does not
+    ' answer), the error goes to the day's log.
+    <Fact>
+    Public Sub ColasLocalesQueFallanQuedanEnElLog()
+        Dim asincrono As ConnectionStringSettings = ConfigurationManager.ConnectionStrings("ASINCRONO")
+        Dim cadena As String = asincrono.ConnectionString
+        Dim ventana As New Main_Pos_Oline()
+        Try
+            asincrono.ConnectionString = New SqlConnectionStringBuilder(cadena) With {.DataSource = "127.0.0.1," & PuertoLibre(), .ConnectTimeout = 3}.ConnectionString
+            GetType(Main_Pos_Oline).GetMethod("EjecutarColasLocalesSegundoPlano", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(ventana, Nothing)
+            Dim limite As DateTime = DateTime.Now.AddSeconds(60)
+            While CBool(Campo(ventana, "procesoColasLocalesActivo"))
+                Assert.True(DateTime.Now < limite, "Las colas locales no terminaron")
+                Thread.Sleep(100)
+            End While
+        Finally
+            asincrono.ConnectionString = cadena
+        End Try
+
+        Assert.Contains("PROCESO=COLAS_LOCALES | EVENTO=ERROR_GENERANDO_COLAS_LOCALES ", LineasDelLog())
     End Sub
 
     ''' <summary>
