@@ -129,40 +129,28 @@ Friend Class EscritorTds
         Raw(New Byte() {&H9, &H4, &HD0, &H0, &H34})
     End Sub
 
-    Friend Shared Function LargoDecimal(precision As Integer) As Integer
-        If precision <= 9 Then Return 5
-        If precision <= 19 Then Return 9
-        If precision <= 28 Then Return 13
-        Return 17
-    End Function
-
     Public Sub TipoInfo(t As TipoSql)
         Select Case t.Base
-            Case "int" : B(&H26) : B(4)
-            Case "bigint" : B(&H26) : B(8)
-            Case "smallint" : B(&H26) : B(2)
-            Case "tinyint" : B(&H26) : B(1)
+            Case "int", "bigint", "smallint", "tinyint" : B(&H26) : B(CByte(t.Bytes()))
             Case "bit" : B(&H68) : B(1)
             Case "decimal"
-                B(&H6A) : B(CByte(LargoDecimal(t.Precision))) : B(CByte(t.Precision)) : B(CByte(t.Escala))
+                B(&H6A) : B(CByte(t.Bytes())) : B(CByte(t.Precision)) : B(CByte(t.Escala))
             Case "money" : B(&H6E) : B(8)
-            Case "float" : B(&H6D) : B(8)
-            Case "real" : B(&H6D) : B(4)
-            Case "datetime" : B(&H6F) : B(8)
-            Case "smalldatetime" : B(&H6F) : B(4)
+            Case "float", "real" : B(&H6D) : B(CByte(t.Bytes()))
+            Case "datetime", "smalldatetime" : B(&H6F) : B(CByte(t.Bytes()))
             Case "date" : B(&H28)
             Case "uniqueidentifier" : B(&H24) : B(16)
             Case "char", "varchar"
                 B(If(t.Base = "char", CByte(&HAF), CByte(&HA7)))
-                U16(If(t.Longitud < 0, &HFFFF, t.Longitud))
+                U16(If(t.Longitud < 0, &HFFFF, t.Bytes()))
                 Collation()
             Case "nchar", "nvarchar"
                 B(If(t.Base = "nchar", CByte(&HEF), CByte(&HE7)))
-                U16(If(t.Longitud < 0, &HFFFF, t.Longitud * 2))
+                U16(If(t.Longitud < 0, &HFFFF, t.Bytes()))
                 Collation()
             Case "binary", "varbinary"
                 B(If(t.Base = "binary", CByte(&HAD), CByte(&HA5)))
-                U16(If(t.Longitud < 0, &HFFFF, t.Longitud))
+                U16(If(t.Longitud < 0, &HFFFF, t.Bytes()))
             Case Else
                 Throw New ErrorSql(50000, "Tipo no soportado por el stand-in: " & t.Base)
         End Select
@@ -186,7 +174,7 @@ Friend Class EscritorTds
                 B(1) : B(If(CBool(valor), CByte(1), CByte(0)))
             Case "decimal"
                 If nulo Then B(0) : Return
-                Dim largo As Integer = LargoDecimal(t.Precision)
+                Dim largo As Integer = t.Bytes()
                 Dim d As Decimal = CDec(valor)
                 Dim n As Numerics.BigInteger = TipoSql.SinEscala(d, t.Escala)
                 Dim bytes As Byte() = n.ToByteArray()

@@ -540,21 +540,11 @@ End Class
 <SqliteFunction(Name:="tsql_col_length", Arguments:=1, FuncType:=FunctionType.Scalar)>
 Friend Class FnColLength
     Inherits SqliteFunction
-    ' The bytes COL_LENGTH gives for a declared type: the length the TDS type info announces.
+    ' The bytes COL_LENGTH gives for a declared type.
     Public Overrides Function Invoke(args As Object()) As Object
         Dim t As TipoSql = TipoSql.Parsear(Txt(args(0)))
         If t Is Nothing Then Return DBNull.Value
-        Select Case t.Base
-            Case "char", "varchar", "binary", "varbinary" : Return CLng(t.Longitud)
-            Case "nchar", "nvarchar" : Return CLng(If(t.Longitud < 0, -1, t.Longitud * 2))
-            Case "decimal" : Return CLng(EscritorTds.LargoDecimal(t.Precision))
-            Case "bigint", "money", "float", "datetime" : Return 8L
-            Case "int", "real", "smalldatetime" : Return 4L
-            Case "date" : Return 3L
-            Case "smallint" : Return 2L
-            Case "uniqueidentifier" : Return 16L
-            Case Else : Return 1L
-        End Select
+        Return CLng(t.Bytes())
     End Function
 End Class
 

@@ -40,6 +40,22 @@ Friend Class TipoSql
         End Get
     End Property
 
+    ''' <summary>Bytes a value of the type takes (-1 for MAX), as the TDS type info announces them
+    ''' and COL_LENGTH reports them.</summary>
+    Public Function Bytes() As Integer
+        Select Case Base
+            Case "char", "varchar", "binary", "varbinary" : Return Longitud
+            Case "nchar", "nvarchar" : Return If(Longitud < 0, -1, Longitud * 2)
+            Case "decimal" : Return If(Precision <= 9, 5, If(Precision <= 19, 9, If(Precision <= 28, 13, 17)))
+            Case "bigint", "money", "float", "datetime" : Return 8
+            Case "int", "real", "smalldatetime" : Return 4
+            Case "date" : Return 3
+            Case "smallint" : Return 2
+            Case "uniqueidentifier" : Return 16
+            Case Else : Return 1
+        End Select
+    End Function
+
     ''' <summary>Declared type text written into the SQLite schema (MAX is kept as -1).</summary>
     Public Function TextoDeclarado() As String
         Select Case Base
