@@ -29,7 +29,7 @@ Partial Public Class DocumentoVentaDAO
 
         Dim be As New BusinessEntities.Documento_Caja_BE
         Try
-            Dim dr As DbDataReader = db.ExecuteReader(dbCommand)
+            Using dr As DbDataReader = db.ExecuteReader(dbCommand)
             If dr.HasRows = True Then
                 Do While dr.Read()
                     ' TOP 1 yields a single row, so this loop assigns once. A NULL series
@@ -40,6 +40,7 @@ Partial Public Class DocumentoVentaDAO
                 ' With no previous cash document of this kind, numbering starts at series 1.
                 be.Numero_Serie = 1
             End If
+            End Using
 
         Catch ex As Exception
             ' Callers get a plain Exception carrying only the message. The original exception
@@ -66,7 +67,7 @@ Partial Public Class DocumentoVentaDAO
 
         Dim be As New BusinessEntities.Documento_Caja_BE
         Try
-            Dim dr As DbDataReader = db.ExecuteReader(dbCommand)
+            Using dr As DbDataReader = db.ExecuteReader(dbCommand)
             If dr.HasRows = True Then
                 Do While dr.Read()
                     ' A NULL number becomes 0, so the result is 1, the same as for an empty
@@ -76,6 +77,7 @@ Partial Public Class DocumentoVentaDAO
             Else
                 be.Numero_Documento = 1
             End If
+            End Using
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -99,12 +101,12 @@ Partial Public Class DocumentoVentaDAO
                 "idpersona," & _
                 "importe_total2=(importe_total*-1), " & _
                 "((case when importe_total<0 then  abs(importe_total) else abs(importe_total)*-1 end) - abs(isnull(importe_acuenta,0.0))) as saldo," & _
-                "case NOMBRE when null then" & _
-                vbTab & "case ( select persona from M_PERSONAS  with(nolock) where IDPERSONA = a.IDPERSONA ) " & _
+                "case isnull(NOMBRE,'') when '' then" & _
+                vbTab & "case isnull(( select persona from M_PERSONAS  with(nolock) where IDPERSONA = a.IDPERSONA ),'') " & _
                 "            when null then 'CLIENTES VARIOS' when '' then 'CLIENTES VARIOS' else ( select persona from M_PERSONAS  with(nolock) " & _
                 "            where IDPERSONA = a.IDPERSONA ) End" & vbTab & _
                 "            when ''" & _
-                vbTab & "then case ( select persona from M_PERSONAS  with(nolock) where IDPERSONA = a.IDPERSONA ) " & vbTab & _
+                vbTab & "then case isnull(( select persona from M_PERSONAS  with(nolock) where IDPERSONA = a.IDPERSONA ),'') " & vbTab & _
                 "            when null then 'CLIENTES VARIOS' when '' then 'CLIENTES VARIOS' else ( select persona from M_PERSONAS  with(nolock)" & _
                 "                                                                                    where IDPERSONA = a.IDPERSONA ) End else NOMBRE end as nombre," & _
                 "identidad, " & _
@@ -142,7 +144,7 @@ Partial Public Class DocumentoVentaDAO
                 " end ) " & _
                 ",documento_ref_fecha=" & _
                  "(case when isnull(idtransaccion_referencia,0)=0 " & _
-                "   then ''" & _
+                "   then null" & _
                 "    else (select fecha_documento from cabecera_documento x with(nolock)  where x.idtransaccion=a.idtransaccion_referencia) " & _
                 " end ) " & _
                 ",documento_ref_sucursal=" & _
@@ -171,7 +173,7 @@ Partial Public Class DocumentoVentaDAO
 
         Dim be As New BusinessEntities.DocumentoVenta_BE
         Try
-            Dim dr As DbDataReader = db.ExecuteReader(dbCommand)
+            Using dr As DbDataReader = db.ExecuteReader(dbCommand)
             If dr.HasRows = True Then
                 Do While dr.Read()
                     ' Idtransaccion is set only when a row exists. The Else branch leaves it
@@ -207,7 +209,7 @@ Partial Public Class DocumentoVentaDAO
                     be.Codigo_Gift = IIf(IsDBNull(dr("codigo_gift")), 0, dr("codigo_gift"))
                     be.Importe_InAfecto = IIf(IsDBNull(dr("importe_inafecto")), 0.0, dr("importe_inafecto"))
                     ' documento_referencia is empty text whenever idtransaccion_referencia is
-                    ' NULL or 0. The date and branch of the reference follow the same rule.
+                    ' NULL or 0. The branch follows the same rule, and the date is NULL then.
                     be.Documento_Ref = IIf(IsDBNull(dr("documento_referencia")), "", dr("documento_referencia"))
                     be.Puntos_ganados = IIf(IsDBNull(dr("puntos_ganados")), 0.0, dr("puntos_ganados"))
                     be.PuntosAplicados = IIf(IsDBNull(dr("puntos_aplicados")), 0.0, dr("puntos_aplicados"))
@@ -243,6 +245,7 @@ Partial Public Class DocumentoVentaDAO
             Else
                 be.Idtransaccion = 0
             End If
+            End Using
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -268,7 +271,7 @@ Partial Public Class DocumentoVentaDAO
 
         Dim be As New BusinessEntities.DocumentoVenta_BE
         Try
-            Dim dr As DbDataReader = db.ExecuteReader(dbCommand)
+            Using dr As DbDataReader = db.ExecuteReader(dbCommand)
             If dr.HasRows = True Then
                 Do While dr.Read()
                     be.Idtransaccion = idtransaccion
@@ -280,6 +283,7 @@ Partial Public Class DocumentoVentaDAO
             Else
                 be.Idtransaccion = 0
             End If
+            End Using
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
