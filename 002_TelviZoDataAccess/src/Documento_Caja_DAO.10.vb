@@ -19,7 +19,7 @@ Partial Public Class Documento_Caja_DAO
         db.AddInParameter(dbCommand, "@documento", DbType.String, "" & Documento)
         db.AddInParameter(dbCommand, "@flag_docmanual", DbType.String, "" & Flag_DocManual)
         Dim Cabecera As BusinessEntities.Documento_Caja_BE
-        Dim drCabecera As DbDataReader
+        Dim drCabecera As DbDataReader = Nothing
 
         Cabecera = New BusinessEntities.Documento_Caja_BE
 
@@ -55,6 +55,8 @@ Partial Public Class Documento_Caja_DAO
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
+        Finally
+            If drCabecera IsNot Nothing Then drCabecera.Close()
         End Try
 
     End Function
