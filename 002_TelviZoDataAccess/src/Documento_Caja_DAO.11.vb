@@ -202,14 +202,14 @@ Partial Public Class Documento_Caja_DAO
                                                                   IIf(Historial.Codigo_Movimiento_Caja_Ref = Nothing, "NULL", "'" & Historial.Codigo_Movimiento_Caja_Ref & "'") & "," & _
                                                                   IIf(Historial.Codigo_Transaccion_Ref = Nothing, "NULL", "'" & Historial.Codigo_Transaccion_Ref & "'") & ",'" & _
                                                                   Historial.Flag_NC_Otro_Pos & "','N'," & "" & _
-                                                                  IIf(Historial.Gift_Card = "", "NULL", "'" & Historial.Gift_Card & "'") & "," & _
+                                                                  IIf(Historial.Gift_Card = "", "NULL", "'" & Replace(Historial.Gift_Card, "'", "''") & "'") & "," & _
                                                                   IIf(Historial.Gift_Saldo = Nothing, "NULL", "'" & Historial.Gift_Saldo & "'") & "," & _
                                                                   IIf(Historial.Gift_Fecha = Nothing, "NULL", "'" & Definiciones.MiFecha(Historial.Gift_Fecha) & "'") & "," & _
                                                                   ""
                                 cuentas_cobrar &= IIf(Historial.NC_Saldo = Nothing, "NULL", "'" & Historial.NC_Saldo & "'") & "," & _
-                                                   IIf(Historial.NC_Documento = "", "NULL", "'" & Historial.NC_Documento & "'") & "," & _
+                                                   IIf(Historial.NC_Documento = "", "NULL", "'" & Replace(Historial.NC_Documento, "'", "''") & "'") & "," & _
                                                    IIf(Historial.NC_Fecha = Nothing, "NULL", "'" & Definiciones.MiFecha(Historial.NC_Fecha) & "'") & "," & _
-                                                   IIf(Historial.NC_Origen = "", "NULL", "'" & Historial.NC_Origen & "'") & "," & _
+                                                   IIf(Historial.NC_Origen = "", "NULL", "'" & Replace(Historial.NC_Origen, "'", "''") & "'") & "," & _
                                                        "'" & Historial.Codigo_Forma_PagoVenta & "'," & _
                                                        "'" & Historial.Codigo_Moneda & "'," & _
                                                        "'" & Historial.Importe_Total & "'," & _
@@ -253,43 +253,15 @@ Partial Public Class Documento_Caja_DAO
                                                                     BE_Back.Codigo_Banco, BE_Back.Cuenta_Banco, BE_Back.Documento, TR)
 
                                 If Act_Movimiento_Caja Then
-                                    If BE_Back.Codigo_Gift = Nothing Then
-                                        TR.Commit()
-                                        If registros = 0 Then
-                                            If CmdSQL = "" Then Return True
-                                            Dim DC As DbCommand = db.GetSqlStringCommand(CmdSQL)
-                                            If db.ExecuteNonQuery(DC) = Contador_Eliminar * 2 Then
-                                                Return True
-                                            End If
-                                        Else
-                                            'Entonces actualiza el kardex de todos los almacenes
-                                            If Kardex_POS_DAO.Anula(Codigo_Almacen, registros) Then
-                                                If CmdSQL = "" Then Return True
-                                                Dim DC As DbCommand = db.GetSqlStringCommand(CmdSQL)
-                                                If db.ExecuteNonQuery(DC) = Contador_Eliminar * 2 Then
-                                                    Return True
-                                                End If
-                                            End If
+                                    If BE_Back.Codigo_Gift = Nothing OrElse Gift_Pos_DAO.Anular(BE_Back.Codigo_Gift, TR) Then
+                                        If CmdSQL <> "" AndAlso db.ExecuteNonQuery(db.GetSqlStringCommand(CmdSQL), TR) <> Contador_Eliminar * 2 Then
+                                            TR.Rollback()
+                                            Return False
                                         End If
-                                    Else
-                                        If Gift_Pos_DAO.Anular(BE_Back.Codigo_Gift, TR) Then
+                                        'Entonces actualiza el kardex de todos los almacenes
+                                        If registros = 0 OrElse Kardex_POS_DAO.Anula(Codigo_Almacen, registros, TR) Then
                                             TR.Commit()
-                                            If registros = 0 Then
-                                                If CmdSQL = "" Then Return True
-                                                Dim DC As DbCommand = db.GetSqlStringCommand(CmdSQL)
-                                                If db.ExecuteNonQuery(DC) = Contador_Eliminar * 2 Then
-                                                    Return True
-                                                End If
-                                            Else
-                                                'Entonces actualiza el kardex de todos los almacenes
-                                                If Kardex_POS_DAO.Anula(Codigo_Almacen, registros) Then
-                                                    If CmdSQL = "" Then Return True
-                                                    Dim DC As DbCommand = db.GetSqlStringCommand(CmdSQL)
-                                                    If db.ExecuteNonQuery(DC) = Contador_Eliminar * 2 Then
-                                                        Return True
-                                                    End If
-                                                End If
-                                            End If
+                                            Return True
                                         End If
                                     End If
                                 End If
