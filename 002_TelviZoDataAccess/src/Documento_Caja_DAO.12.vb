@@ -22,9 +22,10 @@ Partial Public Class Documento_Caja_DAO
         cmd = dataB.GetSqlStringCommand(sql)
         ' Prefixes "0" to the setting, so "1" becomes "01"; a missing setting yields "0".
         dataB.AddInParameter(cmd, "@codigo_empresa", DbType.String, "0" & ConfigurationManager.AppSettings("idempresa"))
-        dataB.AddInParameter(cmd, "@anio", DbType.Int32, Now.Year)
-        dataB.AddInParameter(cmd, "@mes", DbType.Int32, Now.Month)
-        dataB.AddInParameter(cmd, "@dia", DbType.Int32, Now.Day)
+        Dim hoy As DateTime = Now
+        dataB.AddInParameter(cmd, "@anio", DbType.Int32, hoy.Year)
+        dataB.AddInParameter(cmd, "@mes", DbType.Int32, hoy.Month)
+        dataB.AddInParameter(cmd, "@dia", DbType.Int32, hoy.Day)
         ' A missing branch setting becomes "", which matches only rows with an empty branch.
         dataB.AddInParameter(cmd, "@idsucursal", DbType.String, If(ConfigurationManager.AppSettings("idsucursal"), ""))
         Try
