@@ -32,6 +32,7 @@ Partial Public Class Documento_Caja_DAO
 
         Dim secuencia_mov As Integer = 0
         Dim ret As Integer = 0
+        Dim auditoria_pendiente As Boolean = False
         ' CStr(Nothing) gives Nothing, which If(...) turns into "", so every string parameter
         ' below is sent as an empty string and never as DBNull.
         Dim Texto As Func(Of Object, String) = Function(valor As Object) If(CStr(valor), "")
@@ -48,9 +49,10 @@ Partial Public Class Documento_Caja_DAO
                 Try
 
                     ' The new audit id is written back into BE. A later call with the same object
-                    ' reuses that id instead of creating another.
+                    ' reuses that id instead of creating another, unless this call did not commit.
                     If BE.IdAuditoria = 0 Then
                         BE.IdAuditoria = Auditoria_DAO.Nuevo("CABECERA_DOCUMENTO_CAJA", tr)
+                        auditoria_pendiente = True
                     End If
 
                     ' A non-positive audit id, a failed audit movement, or a header insert that
@@ -180,6 +182,7 @@ Partial Public Class Documento_Caja_DAO
                             ' only once.
                             Dim par_mov As New Dictionary(Of String, String)
                             Dim par_mov_Serv As New Dictionary(Of String, String)
+                            Dim secuencia_ref As New Dictionary(Of String, Integer)
 
                             cmd = Database.GetSqlStringCommand(sql)
                             cmd.CommandTimeout = 100000000
@@ -342,6 +345,10 @@ Partial Public Class Documento_Caja_DAO
                                                 reader1.Close()
                                             End Using
                                             cmd.Dispose()
+                                            If secuencia_ref.ContainsKey(CStr(li.Codigo_Movimiento_Caja_Ref)) AndAlso secuencia_ref(CStr(li.Codigo_Movimiento_Caja_Ref)) >= secuencia_mov Then
+                                                secuencia_mov = secuencia_ref(CStr(li.Codigo_Movimiento_Caja_Ref)) + 1
+                                            End If
+                                            secuencia_ref(CStr(li.Codigo_Movimiento_Caja_Ref)) = secuencia_mov
 
                                             ' Codigo is at least 1 by this point, so the back
                                             ' reference is always quoted and never NULL.
@@ -464,6 +471,7 @@ Partial Public Class Documento_Caja_DAO
                                                                 If Movimiento_Caja_Venta_DAO.Nuevo(BE_Mov_CajaVenta, Codigo, tr) Then
 
                                                                     tr.Commit()
+                                                                    auditoria_pendiente = False
                                                                     Return num_documento
 
                                                                 Else
@@ -524,6 +532,8 @@ Partial Public Class Documento_Caja_DAO
                     ' the original exception type or stack trace.
                     tr.Rollback()
                     Throw New Exception(ex.Message)
+                Finally
+                    If auditoria_pendiente Then BE.IdAuditoria = 0
                 End Try
             End Using
         Catch ex As Exception
