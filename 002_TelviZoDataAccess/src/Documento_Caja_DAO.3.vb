@@ -18,6 +18,7 @@ Partial Public Class Documento_Caja_DAO
         Dim registro_ventas As Integer = 0
 
         Dim secuencia_back As Integer = 0
+        Dim secuencias_usadas As New Dictionary(Of String, Integer)
         Dim sql As String
         Dim sql_ventas As String
         Dim sql_back As String
@@ -131,6 +132,12 @@ Partial Public Class Documento_Caja_DAO
                                     dr.Close()
                                 End Using
                                 sqlCommand.Dispose()
+
+                                Dim clave_ref As String = o.Codigo_Movimiento_Caja_Ref.ToString()
+                                If secuencias_usadas.ContainsKey(clave_ref) AndAlso secuencias_usadas(clave_ref) >= secuencia_back Then
+                                    secuencia_back = secuencias_usadas(clave_ref) + 1
+                                End If
+                                secuencias_usadas(clave_ref) = secuencia_back
 
                                 sql_back += "INSERT INTO movimiento_documento_caja ("
                                 sql_back += "codigo_empresa,"
