@@ -48,17 +48,18 @@ Partial Public Class Documento_Caja_DAO
                                    "" & IIf(item.Codigo_Movimiento_Caja_Ref = 0, "NULL", "'" & item.Codigo_Movimiento_Caja_Ref & "'") & "," &
                                    "" & IIf(item.Codigo_Transaccion_Ref = 0, "NULL", "'" & item.Codigo_Transaccion_Ref & "'") & "," &
                                    "'" & item.Flag_NC_Otro_Pos & "','N'," &
-                                   "" & IIf(item.Gift_Card = "", "NULL", "'" & item.Gift_Card & "'") & "," &
+                                   "" & IIf(item.Gift_Card = "", "NULL", "'" & Replace(item.Gift_Card, "'", "''") & "'") & "," &
                                    "" & IIf(item.Gift_Saldo = 0, "NULL", "'" & item.Gift_Saldo & "'") & "," &
                                    "" & IIf(item.Gift_Fecha = Nothing, "NULL", "'" & Definiciones.MiFecha(item.Gift_Fecha) & "'") & "," &
                                    "" & IIf(item.NC_Saldo = 0, "NULL", "'" & item.NC_Saldo & "'") & "," &
-                                   "" & IIf(item.NC_Documento = "", "NULL", "'" & item.NC_Documento & "'") & "," &
+                                   "" & IIf(item.NC_Documento = "", "NULL", "'" & Replace(item.NC_Documento, "'", "''") & "'") & "," &
                                    "" & IIf(item.NC_Fecha = Nothing, "NULL", "'" & Definiciones.MiFecha(item.NC_Fecha) & "'") & "," &
-                                   "" & IIf(item.NC_Origen = "", "NULL", "'" & item.NC_Origen & "'") & "," &
+                                   "" & IIf(item.NC_Origen = "", "NULL", "'" & Replace(item.NC_Origen, "'", "''") & "'") & "," &
                                    "" & IIf(item.Tarjeta_Cuotas = 0, "NULL", "'" & item.Tarjeta_Cuotas & "'") & "," &
                                    "'" & item.Codigo_Forma_PagoVenta & "','" & item.Codigo_Moneda & "','" & item.Importe_Total & "'); "
                     Next
 
+                    Dim Sec_Ref As New Dictionary(Of String, Integer)
                     For Each rows As Documento_Caja_BE.MovimientoBE In BE.Movimientos
                         Dim SQL_Aux As String = ""
                         If rows.Codigo_Movimiento_Caja_Ref > 0 Then
@@ -77,6 +78,10 @@ Partial Public Class Documento_Caja_DAO
                                 dr.Close()
                             End Using
                             cmdlog.Dispose()
+                            If Sec_Ref.ContainsKey(CStr(rows.Codigo_Movimiento_Caja_Ref)) Then
+                                n_Filas_DetLog = Sec_Ref(CStr(rows.Codigo_Movimiento_Caja_Ref)) + 1
+                            End If
+                            Sec_Ref(CStr(rows.Codigo_Movimiento_Caja_Ref)) = n_Filas_DetLog
                             SQLLog = SQLLog & "INSERT INTO movimiento_documento_caja (" &
                                        "codigo_empresa," &
                                        "codigo_movimiento_caja,secuencia_movimiento," &
