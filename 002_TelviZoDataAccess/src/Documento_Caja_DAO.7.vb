@@ -4,6 +4,7 @@ Imports Microsoft.Practices.EnterpriseLibrary.Data
 Imports System.Data
 Imports System.Data.Common
 Imports System.Configuration
+Imports System.Collections.Generic
 Partial Public Class Documento_Caja_DAO
 
 
@@ -30,6 +31,7 @@ Partial Public Class Documento_Caja_DAO
                     Dim SQL_NC As String = ""
                     Dim SQL_COV As String = ""
                     Dim SQL_Auxiliar As String
+                    Dim Secuencias_COV As New Dictionary(Of String, Integer)
 
                     For Each mov In BE.Movimientos
 
@@ -88,6 +90,12 @@ Partial Public Class Documento_Caja_DAO
                             dr.Close()
                             cmd1.Dispose()
 
+                            Dim Clave_Ref As String = CStr(cov.Codigo_Movimiento_Caja_Ref)
+                            If Secuencias_COV.ContainsKey(Clave_Ref) AndAlso Secuencias_COV(Clave_Ref) >= Secuencia_Movimiento_COV Then
+                                Secuencia_Movimiento_COV = Secuencias_COV(Clave_Ref) + 1
+                            End If
+                            Secuencias_COV(Clave_Ref) = Secuencia_Movimiento_COV
+
 
                             SQL_COV &= "INSERT INTO movimiento_documento_caja (CODIGO_EMPRESA,CODIGO_MOVIMIENTO_CAJA," & _
                                     "SECUENCIA_MOVIMIENTO,FECHA,TIPO_CAMBIO," & _
@@ -108,25 +116,25 @@ Partial Public Class Documento_Caja_DAO
 
                     If Not BE_Mov_CajaVenta.Grabar Then
 
-                        txn.Commit()
-
                         'GRABANDO EN SQLSERVER
 
                         cmd = db.GetSqlStringCommand(SQL_NC)
 
-                        If db.ExecuteNonQuery(cmd) = (Secuencia_Movimiento * 2) Then
+                        If db.ExecuteNonQuery(cmd, txn) = (Secuencia_Movimiento * 2) Then
 
                             If SQL_COV <> "" Then
 
                                 cmd = db.GetSqlStringCommand(SQL_COV)
 
-                                If db.ExecuteNonQuery(cmd) = (Nro_NC_COV * 2) Then
+                                If db.ExecuteNonQuery(cmd, txn) = (Nro_NC_COV * 2) Then
 
+                                    txn.Commit()
                                     Return True
 
                                 End If
 
                             Else
+                                txn.Commit()
                                 Return True
                             End If
 
@@ -136,25 +144,25 @@ Partial Public Class Documento_Caja_DAO
 
                         If Movimiento_Caja_Venta_DAO.Nuevo(BE_Mov_CajaVenta, BE.Codigo_Movimiento_Caja, txn) Then
 
-                            txn.Commit()
-
                             'GRABANDO EN SQLSERVER
 
                             cmd = db.GetSqlStringCommand(SQL_NC)
 
-                            If db.ExecuteNonQuery(cmd) = (Secuencia_Movimiento * 2) Then
+                            If db.ExecuteNonQuery(cmd, txn) = (Secuencia_Movimiento * 2) Then
 
                                 If SQL_COV <> "" Then
 
                                     cmd = db.GetSqlStringCommand(SQL_COV)
 
-                                    If db.ExecuteNonQuery(cmd) = (Nro_NC_COV * 2) Then
+                                    If db.ExecuteNonQuery(cmd, txn) = (Nro_NC_COV * 2) Then
 
+                                        txn.Commit()
                                         Return True
 
                                     End If
 
                                 Else
+                                    txn.Commit()
                                     Return True
                                 End If
 
