@@ -57,6 +57,8 @@ Partial Public Class Documento_Caja_DAO
             ' Callers get a plain Exception with only the message. The original exception type and
             ' stack trace are not kept.
             Throw New System.Exception(ex.Message)
+        Finally
+            If dr IsNot Nothing Then dr.Close()
         End Try
 
     End Function
@@ -104,6 +106,8 @@ Partial Public Class Documento_Caja_DAO
 
         Catch ex As Exception
             Throw New System.Exception(ex.Message)
+        Finally
+            If dr IsNot Nothing Then dr.Close()
         End Try
 
     End Function
@@ -196,6 +200,8 @@ Partial Public Class Documento_Caja_DAO
 
         Catch ex As Exception
             Throw New System.Exception(ex.Message)
+        Finally
+            If dr IsNot Nothing Then dr.Close()
         End Try
 
     End Function
