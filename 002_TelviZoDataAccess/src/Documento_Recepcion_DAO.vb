@@ -139,7 +139,7 @@ Public Class Documento_Recepcion_DAO
                     End If
                     If BE.IdAuditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, BE.Glosa, tran) Then
-                            Sql = "SELECT TOP 1 codigo_recepcion FROM documentos_recepcion_cabecera " & _
+                            Sql = "SELECT TOP 1 codigo_recepcion FROM documentos_recepcion_cabecera WITH (UPDLOCK, HOLDLOCK) " & _
                                 "WHERE idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' " & _
                                 "ORDER BY codigo_recepcion DESC"
                             cmd = db.GetSqlStringCommand(Sql)
@@ -250,6 +250,10 @@ Public Class Documento_Recepcion_DAO
                                     Sql = Sql & "'0.0','0.0',"
                                     Sql = Sql & "" & IIf(DE.Partida = "", "NULL", "@partida" & Cantidad_Detalles) & "); "
                                 Next
+                                If Cantidad_Detalles = 0 Then
+                                    tran.Commit()
+                                    Return True
+                                End If
                                 cmd2 = db.GetSqlStringCommand(Sql)
                                 Dim Numero As Integer = 0
                                 For Each DE As Documento_Recepcion_BE.DetalleBE In BE.Detalles
@@ -546,6 +550,10 @@ Public Class Documento_Recepcion_DAO
                                     Sql = Sql & "'0.0','0.0',"
                                     Sql = Sql & "" & IIf(DE.Partida = "", "NULL", "@partida" & Cantidad_Detalles) & "); "
                                 Next
+                                If Cantidad_Detalles = 0 Then
+                                    tran.Commit()
+                                    Return True
+                                End If
                                 cmd2 = db.GetSqlStringCommand(Sql)
                                 Dim Numero As Integer = 0
                                 For Each DE As Documento_Recepcion_BE.DetalleBE In BE.Detalles
