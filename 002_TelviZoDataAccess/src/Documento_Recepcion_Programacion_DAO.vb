@@ -53,7 +53,7 @@ Public Class Documento_Recepcion_Programacion_DAO
                     If (BE.IdAuditoria = 0) Then BE.IdAuditoria = Auditoria_DAO.Nuevo("DOCUMENTOS_RECEPCION_PROGRAMACION", Transaction)
                     If BE.IdAuditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, BE.Glosa, Transaction) = True Then
-                            CadenaSQL = "SELECT TOP 1 codigo_programacion FROM documentos_recepcion_programacion ORDER BY codigo_programacion DESC"
+                            CadenaSQL = "SELECT TOP 1 codigo_programacion FROM documentos_recepcion_programacion WITH (UPDLOCK, HOLDLOCK) ORDER BY codigo_programacion DESC"
                             dbCommand = db.GetSqlStringCommand(CadenaSQL)
                             dbCommand.CommandTimeout = 100000000
                             Using Dr As DbDataReader = db.ExecuteReader(dbCommand, Transaction)
