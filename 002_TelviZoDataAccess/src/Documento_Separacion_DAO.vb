@@ -67,7 +67,7 @@ Public Class Documento_Separacion_DAO
                     End If
                     If BE.IdAuditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, "SEPARACION CON FECHA DE RECOJO PARA EL " & BE.Fecha_Recojo.Date, transaction) = True Then
-                            SqlQuery = "SELECT TOP 1 codigo_movimiento_sep FROM cabecera_documento_separacion WHERE codigo_empresa='" & Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "' ORDER BY codigo_movimiento_sep DESC"
+                            SqlQuery = "SELECT TOP 1 codigo_movimiento_sep FROM cabecera_documento_separacion WITH (UPDLOCK, HOLDLOCK) WHERE codigo_empresa='" & Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "' ORDER BY codigo_movimiento_sep DESC"
                             command = db.GetSqlStringCommand(SqlQuery)
                             command.CommandTimeout = 100000000
                             Using reader As DbDataReader = db.ExecuteReader(command, transaction)
