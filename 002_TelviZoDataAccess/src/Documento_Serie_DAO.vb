@@ -175,12 +175,13 @@ Public Class Documento_Serie_DAO
                                   "          ,a.codigo_banco,a.cuenta_banco,isnull(a.flag_predeterminado,'N') as flag_predeterminado " &
                                   "          ,a.idempresa,a.idauditoria,a.idsucursal,isnull(b.tipo_impresion,'P') as tipo_impresion  " &
                                   "         from documentos_series a with(nolock) left join documentos b with(nolock) on a.codigo_documento=b.codigo_documento " &
-                                  " WHERE ISNULL(a.codigo_estado,'01')='01' and a.flag_electronico='S' AND a.idempresa='" & idempresa & "'  " &
-                                  " AND a.codigo_documento IN (Codigo_documento) " &
+                                  " WHERE ISNULL(a.codigo_estado,'01')='01' and a.flag_electronico='S' AND a.idempresa='" & IIf(idempresa = 0, ConfigurationManager.AppSettings("idempresa"), idempresa) & "'  " &
+                                  " AND a.codigo_documento IN (@codigo_documento) " &
                                   " and IDSUCURSAL in ( select IDSUCURSAL from M_SUCURSALES with (nolock) where IDALMACEN = " & IDALMACEN & " )  "
 
         Dim Db As New SqlDatabase(General.Conexion)
         Dim objCmd As Common.DbCommand = Db.GetSqlStringCommand(cadenaSQL)
+        Db.AddInParameter(objCmd, "@codigo_documento", DbType.String, If(Codigo_documento, ""))
         Dim BE As New TelviZo.BusinessEntities.Documento_Serie_BE
         Try
             objCmd.CommandTimeout = 100000000
