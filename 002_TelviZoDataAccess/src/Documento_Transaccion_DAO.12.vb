@@ -72,6 +72,7 @@ Partial Public Class Documento_Transaccion_DAO
         Dim retorno As Int32 = 0
         Dim ssql As String
         Dim contador As Integer = 0
+        Dim ultimoMovimiento As New Dictionary(Of String, Integer)
         Try
             ssql = ""
             Dim sQryMovimiento As String = ""
@@ -82,7 +83,8 @@ Partial Public Class Documento_Transaccion_DAO
                     item.idauditoria = 0
                     retorno += 1
                     ' The new movement number is the highest number already stored for this
-                    ' idtransaccion plus one, or 1 when it has none. The read uses the caller's
+                    ' idtransaccion, or already given to an earlier item of this list, plus one,
+                    ' or 1 when it has none. The read uses the caller's
                     ' transaction, so rows that transaction has written are counted.
                     sQryMovimiento = "SELECT TOP 1 movimiento" & _
                                        " FROM movimiento_documento" & _
@@ -100,6 +102,10 @@ Partial Public Class Documento_Transaccion_DAO
                             contador = 1
                         End If
                     End Using
+                    If ultimoMovimiento.ContainsKey(CStr(item.idtransaccion)) AndAlso ultimoMovimiento(CStr(item.idtransaccion)) >= contador Then
+                        contador = ultimoMovimiento(CStr(item.idtransaccion)) + 1
+                    End If
+                    ultimoMovimiento(CStr(item.idtransaccion)) = contador
                     dbCommand.Dispose()
                     sQryMovimiento = ""
                     ' Inserts are only appended here and sent as one batch after the loop.
