@@ -58,9 +58,9 @@ Public Class Documento_Transaccion_DAO
                                                         Item.movimiento & _
                                                         "',"
                     strComando = strComando & ""
-                    strComando = strComando & IIf(Item.codigo_banco = "", "NULL", "'" & Item.codigo_banco & "'") & "," & _
+                    strComando = strComando & IIf(Item.codigo_banco = "", "NULL", "'" & EscaparTexto(Item.codigo_banco) & "'") & "," & _
                                                     ""
-                    strComando = strComando & IIf(Item.cuenta_banco = "", "NULL", "'" & Item.cuenta_banco & "'") & "," & _
+                    strComando = strComando & IIf(Item.cuenta_banco = "", "NULL", "'" & EscaparTexto(Item.cuenta_banco) & "'") & "," & _
                                                     ""
                     strComando = strComando & IIf(Item.secuencia = 0, "NULL", "'" & Item.secuencia & "'") & "," & _
                                                     "'"
@@ -76,7 +76,7 @@ Public Class Documento_Transaccion_DAO
                                                         ",'" & _
                                                         Item.dif_tc & _
                                                         "',"
-                    strComando = strComando & "'" & Item.codigo_moneda & "'" & _
+                    strComando = strComando & "'" & EscaparTexto(Item.codigo_moneda) & "'" & _
                                                         ",'" & _
                                                         Item.idauditoria & _
                                                         "',"
@@ -88,12 +88,12 @@ Public Class Documento_Transaccion_DAO
                                                     "',"
                     strComando = strComando & IIf(IdFinanciamiento = 0, "NULL", "'" & IdFinanciamiento & "'") & "," & _
                                                     "'"
-                    strComando = strComando & IIf(Item.flag_retencion = "", "N", Item.flag_retencion) & _
+                    strComando = strComando & IIf(Item.flag_retencion = "", "N", EscaparTexto(Item.flag_retencion)) & _
                                                         "',"
-                    strComando = strComando & IIf(Item.codigo_forma_pagoventa = "", "NULL", "'" & Item.codigo_forma_pagoventa & "'") & _
+                    strComando = strComando & IIf(Item.codigo_forma_pagoventa = "", "NULL", "'" & EscaparTexto(Item.codigo_forma_pagoventa) & "'") & _
                                                     ""
                     strComando = strComando & "," & _
-                                                    IIf(Item.flag_pos = "", "NULL", "'" & Item.flag_pos & "'") & _
+                                                    IIf(Item.flag_pos = "", "NULL", "'" & EscaparTexto(Item.flag_pos) & "'") & _
                                                     ""
                     strComando = strComando & "," & _
                                                     IIf(Item.fecha_emision_cheque = Nothing, "NULL", "'" & Left(MiFecha(Item.fecha_emision_cheque), 8) & "'") & _
@@ -102,19 +102,19 @@ Public Class Documento_Transaccion_DAO
                                                     IIf(Item.fecha_cobranza_cheque = Nothing, "NULL", "'" & Left(MiFecha(Item.fecha_cobranza_cheque), 8) & "'") & _
                                                     ""
                     strComando = strComando & "," & _
-                                                    IIf(Item.banco_cheque = "", "NULL", "'" & Item.banco_cheque & "'") & _
+                                                    IIf(Item.banco_cheque = "", "NULL", "'" & EscaparTexto(Item.banco_cheque) & "'") & _
                                                     ""
                     strComando = strComando & "," & _
-                                                    IIf(Item.numero_cheque = Nothing, "NULL", "'" & Item.numero_cheque & "'") & _
+                                                    IIf(Item.numero_cheque = Nothing, "NULL", "'" & EscaparTexto(Item.numero_cheque) & "'") & _
                                                     ""
                     strComando = strComando & "," & _
                                                     IIf(Item.iddistribucion = 0, "NULL", "'" & Item.iddistribucion & "'") & _
                                                     ""
                     strComando = strComando & "," & _
-                                                    IIf(Item.codigo_moneda_cheque = "", "NULL", "'" & Item.codigo_moneda_cheque & "'") & _
+                                                    IIf(Item.codigo_moneda_cheque = "", "NULL", "'" & EscaparTexto(Item.codigo_moneda_cheque) & "'") & _
                                                     ""
                     strComando = strComando & "," & _
-                                                    IIf(Item.flag_cheque = "", "NULL", "'" & Item.flag_cheque & "'") & _
+                                                    IIf(Item.flag_cheque = "", "NULL", "'" & EscaparTexto(Item.flag_cheque) & "'") & _
                                                     ""
                     strComando = strComando & "," & _
                                                     IIf(Item.idtransaccion_notacredito = 0, "NULL", "'" & Item.idtransaccion_notacredito & "'") & _
@@ -143,6 +143,10 @@ Public Class Documento_Transaccion_DAO
             Throw New System.Exception(ex.Message)
         End Try
 
+    End Function
+
+    Private Shared Function EscaparTexto(ByVal valor As Object) As String
+        Return Replace(CStr(valor), "'", "''")
     End Function
 
     Public Shared Function Obtener_Cabecera_Light(ByVal IdTransaccion As Integer) As TelviZo.BusinessEntities.Documento_Transaccion_BE
