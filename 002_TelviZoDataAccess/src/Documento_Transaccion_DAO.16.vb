@@ -59,24 +59,24 @@ Partial Public Class Documento_Transaccion_DAO
                                     "idpersona='" & BE.IdPersona & "'," &
                                 "fecha_documento='" & MiFecha(BE.Fecha_Documento.Date) & "'," &
                                     "codigo_moneda='" & BE.Codigo_Moneda & "'," &
-                                    "glosa='" & BE.Glosa & "'," &
+                                    "glosa='" & ("" & BE.Glosa).Replace("'", "''") & "'," &
                                     "tipo_cambio='" & BE.Tipo_Cambio & "'," &
                                     "importe_subtotal='" & BE.Importe_SubTotal & "'," &
                                     "importe_inafecto='" & BE.Importe_Inafecto & "'," &
                                     "importe_descuento='" & BE.Importe_Descuento & "'," &
                                     "importe_igv='" & BE.Importe_IGV & "'," &
                                     "importe_total='" & BE.Importe_Total & "'," &
-                                    "direccion_entrega='" & BE.Direccion_Entrega & "'," &
+                                    "direccion_entrega='" & ("" & BE.Direccion_Entrega).Replace("'", "''") & "'," &
                                     "idauditoria='" & BE.IdAuditoria & "'," &
                                     "fecha_vencimiento='" & MiFecha(BE.Fecha_Vencimiento.Date) & "'," &
                                     "fecha_entrega='" & MiFecha(BE.Fecha_Entrega.Date) & "'," &
                                     "codigo_forpag=" & IIf(BE.Codigo_ForPag = "", "NULL", "'" & BE.Codigo_ForPag & "'") & "," &
-                                    "documento_referencia='" & BE.Documento_Referencia & "'," &
-                                    "nombre='" & BE.Nombre & "'," &
-                                    "direccion='" & BE.Direccion & "'," &
-                                    "telefono='" & BE.Telefono & "'," &
-                                    "correo_electronico='" & BE.Correo_Electronico & "'," &
-                                    "identidad='" & BE.Identidad & "'," &
+                                    "documento_referencia='" & ("" & BE.Documento_Referencia).Replace("'", "''") & "'," &
+                                    "nombre='" & ("" & BE.Nombre).Replace("'", "''") & "'," &
+                                    "direccion='" & ("" & BE.Direccion).Replace("'", "''") & "'," &
+                                    "telefono='" & ("" & BE.Telefono).Replace("'", "''") & "'," &
+                                    "correo_electronico='" & ("" & BE.Correo_Electronico).Replace("'", "''") & "'," &
+                                    "identidad='" & ("" & BE.Identidad).Replace("'", "''") & "'," &
                                     "porc_descuento='" & BE.Porc_Descuento & "'," &
                                     "idtransaccion_origen=" & IIf(BE.IdTransaccion_Origen = 0, "NULL", "'" & BE.IdTransaccion_Origen & "'") & "," &
                                     "idvoucher=" & IIf(BE.IdVoucher = 0, "NULL", "'" & BE.IdVoucher & "'") & "," &
@@ -88,8 +88,8 @@ Partial Public Class Documento_Transaccion_DAO
                                     "numero_serie=" & BE.Numero_Serie & "," &
                                     "numero_establecimiento=" & BE.Numero_Establecimiento & "," &
                                     "numero_punto_emision=" & BE.Numero_Punto_Emision & "," &
-                                    "autorizacion='" & BE.Autorizacion & "'," &
-                                    "numero_documento='" & BE.Numero_Documento & "'," &
+                                    "autorizacion='" & ("" & BE.Autorizacion).Replace("'", "''") & "'," &
+                                    "numero_documento='" & ("" & BE.Numero_Documento).Replace("'", "''") & "'," &
                                     "flag_afecta_inventario='" & BE.Flag_Afecta_Inventario & "'," &
                                     "flag_igv_diferido='" & BE.Flag_IGV_Diferido & "'," &
                                     "idalmacen=" & IIf(BE.IdAlmacen = 0, "NULL", "'" & BE.IdAlmacen & "'") & ", " &
@@ -102,7 +102,7 @@ Partial Public Class Documento_Transaccion_DAO
                                     ",fecha_actualiza= getdate() " & _
                                     ",usuario_actualiza='" & ConfigurationManager.AppSettings("usuario_id") & "'" & _
                                     ",maquina_actualiza = '" & Maquina() & "' " & _
-                                    ",referencia=" & IIf(BE.Referencia = "", "NULL", "'" & BE.Referencia & "'") & _
+                                    ",referencia=" & IIf(BE.Referencia = "", "NULL", "'" & ("" & BE.Referencia).Replace("'", "''") & "'") & _
                                         ",version_sistema='" & ConfigurationManager.AppSettings("version_sistema") & "'" & _
                                     " WHERE idtransaccion='" & BE.IdTransaccion & "'"
 
@@ -181,7 +181,7 @@ Partial Public Class Documento_Transaccion_DAO
                                                          ") " &
                                                    "VALUES ('" & BE.IdTransaccion & "'" &
                                                          ",'" & oDetalle.Secuencia & "'" &
-                                                         ",'" & oDetalle.Codigo_Producto & "'" &
+                                                         ",'" & ("" & oDetalle.Codigo_Producto).Replace("'", "''") & "'" &
                                                          ",'" & oDetalle.Cantidad & "'" &
                                                          ",'" & oDetalle.Precio_Unitario & "'" &
                                                          ",'" & oDetalle.Porc_Descuento & "'" &
@@ -205,17 +205,19 @@ Partial Public Class Documento_Transaccion_DAO
                                                          "," & IIf(oDetalle.Cuenta = "", "NULL", "'" & oDetalle.Cuenta & "'") & "" &
                                                          "," & IIf(oDetalle.Partida = "", "NULL", "'" & oDetalle.Partida & "'") & "" &
                                                          "," & IIf(oDetalle.Codigo_Concepto = 0, "NULL", "'" & oDetalle.Codigo_Concepto & "'") & "" &
-                                                         ",'" & oDetalle.Glosa & "'" &
+                                                         ",'" & ("" & oDetalle.Glosa).Replace("'", "''") & "'" &
                                                          "," & IIf(oDetalle.idkardex = 0, "NULL", "" + oDetalle.idkardex + "") &
                                                          "," & IIf(oDetalle.idpedido = 0, "NULL", "'" & oDetalle.idpedido & "'") & "" &
                                                         ",'" & oDetalle.flag_promocion & "'" &
                                                          "); "
                                     Next
 
-                                    cmdSQLDel = db.GetSqlStringCommand(SQLDel)
-                                    cmdSQLDel.CommandTimeout = 100000000
+                                    If contar > 0 Then
+                                        cmdSQLDel = db.GetSqlStringCommand(SQLDel)
+                                        cmdSQLDel.CommandTimeout = 100000000
+                                    End If
 
-                                    If db.ExecuteNonQuery(cmdSQLDel, SQLTransaction) = contar Then
+                                    If contar = 0 OrElse db.ExecuteNonQuery(cmdSQLDel, SQLTransaction) = contar Then
 
                                         If BE.flag_contra_guia = "S" Then
                                             cmdSQL.Dispose()
@@ -230,12 +232,14 @@ Partial Public Class Documento_Transaccion_DAO
                                             'creamos los detalles para el contra-guia
                                             Sql = ""
                                             For Each oDetalle As Documento_Transaccion_BE.DetalleBE In BE.Detalles
-                                                Sql += "INSERT INTO detalle_kardex_facturacion (idtransaccion,idkardex,codigo_producto,cantidad) values(" & BE.IdTransaccion & "," & oDetalle.idkardex & ",'" & oDetalle.Codigo_Producto & "','" & oDetalle.Cantidad & "');"
+                                                Sql += "INSERT INTO detalle_kardex_facturacion (idtransaccion,idkardex,codigo_producto,cantidad) values(" & BE.IdTransaccion & "," & oDetalle.idkardex & ",'" & ("" & oDetalle.Codigo_Producto).Replace("'", "''") & "','" & oDetalle.Cantidad & "');"
                                             Next
 
-                                            cmdSQL = db.GetSqlStringCommand(Sql)
-                                            cmdSQL.CommandTimeout = 100000000
-                                            db.ExecuteNonQuery(cmdSQL, SQLTransaction)
+                                            If Sql <> "" Then
+                                                cmdSQL = db.GetSqlStringCommand(Sql)
+                                                cmdSQL.CommandTimeout = 100000000
+                                                db.ExecuteNonQuery(cmdSQL, SQLTransaction)
+                                            End If
                                         End If
 
                                         'Grabamos todo
