@@ -99,7 +99,7 @@ Partial Public Class Documento_Transaccion_DAO
                     Return False
 
                 Catch ex As Exception
-                    tr.Rollback()
+                    If tr.Connection IsNot Nothing Then tr.Rollback()
                     ' Only the message is passed on. The original exception type and stack trace
                     ' are not kept.
                     Throw New Exception(ex.Message)
@@ -426,7 +426,7 @@ Partial Public Class Documento_Transaccion_DAO
 
                 Try
 
-                    sql_comp = "SELECT TOP 1 idretencion FROM retencion_documento ORDER BY idretencion DESC"
+                    sql_comp = "SELECT TOP 1 idretencion FROM retencion_documento WITH (UPDLOCK, HOLDLOCK) ORDER BY idretencion DESC"
                     cmd = cn.GetSqlStringCommand(sql_comp)
                     cmd.CommandTimeout = 100000000
 
@@ -455,7 +455,7 @@ Partial Public Class Documento_Transaccion_DAO
 
                         strSQL = "insert into retencion_documento (idretencion,idtransaccion,idmovimiento,numero_establecimiento,punto_emision,numero_retencion,autorizacion,rubro,importe,porcentaje) values(" &
                                     idretencion & "," & be.Idtransaccion & ",0," & be.Numero_establecimiento & "," & be.Punto_emision & " ," & be.Numero_documento & ",@autorizacion,@rubro," &
-                                    be.Importe & "," & be.Porcentaje & ")"
+                                    Convert.ToString(be.Importe, System.Globalization.CultureInfo.InvariantCulture) & "," & Convert.ToString(be.Porcentaje, System.Globalization.CultureInfo.InvariantCulture) & ")"
 
                         cmd = cn.GetSqlStringCommand(strSQL)
                         cmd.CommandTimeout = 100000000
