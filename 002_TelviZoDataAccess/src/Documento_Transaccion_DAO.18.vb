@@ -59,7 +59,8 @@ Partial Public Class Documento_Transaccion_DAO
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
         Dim dbCommand As System.Data.Common.DbCommand
 
-        Dim ok, r As Boolean, Max, movi As Integer
+        Dim ok, r, fallo As Boolean, Max, movi As Integer
+        Dim ultimos As New Dictionary(Of String, Integer)
 
         ok = False
         movi = 0
@@ -105,6 +106,9 @@ Partial Public Class Documento_Transaccion_DAO
                                             End If
                                         End Using
                                         dbCommand.Dispose()
+                                        Dim clave As String = CStr(movimientoBe.idtransaccion)
+                                        If ultimos.ContainsKey(clave) AndAlso ultimos(clave) >= Max Then Max = ultimos(clave) + 1
+                                        ultimos(clave) = Max
                                         SQL_Maximo = ""
                                         sqlMovimientos += "INSERT INTO movimiento_documento " & _
                                                           "(" & _
@@ -150,16 +154,20 @@ Partial Public Class Documento_Transaccion_DAO
                                                          "); "
 
                                     Else
-                                        ok = False
+                                        fallo = True
                                     End If
                                 Else
-                                    ok = False
+                                    fallo = True
                                 End If
                             Next
 
 
-                            If sqlMovimientos = "" Then
+                            If fallo Then
+                                ok = False
+                                dbTransaction.Rollback()
+                            ElseIf sqlMovimientos = "" Then
                                 ok = True
+                                dbTransaction.Commit()
                             Else
                                 dbCommand = db.GetSqlStringCommand(sqlMovimientos)
                                 dbCommand.CommandTimeout = 100000000
@@ -244,21 +252,21 @@ Partial Public Class Documento_Transaccion_DAO
                     Try
 
                         sql = "update movimiento_documento set " & _
-                        "importe=" & be.Importe & "," & _
-                        "importe_mn=" & be.Importe & "," & _
-                        "importe_me=" & be.Importe & " " & _
+                        "importe=" & Convert.ToString(be.Importe, System.Globalization.CultureInfo.InvariantCulture) & "," & _
+                        "importe_mn=" & Convert.ToString(be.Importe, System.Globalization.CultureInfo.InvariantCulture) & "," & _
+                        "importe_me=" & Convert.ToString(be.Importe, System.Globalization.CultureInfo.InvariantCulture) & " " & _
                         "where " & _
-                        "movimiento =" & be.Idmovimiento & _
+                        "idtransaccion=" & be.Idtransaccion & " and movimiento =" & be.Idmovimiento & _
                         " and flag_retencion='S' and idempresa=" + ConfigurationManager.AppSettings("idempresa")
 
                         sql = sql & ";update retencion_documento set " & _
                         "numero_establecimiento=" & be.Numero_establecimiento & "," & _
                         "punto_emision=" & be.Punto_emision & "," & _
                         "numero_retencion=" & be.Numero_documento & "," & _
-                        "porcentaje=" & be.Porcentaje & "," & _
+                        "porcentaje=" & Convert.ToString(be.Porcentaje, System.Globalization.CultureInfo.InvariantCulture) & "," & _
                         "rubro=@rubro," & _
                         "autorizacion=@autorizacion," & _
-                        "importe=" & be.Importe & "" & _
+                        "importe=" & Convert.ToString(be.Importe, System.Globalization.CultureInfo.InvariantCulture) & "" & _
                         " where idretencion=" & be.Idretencion
 
                         dbCommand = db.GetSqlStringCommand(sql)
