@@ -25,7 +25,7 @@ Partial Public Class Documento_Transaccion_DAO
         ' A movement counts as existing only if it is dated on the document's own date; a movement
         ' for this transaction on any other date still lets the insert run. If cabecera_documento
         ' has no row for the transaction, nothing matches and the insert runs.
-        Dim Consulta As String = "Select fecha from movimiento_documento_voucher  with(nolock) where idtransaccion = @IdTransaccion" & " and fecha = (select fecha_documento from cabecera_documento with(nolock)  with(nolock) where idtransaccion = @IdTransaccion)" '|_Se crea la consulta para verificar si la transaccion existe'|
+        Dim Consulta As String = "Select fecha from movimiento_documento_voucher  with(nolock) where idtransaccion = @IdTransaccion" & " and fecha = (select fecha_documento from cabecera_documento with(nolock) where idtransaccion = @IdTransaccion)" '|_Se crea la consulta para verificar si la transaccion existe'|
         Dim ConsultaSQL As DbCommand = Instancia_db.GetSqlStringCommand(Consulta)
         Instancia_db.AddInParameter(ConsultaSQL, "@IdTransaccion", DbType.Int32, IdTransaccion)
 
