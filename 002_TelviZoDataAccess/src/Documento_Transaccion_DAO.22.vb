@@ -22,12 +22,13 @@ Partial Public Class Documento_Transaccion_DAO
             Using cnx As DbConnection = sqlDB.CreateConnection()
                 cnx.Open()
                 Dim transaction As DbTransaction = cnx.BeginTransaction
+                Dim idAuditoriaPrevio As Integer = BE.IdAuditoria
 
 
                     Try
                         ' An IdAuditoria of 0 means the document has no audit record yet. The new
                         ' record is created inside the same transaction, so a rollback removes it.
-                        ' The id is still written back to BE and stays there.
+                        ' The id is written back to BE, and a rollback restores the earlier value.
                         If BE.IdAuditoria = 0 Then
                             BE.IdAuditoria = Auditoria_DAO.Nuevo("CABECERA_DOCUMENTO", transaction)
                         End If
@@ -185,6 +186,10 @@ Partial Public Class Documento_Transaccion_DAO
                                                                        "," & detalle.Porc_Percepcion & _
                                                                        "" & "," & detalle.Importe_Percepcion & "" & "," & detalle.idtransaccion_percepcion & "" & "); "
                                     Next
+                                    If cont = 0 Then
+                                        transaction.Commit()
+                                        Return True
+                                    End If
                                     oCommandDet = sqlDB.GetSqlStringCommand(Instruccion)
                                     ' indice must restart at 1 and walk BE.Detalles in the same
                                     ' order as the first loop. This keeps @placaN, @glosaN and the
@@ -218,12 +223,14 @@ Partial Public Class Documento_Transaccion_DAO
                         ' This is reached whenever any of the checks above fails. Nothing from
                         ' this call is kept.
                         transaction.Rollback()
+                        BE.IdAuditoria = idAuditoriaPrevio
                         Return False
                     Catch ex As Exception
                         ' The rollback happens before rethrowing. Only the message is carried into
                         ' the new exception; the original exception type and stack trace are not
                         ' kept.
                         transaction.Rollback()
+                        BE.IdAuditoria = idAuditoriaPrevio
                         Throw New Exception(ex.Message)
                     End Try
             End Using
@@ -246,10 +253,11 @@ Partial Public Class Documento_Transaccion_DAO
         Dim sqlDB As New SqlDatabase(Conexion())
 
         ' with(nolock) reads without taking shared locks, so rows from uncommitted transactions
-        ' can be counted. Fecha is turned into text by VB string concatenation, and the comparison
+        ' can be counted. Fecha is passed as a date parameter, and the comparison
         ' is equality, so any time part must match as well.
-        instruccion = "Select fecha from movimiento_documento_voucher  with(nolock) where idtransaccion = '" & idTransaccion & "' and movimiento = '" & Movimiento & "' and fecha = '" & Fecha & "'"
+        instruccion = "Select fecha from movimiento_documento_voucher  with(nolock) where idtransaccion = '" & idTransaccion & "' and movimiento = '" & Movimiento & "' and fecha = @fecha"
         oCommand = sqlDB.GetSqlStringCommand(instruccion)
+        sqlDB.AddInParameter(oCommand, "@fecha", DbType.DateTime, Fecha)
         Try
             oCommand.CommandTimeout = 100000000
             Using dr As DbDataReader = sqlDB.ExecuteReader(oCommand)
