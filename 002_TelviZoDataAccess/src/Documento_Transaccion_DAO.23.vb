@@ -128,7 +128,7 @@ Partial Public Class Documento_Transaccion_DAO
                                    AND D.IDTRANSACCION=A.IDTRANSACCION
                              ),
                     BENEFIT = (
-                                  SELECT BX.IMPORTE
+                                  SELECT SUM(BX.IMPORTE)
                                   FROM MOVIMIENTO_DOCUMENTO BX WITH(NOLOCK)
                                   WHERE BX.CODIGO_FORMA_PAGOVENTA='013'
                                     AND BX.IDTRANSACCION=A.IDTRANSACCION
