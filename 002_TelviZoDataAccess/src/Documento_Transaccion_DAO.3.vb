@@ -99,6 +99,14 @@ Partial Public Class Documento_Transaccion_DAO
         Dim SQLSTR As String = "select m.idtransaccion, doc=d.abreviado + ' ' + dbo.FormatNum(c.numero_serie,'000') + '-' +  dbo.FormatNum(c.numero_documento,'0000000'), c.fecha_documento as fecha_venta,m.fecha as fecha_cobranza, mon = case m.codigo_moneda when '01' then 'S/.' else 'US$' end, idvoucher=ISNULL(c.idvoucher,0),documento=(dbo.FormatNum(c.numero_serie,'000') + '-' +  dbo.FormatNum(c.numero_documento,'0000000')),c.flag_pos,importe_total_soles=m.importe_mn, importe_total_dolares=m.importe_me, m.tipo_cambio, c.codigo_estado,m.movimiento, m.codigo_moneda, c.idpersona, p.persona, idvoucher_cobranza = mdv.idvoucher , d.abreviado, p.numero_identidad, c.codigo_documento,comprobante_cobranza=(ISNULL(dbo.FormatNum(g2.mes,'00'),'00')+'-'+ISNULL(g2.codigo_libro,'000')+'-'+ISNULL(dbo.FormatNum(g2.voucher,'0000'),'0000'))from movimiento_documento m with(nolock) inner join cabecera_documento c  with(nolock) on c.idtransaccion=m.idtransaccion inner join documentos d with(nolock) on d.codigo_documento = c.codigo_documento inner join m_personas p with(nolock) on p.idpersona = c.idpersona and m.fecha<>c.fecha_documento and c.flag_pos='S' and c.codigo_estado<>'05' left join movimiento_documento_voucher mdv with(nolock) on mdv.idtransaccion = m.idtransaccion left join cabecera_voucher g2 with(nolock) on g2.idvoucher = mdv.idvoucher " & _
                                     "WHERE m.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' "
 
+        If Fecha_Inicio <> CDate("00:00:00") And Fecha_Fin <> CDate("00:00:00") Then
+            SQLSTR = SQLSTR + "AND m.fecha BETWEEN '" & Definiciones.MiFecha(Fecha_Inicio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
+        End If
+
+        If Filtro <> "" Then
+            SQLSTR = SQLSTR + "AND " & Filtro & " "
+        End If
+
         Dim db As SqlDatabase = New SqlDatabase(General.Conexion)
         Dim cmd As DbCommand = db.GetSqlStringCommand(SQLSTR)
         Dim tabla As DataTable = New DataTable
