@@ -69,6 +69,7 @@ Public Class Encuesta_DAO
                     dtb.AddInParameter(cmd, "@Respuesta", DbType.String, If(Respuesta, ""))
 
                     dtb.ExecuteNonQuery(cmd)
+                    res = True
                 Catch ex As Exception
                     Throw New Exception(ex.Message)
                 End Try
@@ -118,7 +119,7 @@ Public Class Encuesta_DAO
 " INNER JOIN dbo.M_PERSONAS AS P WITH (nolock) ON  X.IDPERSONA=P.IDPERSONA " &
 " LEFT JOIN VW_UBIGEO_GEOGRAFICO AS U WITH (nolock) ON U.CODIGO_UBIGEO=P.UBIGEO " &
                         " WHERE convert(date,x.FECHA_DOCUMENTO) between  " &
-                        " convert(date,'" & Fecha_Inicio & "') and convert(date,'" & Fecha_Fin.Date & "') " &
+                        " convert(date,@FechaInicio) and convert(date,@FechaFin) " &
                         " and x.idsucursal not in (1,23) and x.CODIGO_ESTADO=12  " &
                         " and x.CODIGO_DOCUMENTO in (select CODIGO_DOCUMENTO from DOCUMENTOS where CODIGO_DOCUMENTO not in ('003','026','069'))  ) y " &
                         " inner join ENCUESTA z  WITH (nolock) ON  y.idsucursal=z.IdSucursal and z.Estado='01' " &
@@ -138,7 +139,9 @@ Public Class Encuesta_DAO
                                 idsSucursal.Add(id)
                             End If
                         Next
-                        sql &= " and y.idsucursal in  (" & String.Join(",", marcadores) & ") "
+                        If marcadores.Count > 0 Then
+                            sql &= " and y.idsucursal in  (" & String.Join(",", marcadores) & ") "
+                        End If
                     End If
 
                     sql &= " ORDER BY y.FECHA_CREACION desc "
@@ -146,6 +149,8 @@ Public Class Encuesta_DAO
 
                     cmd = dtb.GetSqlStringCommand(sql)
                     cmd.CommandTimeout = 100000000
+                    dtb.AddInParameter(cmd, "@FechaInicio", DbType.Date, Fecha_Inicio.Date)
+                    dtb.AddInParameter(cmd, "@FechaFin", DbType.Date, Fecha_Fin.Date)
                     ' Binds values in the same order the placeholders were created.
                     For i As Integer = 0 To idsSucursal.Count - 1
                         dtb.AddInParameter(cmd, "@suc" & i, DbType.Int32, idsSucursal(i))
