@@ -128,7 +128,8 @@ Partial Public Class EntityMapper
         dbCommands = dbSql.GetSqlStringCommand(StrSql)
         Try
             dbCommands.CommandTimeout = 100000000
-            Return (dbSql.ExecuteNonQuery(dbCommands) <> 0)
+            dbSql.ExecuteNonQuery(dbCommands)
+            Return True
         Catch Exc As Exception
             Throw New Exception(Exc.Message)
         End Try
