@@ -174,9 +174,9 @@ Partial Public Class EntityMapper
     ''' Tabla_Add_FAMILIA_SUBLINEAS has to run first.
     ''' </summary>
     Public Shared Function Tabla_Add_FAMILIA_GRUPOS() As Boolean
-        ' Only the table's presence is checked, here and in every table method. The batch runs
-        ' without a transaction, so if a later ALTER fails the created table stays. The next call
-        ' then returns True here without adding the remaining constraints.
+        ' Only the table's presence is checked, here and in every table method. This batch runs
+        ' in one transaction, so if a later ALTER fails the created table is rolled back and the
+        ' next call creates it again together with its constraints.
         If Existe_Tabla("FAMILIA_GRUPOS") > 0 Then Return True
 
 
@@ -222,12 +222,22 @@ Partial Public Class EntityMapper
         db = New SqlDatabase(General.Conexion)
         dbCommand = db.GetSqlStringCommand(SKRIPT)
 
-        Try
-            dbCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(dbCommand) <> 0
-        Catch ex As Exception
-            Throw New System.Exception(ex.Message)
-        End Try
+        Using connection As DbConnection = db.CreateConnection()
+            connection.Open()
+            Dim transaction As DbTransaction = connection.BeginTransaction()
+            Try
+                dbCommand.CommandTimeout = 100000000
+                Dim result As Boolean = db.ExecuteNonQuery(dbCommand, transaction) <> 0
+                transaction.Commit()
+                Return result
+            Catch ex As Exception
+                Try
+                    transaction.Rollback()
+                Catch
+                End Try
+                Throw New System.Exception(ex.Message)
+            End Try
+        End Using
     End Function
     ''' <summary>
     ''' Creates the import header only. Its foreign keys are added by
