@@ -156,7 +156,7 @@ Public Class Erp_Acceso_DAO
                             ' The next id is the highest idacceso plus one, read inside the same
                             ' transaction; with 41 as the highest it becomes 42, and an empty
                             ' table gives 1.
-                            Dim Cadena As String = "SELECT TOP 1 idacceso FROM erp_acceso ORDER BY idacceso DESC"
+                            Dim Cadena As String = "SELECT TOP 1 idacceso FROM erp_acceso WITH (UPDLOCK, HOLDLOCK) ORDER BY idacceso DESC"
                             oCommand = DataBase.GetSqlStringCommand(Cadena)
                             oCommand.CommandTimeout = 100000000
 
@@ -194,6 +194,11 @@ Public Class Erp_Acceso_DAO
                                     CadenaDetalle = CadenaDetalle & "INSERT INTO erp_acceso_det (idacceso,idmodulo,codigo,tipoacceso)" & _
                                                     "VALUES ('" & codigo & "',@idmodulo" & cont & ",@codigo" & cont & ",@tipoacceso" & cont & "); "
                                 Next
+
+                                If cont = 0 Then
+                                    tr.Commit()
+                                    Return True
+                                End If
 
                                 Dim oCommand2 As Common.DbCommand = DataBase.GetSqlStringCommand(CadenaDetalle)
                                 oCommand2.CommandTimeout = 100000000
@@ -316,6 +321,11 @@ Public Class Erp_Acceso_DAO
                                     Cadena = Cadena & "INSERT INTO erp_acceso_det (idacceso,idmodulo,codigo,tipoacceso)" & _
                                                     "VALUES ('" & BE.IdAcceso & "',@idmodulo" & cont & ",@codigo" & cont & ",@tipoacceso" & cont & "); "
                                 Next
+
+                                If cont = 0 Then
+                                    tr.Commit()
+                                    Return True
+                                End If
 
                                 oCommand = DataBase.GetSqlStringCommand(Cadena)
                                 oCommand.CommandTimeout = 100000000
