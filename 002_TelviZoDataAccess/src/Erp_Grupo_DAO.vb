@@ -5,7 +5,7 @@ Imports System.Data.Common
 Imports System
 Public Class Erp_Grupo_DAO
     Public Shared Function Listar_Todos_Cabecera(ByVal Filtro As String) As DataTable
-        Dim Sql As String = "SELECT a.idgrupo,a.grupo,a.idestado,c.nombre,c.cargo,ISNULL(a.idauditoria,0) AS idauditoria FROM erp_grupos a with (nolock) LEFT JOIN erp_grupo_usuario b with (nolock) ON a.idgrupo=b.idgrupo LEFT JOIN sys_usuarios c with (nolock) ON b.codigo_usuario=c.codigo_usuario WHERE isnull(a.idestado,'1')<>'5' AND c.codigo_usuario<>'05' "
+        Dim Sql As String = "SELECT a.idgrupo,a.grupo,a.idestado,c.nombre,c.cargo,ISNULL(a.idauditoria,0) AS idauditoria FROM erp_grupos a with (nolock) LEFT JOIN erp_grupo_usuario b with (nolock) ON a.idgrupo=b.idgrupo LEFT JOIN sys_usuarios c with (nolock) ON b.codigo_usuario=c.codigo_usuario WHERE isnull(a.idestado,'1')<>'5' AND isnull(c.codigo_usuario,'')<>'05' "
 
         If Filtro <> "" Then
             Sql += "AND " + Filtro
@@ -64,7 +64,7 @@ Public Class Erp_Grupo_DAO
 
                     If BE.IdAuditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, BE.Grupo, transaction) Then
-                            Dim Sql As String = "SELECT TOP 1 idgrupo FROM erp_grupos ORDER BY idgrupo DESC"
+                            Dim Sql As String = "SELECT TOP 1 idgrupo FROM erp_grupos WITH (UPDLOCK, HOLDLOCK) ORDER BY idgrupo DESC"
                             DbComando = DB.GetSqlStringCommand(Sql)
                             DbComando.CommandTimeout = 100000000
 
@@ -92,6 +92,10 @@ Public Class Erp_Grupo_DAO
                                     Contador_Detalle = Contador_Detalle + 1
                                     Sql_Detalle += "INSERT INTO erp_grupo_usuario (idgrupo,codigo_usuario) VALUES ('" & Id & "',@usuario" & Contador_Detalle & "); "
                                 Next
+                                If Sql_Detalle = "" Then
+                                    transaction.Commit()
+                                    Return True
+                                End If
 
                                 DbComando = DB.GetSqlStringCommand(Sql_Detalle)
                                 DbComando.CommandTimeout = 100000000
@@ -181,6 +185,10 @@ Public Class Erp_Grupo_DAO
                                     Contador_Detalle = Contador_Detalle + 1
                                     Sql_Detalle += "INSERT INTO erp_grupo_usuario (idgrupo,codigo_usuario) VALUES ('" & BE.IdGrupo & "',@usuario" & Contador_Detalle & "); "
                                 Next
+                                If Sql_Detalle = "" Then
+                                    transaction.Commit()
+                                    Return True
+                                End If
 
                                 DbComando = DB.GetSqlStringCommand(Sql_Detalle)
                                 DbComando.CommandTimeout = 100000000
