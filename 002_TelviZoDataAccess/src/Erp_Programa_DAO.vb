@@ -31,17 +31,17 @@ Public Class Erp_Programa_DAO
         command = db.GetSqlStringCommand(SQLCadena)
 
         Try
-            Dim dr As DbDataReader
-            dr = db.ExecuteReader(command)
-            If dr.HasRows Then
-                While dr.Read
-                    ' With several matches the last row read wins, and a NULL id becomes 0.
-                    Obtener_IdPrograma = IIf(IsDBNull(dr.Item("idprograma")), 0, dr.Item("idprograma"))
-                End While
-            Else
-                ' Returns 0 when no program matches the code and module.
-                Return 0
-            End If
+            Using dr As DbDataReader = db.ExecuteReader(command)
+                If dr.HasRows Then
+                    While dr.Read
+                        ' With several matches the last row read wins, and a NULL id becomes 0.
+                        Obtener_IdPrograma = IIf(IsDBNull(dr.Item("idprograma")), 0, dr.Item("idprograma"))
+                    End While
+                Else
+                    ' Returns 0 when no program matches the code and module.
+                    Return 0
+                End If
+            End Using
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -61,7 +61,7 @@ Public Class Erp_Programa_DAO
                 conection.Open()
                 Using tx As DbTransaction = conection.BeginTransaction
                     Try
-                        SQLCadena = "SELECT TOP 1 idprograma FROM erp_programas ORDER BY idprograma DESC"
+                        SQLCadena = "SELECT TOP 1 idprograma FROM erp_programas WITH (UPDLOCK, HOLDLOCK) ORDER BY idprograma DESC"
                         cmd = db.GetSqlStringCommand(SQLCadena)
                         cmd.CommandTimeout = 100000000
                         Using reader As DbDataReader = db.ExecuteReader(cmd, tx)
