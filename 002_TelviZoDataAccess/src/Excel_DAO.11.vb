@@ -28,6 +28,7 @@ Partial Public Class Excel_DAO
         V
         W
         X
+        Y
         Z
     End Enum
 
