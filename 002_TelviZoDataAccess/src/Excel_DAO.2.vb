@@ -119,6 +119,7 @@ Partial Public Class Excel_DAO
         Catch ex As Exception
             ' Any failure inside the Try, including a cell that cannot be converted, makes the
             ' caller get Nothing rather than a partial table.
+            If obj_Application IsNot Nothing Then obj_Application.Quit()
             Return Nothing
         Finally
             obj_Application = Nothing
@@ -165,6 +166,7 @@ Partial Public Class Excel_DAO
             obj_Application.Quit()
             Return dt
         Catch ex As Exception
+            If obj_Application IsNot Nothing Then obj_Application.Quit()
             Return Nothing
         Finally
             obj_Application = Nothing
@@ -234,6 +236,7 @@ Partial Public Class Excel_DAO
             obj_Application.Quit()
             Return dt
         Catch ex As Exception
+            If obj_Application IsNot Nothing Then obj_Application.Quit()
             Return Nothing
         Finally
             obj_Application = Nothing
@@ -291,8 +294,8 @@ Partial Public Class Excel_DAO
                             row = dt.NewRow()
                             row("CODIGO_PRODUCTO1") = ProductoCodigo1.Trim
                             row("CODIGO_PRODUCTO2") = ProductoCodigo2.Trim
-                            row("CODIGO_PRODUCTO3") = ProductoCodigo3.Trim
-                            row("CODIGO_PRODUCTO4") = ProductoCodigo4.Trim
+                            row("CODIGO_PRODUCTO3") = Trim(ProductoCodigo3)
+                            row("CODIGO_PRODUCTO4") = Trim(ProductoCodigo4)
                             row("PRECIO_OFERTA") = PrecioOferta.Trim
                             dt.Rows.Add(row)
                         End If
@@ -307,6 +310,7 @@ Partial Public Class Excel_DAO
             obj_Application.Quit()
             Return dt
         Catch ex As Exception
+            If obj_Application IsNot Nothing Then obj_Application.Quit()
             Return Nothing
         Finally
             obj_Application = Nothing
@@ -351,6 +355,7 @@ Partial Public Class Excel_DAO
             obj_Application.Quit()
             Return dt
         Catch ex As Exception
+            If obj_Application IsNot Nothing Then obj_Application.Quit()
             Return Nothing
         Finally
             obj_Application = Nothing
@@ -402,6 +407,7 @@ Partial Public Class Excel_DAO
             obj_Application.Quit()
             Return dt
         Catch ex As Exception
+            If obj_Application IsNot Nothing Then obj_Application.Quit()
             Return Nothing
         Finally
             obj_Application = Nothing
@@ -467,6 +473,7 @@ Partial Public Class Excel_DAO
         Catch ex As Exception
             ' Unlike the other loaders, a failure here reaches the caller as an exception carrying
             ' only the message, not as Nothing.
+            If obj_Application IsNot Nothing Then obj_Application.Quit()
             Throw New Exception(ex.Message)
         End Try
         Return dt
