@@ -9,6 +9,7 @@ Partial Public Class Excel_DAO
     Public Shared Function importacionProducto(ByVal NombreArchivo As String) As DataTable
         Dim dtDatos As New DataTable
         Dim column As New DataColumn
+        Dim newExcel As Excel.Application = Nothing
         Try
             dtDatos.Columns.Add("ok", GetType(Boolean))
             dtDatos.Columns.Add("codigo_producto", GetType(String))
@@ -24,7 +25,7 @@ Partial Public Class Excel_DAO
             dtDatos.Columns.Add("fecha_entrega", GetType(String))
             dtDatos.AcceptChanges()
 
-            Dim newExcel As Excel.Application = New Excel.Application
+            newExcel = New Excel.Application
             Dim newBook As Excel.Workbooks = newExcel.Workbooks
             Dim SM As Excel.Worksheet
             ' Opens the workbook read-only (third argument), so the source file is never saved
@@ -64,6 +65,7 @@ Partial Public Class Excel_DAO
             newBook = Nothing
             newExcel.Quit()
         Catch ex As Exception
+            If newExcel IsNot Nothing Then newExcel.Quit()
             ' Only the message is kept. The original exception type and stack trace do not reach
             ' the caller.
             Throw New Exception(ex.Message)
@@ -78,6 +80,7 @@ Partial Public Class Excel_DAO
     Public Shared Function importacionEtiquetas(ByVal NombreArchivo As String) As DataTable
         Dim dtDatos As New DataTable
         Dim column As New DataColumn
+        Dim newExcel As Excel.Application = Nothing
         Try
             dtDatos.Columns.Add("codigo_producto", GetType(String))
             dtDatos.Columns.Add("cantidad", GetType(Integer))
@@ -91,7 +94,7 @@ Partial Public Class Excel_DAO
 
             dtDatos.AcceptChanges()
 
-            Dim newExcel As Excel.Application = New Excel.Application
+            newExcel = New Excel.Application
             Dim newBook As Excel.Workbooks = newExcel.Workbooks
             Dim SM As Excel.Worksheet
             newBook.Open(NombreArchivo, DBNull.Value, True)
@@ -126,6 +129,7 @@ Partial Public Class Excel_DAO
             newBook = Nothing
             newExcel.Quit()
         Catch ex As Exception
+            If newExcel IsNot Nothing Then newExcel.Quit()
             Throw New Exception(ex.Message)
         End Try
         Return dtDatos
@@ -138,6 +142,7 @@ Partial Public Class Excel_DAO
     Public Shared Function importacionTransferencias(ByVal NombreArchivo As String) As DataTable
         Dim dtDatos As New DataTable
         Dim column As New DataColumn
+        Dim newExcel As Excel.Application = Nothing
         Try
             dtDatos.Columns.Add("ok", GetType(Boolean))
             dtDatos.Columns.Add("local_origen", GetType(String))
@@ -150,7 +155,7 @@ Partial Public Class Excel_DAO
             dtDatos.Columns.Add("trf_origen", GetType(String))
             dtDatos.AcceptChanges()
 
-            Dim newExcel As Excel.Application = New Excel.Application
+            newExcel = New Excel.Application
             Dim newBook As Excel.Workbooks = newExcel.Workbooks
             Dim SM As Excel.Worksheet
             newBook.Open(NombreArchivo, DBNull.Value, True)
@@ -191,6 +196,7 @@ Partial Public Class Excel_DAO
             newBook = Nothing
             newExcel.Quit()
         Catch ex As Exception
+            If newExcel IsNot Nothing Then newExcel.Quit()
             Throw New Exception(ex.Message)
         End Try
         Return dtDatos
@@ -203,6 +209,7 @@ Partial Public Class Excel_DAO
     Public Shared Function importacionTransferencias2(ByVal NombreArchivo As String) As DataTable
         Dim dtDatos As New DataTable
         Dim column As New DataColumn
+        Dim newExcel As Excel.Application = Nothing
         Try
             dtDatos.Columns.Add("ok", GetType(Boolean))
             dtDatos.Columns.Add("local_origen", GetType(String))
@@ -216,7 +223,7 @@ Partial Public Class Excel_DAO
 
             dtDatos.AcceptChanges()
 
-            Dim newExcel As Excel.Application = New Excel.Application
+            newExcel = New Excel.Application
             Dim newBook As Excel.Workbooks = newExcel.Workbooks
             Dim SM As Excel.Worksheet
             newBook.Open(NombreArchivo, DBNull.Value, True)
@@ -266,6 +273,7 @@ Partial Public Class Excel_DAO
             newBook = Nothing
             newExcel.Quit()
         Catch ex As Exception
+            If newExcel IsNot Nothing Then newExcel.Quit()
             Throw New Exception(ex.Message)
         End Try
         Return dtDatos
@@ -277,6 +285,7 @@ Partial Public Class Excel_DAO
     Public Shared Function importacionLocalProducto(ByVal NombreArchivo As String) As DataTable
         Dim dtDatos As New DataTable
         Dim column As New DataColumn
+        Dim newExcel As Excel.Application = Nothing
         Try
             dtDatos.Columns.Add("ok", GetType(Boolean))
             dtDatos.Columns.Add("local", GetType(String))
@@ -285,7 +294,7 @@ Partial Public Class Excel_DAO
             dtDatos.Columns.Add("maximo", GetType(String))
             dtDatos.AcceptChanges()
 
-            Dim newExcel As Excel.Application = New Excel.Application
+            newExcel = New Excel.Application
             Dim newBook As Excel.Workbooks = newExcel.Workbooks
             Dim SM As Excel.Worksheet
             newBook.Open(NombreArchivo, DBNull.Value, True)
@@ -315,6 +324,7 @@ Partial Public Class Excel_DAO
             newBook = Nothing
             newExcel.Quit()
         Catch ex As Exception
+            If newExcel IsNot Nothing Then newExcel.Quit()
             Throw New Exception(ex.Message)
         End Try
         Return dtDatos
