@@ -15,6 +15,7 @@ Partial Public Class Excel_DAO
         Dim dt As New DataTable()
         Dim column As New DataColumn()
         Dim fila As Integer
+        Dim xlApp As Microsoft.Office.Interop.Excel.Application = Nothing
         Try
 
             dt.Columns.Add("ok", GetType(Boolean))
@@ -28,7 +29,7 @@ Partial Public Class Excel_DAO
             dt.Columns.Add("observaciones", GetType(String))
             dt.AcceptChanges()
             '****************************************
-            Dim xlApp As New Microsoft.Office.Interop.Excel.Application
+            xlApp = New Microsoft.Office.Interop.Excel.Application
             Dim xlWorkbooks As Microsoft.Office.Interop.Excel.Workbooks = xlApp.Workbooks
             ' The third argument opens the workbook read-only, so the file itself is not
             ' changed.
@@ -69,6 +70,7 @@ Partial Public Class Excel_DAO
             xlApp.Quit()
             '****************************************
         Catch ex As Exception
+            If xlApp IsNot Nothing Then xlApp.Quit()
             ' Only the message is carried over, with no row or column.
             Throw New Exception(ex.Message)
         End Try
@@ -89,6 +91,7 @@ Partial Public Class Excel_DAO
         campo_actual = "FECHA"
         Dim fila As Integer
         fila = 0
+        Dim xlApp As Microsoft.Office.Interop.Excel.Application = Nothing
 
         Try
 
@@ -100,7 +103,7 @@ Partial Public Class Excel_DAO
             dt.AcceptChanges()
             '****************************************
 
-            Dim xlApp As New Microsoft.Office.Interop.Excel.Application
+            xlApp = New Microsoft.Office.Interop.Excel.Application
             Dim xlWorkbooks As Microsoft.Office.Interop.Excel.Workbooks = xlApp.Workbooks
             xlWorkbooks.Open(NombreArchivo, DBNull.Value, True)
             Dim xlSheet = CType(xlWorkbooks(1).Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
@@ -139,6 +142,7 @@ Partial Public Class Excel_DAO
             xlApp.Quit()
             '****************************************
         Catch ex As Exception
+            If xlApp IsNot Nothing Then xlApp.Quit()
             ' For example, text in C5 gives "La fila 5 de la columna IMPORTE ...". fila is the
             ' sheet row, because the header row is counted.
             Throw New Exception("La fila " & fila & " de la columna " & campo_actual & " del archivo seleccionado tiene un dato con formato inválido.")
@@ -164,6 +168,7 @@ Partial Public Class Excel_DAO
         campo_actual = "FECHA"
         Dim fila As Integer
         fila = 0
+        Dim xlApp As Microsoft.Office.Interop.Excel.Application = Nothing
         Try
 
             dt.Columns.Add("FECHA", GetType(Date))
@@ -178,7 +183,7 @@ Partial Public Class Excel_DAO
             dt.AcceptChanges()
             '****************************************
 
-            Dim xlApp As New Microsoft.Office.Interop.Excel.Application
+            xlApp = New Microsoft.Office.Interop.Excel.Application
             Dim xlWorkbooks As Microsoft.Office.Interop.Excel.Workbooks = xlApp.Workbooks
             xlWorkbooks.Open(NombreArchivo, DBNull.Value, True)
             Dim xlSheet = CType(xlWorkbooks(1).Sheets(1), Microsoft.Office.Interop.Excel.Worksheet)
@@ -224,6 +229,7 @@ Partial Public Class Excel_DAO
             xlApp.Quit()
             '****************************************
         Catch ex As Exception
+            If xlApp IsNot Nothing Then xlApp.Quit()
             Throw New Exception("La fila " & fila & " de la columna " & campo_actual & " del archivo seleccionado tiene un dato con formato inválido.")
         End Try
 
@@ -362,7 +368,7 @@ Partial Public Class Excel_DAO
                     If Not String.IsNullOrEmpty(codigo_producto_excel) Then
                         campo_actual = "B"
 
-                        If IsDBNull(xlSheet.Range("B" & fila).Value) Then
+                        If IsNothing(xlSheet.Range("B" & fila).Value) Then
                             cantidad = 1
                         Else
                             cantidad = xlSheet.Range("B" & fila).Value
@@ -370,7 +376,7 @@ Partial Public Class Excel_DAO
 
                         campo_actual = "C"
 
-                        If IsDBNull(xlSheet.Range("C" & fila).Value) Then
+                        If IsNothing(xlSheet.Range("C" & fila).Value) Then
                             nid_zona = 0
                         Else
                             nid_zona = xlSheet.Range("C" & fila).Value
@@ -378,34 +384,34 @@ Partial Public Class Excel_DAO
                             nzona = oZona.Zona
                         End If
                         campo_actual = "D"
-                        If IsDBNull(xlSheet.Range("C" & fila).Value) Then
+                        If IsNothing(xlSheet.Range("D" & fila).Value) Then
                             nprecio_unitario = 0
                         Else
-                            nprecio_unitario = xlSheet.Range("C" & fila).Value
+                            nprecio_unitario = xlSheet.Range("D" & fila).Value
                         End If
                         campo_actual = "E"
-                        If IsDBNull(xlSheet.Range("D" & fila).Value) Then
+                        If IsNothing(xlSheet.Range("E" & fila).Value) Then
                             ndescuento = 0
                         Else
-                            ndescuento = xlSheet.Range("D" & fila).Value
+                            ndescuento = xlSheet.Range("E" & fila).Value
                         End If
                         campo_actual = "F"
-                        If IsDBNull(xlSheet.Range("E" & fila).Value) Then
+                        If IsNothing(xlSheet.Range("F" & fila).Value) Then
                             ncosto_movimiento = 0
                         Else
-                            ncosto_movimiento = xlSheet.Range("E" & fila).Value
+                            ncosto_movimiento = xlSheet.Range("F" & fila).Value
                         End If
                         campo_actual = "G"
-                        If IsDBNull(xlSheet.Range("F" & fila).Value) Then
+                        If IsNothing(xlSheet.Range("G" & fila).Value) Then
                             ncosto_movimientod = 0
                         Else
-                            ncosto_movimientod = xlSheet.Range("F" & fila).Value
+                            ncosto_movimientod = xlSheet.Range("G" & fila).Value
                         End If
                         campo_actual = "H"
-                        If IsDBNull(xlSheet.Range("G" & fila).Value) Then
+                        If IsNothing(xlSheet.Range("H" & fila).Value) Then
                             ncodigo_producto_conversion = ""
                         Else
-                            ncodigo_producto_conversion = xlSheet.Range("G" & fila).Value
+                            ncodigo_producto_conversion = xlSheet.Range("H" & fila).Value
                         End If
 
                         If flag_suma_cantidades = "S" Then
@@ -478,6 +484,7 @@ Partial Public Class Excel_DAO
                 Return dt
 
             Catch ex As Exception
+                If xlApp IsNot Nothing Then xlApp.Quit()
                 ' fila is the sheet row of the failing line, since the read starts at row 1.
                 Throw New Exception("La fila " & fila & " de la columna " & campo_actual & " del archivo seleccionado tiene un dato con formato inválido.")
             End Try
