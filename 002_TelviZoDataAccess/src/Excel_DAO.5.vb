@@ -10,6 +10,7 @@ Partial Public Class Excel_DAO
     ''' row gets ok = True.
     ''' </summary>
     Public Shared Function importacionDistribucionUnidades(ByVal NombreArchivo As String) As DataTable
+        Dim oExcel_remito_desencriptado As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim dt As New DataTable()
         Dim DataColumn As New DataColumn
         Try
@@ -24,7 +25,6 @@ Partial Public Class Excel_DAO
             dt.Columns.Add("linea", GetType(String))
             dt.AcceptChanges()
 
-            Dim oExcel_remito_desencriptado As Microsoft.Office.Interop.Excel.Application
             Dim oLibros_remito_desencriptado As Microsoft.Office.Interop.Excel.Workbooks
 
             Dim oHoja_remito_desencriptado As Microsoft.Office.Interop.Excel.Worksheet
@@ -71,11 +71,13 @@ Partial Public Class Excel_DAO
             oHoja_remito_desencriptado = Nothing
             oLibros_remito_desencriptado = Nothing
 
-            ' Quit closes the Excel instance started above. It is only reached when every row has
-            ' been read.
+            ' Quit closes the Excel instance started above.
             oExcel_remito_desencriptado.Quit()
 
         Catch ex As Exception
+            If oExcel_remito_desencriptado IsNot Nothing Then
+                oExcel_remito_desencriptado.Quit()
+            End If
             ' Callers only get a plain Exception with the original message, not the original
             ' exception type.
             Throw New Exception(ex.Message)
@@ -88,6 +90,7 @@ Partial Public Class Excel_DAO
     ''' idempresa is never set and stays DBNull. ok starts as False.
     ''' </summary>
     Public Shared Function GeneraDocMasivosImportar(ByVal NombreArchivo As String) As DataTable
+        Dim oExcel_remito_desencriptado As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim dt As New DataTable()
         Dim DataColumn As New DataColumn
         Dim r As Integer
@@ -107,7 +110,6 @@ Partial Public Class Excel_DAO
             dt.Columns.Add("ok", GetType(Boolean))
             dt.AcceptChanges()
 
-            Dim oExcel_remito_desencriptado As Microsoft.Office.Interop.Excel.Application
             Dim oLibros_remito_desencriptado As Microsoft.Office.Interop.Excel.Workbooks
 
             Dim oHoja_remito_desencriptado As Microsoft.Office.Interop.Excel.Worksheet
@@ -156,6 +158,9 @@ Partial Public Class Excel_DAO
 
             oExcel_remito_desencriptado.Quit()
         Catch ex As Exception
+            If oExcel_remito_desencriptado IsNot Nothing Then
+                oExcel_remito_desencriptado.Quit()
+            End If
             ' The message gives r, the sheet row that failed. Any error in the loop, not only a
             ' bad cell, ends up with this message.
             Throw New Exception("La fila " & r & " de la columna " & Fecha2 & " del archivo seleccionado tiene un dato con formato inválido.")
@@ -167,6 +172,7 @@ Partial Public Class Excel_DAO
     ''' Same layout and rules as GeneraDocMasivosImportar, plus the year from column A.
     ''' </summary>
     Public Shared Function DMVentasEditImportar(ByVal NombreArchivo As String) As DataTable
+        Dim oExcel_remito_desencriptado As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim dt As New DataTable()
         Dim DataColumn As New DataColumn
         Dim r As Integer
@@ -187,7 +193,6 @@ Partial Public Class Excel_DAO
             dt.Columns.Add("ok", GetType(Boolean))
             dt.AcceptChanges()
 
-            Dim oExcel_remito_desencriptado As Microsoft.Office.Interop.Excel.Application
             Dim oLibros_remito_desencriptado As Microsoft.Office.Interop.Excel.Workbooks
 
             Dim oHoja_remito_desencriptado As Microsoft.Office.Interop.Excel.Worksheet
@@ -233,6 +238,9 @@ Partial Public Class Excel_DAO
 
             oExcel_remito_desencriptado.Quit()
         Catch ex As Exception
+            If oExcel_remito_desencriptado IsNot Nothing Then
+                oExcel_remito_desencriptado.Quit()
+            End If
             Throw New Exception("La fila " & r & " de la columna " & Fecha2 & " del archivo seleccionado tiene un dato con formato inválido.")
         End Try
         Return dt
@@ -243,6 +251,7 @@ Partial Public Class Excel_DAO
     ''' never filled and stays DBNull.
     ''' </summary>
     Public Shared Function DMVentasImportar(ByVal NombreArchivo As String) As DataTable
+        Dim oExcel_remito_desencriptado As Microsoft.Office.Interop.Excel.Application = Nothing
         Dim dt As New DataTable()
         Dim DataColumn As New DataColumn
         Dim r As Integer
@@ -260,7 +269,6 @@ Partial Public Class Excel_DAO
 
             dt.AcceptChanges()
 
-            Dim oExcel_remito_desencriptado As Microsoft.Office.Interop.Excel.Application
             Dim oLibros_remito_desencriptado As Microsoft.Office.Interop.Excel.Workbooks
 
             Dim oHoja_remito_desencriptado As Microsoft.Office.Interop.Excel.Worksheet
@@ -304,6 +312,9 @@ Partial Public Class Excel_DAO
 
             oExcel_remito_desencriptado.Quit()
         Catch ex As Exception
+            If oExcel_remito_desencriptado IsNot Nothing Then
+                oExcel_remito_desencriptado.Quit()
+            End If
             Throw New Exception("La fila " & r & " de la columna " & Fecha2 & " del archivo seleccionado tiene un dato con formato inválido.")
         End Try
         Return dt
