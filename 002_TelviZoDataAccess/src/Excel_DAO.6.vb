@@ -256,6 +256,7 @@ Partial Public Class Excel_DAO
             ' sheets 2 to 20 must keep the order used below. Inserting or moving a sheet in the
             ' workbook makes every later catalog load from the wrong sheet.
             With New Excel.Application
+                Try
                 With .Workbooks
                     ' The workbook is opened read-only. Nothing is written back to the file.
                     .Open(NombreArchivo, DBNull.Value, True)
@@ -969,6 +970,9 @@ Partial Public Class Excel_DAO
                             am = am + 1
 
                             dr = TB_Lista.NewRow
+                            lcp = 0
+                            lcc = 0
+                            lcl = 0
 
                             ' All of the characteristic catalogs share TB_Caracteristica. Each
                             ' lookup filters on the same idcaracteristica tag that the matching
@@ -1033,7 +1037,7 @@ Partial Public Class Excel_DAO
                             ' lines apart.
                             Dim rSublinea() As DataRow = dtSublinea.Select("sublinea='" & r("sublinea").ToString.Replace("'", "''") & "' and idcategoria=" & lcc & " and idlinea=" & lcl)
                             If rSublinea.Length > 0 Then
-                                If rCategoria(0)("idcategoria") = rSublinea(0)("idcategoria") Then
+                                If rCategoria.Length > 0 AndAlso rCategoria(0)("idcategoria") = rSublinea(0)("idcategoria") Then
                                     dr("sublinea") = r("sublinea")
                                     dr("codigo_sublinea") = rSublinea(0)("idsublinea")
                                 End If
@@ -1246,7 +1250,7 @@ Partial Public Class Excel_DAO
 
                         Next
                     Catch ex As Exception
-
+                        Throw
                     End Try
 
                     ' The sheet references are released before Excel is closed below.
@@ -1275,9 +1279,11 @@ Partial Public Class Excel_DAO
 
                 End With
 
+                Finally
                 ' Quit closes the Excel instance that was started above. The workbook was opened
                 ' read-only, so no save prompt is involved.
                 .Quit()
+                End Try
 
             End With
 
