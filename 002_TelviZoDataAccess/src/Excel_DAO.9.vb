@@ -136,12 +136,13 @@ Partial Public Class Excel_DAO
             dtread.AcceptChanges()
 
             oSheet = Nothing
-            oApp.Quit()
             oBooks.Close()
+            oApp.Quit()
 
             Return dtread
 
         Catch exp As Exception
+            If oApp IsNot Nothing Then oApp.Quit()
             ' The row number is added to the message so the user can find the failing spreadsheet
             ' row.
             Throw New Exception(exp.Message & "Nro: línea: " & fila)
@@ -213,6 +214,7 @@ Partial Public Class Excel_DAO
             oApp.Quit()
 
         Catch ex As Exception
+            If oApp IsNot Nothing Then oApp.Quit()
             ' Unlike the attribute import, this message does not include the row number.
             Throw New Exception(ex.Message)
 
