@@ -113,14 +113,14 @@ Partial Public Class Excel_DAO
                 ' The read ends at the first row whose column A is empty.
                 codigo_producto = Col.Range("A" & iRow).Value
                 If Not String.IsNullOrEmpty(codigo_producto) Then
-                    ' A DBNull quantity counts as 1. A DBNull in C to F counts as 0 and in G as
+                    ' An empty quantity counts as 1. An empty cell in C to F counts as 0 and in G as
                     ' "". A text value that cannot convert to Decimal raises the error below.
-                    celda = "B" : cantidad = If(IsDBNull(Col.Range("B" & iRow).Value()), 1, Col.Range("B" & iRow).Value())
+                    celda = "B" : cantidad = If(IsNothing(Col.Range("B" & iRow).Value()), 1, Col.Range("B" & iRow).Value())
                     celda = "C" : precio_unitario = If(IsDBNull(Col.Range("C" & iRow).Value()), 0, Col.Range("C" & iRow).Value())
                     celda = "D" : porcdscto = If(IsDBNull(Col.Range("D" & iRow).Value()), 0, Col.Range("D" & iRow).Value())
                     celda = "E" : costomov = If(IsDBNull(Col.Range("E" & iRow).Value()), 0, Col.Range("E" & iRow).Value())
                     celda = "F" : costomovd = If(IsDBNull(Col.Range("F" & iRow).Value()), 0, Col.Range("F" & iRow).Value())
-                    celda = "G" : codigo_producto_conversion = If(IsDBNull(Col.Range("G" & iRow).Value()), "", Col.Range("G" & iRow).Value())
+                    celda = "G" : codigo_producto_conversion = If(IsNothing(Col.Range("G" & iRow).Value()), "", Col.Range("G" & iRow).Value())
                     Dim newRow As DataRow
                     If flag_suma_cantidades = "S" Then
                         ' With flag_suma_cantidades "S", a repeated code merges into the first row
@@ -173,14 +173,14 @@ Partial Public Class Excel_DAO
             tableS.AcceptChanges()
 
             Col = Nothing
-            objBook.Close()
-            objApp.Quit()
             Return tableS
         Catch ex As Exception
             ' Every failure, not only bad formats, is reported with the current row and the last
             ' column set in celda.
-            Throw New Exception("La fila " & iRow & " de la columna " & celda & " del archivo seleccionado tiene un dato con formato inválido.")
+            Throw New Exception("La fila " & iRow & " de la columna " & celda & " del archivo seleccionado tiene un dato con formato inválido.", ex)
         Finally
+            If objBook IsNot Nothing Then objBook.Close()
+            If objApp IsNot Nothing Then objApp.Quit()
             objApp = Nothing
         End Try
     End Function
@@ -254,7 +254,7 @@ Partial Public Class Excel_DAO
                     iCol = iCol + 1
                 Next
                 iRow = iRow + 1
-                tableS.Rows.Add(newRow)
+                If i Then tableS.Rows.Add(newRow)
                 ' Reading stops after row 19, so at most 18 data rows come back.
                 If iRow = 20 Then
                     i = False
@@ -264,6 +264,10 @@ Partial Public Class Excel_DAO
         Catch ex As Exception
             Return Nothing
         Finally
+            If objApp IsNot Nothing Then
+                objApp.Workbooks.Close()
+                objApp.Quit()
+            End If
             objApp = Nothing
         End Try
     End Function
@@ -394,11 +398,14 @@ Partial Public Class Excel_DAO
             tableS.AcceptChanges()
             Col = Nothing
             objSheets = Nothing
-            objApp.Quit()
             Return tableS
         Catch ex As Exception
             Return Nothing
         Finally
+            If objApp IsNot Nothing Then
+                objApp.Workbooks.Close()
+                objApp.Quit()
+            End If
             objApp = Nothing
         End Try
     End Function
