@@ -2,6 +2,7 @@ Imports TelviZo.BusinessEntities
 Imports Microsoft.Practices.EnterpriseLibrary.Data
 Imports Microsoft.Practices.EnterpriseLibrary.Data.Sql
 Imports System.Data.Common
+Imports System.Globalization
 Public Class FactorImportacionProveedor_DAO
     '/////////////////////////////////////////////////////////////////////////////////////////////////
     '//***** Nuevo Registro en la tabla *****
@@ -24,7 +25,7 @@ Public Class FactorImportacionProveedor_DAO
                         If Auditoria_DAO.Nuevo_Movimientos(BE.idauditoria, 1, , transaccion) Then
                             'hacemos los insert            
                             strSql = ""
-                            strSql = "insert into m_factor_importacion_proveedor (idPersona, idTipo_Embarque, idpuerto, factor, idauditoria, codigo_estado, chico,grande,estandar,factorchico,factorgrande,factorestandar, mayorigual) values(" & BE.idPersona & "," & BE.idTipo_Embarque & "," & BE.idpuerto & "," & BE.factorChico & ",'" & BE.idauditoria & "',@codigo_estado,@chico,@grande,@estandar," & BE.factorChico & "," & BE.factorGrande & "," & BE.factorEstandar & "," & BE.MayorIgual & ");"
+                            strSql = "insert into m_factor_importacion_proveedor (idPersona, idTipo_Embarque, idpuerto, factor, idauditoria, codigo_estado, chico,grande,estandar,factorchico,factorgrande,factorestandar, mayorigual) values(" & BE.idPersona & "," & BE.idTipo_Embarque & "," & BE.idpuerto & "," & Convert.ToString(BE.factorChico, CultureInfo.InvariantCulture) & ",'" & BE.idauditoria & "',@codigo_estado,@chico,@grande,@estandar," & Convert.ToString(BE.factorChico, CultureInfo.InvariantCulture) & "," & Convert.ToString(BE.factorGrande, CultureInfo.InvariantCulture) & "," & Convert.ToString(BE.factorEstandar, CultureInfo.InvariantCulture) & "," & BE.MayorIgual & ");"
 
                             command = db.GetSqlStringCommand(strSql)
                             db.AddInParameter(command, "@codigo_estado", DbType.String, If(BE.codigo_estado, ""))
@@ -79,9 +80,9 @@ Public Class FactorImportacionProveedor_DAO
                             strSql = "update m_factor_importacion_proveedor set idPersona='" & BE.idPersona & "'" & _
                             ",idTipo_Embarque='" & BE.idTipo_Embarque & "'" & _
                             ",idpuerto=" & IIf(BE.idpuerto = 0, "NULL", BE.idpuerto) & "" & _
-                            ",factorChico=" & BE.factorChico & "" & _
-                            ",factorGrande=" & BE.factorGrande & "" & _
-                            ",factorEstandar=" & BE.factorEstandar & "" & _
+                            ",factorChico=" & Convert.ToString(BE.factorChico, CultureInfo.InvariantCulture) & "" & _
+                            ",factorGrande=" & Convert.ToString(BE.factorGrande, CultureInfo.InvariantCulture) & "" & _
+                            ",factorEstandar=" & Convert.ToString(BE.factorEstandar, CultureInfo.InvariantCulture) & "" & _
                             ",idauditoria='" & BE.idauditoria & "' " & _
                             ",chico=" & IIf(BE.chico = Nothing, "NULL", "@chico") & " " & _
                             ",grande=" & IIf(BE.grande = Nothing, "NULL", "@grande") & " " & _
