@@ -278,7 +278,7 @@ Public Class FamiliaCategoria_DAO
                             If Cod_Def Then
                                 id = BE.Idcategoria
                             Else
-                                sql = "SELECT TOP 1 CAST(idcategoria AS INT) AS idcategoria FROM familia_categorias ORDER BY CAST(idcategoria AS INT) DESC"
+                                sql = "SELECT TOP 1 CAST(idcategoria AS INT) AS idcategoria FROM familia_categorias WITH (UPDLOCK, HOLDLOCK) ORDER BY CAST(idcategoria AS INT) DESC"
                                 cmd = cn.GetSqlStringCommand(sql)
                                 cmd.CommandTimeout = 100000000
                                 Using dr As DbDataReader = cn.ExecuteReader(cmd, _trans)
@@ -321,9 +321,9 @@ Public Class FamiliaCategoria_DAO
                             cmd.Parameters.Add(New SqlParameter("@10", SqlDbType.VarChar))
                             cmd.Parameters("@10").Value = If(ConfigurationManager.AppSettings("idempresa"), "")
                             If cn.ExecuteNonQuery(cmd, _trans) > 1 Then
-                                v_ret = actualizaCompradorLineas(id, BE.Usuario_comprador)
+                                v_ret = actualizaCompradorTrans(cn, "familia_lineas", CStr(id), BE.Usuario_comprador, _trans)
                                 If v_ret Then
-                                    v_ret = actualizaCompradorSubLineas(id, BE.Usuario_comprador)
+                                    v_ret = actualizaCompradorTrans(cn, "familia_sublineas", CStr(id), BE.Usuario_comprador, _trans)
                                     If v_ret Then
                                         _trans.Commit()
                                         Return id
@@ -456,6 +456,15 @@ Public Class FamiliaCategoria_DAO
             Throw New Exception(ex.Message)
         End Try
     End Function
+    Private Shared Function actualizaCompradorTrans(ByVal cn As SqlDatabase, ByVal tabla As String, ByVal idcategoria As String, ByVal comprador As String, ByVal _trans As DbTransaction) As Boolean
+        Dim cmd As DbCommand = cn.GetSqlStringCommand("update " & tabla & " set usuario_comprador = @1 where idcategoria = @2 ")
+        cmd.CommandTimeout = 100000000
+        cmd.Parameters.Add(New SqlParameter("@1", SqlDbType.VarChar))
+        cmd.Parameters("@1").Value = If(comprador, "")
+        cmd.Parameters.Add(New SqlParameter("@2", SqlDbType.VarChar))
+        cmd.Parameters("@2").Value = If(idcategoria, "")
+        Return cn.ExecuteNonQuery(cmd, _trans) >= 0
+    End Function
     Public Shared Function Actualiza(ByVal BE As BusinessEntities.Familia_Categoria_BE) As Boolean
         Dim cn As New SqlDatabase(BusinessEntities.General.Conexion)
         Dim cmd As DbCommand
@@ -505,10 +514,10 @@ Public Class FamiliaCategoria_DAO
                             cmd.Parameters("@8").Value = CStr(BE.Idcategoria)
                             v_ret = cn.ExecuteNonQuery(cmd, _trans) = 1
                             If v_ret Then
-                                v_ret = actualizaCompradorLineas(BE.Idcategoria, BE.Usuario_comprador)
+                                v_ret = actualizaCompradorTrans(cn, "familia_lineas", CStr(BE.Idcategoria), BE.Usuario_comprador, _trans)
                                 If v_ret Then
                                     Dim v_retorno As Boolean
-                                    v_retorno = actualizaCompradorSubLineas(BE.Idcategoria, BE.Usuario_comprador)
+                                    v_retorno = actualizaCompradorTrans(cn, "familia_sublineas", CStr(BE.Idcategoria), BE.Usuario_comprador, _trans)
                                     If v_retorno Then
                                         _trans.Commit()
                                         Return True
@@ -537,7 +546,7 @@ Public Class FamiliaCategoria_DAO
             sql = sql & " and " & filtro
         End If
 
-        sql = sql & "ORDER BY categoria"
+        sql = sql & " ORDER BY categoria"
         Dim cmd As DbCommand
 
         cmd = cn.GetSqlStringCommand(sql)
@@ -560,7 +569,7 @@ Public Class FamiliaCategoria_DAO
             sql = sql & " and " & filtro
         End If
 
-        sql = sql & "ORDER BY categoria"
+        sql = sql & " ORDER BY categoria"
         Dim cmd As DbCommand
 
         cmd = cn.GetSqlStringCommand(sql)
@@ -607,7 +616,7 @@ Public Class FamiliaCategoria_DAO
             sql = sql & " and " & filtro
         End If
 
-        sql = sql & "ORDER BY categoria"
+        sql = sql & " ORDER BY categoria"
         Dim cmd As DbCommand
 
         cmd = cn.GetSqlStringCommand(sql)
