@@ -38,7 +38,20 @@ Public Class FamiliaFamilia_SUNAT_DAO
 
         End If
 
+        If idlinea IsNot Nothing AndAlso idlinea.Length > 0 Then
+            Dim nombres(idlinea.Length - 1) As String
+            For i As Integer = 0 To idlinea.Length - 1
+                nombres(i) = "@idlinea" & i.ToString
+            Next
+            sql = sql + " AND a.idfamilia_sunat IN (" + String.Join(",", nombres) + ") "
+        End If
+
         Dim oComm As System.Data.Common.DbCommand = oData.GetSqlStringCommand(sql)
+        If idlinea IsNot Nothing Then
+            For i As Integer = 0 To idlinea.Length - 1
+                oData.AddInParameter(oComm, "@idlinea" & i.ToString, DbType.AnsiString, idlinea(i))
+            Next
+        End If
 
         Try
             ' 100,000,000 seconds is about 1,157 days, so in practice there is no time limit.
