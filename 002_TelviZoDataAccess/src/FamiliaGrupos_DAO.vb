@@ -199,7 +199,7 @@ Public Class FamiliaGrupos_DAO
                                 ' gives 42, and an empty table gives 1. The lookup runs on the
                                 ' transaction so it reads through the same connection as the
                                 ' insert.
-                                SQL = "SELECT TOP 1 idgrupo FROM familia_grupos ORDER BY idgrupo DESC"
+                                SQL = "SELECT TOP 1 idgrupo FROM familia_grupos WITH (UPDLOCK, HOLDLOCK) ORDER BY idgrupo DESC"
 
                                 Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
                                 cmd.CommandTimeout = 100000000
