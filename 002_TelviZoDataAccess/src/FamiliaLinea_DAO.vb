@@ -87,6 +87,18 @@ Public Class FamiliaLinea_DAO
         Return bandera
     End Function
 
+    Private Shared Function actualizaCompradorSubLineasTX(ByVal db As SqlDatabase, ByVal idcategoria As String, ByVal idlinea As String, ByVal comprador As String, ByVal tx As DbTransaction) As Boolean
+        Dim dbCommand As DbCommand = db.GetSqlStringCommand("update familia_sublineas set usuario_comprador = @comprador where idcategoria = @idcategoria and idlinea = @idlinea")
+        dbCommand.CommandTimeout = 100000000
+        dbCommand.Parameters.Add(New System.Data.SqlClient.SqlParameter("@comprador", SqlDbType.VarChar))
+        dbCommand.Parameters("@comprador").Value = If(comprador, "")
+        dbCommand.Parameters.Add(New System.Data.SqlClient.SqlParameter("@idcategoria", SqlDbType.VarChar))
+        dbCommand.Parameters("@idcategoria").Value = If(idcategoria, "")
+        dbCommand.Parameters.Add(New System.Data.SqlClient.SqlParameter("@idlinea", SqlDbType.VarChar))
+        dbCommand.Parameters("@idlinea").Value = If(idlinea, "")
+        Return db.ExecuteNonQuery(dbCommand, tx) >= 0
+    End Function
+
     Public Shared Function actualizaCompradorSubLineas(ByVal idcategoria As String, ByVal idlinea As String, ByVal comprador As String) As Boolean
         Dim bandera As Boolean = False
         Dim dbCommand As DbCommand
@@ -166,7 +178,7 @@ Public Class FamiliaLinea_DAO
                             If Cod_Def = True Then
                                 idlinea = BE.Idlinea
                             Else
-                                strQuery = "SELECT TOP 1  idlinea FROM familia_lineas  with(nolock) ORDER BY idlinea DESC"
+                                strQuery = "SELECT TOP 1  idlinea FROM familia_lineas  with(updlock, holdlock) ORDER BY idlinea DESC"
                                 dbCommand = db.GetSqlStringCommand(strQuery)
                                 dbCommand.CommandTimeout = 100000000
                                 Using dr As DbDataReader = db.ExecuteReader(dbCommand, tx)
@@ -203,7 +215,7 @@ Public Class FamiliaLinea_DAO
                             dbCommand.Parameters.Add(New System.Data.SqlClient.SqlParameter("@idfamilia_sunat", SqlDbType.VarChar))
                             dbCommand.Parameters("@idfamilia_sunat").Value = If(BE.IdFamilia_SUNAT, "")
                             If db.ExecuteNonQuery(dbCommand, tx) >= 1 Then
-                                If actualizaCompradorSubLineas(BE.Idcategoria, idlinea, BE.Usuario_comprador) Then
+                                If actualizaCompradorSubLineasTX(db, BE.Idcategoria, idlinea, BE.Usuario_comprador, tx) Then
                                     tx.Commit()
                                     Return idlinea
                                 End If
@@ -297,7 +309,7 @@ Public Class FamiliaLinea_DAO
                             dbCommand.Parameters.Add(New System.Data.SqlClient.SqlParameter("@idlinea", SqlDbType.VarChar))
                             dbCommand.Parameters("@idlinea").Value = If(BE.Idlinea, "")
                             If db.ExecuteNonQuery(dbCommand, tx) = 1 Then
-                                If actualizaCompradorSubLineas(BE.Idcategoria, BE.Idlinea, BE.Usuario_comprador) Then
+                                If actualizaCompradorSubLineasTX(db, BE.Idcategoria, BE.Idlinea, BE.Usuario_comprador, tx) Then
                                     tx.Commit()
                                     Return True
                                 End If
@@ -446,7 +458,7 @@ Public Class FamiliaLinea_DAO
                     If BE.IdAuditoria = 0 Then BE.IdAuditoria = Auditoria_DAO.Nuevo("FAMILIA_LINEAS_PLANCONTABLE", tx)
                     If BE.IdAuditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 2, "ACTUALIZACION DE CUENTA CONTABLE", tx) = True Then
-                            strQuery = "UPDATE FAMILIA_LINEAS_PLANCONTABLE SET cuenta_venta=@1,cuenta_compra=@2,cuenta_activo=@3,cuenta_gasto=@6,cuenta_costo=@7,idplancontable=@4 WHERE idlinea=@5; UPDATE FAMILIA_SUBLINEAS_PLANCONTABLE SET cuenta_venta=@1,cuenta_compra=@2,cuenta_activo=@3,cuenta_gasto=@6,cuenta_costo=@7,idplancontable=@4 WHERE idlinea=@5 "
+                            strQuery = "UPDATE FAMILIA_LINEAS_PLANCONTABLE SET cuenta_venta=@1,cuenta_compra=@2,cuenta_activo=@3,cuenta_gasto=@6,cuenta_costo=@7,idplancontable=@4 WHERE idlinea=@5 AND idcategoria=@8; UPDATE FAMILIA_SUBLINEAS_PLANCONTABLE SET cuenta_venta=@1,cuenta_compra=@2,cuenta_activo=@3,cuenta_gasto=@6,cuenta_costo=@7,idplancontable=@4 WHERE idlinea=@5 AND idcategoria=@8 "
                             dbCommand = db.GetSqlStringCommand(strQuery)
                             dbCommand.CommandTimeout = 100000000
                             dbCommand.Parameters.Add(New System.Data.SqlClient.SqlParameter("@1", SqlDbType.VarChar))
@@ -463,6 +475,8 @@ Public Class FamiliaLinea_DAO
                             dbCommand.Parameters("@6").Value = IIf(BE.Cuenta_gasto = Nothing, DBNull.Value, BE.Cuenta_gasto)
                             dbCommand.Parameters.Add(New System.Data.SqlClient.SqlParameter("@7", SqlDbType.VarChar))
                             dbCommand.Parameters("@7").Value = IIf(BE.Cuenta_costo = Nothing, DBNull.Value, BE.Cuenta_costo)
+                            dbCommand.Parameters.Add(New System.Data.SqlClient.SqlParameter("@8", SqlDbType.VarChar))
+                            dbCommand.Parameters("@8").Value = If(BE.Idcategoria, "")
 
                             If db.ExecuteNonQuery(dbCommand, tx) >= 1 Then
                                 tx.Commit()
