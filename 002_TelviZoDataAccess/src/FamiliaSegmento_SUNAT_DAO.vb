@@ -244,7 +244,7 @@ Public Class FamiliaSegmento_SUNAT_DAO
                             If Cod_Def Then
                                 iCodigo = BE.Idcategoria
                             Else
-                                strSQL = "SELECT TOP 1 CAST(idcategoria AS INT) AS idcategoria FROM familia_categorias ORDER BY CAST(idcategoria AS INT) DESC"
+                                strSQL = "SELECT TOP 1 CAST(idcategoria AS INT) AS idcategoria FROM familia_categorias WITH (UPDLOCK, HOLDLOCK) ORDER BY CAST(idcategoria AS INT) DESC"
                                 cmd = db.GetSqlStringCommand(strSQL)
                                 cmd.CommandTimeout = 100000000
                                 Using dr As DbDataReader = db.ExecuteReader(cmd, trans)
@@ -271,8 +271,8 @@ Public Class FamiliaSegmento_SUNAT_DAO
                             cmd.Parameters.Add(New SqlClient.SqlParameter("@7", CStr(BE.Secuencia_categoria)))
                             cmd.Parameters.Add(New SqlClient.SqlParameter("@8", If(BE.IdSegmento_Sunat, "")))
                             If db.ExecuteNonQuery(cmd, trans) > 1 Then
-                                If actualizaCompradorLineas(iCodigo, BE.Usuario_comprador) Then
-                                    If actualizaCompradorSubLineas(iCodigo, BE.Usuario_comprador) Then
+                                If actualizaCompradorTrans(db, "familia_lineas", CStr(iCodigo), BE.Usuario_comprador, trans) Then
+                                    If actualizaCompradorTrans(db, "familia_sublineas", CStr(iCodigo), BE.Usuario_comprador, trans) Then
                                         trans.Commit()
                                         Return iCodigo
                                     End If
@@ -390,6 +390,14 @@ Public Class FamiliaSegmento_SUNAT_DAO
         Return retorno
     End Function
 
+    Private Shared Function actualizaCompradorTrans(Db As SqlDatabase, tabla As String, idcategoria As String, comprador As String, tran As DbTransaction) As Boolean
+        Dim cmd As DbCommand = Db.GetSqlStringCommand("update " & tabla & " set usuario_comprador = @1 where idcategoria = @2 ")
+        cmd.CommandTimeout = 100000000
+        cmd.Parameters.Add(New SqlClient.SqlParameter("@1", If(comprador, "")))
+        cmd.Parameters.Add(New SqlClient.SqlParameter("@2", If(idcategoria, "")))
+        Return Db.ExecuteNonQuery(cmd, tran) >= 0
+    End Function
+
     Public Shared Function Actualiza(BE As Familia_Categoria_BE) As Boolean
         Dim cmd As DbCommand
         Dim strSQL As String = ""
@@ -417,8 +425,8 @@ Public Class FamiliaSegmento_SUNAT_DAO
                             cmd.Parameters.Add(New SqlClient.SqlParameter("@8", If(BE.IdSegmento_Sunat, "")))
                             cmd.Parameters.Add(New SqlClient.SqlParameter("@9", CStr(BE.Idcategoria)))
                             If db.ExecuteNonQuery(cmd, trans) = 1 Then
-                                If actualizaCompradorLineas(BE.Idcategoria, BE.Usuario_comprador) Then
-                                    If actualizaCompradorSubLineas(BE.Idcategoria, BE.Usuario_comprador) Then
+                                If actualizaCompradorTrans(db, "familia_lineas", CStr(BE.Idcategoria), BE.Usuario_comprador, trans) Then
+                                    If actualizaCompradorTrans(db, "familia_sublineas", CStr(BE.Idcategoria), BE.Usuario_comprador, trans) Then
                                         trans.Commit()
                                         Return True
                                     End If
@@ -463,7 +471,7 @@ Public Class FamiliaSegmento_SUNAT_DAO
         If filtro <> "" Then
             strSQL = strSQL & " and " & filtro
         End If
-        strSQL = strSQL & "ORDER BY categoria"
+        strSQL = strSQL & " ORDER BY categoria"
         cmd = db.GetSqlStringCommand(strSQL)
 
         Dim dt As New DataTable
@@ -512,7 +520,7 @@ Public Class FamiliaSegmento_SUNAT_DAO
         If filtro <> "" Then
             strSQL = strSQL & " and " & filtro
         End If
-        strSQL = strSQL & "ORDER BY categoria"
+        strSQL = strSQL & " ORDER BY categoria"
         cmd = db.GetSqlStringCommand(strSQL)
 
         Dim dt As New DataTable
