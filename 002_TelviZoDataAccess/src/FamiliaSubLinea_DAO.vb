@@ -169,7 +169,7 @@ Public Class FamiliaSubLinea_DAO
                                     ' plus one, not the highest within the category and line. For
                                     ' example, a highest row of 57 gives the code "58", and an
                                     ' empty table gives "1".
-                                    strQuery = "SELECT TOP 1 idsublinea FROM familia_sublineas ORDER BY idsublinea DESC"
+                                    strQuery = "SELECT TOP 1 idsublinea FROM familia_sublineas WITH (UPDLOCK, HOLDLOCK) ORDER BY idsublinea DESC"
                                     cmd = db.GetSqlStringCommand(strQuery)
                                     cmd.CommandTimeout = 100000000
                                     Using dr As DbDataReader = db.ExecuteReader(cmd, ts)
@@ -417,7 +417,7 @@ Public Class FamiliaSubLinea_DAO
                         If BE.IdAuditoria = 0 Then BE.IdAuditoria = Auditoria_DAO.Nuevo("FAMILIA_SUBLINEAS_PLANCONTABLE", ts)
                         If BE.IdAuditoria > 0 Then
                             If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 2, "ACTUALIZACION DE CUENTA CONTABLE", ts) Then
-                                strQuery = "UPDATE FAMILIA_SUBLINEAS_PLANCONTABLE SET cuenta_venta=@1,cuenta_compra=@2,cuenta_activo=@3,cuenta_gasto=@6,cuenta_costo=@7,idplancontable=@4 WHERE idsublinea=@5 "
+                                strQuery = "UPDATE FAMILIA_SUBLINEAS_PLANCONTABLE SET cuenta_venta=@1,cuenta_compra=@2,cuenta_activo=@3,cuenta_gasto=@6,cuenta_costo=@7,idplancontable=@4 WHERE idsublinea=@5 AND idcategoria=@8 AND idlinea=@9 "
                                 Dim cmd As DbCommand = db.GetSqlStringCommand(strQuery)
                                 cmd.CommandTimeout = 100000000
                                 cmd.Parameters.Add(New SqlParameter("@1", SqlDbType.VarChar))
@@ -438,6 +438,10 @@ Public Class FamiliaSubLinea_DAO
                                 cmd.Parameters("@6").Value = IIf(IsNothing(BE.Cuenta_gasto), DBNull.Value, BE.Cuenta_gasto)
                                 cmd.Parameters.Add(New SqlParameter("@7", SqlDbType.VarChar))
                                 cmd.Parameters("@7").Value = IIf(IsNothing(BE.Cuenta_costo), DBNull.Value, BE.Cuenta_costo)
+                                cmd.Parameters.Add(New SqlParameter("@8", SqlDbType.VarChar))
+                                cmd.Parameters("@8").Value = If(BE.Idcategoria, "")
+                                cmd.Parameters.Add(New SqlParameter("@9", SqlDbType.VarChar))
+                                cmd.Parameters("@9").Value = If(BE.Idlinea, "")
                                 If db.ExecuteNonQuery(cmd, ts) >= 1 Then
                                     ts.Commit()
                                     Return True
