@@ -121,6 +121,7 @@ Public Class Familia_Categoria_DAO
             Using CN As System.Data.Common.DbConnection = db.CreateConnection
                 CN.Open()
                 Dim TX As System.Data.Common.DbTransaction = CN.BeginTransaction
+                Dim IdAuditoriaPrevio = BE.IdAuditoria
 
                 Try
                     ' An IdAuditoria of 0 means no audit header exists yet, so one is created here
@@ -137,7 +138,7 @@ Public Class Familia_Categoria_DAO
                                 Dim sqlSub As String
                                 ' The highest code is read inside TX, so the read and the insert
                                 ' share one transaction.
-                                sqlSub = "SELECT TOP 1 CAST(codigo_categoria AS INT) AS codigo_categoria FROM m_familia_categorias ORDER BY CAST(codigo_categoria AS INT) DESC"
+                                sqlSub = "SELECT TOP 1 CAST(codigo_categoria AS INT) AS codigo_categoria FROM m_familia_categorias WITH (UPDLOCK, HOLDLOCK) ORDER BY CAST(codigo_categoria AS INT) DESC"
                                 Dim cmdSub As System.Data.Common.DbCommand
                                 cmdSub = db.GetSqlStringCommand(sqlSub)
                                 cmdSub.CommandTimeout = 100000000
@@ -186,9 +187,11 @@ Public Class Familia_Categoria_DAO
                     ' This is reached when auditing fails or the insert does not affect exactly
                     ' one row. Callers get an empty string instead of a code.
                     TX.Rollback()
+                    BE.IdAuditoria = IdAuditoriaPrevio
                     Return ""
                 Catch ex As Exception
                     TX.Rollback()
+                    BE.IdAuditoria = IdAuditoriaPrevio
                     Throw New Exception(ex.Message)
                 End Try
             End Using
@@ -318,6 +321,15 @@ Public Class Familia_Categoria_DAO
         Return resultado
     End Function
 
+    Private Shared Function actualizaCompradorTX(ByVal db As Microsoft.Practices.EnterpriseLibrary.Data.Database, ByVal tabla As String, ByVal codigo_categoria As String, ByVal comprador As String, ByVal TX As System.Data.Common.DbTransaction) As Boolean
+        Dim cmd As System.Data.Common.DbCommand
+        cmd = db.GetSqlStringCommand("update " & tabla & " set usuario_comprador = @comprador where codigo_categoria = @codigo_categoria ")
+        db.AddInParameter(cmd, "@comprador", DbType.String, If(comprador, ""))
+        db.AddInParameter(cmd, "@codigo_categoria", DbType.String, If(codigo_categoria, ""))
+        cmd.CommandTimeout = 100000000
+        Return db.ExecuteNonQuery(cmd, TX) >= 0
+    End Function
+
     ''' <summary>
     ''' Updates a category under an audit trail and passes its buyer on to lines and sublines. It
     ''' returns True only if exactly one category row changed and both buyer updates succeeded.
@@ -330,6 +342,7 @@ Public Class Familia_Categoria_DAO
             Using CN As System.Data.Common.DbConnection = db.CreateConnection
                 CN.Open()
                 Dim TX As System.Data.Common.DbTransaction = CN.BeginTransaction
+                Dim IdAuditoriaPrevio = BE.IdAuditoria
                 Try
                     If BE.IdAuditoria = 0 Then BE.IdAuditoria = Auditoria_DAO.Nuevo("M_FAMILIA_CATEGORIAS", TX)
                     If BE.IdAuditoria > 0 Then
@@ -357,12 +370,11 @@ Public Class Familia_Categoria_DAO
                             cmd.CommandTimeout = 100000000
                             If db.ExecuteNonQuery(cmd, TX) = 1 Then
                                 Dim flag As Boolean
-                                ' These buyer updates open their own connection and transaction
-                                ' and commit on their own before TX commits, so a later rollback
-                                ' of TX does not undo them.
-                                flag = actualizaCompradorLineas(BE.Codigo_Categoria, BE.Usuario_comprador)
+                                ' These buyer updates run inside TX, so a rollback of TX undoes
+                                ' them too.
+                                flag = actualizaCompradorTX(db, "m_familia_lineas", BE.Codigo_Categoria, BE.Usuario_comprador, TX)
                                 If (flag) Then
-                                    Dim resultados = actualizaCompradorSubLineas(BE.Codigo_Categoria, BE.Usuario_comprador)
+                                    Dim resultados = actualizaCompradorTX(db, "m_familia_sublineas", BE.Codigo_Categoria, BE.Usuario_comprador, TX)
                                     If (resultados) Then
                                         TX.Commit()
                                         Return True
@@ -374,9 +386,11 @@ Public Class Familia_Categoria_DAO
                     ' This is reached when auditing fails, no single row matches the code, or a
                     ' buyer update returns False.
                     TX.Rollback()
+                    BE.IdAuditoria = IdAuditoriaPrevio
                     Return False
                 Catch ex As Exception
                     TX.Rollback()
+                    BE.IdAuditoria = IdAuditoriaPrevio
                     Throw New Exception(ex.Message)
                 End Try
             End Using
