@@ -12,7 +12,7 @@ Public Class Familia_Categoria_SegmentoSUNAT_DAO
         Dim oDatabase As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(IIf(Flag_SC, ConfigurationManager.AppSettings("conexion_central"), General.Conexion))
         ' Level 1 rows hold the categories. The blank line and subline columns give lines and
         ' sublines the same column layout, so all three levels can share this one table.
-        Dim strSQL As String = "SELECT codigo_categoria AS familia_codigo,categoria AS familia_descripcion,codigo_categoria,'' AS codigo_linea,'' AS codigo_sublinea,categoria,'' AS linea,'' AS sublinea,'' AS familia_padre,codigo_estado,codigo_categoria AS niveles,1 AS nivel FROM FAMILIA_CATEGORIAS_SUNAT a With(Nolock) "
+        Dim strSQL As String = "SELECT codigo_categoria AS familia_codigo,categoria AS familia_descripcion,codigo_categoria,'' AS codigo_linea,'' AS codigo_sublinea,categoria,'' AS linea,'' AS sublinea,'' AS familia_padre,codigo_estado,codigo_categoria AS niveles,1 AS nivel,idauditoria,'' AS abreviado FROM FAMILIA_CATEGORIAS_SUNAT a With(Nolock) "
         Dim cmd As System.Data.Common.DbCommand = oDatabase.GetSqlStringCommand(strSQL)
         Dim dt_cabecera As New DataTable
         Dim dt_Segmentos As New DataTable
@@ -194,7 +194,7 @@ Public Class Familia_Categoria_SegmentoSUNAT_DAO
                                         " WHERE codigo_categoria=@codigo_categoria"
 
                             Dim cmd As System.Data.Common.DbCommand = oDatabase.GetSqlStringCommand(strSQL)
-                            oDatabase.AddInParameter(cmd, "@categoria", DbType.String, BE.Codigo_Segmento)
+                            oDatabase.AddInParameter(cmd, "@categoria", DbType.String, BE.Segmento_SUNAT)
                             oDatabase.AddInParameter(cmd, "@codigo_estado", DbType.String, BE.Codigo_Estado)
                             oDatabase.AddInParameter(cmd, "@idauditoria", DbType.Int32, BE.IdAuditoria)
                             oDatabase.AddInParameter(cmd, "@codigo_categoria", DbType.String, BE.Codigo_Segmento)
