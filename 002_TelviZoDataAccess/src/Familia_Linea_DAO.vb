@@ -99,6 +99,7 @@ Public Class Familia_Linea_DAO
             Using cn As DbConnection = db.CreateConnection()
                 cn.Open()
                 Dim tx As DbTransaction = cn.BeginTransaction
+                Dim IdAuditoriaPrevio = BE.IdAuditoria
 
                 Try
                     'Auditoria
@@ -114,7 +115,7 @@ Public Class Familia_Linea_DAO
                                 Codigo = BE.Codigo_Linea
                             Else
                                 Dim aux As Double
-                                Cadena = "SELECT TOP 1 CAST(codigo_linea AS INT) AS codigo_linea FROM m_familia_lineas WHERE codigo_categoria=@codigo_categoria ORDER BY CAST(codigo_linea AS INT) DESC"
+                                Cadena = "SELECT TOP 1 CAST(codigo_linea AS INT) AS codigo_linea FROM m_familia_lineas WITH (UPDLOCK, HOLDLOCK) WHERE codigo_categoria=@codigo_categoria ORDER BY CAST(codigo_linea AS INT) DESC"
                                 cmd = db.GetSqlStringCommand(Cadena)
                                 db.AddInParameter(cmd, "@codigo_categoria", DbType.String, If(BE.Codigo_Categoria, ""))
                                 cmd.CommandTimeout = 100000000
@@ -147,9 +148,11 @@ Public Class Familia_Linea_DAO
                         End If
                     End If
                     tx.Rollback()
+                    BE.IdAuditoria = IdAuditoriaPrevio
                     Return ""
                 Catch ex As Exception
                     tx.Rollback()
+                    BE.IdAuditoria = IdAuditoriaPrevio
                     Throw New Exception(ex.Message)
                 End Try
             End Using
@@ -200,6 +203,7 @@ Public Class Familia_Linea_DAO
             Using cn As DbConnection = db.CreateConnection()
                 cn.Open()
                 Dim tx As DbTransaction = cn.BeginTransaction
+                Dim IdAuditoriaPrevio = BE.IdAuditoria
                 Try
                     'Auditoria
                     If BE.IdAuditoria = 0 Then
@@ -219,7 +223,12 @@ Public Class Familia_Linea_DAO
                             db.AddInParameter(cmd, "@codigo_linea", DbType.String, If(BE.Codigo_Linea, ""))
                             cmd.CommandTimeout = 100000000
                             If db.ExecuteNonQuery(cmd, tx) = 1 Then
-                                If actualizaCompradorSubLineas(BE.Codigo_Categoria, BE.Codigo_Linea, BE.Usuario_comprador) Then
+                                cmd = db.GetSqlStringCommand("update m_familia_sublineas set usuario_comprador = @comprador where codigo_categoria = @codigo_categoria and codigo_linea = @codigo_linea")
+                                db.AddInParameter(cmd, "@comprador", DbType.String, If(BE.Usuario_comprador, ""))
+                                db.AddInParameter(cmd, "@codigo_categoria", DbType.String, If(BE.Codigo_Categoria, ""))
+                                db.AddInParameter(cmd, "@codigo_linea", DbType.String, If(BE.Codigo_Linea, ""))
+                                cmd.CommandTimeout = 100000000
+                                If db.ExecuteNonQuery(cmd, tx) >= 0 Then
                                     tx.Commit()
                                     Return True
                                 End If
@@ -228,9 +237,11 @@ Public Class Familia_Linea_DAO
                         End If
                     End If
                     tx.Rollback()
+                    BE.IdAuditoria = IdAuditoriaPrevio
                     Return False
                 Catch ex As Exception
                     tx.Rollback()
+                    BE.IdAuditoria = IdAuditoriaPrevio
                     Throw New Exception(ex.Message)
                 End Try
             End Using
