@@ -89,6 +89,7 @@ Public Class Familia_SubLinea_DAO
         Dim SQLQuery As String = ""
         Dim CodigoSubLinea As String = ""
         Dim aux As Double
+        Dim AuditoriaCreada As Boolean = (BE.IdAuditoria = 0)
         Try
             Using _Connection As DbConnection = _Database.CreateConnection()
                 _Connection.Open()
@@ -96,7 +97,7 @@ Public Class Familia_SubLinea_DAO
                 Try
                     ' An IdAuditoria of 0 means no audit header exists yet. Creating it inside
                     ' this transaction means a failed insert also removes the header. The new id
-                    ' is written back into BE, so the caller sees it even after a rollback.
+                    ' is written back into BE, and reset to 0 when the transaction rolls back.
                     If BE.IdAuditoria = 0 Then
                         BE.IdAuditoria = Auditoria_DAO.Nuevo("M_FAMILIA_SUBLINEAS", _Transaction)
                     End If
@@ -112,7 +113,7 @@ Public Class Familia_SubLinea_DAO
                                 ' CAST to INT makes the ordering numeric, so "010" ranks above
                                 ' "009". A stored code that is not numeric makes the query throw,
                                 ' which rolls back the audit rows already written.
-                                SQLQuery = "SELECT TOP 1 CAST(codigo_sublinea AS INT) AS codigo_sublinea FROM m_familia_sublineas WHERE codigo_categoria=@codigo_categoria AND " & _
+                                SQLQuery = "SELECT TOP 1 CAST(codigo_sublinea AS INT) AS codigo_sublinea FROM m_familia_sublineas WITH (UPDLOCK, HOLDLOCK) WHERE codigo_categoria=@codigo_categoria AND " & _
                                            "codigo_linea=@codigo_linea " & _
                                            "ORDER BY CAST(codigo_sublinea AS INT) DESC"
                                 cmd = _Database.GetSqlStringCommand(SQLQuery)
@@ -158,11 +159,13 @@ Public Class Familia_SubLinea_DAO
                         End If
                     End If
                     _Transaction.Rollback()
+                    If AuditoriaCreada Then BE.IdAuditoria = 0
                     ' An empty string is the failure signal when no exception occurred.
                     Return ""
                 Catch ex As Exception
                     ' The rollback must come before the rethrow, or the open transaction is
                     ' discarded only when the connection is disposed.
+                    If AuditoriaCreada Then BE.IdAuditoria = 0
                     _Transaction.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
@@ -221,6 +224,7 @@ Public Class Familia_SubLinea_DAO
     Public Shared Function Actualiza(ByVal BE As BusinessEntities.Familia_SubLinea_BE) As Boolean
         Dim cmd As DbCommand
         Dim SQLQuery As String = ""
+        Dim AuditoriaCreada As Boolean = (BE.IdAuditoria = 0)
         Dim _Database As Database = New SqlDatabase(Conexion)
         Try
             Using _Connection As DbConnection = _Database.CreateConnection()
@@ -257,8 +261,10 @@ Public Class Familia_SubLinea_DAO
                         End If
                     End If
                     _Transaction.Rollback()
+                    If AuditoriaCreada Then BE.IdAuditoria = 0
                     Return False
                 Catch ex As Exception
+                    If AuditoriaCreada Then BE.IdAuditoria = 0
                     _Transaction.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
