@@ -56,7 +56,7 @@ Public Class Fase_Responsable_DAO
                             ' The new key is the highest existing idresponsable plus one, read
                             ' inside the same transaction as the insert. For example, with a
                             ' highest id of 7 the new row gets 8, and an empty table gives 1.
-                            StrQuery = "SELECT TOP 1 idresponsable FROM FASE_RESPONSABLE ORDER BY idresponsable DESC"
+                            StrQuery = "SELECT TOP 1 idresponsable FROM FASE_RESPONSABLE WITH (UPDLOCK, HOLDLOCK) ORDER BY idresponsable DESC"
                             Dim dbcom As Data.Common.DbCommand = db.GetSqlStringCommand(StrQuery)
                             Dim opId As Integer
                             dbcom.CommandTimeout = 100000000
