@@ -73,7 +73,7 @@ Public Class Fases_DAO
                         If TelviZo.DataAccess.Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, BE.Fase, tr) = True Then
 
                             'verificar correlativo interno
-                            str_Comando = "SELECT TOP 1 IdFase FROM ProduccionFases ORDER BY IdFase DESC"
+                            str_Comando = "SELECT TOP 1 IdFase FROM ProduccionFases WITH (UPDLOCK, HOLDLOCK) ORDER BY IdFase DESC"
                             ' The new id is the highest IdFase plus one, read inside the
                             ' transaction. For example, a highest id of 7 gives 8, and an empty
                             ' table gives 1 through the Else branch. TOP 1 means the loop reads at
@@ -116,14 +116,16 @@ Public Class Fases_DAO
 
 
                                 Next
-                                dbCommand1 = db.GetSqlStringCommand(str_coman)
-                                dbCommand1.CommandTimeout = 100000000
+                                If correlativo > 0 Then
+                                    dbCommand1 = db.GetSqlStringCommand(str_coman)
+                                    dbCommand1.CommandTimeout = 100000000
+                                End If
 
                                 ' A batch of several INSERT statements reports the total rows
                                 ' affected. So the commit happens only when every responsable in
                                 ' BE.detalles was stored. Any shortfall rolls back everything done
                                 ' on tr.
-                                If db.ExecuteNonQuery(dbCommand1, tr) = correlativo Then
+                                If correlativo = 0 OrElse db.ExecuteNonQuery(dbCommand1, tr) = correlativo Then
 
 
                                     tr.Commit()
@@ -262,10 +264,12 @@ Public Class Fases_DAO
 
 
                                 Next
-                                dbCommand1 = db.GetSqlStringCommand(str_coman)
-                                dbCommand1.CommandTimeout = 100000000
+                                If correlativo > 0 Then
+                                    dbCommand1 = db.GetSqlStringCommand(str_coman)
+                                    dbCommand1.CommandTimeout = 100000000
+                                End If
 
-                                If db.ExecuteNonQuery(dbCommand1, tr) = correlativo Then
+                                If correlativo = 0 OrElse db.ExecuteNonQuery(dbCommand1, tr) = correlativo Then
                                     tr.Commit()
                                     Return True
                                 End If
@@ -517,7 +521,7 @@ Public Class Fases_DAO
         ' inside the fase label.
         str_Comando = "select  b.idfase,iditem,fase=(dbo.FormatNum(b.orden,'00') + ' - ' + b.Fase),DATEDIFF(day,fecha,fecha_operacion) as dias_fase," & _
                       "fecha_inicio=(fecha),OBS,ROW_NUMBER() OVER(ORDER BY fecha asc ) AS orden from " & _
-                      "(select *,fecha_operacion=isnull((select top 1 FECHA from PRODUCCION_OD_FASES_MOVIMIENTO where fecha>=f.FECHA and IDOD=f.IDOD and IDFASE<>f.idfase),GETDATE()) " & _
+                      "(select *,fecha_operacion=isnull((select top 1 FECHA from PRODUCCION_OD_FASES_MOVIMIENTO where fecha>=f.FECHA and IDOD=f.IDOD and IDFASE<>f.idfase order by FECHA asc),GETDATE()) " & _
                       " from PRODUCCION_OD_FASES_MOVIMIENTO f  where idod = " & idod & _
                       " ) as ddd  left join ProduccionFases b " & _
                       "on ddd.idfase=b.IdFase  order by fecha asc "
