@@ -119,7 +119,7 @@ Public Class Financiamiento_DAO
                                 'PRIMER COMANDO TRANSACCION'
                                 '**************************'
 
-                                Dim Sql1 As String = "SELECT TOP 1 idfinanciamiento FROM financiamiento_cabecera ORDER BY idfinanciamiento DESC"
+                                Dim Sql1 As String = "SELECT TOP 1 idfinanciamiento FROM financiamiento_cabecera WITH (UPDLOCK, HOLDLOCK) ORDER BY idfinanciamiento DESC"
                                 Dim cmd1 As DbCommand = myBaseXXX.GetSqlStringCommand(Sql1)
                                 cmd1.CommandTimeout = 100000000
 
@@ -235,7 +235,7 @@ Public Class Financiamiento_DAO
                                                         Dim cmd4 As DbCommand = myBaseXXX.GetSqlStringCommand(Sql3)
                                                         cmd4.CommandTimeout = 100000000
 
-                                                        If myBaseXXX.ExecuteNonQuery(cmd4, Transaccion) = Fila_Cuo Then
+                                                        If Fila_Cuo = 0 OrElse myBaseXXX.ExecuteNonQuery(cmd4, Transaccion) = Fila_Cuo Then
                                                             Transaccion.Commit()
                                                             Return IdFinanciamiento
                                                         End If
@@ -501,7 +501,7 @@ Public Class Financiamiento_DAO
                                                                     Dim cmd4 As DbCommand = myBaseXXX.GetSqlStringCommand(Sql2)
                                                                     cmd4.CommandTimeout = 100000000
 
-                                                                    If myBaseXXX.ExecuteNonQuery(cmd4, Transaccion) = Fila_Cuo Then
+                                                                    If Fila_Cuo = 0 OrElse myBaseXXX.ExecuteNonQuery(cmd4, Transaccion) = Fila_Cuo Then
                                                                         Transaccion.Commit()
                                                                         Return True
                                                                     End If
