@@ -76,7 +76,7 @@ Public Class FormaPagoComercial_DAO
         If filtro <> "" Then
             sqlQuery += " and " & filtro
         End If
-        sqlQuery += "ORDER BY 1, forma_pagoventa"
+        sqlQuery += " ORDER BY 1, forma_pagoventa"
 
         Dim sqlDatabase As New SqlDatabase(Conexion())
         cmd = sqlDatabase.GetSqlStringCommand(sqlQuery)
@@ -314,7 +314,9 @@ Public Class FormaPagoComercial_DAO
                             img1.Save(MemoryStream, System.Drawing.Imaging.ImageFormat.Jpeg)
 
                             Dim TheByte() As Byte
-                            TheByte = MemoryStream.GetBuffer()
+                            TheByte = MemoryStream.ToArray()
+                            MemoryStream.Dispose()
+                            img.Dispose()
 
                             cmd.Parameters("@1").Value = IIf(IsNothing(BE.Imagen), TheByte, BE.Imagen)
 
