@@ -69,7 +69,7 @@ Public Class FormaPagoDAO
                     ' False.
                     If res Then
                         'obtenemos un código nuevo
-                        sql = "SELECT TOP 1 CAST(codigo_forpag AS INT) AS codigo_forpag FROM m_formapago ORDER BY CAST(codigo_forpag AS INT) DESC"
+                        sql = "SELECT TOP 1 CAST(codigo_forpag AS INT) AS codigo_forpag FROM m_formapago WITH (UPDLOCK, HOLDLOCK) ORDER BY CAST(codigo_forpag AS INT) DESC"
                         cmd = db.GetSqlStringCommand(sql)
                         cmd.CommandTimeout = 100000000
                         ' The read runs inside the same transaction, so the code is chosen within
@@ -105,6 +105,9 @@ Public Class FormaPagoDAO
                             T.Rollback()
                             Island = False
                         End If
+                    Else
+                        T.Rollback()
+                        be.Idauditoria = 0
                     End If
                 End If
 
@@ -197,6 +200,9 @@ Public Class FormaPagoDAO
                         Catch ex As Exception
                             Throw New Exception(ex.Message)
                         End Try
+                    Else
+                        T.Rollback()
+                        BE.Idauditoria = 0
                     End If
                 End If
 
@@ -224,12 +230,15 @@ Public Class FormaPagoDAO
                 ' The delete is committed only when exactly one row was removed.
                 If db.ExecuteNonQuery(cmd, transaccion) = 1 Then
                     transaccion.Commit()
+                Else
+                    transaccion.Rollback()
+                    Return False
                 End If
             End Using
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
-        ' True is returned even when no row matched the code.
+        ' True is returned only when a row was removed.
         Return True
     End Function
 
