@@ -113,42 +113,43 @@ Public Class Generico_DAO
         SQLdb.AddInParameter(cmd, "@codigo_generico", DbType.String, If(Codigo_Generico, ""))
 
         Try
-            Dim dr As DbDataReader = SQLdb.ExecuteReader(cmd)
+            Using dr As DbDataReader = SQLdb.ExecuteReader(cmd)
 
-            If dr.HasRows Then
-                ' The code is matched exactly within one company. If more than one row came back,
-                ' each row would overwrite the fields, and the last row read wins.
-                While dr.Read
-                    Generico.Codigo_Generico = IIf(IsDBNull(dr("codigo_generico")), "", dr("codigo_generico"))
-                    Generico.Generico = IIf(IsDBNull(dr("generico")), "", dr("generico"))
-                    Generico.Codigo_Estado = IIf(IsDBNull(dr("codigo_estado")), "", dr("codigo_estado"))
-                    Generico.Codigo_UniMed = IIf(IsDBNull(dr("codigo_unimed")), "", dr("codigo_unimed"))
-                    Generico.Codigo_Barras = IIf(IsDBNull(dr("codigo_barras")), "", dr("codigo_barras"))
-                    Generico.Codigo_Categoria = IIf(IsDBNull(dr("codigo_categoria")), "", dr("codigo_categoria"))
-                    Generico.Codigo_Linea = IIf(IsDBNull(dr("codigo_linea")), "", dr("codigo_linea"))
-                    Generico.Codigo_SubLinea = IIf(IsDBNull(dr("codigo_sublinea")), "", dr("codigo_sublinea"))
-                    ' Null brand and season become 0, and Nuevo writes 0 back as NULL, so a copied
-                    ' product keeps its empty links.
-                    Generico.Codigo_Marca = IIf(IsDBNull(dr("codigo_marca")), 0, dr("codigo_marca"))
-                    Generico.Medida_Peso = IIf(IsDBNull(dr("medida_peso")), 0.0, dr("medida_peso"))
-                    Generico.CodigoTemporada = IIf(IsDBNull(dr("codigotemporada")), 0, dr("codigotemporada"))
-                    Generico.Stock_Minimo = IIf(IsDBNull(dr("stock_minimo")), 0.0, dr("stock_minimo"))
-                    Generico.Stock_Maximo = IIf(IsDBNull(dr("stock_maximo")), 0.0, dr("stock_maximo"))
+                If dr.HasRows Then
+                    ' The code is matched exactly within one company. If more than one row came back,
+                    ' each row would overwrite the fields, and the last row read wins.
+                    While dr.Read
+                        Generico.Codigo_Generico = IIf(IsDBNull(dr("codigo_generico")), "", dr("codigo_generico"))
+                        Generico.Generico = IIf(IsDBNull(dr("generico")), "", dr("generico"))
+                        Generico.Codigo_Estado = IIf(IsDBNull(dr("codigo_estado")), "", dr("codigo_estado"))
+                        Generico.Codigo_UniMed = IIf(IsDBNull(dr("codigo_unimed")), "", dr("codigo_unimed"))
+                        Generico.Codigo_Barras = IIf(IsDBNull(dr("codigo_barras")), "", dr("codigo_barras"))
+                        Generico.Codigo_Categoria = IIf(IsDBNull(dr("codigo_categoria")), "", dr("codigo_categoria"))
+                        Generico.Codigo_Linea = IIf(IsDBNull(dr("codigo_linea")), "", dr("codigo_linea"))
+                        Generico.Codigo_SubLinea = IIf(IsDBNull(dr("codigo_sublinea")), "", dr("codigo_sublinea"))
+                        ' Null brand and season become 0, and Nuevo writes 0 back as NULL, so a copied
+                        ' product keeps its empty links.
+                        Generico.Codigo_Marca = IIf(IsDBNull(dr("codigo_marca")), 0, dr("codigo_marca"))
+                        Generico.Medida_Peso = IIf(IsDBNull(dr("medida_peso")), 0.0, dr("medida_peso"))
+                        Generico.CodigoTemporada = IIf(IsDBNull(dr("codigotemporada")), 0, dr("codigotemporada"))
+                        Generico.Stock_Minimo = IIf(IsDBNull(dr("stock_minimo")), 0.0, dr("stock_minimo"))
+                        Generico.Stock_Maximo = IIf(IsDBNull(dr("stock_maximo")), 0.0, dr("stock_maximo"))
 
-                    Generico.UniMed = IIf(IsDBNull(dr("unidad_medida")), "", dr("unidad_medida"))
-                    Generico.Categoria = IIf(IsDBNull(dr("categoria")), "", dr("categoria"))
-                    Generico.Linea = IIf(IsDBNull(dr("linea")), "", dr("linea"))
-                    Generico.SubLinea = IIf(IsDBNull(dr("sublinea")), "", dr("sublinea"))
-                    Generico.Marca = IIf(IsDBNull(dr("marca")), "", dr("marca"))
-                    Generico.Temporada = IIf(IsDBNull(dr("temporada")), "", dr("temporada"))
-                End While
+                        Generico.UniMed = IIf(IsDBNull(dr("unidad_medida")), "", dr("unidad_medida"))
+                        Generico.Categoria = IIf(IsDBNull(dr("categoria")), "", dr("categoria"))
+                        Generico.Linea = IIf(IsDBNull(dr("linea")), "", dr("linea"))
+                        Generico.SubLinea = IIf(IsDBNull(dr("sublinea")), "", dr("sublinea"))
+                        Generico.Marca = IIf(IsDBNull(dr("marca")), "", dr("marca"))
+                        Generico.Temporada = IIf(IsDBNull(dr("temporada")), "", dr("temporada"))
+                    End While
 
-                Return Generico
-            Else
-                ' The blank code is the only "not found" signal this method gives.
-                Generico.Codigo_Generico = ""
-                Return Generico
-            End If
+                    Return Generico
+                Else
+                    ' The blank code is the only "not found" signal this method gives.
+                    Generico.Codigo_Generico = ""
+                    Return Generico
+                End If
+            End Using
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
