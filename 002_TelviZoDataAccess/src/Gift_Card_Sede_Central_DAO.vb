@@ -80,7 +80,8 @@ Public Class Gift_Card_Sede_Central_DAO
                                 End Using
                                 cmdCommand.Dispose()
                                 sSQL = ""
-                                row.Secuencia = secuencia_apertura
+                                row.Secuencia = secuencia_apertura + n
+                                n += 1
                             Next
 
                             sSQL = ""
@@ -273,11 +274,12 @@ Public Class Gift_Card_Sede_Central_DAO
                             End Using
                             cmdCommand.Dispose()
                             sSQL = ""
-                            sSQL2 = "INSERT INTO detalle_gift_card (codigo_empresa,idempresa,gift_card" &
+                            nSecuencia += BE.Detalles.Take(secuencia_detalle - 1).Count(Function(d) d.Codigo_Gift = row.Codigo_Gift)
+                            sSQL2 = sSQL2 & "INSERT INTO detalle_gift_card (codigo_empresa,idempresa,gift_card" &
                                 ",secuencia,fecha,codigo_gift,idsucursal,docrefer,idtransaccion,codigo_moneda,importe,factor,codigo_estado)" &
                             "VALUES ('0' + @idempresa" &
                                 ",@idempresa" &
-                                ",@codigo_gift" &
+                                ",@codigo_gift" & secuencia_detalle &
                                 ",'" & nSecuencia & "'," &
                                 "'"
 
@@ -285,21 +287,21 @@ Public Class Gift_Card_Sede_Central_DAO
                             sSQL2 = sSQL2 & BusinessEntities.Definiciones.MiFecha(exp1.Date) &
                                 "'," &
                                 "" &
-                                 IIf(row.Codigo_Gift = 0, "NULL", "@codigo_gift") &
-                                "," & "@idsucursal" &
-                                ",@docrefer," &
-                                 "@idtransaccion," &
-                                "@moneda" &
+                                 IIf(row.Codigo_Gift = 0, "NULL", "@codigo_gift" & secuencia_detalle) &
+                                "," & "@idsucursal" & secuencia_detalle &
+                                ",@docrefer" & secuencia_detalle & "," &
+                                 "@idtransaccion" & secuencia_detalle & "," &
+                                "@moneda" & secuencia_detalle &
                                 ",'" & row.Importe & "'," &
                                 "'" & row.Factor & "'" &
-                                ",@estado" &
+                                ",@estado" & secuencia_detalle &
                                 "); "
-                            valores("@codigo_gift") = "" & row.Codigo_Gift
-                            valores("@idsucursal") = "" & row.idsucursal
-                            valores("@docrefer") = "" & row.DocRefer
-                            valores("@idtransaccion") = "" & row.idtransaccion
-                            valores("@moneda") = "" & row.Codigo_Moneda
-                            valores("@estado") = "" & row.Codigo_Estado
+                            valores("@codigo_gift" & secuencia_detalle) = "" & row.Codigo_Gift
+                            valores("@idsucursal" & secuencia_detalle) = "" & row.idsucursal
+                            valores("@docrefer" & secuencia_detalle) = "" & row.DocRefer
+                            valores("@idtransaccion" & secuencia_detalle) = "" & row.idtransaccion
+                            valores("@moneda" & secuencia_detalle) = "" & row.Codigo_Moneda
+                            valores("@estado" & secuencia_detalle) = "" & row.Codigo_Estado
                         Next
                         cmdCommand = db1.GetSqlStringCommand(sSQL2)
                         db1.AddInParameter(cmdCommand, "@idempresa", DbType.String, "" & System.Configuration.ConfigurationManager.AppSettings("idempresa"))
@@ -347,20 +349,21 @@ Public Class Gift_Card_Sede_Central_DAO
         db.AddInParameter(cmdCommand, "@gift_card", DbType.String, "" & Gift_Card)
         Dim q As New BusinessEntities.Gift_Card_Sede_Central_BE
         Try
-            Dim rst As DbDataReader = db.ExecuteReader(cmdCommand)
-            If rst.HasRows Then
-                Do While rst.Read
-                    With rst
-                        q.Gift_Card = IIf(IsDBNull(.Item("gift_card")), "", .Item("gift_card"))
-                        q.Ingresos = IIf(IsDBNull(.Item("ingresos")), 0.0, .Item("ingresos"))
-                        q.Egresos = IIf(IsDBNull(.Item("egresos")), 0.0, .Item("egresos"))
-                        q.Fecha_Creacion = IIf(IsDBNull(.Item("fecha_creacion")), Nothing, .Item("fecha_creacion"))
-                    End With
-                Loop
+            Using rst As DbDataReader = db.ExecuteReader(cmdCommand)
+                If rst.HasRows Then
+                    Do While rst.Read
+                        With rst
+                            q.Gift_Card = IIf(IsDBNull(.Item("gift_card")), "", .Item("gift_card"))
+                            q.Ingresos = IIf(IsDBNull(.Item("ingresos")), 0.0, .Item("ingresos"))
+                            q.Egresos = IIf(IsDBNull(.Item("egresos")), 0.0, .Item("egresos"))
+                            q.Fecha_Creacion = IIf(IsDBNull(.Item("fecha_creacion")), Nothing, .Item("fecha_creacion"))
+                        End With
+                    Loop
+                    Return q
+                End If
+                q.Gift_Card = ""
                 Return q
-            End If
-            q.Gift_Card = ""
-            Return q
+            End Using
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
