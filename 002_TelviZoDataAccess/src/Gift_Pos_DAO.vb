@@ -24,7 +24,7 @@ Public Class Gift_Pos_DAO
 " LEFT JOIN clientes_vendedores e with (nolock) ON a.idvendedor=e.idvendedor" &
 " WHERE a.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' "
         'Se debe filtrar por fechas o por estado enviado o ambos.
-        If Fecha_Incio <> #12:00:00 AM# And Fecha_Incio <> #12:00:00 AM# Then
+        If Fecha_Incio <> #12:00:00 AM# And Fecha_Fin <> #12:00:00 AM# Then
             ' The end bound is Fecha_Fin at 23:59, so sales from the last day are included.
             ' Without it the range would stop at midnight.
             consulta += "AND a.fecha BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
@@ -79,7 +79,7 @@ Public Class Gift_Pos_DAO
                                 ' The next code is the highest existing one for this company plus
                                 ' one, read inside the transaction. For example, if the highest is
                                 ' 41 the new card gets 42, and an empty table gives 1.
-                                consulta = "SELECT TOP 1 codigo_gift FROM gift_pos WHERE idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' ORDER BY codigo_gift DESC"
+                                consulta = "SELECT TOP 1 codigo_gift FROM gift_pos WITH (UPDLOCK, HOLDLOCK) WHERE idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' ORDER BY codigo_gift DESC"
                                 Dim dbCommand = db.GetSqlStringCommand(consulta)
                                 dbCommand.CommandTimeout = 100000000
                                 Dim Codigo_Gift As Integer
@@ -133,8 +133,8 @@ Public Class Gift_Pos_DAO
                                     ' The central-office record is written before the commit, so
                                     ' all writes succeed or fail together.
                                     Gift_Card_Sede_Central_DAO.Nuevo(BE, False, tran)
-                                    ' This commits even when the transaction came from the caller.
-                                    tran.Commit()
+                                    ' This commits only when the transaction was opened here.
+                                    If IsNothing(transaccion) Then tran.Commit()
                                     Return True
                                 End If
                             End If
