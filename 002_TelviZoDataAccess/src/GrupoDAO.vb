@@ -129,30 +129,30 @@ Public Class GrupoDAO
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Database = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
         ' The next id is the highest idgrupo plus one, e.g. 7 becomes 8, or 1 when the table
         ' is empty.
-        Dim sSql As String = "SELECT TOP 1 idgrupo FROM erp_grupos ORDER BY idgrupo DESC"
+        Dim sSql As String = "SELECT TOP 1 idgrupo FROM erp_grupos WITH (UPDLOCK, HOLDLOCK) ORDER BY idgrupo DESC"
         Dim cmd As DbCommand = db.GetSqlStringCommand(sSql)
         Dim cmd2 As DbCommand
 
         Dim Id As Integer
-        Using dr As DbDataReader = db.ExecuteReader(cmd)
-            If dr.HasRows Then
-                dr.Read()
-                Id = dr.Item("idgrupo") + 1
-            Else
-                Id = 1
-            End If
-        End Using
-
-        ' New groups start in state 1, the same state DesBloquear restores.
-        sSql = "INSERT INTO erp_grupos (idgrupo,grupo,obs,idestado) VALUES (" & Id & ",@grupo,@obs,1)"
-        cmd = db.GetSqlStringCommand(sSql)
-        db.AddInParameter(cmd, "@grupo", DbType.String, If(BE.Grupo, ""))
-        db.AddInParameter(cmd, "@obs", DbType.String, If(BE.Obs, ""))
 
         Using conn As DbConnection = db.CreateConnection()
             conn.Open()
             Dim tx As DbTransaction = conn.BeginTransaction()
             Try
+                Using dr As DbDataReader = db.ExecuteReader(cmd, tx)
+                    If dr.HasRows Then
+                        dr.Read()
+                        Id = dr.Item("idgrupo") + 1
+                    Else
+                        Id = 1
+                    End If
+                End Using
+
+                ' New groups start in state 1, the same state DesBloquear restores.
+                sSql = "INSERT INTO erp_grupos (idgrupo,grupo,obs,idestado) VALUES (" & Id & ",@grupo,@obs,1)"
+                cmd = db.GetSqlStringCommand(sSql)
+                db.AddInParameter(cmd, "@grupo", DbType.String, If(BE.Grupo, ""))
+                db.AddInParameter(cmd, "@obs", DbType.String, If(BE.Obs, ""))
 
                 If db.ExecuteNonQuery(cmd, tx) <> 1 Then
                     tx.Rollback()
