@@ -110,6 +110,8 @@ Public Class HDocumento_DAO
         Try
             db.ExecuteNonQuery(cmd, tx)
         Catch ex As Exception
+            ' Closing the connection also rolls back its open transaction.
+            cnx.Close()
             Throw ex
         End Try
         Return tx
