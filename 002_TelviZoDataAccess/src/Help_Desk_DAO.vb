@@ -282,7 +282,7 @@ Public Class Help_Desk_DAO
                           "WHERE A.CODIGO_DOCUMENTO IN ( '003', '069' ) " +
                                 "AND A.CODIGO_ESTADO <> '05' " +
                                 "AND B.CODIGO_ESTADO <> '05' " +
-                                "AND A.FECHA_DOCUMENTO BETWEEN CONVERT(VARCHAR,'" & CStr(fecha_inicio) & "',112) AND CONVERT(VARCHAR,'" & CStr(fecha_fin) & "',112) " +
+                                "AND A.FECHA_DOCUMENTO BETWEEN CONVERT(VARCHAR,'" & fecha_inicio.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "',112) AND CONVERT(VARCHAR,'" & fecha_fin.ToString("yyyyMMdd", System.Globalization.CultureInfo.InvariantCulture) & "',112) " +
                           "ORDER BY A.FECHA_DOCUMENTO, C.SUCURSAL, 3, 12 "
 
         db = New SqlDatabase(General.Conexion())
