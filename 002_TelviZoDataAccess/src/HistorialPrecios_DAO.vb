@@ -3,10 +3,10 @@ Imports System.Configuration
 Imports TelviZo.BusinessEntities
 
 Public Class HistorialPrecios_DAO
-    Private Shared sql As String
-    Private Shared tb As DataTable
-    Private Shared cmd As System.Data.Common.DbCommand
-    Private Shared db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
+    <System.ThreadStatic()> Private Shared sql As String
+    <System.ThreadStatic()> Private Shared tb As DataTable
+    <System.ThreadStatic()> Private Shared cmd As System.Data.Common.DbCommand
+    <System.ThreadStatic()> Private Shared db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
 
     Public Function HistorialPreciosPorProductoPorFecha(ByVal codigo_producto As String, ByVal desde As Date, ByVal hasta As Date)
         sql = "select p.idOrden,('OC ' + dbo.FormatNum(a.numero_orden,'000000')) AS documento,fecha,p.codigo_producto ,g.descripcion_articulo,p.importe as precio_unitario,p.porc_descuento ,b.persona,m.abreviado,c.codigo_producto" & _
