@@ -354,7 +354,7 @@ Public Class Horario_DAO
                             ' ______________________________________________________________________
                             '               BUSCANDO CORRELATIVO PARA ASIGNAR 
                             Str_Sql = "SELECT TOP 1 codigo_horario " _
-                                & "FROM m_horarios " _
+                                & "FROM m_horarios WITH (UPDLOCK, HOLDLOCK) " _
                                 & "ORDER BY codigo_horario DESC"
                             Dbcmd_Comando = Db_TelviZo.GetSqlStringCommand(Str_Sql)
                             Dbcmd_Comando.CommandTimeout = 100000000
