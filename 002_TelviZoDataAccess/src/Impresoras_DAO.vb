@@ -91,7 +91,7 @@ Public Class Impresoras_DAO
                         If NuevoMov = True Then
                             ' Parameters bind by name, so @6 and @7 can be added in any order
                             ' without affecting the statement.
-                            sql = "update impresoras SET marca=@1 ,observaciones=@2 ,codigo=@3 ,uso=@4 ,ruta=@5 ,cantidad_columnas=@7 where idimpresora=@6 "
+                            sql = "update impresoras SET marca=@1 ,observaciones=@2 ,codigo=@3 ,uso=@4 ,ruta=@5 ,cantidad_columnas=@7 ,idauditoria=@8 where idimpresora=@6 "
                             cmd = db.GetSqlStringCommand(sql)
                             cmd.CommandTimeout = 100000000
                             cmd.Parameters.Add(New SqlParameter("@1", SqlDbType.VarChar))
@@ -108,6 +108,8 @@ Public Class Impresoras_DAO
                             cmd.Parameters("@6").Value = BE.Idimpresora
                             cmd.Parameters.Add(New SqlParameter("@7", SqlDbType.Int))
                             cmd.Parameters("@7").Value = BE.Cantidad_columnas
+                            cmd.Parameters.Add(New SqlParameter("@8", SqlDbType.Int))
+                            cmd.Parameters("@8").Value = BE.Idauditoria
                             ' Exactly one row must change. An unknown Idimpresora gives 0 rows and
                             ' reaches the rollback below.
                             resultado = db.ExecuteNonQuery(cmd, tx) = 1
@@ -165,7 +167,7 @@ Public Class Impresoras_DAO
                         BE.Idimpresora = IIf(IsDBNull(dr("idimpresora")) = True, 0, dr("idimpresora"))
                         BE.Idauditoria = IIf(IsDBNull(dr("idauditoria")) = True, 0, dr("idauditoria"))
                         BE.Marca = IIf(IsDBNull(dr("marca")) = True, "", dr("marca"))
-                        BE.Observaciones = IIf(IsDBNull(dr("observaciones")) = True, 0, dr("observaciones"))
+                        BE.Observaciones = IIf(IsDBNull(dr("observaciones")) = True, "", dr("observaciones"))
                         BE.Ruta = IIf(IsDBNull(dr("ruta")) = True, "", dr("ruta"))
                         BE.Uso = IIf(IsDBNull(dr("uso")) = True, 0, dr("uso"))
                         BE.Codigo = IIf(IsDBNull(dr("codigo")) = True, "", dr("codigo"))
