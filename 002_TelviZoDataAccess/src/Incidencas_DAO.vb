@@ -27,10 +27,10 @@ Public Class Incidencas_DAO
                 Try
 
                     Dim idauditoria As Integer
-                    sSQL = "SELECT isnull(max(idincidencia),0)+1 FROM SYS_INCIDENCIAS "
+                    sSQL = "SELECT isnull(max(idincidencia),0)+1 FROM SYS_INCIDENCIAS WITH (UPDLOCK, HOLDLOCK) "
                     cmd = db.GetSqlStringCommand(sSQL)
                     cmd.CommandTimeout = 100000000
-                    idauditoria = CInt(db.ExecuteScalar(cmd))
+                    idauditoria = CInt(db.ExecuteScalar(cmd, trx))
                     cmd.Dispose()
                     sSQL = "insert into sys_incidencias (idincidencia,message,stack_trace,target_site,inner_exception,data,imagen,codigo_estado,codigo_usuario,maquina,ip,email_usuario,fecha_emision,idmodulo) values(@1,@2,@3,@4,@5,@6,@8,'06',@9,@10,@11,@12,@13,@14)"
                     cmd = db.GetSqlStringCommand(sSQL)
@@ -134,7 +134,7 @@ Public Class Incidencas_DAO
     End Function
     Public Shared Function traerIncidencias(ByVal desde As DateTime, ByVal hasta As DateTime) As DataTable
         Dim db As New SqlDatabase(BusinessEntities.General.Conexion)
-        Dim sSQL As String = "select  idincidencia,message,stack_trace,target_site,inner_exception,data,imagen,codigo_estado,codigo_usuario,maquina,ip,email_usuario,fecha_emision ,idmodulo from sys_incidencias where fecha_emision between @1 and @2 "
+        Dim sSQL As String = "select  idincidencia,message,stack_trace,target_site,inner_exception,data,imagen,codigo_estado,codigo_usuario,maquina,ip,email_usuario,fecha_emision ,idmodulo from sys_incidencias where fecha_emision >= @1 and fecha_emision < @2 "
         Dim cmd As DbCommand
         cmd = db.GetSqlStringCommand(sSQL)
         Try
@@ -142,7 +142,7 @@ Public Class Incidencas_DAO
             cmd.Parameters.Add(New SqlParameter("@1", SqlDbType.VarChar))
             cmd.Parameters("@1").Value = Left(BusinessEntities.Definiciones.MiFecha(desde), 8)
             cmd.Parameters.Add(New SqlParameter("@2", SqlDbType.VarChar))
-            cmd.Parameters("@2").Value = Left(BusinessEntities.Definiciones.MiFecha(hasta), 8)
+            cmd.Parameters("@2").Value = Left(BusinessEntities.Definiciones.MiFecha(hasta.AddDays(1)), 8)
 
             Return db.ExecuteDataSet(cmd).Tables(0)
         Catch ex As Exception
@@ -218,12 +218,16 @@ Public Class Incidencas_DAO
     End Function
     Public Shared Function capturarPantalla() As Byte()
         Clipboard.Clear()
-        GetWindowCapture.Save("Ventana.jpg", System.Drawing.Imaging.ImageFormat.Jpeg)
+        Using captura As System.Drawing.Image = GetWindowCapture()
+            If captura IsNot Nothing Then captura.Save("Ventana.jpg", System.Drawing.Imaging.ImageFormat.Jpeg)
+        End Using
 
         Dim imagen As System.Drawing.Image
         imagen = GetWindowCapture()
 
-        Return GetJpegBytesForImage(imagen)
+        Using imagen
+            Return GetJpegBytesForImage(imagen)
+        End Using
 
     End Function
     Public Shared Function GetWindowCapture() As System.Drawing.Image
@@ -244,7 +248,7 @@ Public Class Incidencas_DAO
         Dim result() As Byte
         Using MemoryStream As New MemoryStream
             theImage.Save(MemoryStream, System.Drawing.Imaging.ImageFormat.Jpeg)
-            result = MemoryStream.GetBuffer
+            result = MemoryStream.ToArray
         End Using
         Return result
     End Function
