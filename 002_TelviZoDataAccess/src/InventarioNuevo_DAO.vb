@@ -90,7 +90,7 @@ Public Class InventarioNuevo_DAO
 
         ' The number is read inside the same transaction as the inserts, so it is committed or
         ' rolled back together with them.
-        Consulta = "SELECT TOP 1 codigo_inventario FROM cabecera_inventario WHERE codigo_empresa='" & ConfigurationManager.AppSettings.Item("codigo_empresa") & "' AND codigo_almacen=@codigo_almacen ORDER BY codigo_inventario DESC"
+        Consulta = "SELECT TOP 1 codigo_inventario FROM cabecera_inventario WITH (UPDLOCK, HOLDLOCK) WHERE codigo_empresa='" & ConfigurationManager.AppSettings.Item("codigo_empresa") & "' AND codigo_almacen=@codigo_almacen ORDER BY codigo_inventario DESC"
 
         Base_de_Datos = New SqlDatabase(General.Conexion)
         Comando = Base_de_Datos.GetSqlStringCommand(Consulta)
@@ -388,14 +388,11 @@ Public Class InventarioNuevo_DAO
 
             End If
 
-            ' The header must change exactly one row and the lines at least one. A count with no
-            ' lines therefore returns False although its header is already in state '05'.
+            ' The header must change exactly one row. A count with no lines is still annulled
+            ' and returns True.
             If Base_de_Datos.ExecuteNonQuery(Comando_Cabecera) = 1 Then
-                If Base_de_Datos.ExecuteNonQuery(Comando_Detalles) = 0 Then
-                    Return False
-                Else
-                    Return True
-                End If
+                Base_de_Datos.ExecuteNonQuery(Comando_Detalles)
+                Return True
             End If
 
             Return False
