@@ -69,7 +69,7 @@ Public Class Inventario_DAO
     ''' does not match, and throws on a database error.
     ''' </summary>
     Public Shared Function Nuevo(BE As BusinessEntities.Inventario_BE) As Boolean
-        Dim Sql As String = "SELECT TOP 1 codigo_inventario FROM cabecera_inventario WHERE codigo_empresa=@codigo_empresa AND codigo_almacen=@codigo_almacen ORDER BY codigo_inventario DESC"
+        Dim Sql As String = "SELECT TOP 1 codigo_inventario FROM cabecera_inventario WITH (UPDLOCK, HOLDLOCK) WHERE codigo_empresa=@codigo_empresa AND codigo_almacen=@codigo_almacen ORDER BY codigo_inventario DESC"
         Dim db As New SqlDatabase(General.Conexion)
         Dim dbCommand As System.Data.Common.DbCommand = db.GetSqlStringCommand(Sql)
         Agregar_Parametro(db, dbCommand, "@codigo_empresa", ConfigurationManager.AppSettings("codigo_empresa"))
@@ -335,13 +335,11 @@ Public Class Inventario_DAO
                     End If
                 Next
             End If
-            ' Success needs the header update to match exactly one row and the line update to
-            ' touch at least one. A count with no lines therefore returns False even though its
-            ' header has already been updated.
+            ' Success needs the header update to match exactly one row. The line update may touch
+            ' no rows, so a count saved with no lines is still voided and returns True.
             If db.ExecuteNonQuery(dbCommand) = 1 Then
-                If db.ExecuteNonQuery(dbCommand2) <> 0 Then
-                    Return True
-                End If
+                db.ExecuteNonQuery(dbCommand2)
+                Return True
             End If
             Return False
         Catch ex As Exception
