@@ -86,11 +86,11 @@ Partial Public Class Documento_Transaccion_DAO
                     "'" & MiFecha(BE.Fecha_Documento.Date) & "'," & _
                     "'" & EscaparComillasSql(BE.Codigo_Moneda) & "'," & _
                     "'" & EscaparComillasSql(BE.Glosa) & "'," & _
-                    "'" & BE.Tipo_Cambio & "'," & _
-                    "'" & BE.Porc_Impuesto & "'," & _
+                    "'" & Convert.ToString(BE.Tipo_Cambio, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
+                    "'" & Convert.ToString(BE.Porc_Impuesto, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
                     "'" & BE.Importe_SubTotal & "'," & _
-                    "'" & BE.Importe_Inafecto & "'," & _
-                    "'" & BE.Importe_Descuento & "'," & _
+                    "'" & Convert.ToString(BE.Importe_Inafecto, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
+                    "'" & Convert.ToString(BE.Importe_Descuento, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
                     "'" & BE.Importe_IGV & "'," & _
                     "'" & BE.Importe_Total & "','09'," & _
                     "'" & BE.IdAuditoria & "'," & _
@@ -200,7 +200,7 @@ Partial Public Class Documento_Transaccion_DAO
                             If db.ExecuteNonQuery(obj, tx) >= 1 Then
                                 obj.Dispose()
                                 CadenaComando = ""
-                                CadenaComando = "INSERT INTO CUOTA_DOCUMENTO VALUES ( " & BE.IdTransaccion & ",1,'" & BE.Fecha_Vencimiento & "'," & BE.Importe_Total & ",100) "
+                                CadenaComando = "INSERT INTO CUOTA_DOCUMENTO VALUES ( " & BE.IdTransaccion & ",1,'" & MiFecha(BE.Fecha_Vencimiento.Date) & "'," & BE.Importe_Total & ",100) "
                                 obj = db.GetSqlStringCommand(CadenaComando)
                                 obj.CommandTimeout = 100000000
                                 db.ExecuteNonQuery(obj, tx)
@@ -241,10 +241,8 @@ Partial Public Class Documento_Transaccion_DAO
                                         CadenaComando2 = "INSERT INTO detalle_documento (codigo_empresa,codigo_transaccion,idtransaccion,secuencia,codigo_producto,cantidad,precio_unitario,porc_descuento,importe_total,codigo_estado,codigo_unimed,descuento,porc_impuesto,importe_subtotal,importe_impuesto,anio_afiliado,mes_afiliado,placa_afiliado,idalmacen,flag_titulo,flag_muestra,precio_titulo,flag_inafecto,precio_publico,precio_bruto,cantidad_regalo,cantidad_reporte,cuenta,partida,codigo_concepto,glosa,idkardex,idpedido,flag_promocion) VALUES "
                                         For Each objDE In BE.Detalles
                                             intNumerodetalles = intNumerodetalles + 1
-                                            ' Detail rows always take codigo_empresa from the
-                                            ' configured idempresa, even when the header used
-                                            ' BE.idempresa.
-                                            CadenaComando2 = CadenaComando2 & " ('0" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "'" & _
+                                            ' Detail rows take the header's codigo_empresa.
+                                            CadenaComando2 = CadenaComando2 & " ('0" & IIf(BE.idempresa = 0, System.Configuration.ConfigurationManager.AppSettings("idempresa"), BE.idempresa) & "'" & _
                                             ",'" & numero & "'" & _
                                             ",'" & resultado & "'" & _
                                             ",'" & objDE.Secuencia & "'," & _
@@ -296,17 +294,15 @@ Partial Public Class Documento_Transaccion_DAO
                                         ' inserted. Numbering, the electronic invoice, the queue
                                         ' and vouchers below still run either way.
                                         If db.ExecuteNonQuery(cmd1, tx) = intNumerodetalles Or TransaccionActualizacionNumeroActual = True Then
-                                            ' objDE here is whatever the last loop left, the final
-                                            ' detail line, so only that line's idkardex decides
-                                            ' whether the per-line kardex links are written for
-                                            ' all lines.
-                                            If BE.flag_contra_guia = "S" And objDE.idkardex <> 0 Then
+                                            ' The kardex links are written when any detail line
+                                            ' carries an idkardex, one per such line.
+                                            If BE.flag_contra_guia = "S" And BE.Detalles.Exists(Function(d) d.idkardex <> 0) Then
                                                 obj.Dispose()
                                                 CadenaComando = ""
                                                 For Each objDE In BE.Detalles
                                                     ' One INSERT per detail line, sent as a single
                                                     ' batch, each line carrying its own idkardex.
-                                                    CadenaComando = CadenaComando & "INSERT INTO detalle_kardex_facturacion (idtransaccion,idkardex,codigo_producto,cantidad) values(" & resultado & "," & objDE.idkardex & ",'" & EscaparComillasSql(objDE.Codigo_Producto) & "','" & objDE.Cantidad & "');"
+                                                    If objDE.idkardex <> 0 Then CadenaComando = CadenaComando & "INSERT INTO detalle_kardex_facturacion (idtransaccion,idkardex,codigo_producto,cantidad) values(" & resultado & "," & objDE.idkardex & ",'" & EscaparComillasSql(objDE.Codigo_Producto) & "','" & objDE.Cantidad & "');"
                                                 Next
                                                 obj = db.GetSqlStringCommand(CadenaComando)
                                                 obj.CommandTimeout = 100000000
@@ -456,8 +452,8 @@ Partial Public Class Documento_Transaccion_DAO
 
                     ' Reached when the header insert or a voucher or kardex link affected no rows,
                     ' or either creation returned 0 for a supplied entity. Whatever was already
-                    ' written is committed and 0 tells the caller that no id is returned.
-                    tx.Commit()
+                    ' written is rolled back and 0 tells the caller that no id is returned.
+                    tx.Rollback()
                     Return 0
 
 
