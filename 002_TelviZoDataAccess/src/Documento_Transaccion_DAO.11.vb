@@ -59,27 +59,27 @@ Partial Public Class Documento_Transaccion_DAO
                 cmdX.Dispose()
                 SQLString = "INSERT INTO cabecera_documento (codigo_empresa,codigo_transaccion,tipo_auxiliar,idempresa,codigo_documento,numero_serie,numero_establecimiento,numero_punto_emision,autorizacion,numero_documento,tipo_persona,idpersona,fecha_documento,codigo_moneda,glosa,tipo_cambio,porc_impuesto,importe_subtotal,importe_inafecto,importe_descuento,importe_igv,importe_total,codigo_estado,idauditoria,direccion_entrega,fecha_vencimiento,fecha_entrega,codigo_forpag,documento_referencia,nombre,direccion,telefono,correo_electronico,identidad,importe_retencion,importe_acuenta,flag_contabilizado,flag_generico,flag_descuento,flag_precio_imponible,flag_imprime_detallado,flag_precio_editable,flag_descuento_editable,flag_enviado,flag_entregado,flag_migrado,flag_impreso,codigo_documento_pos,flag_venta_personal,flag_pos,flag_pos_manual,porc_descuento,idtransaccion_origen,idvendedor,idproyecto,flag_afecta_inventario,flag_igv_diferido,idalmacen,importe_transporte,codigo_punto_emision,iddistribucion,flag_consignacion,flag_venta_inafecta,flag_transferencia_gratuita,idsucursal,idliqconripley,codigo_motivo,idmovimiento,modo_impresion,porc_percepcion,importe_percepcion,idpromocion,idtipoventa,fecha_creacion,usuario_creacion,maquina_creacion ,idcanal ,Cuenta_Banco ,Codigo_Banco ) VALUES " & _
                                             "('0" & IIf(BE.idempresa = 0, System.Configuration.ConfigurationManager.AppSettings("idempresa"), BE.idempresa) & "" & "'" & "," & "'" & MiCodigo_Transaccion & "'" & _
-                                            "" & ",'01'" & "," & "'" & IIf(BE.idempresa = 0, System.Configuration.ConfigurationManager.AppSettings("idempresa"), BE.idempresa) & "" & "'" & "," & "'" & BE.Codigo_Documento & "'" & "," & "" & _
+                                            "" & ",'01'" & "," & "'" & IIf(BE.idempresa = 0, System.Configuration.ConfigurationManager.AppSettings("idempresa"), BE.idempresa) & "" & "'" & "," & "@codigo_documento" & "," & "" & _
                                             "" & IIf(BE.Numero_Serie = 0, 0, "'" & BE.Numero_Serie & "'") & "" & "," & "" & _
                                             "" & IIf(BE.Numero_Establecimiento = 0, 0, "'" & BE.Numero_Establecimiento & "'") & "" & "," & "" & _
                                             "" & IIf(BE.Numero_Punto_Emision = 0, "NULL", "'" & BE.Numero_Punto_Emision & "'") & "" & "," & "" & _
-                                            "" & IIf(BE.Autorizacion = "", 0, "'" & BE.Autorizacion & "'") & "" & "," & "'" & BE.Numero_Documento _
-                                            & "','" & BE.Tipo_Persona & "'," & "'" & BE.IdPersona & "','" & MiFecha(BE.Fecha_Documento.Date) & "'," & "'" & BE.Codigo_Moneda _
-                                            & "',@glosa," & "'" & BE.Tipo_Cambio & "','" & BE.Porc_Impuesto & "'," & "'" & BE.Importe_SubTotal _
-                                            & "','" & BE.Importe_Inafecto & "'," & "'" & BE.Importe_Descuento & "','" & BE.Importe_IGV & "'," & "'" & BE.Importe_Total _
+                                            "" & IIf(BE.Autorizacion = "", 0, "@autorizacion") & "" & "," & "'" & BE.Numero_Documento _
+                                            & "','" & BE.Tipo_Persona & "'," & "'" & BE.IdPersona & "','" & MiFecha(BE.Fecha_Documento.Date) & "'," & "@codigo_moneda" _
+                                            & ",@glosa," & "'" & Convert.ToString(BE.Tipo_Cambio, System.Globalization.CultureInfo.InvariantCulture) & "','" & Convert.ToString(BE.Porc_Impuesto, System.Globalization.CultureInfo.InvariantCulture) & "'," & "'" & BE.Importe_SubTotal _
+                                            & "','" & Convert.ToString(BE.Importe_Inafecto, System.Globalization.CultureInfo.InvariantCulture) & "'," & "'" & Convert.ToString(BE.Importe_Descuento, System.Globalization.CultureInfo.InvariantCulture) & "','" & BE.Importe_IGV & "'," & "'" & BE.Importe_Total _
                                             & "','09'," & "'" & BE.IdAuditoria _
                                             & "',@direccion_entrega," & "'" & MiFecha(BE.Fecha_Vencimiento.Date) & "','" & MiFecha(BE.Fecha_Entrega.Date) & "'," & _
-                                            "" & IIf(BE.Codigo_ForPag = "", "NULL", "'" & BE.Codigo_ForPag & "'") & "," & "@documento_referencia" _
+                                            "" & IIf(BE.Codigo_ForPag = "", "NULL", "@codigo_forpag") & "," & "@documento_referencia" _
                                             & ",@nombre," & "@direccion,@telefono," & "@correo_electronico" _
                                             & ",@identidad," & "'0.0','0.0','N'," & "'N','N'," & "'" & BE.Flag_Precio_Imponible _
-                                            & "','N'," & "'N','N'," & "'N','N'," & "'N','N'," & "" & IIf(BE.Codigo_Documento_Pos = "", "NULL", "'" & BE.Codigo_Documento_Pos & "'") & "," & "'" & BE.Flag_Venta_Personal _
-                                            & "','" & BE.Flag_Pos & "'," & "'" & BE.Flag_Pos_Manual & "','" & BE.Porc_Descuento & "'," & "" & IIf(BE.IdTransaccion_Origen = 0, "NULL", "'" & BE.IdTransaccion_Origen & "'") & "," & "" & IIf(BE.IdVendedor = 0, "NULL", "'" & BE.IdVendedor & "'") & "," & "" & _
+                                            & "','N'," & "'N','N'," & "'N','N'," & "'N','N'," & "" & IIf(BE.Codigo_Documento_Pos = "", "NULL", "@codigo_documento_pos") & "," & "'" & BE.Flag_Venta_Personal _
+                                            & "','" & BE.Flag_Pos & "'," & "'" & BE.Flag_Pos_Manual & "','" & Convert.ToString(BE.Porc_Descuento, System.Globalization.CultureInfo.InvariantCulture) & "'," & "" & IIf(BE.IdTransaccion_Origen = 0, "NULL", "'" & BE.IdTransaccion_Origen & "'") & "," & "" & IIf(BE.IdVendedor = 0, "NULL", "'" & BE.IdVendedor & "'") & "," & "" & _
                                             "" & IIf(BE.IdProyecto = 0, "NULL", "'" & BE.IdProyecto & "'") & "" & "," & "'" & BE.Flag_Afecta_Inventario _
-                                            & "','" & BE.Flag_IGV_Diferido & "'," & "" & IIf(BE.IdAlmacen = 0, "NULL", "'" & BE.IdAlmacen & "'") & "," & "" & BE.Importe_transporte & "," & "" & _
+                                            & "','" & BE.Flag_IGV_Diferido & "'," & "" & IIf(BE.IdAlmacen = 0, "NULL", "'" & BE.IdAlmacen & "'") & "," & "" & Convert.ToString(BE.Importe_transporte, System.Globalization.CultureInfo.InvariantCulture) & "," & "" & _
                                             "" & IIf(BE.Codigo_punto_emision = 0, "NULL", BE.Codigo_punto_emision) & "" & "," & "" & _
                                             "" & IIf(BE.IdDistribucion = 0, "NULL", BE.IdDistribucion) & "," & "" & IIf(BE.Flag_consignacion = "", "'N'", "'" & BE.Flag_consignacion & "'") & "" & "," & "'" & BE.FlagVentaInafecta _
-                                            & "'" & "," & "'" & BE.FlagTransferenciaGratuita & "'" & "," & "'" & BE.IdSucursal & "'" & "," & "" & IIf(BE.Idliqconripley = 0, "NULL", "'" & BE.Idliqconripley & "'") & "," & "" & IIf(BE.Codigo_motivo = Nothing, "NULL", "'" & BE.Codigo_motivo & "'") & "," & _
-                                            "" & IIf(BE.Idmovimiento = 0, "NULL", "'" & BE.Idmovimiento & "'") & "," & "" & IIf(BE.modo_impresion = 0, "NULL", "'" & BE.modo_impresion & "'") & "," & "" & IIf(BE.porc_percepcion = 0, "NULL", "'" & BE.porc_percepcion & "'") & "," & "" & IIf(BE.importe_percepcion = 0, "NULL", "'" & BE.importe_percepcion & "'") & "," & "" & IIf(BE.idpromocion = 0, "NULL", "'" & BE.idpromocion & "'") & "," & "" & IIf(BE.idtipoventa = 0, "NULL", "'" & BE.idtipoventa & "'") & "" & ", getdate(),'" & System.Configuration.ConfigurationManager.AppSettings("usuario_id") _
+                                            & "'" & "," & "'" & BE.FlagTransferenciaGratuita & "'" & "," & "'" & BE.IdSucursal & "'" & "," & "" & IIf(BE.Idliqconripley = 0, "NULL", "'" & BE.Idliqconripley & "'") & "," & "" & IIf(BE.Codigo_motivo = Nothing, "NULL", "@codigo_motivo") & "," & _
+                                            "" & IIf(BE.Idmovimiento = 0, "NULL", "'" & BE.Idmovimiento & "'") & "," & "" & IIf(BE.modo_impresion = 0, "NULL", "'" & BE.modo_impresion & "'") & "," & "" & IIf(BE.porc_percepcion = 0, "NULL", "'" & Convert.ToString(BE.porc_percepcion, System.Globalization.CultureInfo.InvariantCulture) & "'") & "," & "" & IIf(BE.importe_percepcion = 0, "NULL", "'" & Convert.ToString(BE.importe_percepcion, System.Globalization.CultureInfo.InvariantCulture) & "'") & "," & "" & IIf(BE.idpromocion = 0, "NULL", "'" & BE.idpromocion & "'") & "," & "" & IIf(BE.idtipoventa = 0, "NULL", "'" & BE.idtipoventa & "'") & "" & ", getdate(),'" & System.Configuration.ConfigurationManager.AppSettings("usuario_id") _
                                             & "','" & Maquina() & _
                                             "'" & "," & BE.idcanal & ",@cuenta_banco" & ",@codigo_banco" & ")"
                 cmdX = db.GetSqlStringCommand(SQLString)
@@ -93,6 +93,12 @@ Partial Public Class Documento_Transaccion_DAO
                 db.AddInParameter(cmdX, "@identidad", DbType.String, "" & BE.Identidad)
                 db.AddInParameter(cmdX, "@cuenta_banco", DbType.String, "" & BE.Cuenta_Banco)
                 db.AddInParameter(cmdX, "@codigo_banco", DbType.String, "" & BE.Codigo_Banco)
+                db.AddInParameter(cmdX, "@codigo_documento", DbType.String, "" & BE.Codigo_Documento)
+                db.AddInParameter(cmdX, "@autorizacion", DbType.String, "" & BE.Autorizacion)
+                db.AddInParameter(cmdX, "@codigo_moneda", DbType.String, "" & BE.Codigo_Moneda)
+                db.AddInParameter(cmdX, "@codigo_forpag", DbType.String, "" & BE.Codigo_ForPag)
+                db.AddInParameter(cmdX, "@codigo_documento_pos", DbType.String, "" & BE.Codigo_Documento_Pos)
+                db.AddInParameter(cmdX, "@codigo_motivo", DbType.String, "" & BE.Codigo_motivo)
 
                 cmdX.CommandTimeout = 100000000
                 If db.ExecuteNonQuery(cmdX, transaction) >= 1 Then
@@ -168,7 +174,7 @@ Partial Public Class Documento_Transaccion_DAO
 
                             End If
 
-                            For Each det In BE_Kardex.Detalles
+                            For Each det In If(BE_Kardex Is Nothing, New List(Of Kardex_BE.DetalleBE), BE_Kardex.Detalles)
 
 
                                 det.Valor_manual = "N"
@@ -182,7 +188,7 @@ Partial Public Class Documento_Transaccion_DAO
                             listakas_consig = New List(Of Kardex_BE)
                             listakas_consig.Add(BE_Kardex)
 
-                            For Each det In BE_Kardex.Detalles
+                            For Each det In If(BE_Kardex Is Nothing, New List(Of Kardex_BE.DetalleBE), BE_Kardex.Detalles)
 
                                 Dim sqlQuery As String = "   select IsNull(x1.PORC_ASEGURADO,0) as Costo_porcentaje,x1.IdPersona " & _
                                         "	   from CONSIGNACION_PARAMETRO_PERSONA x1 WITH (NOLOCK)" & _
@@ -207,7 +213,7 @@ Partial Public Class Documento_Transaccion_DAO
                             Next
 
 
-                            For Each det In BE_Kardex.Detalles
+                            For Each det In If(BE_Kardex Is Nothing, New List(Of Kardex_BE.DetalleBE), BE_Kardex.Detalles)
 
                                 Dim sqlQuery As String = "   select IsNull(x1.PORC_ASEGURADO,0) as Costo_porcentaje,x1.IdPersona " & _
                                         "	   from CONSIGNACION_PARAMETRO_PERSONA x1 WITH (NOLOCK)" & _
@@ -330,8 +336,8 @@ Partial Public Class Documento_Transaccion_DAO
 
 
                                         If BE.Porc_Descuento > 0 Then
-                                            subtotal = subtotal * (BE.Porc_Descuento / 100)
-                                            subtotalD = subtotalD * (BE.Porc_Descuento / 100)
+                                            subtotal = subtotal * (1 - BE.Porc_Descuento / 100)
+                                            subtotalD = subtotalD * (1 - BE.Porc_Descuento / 100)
                                         End If
 
 
@@ -387,8 +393,8 @@ Partial Public Class Documento_Transaccion_DAO
                                         subtotalD = (b.Importe_SubTotal * (kd.Costo_porcentaje / 100)) / BE.Tipo_Cambio
 
                                         If BE.Porc_Descuento > 0 Then
-                                            subtotal = subtotal * (BE.Porc_Descuento / 100)
-                                            subtotalD = subtotalD * (BE.Porc_Descuento / 100)
+                                            subtotal = subtotal * (1 - BE.Porc_Descuento / 100)
+                                            subtotalD = subtotalD * (1 - BE.Porc_Descuento / 100)
                                         End If
 
                                         bkardexd.Costo_Movimiento = subtotal
@@ -492,7 +498,7 @@ Partial Public Class Documento_Transaccion_DAO
                                     SQLString_S = "INSERT INTO detalle_documento (codigo_empresa,codigo_transaccion,idtransaccion,secuencia,codigo_producto,cantidad,precio_unitario,porc_descuento,importe_total,codigo_estado,codigo_unimed,descuento,porc_impuesto,importe_subtotal,importe_impuesto,anio_afiliado,mes_afiliado,placa_afiliado,idalmacen,flag_titulo,flag_muestra,precio_titulo,flag_inafecto,precio_publico,precio_bruto,cantidad_regalo,cantidad_reporte,cuenta,partida,codigo_concepto,glosa,idkardex,idpedido,flag_promocion) VALUES "
                                     For Each b In BE.Detalles
                                         ITEMS += 1
-                                        SQLString_S = SQLString_S + (" (" & "'0" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "'" & "," & _
+                                        SQLString_S = SQLString_S + (" (" & "'0" & IIf(BE.idempresa = 0, System.Configuration.ConfigurationManager.AppSettings("idempresa"), BE.idempresa) & "'" & "," & _
                                             "" & "'" & MiCodigo_Transaccion & "'" & "," & "'" & Id_Indexador & "','" & b.Secuencia & "'," & _
                                             "" & "@codigo_producto" & ITEMS & ",'" & b.Cantidad & "'," & _
                                             "" & "'" & b.Precio_Unitario & "','" & b.Porc_Descuento & "'," & _
@@ -543,7 +549,7 @@ Partial Public Class Documento_Transaccion_DAO
 
                                         ' ********* Inserta los datos de la relacion del kardex y la facturación - Si aplica para el cliente.
 
-                                        If BE.flag_contra_guia = "S" And Not b.idkardex = 0 Then
+                                        If BE.flag_contra_guia = "S" And BE.Detalles.Exists(Function(x) x.idkardex <> 0) Then
 
                                             cmdX.Dispose()
 
@@ -552,7 +558,7 @@ Partial Public Class Documento_Transaccion_DAO
                                             Dim fila As Integer = 0
                                             For Each b In BE.Detalles
                                                 fila += 1
-                                                SQLString = SQLString & "INSERT INTO detalle_kardex_facturacion (idtransaccion,idkardex,codigo_producto,cantidad) values(" & Id_Indexador & "," & b.idkardex & ",@codigo_producto" & fila & ",'" & b.Cantidad & "');"
+                                                If b.idkardex <> 0 Then SQLString = SQLString & "INSERT INTO detalle_kardex_facturacion (idtransaccion,idkardex,codigo_producto,cantidad) values(" & Id_Indexador & "," & b.idkardex & ",@codigo_producto" & fila & ",'" & b.Cantidad & "');"
                                             Next
 
 
@@ -658,7 +664,7 @@ Partial Public Class Documento_Transaccion_DAO
                 End If
                 Return 0
             Catch ex As Exception
-                transaction.Rollback()
+                If Not transaction Is Nothing Then transaction.Rollback()
                 BE.IdAuditoria = 0
                 Throw New Exception(ex.Message)
             End Try
