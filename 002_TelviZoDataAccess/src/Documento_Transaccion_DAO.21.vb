@@ -82,11 +82,11 @@ Partial Public Class Documento_Transaccion_DAO
                                        "" & Definiciones.MiFecha(BE.Fecha_Documento.Date) & "'," & _
                                        "'" & Replace(BE.Codigo_Moneda, "'", "''") & "','" & _
                                        "" & Replace(BE.Glosa, "'", "''") & "'," & _
-                                       "'" & BE.Tipo_Cambio & "','" & _
-                                        "" & BE.Porc_Impuesto & "'," & _
+                                       "'" & Convert.ToString(BE.Tipo_Cambio, System.Globalization.CultureInfo.InvariantCulture) & "','" & _
+                                        "" & Convert.ToString(BE.Porc_Impuesto, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
                                         "'" & BE.Importe_SubTotal & "','" & _
-                                        "" & BE.Importe_Inafecto & "'," & _
-                                        "'" & BE.Importe_Descuento & "','" & _
+                                        "" & Convert.ToString(BE.Importe_Inafecto, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
+                                        "'" & Convert.ToString(BE.Importe_Descuento, System.Globalization.CultureInfo.InvariantCulture) & "','" & _
                                         "" & BE.Importe_IGV & "',"
 
                             strsql = strsql & "'" & BE.Importe_Total & "','" & _
@@ -154,6 +154,7 @@ Partial Public Class Documento_Transaccion_DAO
                                 For Each BE_D As Documento_Transaccion_BE.DetalleBE In BE.Detalles
 
                                     SecuenciaCab = SecuenciaCab + 1
+                                    indwrite = indwrite + 1
                                     SecuenciaLinea = SecuenciaLinea & "INSERT INTO detalle_documento (" & "codigo_empresa" & _
                                                                                 ",codigo_transaccion" & _
                                                                                 ",idtransaccion,secuencia," & _
@@ -182,7 +183,7 @@ Partial Public Class Documento_Transaccion_DAO
                                                 ",idtransaccion_percepcion" & _
                                                 ") " & _
                                                 "VALUES (" & _
-                                                "'0" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "'" & _
+                                                "'0" & IIf(BE.idempresa = 0, System.Configuration.ConfigurationManager.AppSettings("idempresa"), BE.idempresa) & "'" & _
                                                 ",'" & nCodigoTransaccion & "'" & _
                                                 ",'" & nIdTransaccion & "','" & SecuenciaCab & "'," & _
                                                 "" & IIf(BE_D.Codigo_Producto = "", "NULL", "'" & Replace(BE_D.Codigo_Producto, "'", "''") & "'") & "" & _
@@ -218,13 +219,13 @@ Partial Public Class Documento_Transaccion_DAO
                                                 "" & "); "
 
                                     If BE.Detalles.Count > 1000 Then
-                                        If SecuenciaCab = 1000 Then
+                                        If indwrite = 1000 Then
                                             DbCommand1 = db.GetSqlStringCommand(SecuenciaLinea)
                                             DbCommand1.CommandTimeout = 100000000
                                             db.ExecuteNonQuery(DbCommand1, cm)
 
                                             SecuenciaLinea = Nothing
-                                            SecuenciaCab = 0
+                                            indwrite = 0
                                             DbCommand1.Dispose()
                                             somefailure = True
                                         Else
@@ -235,9 +236,13 @@ Partial Public Class Documento_Transaccion_DAO
 
                                 Next
 
-                                DbCommand1 = db.GetSqlStringCommand(SecuenciaLinea)
-                                DbCommand1.CommandTimeout = 100000000
-                                If db.ExecuteNonQuery(DbCommand1, cm) = SecuenciaCab Or somefailure = True Then
+                                Dim lineasOk As Boolean = String.IsNullOrEmpty(SecuenciaLinea)
+                                If Not lineasOk Then
+                                    DbCommand1 = db.GetSqlStringCommand(SecuenciaLinea)
+                                    DbCommand1.CommandTimeout = 100000000
+                                    lineasOk = (db.ExecuteNonQuery(DbCommand1, cm) = indwrite Or somefailure = True)
+                                End If
+                                If lineasOk Then
                                     If Documento_Serie_DAO.Actualiza_Numero_Actual(BE.Numero_Serie, BE.Codigo_Documento, BE.Numero_Documento, cm, BE.idempresa, "", 0) Then
                                         cm.Commit()
                                         Return nIdTransaccion
