@@ -19,6 +19,7 @@ Partial Public Class Documento_Transaccion_DAO
             Using dbCnx As DbConnection = db.CreateConnection()
                 dbCnx.Open()
                 Dim dbTx As DbTransaction = dbCnx.BeginTransaction()
+                Dim auditoriaNueva As Boolean = (BE.IdAuditoria = 0)
                 Try
                     If BE.IdAuditoria = 0 Then
                         BE.IdAuditoria = Auditoria_DAO.Nuevo("CABECERA_DOCUMENTO", dbTx)
@@ -112,11 +113,11 @@ Partial Public Class Documento_Transaccion_DAO
                                 "'" & MiFecha(BE.Fecha_Documento.Date) & "'," & _
                                 "@codigo_moneda," & _
                                 "'" & TextoLimpio(BE.Glosa) & "'," & _
-                                "'" & BE.Tipo_Cambio & "'," & _
-                                "'" & BE.Porc_Impuesto & "'," & _
+                                "'" & Convert.ToString(BE.Tipo_Cambio, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
+                                "'" & Convert.ToString(BE.Porc_Impuesto, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
                                 "'" & BE.Importe_SubTotal & "'," & _
-                                "'" & BE.Importe_Inafecto & "'," & _
-                                "'" & BE.Importe_Descuento & "'," & _
+                                "'" & Convert.ToString(BE.Importe_Inafecto, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
+                                "'" & Convert.ToString(BE.Importe_Descuento, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
                                 "'" & BE.Importe_IGV & "'," & _
                                 "'" & BE.Importe_Total & "'," & _
                                 "'" & "09" & "'," & _
@@ -304,9 +305,11 @@ Partial Public Class Documento_Transaccion_DAO
                         End If
                     End If
                     dbTx.Rollback()
+                    If auditoriaNueva Then BE.IdAuditoria = 0
                     Return 0
                 Catch ex As Exception
                     dbTx.Rollback()
+                    If auditoriaNueva Then BE.IdAuditoria = 0
                     Throw New Exception(ex.Message)
                 End Try
             End Using
