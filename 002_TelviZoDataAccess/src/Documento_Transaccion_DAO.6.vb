@@ -109,11 +109,11 @@ Partial Public Class Documento_Transaccion_DAO
                                 "'" & Definiciones.MiFecha(obj.Fecha_Documento.Date) & "'," &
                                 "'" & Replace(obj.Codigo_Moneda, "'", "''") & "'," &
                                 "'" & Definiciones.TextoLimpio(obj.Glosa) & "'," &
-                                "'" & obj.Tipo_Cambio & "'," &
-                                "'" & obj.Porc_Impuesto & "'," &
+                                "'" & Convert.ToString(obj.Tipo_Cambio, System.Globalization.CultureInfo.InvariantCulture) & "'," &
+                                "'" & Convert.ToString(obj.Porc_Impuesto, System.Globalization.CultureInfo.InvariantCulture) & "'," &
                                 "'" & obj.Importe_SubTotal & "'," &
-                                "'" & obj.Importe_Inafecto & "'," &
-                                "'" & obj.Importe_Descuento & "'," &
+                                "'" & Convert.ToString(obj.Importe_Inafecto, System.Globalization.CultureInfo.InvariantCulture) & "'," &
+                                "'" & Convert.ToString(obj.Importe_Descuento, System.Globalization.CultureInfo.InvariantCulture) & "'," &
                                 "'" & obj.Importe_IGV & "'," &
                                 "'" & obj.Importe_Total & "'," &
                                 "'09'," &
@@ -251,10 +251,12 @@ Partial Public Class Documento_Transaccion_DAO
                                         "" & IIf(det.Codigo_Usuario_Gasto_Aprobacion = "", "NULL", "'" & Replace(det.Codigo_Usuario_Gasto_Aprobacion, "'", "''") & "'") & "," &
                                         "'" & Replace(det.DH, "'", "''") & "','" & Replace(det.Referencia_Detalle, "'", "''") & "'); "
                                 Next
-                                cmdX = db.GetSqlStringCommand(SQL)
-                                cmdX.CommandTimeout = 100000000
-                                If db.ExecuteNonQuery(cmdX, transaction) <> CantDetalle Then
-                                    Return False
+                                If CantDetalle > 0 Then
+                                    cmdX = db.GetSqlStringCommand(SQL)
+                                    cmdX.CommandTimeout = 100000000
+                                    If db.ExecuteNonQuery(cmdX, transaction) <> CantDetalle Then
+                                        Return False
+                                    End If
                                 End If
                             End If
                         Else
