@@ -145,7 +145,7 @@ Partial Public Class Documento_Transaccion_DAO
             End If
 
             If strTipoDocumento = "07" Or strTipoDocumento = "08" Then
-                If BE.Documento_Referencia.Substring(0, 2).Equals("FT") Or BE.Documento_Referencia.Substring(0, 2).Equals("BV") Then
+                If BE.Documento_Referencia.StartsWith("FT", StringComparison.Ordinal) Or BE.Documento_Referencia.StartsWith("BV", StringComparison.Ordinal) Then
                     row("vcSerieNumeroDocumentoModifica") = BE.Documento_Referencia.Replace(" ", "")
                     row("vcSerieNumeroDocumentoModifica") = row("vcSerieNumeroDocumentoModifica").ToString.Replace("FT", "")
                     row("vcSerieNumeroDocumentoModifica") = row("vcSerieNumeroDocumentoModifica").ToString.Replace("BV", "")
@@ -195,7 +195,7 @@ Partial Public Class Documento_Transaccion_DAO
                 sql = "	Insert Into	torberio_cpe.dbo.DDocumento						(IDDetalle,						cTipoDocumentoEmisor,						cNumeroDocumento,						cOrdenItem,						vcDescripcionItem,						cUnidadMedida,						vcValorUnitario,						vcCantidadItem,						vcValorVentaUnitarioSigv,						cTipoPrecio,						vcValorVentaItemCigv,						vcMontoTributoLinea,						vcMontoTributoLinea2,						cCodigoRazonTributo,						cCodigoTributo,						cNombreTributo,						cCodigoTributoInternacional,						bIndicaDescuentoItem,						vcMontoDescuentoItem,						cCodigoTributo2,						cNombreTributo2,						cCodigoTributo3,						cNombreTributo3,						cCodigoTributoInternacional2,						vcMontoTributo2,						cCodigoTributoInternacional3,						vcMontoTributo3,						IDDocumento											)	VALUES		"
                 For Each detalle As Documento_Transaccion_BE.DetalleBE In BE.Detalles
                     c += 1
-                    sql &= "(" & (c).ToString & ",'" & strTipoDocumento & "','" & strNumDoc & "','" & detalle.Codigo_Producto.ToString & "','" & detalle.Producto & "','" & detalle.Codigo_UniMed_SUNAT & "'," & detalle.Precio_Unitario & "," & detalle.Cantidad & "," & detalle.Importe_SubTotal & ",'01'," & detalle.Importe_Total & ",0,0,'10','1000','IGV','VAT',0," & detalle.Cantidad * (detalle.Precio_Unitario * (detalle.Porc_Descuento / 100)) & ",'','','','','',0,'',0," & BE.IdTransaccion & ""
+                    sql &= "(" & (c).ToString & ",'" & strTipoDocumento & "','" & strNumDoc & "','" & detalle.Codigo_Producto.ToString & "','" & Replace(detalle.Producto, "'", "''") & "','" & detalle.Codigo_UniMed_SUNAT & "'," & detalle.Precio_Unitario & "," & detalle.Cantidad & "," & detalle.Importe_SubTotal & ",'01'," & detalle.Importe_Total & ",0,0,'10','1000','IGV','VAT',0," & detalle.Cantidad * (detalle.Precio_Unitario * (detalle.Porc_Descuento / 100)) & ",'','','','','',0,'',0," & BE.IdTransaccion & ""
                     sql &= "),"
 
                     Dim row1 As DataRow
@@ -222,6 +222,7 @@ Partial Public Class Documento_Transaccion_DAO
                     row1("flag_inafecto") = IIf(detalle.Flag_Inafecto = Nothing, "N", detalle.Flag_Inafecto)
                     ds.Tables(1).Rows.Add(row1)
                 Next
+                Dim sqlDetalle As String = sql.TrimEnd(","c)
 
                 Dim _Queja As New SPM.GenerarPDF
 
@@ -287,6 +288,12 @@ Partial Public Class Documento_Transaccion_DAO
                 Dim c1 As Integer = 0
                 c1 = CInt(db.ExecuteNonQuery(command, transaction))
                 command.Dispose()
+                If c1 > 0 And c > 0 Then
+                    command = db.GetSqlStringCommand(sqlDetalle)
+                    command.CommandTimeout = 100000000
+                    db.ExecuteNonQuery(command, transaction)
+                    command.Dispose()
+                End If
             Catch ex As Exception
                 transaction.Rollback()
                 transaction = Nothing
