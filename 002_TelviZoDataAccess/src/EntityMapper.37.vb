@@ -152,7 +152,7 @@ Partial Public Class EntityMapper
 
             'traemos el nombre de la llave foranea:
             sql = "select cons=QUOTENAME(object_name(constid)) from sysreferences where fkeyid = " & _
-                "object_id('compras_orden_detalle_distribucion') and rkeyid=object_id('compras_orden_detalle_detalle')"
+                "object_id('compras_orden_detalle_distribucion') and rkeyid=object_id('compras_orden_detalle')"
             dbCommand = db.GetSqlStringCommand(sql)
             dbCommand.CommandTimeout = 100000000
             ' QUOTENAME returns the constraint name in square brackets, ready to be concatenated
