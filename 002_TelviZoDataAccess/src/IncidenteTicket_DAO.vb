@@ -521,7 +521,7 @@ Public Class IncidenteTicket_DAO
     End Function
 
     ''' <summary>
-    ''' Counts tickets whose ESTADO is '06', which the list queries show as REPORTADO.
+    ''' Counts the branch's tickets whose ESTADO is '06', which the list queries show as REPORTADO.
     ''' </summary>
     Public Shared Function NroIncidencia(idSucursal As Integer) As Integer
         Dim cantidad As Integer = 0
@@ -530,10 +530,11 @@ Public Class IncidenteTicket_DAO
         Dim bd As Microsoft.Practices.EnterpriseLibrary.Data.Database
 
         Dim dbcomand As Common.DbCommand
-        strsql = " select COUNT(*) as NroIncidencia from MANTENIMIENTO_TICKETS a  where  a.ESTADO = '06'"
+        strsql = " select COUNT(*) as NroIncidencia from MANTENIMIENTO_TICKETS a  where  a.ESTADO = '06' and a.IDSUCURSAL = @IDSUCURSAL"
 
         bd = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
         dbcomand = bd.GetSqlStringCommand(strsql)
+        bd.AddInParameter(dbcomand, "@IDSUCURSAL", DbType.Int32, idSucursal)
         Try
             dbcomand.CommandTimeout = 100000000
             t = bd.ExecuteDataSet(dbcomand).Tables(0)
