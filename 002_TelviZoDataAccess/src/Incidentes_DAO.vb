@@ -23,9 +23,10 @@ Public Class Incidentes_DAO
     End Function
     Public Shared Function Contar_Registro(idIncidente As Integer) As Integer
         Dim strSQL As String
-        strSQL = "SELECT COUNT(idIncidente) FROM mantenimiento_incidentes "
+        strSQL = "SELECT COUNT(idIncidente) FROM mantenimiento_incidentes WHERE idIncidente = @idIncidente "
         Dim bd As SqlDatabase = New SqlDatabase(General.Conexion)            'Establece la conexión.
         Dim cmd As DbCommand = bd.GetSqlStringCommand(strSQL)
+        bd.AddInParameter(cmd, "@idIncidente", DbType.Int32, idIncidente)
         Try
             cmd.CommandTimeout = 100000000
             Contar_Registro = CInt(bd.ExecuteScalar(cmd))
