@@ -180,13 +180,13 @@ Partial Public Class DocumentoVentaDAO
                                          "'" & BusinessEntities.Definiciones.MiFecha(Now) & "','" & ConfigurationManager.AppSettings.Item("usuario_id") & "','" & BusinessEntities.Definiciones.Maquina() & "'," &
                                          "" & IIf(BEM.Codigo_Movimiento_Caja_Ref = Nothing Or BEM.Codigo_Movimiento_Caja_Ref = 0, "NULL", "'" & BEM.Codigo_Movimiento_Caja_Ref & "'") & "," &
                                          "" & IIf(BEM.Codigo_Transaccion_Ref = Nothing Or BEM.Codigo_Transaccion_Ref = 0, "NULL", "'" & BEM.Codigo_Transaccion_Ref & "'") & ",'" & BEM.Flag_NC_Otro_Pos & "','N'," &
-                                         "" & IIf(BEM.Gift_Card = Nothing Or BEM.Gift_Card = "", "NULL", "'" & BEM.Gift_Card & "'") & "," &
+                                         "" & IIf(BEM.Gift_Card = Nothing Or BEM.Gift_Card = "", "NULL", "'" & Replace(BEM.Gift_Card, "'", "''") & "'") & "," &
                                          "" & IIf(BEM.Gift_Saldo = Nothing Or BEM.Gift_Saldo = 0, "NULL", "'" & BEM.Gift_Saldo & "'") & "," &
                                          "" & IIf(BEM.Gift_Fecha = Nothing, "NULL", "'" & BusinessEntities.Definiciones.MiFecha(BEM.Gift_Fecha) & "'") & "," &
                                          "" & IIf(BEM.NC_Saldo = Nothing Or BEM.NC_Saldo = 0, "NULL", "'" & BEM.NC_Saldo & "'") & "," &
-                                         "" & IIf(BEM.NC_Documento = Nothing Or BEM.NC_Documento = "", "NULL", "'" & BEM.NC_Documento & "'") & "," &
+                                         "" & IIf(BEM.NC_Documento = Nothing Or BEM.NC_Documento = "", "NULL", "'" & Replace(BEM.NC_Documento, "'", "''") & "'") & "," &
                                          "" & IIf(BEM.NC_Fecha = Nothing, "NULL", "'" & BusinessEntities.Definiciones.MiFecha(BEM.NC_Fecha) & "'") & "," &
-                                         "" & IIf(BEM.NC_Origen = Nothing Or BEM.NC_Origen = "", "NULL", "'" & BEM.NC_Origen & "'") & "," &
+                                         "" & IIf(BEM.NC_Origen = Nothing Or BEM.NC_Origen = "", "NULL", "'" & Replace(BEM.NC_Origen, "'", "''") & "'") & "," &
                                          "'" & BEM.Codigo_Forma_PagoVenta & "','" & BEM.Codigo_Moneda & "','" & BEM.Importe_Total & "','" & BEM.Flag_Actualizado & "'" &
                                          "); "
                             Next

@@ -22,6 +22,7 @@ Partial Public Class DocumentoVentaDAO
         Dim registros_mov As Integer = 0
         Dim registros_mov_cuotas As Integer = 0
         Dim Str_Up_Num As String = ""
+        Dim auditoria_pendiente As Boolean = False
 
         Dim registros_mov_temp As Integer = 0
 
@@ -32,9 +33,11 @@ Partial Public Class DocumentoVentaDAO
                 Try
 
                     ' An audit id already on the entity is reused. A new one is created only when
-                    ' it is zero, inside the same transaction so it is discarded on rollback.
+                    ' it is zero, inside the same transaction so it is discarded on rollback, and
+                    ' then cleared from the entity again.
                     If BE.IdAuditoria = 0 Then
                         BE.IdAuditoria = Auditoria_DAO.Nuevo("CABECERA_DOCUMENTO", transaction)
+                        auditoria_pendiente = True
                     End If
 
                     ' An audit id of zero or less skips every write and falls through to the
@@ -355,6 +358,7 @@ Partial Public Class DocumentoVentaDAO
                                     ' sequence. For example, if the earlier document already has
                                     ' sequences 1 to 3, the new row gets 4. If it has no rows, the
                                     ' new row gets 1.
+                                    Dim secuencia_ref As New Dictionary(Of String, Integer)
                                     For Each Mov As BusinessEntities.DocumentoVenta_BE.MovimientoBE In BE.Movimientos
                                         Dim queryString_temp As String = ""
                                         ' Only payments that reference an earlier cash movement
@@ -383,6 +387,10 @@ Partial Public Class DocumentoVentaDAO
                                                 rd_vend.Close()
                                             End Using
                                             comm.Dispose()
+                                            If secuencia_ref.ContainsKey(CStr(Mov.Codigo_Movimiento_Caja_Ref)) AndAlso secuencia_ref(CStr(Mov.Codigo_Movimiento_Caja_Ref)) >= registros_mov_cuotas Then
+                                                registros_mov_cuotas = secuencia_ref(CStr(Mov.Codigo_Movimiento_Caja_Ref)) + 1
+                                            End If
+                                            secuencia_ref(CStr(Mov.Codigo_Movimiento_Caja_Ref)) = registros_mov_cuotas
 
 
                                             queryString_up_cuotas = queryString_up_cuotas & _
@@ -511,6 +519,7 @@ Partial Public Class DocumentoVentaDAO
                                                                     ' This is the only commit. Every other path ends in
                                                                     ' a rollback or an exception.
                                                                     transaction.Commit()
+                                                                    auditoria_pendiente = False
                                                                     Return Str_Up_Num
 
                                                                 End If
@@ -547,6 +556,8 @@ Partial Public Class DocumentoVentaDAO
                     ' The new exception carries only the original message. The original type,
                     ' stack trace and inner exception are not kept.
                     Throw New Exception(ex.Message)
+                Finally
+                    If auditoria_pendiente Then BE.IdAuditoria = 0
                 End Try
             End Using
         Catch ex As Exception
