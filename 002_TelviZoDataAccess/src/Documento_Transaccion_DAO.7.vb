@@ -38,6 +38,7 @@ Partial Public Class Documento_Transaccion_DAO
         idtransaccion_c = 0
         Dim oDataReader As DbDataReader
         Dim parametros As New List(Of KeyValuePair(Of String, String))
+        Dim ultimoMovimiento As New Dictionary(Of Integer, Integer)
 
         Try
             Sql = ""
@@ -56,10 +57,9 @@ Partial Public Class Documento_Transaccion_DAO
                         '# incrementar el movimiento por cada detalle de cabecera
                         cantidad_insert += 1
 
-                        ' Details of one idtransaccion must be adjacent in the list. The stored
-                        ' maximum is read only when the id changes. If an id comes back after
-                        ' another one, the maximum is read again, and it does not yet include this
-                        ' batch's pending inserts.
+                        ' The stored maximum is read only when the id changes. If an id comes
+                        ' back after another one, the number goes past the last one this batch
+                        ' already gave it, as its inserts are still pending.
                         If idtransaccion_c <> d.idtransaccion Then
                             Dim sql_r As String
                             sql_r = "SELECT TOP 1 movimiento FROM movimiento_documento WHERE idtransaccion='" & d.idtransaccion & "' ORDER BY movimiento DESC"
@@ -86,6 +86,8 @@ Partial Public Class Documento_Transaccion_DAO
                         Else
                             movimiento_i += 1
                         End If
+                        If ultimoMovimiento.ContainsKey(d.idtransaccion) AndAlso ultimoMovimiento(d.idtransaccion) >= movimiento_i Then movimiento_i = ultimoMovimiento(d.idtransaccion) + 1
+                        ultimoMovimiento(d.idtransaccion) = movimiento_i
 
                         ' Parameter names carry the insert count, so every statement in the one
                         ' batch has its own names, such as @codigo_banco_1 and @codigo_banco_2.

@@ -20,6 +20,7 @@ Partial Public Class Pedidos_DAO
 
         Dim movimiento As Integer = 0
         Dim movimiento_get As Integer = 0
+        Dim ultimoMovimiento As New Dictionary(Of Integer, Integer)
 
         Try
             Dim sCommand As String = ""
@@ -38,7 +39,8 @@ Partial Public Class Pedidos_DAO
                             ' this count.
                             movimiento = movimiento + 1
                             ' The next number is the highest movimiento already stored for the
-                            ' order plus one. For example, stored 1, 2 and 3 give 4, and an order
+                            ' order plus one, or past a number already given to an earlier movement
+                            ' of this list. For example, stored 1, 2 and 3 give 4, and an order
                             ' with no rows starts at 1.
                             Dim sCommandGet = "SELECT TOP 1 movimiento FROM PEDIDO_MOVIMIENTO  WITH(NOLOCK)  WHERE idpedido='" & movi.idpedido & "' ORDER BY movimiento DESC"
                             Dim dbCommandGet = db.GetSqlStringCommand(sCommandGet)
@@ -58,6 +60,8 @@ Partial Public Class Pedidos_DAO
                                     movimiento_get = 1
                                 End If
                             End Using
+                            If ultimoMovimiento.ContainsKey(movi.idpedido) AndAlso ultimoMovimiento(movi.idpedido) >= movimiento_get Then movimiento_get = ultimoMovimiento(movi.idpedido) + 1
+                            ultimoMovimiento(movi.idpedido) = movimiento_get
                             dbCommandGet.Dispose()
 
                             sCommandGet = ""

@@ -25,6 +25,7 @@ Partial Public Class Provision_DAO
         Dim SelectQuery As String = ""
         Dim query As String
         Dim parametros As New List(Of KeyValuePair(Of String, String))
+        Dim ultimoMovimiento As New Dictionary(Of Integer, Integer)
         Try
 
             query = ""
@@ -74,6 +75,8 @@ Partial Public Class Provision_DAO
                             Else
                                 item += 1
                             End If
+                            If ultimoMovimiento.ContainsKey(x.IdProvision) AndAlso ultimoMovimiento(x.IdProvision) >= item Then item = ultimoMovimiento(x.IdProvision) + 1
+                            ultimoMovimiento(x.IdProvision) = item
                             query = query & _
                                     "INSERT INTO movimiento_provision (" & _
                                             "idprovision,movimiento," & _
@@ -173,6 +176,7 @@ Partial Public Class Provision_DAO
         Dim SelectQuery As String = ""
         Dim query As String
         Dim parametros As New List(Of KeyValuePair(Of String, String))
+        Dim ultimoMovimiento As New Dictionary(Of Integer, Integer)
         Try
 
             query = ""
@@ -188,7 +192,8 @@ Partial Public Class Provision_DAO
                                                                           "CANCELACION CON UN FINANCINANCIAMIENTO Nº " & IdFinanciamiento))), transaction) Then
                             cantidad += 1
                             ' This overload looks up the last stored movement for every entry, not
-                            ' once per run of the same provision.
+                            ' once per run of the same provision, and goes past a number already
+                            ' given to an earlier entry of this list, whose insert is still queued.
                             SelectQuery = "SELECT TOP 1 movimiento FROM movimiento_provision " & _
                                           "WHERE idprovision='" & x.IdProvision & "' " & _
                                           "ORDER BY movimiento DESC"
@@ -204,6 +209,8 @@ Partial Public Class Provision_DAO
                                     item = 1
                                 End If
                             End Using
+                            If ultimoMovimiento.ContainsKey(x.IdProvision) AndAlso ultimoMovimiento(x.IdProvision) >= item Then item = ultimoMovimiento(x.IdProvision) + 1
+                            ultimoMovimiento(x.IdProvision) = item
                             cmd.Dispose()
                             SelectQuery = ""
                             ' secuencia is stored only when Chequera is set; otherwise it is NULL,
