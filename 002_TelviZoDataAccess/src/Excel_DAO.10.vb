@@ -24,6 +24,7 @@ Partial Public Class Excel_DAO
         Dim oBoletas As Excel.Workbooks
         Dim oLibro As Excel.Worksheet
         Dim i As Integer = 4
+        Dim oXL As Excel.Application = Nothing
         Try
 
 
@@ -149,7 +150,7 @@ Partial Public Class Excel_DAO
             ' The COM object is created from the class id and typed as Excel.Application. If the
             ' class is not registered or the object cannot be used as that type, the failure lands
             ' in the Catch and is reported with row 4.
-            Dim oXL As Excel.Application = Activator.CreateInstance(System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(_class))
+            oXL = Activator.CreateInstance(System.Runtime.InteropServices.Marshal.GetTypeFromCLSID(_class))
             oBoletas = oXL.Workbooks
             ' The third argument opens the workbook read-only, and nothing in this method writes
             ' back to the file.
@@ -638,6 +639,7 @@ Partial Public Class Excel_DAO
             oXL.Quit()
 
         Catch ex As Exception
+            If oXL IsNot Nothing Then oXL.Quit()
             ' Callers get a plain Exception carrying only the message and the row number. The
             ' original exception is not attached as InnerException, so its type and stack trace
             ' are not passed on.

@@ -65,6 +65,7 @@ Partial Public Class Excel_DAO
             ' Cerrar el libro de trabajo
             App.Quit()
         Catch ex As Exception
+            If App IsNot Nothing Then App.Quit()
             ' NroFila is the spreadsheet row being read when the error occurred.
             Throw New Exception(ex.Message & "Nro: línea: " & NroFila)
         Finally

@@ -347,6 +347,7 @@ Partial Public Class Excel_DAO
             excel_app.Quit()
 
         Catch ex As Exception
+            If excel_app IsNot Nothing Then excel_app.Quit()
 
             ' Any failure, such as a cell that does not convert, is raised again with the row that
             ' was being read. The row number is joined straight onto the message with no
