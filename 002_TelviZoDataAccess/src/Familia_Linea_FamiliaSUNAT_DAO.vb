@@ -144,7 +144,7 @@ Public Class Familia_Linea_FamiliaSUNAT_DAO
                             Else
                                 ' Codes are cast to INT so "010" sorts above "009". This requires
                                 ' every stored code in the category to be numeric.
-                                sql = "SELECT TOP 1 CAST(codigo_linea AS INT) AS codigo_linea FROM m_familia_lineas WHERE codigo_categoria=@codigo_categoria ORDER BY CAST(codigo_linea AS INT) DESC"
+                                sql = "SELECT TOP 1 CAST(codigo_linea AS INT) AS codigo_linea FROM m_familia_lineas WITH (UPDLOCK, HOLDLOCK) WHERE codigo_categoria=@codigo_categoria ORDER BY CAST(codigo_linea AS INT) DESC"
                                 cmd = db.GetSqlStringCommand(sql)
                                 db.AddInParameter(cmd, "@codigo_categoria", DbType.String, If(BE.Codigo_Categoria, ""))
                                 cmd.CommandTimeout = 100000000
@@ -282,9 +282,12 @@ Public Class Familia_Linea_FamiliaSUNAT_DAO
                             cmd.CommandTimeout = 100000000
 
                             If db.ExecuteNonQuery(cmd, tr) = 1 Then
-                                ' The sublines are updated on a separate connection while this
-                                ' transaction is still open. The two commits happen independently.
-                                If actualizaCompradorSubLineas(BE.Codigo_Categoria, BE.Codigo_Linea, BE.Usuario_comprador) Then
+                                cmd = db.GetSqlStringCommand("update m_familia_sublineas set usuario_comprador = @comprador where codigo_categoria = @codigo_categoria and codigo_linea = @codigo_linea")
+                                db.AddInParameter(cmd, "@comprador", DbType.String, If(BE.Usuario_comprador, ""))
+                                db.AddInParameter(cmd, "@codigo_categoria", DbType.String, If(BE.Codigo_Categoria, ""))
+                                db.AddInParameter(cmd, "@codigo_linea", DbType.String, If(BE.Codigo_Linea, ""))
+                                cmd.CommandTimeout = 100000000
+                                If db.ExecuteNonQuery(cmd, tr) >= 0 Then
                                     tr.Commit()
                                     Return True
                                 End If

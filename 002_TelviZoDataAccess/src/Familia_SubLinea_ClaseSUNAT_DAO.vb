@@ -91,7 +91,7 @@ Public Class Familia_SubLinea_ClaseSUNAT_DAO
                                 ' "009". A code in this category and line that cannot convert
                                 ' to INT makes the query fail, and the whole insert rolls
                                 ' back.
-                                insSQL = "SELECT TOP 1 CAST(codigo_sublinea AS INT) AS codigo_sublinea FROM m_familia_sublineas WHERE codigo_categoria=@codigo_categoria AND codigo_linea=@codigo_linea ORDER BY CAST(codigo_sublinea AS INT) DESC"
+                                insSQL = "SELECT TOP 1 CAST(codigo_sublinea AS INT) AS codigo_sublinea FROM m_familia_sublineas WITH (UPDLOCK, HOLDLOCK) WHERE codigo_categoria=@codigo_categoria AND codigo_linea=@codigo_linea ORDER BY CAST(codigo_sublinea AS INT) DESC"
                                 Dim com1 As DbCommand = con.GetSqlStringCommand(insSQL)
                                 con.AddInParameter(com1, "@codigo_categoria", DbType.String, If(BE.Codigo_Categoria, ""))
                                 con.AddInParameter(com1, "@codigo_linea", DbType.String, If(BE.Codigo_Linea, ""))
