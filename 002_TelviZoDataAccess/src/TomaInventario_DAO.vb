@@ -54,7 +54,7 @@ Public Class TomaInventario_DAO
     Public Shared Function Nuevo(ByVal BE As BusinessEntities.TomaInventario_BE) As Boolean
         ' The new id is the highest existing idinventario plus one, or 1 when the table is empty.
         ' For example, if the highest id is 41, the new one is 42.
-        Dim sqlQuery As String = "SELECT TOP 1 idinventario FROM ALMACENES_INVENTARIO_CABECERA  ORDER BY idinventario DESC"
+        Dim sqlQuery As String = "SELECT TOP 1 idinventario FROM ALMACENES_INVENTARIO_CABECERA WITH (UPDLOCK, HOLDLOCK) ORDER BY idinventario DESC"
         Dim db As New SqlDatabase(General.Conexion)
         Dim dbCommand As DbCommand = db.GetSqlStringCommand(sqlQuery)
         Dim dbCommand2 As DbCommand
