@@ -341,14 +341,8 @@ Partial Public Class Actualizar_BD_DAO
         v_cmd = v_db.GetSqlStringCommand(v_sql)
         Try
             v_cmd.CommandTimeout = 100000000
-            Dim i As Int32 = v_db.ExecuteNonQuery(v_cmd)
-            Dim v_bool As Boolean
-            If i <> 0 Then
-                v_bool = True
-            Else
-                v_bool = False
-            End If
-            Return v_bool
+            v_db.ExecuteNonQuery(v_cmd)
+            Return True
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try

@@ -221,7 +221,7 @@ Partial Public Class Actualizar_BD_DAO
             Dim strSQLCmd1 As String
 
             strSQLCmd1 = _
-            "select cons=QUOTENAME(object_name(constid)) from sysreferences where fkeyid = object_id('compras_orden_detalle_distribucion') and rkeyid=object_id('compras_orden_detalle_detalle')"
+            "select cons=QUOTENAME(object_name(constid)) from sysreferences where fkeyid = object_id('compras_orden_detalle_distribucion') and rkeyid=object_id('compras_orden_detalle')"
             Dim dbcommand1 As System.Data.Common.DbCommand
             Dim r As String
             Dim flag As Boolean

@@ -352,13 +352,25 @@ Partial Public Class Actualizar_BD_DAO
             'ejecutar sentencia
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
             Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
-            Try
-                SqlStringCommand.CommandTimeout = 100000000
-                'Retorna: True o False
-                Return (ObjDatabase.ExecuteNonQuery(SqlStringCommand) <> 0)
-            Catch ex As Exception
-                Throw New Exception(ex.Message)
-            End Try
+            ' One transaction, so if a later ALTER fails the created table is rolled back and the
+            ' next call creates it again together with its constraints.
+            Using connection As System.Data.Common.DbConnection = ObjDatabase.CreateConnection()
+                connection.Open()
+                Dim transaction As System.Data.Common.DbTransaction = connection.BeginTransaction()
+                Try
+                    SqlStringCommand.CommandTimeout = 100000000
+                    'Retorna: True o False
+                    Dim result As Boolean = (ObjDatabase.ExecuteNonQuery(SqlStringCommand, transaction) <> 0)
+                    transaction.Commit()
+                    Return result
+                Catch ex As Exception
+                    Try
+                        transaction.Rollback()
+                    Catch
+                    End Try
+                    Throw New Exception(ex.Message)
+                End Try
+            End Using
         End If
 
     End Function
