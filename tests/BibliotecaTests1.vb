@@ -1,4 +1,8 @@
+Imports ClosedXML.Excel
 Imports System.Configuration
+Imports System.Globalization
+Imports System.IO
+Imports System.Threading
 Imports TelviZo.BusinessEntities
 Imports TelviZo.DataAccess
 Imports Xunit
@@ -499,4 +503,303 @@ Public Class BibliotecaTests1
             Threading.Thread.CurrentThread.CurrentCulture = cultura
         End Try
     End Sub
+
+    ' Two payments of one quick sale that both point to the same earlier cash
+    ' document each add a counter-entry under it, numbered 1 and 2 (not both 1, which met the key).
+    <Fact>
+    Public Sub DocumentoVentaDAO_Nuevo_numera_los_dos_pagos_al_mismo_documento_referido()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim almacen As String = "01"
+        PrepararCaja(empresa, almacen, True)
+        Dim venta As DocumentoVenta_BE = VentaRapida("P001")
+        venta.Movimientos = New List(Of DocumentoVenta_BE.MovimientoBE) From {
+            New DocumentoVenta_BE.MovimientoBE With {.Secuencia_Movimiento = 1, .Fecha = Today, .Tipo_Cambio = 3.7D, .Flag_NC_Otro_Pos = "N", .Codigo_Movimiento_Caja_Ref = 900,
+                                                     .Codigo_Forma_PagoVenta = "004", .Codigo_Moneda = "01", .Importe_Total = 18D},
+            New DocumentoVenta_BE.MovimientoBE With {.Secuencia_Movimiento = 2, .Fecha = Today, .Tipo_Cambio = 3.7D, .Flag_NC_Otro_Pos = "N", .Codigo_Movimiento_Caja_Ref = 900,
+                                                     .Codigo_Forma_PagoVenta = "004", .Codigo_Moneda = "01", .Importe_Total = 100D}}
+
+        Assert.Equal("001-0000042", DocumentoVentaDAO.Nuevo(venta, SalidaPos(almacen, "P001"), Nothing, Nothing, Nothing, False))
+
+        Assert.Equal(3, CInt(SqlServerStandIn.Ejecutar("SELECT SUM(secuencia_movimiento) FROM movimiento_documento_caja WHERE codigo_empresa=@e AND codigo_movimiento_caja=900", "@e", empresa)))
+    End Sub
+
+    ' The same for payments added to a cash document (Documento_Caja_DAO.4).
+    <Fact>
+    Public Sub Documento_Caja_DAO_Nuevo_Movimiento_numera_los_dos_pagos_al_mismo_documento_referido()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim documento As New Documento_Caja_BE With {.Codigo_Movimiento_Caja = 5, .Movimientos = New List(Of Documento_Caja_BE.MovimientoBE)}
+        For secuencia As Integer = 1 To 2
+            documento.Movimientos.Add(New Documento_Caja_BE.MovimientoBE With {.Secuencia_Movimiento = secuencia, .Fecha = Today, .Tipo_Cambio = 3.7D, .Flag_NC_Otro_Pos = "N",
+                .Codigo_Movimiento_Caja_Ref = 900, .Gift_Card = "", .NC_Documento = "", .NC_Origen = "", .Codigo_Forma_PagoVenta = "004", .Codigo_Moneda = "01", .Importe_Total = 10D})
+        Next
+
+        Assert.True(Documento_Caja_DAO.Nuevo_Movimiento(documento, Nothing, Nothing))
+
+        Assert.Equal(3, CInt(SqlServerStandIn.Ejecutar("SELECT SUM(secuencia_movimiento) FROM movimiento_documento_caja WHERE codigo_empresa=@e AND codigo_movimiento_caja=900", "@e", empresa)))
+    End Sub
+
+    ' A sales header stored without a name shows its person's name.
+    <Fact>
+    Public Sub DocumentoVentaDAO_ObtenerCabecera_sin_nombre_da_el_de_la_persona()
+        Dim empresa As Integer = NuevaEmpresa()
+        Dim persona As Integer = 700000 + empresa
+        SqlServerStandIn.Ejecutar("INSERT INTO m_personas (idpersona,persona) VALUES (@p,'ANA RUIZ')", "@p", persona)
+        SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento (idempresa,codigo_documento,idpersona,nombre,importe_total) VALUES (@e,'002',@p,NULL,118)", "@e", empresa, "@p", persona)
+        Dim id As Integer = CInt(SqlServerStandIn.Ejecutar("SELECT MAX(idtransaccion) FROM cabecera_documento WHERE idempresa=@e", "@e", empresa))
+
+        Assert.Equal("ANA RUIZ", DocumentoVentaDAO.ObtenerCabecera(id).Nombre)
+    End Sub
+
+    ' A reception document without lines is saved (the empty line batch is not run).
+    <Fact>
+    Public Sub Documento_Recepcion_DAO_Nuevo_graba_un_documento_sin_lineas()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim documento As New Documento_Recepcion_BE With {.IdPersona = 1, .Codigo_Documento = "001", .Documento = "F001-1", .Glosa = "SIN LINEAS",
+            .Fecha_Emision = Today, .Codigo_Moneda = "01", .Tipo_Cambio = 3.7D, .Detalles = New List(Of Documento_Recepcion_BE.DetalleBE)}
+
+        Assert.True(Documento_Recepcion_DAO.Nuevo(documento))
+
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM documentos_recepcion_cabecera WHERE idempresa=@e", "@e", idempresa)))
+    End Sub
+
+    ' Two movements of one transaction in one list get movement numbers 1 and 2.
+    <Fact>
+    Public Sub Documento_Transaccion_DAO_Nuevo_Movimiento_numera_cada_movimiento_de_la_lista()
+        NuevaEmpresa()
+        Dim idtransaccion As Integer = azar.Next(100000000, 999999999)
+        Dim movimientos As New List(Of Documento_Transaccion_BE.MovimientoBE)
+        For i As Integer = 1 To 2
+            movimientos.Add(New Documento_Transaccion_BE.MovimientoBE With {.idtransaccion = idtransaccion, .fecha = Today, .importe = 10D * i,
+                .importe_mn = 10D * i, .tipo_cambio = 3.7D, .codigo_moneda = "01", .codigo_banco = "", .cuenta_banco = "", .flag_retencion = "",
+                .codigo_forma_pagoventa = "001", .flag_pos = "", .banco_cheque = "", .codigo_moneda_cheque = "", .flag_cheque = ""})
+        Next
+
+        Using cnx As Common.DbConnection = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion).CreateConnection()
+            cnx.Open()
+            Dim tr As Common.DbTransaction = cnx.BeginTransaction()
+            Assert.True(Documento_Transaccion_DAO.Nuevo_Movimiento(movimientos, 0, 0, 0, 0, False, tr))
+            tr.Commit()
+        End Using
+
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(DISTINCT movimiento) FROM movimiento_documento WHERE idtransaccion=@t", "@t", idtransaccion)))
+    End Sub
+
+    ' Under a day/month culture, 5 January is still found as 5 January.
+    <Fact>
+    Public Sub Documento_Transaccion_DAO_ObtenerFecha_encuentra_la_fecha_en_cultura_dia_mes()
+        Dim idtransaccion As Integer = azar.Next(100000000, 999999999)
+        Dim fecha As New Date(2024, 1, 5)
+        SqlServerStandIn.Ejecutar("INSERT INTO movimiento_documento_voucher (idtransaccion,movimiento,idvoucher,fecha) VALUES (@t,1,1,@f)",
+                                  "@t", idtransaccion, "@f", Definiciones.MiFecha(fecha))
+        Dim cultura As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Try
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("es-PE")
+            Assert.True(Documento_Transaccion_DAO.ObtenerFecha(idtransaccion, fecha, 1))
+        Finally
+            Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+    End Sub
+
+    ''' <summary>A sales document of its own company with a series row that Nuevo advances.</summary>
+    Private Function NuevoDocumentoTransaccion(ByVal lineas As Integer) As Documento_Transaccion_BE
+        Dim idempresa As Integer = NuevaEmpresa()
+        SqlServerStandIn.Ejecutar("INSERT INTO documentos_series (idempresa,codigo_documento,numero_serie,numero_actual) VALUES (@e,'001',1,0)", "@e", idempresa)
+        Dim documento As New Documento_Transaccion_BE With {.Codigo_Documento = "001", .Numero_Serie = 1, .Numero_Documento = 1, .Tipo_Persona = "1", .IdPersona = 5,
+            .Fecha_Documento = Today, .Fecha_Vencimiento = Today, .Fecha_Entrega = Today, .Codigo_Moneda = "01", .Glosa = "VENTA", .Tipo_Cambio = 1D,
+            .Porc_Impuesto = 18D, .Importe_SubTotal = "10", .Importe_IGV = "1.8", .Importe_Total = "11.8", .Codigo_ForPag = "", .Documento_Referencia = "",
+            .Nombre = "CLIENTE", .Direccion = "", .Telefono = "", .Correo_Electronico = "", .Identidad = "", .Direccion_Entrega = "", .Flag_Precio_Imponible = "N",
+            .Codigo_Documento_Pos = "", .Flag_Venta_Personal = "N", .Flag_Pos = "N", .Flag_Pos_Manual = "N", .Flag_Afecta_Inventario = "N", .Flag_IGV_Diferido = "N",
+            .Flag_consignacion = "", .FlagVentaInafecta = "N", .FlagTransferenciaGratuita = "N", .flag_percepcion = "N",
+            .Detalles = New List(Of Documento_Transaccion_BE.DetalleBE)}
+        For i As Integer = 1 To lineas
+            documento.Detalles.Add(New Documento_Transaccion_BE.DetalleBE With {.Secuencia = i, .Codigo_Producto = "P" & i, .Cantidad = 1D, .Precio_Unitario = 10D,
+                .Importe_Total = "11.8", .Codigo_UniMed = "UND", .Importe_SubTotal = 10D, .Importe_Impuesto = 1.8D, .Placa_Afiliado = "", .Flag_Inafecto = "N",
+                .Cuenta = "", .Partida = "", .Glosa = ""})
+        Next
+        Return documento
+    End Function
+
+    ' Documento_Transaccion_DAO.21: a document without detail lines is saved, not rolled back.
+    <Fact>
+    Public Sub Documento_Transaccion_DAO_Nuevo_graba_un_documento_sin_lineas()
+        Dim documento As Documento_Transaccion_BE = NuevoDocumentoTransaccion(0)
+
+        Dim id As Integer = Documento_Transaccion_DAO.Nuevo(documento)
+
+        Assert.NotEqual(0, id)
+        Assert.Equal("VENTA", SqlServerStandIn.Ejecutar("SELECT glosa FROM cabecera_documento WHERE idtransaccion = @i", "@i", id))
+    End Sub
+
+    ' A survey answer that is written is reported as saved.
+    <Fact>
+    Public Sub Encuesta_DAO_GuardarRespuesta_informa_la_respuesta_grabada()
+        Dim transaccion As Integer = azar.Next(100000, 999999)
+
+        Assert.True(Encuesta_DAO.GuardarRespuesta(1, 2, 3, "5", transaccion))
+
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM encuesta_respuesta WHERE idtransaccion=@t", "@t", transaccion)))
+    End Sub
+
+    ' A group saved without users is written and then listed.
+    <Fact>
+    Public Sub Erp_Grupo_DAO_Nuevo_graba_y_lista_un_grupo_sin_usuarios()
+        Dim nombre As String = "G" & azar.Next(100000, 999999)
+        Dim grupo As New Erp_Grupo_BE With {.Grupo = nombre, .Obs = "", .IdEstado = 1, .Detalles = New List(Of Erp_Grupo_BE.DetalleBE)}
+
+        Assert.True(Erp_Grupo_DAO.Nuevo(grupo))
+
+        Assert.Equal(1, Erp_Grupo_DAO.Listar_Todos_Cabecera("a.grupo='" & nombre & "'").Rows.Count)
+    End Sub
+
+    ''' <summary>Saves a one-sheet workbook filled by llenar to a temporary .xlsx file.</summary>
+    Private Shared Function LibroTemporal(llenar As Action(Of IXLWorksheet)) As String
+        Dim archivo As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".xlsx")
+        Using libro As New XLWorkbook()
+            llenar(libro.AddWorksheet("Hoja1"))
+            libro.SaveAs(archivo)
+        End Using
+        Return archivo
+    End Function
+
+    ' Stock count: zone id in C, then price, discount, two costs and conversion code in D to H;
+    ' an empty quantity counts as 1.
+    <Fact>
+    Public Sub Excel_DAO_ImportacionTomaInventario_lee_el_precio_tras_la_zona()
+        Dim nombreZona As String = "ZONA " & azar.Next(100000, 999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO inventarios_zonas (zona) VALUES (@z)", "@z", nombreZona)
+        Dim idzona As Integer = CInt(SqlServerStandIn.Ejecutar("SELECT MAX(idzona) FROM inventarios_zonas WHERE zona=@z", "@z", nombreZona))
+        Dim archivo As String = LibroTemporal(Sub(hoja)
+                                                  hoja.Cell("A1").Value = "P001" : hoja.Cell("B1").Value = 2 : hoja.Cell("C1").Value = idzona
+                                                  hoja.Cell("D1").Value = 15.5 : hoja.Cell("E1").Value = 10 : hoja.Cell("F1").Value = 7
+                                                  hoja.Cell("G1").Value = 8 : hoja.Cell("H1").Value = "CONV1"
+                                                  hoja.Cell("A2").Value = "P002" : hoja.Cell("C2").Value = idzona : hoja.Cell("D2").Value = 3
+                                              End Sub)
+        Try
+            Dim tabla As DataTable = Excel_DAO.ImportacionTomaInventario(archivo)
+
+            Assert.Equal(2, tabla.Rows.Count)
+            Assert.Equal(15.5D, tabla.Rows(0)("precio_unitario"))
+            Assert.Equal(10D, tabla.Rows(0)("porc_descuento"))
+            Assert.Equal(7D, tabla.Rows(0)("costo_movimiento"))
+            Assert.Equal(8D, tabla.Rows(0)("costo_movimientod"))
+            Assert.Equal("CONV1", tabla.Rows(0)("codigo_producto_conversion"))
+            Assert.Equal(nombreZona, tabla.Rows(0)("zona"))
+            Assert.Equal(1D, tabla.Rows(1)("cantidad"))
+            Assert.Equal(3D, tabla.Rows(1)("precio_unitario"))
+        Finally
+            File.Delete(archivo)
+        End Try
+    End Sub
+
+    ' A combo of two products leaves C and D empty; it is still a combo.
+    <Fact>
+    Public Sub Excel_DAO_MotorPromocionesProductoCombos_acepta_un_combo_de_dos_productos()
+        Dim archivo As String = LibroTemporal(Sub(hoja)
+                                                  hoja.Cell("A1").Value = "P001" : hoja.Cell("B1").Value = "P002" : hoja.Cell("E1").Value = "19.90"
+                                                  hoja.Cell("A2").Value = "P003" : hoja.Cell("B2").Value = "P004" : hoja.Cell("C2").Value = "P005"
+                                                  hoja.Cell("D2").Value = "P006" : hoja.Cell("E2").Value = "29.90"
+                                              End Sub)
+        Try
+            Dim tabla As DataTable = Excel_DAO.MotorPromocionesProductoCombos(archivo)
+
+            Assert.NotNull(tabla)
+            Assert.Equal(2, tabla.Rows.Count)
+            Assert.Equal("P002", tabla.Rows(0)("CODIGO_PRODUCTO2"))
+            Assert.Equal("", tabla.Rows(0)("CODIGO_PRODUCTO3"))
+            Assert.Equal("P006", tabla.Rows(1)("CODIGO_PRODUCTO4"))
+        Finally
+            File.Delete(archivo)
+        End Try
+    End Sub
+
+    ' Product lines: an empty quantity in B counts as 1, as the stock-count import does.
+    <Fact>
+    Public Sub Excel_DAO_ListarTodos_cuenta_1_si_la_cantidad_esta_vacia()
+        Dim archivo As String = LibroTemporal(Sub(hoja)
+                                                  hoja.Cell("A1").Value = "P001" : hoja.Cell("C1").Value = 12.5
+                                                  hoja.Cell("A2").Value = "P002" : hoja.Cell("B2").Value = 4 : hoja.Cell("C2").Value = 3
+                                              End Sub)
+        Try
+            Dim tabla As DataTable = Excel_DAO.ListarTodos(archivo)
+
+            Assert.Equal(2, tabla.Rows.Count)
+            Assert.Equal(1D, tabla.Rows(0)("cantidad"))
+            Assert.Equal(12.5D, tabla.Rows(0)("precio_unitario"))
+            Assert.Equal(4D, tabla.Rows(1)("cantidad"))
+        Finally
+            File.Delete(archivo)
+        End Try
+    End Sub
+
+    ' Gift_Card_Sede_Central_DAO.Nuevo_Detalle writes every movement of a sale, numbering the
+    ' movements of one card one after another.
+    <Fact>
+    Public Sub Gift_Card_Sede_Central_DAO_Nuevo_Detalle_graba_todos_los_movimientos()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim c1 As Integer = azar.Next(800000, 849999)
+        Dim c2 As Integer = c1 + 50000
+        Dim gc As New Gift_Card_Sede_Central_BE With {.Detalles = New List(Of Gift_Card_Sede_Central_BE.DetalleBE)}
+        For Each c As Integer In {c1, c1, c2}
+            gc.Detalles.Add(New Gift_Card_Sede_Central_BE.DetalleBE With {.Codigo_Gift = c, .Fecha = New Date(2031, 6, 1), .idsucursal = 1,
+                .DocRefer = "42", .idtransaccion = 7, .Codigo_Moneda = "01", .Importe = 20D, .Factor = -1D, .Codigo_Estado = "01"})
+        Next
+
+        Assert.True(Gift_Card_Sede_Central_DAO.Nuevo_Detalle(gc, True, Nothing))
+
+        Assert.Equal(3, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_gift_card WHERE idempresa=@e", "@e", empresa)))
+        Assert.Equal(3, CInt(SqlServerStandIn.Ejecutar("SELECT SUM(secuencia) FROM detalle_gift_card WHERE idempresa=@e AND gift_card=@c", "@e", empresa, "@c", c1)))
+    End Sub
+
+    ' A new card with two movement lines numbers them 1 and 2.
+    <Fact>
+    Public Sub Gift_Pos_DAO_Nuevo_numera_cada_movimiento_de_la_tarjeta()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim c As Integer = azar.Next(900000, 949999)
+        Dim tarjeta As New Gift_Pos_BE With {.Gift_Card = CStr(c), .Codigo_Moneda = "01", .Fecha = New Date(2031, 6, 1), .Importe = 150D,
+            .Nombre = "ANA RUIZ", .Tipo_Cambio = 3.7D, .idsucursal = 1, .Codigo_Estado = "01", .detalles = New List(Of Gift_Pos_BE.DetalleBE)}
+        For Each b As String In {"LUIS TORRES", "EVA DIAZ"}
+            tarjeta.detalles.Add(New Gift_Pos_BE.DetalleBE With {.Fecha = New Date(2031, 6, 1), .DocRefer = "42", .Beneficiario = b,
+                .Codigo_Moneda = "01", .Importe = 75D, .Factor = 1D, .Codigo_Estado = "01"})
+        Next
+
+        Assert.True(Gift_Pos_DAO.Nuevo(tarjeta, 0, Nothing))
+
+        Assert.Equal("LUIS TORRES", SqlServerStandIn.Ejecutar("SELECT beneficiario FROM detalle_gift_card WHERE idempresa=@e AND gift_card=@c AND secuencia=1", "@e", empresa, "@c", c))
+        Assert.Equal("EVA DIAZ", SqlServerStandIn.Ejecutar("SELECT beneficiario FROM detalle_gift_card WHERE idempresa=@e AND gift_card=@c AND secuencia=2", "@e", empresa, "@c", c))
+    End Sub
+
+    ' A sale that passes its own transaction commits the card itself, as Documento_Caja_DAO does.
+    <Fact>
+    Public Sub Gift_Pos_DAO_Nuevo_deja_el_commit_a_la_transaccion_del_llamador()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim c As Integer = azar.Next(950000, 999999)
+        Dim tarjeta As New Gift_Pos_BE With {.Gift_Card = CStr(c), .Codigo_Moneda = "01", .Fecha = New Date(2031, 6, 1), .Importe = 80D,
+            .Nombre = "ANA RUIZ", .Tipo_Cambio = 3.7D, .idsucursal = 1, .Codigo_Estado = "01", .detalles = New List(Of Gift_Pos_BE.DetalleBE) From {
+                New Gift_Pos_BE.DetalleBE With {.Fecha = New Date(2031, 6, 1), .DocRefer = "42", .Beneficiario = "LUIS TORRES", .Codigo_Moneda = "01",
+                    .Importe = 80D, .Factor = 1D, .Codigo_Estado = "01"}}}
+
+        Using cn As New SqlClient.SqlConnection(General.Conexion())
+            cn.Open()
+            Dim tr As SqlClient.SqlTransaction = cn.BeginTransaction()
+            Assert.True(Gift_Pos_DAO.Nuevo(tarjeta, 0, tr))
+            tr.Commit()
+        End Using
+
+        Assert.Equal(80D, CDec(SqlServerStandIn.Ejecutar("SELECT importe FROM gift_pos WHERE idempresa=@e AND gift_card=@c", "@e", empresa, "@c", c)))
+    End Sub
+
+    ' A count saved with no lines is annulled and reports it.
+    <Fact>
+    Public Sub Inventario_DAO_anula_el_conteo_sin_lineas()
+        Dim empresa As Integer = NuevaEmpresa()
+        Dim almacen As String = "01"
+        Assert.True(Inventario_DAO.Nuevo(New Inventario_BE With {.Codigo_Almacen = almacen, .Fecha = New Date(2031, 3, 4), .Glosa = "SIN LINEAS",
+            .Detalles = New List(Of Inventario_BE.DetalleBE)}))
+
+        Assert.True(Inventario_DAO.Anular(almacen, 1))
+
+        Assert.Equal("05", SqlServerStandIn.Ejecutar("SELECT codigo_estado FROM cabecera_inventario WHERE codigo_empresa=@e AND codigo_almacen=@a AND codigo_inventario=1",
+            "@e", CStr(empresa), "@a", almacen))
+    End Sub
+
 End Class

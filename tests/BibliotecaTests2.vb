@@ -388,4 +388,72 @@ Public Class BibliotecaTests2
         Assert.Equal(New Date(2031, 4, 10, 9, 0, 0), creacion("fecha"))
     End Sub
 
+    ' A phase with no responsables yet is saved (the empty batch of
+    ' responsables is not run).
+    <Fact>
+    Public Sub Fases_DAO_Nuevo_graba_la_fase_sin_responsables()
+        Dim fase As String = "CORTE " & Clave()
+
+        Assert.True(Fases_DAO.Nuevo(New Fases_BE With {.Fase = fase, .Flag_Desarrollo = "N", .Flag_Produccion = "S", .Codigo_Estado = "01",
+                                                       .orden = 1, .detalles = New List(Of Fases_BE.DetalleBE)}))
+
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM ProduccionFases WHERE fase = @f", "@f", fase)))
+    End Sub
+
+    ' The family tree of the SUNAT categories lists a line under its category.
+    <Fact>
+    Public Sub Familia_Categoria_SegmentoSUNAT_DAO_Listar_Todos_lista_las_lineas()
+        Dim categoria As String = CStr(Clave(10, 99)), linea As String = "L" & Clave()
+        SqlServerStandIn.Ejecutar("INSERT INTO m_familia_lineas (codigo_categoria,codigo_linea,linea,codigo_estado,abreviado,idauditoria) VALUES (@c,@l,'POLOS','01','PO',7)",
+                                  "@c", categoria, "@l", linea)
+
+        Dim arbol As DataTable = Familia_Categoria_SegmentoSUNAT_DAO.Listar_Todos(False)
+
+        Dim fila As DataRow = Assert.Single(arbol.Select("familia_codigo = '" & categoria & "." & linea & "'"))
+        Assert.Equal(2, CInt(fila("nivel")))
+        Assert.Equal("PO", fila("abreviado"))
+    End Sub
+
+    ' The accounts of a line are changed for its own category only, not for a
+    ' line of another category with the same idlinea.
+    <Fact>
+    Public Sub FamiliaLinea_DAO_ActualizaCuentaLinea_cambia_solo_su_categoria()
+        Dim idlinea As Integer = Clave(), categoria As Integer = Clave(1000, 9999), otra As Integer = categoria + 1
+        For Each c As Integer In {categoria, otra}
+            SqlServerStandIn.Ejecutar("INSERT INTO FAMILIA_LINEAS_PLANCONTABLE (idcategoria,idlinea,cuenta_venta) VALUES (@c,@l,'7011')", "@c", c, "@l", idlinea)
+        Next
+
+        Assert.True(FamiliaLinea_DAO.ActualizaCuentaLinea(New Familia_Linea_BE With {.Idcategoria = CStr(categoria), .Idlinea = CStr(idlinea),
+                                                                                      .Cuenta_venta = "7012", .Idplancontable = 1}))
+
+        Assert.Equal("7012", SqlServerStandIn.Ejecutar("SELECT cuenta_venta FROM FAMILIA_LINEAS_PLANCONTABLE WHERE idcategoria = @c AND idlinea = @l", "@c", categoria, "@l", idlinea))
+        Assert.Equal("7011", SqlServerStandIn.Ejecutar("SELECT cuenta_venta FROM FAMILIA_LINEAS_PLANCONTABLE WHERE idcategoria = @c AND idlinea = @l", "@c", otra, "@l", idlinea))
+    End Sub
+
+    ' An incident recorded today (stored with its time) is listed for a range ending today.
+    <Fact>
+    Public Sub Incidencas_DAO_lista_la_incidencia_del_ultimo_dia()
+        Dim mensaje As String = "FALLO " & Clave()
+        Assert.True(Incidencas_DAO.nuevo(New Incidencias_BE With {.message = mensaje, .stack_trace = "", .target_site = "", .inner_exception = "",
+            .Data = "", .imagen = New Byte() {1, 2, 3}, .codigo_usuario = "PRUEBAS", .maquina = "PC", .IP = "127.0.0.1", .Email = "", .Idmodulo = 20}))
+
+        Dim lista As DataTable = Incidencas_DAO.traerIncidencias(Date.Today, Date.Today)
+
+        Assert.Equal(1, lista.Select("message = '" & mensaje & "'").Length)
+    End Sub
+
+    ' The reported-ticket count is that of the branch asked for.
+    <Fact>
+    Public Sub IncidenteTicket_DAO_cuenta_los_reportados_de_la_sucursal()
+        Dim sucursal As Integer = Clave()
+        For Each idsucursal As Integer In {sucursal, sucursal + 1}
+            Assert.True(IncidenteTicket_DAO.Nuevo(New IncidenteTicket_BE With {.IdIncidente = 4, .IdSucursal = idsucursal, .IdPersonaEmpleado = 7,
+                .Tecnico = "SOPORTE", .Estado = "06", .FechaEmision = New Date(2031, 2, 1), .FechaEstimadaFin = New Date(2031, 2, 3),
+                .FechaFinTecnico = New Date(2031, 2, 2), .FechaAceptacionSolic = New Date(2031, 2, 2), .IdEmpresa = 1, .Codigo_Usuario = "PRUEBAS"},
+                New DataTable()))
+        Next
+
+        Assert.Equal(1, IncidenteTicket_DAO.NroIncidencia(sucursal))
+    End Sub
+
 End Class
