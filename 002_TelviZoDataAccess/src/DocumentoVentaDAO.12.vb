@@ -184,7 +184,8 @@ Partial Public Class DocumentoVentaDAO
 
         ' Today comes from this machine's clock, not the database server's. Year, month and day
         ' are compared separately, so a reservation at any time of that day matches.
-        Dim sSQL = "select glosa_reserva,hora_reserva from tmp_detalle_documento where codigo_empresa=@1 and year(fecha_reserva)='" & Now.Year & "' and month(fecha_reserva)='" & Now.Month & "' and day(fecha_reserva)='" & Now.Day & "'"
+        Dim hoy As DateTime = Now
+        Dim sSQL = "select glosa_reserva,hora_reserva from tmp_detalle_documento where codigo_empresa=@1 and year(fecha_reserva)='" & hoy.Year & "' and month(fecha_reserva)='" & hoy.Month & "' and day(fecha_reserva)='" & hoy.Day & "'"
         Dim dbSQLServer As New SqlDatabase(General.Conexion)
         Dim cmdSQLServer As System.Data.Common.DbCommand = dbSQLServer.GetSqlStringCommand(sSQL)
         cmdSQLServer.Parameters.Add(New SqlParameter("@1", SqlDbType.VarChar))

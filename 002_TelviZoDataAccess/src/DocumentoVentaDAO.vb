@@ -113,9 +113,8 @@ Partial Public Class DocumentoVentaDAO
 
         ' The company code is compared with "0" prefixed to the configured idempresa, e.g. "1"
         ' becomes "01". The stock row is picked by the line's own idalmacen, not the configured
-        ' one. The reservation date is matched against this machine's clock, with Now read
-        ' separately for year, month and day, so a call across midnight can mix parts of two
-        ' dates.
+        ' one. The reservation date is matched against this machine's clock, read once.
+        Dim hoy As DateTime = Now
         Dim sSQL As String = "SELECT " &
         "a.secuencia AS codigo_detalle,a.codigo_producto,ISNULL(b.producto,'') AS producto,ISNULL(b.flag_inafecto,'N') AS flag_inafecto,a.cantidad,a.precio_unitario," &
         "a.porc_descuento,porc_descuento_back = a.porc_descuento, a.importe_subtotal,a.importe_impuesto,a.importe_total," &
@@ -130,9 +129,9 @@ Partial Public Class DocumentoVentaDAO
         "LEFT JOIN productos b with (nolock)  ON a.codigo_producto=b.codigo_producto  " &
         "LEFT JOIN almacenes_saldos d with (nolock)  ON a.idalmacen=d.idalmacen AND a.codigo_producto=d.codigo_producto " &
         "WHERE a.codigo_empresa='0" & Configuration.ConfigurationManager.AppSettings("idempresa") & "' " &
-        "AND YEAR(a.fecha_reserva)='" & Now.Year & "' " &
-        "AND MONTH(a.fecha_reserva)='" & Now.Month & "' " &
-        "AND DAY(a.fecha_reserva)='" & Now.Day & "' " &
+        "AND YEAR(a.fecha_reserva)='" & hoy.Year & "' " &
+        "AND MONTH(a.fecha_reserva)='" & hoy.Month & "' " &
+        "AND DAY(a.fecha_reserva)='" & hoy.Day & "' " &
         "AND a.glosa_reserva=@glosa_reserva " &
         "AND a.hora_reserva=@hora_reserva"
 

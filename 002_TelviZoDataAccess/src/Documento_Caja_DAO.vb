@@ -67,7 +67,8 @@ Partial Public Class Documento_Caja_DAO
         sSql &= "LEFT JOIN saldos_almacen d ON a.codigo_empresa=d.codigo_empresa AND c.codigo_almacen=d.codigo_almacen AND a.codigo_producto=d.codigo_producto "
         ' "Today" is taken from the clock of the machine running this code, not from the database
         ' server.
-        sSql &= "WHERE a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' AND YEAR(a.fecha_reserva)='" & Now.Year & "' AND MONTH(a.fecha_reserva)='" & Now.Month & "' AND DAY(a.fecha_reserva)='" & Now.Day & "' AND a.glosa_reserva=@glosa_reserva AND a.hora_reserva=@hora_reserva"
+        Dim hoy As DateTime = Now
+        sSql &= "WHERE a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' AND YEAR(a.fecha_reserva)='" & hoy.Year & "' AND MONTH(a.fecha_reserva)='" & hoy.Month & "' AND DAY(a.fecha_reserva)='" & hoy.Day & "' AND a.glosa_reserva=@glosa_reserva AND a.hora_reserva=@hora_reserva"
 
         Dim db As New SqlDatabase(General.Conexion())
         With db
