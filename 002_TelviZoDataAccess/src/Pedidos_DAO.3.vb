@@ -302,7 +302,7 @@ BE.IDAUDITORIA = 0
                 "CASE ISNULL(F.DEPARTAMENTO,0) " &
                     "WHEN '0' " &
                     "THEN 32 " &
-                    "ELSE CASE A.DIRECCION_ENTREGA " &
+                    "ELSE CASE ISNULL(A.DIRECCION_ENTREGA,'') " &
                     "WHEN NULL " &
                     "THEN 32 " &
                     "WHEN '' " &
