@@ -97,7 +97,7 @@ Public Class OrdenDistribucion_DAO
                         BE.Iddistribucion = IIf(IsDBNull(dr("iddistribucion")), 0, dr("iddistribucion"))
                         BE.Fecha_emision = IIf(IsDBNull(dr("fecha_emision")), Nothing, dr("fecha_emision"))
                         BE.Fecha_cierre = IIf(IsDBNull(dr("fecha_cierre")), Nothing, dr("fecha_cierre"))
-                        BE.Observacion = IIf(IsDBNull(dr("observaciones")), 0, dr("observaciones"))
+                        BE.Observacion = IIf(IsDBNull(dr("observaciones")), "", dr("observaciones"))
                         BE.Idvendedor = IIf(IsDBNull(dr("idvendedor")), 0, dr("idvendedor"))
                         BE.Idauditoria = IIf(IsDBNull(dr("idauditoria")), 0, dr("idauditoria"))
                         BE.Idzona = IIf(IsDBNull(dr("idzona")), Nothing, dr("idzona"))
