@@ -381,11 +381,8 @@ Public Class FamiliaCategoria_DAO
         End Try
     End Function
     Public Shared Function actualizaCompradorLineas(ByVal idcategoria As String, ByVal comprador As String) As Boolean
-        Dim cmd As DbCommand
-        Dim sql As String
         Dim resultado As Boolean = False
 
-        sql = "update familia_lineas set usuario_comprador = @1 where idcategoria = @2 "
         Dim cn As New SqlDatabase(BusinessEntities.General.Conexion.ToString)
         Try
             Using _cnx As DbConnection = cn.CreateConnection
@@ -393,13 +390,7 @@ Public Class FamiliaCategoria_DAO
                 Dim _trans As DbTransaction = _cnx.BeginTransaction
 
                 Try
-                    cmd = cn.GetSqlStringCommand(sql)
-                    cmd.CommandTimeout = 100000000
-                    cmd.Parameters.Add(New SqlParameter("@1", SqlDbType.VarChar))
-                    cmd.Parameters("@1").Value = If(comprador, "")
-                    cmd.Parameters.Add(New SqlParameter("@2", SqlDbType.VarChar))
-                    cmd.Parameters("@2").Value = If(idcategoria, "")
-                    If cn.ExecuteNonQuery(cmd, _trans) >= 0 Then
+                    If actualizaCompradorTrans(cn, "familia_lineas", idcategoria, comprador, _trans) Then
                         _trans.Commit()
                         resultado = True
                         Return resultado
@@ -419,11 +410,8 @@ Public Class FamiliaCategoria_DAO
         End Try
     End Function
     Public Shared Function actualizaCompradorSubLineas(ByVal idcategoria As String, ByVal comprador As String) As Boolean
-        Dim cmd As DbCommand
-        Dim sql As String
         Dim resultado As Boolean = False
 
-        sql = "update familia_sublineas set usuario_comprador = @1 where idcategoria = @2 "
         Dim cn As New SqlDatabase(BusinessEntities.General.Conexion.ToString)
         Try
             Using _cnx As DbConnection = cn.CreateConnection
@@ -431,13 +419,7 @@ Public Class FamiliaCategoria_DAO
                 Dim _trans As DbTransaction = _cnx.BeginTransaction
 
                 Try
-                    cmd = cn.GetSqlStringCommand(sql)
-                    cmd.CommandTimeout = 100000000
-                    cmd.Parameters.Add(New SqlParameter("@1", SqlDbType.VarChar))
-                    cmd.Parameters("@1").Value = If(comprador, "")
-                    cmd.Parameters.Add(New SqlParameter("@2", SqlDbType.VarChar))
-                    cmd.Parameters("@2").Value = If(idcategoria, "")
-                    If cn.ExecuteNonQuery(cmd, _trans) >= 0 Then
+                    If actualizaCompradorTrans(cn, "familia_sublineas", idcategoria, comprador, _trans) Then
                         _trans.Commit()
                         resultado = True
                         Return resultado

@@ -101,23 +101,13 @@ Public Class FamiliaLinea_DAO
 
     Public Shared Function actualizaCompradorSubLineas(ByVal idcategoria As String, ByVal idlinea As String, ByVal comprador As String) As Boolean
         Dim bandera As Boolean = False
-        Dim dbCommand As DbCommand
-        Dim strquery As String = "update familia_sublineas set usuario_comprador = @comprador where idcategoria = @idcategoria and idlinea = @idlinea"
         Dim db As New SqlDatabase(General.Conexion)
         Try
             Using Conexion As DbConnection = db.CreateConnection
                 Conexion.Open()
                 Dim tx As DbTransaction = Conexion.BeginTransaction()
                 Try
-                    dbCommand = db.GetSqlStringCommand(strquery)
-                    dbCommand.CommandTimeout = 100000000
-                    dbCommand.Parameters.Add(New System.Data.SqlClient.SqlParameter("@comprador", SqlDbType.VarChar))
-                    dbCommand.Parameters("@comprador").Value = If(comprador, "")
-                    dbCommand.Parameters.Add(New System.Data.SqlClient.SqlParameter("@idcategoria", SqlDbType.VarChar))
-                    dbCommand.Parameters("@idcategoria").Value = If(idcategoria, "")
-                    dbCommand.Parameters.Add(New System.Data.SqlClient.SqlParameter("@idlinea", SqlDbType.VarChar))
-                    dbCommand.Parameters("@idlinea").Value = If(idlinea, "")
-                    If db.ExecuteNonQuery(dbCommand, tx) >= 0 Then
+                    If actualizaCompradorSubLineasTX(db, idcategoria, idlinea, comprador, tx) Then
                         tx.Commit()
                         bandera = True
                     Else

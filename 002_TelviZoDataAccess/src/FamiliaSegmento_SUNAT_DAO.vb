@@ -325,8 +325,6 @@ Public Class FamiliaSegmento_SUNAT_DAO
     End Function
 
     Public Shared Function actualizaCompradorLineas(idcategoria As String, comprador As String) As Boolean
-        Dim cmd As DbCommand
-        Dim sqlComando As String = "update familia_lineas set usuario_comprador = @1 where idcategoria = @2 "
         Dim Db As SqlDatabase = New SqlDatabase(General.Conexion)
         Dim retorno As Boolean = False
         Try
@@ -334,11 +332,7 @@ Public Class FamiliaSegmento_SUNAT_DAO
                 cn.Open()
                 Dim tran As DbTransaction = cn.BeginTransaction
                 Try
-                    cmd = Db.GetSqlStringCommand(sqlComando)
-                    cmd.CommandTimeout = 100000000
-                    cmd.Parameters.Add(New SqlClient.SqlParameter("@1", If(comprador, "")))
-                    cmd.Parameters.Add(New SqlClient.SqlParameter("@2", If(idcategoria, "")))
-                    If Db.ExecuteNonQuery(cmd, tran) >= 0 Then
+                    If actualizaCompradorTrans(Db, "familia_lineas", idcategoria, comprador, tran) Then
                         tran.Commit()
                         retorno = True
                     Else
@@ -358,8 +352,6 @@ Public Class FamiliaSegmento_SUNAT_DAO
     End Function
 
     Public Shared Function actualizaCompradorSubLineas(idcategoria As String, comprador As String) As Boolean
-        Dim cmd As DbCommand
-        Dim sqlComando As String = "update familia_sublineas set usuario_comprador = @1 where idcategoria = @2 "
         Dim Db As SqlDatabase = New SqlDatabase(General.Conexion)
         Dim retorno As Boolean = False
         Try
@@ -367,11 +359,7 @@ Public Class FamiliaSegmento_SUNAT_DAO
                 cn.Open()
                 Dim tran As DbTransaction = cn.BeginTransaction
                 Try
-                    cmd = Db.GetSqlStringCommand(sqlComando)
-                    cmd.CommandTimeout = 100000000
-                    cmd.Parameters.Add(New SqlClient.SqlParameter("@1", If(comprador, "")))
-                    cmd.Parameters.Add(New SqlClient.SqlParameter("@2", If(idcategoria, "")))
-                    If Db.ExecuteNonQuery(cmd, tran) >= 0 Then
+                    If actualizaCompradorTrans(Db, "familia_sublineas", idcategoria, comprador, tran) Then
                         tran.Commit()
                         retorno = True
                     Else

@@ -245,9 +245,7 @@ Public Class Familia_Categoria_DAO
     ''' row count, a category with no lines still commits and returns True.
     ''' </summary>
     Public Shared Function actualizaCompradorLineas(ByVal codigo_categoria As String, ByVal comprador As String) As Boolean
-        Dim sqlCad As String
         Dim resultado As Boolean = False
-        sqlCad = "update m_familia_lineas set usuario_comprador = @comprador where codigo_categoria = @codigo_categoria "
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Database
         db = New SqlDatabase(General.Conexion)
         Try
@@ -255,13 +253,7 @@ Public Class Familia_Categoria_DAO
                 CN.Open()
                 Dim TX As System.Data.Common.DbTransaction = CN.BeginTransaction
                 Try
-                    Dim cmd As System.Data.Common.DbCommand
-                    cmd = db.GetSqlStringCommand(sqlCad)
-                    db.AddInParameter(cmd, "@comprador", DbType.String, If(comprador, ""))
-                    db.AddInParameter(cmd, "@codigo_categoria", DbType.String, If(codigo_categoria, ""))
-                    cmd.CommandTimeout = 100000000
-                    Dim ejecucion = db.ExecuteNonQuery(cmd, TX)
-                    If (ejecucion >= 0) Then
+                    If actualizaCompradorTX(db, "m_familia_lineas", codigo_categoria, comprador, TX) Then
                         TX.Commit()
                         resultado = True
                     Else
@@ -285,9 +277,7 @@ Public Class Familia_Categoria_DAO
     ''' Does the same for sublines, and likewise returns True when no subline matches.
     ''' </summary>
     Public Shared Function actualizaCompradorSubLineas(ByVal codigo_categoria As String, ByVal comprador As String) As Boolean
-        Dim sqlCad As String
         Dim resultado As Boolean = False
-        sqlCad = "update m_familia_sublineas set usuario_comprador = @comprador where codigo_categoria = @codigo_categoria "
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Database
         db = New SqlDatabase(General.Conexion)
         Try
@@ -295,13 +285,7 @@ Public Class Familia_Categoria_DAO
                 CN.Open()
                 Dim TX As System.Data.Common.DbTransaction = CN.BeginTransaction
                 Try
-                    Dim cmd As System.Data.Common.DbCommand
-                    cmd = db.GetSqlStringCommand(sqlCad)
-                    db.AddInParameter(cmd, "@comprador", DbType.String, If(comprador, ""))
-                    db.AddInParameter(cmd, "@codigo_categoria", DbType.String, If(codigo_categoria, ""))
-                    cmd.CommandTimeout = 100000000
-                    Dim ejecucion = db.ExecuteNonQuery(cmd, TX)
-                    If (ejecucion >= 0) Then
+                    If actualizaCompradorTX(db, "m_familia_sublineas", codigo_categoria, comprador, TX) Then
                         TX.Commit()
                         resultado = True
                     Else

@@ -32,21 +32,14 @@ Public Class Familia_Linea_DAO
     Public Shared Function actualizaCompradorSubLineas(ByVal codigo_categoria As String, ByVal codigo_linea As String, ByVal comprador As String) As Boolean
 
         Dim exito As Boolean = False
-        Dim Cadena As String = "update m_familia_sublineas set usuario_comprador = @comprador where codigo_categoria = @codigo_categoria and codigo_linea = @codigo_linea"
 
         Dim db As New SqlDatabase(General.Conexion())
-        Dim cmd As DbCommand
         Try
             Using cn As DbConnection = db.CreateConnection()
                 cn.Open()
                 Dim tx As DbTransaction = cn.BeginTransaction
                 Try
-                    cmd = db.GetSqlStringCommand(Cadena)
-                    db.AddInParameter(cmd, "@comprador", DbType.String, If(comprador, ""))
-                    db.AddInParameter(cmd, "@codigo_categoria", DbType.String, If(codigo_categoria, ""))
-                    db.AddInParameter(cmd, "@codigo_linea", DbType.String, If(codigo_linea, ""))
-                    cmd.CommandTimeout = 100000000
-                    Dim rpta As Boolean = db.ExecuteNonQuery(cmd, tx) >= 0
+                    Dim rpta As Boolean = actualizaCompradorSubLineas(db, codigo_categoria, codigo_linea, comprador, tx)
 
                     If rpta = True Then
                         tx.Commit()
@@ -67,6 +60,18 @@ Public Class Familia_Linea_DAO
         End Try
 
         Return exito
+    End Function
+
+    ''' <summary>
+    ''' The same update on the caller's transaction, which commits or rolls it back.
+    ''' </summary>
+    Friend Shared Function actualizaCompradorSubLineas(ByVal db As SqlDatabase, ByVal codigo_categoria As String, ByVal codigo_linea As String, ByVal comprador As String, ByVal tx As DbTransaction) As Boolean
+        Dim cmd As DbCommand = db.GetSqlStringCommand("update m_familia_sublineas set usuario_comprador = @comprador where codigo_categoria = @codigo_categoria and codigo_linea = @codigo_linea")
+        db.AddInParameter(cmd, "@comprador", DbType.String, If(comprador, ""))
+        db.AddInParameter(cmd, "@codigo_categoria", DbType.String, If(codigo_categoria, ""))
+        db.AddInParameter(cmd, "@codigo_linea", DbType.String, If(codigo_linea, ""))
+        cmd.CommandTimeout = 100000000
+        Return db.ExecuteNonQuery(cmd, tx) >= 0
     End Function
     Public Shared Function Contar_Registro(ByVal Codigo_Categoria As String, ByVal Codigo_Linea As String) As Integer
         Dim Cadena As String
@@ -223,12 +228,7 @@ Public Class Familia_Linea_DAO
                             db.AddInParameter(cmd, "@codigo_linea", DbType.String, If(BE.Codigo_Linea, ""))
                             cmd.CommandTimeout = 100000000
                             If db.ExecuteNonQuery(cmd, tx) = 1 Then
-                                cmd = db.GetSqlStringCommand("update m_familia_sublineas set usuario_comprador = @comprador where codigo_categoria = @codigo_categoria and codigo_linea = @codigo_linea")
-                                db.AddInParameter(cmd, "@comprador", DbType.String, If(BE.Usuario_comprador, ""))
-                                db.AddInParameter(cmd, "@codigo_categoria", DbType.String, If(BE.Codigo_Categoria, ""))
-                                db.AddInParameter(cmd, "@codigo_linea", DbType.String, If(BE.Codigo_Linea, ""))
-                                cmd.CommandTimeout = 100000000
-                                If db.ExecuteNonQuery(cmd, tx) >= 0 Then
+                                If actualizaCompradorSubLineas(db, BE.Codigo_Categoria, BE.Codigo_Linea, BE.Usuario_comprador, tx) Then
                                     tx.Commit()
                                     Return True
                                 End If

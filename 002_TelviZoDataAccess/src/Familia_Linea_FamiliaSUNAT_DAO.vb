@@ -49,9 +49,7 @@ Public Class Familia_Linea_FamiliaSUNAT_DAO
     ''' </summary>
     Public Shared Function actualizaCompradorSubLineas(ByVal codigo_categoria As String, ByVal codigo_linea As String, ByVal comprador As String) As Boolean
         Dim Resultado As Boolean = False
-        Dim Sql As String = "update m_familia_sublineas set usuario_comprador = @comprador where codigo_categoria = @codigo_categoria and codigo_linea = @codigo_linea"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim cmd As DbCommand
 
         Try
 
@@ -59,14 +57,9 @@ Public Class Familia_Linea_FamiliaSUNAT_DAO
                 cn.Open()
                 Dim tr As DbTransaction = cn.BeginTransaction
                 Try
-                    cmd = db.GetSqlStringCommand(Sql)
-                    db.AddInParameter(cmd, "@comprador", DbType.String, If(comprador, ""))
-                    db.AddInParameter(cmd, "@codigo_categoria", DbType.String, If(codigo_categoria, ""))
-                    db.AddInParameter(cmd, "@codigo_linea", DbType.String, If(codigo_linea, ""))
-                    cmd.CommandTimeout = 100000000
                     ' Zero affected rows still counts as success, so a line with no sublines
                     ' returns True.
-                    If db.ExecuteNonQuery(cmd, tr) >= 0 Then tr.Commit() : Resultado = True Else Resultado = False : tr.Rollback()
+                    If Familia_Linea_DAO.actualizaCompradorSubLineas(db, codigo_categoria, codigo_linea, comprador, tr) Then tr.Commit() : Resultado = True Else Resultado = False : tr.Rollback()
                 Catch ex As Exception
                     Resultado = False
                     tr.Rollback()
@@ -282,12 +275,7 @@ Public Class Familia_Linea_FamiliaSUNAT_DAO
                             cmd.CommandTimeout = 100000000
 
                             If db.ExecuteNonQuery(cmd, tr) = 1 Then
-                                cmd = db.GetSqlStringCommand("update m_familia_sublineas set usuario_comprador = @comprador where codigo_categoria = @codigo_categoria and codigo_linea = @codigo_linea")
-                                db.AddInParameter(cmd, "@comprador", DbType.String, If(BE.Usuario_comprador, ""))
-                                db.AddInParameter(cmd, "@codigo_categoria", DbType.String, If(BE.Codigo_Categoria, ""))
-                                db.AddInParameter(cmd, "@codigo_linea", DbType.String, If(BE.Codigo_Linea, ""))
-                                cmd.CommandTimeout = 100000000
-                                If db.ExecuteNonQuery(cmd, tr) >= 0 Then
+                                If Familia_Linea_DAO.actualizaCompradorSubLineas(db, BE.Codigo_Categoria, BE.Codigo_Linea, BE.Usuario_comprador, tr) Then
                                     tr.Commit()
                                     Return True
                                 End If
