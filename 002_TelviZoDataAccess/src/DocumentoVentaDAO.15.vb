@@ -286,10 +286,7 @@ Partial Public Class DocumentoVentaDAO
 
                                             dbcmd_ultimo_mov.Dispose()
 
-                                            If ult_ref.ContainsKey("" & mov.Codigo_Movimiento_Caja_Ref) AndAlso ult_ref("" & mov.Codigo_Movimiento_Caja_Ref) >= ultimo_mov Then
-                                                ultimo_mov = ult_ref("" & mov.Codigo_Movimiento_Caja_Ref) + 1
-                                            End If
-                                            ult_ref("" & mov.Codigo_Movimiento_Caja_Ref) = ultimo_mov
+                                            ultimo_mov = Util.SiguienteEnLote(ult_ref, "" & mov.Codigo_Movimiento_Caja_Ref, ultimo_mov)
 
                                             ' The reference row is stored on the referenced
                                             ' transaction itself: its id goes into both

@@ -387,10 +387,7 @@ Partial Public Class DocumentoVentaDAO
                                                 rd_vend.Close()
                                             End Using
                                             comm.Dispose()
-                                            If secuencia_ref.ContainsKey(CStr(Mov.Codigo_Movimiento_Caja_Ref)) AndAlso secuencia_ref(CStr(Mov.Codigo_Movimiento_Caja_Ref)) >= registros_mov_cuotas Then
-                                                registros_mov_cuotas = secuencia_ref(CStr(Mov.Codigo_Movimiento_Caja_Ref)) + 1
-                                            End If
-                                            secuencia_ref(CStr(Mov.Codigo_Movimiento_Caja_Ref)) = registros_mov_cuotas
+                                            registros_mov_cuotas = Util.SiguienteEnLote(secuencia_ref, CStr(Mov.Codigo_Movimiento_Caja_Ref), registros_mov_cuotas)
 
 
                                             queryString_up_cuotas = queryString_up_cuotas & _

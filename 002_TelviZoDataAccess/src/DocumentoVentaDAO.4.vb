@@ -111,10 +111,7 @@ Partial Public Class DocumentoVentaDAO
 
                             ' Counter-movements are inserted only after every read, so a document
                             ' referenced again in this batch continues from the number given here.
-                            If ultimaSecRef.ContainsKey(CStr(mov_det.Codigo_Movimiento_Caja_Ref)) Then
-                                secuencia2 = ultimaSecRef(CStr(mov_det.Codigo_Movimiento_Caja_Ref)) + 1
-                            End If
-                            ultimaSecRef(CStr(mov_det.Codigo_Movimiento_Caja_Ref)) = secuencia2
+                            secuencia2 = Util.SiguienteEnLote(ultimaSecRef, CStr(mov_det.Codigo_Movimiento_Caja_Ref), secuencia2)
 
                             ' The counter-movement is written under the referenced document and
                             ' points back to this one through codigo_movimiento_caja_ref. Its

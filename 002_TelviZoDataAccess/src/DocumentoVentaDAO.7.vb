@@ -86,10 +86,7 @@ Partial Public Class DocumentoVentaDAO
                             dr.Close()
                             sql.Dispose()
                             Dim clavePadre As String = M.Codigo_Movimiento_Caja_Ref.ToString()
-                            If secuenciasPadre.ContainsKey(clavePadre) AndAlso secuenciasPadre(clavePadre) >= secuencia Then
-                                secuencia = secuenciasPadre(clavePadre) + 1
-                            End If
-                            secuenciasPadre(clavePadre) = secuencia
+                            secuencia = Util.SiguienteEnLote(secuenciasPadre, clavePadre, secuencia)
                             ' The linked movement is filed under the referenced document and
                             ' points back to this one through codigo_movimiento_caja_ref, with
                             ' payment code '006', the same code ListaNotaCredito_Movimientos

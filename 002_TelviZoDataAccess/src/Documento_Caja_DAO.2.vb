@@ -345,10 +345,7 @@ Partial Public Class Documento_Caja_DAO
                                                 reader1.Close()
                                             End Using
                                             cmd.Dispose()
-                                            If secuencia_ref.ContainsKey(CStr(li.Codigo_Movimiento_Caja_Ref)) AndAlso secuencia_ref(CStr(li.Codigo_Movimiento_Caja_Ref)) >= secuencia_mov Then
-                                                secuencia_mov = secuencia_ref(CStr(li.Codigo_Movimiento_Caja_Ref)) + 1
-                                            End If
-                                            secuencia_ref(CStr(li.Codigo_Movimiento_Caja_Ref)) = secuencia_mov
+                                            secuencia_mov = Util.SiguienteEnLote(secuencia_ref, CStr(li.Codigo_Movimiento_Caja_Ref), secuencia_mov)
 
                                             ' Codigo is at least 1 by this point, so the back
                                             ' reference is always quoted and never NULL.

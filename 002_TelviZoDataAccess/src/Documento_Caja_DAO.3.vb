@@ -134,10 +134,7 @@ Partial Public Class Documento_Caja_DAO
                                 sqlCommand.Dispose()
 
                                 Dim clave_ref As String = o.Codigo_Movimiento_Caja_Ref.ToString()
-                                If secuencias_usadas.ContainsKey(clave_ref) AndAlso secuencias_usadas(clave_ref) >= secuencia_back Then
-                                    secuencia_back = secuencias_usadas(clave_ref) + 1
-                                End If
-                                secuencias_usadas(clave_ref) = secuencia_back
+                                secuencia_back = Util.SiguienteEnLote(secuencias_usadas, clave_ref, secuencia_back)
 
                                 sql_back += "INSERT INTO movimiento_documento_caja ("
                                 sql_back += "codigo_empresa,"

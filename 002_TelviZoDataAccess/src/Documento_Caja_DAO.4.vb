@@ -78,10 +78,7 @@ Partial Public Class Documento_Caja_DAO
                                 dr.Close()
                             End Using
                             cmdlog.Dispose()
-                            If Sec_Ref.ContainsKey(CStr(rows.Codigo_Movimiento_Caja_Ref)) Then
-                                n_Filas_DetLog = Sec_Ref(CStr(rows.Codigo_Movimiento_Caja_Ref)) + 1
-                            End If
-                            Sec_Ref(CStr(rows.Codigo_Movimiento_Caja_Ref)) = n_Filas_DetLog
+                            n_Filas_DetLog = Util.SiguienteEnLote(Sec_Ref, CStr(rows.Codigo_Movimiento_Caja_Ref), n_Filas_DetLog)
                             SQLLog = SQLLog & "INSERT INTO movimiento_documento_caja (" &
                                        "codigo_empresa," &
                                        "codigo_movimiento_caja,secuencia_movimiento," &

@@ -91,10 +91,7 @@ Partial Public Class Documento_Caja_DAO
                             cmd1.Dispose()
 
                             Dim Clave_Ref As String = CStr(cov.Codigo_Movimiento_Caja_Ref)
-                            If Secuencias_COV.ContainsKey(Clave_Ref) AndAlso Secuencias_COV(Clave_Ref) >= Secuencia_Movimiento_COV Then
-                                Secuencia_Movimiento_COV = Secuencias_COV(Clave_Ref) + 1
-                            End If
-                            Secuencias_COV(Clave_Ref) = Secuencia_Movimiento_COV
+                            Secuencia_Movimiento_COV = Util.SiguienteEnLote(Secuencias_COV, Clave_Ref, Secuencia_Movimiento_COV)
 
 
                             SQL_COV &= "INSERT INTO movimiento_documento_caja (CODIGO_EMPRESA,CODIGO_MOVIMIENTO_CAJA," & _

@@ -102,10 +102,7 @@ Partial Public Class Documento_Transaccion_DAO
                             contador = 1
                         End If
                     End Using
-                    If ultimoMovimiento.ContainsKey(CStr(item.idtransaccion)) AndAlso ultimoMovimiento(CStr(item.idtransaccion)) >= contador Then
-                        contador = ultimoMovimiento(CStr(item.idtransaccion)) + 1
-                    End If
-                    ultimoMovimiento(CStr(item.idtransaccion)) = contador
+                    contador = Util.SiguienteEnLote(ultimoMovimiento, CStr(item.idtransaccion), contador)
                     dbCommand.Dispose()
                     sQryMovimiento = ""
                     ' Inserts are only appended here and sent as one batch after the loop.

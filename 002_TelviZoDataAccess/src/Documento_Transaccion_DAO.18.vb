@@ -107,8 +107,7 @@ Partial Public Class Documento_Transaccion_DAO
                                         End Using
                                         dbCommand.Dispose()
                                         Dim clave As String = CStr(movimientoBe.idtransaccion)
-                                        If ultimos.ContainsKey(clave) AndAlso ultimos(clave) >= Max Then Max = ultimos(clave) + 1
-                                        ultimos(clave) = Max
+                                        Max = Util.SiguienteEnLote(ultimos, clave, Max)
                                         SQL_Maximo = ""
                                         sqlMovimientos += "INSERT INTO movimiento_documento " & _
                                                           "(" & _

@@ -86,8 +86,7 @@ Partial Public Class Documento_Transaccion_DAO
                         Else
                             movimiento_i += 1
                         End If
-                        If ultimoMovimiento.ContainsKey(d.idtransaccion) AndAlso ultimoMovimiento(d.idtransaccion) >= movimiento_i Then movimiento_i = ultimoMovimiento(d.idtransaccion) + 1
-                        ultimoMovimiento(d.idtransaccion) = movimiento_i
+                        movimiento_i = Util.SiguienteEnLote(ultimoMovimiento, d.idtransaccion, movimiento_i)
 
                         ' Parameter names carry the insert count, so every statement in the one
                         ' batch has its own names, such as @codigo_banco_1 and @codigo_banco_2.

@@ -60,8 +60,7 @@ Partial Public Class Pedidos_DAO
                                     movimiento_get = 1
                                 End If
                             End Using
-                            If ultimoMovimiento.ContainsKey(movi.idpedido) AndAlso ultimoMovimiento(movi.idpedido) >= movimiento_get Then movimiento_get = ultimoMovimiento(movi.idpedido) + 1
-                            ultimoMovimiento(movi.idpedido) = movimiento_get
+                            movimiento_get = Util.SiguienteEnLote(ultimoMovimiento, movi.idpedido, movimiento_get)
                             dbCommandGet.Dispose()
 
                             sCommandGet = ""

@@ -75,8 +75,7 @@ Partial Public Class Provision_DAO
                             Else
                                 item += 1
                             End If
-                            If ultimoMovimiento.ContainsKey(x.IdProvision) AndAlso ultimoMovimiento(x.IdProvision) >= item Then item = ultimoMovimiento(x.IdProvision) + 1
-                            ultimoMovimiento(x.IdProvision) = item
+                            item = Util.SiguienteEnLote(ultimoMovimiento, x.IdProvision, item)
                             query = query & _
                                     "INSERT INTO movimiento_provision (" & _
                                             "idprovision,movimiento," & _
@@ -209,8 +208,7 @@ Partial Public Class Provision_DAO
                                     item = 1
                                 End If
                             End Using
-                            If ultimoMovimiento.ContainsKey(x.IdProvision) AndAlso ultimoMovimiento(x.IdProvision) >= item Then item = ultimoMovimiento(x.IdProvision) + 1
-                            ultimoMovimiento(x.IdProvision) = item
+                            item = Util.SiguienteEnLote(ultimoMovimiento, x.IdProvision, item)
                             cmd.Dispose()
                             SelectQuery = ""
                             ' secuencia is stored only when Chequera is set; otherwise it is NULL,

@@ -6,6 +6,18 @@ Imports System.Reflection
 
 Public Class Util
     ''' <summary>
+    ''' The number for one more row under clave in a batch written after the loop: leido, the next
+    ''' number read from the table, or one past the last number this batch gave clave when that is
+    ''' higher. The number given is kept in dados for the next row.
+    ''' </summary>
+    Public Shared Function SiguienteEnLote(Of T)(ByVal dados As Dictionary(Of T, Integer), ByVal clave As T, ByVal leido As Integer) As Integer
+        Dim ultimo As Integer
+        If dados.TryGetValue(clave, ultimo) AndAlso ultimo >= leido Then leido = ultimo + 1
+        dados(clave) = leido
+        Return leido
+    End Function
+
+    ''' <summary>
     ''' Fills BE from the first row only, matching property and column names without regard to case.
     ''' An empty table returns BE unchanged.
     ''' </summary>
