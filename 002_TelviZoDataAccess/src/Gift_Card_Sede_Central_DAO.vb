@@ -254,6 +254,7 @@ Public Class Gift_Card_Sede_Central_DAO
                     Try
                         sSQL2 = ""
                         Dim valores As New Dictionary(Of String, String)
+                        Dim secuencias As New Dictionary(Of String, Integer)
                         For Each row As BusinessEntities.Gift_Card_Sede_Central_BE.DetalleBE In BE.Detalles
                             secuencia_detalle = secuencia_detalle + 1
                             sSQL = "SELECT TOP 1 secuencia FROM detalle_gift_card WHERE gift_card=@codigo_gift ORDER BY secuencia DESC"
@@ -274,7 +275,7 @@ Public Class Gift_Card_Sede_Central_DAO
                             End Using
                             cmdCommand.Dispose()
                             sSQL = ""
-                            nSecuencia += BE.Detalles.Take(secuencia_detalle - 1).Count(Function(d) d.Codigo_Gift = row.Codigo_Gift)
+                            nSecuencia = Util.SiguienteEnLote(secuencias, "" & row.Codigo_Gift, nSecuencia)
                             sSQL2 = sSQL2 & "INSERT INTO detalle_gift_card (codigo_empresa,idempresa,gift_card" &
                                 ",secuencia,fecha,codigo_gift,idsucursal,docrefer,idtransaccion,codigo_moneda,importe,factor,codigo_estado)" &
                             "VALUES ('0' + @idempresa" &
