@@ -101,7 +101,7 @@ Partial Public Class Kardex_DAO
                             eb.Codigo_forpag = IIf(IsDBNull(da_reader.Item("codigo_forpag")), "", da_reader.Item("codigo_forpag"))
                             eb.Idvendedor = IIf(IsDBNull(da_reader.Item("idvendedor")), 0, da_reader.Item("idvendedor"))
                             eb.Idconsignacion = IIf(IsDBNull(da_reader.Item("idconsignacion")), 0, da_reader.Item("idconsignacion"))
-                            eb.Usuario_creador = IIf(IsDBNull(da_reader.Item("usuario_creador")), 0, da_reader.Item("usuario_creador"))
+                            eb.Usuario_creador = IIf(IsDBNull(da_reader.Item("usuario_creador")), "", da_reader.Item("usuario_creador"))
                             eb.Flag_separacion = IIf(IsDBNull(da_reader.Item("flag_separacion")), "N", da_reader.Item("flag_separacion"))
                             eb.Codigo_produccion = IIf(IsDBNull(da_reader.Item("codigo_produccion")), 0, da_reader.Item("codigo_produccion"))
                             eb.Idsucursal_referencia = IIf(IsDBNull(da_reader.Item("idsucursal_referencia")), 0, da_reader.Item("idsucursal_referencia"))
@@ -185,7 +185,7 @@ Partial Public Class Kardex_DAO
     ''' </summary>
     Public Shared Function maximoNroParte(ByVal codigo_documento As String, ByVal idalmacen As Integer) As Integer
 
-        Dim strSQL = "SELECT max(numero_documento) FROM cabecera_kardex a  with(nolock) WHERE codigo_documento=@1 and idalmacen=@2 and idempresa=@3"
+        Dim strSQL = "SELECT isnull(max(numero_documento),0) FROM cabecera_kardex a  with(nolock) WHERE codigo_documento=@1 and idalmacen=@2 and idempresa=@3"
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(Conexion)
         Dim cmd As System.Data.Common.DbCommand = db.GetSqlStringCommand(strSQL)
 
