@@ -86,7 +86,7 @@ Partial Public Class Kardex_DAO
                         L_Detalle_DE.Codigo_forpag = IIf(IsDBNull(dr("codigo_forpag")) = True, "", dr("codigo_forpag"))
                         L_Detalle_DE.Idvendedor = IIf(IsDBNull(dr("idvendedor")) = True, 0, dr("idvendedor"))
                         L_Detalle_DE.Idconsignacion = IIf(IsDBNull(dr("idconsignacion")) = True, 0, dr("idconsignacion"))
-                        L_Detalle_DE.Usuario_creador = IIf(IsDBNull(dr("usuario_creador")) = True, 0, dr("usuario_creador"))
+                        L_Detalle_DE.Usuario_creador = IIf(IsDBNull(dr("usuario_creador")) = True, "", dr("usuario_creador"))
                         L_Detalle_DE.Flag_separacion = IIf(IsDBNull(dr("flag_separacion")) = True, "N", dr("flag_separacion"))
                         L_Detalle_DE.Codigo_produccion = IIf(IsDBNull(dr("codigo_produccion")) = True, 0, dr("codigo_produccion"))
                         L_Detalle_DE.Idsucursal_referencia = IIf(IsDBNull(dr("idsucursal_referencia")) = True, 0, dr("idsucursal_referencia"))

@@ -72,7 +72,7 @@ Public Class Kardex_BE
     Public Property Tipo_Cambio_Almacen As Decimal
     Public Property Tipo_movimiento As String
     Public Property Tipo_Persona As Integer
-    Public Property Usuario_creador As Integer
+    Public Property Usuario_creador As String
     Public Property UsuarioCreacion As String
 
     Public Class DetalleBE
