@@ -228,7 +228,7 @@ Partial Public Class Kardex_DAO
 
                                 Next
 
-                                unaOrden_Detalle = miConexion.GetSqlStringCommand(sSQL_Detalle)
+                                unaOrden_Detalle = miConexion.GetSqlStringCommand(If(secuencia = 0, "SELECT 0", sSQL_Detalle))
                                 unaOrden_Detalle.CommandTimeout = 100000000
                                 ' Every parameter is sent as a string type, including the DBNull
                                 ' ones.
@@ -239,7 +239,7 @@ Partial Public Class Kardex_DAO
                                 ' The batch reports the total rows inserted, which must reach the
                                 ' number of lines sent. A smaller count rolls back the whole
                                 ' movement, header included.
-                                If miConexion.ExecuteNonQuery(unaOrden_Detalle, unaTransaccion) >= secuencia Then
+                                If secuencia = 0 OrElse miConexion.ExecuteNonQuery(unaOrden_Detalle, unaTransaccion) >= secuencia Then
 
                                     If Not IsNothing(BEMovInverso) Then
                                         ' This movement is committed before the reverse movement
@@ -252,7 +252,7 @@ Partial Public Class Kardex_DAO
                                         ' movement stops the recursion after one level.
                                         If BEMovInverso.IdKardex <> 0 Then
                                             BEMovInverso.Idkardex_origen = BE.IdKardex
-                                            Actualiza(BEMovInverso, Nothing, Nothing)
+                                            If Not Actualiza(BEMovInverso, Nothing, Nothing) Then Return False
                                         Else
                                             If Not IsNothing(BEMovInverso) Then
                                                 ' Clearing both ids makes Nuevo create a new audit
@@ -315,7 +315,7 @@ Partial Public Class Kardex_DAO
                     Return False
 
                 Catch ex As Exception
-                    unaTransaccion.Rollback()
+                    If unaTransaccion.Connection IsNot Nothing Then unaTransaccion.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
 
