@@ -168,7 +168,7 @@ Partial Public Class Kardex_DAO
                                 " fecha='" & MiFecha(BE.Fecha.Date) & "'," & _
                                 "tipo_persona=" & IIf(BE.Tipo_Persona = 0, "NULL", "'" & BE.Tipo_Persona & "'") & "," & _
                                 "idpersona=" & IIf(BE.IdPersona = 0, "NULL", "'" & BE.IdPersona & "'") & "," & _
-                                "tipo_cambio_almacen='" & BE.Tipo_Cambio_Almacen & "'," & _
+                                "tipo_cambio_almacen='" & Convert.ToString(BE.Tipo_Cambio_Almacen, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
                                 "nombre=@nombre," & _
                                 "glosa=@glosa," & _
                                 "codigo_moneda=@codigo_moneda," & _
@@ -226,16 +226,16 @@ Partial Public Class Kardex_DAO
                           "idkardex,numero_lote)" & _
                           "VALUES ('" & rw.Secuencia & "','" & BE.IdMovimiento & "'," & _
                           "'" & MiFecha(BE.Fecha.Date) & "','01'," & _
-                          "'" & rw.Cantidad & "','" & rw.Precio_Unitario & "'," & _
+                          "'" & Convert.ToString(rw.Cantidad, System.Globalization.CultureInfo.InvariantCulture) & "','" & Convert.ToString(rw.Precio_Unitario, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
                           "'" & Replace(rw.Codigo_Producto, "'", "''") & "','N'," & _
                           "" & IIf(rw.Codigo_UniMed = "", "NULL", "'" & Replace(rw.Codigo_UniMed, "'", "''") & "'") & "," & _
-                          "'" & BE.Tipo_Cambio_Almacen & "','" & rw.Costo_Movimiento & "'," & _
+                          "'" & Convert.ToString(BE.Tipo_Cambio_Almacen, System.Globalization.CultureInfo.InvariantCulture) & "','" & Convert.ToString(rw.Costo_Movimiento, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
                           "" & IIf(BE.Tipo_Persona = 0, "NULL", "'" & BE.Tipo_Persona & "'") & "," & _
                           "" & IIf(BE.IdPersona = 0, "NULL", "'" & BE.IdPersona & "'") & "," & _
                           "" & IIf(rw.IdOrden = 0, "NULL", "'" & rw.IdOrden & "'") & "," & _
-                          "'" & rw.Cantidad_Atendida_Orden_Compra & "'," & _
+                          "'" & Convert.ToString(rw.Cantidad_Atendida_Orden_Compra, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
                           "" & IIf(rw.IdRequerimiento = 0, "NULL", "'" & rw.IdRequerimiento & "'") & "," & _
-                          "'" & rw.Cantidad_Atendida_Requerimiento & "'," & _
+                          "'" & Convert.ToString(rw.Cantidad_Atendida_Requerimiento, System.Globalization.CultureInfo.InvariantCulture) & "'," & _
                           "" & IIf(Trim(rw.Partida) = "", "NULL", "'" & Replace(rw.Partida, "'", "''") & "'") & "," & _
                           "'" & BE.IdKardex & "'," & IIf(rw.numero_lote = Nothing, "NULL", "'" & Replace(rw.numero_lote, "'", "''") & "'") & "" & _
                           "); "
