@@ -148,7 +148,7 @@ Partial Public Class Kardex_DAO
                     ' Reached when the header batch affected no rows.
                     Return False
                 Catch ex As Exception
-                    tx.Rollback()
+                    If tx.Connection IsNot Nothing Then tx.Rollback()
                     ' Only the message is rethrown, so the original exception type and stack
                     ' trace are lost.
                     Throw New Exception(ex.Message)
@@ -323,7 +323,7 @@ Partial Public Class Kardex_DAO
 
                             ' Quantities are grouped by product, warehouse and request, and
                             ' voided headers ('05') are excluded.
-                            sSql = "select  sum(cantidad) as cantidad,codigo_producto,a.idalmacen,b.idsolicitud as idsolicitud from cabecera_kardex a  with(nolock)  left join detalle_kardex b  with(nolock) on a.idkardex = b.idkardex where a.codigo_estado<>'05' and  b.idorden = " & idorden & " and codigo_producto=@codigo_producto group by codigo_producto,a.idalmacen,b.idsolicitud,a.codigo_estado "
+                            sSql = "select  sum(cantidad) as cantidad,codigo_producto,a.idalmacen,b.idsolicitud as idsolicitud from cabecera_kardex a  with(nolock)  left join detalle_kardex b  with(nolock) on a.idkardex = b.idkardex where a.codigo_estado<>'05' and  b.idorden = " & idorden & " and codigo_producto=@codigo_producto group by codigo_producto,a.idalmacen,b.idsolicitud "
                             cmdConsulta = db.GetSqlStringCommand(sSql)
                             cmdConsulta.CommandTimeout = 100000000
                             cmdConsulta.Parameters.Add(New SqlParameter("@codigo_producto", SqlDbType.VarChar))
@@ -345,7 +345,6 @@ Partial Public Class Kardex_DAO
                                     If resultado >= 1 Then
                                         res = True
                                     End If
-                                    Exit For
                                 Next
                             Else
 
@@ -407,7 +406,7 @@ Partial Public Class Kardex_DAO
         Catch ex As Exception
             ' Errors are not rethrown here, so callers only see False.
             res = False
-            tx.Rollback()
+            If tx IsNot Nothing AndAlso tx.Connection IsNot Nothing Then tx.Rollback()
         End Try
         Return res
     End Function
