@@ -19,9 +19,9 @@ Partial Public Class Kardex_DAO
                                 " ,e.abreviado as tipo_documento " & _
                                 " ,a.nombre as persona " & _
                                 " ,a.fecha as fecha_emision " & _
-                                " ,usuario_creador=(select top 1 nombre from auditoria_movimientos a " & _
+                                " ,usuario_creador=(select top 1 nombre from auditoria_movimientos au " & _
                                 " with(nolock) left join sys_usuarios b " & _
-                                " with(nolock) on a.usuario=b.codigo_usuario where a.idauditoria = a.idauditoria and idestado=1) " & _
+                                " with(nolock) on au.usuario=b.codigo_usuario where au.idauditoria = a.idauditoria and idestado=1) " & _
                                 " ,b.codigo_producto,cantidad,c.producto " & _
                                 " ,tipo_movimiento=(case when a.codigo_documento='005' or a.codigo_documento='008'  then '1. SALIDA' else case when a.codigo_documento = '040' OR a.codigo_documento='007' then '2. INGRESO' end end) " & _
                                 " ,isnull(f.categoria,'NO DEFINIDO') as categoria " & _
@@ -103,6 +103,7 @@ Partial Public Class Kardex_DAO
             parametros.Add(New SqlParameter("@p" & i, fila("codigo_producto").ToString()))
             i += 1
         Next
+        If strSQL = "" Then Return editado
         cmd = db.GetSqlStringCommand(strSQL)
         cmd.CommandTimeout = 100000000
         For Each parametro As SqlParameter In parametros
