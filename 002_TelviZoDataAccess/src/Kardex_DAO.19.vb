@@ -16,8 +16,8 @@ Partial Public Class Kardex_DAO
         Dim idkardex_ing As Integer
         Dim Numero_Documento As Integer
         Dim Numero_Documento_Ing As Integer
-        Dim Cadena As String = "select max(idkardex)  as idkardex from cabecera_kardex  with(nolock) "
-        Dim Cadena2 As String = "select max(idkardex) as idkardex from cabecera_kardex  with(nolock) "
+        Dim Cadena As String = "select max(idkardex)  as idkardex from cabecera_kardex  with(updlock, holdlock) "
+        Dim Cadena2 As String = "select max(idkardex) as idkardex from cabecera_kardex  with(updlock, holdlock) "
         Dim database As New SqlDatabase(General.Conexion)
         comando = database.GetSqlStringCommand(Cadena)
         Dim comando1 As DbCommand = database.GetSqlStringCommand(Cadena2)
@@ -73,9 +73,9 @@ Partial Public Class Kardex_DAO
                     comando1.Dispose()
                     Cadena2 = ""
                     If BE.Tipo_movimiento = "S" Then
-                        Cadena2 = "select num_salida as numero_documento from almacenes_empresas  with(nolock) where idempresa='" & ConfigurationManager.AppSettings("idempresa") & " ' and idalmacen='" & BE.Idalmacen_destino & "' ORDER BY numero_documento"
+                        Cadena2 = "select num_ingreso as numero_documento from almacenes_empresas  with(nolock) where idempresa='" & ConfigurationManager.AppSettings("idempresa") & " ' and idalmacen='" & BE.Idalmacen_destino & "' ORDER BY numero_documento"
                     ElseIf BE.Tipo_movimiento = "I" Then
-                        Cadena2 = "select num_ingreso as numero_documento from almacenes_empresas  with(nolock) where idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' and idalmacen='" & BE.Idalmacen_destino & "' ORDER BY numero_documento"
+                        Cadena2 = "select num_salida as numero_documento from almacenes_empresas  with(nolock) where idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' and idalmacen='" & BE.Idalmacen_destino & "' ORDER BY numero_documento"
                     End If
                     comando1 = database.GetSqlStringCommand(Cadena2)
                     Dr = database.ExecuteReader(comando1, Tran)
@@ -91,7 +91,7 @@ Partial Public Class Kardex_DAO
                     Cadena2 = ""
 
                     Cadena = "INSERT INTO cabecera_kardex (IDEMPRESA,idkardex,IDALMACEN,CODIGO_DOCUMENTO,NUMERO_SERIE,NUMERO_DOCUMENTO,FECHA,NOMBRE,GLOSA," & _
-                                "CODIGO_ESTADO,CODIGO_INVENTARIO,Codigo_Movimiento,FLAG_POS,FLAG_DIFERIDO,FLAG_RAPIDO) VALUES ('" & ConfigurationManager.AppSettings("idempresa") & "','" & idkardex & "','" & BE.IdAlmacen & "'," & _
+                                "CODIGO_ESTADO,CODIGO_INVENTARIO,codigo_guia_almacen_origen,codigo_guia_almacen_destino,codigo_guia_tipo,codigo_almacen_transferencia,codigo_almacen_origen,Codigo_Movimiento,FLAG_POS,FLAG_DIFERIDO,FLAG_RAPIDO) VALUES ('" & ConfigurationManager.AppSettings("idempresa") & "','" & idkardex & "','" & BE.IdAlmacen & "'," & _
                                 "'" & BE.Codigo_Documento & "',1,'" & Numero_Documento & "','" & MiFecha(BE.Fecha.Date) & "',"
                     Cadena &= "@Nombre,@Glosa,"
                     Cadena &= "'01','" & BE.Idinventario & "'," & ""
@@ -108,7 +108,7 @@ Partial Public Class Kardex_DAO
                     'cabecera_guia_ing
                     Cadena2 = "INSERT INTO cabecera_kardex (CODIGO_EMPRESA,CODIGO_GUIA_ALMACEN,CODIGO_ALMACEN,CODIGO_DOCUMENTO,NUMERO_SERIE,NUMERO_DOCUMENTO,FECHA,NOMBRE,GLOSA," & _
                                 "CODIGO_ESTADO,CODIGO_INVENTARIO,FECHA_CREACION, USUARIO_CREACION, MAQUINA_CREACION,codigo_guia_almacen_origen,codigo_guia_almacen_destino,codigo_guia_tipo,codigo_almacen_transferencia,codigo_almacen_origen,Codigo_Movimiento,FLAG_POS,FLAG_DIFERIDO,FLAG_RAPIDO) VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & idkardex_ing & "','" & BE.Idalmacen_destino & "'," & _
-                                "'" & BE.Idalmacen_destino & "',1,'" & Numero_Documento_Ing & "','" & MiFecha(BE.Fecha.Date) & "',"
+                                "'" & BE.Codigo_Documento & "',1,'" & Numero_Documento_Ing & "','" & MiFecha(BE.Fecha.Date) & "',"
                     Cadena2 &= "@Nombre,@Glosa,"
                     Cadena2 &= "'01','" & BE.Idinventario & "'," & "'" & MiFecha(Now) & "','" & ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'," & ""
                     Cadena2 &= "" & IIf(BE.Tipo_movimiento = "I", "NULL", "'" & idkardex & "'") & ""
@@ -139,9 +139,9 @@ Partial Public Class Kardex_DAO
                                     Cadena_det &= "FECHA_CREACION, USUARIO_CREACION, MAQUINA_CREACION)"
                                     Cadena_det &= "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & idkardex & "','" & BE.IdAlmacen & "',"
                                     Cadena_det &= "'" & DETALLE.Secuencia & "','" & DETALLE.Idmovimiento & "','" & MiFecha(BE.Fecha.Date) & "',"
-                                    Cadena_det &= "'" & DETALLE.Cantidad & "','" & DETALLE.Precio_Unitario & "','" & DETALLE.Codigo_Producto & "',"
+                                    Cadena_det &= "'" & DETALLE.Cantidad & "','" & DETALLE.Precio_Unitario & "','" & Replace(DETALLE.Codigo_Producto, "'", "''") & "',"
                                     Cadena_det &= "'S','01',"
-                                    Cadena_det &= "" & IIf(DETALLE.Codigo_UniMed = "", "NULL", "'" & DETALLE.Codigo_UniMed & "'") & ","
+                                    Cadena_det &= "" & IIf(DETALLE.Codigo_UniMed = "", "NULL", "'" & Replace(DETALLE.Codigo_UniMed, "'", "''") & "'") & ","
                                     Cadena_det &= "'" & BE.Idalmacen_destino & "','" & DETALLE.Secuencia & "',"
                                     Cadena_det &= "'" & MiFecha(Now) & "','" & ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'); "
                                     Secuencia2 += 1
@@ -153,9 +153,9 @@ Partial Public Class Kardex_DAO
                                     Cadena2_det &= "FECHA_CREACION, USUARIO_CREACION, MAQUINA_CREACION)"
                                     Cadena2_det &= "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & idkardex_ing & "','" & BE.Idalmacen_destino & "',"
                                     Cadena2_det &= "'" & DETALLE.Secuencia & "','" & DETALLE.Idmovimiento & "','" & MiFecha(BE.Fecha.Date) & "',"
-                                    Cadena2_det &= "'" & DETALLE.Cantidad & "','" & DETALLE.Precio_Unitario & "','" & DETALLE.Codigo_Producto & "',"
+                                    Cadena2_det &= "'" & DETALLE.Cantidad & "','" & DETALLE.Precio_Unitario & "','" & Replace(DETALLE.Codigo_Producto, "'", "''") & "',"
                                     Cadena2_det &= "'S','01',"
-                                    Cadena2_det &= "" & IIf(DETALLE.Codigo_UniMed = "", "NULL", "'" & DETALLE.Codigo_UniMed & "'") & ","
+                                    Cadena2_det &= "" & IIf(DETALLE.Codigo_UniMed = "", "NULL", "'" & Replace(DETALLE.Codigo_UniMed, "'", "''") & "'") & ","
                                     Cadena2_det &= "'" & BE.IdAlmacen & "','" & DETALLE.Secuencia & "',"
                                     Cadena2_det &= "'" & MiFecha(Now) & "','" & ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'); "
 
@@ -168,17 +168,17 @@ Partial Public Class Kardex_DAO
 
                             If BE.Tipo_movimiento = "S" Then
 
-                                Cadena_alma = "update m_almacenes set num_salida=num_salida+1 where codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & " ' and codigo_almacen='" & BE.IdAlmacen & "'"
+                                Cadena_alma = "update almacenes_empresas set num_salida=num_salida+1 where idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' and idalmacen='" & BE.IdAlmacen & "'"
                             ElseIf BE.Tipo_movimiento = "I" Then
-                                Cadena_alma = "update m_almacenes set num_ingreso=num_ingreso+1 where codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & " ' and codigo_almacen='" & BE.IdAlmacen & "'"
+                                Cadena_alma = "update almacenes_empresas set num_ingreso=num_ingreso+1 where idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' and idalmacen='" & BE.IdAlmacen & "'"
                             End If
                             Dim comando8 As DbCommand = database.GetSqlStringCommand(Cadena_alma)
 
                             If BE.Tipo_movimiento = "S" Then
 
-                                Cadena2_alma = "update m_almacenes set num_ingreso=num_ingreso+1 where codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & " ' and codigo_almacen='" & BE.Idalmacen_destino & "'"
+                                Cadena2_alma = "update almacenes_empresas set num_ingreso=num_ingreso+1 where idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' and idalmacen='" & BE.Idalmacen_destino & "'"
                             ElseIf BE.Tipo_movimiento = "I" Then
-                                Cadena2_alma = "update m_almacenes set num_salida=num_salida+1 where codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & " ' and codigo_almacen='" & BE.Idalmacen_destino & "'"
+                                Cadena2_alma = "update almacenes_empresas set num_salida=num_salida+1 where idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' and idalmacen='" & BE.Idalmacen_destino & "'"
                             End If
                             Dim comando6 As DbCommand = database.GetSqlStringCommand(Cadena2_alma)
 
