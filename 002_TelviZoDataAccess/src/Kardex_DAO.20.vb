@@ -25,10 +25,12 @@ Partial Public Class Kardex_DAO
         Dim result As Decimal
         Try
             sql = "(select dbo.ObtieneCostoKardex(" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & ",YEAR(GETDATE()),GETDATE(),"
-            sql += idalmacen & ",@codigo_producto,'01'))"
+            sql += idalmacen & ",@codigo_producto,@codigo_moneda))"
             command = db.GetSqlStringCommand(sql)
             command.Parameters.Add(New System.Data.SqlClient.SqlParameter("@codigo_producto", SqlDbType.VarChar))
             command.Parameters("@codigo_producto").Value = If(codigo_producto, "")
+            command.Parameters.Add(New System.Data.SqlClient.SqlParameter("@codigo_moneda", SqlDbType.VarChar))
+            command.Parameters("@codigo_moneda").Value = If(codigo_moneda, "")
             result = IIf(IsDBNull(db.ExecuteScalar(command)), 0, db.ExecuteScalar(command))
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -152,10 +154,14 @@ Partial Public Class Kardex_DAO
                     End If
                 Else
                     correcto = False
-                    tx.Rollback()
+                    If IsNothing(transaccion) Then
+                        tx.Rollback()
+                    End If
                 End If
             Catch ex As Exception
-                tx.Rollback()
+                If IsNothing(transaccion) Then
+                    tx.Rollback()
+                End If
                 Throw New Exception(ex.Message)
             End Try
         End Using
