@@ -157,10 +157,10 @@ Partial Public Class Kardex_DAO
             If dt.Rows.Count > 0 Then
                 If dt.Rows(0)("cantidad_por_facturar") = 0 Then
                     'atendida
-                    cambiaEstado(id, "10", "CAMBIO AL ESTADO ATENDIDO", transaccion)
+                    Return cambiaEstado(id, "10", "CAMBIO AL ESTADO ATENDIDO", transaccion)
                 Else
                     'pendiente
-                    cambiaEstado(id, "09", "CAMBIO AL ESTADO PENDIENTE", transaccion)
+                    Return cambiaEstado(id, "09", "CAMBIO AL ESTADO PENDIENTE", transaccion)
                 End If
             End If
         Catch ex As Exception
