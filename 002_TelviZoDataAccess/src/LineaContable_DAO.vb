@@ -47,10 +47,10 @@ Public Class LineaContable_DAO
                         If result Then
                             ' The next code is the current maximum plus one, or 1 on an empty
                             ' table. With codes 1, 2 and 5 present, the new line gets 6.
-                            instruccion = "SELECT isnull(max(tipo_producto),0) +1 FROM m_tipo_producto "
+                            instruccion = "SELECT isnull(max(tipo_producto),0) +1 FROM m_tipo_producto WITH (UPDLOCK, HOLDLOCK) "
                             sqlcmd = local.GetSqlStringCommand(instruccion)
                             sqlcmd.CommandTimeout = 100000000
-                            Dim codigo As Integer = local.ExecuteScalar(sqlcmd)
+                            Dim codigo As Integer = local.ExecuteScalar(sqlcmd, tx)
                             sqlcmd.Dispose()
                             instruccion = ""
                             instruccion = "insert into m_tipo_producto(tipo_producto,descripcion,flag_requiere_proveedor,codigo_estado,flag_predeterminado,abreviado,flag_contable,codigo_tributario,idauditoria) " & _
