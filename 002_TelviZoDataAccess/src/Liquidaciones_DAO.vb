@@ -30,13 +30,13 @@ Public Class Liquidaciones_DAO
                     If BE.idauditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.idauditoria, Type_Accion.Nuevo, , tr) Then
                             ' The next id is the current maximum plus one, and an empty table
-                            ' gives 1. This read runs on its own connection, not inside tr.
-                            Sql = "SELECT isnull(max(idliquidacion),0)+1 FROM promocion_liquidaciones  "
+                            ' gives 1. This read runs inside tr and holds its lock until commit.
+                            Sql = "SELECT isnull(max(idliquidacion),0)+1 FROM promocion_liquidaciones WITH (UPDLOCK, HOLDLOCK) "
                             cmd = db.GetSqlStringCommand(Sql)
                             ' CommandTimeout is in seconds. This value is about three years, so in
                             ' practice the call waits until it finishes.
                             cmd.CommandTimeout = 100000000
-                            res = db.ExecuteScalar(cmd)
+                            res = db.ExecuteScalar(cmd, tr)
                             cmd.Dispose()
 
                             Sql = "insert into promocion_liquidaciones (idliquidacion,descripcion,abreviado,fecha_inicio,codigo_estado,idauditoria, fecha_fin)" & _
@@ -414,7 +414,7 @@ Public Class Liquidaciones_DAO
             " inner join CONSIGNACION_PARAMETRO_PERSONA f with(nolock) on c.idpersona=f.IDPERSONA " & _
             " where a.CODIGO_ESTADO in ('12','03') " & _
             "  and d.IDEMPRESA='" & idempresa & "' " & _
-            " and  CONVERT(CHAR(10), a.FECHA_DOCUMENTO, 103) BETWEEN  CONVERT(date, @fechainicio, 103)  " & _
+            " and  CONVERT(date, a.FECHA_DOCUMENTO) BETWEEN  CONVERT(date, @fechainicio, 103)  " & _
             " and  CONVERT(date, @fechafin, 103)  " & _
             " "
 
@@ -511,16 +511,16 @@ Public Class Liquidaciones_DAO
                 cn.Open()
                 Dim tr As DbTransaction = cn.BeginTransaction()
                 Try
-                    Sql = "SELECT isnull(max(idliquidacion),0)+1 FROM LIQUIDACION_CABECERA  "
+                    Sql = "SELECT isnull(max(idliquidacion),0)+1 FROM LIQUIDACION_CABECERA WITH (UPDLOCK, HOLDLOCK) "
                     cmd = db.GetSqlStringCommand(Sql)
                     cmd.CommandTimeout = 100000000
-                    res = db.ExecuteScalar(cmd)
+                    res = db.ExecuteScalar(cmd, tr)
                     cmd.Dispose()
 
-                    ' The Date values are turned into text using the current culture's default
-                    ' format, so the server has to parse that format.
+                    ' The Date values are turned into text with MiFecha, the same format used
+                    ' for the promotion dates.
                     Sql = "insert into LIQUIDACION_CABECERA ([IDLIQUIDACION],[FECHAINICIO],[FECHAFIN],[IDPROVEEDOR],[TIPO],[ESTADO],[IDEMPRESA]) " & _
-                    " values( '" & res & "', '" & fechainicio & "', '" & fechafin & "', @idproveedor, @tipo,'01',@idempresa);"
+                    " values( '" & res & "', '" & MiFecha(fechainicio) & "', '" & MiFecha(fechafin) & "', @idproveedor, @tipo,'01',@idempresa);"
                     cmd = db.GetSqlStringCommand(Sql)
                     cmd.CommandTimeout = 100000000
                     cmd.Parameters.Add(New SqlParameter("@idproveedor", If(idproveedor, "")))
