@@ -539,7 +539,7 @@ Public Class ListaPrecio_DAO
                             ' The new id is the highest existing idlista plus one, read inside the
                             ' transaction: if the top is 41, the new list gets 42. An empty table
                             ' gives 1.
-                            Sql = "SELECT TOP 1 idlista FROM lista_precios_cabecera with(nolock) ORDER BY idlista DESC"
+                            Sql = "SELECT TOP 1 idlista FROM lista_precios_cabecera WITH (UPDLOCK, HOLDLOCK) ORDER BY idlista DESC"
                             cmd = db.GetSqlStringCommand(Sql)
                             cmd.CommandTimeout = 100000000
                             Using dtr As DbDataReader = db.ExecuteReader(cmd, Rpta)
@@ -766,7 +766,8 @@ Public Class ListaPrecio_DAO
 
     Public Shared Function traerPrecioPorProducto(idlista As Integer, idprecio As Integer, codigo_producto As String) As Hashtable
         Dim Sql As String = "select c.abreviado as moneda,b.codigo_moneda,a.precio,a.porc_descuento from lista_precios_detalle_item a with(nolock) inner join lista_precios_cabecera b  with(nolock) on a.idlista=b.idlista inner join m_moneda c  with(nolock) on b.codigo_moneda=c.codigo_moneda " & _
-                            "where a.idlista='" & idlista & "' and a.idprecio='" & idprecio & "' and (a.codigo_producto=@codigo_producto or a.codigo_producto=(select top 1 codigo_padre from PRODUCTOS with(nolock) where CODIGO_PRODUCTO=@codigo_producto))"
+                            "where a.idlista='" & idlista & "' and a.idprecio='" & idprecio & "' and (a.codigo_producto=@codigo_producto or a.codigo_producto=(select top 1 codigo_padre from PRODUCTOS with(nolock) where CODIGO_PRODUCTO=@codigo_producto)) " & _
+                            "order by case when a.codigo_producto=@codigo_producto then 1 else 0 end"
 
         Dim db As New Sql.SqlDatabase(General.Conexion)
         Dim cmd As Common.DbCommand = db.GetSqlStringCommand(Sql)
@@ -780,13 +781,12 @@ Public Class ListaPrecio_DAO
 
                 If dtr.HasRows Then
                     While dtr.Read
-                        ' Hashtable.Add throws on a repeated key, so only one row may match. If
-                        ' both the product and its parent are priced in this list, the second row
-                        ' ends in an exception.
-                        dt.Add("moneda", IIf(IsDBNull(dtr.Item("moneda")), "", dtr.Item("moneda")))
-                        dt.Add("codigo_moneda", IIf(IsDBNull(dtr.Item("codigo_moneda")), "", dtr.Item("codigo_moneda")))
-                        dt.Add("precio", IIf(IsDBNull(dtr.Item("precio")), 0.0, dtr.Item("precio")))
-                        dt.Add("porc_descuento", IIf(IsDBNull(dtr.Item("porc_descuento")), 0.0, dtr.Item("porc_descuento")))
+                        ' Each row overwrites the keys. If both the product and its parent are
+                        ' priced in this list, the product's own row is read last and kept.
+                        dt("moneda") = IIf(IsDBNull(dtr.Item("moneda")), "", dtr.Item("moneda"))
+                        dt("codigo_moneda") = IIf(IsDBNull(dtr.Item("codigo_moneda")), "", dtr.Item("codigo_moneda"))
+                        dt("precio") = IIf(IsDBNull(dtr.Item("precio")), 0.0, dtr.Item("precio"))
+                        dt("porc_descuento") = IIf(IsDBNull(dtr.Item("porc_descuento")), 0.0, dtr.Item("porc_descuento"))
                     End While
                 Else
                     ' With no match, all four keys are still filled with empty or zero values, so
@@ -891,11 +891,13 @@ Public Class ListaPrecio_DAO
 
                                 Dim TBDelDet As New DataTable
 
-                                ' Builds distinct (idlista, codigo_producto) pairs and drops pairs
-                                ' whose idlista is null or 0. For example, rows (5,'A'), (5,'A'),
-                                ' (0,'B') and (null,'C') leave only (5,'A'). ToTable makes a new
-                                ' table, so the stamping loop below changes TBDet only, and the
-                                ' pairs written here keep the idlista they already had.
+                                For Each rw As DataRow In TBDet.Rows
+                                    rw("idlista") = BE.IdLista
+                                Next
+                                TBDet.AcceptChanges()
+
+                                ' Builds distinct (idlista, codigo_producto) pairs from the
+                                ' stamped TBDet and drops pairs whose idlista is null or 0.
                                 TBDelDet = TBDet.DefaultView.ToTable(True, "idlista", "codigo_producto")
                                 Dim rows As DataRow() = TBDelDet.Select("isnull(idlista,0)=0")
 
@@ -907,11 +909,6 @@ Public Class ListaPrecio_DAO
                                 Next
 
                                 TBDelDet.AcceptChanges()
-
-                                For Each rw As DataRow In TBDet.Rows
-                                    rw("idlista") = BE.IdLista
-                                Next
-                                TBDet.AcceptChanges()
 
                                 Using bk As New SqlClient.SqlBulkCopy(cn, SqlClient.SqlBulkCopyOptions.Default, rpta)
                                     bk.BatchSize = 1000
