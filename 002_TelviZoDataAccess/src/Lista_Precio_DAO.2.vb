@@ -22,7 +22,7 @@ Partial Public Class Lista_Precio_DAO
                 Dim tx As DbTransaction = cnx.BeginTransaction
                 Try
                     Dim Str As String
-                    Str = "SELECT TOP 1 codigo_lista FROM cabecera_lista_precios WHERE codigo_empresa=@codigo_empresa ORDER BY codigo_lista DESC"
+                    Str = "SELECT TOP 1 codigo_lista FROM cabecera_lista_precios WITH (UPDLOCK, HOLDLOCK) WHERE codigo_empresa=@codigo_empresa ORDER BY codigo_lista DESC"
                     cmd = db.GetSqlStringCommand(Str)
                     cmd.CommandTimeout = 100000000
                     db.AddInParameter(cmd, "@codigo_empresa", DbType.String, If(ConfigurationManager.AppSettings("codigo_empresa"), ""))
@@ -93,19 +93,19 @@ Partial Public Class Lista_Precio_DAO
                                             "flag_descuento_publico_fijo,flag_descuento_distribuidor_fijo," & _
                                             "fecha_creacion,usuario_creacion,maquina_creacion) " & _
                                             "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & codigo & "'," & _
-                                            "'" & cantidad & "','" & fila("codigo") & "'," & _
-                                            "'01','" & BE.Flag_Precio_Editable & "','" & BE.Flag_Descuento_Editable & "'," & _
-                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & fila("precio_unitario") & "'", "'" & fila("precio_unitario") * ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") & "," & _
-                                            "'" & fila("porc_descuento") & "','" & fila("flag_oferta_distribuidor") & "'," & _
-                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & fila("precio_oferta_distribuidor") & "'", "'" & fila("precio_oferta_distribuidor") * ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") & "," & _
-                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & (fila("precio_unitario") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & fila("precio_unitario") & "'") & "," & _
-                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & fila("precio_unitario") & "'", "'" & fila("precio_unitario") * ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") & "," & _
-                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & (fila("precio_oferta_distribuidor") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & fila("precio_oferta_distribuidor") & "'") & "," & _
-                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & fila("precio_publico") & "'", "'" & fila("precio_publico") * ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") & "," & _
-                                            "'" & fila("porc_descuento_publico") & "','" & fila("flag_precio_oferta") & "'," & _
-                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & fila("precio_oferta") & "'", "'" & fila("precio_oferta") * ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") & "," & _
-                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & (fila("precio_publico") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & fila("precio_publico") & "'") & "," & _
-                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & (fila("precio_oferta") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & fila("precio_oferta") & "'") & "," & _
+                                            "'" & cantidad & "','" & TextoSql(fila("codigo")) & "'," & _
+                                            "'01','" & TextoSql(BE.Flag_Precio_Editable) & "','" & TextoSql(BE.Flag_Descuento_Editable) & "'," & _
+                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_unitario")) & "'", "'" & NumeroSql(fila("precio_unitario") * ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'") & "," & _
+                                            "'" & NumeroSql(fila("porc_descuento")) & "','" & TextoSql(fila("flag_oferta_distribuidor")) & "'," & _
+                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_oferta_distribuidor")) & "'", "'" & NumeroSql(fila("precio_oferta_distribuidor") * ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'") & "," & _
+                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_unitario") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & NumeroSql(fila("precio_unitario")) & "'") & "," & _
+                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_unitario")) & "'", "'" & NumeroSql(fila("precio_unitario") * ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'") & "," & _
+                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_oferta_distribuidor") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & NumeroSql(fila("precio_oferta_distribuidor")) & "'") & "," & _
+                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_publico")) & "'", "'" & NumeroSql(fila("precio_publico") * ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'") & "," & _
+                                            "'" & NumeroSql(fila("porc_descuento_publico")) & "','" & TextoSql(fila("flag_precio_oferta")) & "'," & _
+                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_oferta")) & "'", "'" & NumeroSql(fila("precio_oferta") * ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'") & "," & _
+                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_publico") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & NumeroSql(fila("precio_publico")) & "'") & "," & _
+                                            "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_oferta") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & NumeroSql(fila("precio_oferta")) & "'") & "," & _
                                             "'N','N'," & _
                                             "'" & MiFecha(Now) & "','" & ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'); "
 
@@ -135,19 +135,19 @@ Partial Public Class Lista_Precio_DAO
                                                 "flag_descuento_publico_fijo,flag_descuento_distribuidor_fijo," & _
                                                 "fecha_creacion,usuario_creacion,maquina_creacion) " & _
                                               "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & codigo & "'," & _
-                                              "'" & cantidad & "','" & fila("codigo") & "'," & _
-                                              "'01','" & BE.Flag_Precio_Editable & "','" & BE.Flag_Descuento_Editable & "'," & _
-                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & fila("precio_unitario") & "'", "'" & fila("precio_unitario") * ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") & "," & _
-                                              "'" & fila("porc_descuento") & "','" & fila("flag_oferta_distribuidor") & "'," & _
-                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & fila("precio_oferta_distribuidor") & "'", "'" & fila("precio_oferta_distribuidor") * ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") & "," & _
-                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & (fila("precio_unitario") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & fila("precio_unitario") & "'") & "," & _
-                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & fila("precio_unitario") & "'", "'" & fila("precio_unitario") * ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") & "," & _
-                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & (fila("precio_oferta_distribuidor") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & fila("precio_oferta_distribuidor") & "'") & "," & _
-                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & fila("precio_publico") & "'", "'" & fila("precio_publico") * ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") & "," & _
-                                              "'" & fila("porc_descuento_publico") & "','" & fila("flag_precio_oferta") & "'," & _
-                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & fila("precio_oferta") & "'", "'" & fila("precio_oferta") * ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") & "," & _
-                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & (fila("precio_publico") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & fila("precio_publico") & "'") & "," & _
-                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & (fila("precio_oferta") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & fila("precio_oferta") & "'") & "," & _
+                                              "'" & cantidad & "','" & TextoSql(fila("codigo")) & "'," & _
+                                              "'01','" & TextoSql(BE.Flag_Precio_Editable) & "','" & TextoSql(BE.Flag_Descuento_Editable) & "'," & _
+                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_unitario")) & "'", "'" & NumeroSql(fila("precio_unitario") * ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'") & "," & _
+                                              "'" & NumeroSql(fila("porc_descuento")) & "','" & TextoSql(fila("flag_oferta_distribuidor")) & "'," & _
+                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_oferta_distribuidor")) & "'", "'" & NumeroSql(fila("precio_oferta_distribuidor") * ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'") & "," & _
+                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_unitario") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & NumeroSql(fila("precio_unitario")) & "'") & "," & _
+                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_unitario")) & "'", "'" & NumeroSql(fila("precio_unitario") * ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'") & "," & _
+                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_oferta_distribuidor") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & NumeroSql(fila("precio_oferta_distribuidor")) & "'") & "," & _
+                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_publico")) & "'", "'" & NumeroSql(fila("precio_publico") * ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'") & "," & _
+                                              "'" & NumeroSql(fila("porc_descuento_publico")) & "','" & TextoSql(fila("flag_precio_oferta")) & "'," & _
+                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_oferta")) & "'", "'" & NumeroSql(fila("precio_oferta") * ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'") & "," & _
+                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_publico") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & NumeroSql(fila("precio_publico")) & "'") & "," & _
+                                              "" & IIf(BE.Codigo_Moneda = "01", "'" & NumeroSql(fila("precio_oferta") / ConfigurationManager.AppSettings("tipo_cambio_pos")) & "'", "'" & NumeroSql(fila("precio_oferta")) & "'") & "," & _
                                               "'N','N'," & _
                                               "'" & MiFecha(Now) & "','" & ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'); "
                             Next
@@ -163,8 +163,8 @@ Partial Public Class Lista_Precio_DAO
                                               "porc_descuento,porc_descuento_publico," & _
                                               "fecha_creacion,usuario_creacion,maquina_creacion) " & _
                                               "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & codigo & "'," & _
-                                              "'" & fila("codigo_categoria") & "','" & fila("codigo_linea") & "'," & _
-                                              "'" & fila("porc_descuento") & "','" & fila("porc_descuento_publico") & "'," & _
+                                              "'" & TextoSql(fila("codigo_categoria")) & "','" & TextoSql(fila("codigo_linea")) & "'," & _
+                                              "'" & NumeroSql(fila("porc_descuento")) & "','" & NumeroSql(fila("porc_descuento_publico")) & "'," & _
                                               "'" & MiFecha(Now) & "','" & ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'); "
                             Next
                         End If
@@ -177,7 +177,7 @@ Partial Public Class Lista_Precio_DAO
                                                 "codigo_empresa,codigo_lista," & _
                                                 "codigotemporada) " & _
                                                 "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & codigo & "'," & _
-                                                "'" & fila("codigotemporada") & "'); "
+                                                "'" & TextoSql(fila("codigotemporada")) & "'); "
                             Next
                         End If
 
@@ -216,12 +216,20 @@ Partial Public Class Lista_Precio_DAO
 
                 Catch ex As Exception
                     tx.Rollback()
-                    Throw New Exception(ex.Message)
+                    Throw
                 End Try
             End Using
         Catch ex As Exception
-            Throw New Exception(ex.Message)
+            Throw
         End Try
+    End Function
+
+    Private Shared Function TextoSql(ByVal valor As Object) As String
+        Return Convert.ToString(valor).Replace("'", "''")
+    End Function
+
+    Private Shared Function NumeroSql(ByVal valor As Object) As String
+        Return Convert.ToString(valor, System.Globalization.CultureInfo.InvariantCulture)
     End Function
 
 End Class
