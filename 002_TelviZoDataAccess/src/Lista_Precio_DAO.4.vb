@@ -99,13 +99,13 @@ Partial Public Class Lista_Precio_DAO
                                                         & "precio_oferta_me," _
                                                         & "flag_descuento_publico_fijo,flag_descuento_distribuidor_fijo," _
                                                         & "fecha_creacion,usuario_creacion,maquina_creacion) " _
-                                            & "VALUES ('" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "','" & BE.Codigo_Lista & "'," _
-                                                        & "'" & ultsecuencia & "','" & filapro("codigo") & "'," _
-                                                        & "'01','" & BE.Flag_Precio_Editable & "','" & BE.Flag_Descuento_Editable & "'," _
+                                            & "VALUES ('" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "','" & TextoSql(BE.Codigo_Lista) & "'," _
+                                                        & "'" & ultsecuencia & "','" & TextoSql(filapro("codigo")) & "'," _
+                                                        & "'01','" & TextoSql(BE.Flag_Precio_Editable) & "','" & TextoSql(BE.Flag_Descuento_Editable) & "'," _
                                                         & "" _
                                                         & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_unitario") & "'", "'" & filapro("precio_unitario") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                         & "," _
-                                                        & "'" & filapro("porc_descuento") & "','" & filapro("flag_oferta_distribuidor") & "'," _
+                                                        & "'" & filapro("porc_descuento") & "','" & TextoSql(filapro("flag_oferta_distribuidor")) & "'," _
                                                         & "" _
                                                         & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_oferta_distribuidor") & "'", "'" & filapro("precio_oferta_distribuidor") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                         & "," _
@@ -121,7 +121,7 @@ Partial Public Class Lista_Precio_DAO
                                                         & "" _
                                                         & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_publico") & "'", "'" & filapro("precio_publico") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                         & "," _
-                                                        & "'" & filapro("porc_descuento_publico") & "','" & filapro("flag_precio_oferta") & "'," _
+                                                        & "'" & filapro("porc_descuento_publico") & "','" & TextoSql(filapro("flag_precio_oferta")) & "'," _
                                                         & "" _
                                                         & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_oferta") & "'", "'" & filapro("precio_oferta") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                         & "," _
@@ -138,16 +138,17 @@ Partial Public Class Lista_Precio_DAO
                                         filapro.RejectChanges()
                                         sentencia &= "DELETE FROM detalle_lista_precios " _
                                                     & "WHERE codigo_empresa='" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "' AND " _
-                                                    & "codigo_lista='" & BE.Codigo_Lista & "' AND codigo_producto='" & filapro("codigo") & "'; "
+                                                    & "codigo_lista='" & TextoSql(BE.Codigo_Lista) & "' AND codigo_producto='" & TextoSql(filapro("codigo")) & "'; "
+                                        filapro.Delete()
                                     Case DataRowState.Modified
                                         sentencia &= "UPDATE detalle_lista_precios SET " _
-                                                    & "flag_precio_editable='" & BE.flag_precio_editable & "'," _
-                                                    & "flag_descuento_editable='" & BE.flag_descuento_editable & "'," _
+                                                    & "flag_precio_editable='" & TextoSql(BE.flag_precio_editable) & "'," _
+                                                    & "flag_descuento_editable='" & TextoSql(BE.flag_descuento_editable) & "'," _
                                                     & "precio_unitario=" _
                                                     & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_unitario") & "'", "'" & filapro("precio_unitario") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                     & "," _
                                                     & "porc_descuento='" & filapro("porc_descuento") & "'," _
-                                                    & "flag_oferta_distribuidor='" & filapro("flag_oferta_distribuidor") & "'," _
+                                                    & "flag_oferta_distribuidor='" & TextoSql(filapro("flag_oferta_distribuidor")) & "'," _
                                                     & "precio_oferta_distribuidor=" _
                                                     & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_oferta_distribuidor") & "'", "'" & filapro("precio_oferta_distribuidor") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                     & "," _
@@ -164,7 +165,7 @@ Partial Public Class Lista_Precio_DAO
                                                     & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_publico") & "'", "'" & filapro("precio_publico") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                     & "," _
                                                     & "porc_descuento_publico='" & filapro("porc_descuento_publico") & "'," _
-                                                    & "flag_precio_oferta='" & filapro("flag_precio_oferta") & "'," _
+                                                    & "flag_precio_oferta='" & TextoSql(filapro("flag_precio_oferta")) & "'," _
                                                     & "precio_oferta=" _
                                                     & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_oferta") & "'", "'" & filapro("precio_oferta") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                     & "," _
@@ -178,7 +179,7 @@ Partial Public Class Lista_Precio_DAO
                                                     & "usuario_actualiza='" & System.Configuration.ConfigurationManager.AppSettings("usuario_id") & "'," _
                                                     & "maquina_actualiza='" & Definiciones.Maquina() & "' " _
                                                     & "WHERE codigo_empresa='" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "' AND " _
-                                                    & "codigo_lista='" & BE.Codigo_Lista & "' AND codigo_producto='" & filapro("codigo") & "'; "
+                                                    & "codigo_lista='" & TextoSql(BE.Codigo_Lista) & "' AND codigo_producto='" & TextoSql(filapro("codigo")) & "'; "
                                 End Select
                             Next
                         End If
@@ -206,13 +207,13 @@ Partial Public Class Lista_Precio_DAO
                                                         & "precio_oferta_me," _
                                                         & "flag_descuento_publico_fijo,flag_descuento_distribuidor_fijo," _
                                                         & "fecha_creacion,usuario_creacion,maquina_creacion) " _
-                                            & "VALUES ('" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "','" & BE.Codigo_Lista & "'," _
-                                                        & "'" & ultsecuencia & "','" & filapro("codigo") & "'," _
-                                                        & "'01','" & BE.Flag_Precio_Editable & "','" & BE.Flag_Descuento_Editable & "'," _
+                                            & "VALUES ('" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "','" & TextoSql(BE.Codigo_Lista) & "'," _
+                                                        & "'" & ultsecuencia & "','" & TextoSql(filapro("codigo")) & "'," _
+                                                        & "'01','" & TextoSql(BE.Flag_Precio_Editable) & "','" & TextoSql(BE.Flag_Descuento_Editable) & "'," _
                                                         & "" _
                                                         & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_unitario") & "'", "'" & filapro("precio_unitario") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                         & "," _
-                                                        & "'" & filapro("porc_descuento") & "','" & filapro("flag_oferta_distribuidor") & "'," _
+                                                        & "'" & filapro("porc_descuento") & "','" & TextoSql(filapro("flag_oferta_distribuidor")) & "'," _
                                                         & "" _
                                                         & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_oferta_distribuidor") & "'", "'" & filapro("precio_oferta_distribuidor") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                         & "," _
@@ -228,7 +229,7 @@ Partial Public Class Lista_Precio_DAO
                                                         & "" _
                                                         & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_publico") & "'", "'" & filapro("precio_publico") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                         & "," _
-                                                        & "'" & filapro("porc_descuento_publico") & "','" & filapro("flag_precio_oferta") & "'," _
+                                                        & "'" & filapro("porc_descuento_publico") & "','" & TextoSql(filapro("flag_precio_oferta")) & "'," _
                                                         & "" _
                                                         & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_oferta") & "'", "'" & filapro("precio_oferta") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                         & "," _
@@ -245,16 +246,17 @@ Partial Public Class Lista_Precio_DAO
                                         filapro.RejectChanges()
                                         sentencia &= "DELETE FROM detalle_lista_precios " _
                                                     & "WHERE codigo_empresa='" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "' AND " _
-                                                    & "codigo_lista='" & BE.Codigo_Lista & "' AND codigo_generico='" & filapro("codigo") & "'; "
+                                                    & "codigo_lista='" & TextoSql(BE.Codigo_Lista) & "' AND codigo_generico='" & TextoSql(filapro("codigo")) & "'; "
+                                        filapro.Delete()
                                     Case DataRowState.Modified
                                         sentencia &= "UPDATE detalle_lista_precios SET " _
-                                                    & "flag_precio_editable='" & BE.flag_precio_editable & "'," _
-                                                    & "flag_descuento_editable='" & BE.flag_descuento_editable & "'," _
+                                                    & "flag_precio_editable='" & TextoSql(BE.flag_precio_editable) & "'," _
+                                                    & "flag_descuento_editable='" & TextoSql(BE.flag_descuento_editable) & "'," _
                                                     & "precio_unitario=" _
                                                     & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_unitario") & "'", "'" & filapro("precio_unitario") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                     & "," _
                                                     & "porc_descuento='" & filapro("porc_descuento") & "'," _
-                                                    & "flag_oferta_distribuidor='" & filapro("flag_oferta_distribuidor") & "'," _
+                                                    & "flag_oferta_distribuidor='" & TextoSql(filapro("flag_oferta_distribuidor")) & "'," _
                                                     & "precio_oferta_distribuidor=" _
                                                     & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_oferta_distribuidor") & "'", "'" & filapro("precio_oferta_distribuidor") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                     & "," _
@@ -271,7 +273,7 @@ Partial Public Class Lista_Precio_DAO
                                                     & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_publico") & "'", "'" & filapro("precio_publico") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                     & "," _
                                                     & "porc_descuento_publico='" & filapro("porc_descuento_publico") & "'," _
-                                                    & "flag_precio_oferta='" & filapro("flag_precio_oferta") & "'," _
+                                                    & "flag_precio_oferta='" & TextoSql(filapro("flag_precio_oferta")) & "'," _
                                                     & "precio_oferta=" _
                                                     & IIf(BE.codigo_moneda = "01", "'" & filapro("precio_oferta") & "'", "'" & filapro("precio_oferta") * System.Configuration.ConfigurationManager.AppSettings("tipo_cambio_pos") & "'") _
                                                     & "," _
@@ -285,7 +287,7 @@ Partial Public Class Lista_Precio_DAO
                                                     & "usuario_actualiza='" & System.Configuration.ConfigurationManager.AppSettings("usuario_id") & "'," _
                                                     & "maquina_actualiza='" & Definiciones.Maquina() & "' " _
                                                     & "WHERE codigo_empresa='" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "' AND " _
-                                                    & "codigo_lista='" & BE.Codigo_Lista & "' AND codigo_generico='" & filapro("codigo") & "'; "
+                                                    & "codigo_lista='" & TextoSql(BE.Codigo_Lista) & "' AND codigo_generico='" & TextoSql(filapro("codigo")) & "'; "
                                 End Select
                             Next
                         End If
@@ -301,8 +303,8 @@ Partial Public Class Lista_Precio_DAO
                                                                         & "codigo_categoria,codigo_linea," _
                                                                         & "porc_descuento,porc_descuento_publico," _
                                                                         & "fecha_creacion,usuario_creacion,maquina_creacion) " _
-                                                                        & "VALUES ('" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "','" & BE.Codigo_Lista & "'," _
-                                                                        & "'" & filafam("codigo_categoria") & "','" & filafam("codigo_linea") & "'," _
+                                                                        & "VALUES ('" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "','" & TextoSql(BE.Codigo_Lista) & "'," _
+                                                                        & "'" & TextoSql(filafam("codigo_categoria")) & "','" & TextoSql(filafam("codigo_linea")) & "'," _
                                                                         & "'" & filafam("porc_descuento") & "'," _
                                                                         & "'" & filafam("porc_descuento_publico") & "'," _
                                                                         & "'" & Definiciones.MiFecha(Now) & "','" & System.Configuration.ConfigurationManager.AppSettings("usuario_id") & "','" & Definiciones.Maquina() & "'); "
@@ -310,8 +312,9 @@ Partial Public Class Lista_Precio_DAO
                                         filafam.RejectChanges()
                                         sentenciaDetalleFamilia &= "DELETE FROM lista_precios_descuentos_linea " _
                                                             & "WHERE codigo_empresa='" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "' AND " _
-                                                            & "codigo_lista='" & BE.Codigo_Lista & "' AND " _
-                                                            & "codigo_categoria='" & filafam("codigo_categoria") & "' AND codigo_linea='" & filafam("codigo_linea") & "'; "
+                                                            & "codigo_lista='" & TextoSql(BE.Codigo_Lista) & "' AND " _
+                                                            & "codigo_categoria='" & TextoSql(filafam("codigo_categoria")) & "' AND codigo_linea='" & TextoSql(filafam("codigo_linea")) & "'; "
+                                        filafam.Delete()
                                     Case DataRowState.Modified
                                         sentenciaDetalleFamilia &= "UPDATE lista_precios_descuentos_linea SET " _
                                                       & "porc_descuento='" & filafam("porc_descuento") & "'," _
@@ -320,8 +323,8 @@ Partial Public Class Lista_Precio_DAO
                                                       & "usuario_actualiza='" & System.Configuration.ConfigurationManager.AppSettings("usuario_id") & "'," _
                                                       & "maquina_actualiza='" & Definiciones.Maquina() & "' " _
                                                       & "WHERE codigo_empresa='" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "' AND " _
-                                                      & "codigo_lista='" & BE.Codigo_Lista & "' AND " _
-                                                            & "codigo_categoria='" & filafam("codigo_categoria") & "' AND codigo_linea='" & filafam("codigo_linea") & "'; "
+                                                      & "codigo_lista='" & TextoSql(BE.Codigo_Lista) & "' AND " _
+                                                            & "codigo_categoria='" & TextoSql(filafam("codigo_categoria")) & "' AND codigo_linea='" & TextoSql(filafam("codigo_linea")) & "'; "
                                 End Select
                             Next
                         End If
@@ -335,14 +338,15 @@ Partial Public Class Lista_Precio_DAO
                                         sentenciaDetalleTemporada &= "INSERT INTO lista_precios_descuentos_temporada (" _
                                                                         & "codigo_empresa,codigo_lista," _
                                                                         & "codigotemporada) " _
-                                            & "VALUES ('" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "','" & BE.Codigo_Lista & "'," _
-                                                        & "'" & filatemp("codigotemporada") & "'); "
+                                            & "VALUES ('" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "','" & TextoSql(BE.Codigo_Lista) & "'," _
+                                                        & "'" & TextoSql(filatemp("codigotemporada")) & "'); "
                                     Case DataRowState.Deleted
                                         filatemp.RejectChanges()
                                         sentenciaDetalleTemporada &= "DELETE FROM lista_precios_descuentos_temporada " _
                                                             & "WHERE codigo_empresa='" & System.Configuration.ConfigurationManager.AppSettings("codigo_empresa") & "' AND " _
-                                                            & "codigo_lista='" & BE.Codigo_Lista & "' AND " _
-                                                            & "codigotemporada='" & filatemp("codigotemporada") & "'; "
+                                                            & "codigo_lista='" & TextoSql(BE.Codigo_Lista) & "' AND " _
+                                                            & "codigotemporada='" & TextoSql(filatemp("codigotemporada")) & "'; "
+                                        filatemp.Delete()
                                 End Select
                             Next
                         End If
