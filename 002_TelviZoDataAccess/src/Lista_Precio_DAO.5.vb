@@ -48,8 +48,7 @@ Partial Public Class Lista_Precio_DAO
                     sSQL_Central = "SELECT * FROM detalle_lista_precios WHERE codigo_lista=@codigo_lista AND codigo_empresa=@codigo_empresa "
                     sqlComando_Central = db_sc.GetSqlStringCommand(sSQL_Central)
                     ' Central reads use the central code and run outside the local transaction.
-                    ' The rows keep their central codigo_lista, so they match the local code only
-                    ' when the two codes are equal.
+                    ' The rows read are given the local codigo_lista before they are copied.
                     db_sc.AddInParameter(sqlComando_Central, "@codigo_lista", DbType.String, CStr(Codigo_Lista_SC))
                     db_sc.AddInParameter(sqlComando_Central, "@codigo_empresa", DbType.String, System.Configuration.ConfigurationManager.AppSettings("codigo_empresa"))
                     sqlComando_Central.CommandTimeout = 100000000
@@ -74,6 +73,10 @@ Partial Public Class Lista_Precio_DAO
                     db_sc.AddInParameter(sqlComando_Central, "@codigo_empresa", DbType.String, System.Configuration.ConfigurationManager.AppSettings("codigo_empresa"))
                     sqlComando_Central.CommandTimeout = 100000000
                     dtTemporada = db_sc.ExecuteDataSet(sqlComando_Central).Tables(0)
+
+                    AsignaCodigoLista(dtDetalle, Codigo_Lista)
+                    AsignaCodigoLista(dtDescuentos, Codigo_Lista)
+                    AsignaCodigoLista(dtTemporada, Codigo_Lista)
 
                     ' The bulk copy must share the open connection and transaction, so a rollback
                     ' also undoes the copied rows. With no column mappings, columns are matched by
@@ -142,5 +145,11 @@ Partial Public Class Lista_Precio_DAO
         End Try
 
     End Function
+
+    Private Shared Sub AsignaCodigoLista(dt As DataTable, Codigo_Lista As Integer)
+        For Each row As DataRow In dt.Rows
+            row("codigo_lista") = Codigo_Lista
+        Next
+    End Sub
 
 End Class
