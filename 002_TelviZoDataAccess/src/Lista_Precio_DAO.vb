@@ -32,14 +32,14 @@ Partial Public Class Lista_Precio_DAO
         "ISNULL(a.flag_oferta_distribuidor,'N') AS flag_oferta_distribuidor,ISNULL(a.precio_oferta_distribuidor,0.0) AS precio_oferta_distribuidor,ISNULL(a.precio_oferta_distribuidor_me,0.0) AS precio_oferta_distribuidor_me," & _
         "precio_dist=CASE WHEN ISNULL(a.flag_oferta_distribuidor,'N')='S' THEN ISNULL(a.precio_oferta_distribuidor,0.0) ELSE (ISNULL(a.precio_unitario,0.0)-(ISNULL(a.precio_unitario,0.0)*(ISNULL(a.porc_descuento,0.0)/100))) END " & _
         ",c.categoria,d.linea,e.sublinea,f.marca,b.codigo_barras " & _
-        ",color=isnull((select color from m_color_productos where codigo_color = b.codigo_color and codigo_empresa='0" & ConfigurationManager.AppSettings("idempresa") & "'),'NO DEFINIDO') " & _
-        ",talla=isnull((select diseno from m_diseno_productos where codigo_diseno = b.codigo_diseno and codigo_empresa='0" & ConfigurationManager.AppSettings("idempresa") & "'),'NO DEFINIDO') " & _
-        ",simbolo_moneda=(select abreviado from m_moneda where codigo_moneda = (select codigo_moneda from cabecera_lista_precios where codigo_empresa='0" & ConfigurationManager.AppSettings("idempresa") & "' and codigo_lista='" & Codigo_Lista & "')) " & _
+        ",color=isnull((select color from m_color_productos where codigo_color = b.codigo_color and codigo_empresa='" & IIf(Flag_SC, ConfigurationManager.AppSettings("codigo_empresa_central"), "0" & ConfigurationManager.AppSettings("idempresa")) & "'),'NO DEFINIDO') " & _
+        ",talla=isnull((select diseno from m_diseno_productos where codigo_diseno = b.codigo_diseno and codigo_empresa='" & IIf(Flag_SC, ConfigurationManager.AppSettings("codigo_empresa_central"), "0" & ConfigurationManager.AppSettings("idempresa")) & "'),'NO DEFINIDO') " & _
+        ",simbolo_moneda=(select abreviado from m_moneda where codigo_moneda = (select codigo_moneda from cabecera_lista_precios where codigo_empresa='" & IIf(Flag_SC, ConfigurationManager.AppSettings("codigo_empresa_central"), "0" & ConfigurationManager.AppSettings("idempresa")) & "' and codigo_lista='" & Codigo_Lista & "')) " & _
         "FROM detalle_lista_precios a LEFT JOIN m_productos b ON a.codigo_empresa=b.codigo_empresa AND a.codigo_producto=b.codigo_generico " & _
         "LEFT join m_familia_categorias c on c.codigo_categoria=b.codigo_categoria  " & _
         "LEFT join m_familia_lineas d on d.codigo_categoria=b.codigo_categoria and d.codigo_linea=b.codigo_linea " & _
         "LEFT join m_familia_sublineas e on e.codigo_categoria=b.codigo_categoria and e.codigo_linea=b.codigo_linea and e.codigo_sublinea=b.codigo_sublinea " & _
-        "LEFT join m_marcas f on b.codigo_marca=f.codigo_marca WHERE a.codigo_lista='" & Codigo_Lista & "' AND  a.codigo_empresa='0" & ConfigurationManager.AppSettings("idempresa") & "' "
+        "LEFT join m_marcas f on b.codigo_marca=f.codigo_marca WHERE a.codigo_lista='" & Codigo_Lista & "' AND  a.codigo_empresa='" & IIf(Flag_SC, ConfigurationManager.AppSettings("codigo_empresa_central"), "0" & ConfigurationManager.AppSettings("idempresa")) & "' "
         If Codigo_Categoria <> "" Then
             SQL_SELECT = SQL_SELECT & "AND b.codigo_categoria=@Codigo_Categoria "
         End If
