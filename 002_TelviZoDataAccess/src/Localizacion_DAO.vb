@@ -79,7 +79,7 @@ Public Class Localizacion_DAO
                 Try
                     ' The next id is read inside the same transaction as the insert. Ids 1 to 7
                     ' give 8. On an empty table MAX returns NULL, so ISNULL makes the first id 1.
-                    Dim strCommand As String = "select isnull(max(idlocalizacion),0)+1 from MANTENIMIENTO_LOCALIZACION "
+                    Dim strCommand As String = "select isnull(max(idlocalizacion),0)+1 from MANTENIMIENTO_LOCALIZACION WITH (UPDLOCK, HOLDLOCK) "
                     Dim cmd As System.Data.Common.DbCommand = db.GetSqlStringCommand(strCommand)
                     cmd.CommandTimeout = 100000000
                     Dim Codigo As Integer = db.ExecuteScalar(cmd, Transaccion)
