@@ -14,7 +14,7 @@ Public Class LugarEntrega_DAO
                 dbcon.Open()
                 Dim dbtx As Common.DbTransaction = dbcon.BeginTransaction()
                 Try
-                    sql = "SELECT TOP 1 idLugarEntrega FROM COMPRAS_PROFORMA_LUGAR_ENTREGA ORDER BY idLugarEntrega DESC"
+                    sql = "SELECT TOP 1 idLugarEntrega FROM COMPRAS_PROFORMA_LUGAR_ENTREGA WITH (UPDLOCK, HOLDLOCK) ORDER BY idLugarEntrega DESC"
                     dbcmd = db.GetSqlStringCommand(sql)
                     dbcmd.CommandTimeout = 100000000
 
