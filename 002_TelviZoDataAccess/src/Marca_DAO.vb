@@ -20,7 +20,9 @@ Public Class Marca_DAO
 
     Public Shared Function Listar_Todos2(ByVal filtro As String) As DataTable
         Dim db As New SqlDatabase(General.Conexion)
-        Dim sql As String = "select distinct codigo_marca ,marca from vw_parametro_surtidos  where codigo_marca is  not null  order by marca   "
+        Dim sql As String = "select distinct codigo_marca ,marca from vw_parametro_surtidos  where codigo_marca is  not null "
+        If filtro <> "" Then sql &= " and  " & filtro
+        sql &= " order by marca"
 
         Dim dbcmd As Common.DbCommand = db.GetSqlStringCommand(sql)
         Try
@@ -62,7 +64,7 @@ Public Class Marca_DAO
                             If Cod_Def = True Then
                                 codigo = BE.Codigo_Marca
                             Else
-                                sql = "SELECT TOP 1 codigo_marca FROM m_marcas ORDER BY codigo_marca DESC"
+                                sql = "SELECT TOP 1 codigo_marca FROM m_marcas WITH (UPDLOCK, HOLDLOCK) ORDER BY codigo_marca DESC"
                                 dbcmd = db.GetSqlStringCommand(sql)
                                 dbcmd.CommandTimeout = 100000000
                                 Using dr As Common.DbDataReader = db.ExecuteReader(dbcmd, dbtx)
@@ -203,7 +205,7 @@ Public Class Marca_DAO
     Public Shared Function Lista_CB(ByVal Flag_SC As Boolean, ByVal Flag_Todos As Boolean)
         Dim dbcmd As Common.DbCommand
         Dim sql As String = "SELECT codigo_marca,marca,abreviado FROM m_marcas with (nolock) WHERE ISNULL(codigo_estado,'01')='01' ORDER BY marca"
-        Dim db As New SqlDatabase(General.Conexion)
+        Dim db As New SqlDatabase(IIf(Flag_SC, ConfigurationManager.AppSettings.Item("conexion_central"), General.Conexion))
         dbcmd = db.GetSqlStringCommand(sql)
         Dim Datos As New DataTable
         Try
