@@ -113,7 +113,7 @@ Public Class Matricula_Curso_DAO
                             ' company plus one, read inside the transaction. If the highest is 41,
                             ' the new opening gets 42, and with no rows at all it gets 1.
                             Dim query As String = "SELECT TOP 1 codigo_matricula " & _
-                                                  "FROM matricula_curso " & _
+                                                  "FROM matricula_curso WITH (UPDLOCK, HOLDLOCK) " & _
                                                   "WHERE codigo_empresa=@codigo_empresa " & _
                                                   "ORDER BY codigo_matricula DESC"
                             dbCommand = db.GetSqlStringCommand(query)
@@ -301,9 +301,9 @@ Public Class Matricula_Curso_DAO
                                 Dim Valores As New List(Of Object)
                                 If Not IsNothing(TBDet) Then
                                     For Each dr As DataRow In TBDet.Rows
-                                        ' Cont_Detalle counts every row of TBDet, whatever its
-                                        ' RowState.
-                                        Cont_Detalle += 1
+                                        ' Cont_Detalle counts the rows of TBDet that are added,
+                                        ' modified or deleted.
+                                        If dr.RowState <> DataRowState.Unchanged Then Cont_Detalle += 1
                                         Select Case dr.RowState
                                             Case DataRowState.Added
                                                 Query_det = Query_det & "INSERT INTO matricula_curso_precio (" & _
@@ -316,11 +316,9 @@ Public Class Matricula_Curso_DAO
                                                 Valores.Add(dr("clases_mes"))
                                                 Valores.Add(dr("importe_total"))
                                             Case DataRowState.Deleted
-                                                ' A Deleted row's fields cannot be read.
-                                                ' RejectChanges restores the original values so
-                                                ' clases_mes can be taken, and it also puts the row
-                                                ' back to Unchanged in the caller's table.
-                                                dr.RejectChanges()
+                                                ' A Deleted row's current fields cannot be read, so
+                                                ' clases_mes is taken from the original version and
+                                                ' the row stays Deleted in the caller's table.
                                                 ' A tier is identified by clases_mes within the
                                                 ' opening and company, so clases_mes acts as the key
                                                 ' of a price row.
@@ -328,7 +326,7 @@ Public Class Matricula_Curso_DAO
                                                             "WHERE clases_mes=@p" & Valores.Count & " AND " & _
                                                             "codigo_matricula='" & BE.Codigo_Matricula & "' AND " & _
                                                             "codigo_empresa=@codigo_empresa; "
-                                                Valores.Add(dr("clases_mes"))
+                                                Valores.Add(dr("clases_mes", DataRowVersion.Original))
 
                                             ' Here importe_total takes @pN and clases_mes takes
                                             ' @pN+1, so importe_total must be added to Valores
