@@ -211,7 +211,7 @@ Public Class Membresia_DAO
                             ' code plus 1, or 1 when the admission has none. The value is read
                             ' inside the transaction.
                             SQL1 = "SELECT TOP 1 codigo_membresia " &
-                                "FROM membresia_cabecera " &
+                                "FROM membresia_cabecera WITH (UPDLOCK, HOLDLOCK) " &
                                 "WHERE codigo_admision='" & BE.Codigo_Admision & "' AND codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' " &
                                 "ORDER BY codigo_membresia DESC"
                             cmd = db.GetSqlStringCommand(SQL1)
@@ -238,7 +238,7 @@ Public Class Membresia_DAO
                                     numero_documentohb = BE.Numero_Documento
                                 Else
                                     SQL1 = "SELECT serie_documento AS serie,numero_actual " &
-                                    "FROM m_cuenta_banco " &
+                                    "FROM m_cuenta_banco WITH (UPDLOCK, HOLDLOCK) " &
                                     "WHERE codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' AND flag_pos='S' " &
                                     "AND codigo_banco=@codigo_banco AND cuenta_banco=@cuenta_banco "
                                     cmd = db.GetSqlStringCommand(SQL1)
@@ -359,9 +359,11 @@ Public Class Membresia_DAO
                                         "WHERE codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' AND flag_pos='S' " &
                                         "AND codigo_banco=@codigo_banco AND cuenta_banco=@cuenta_banco "
                                     End If
-                                    cmd2 = db.GetSqlStringCommand(SQL2)
-                                    cmd2.CommandTimeout = 100000000
-                                    If (db.ExecuteNonQuery(cmd2, tr) = cont_reg_a) Then
+                                    If SQL2 <> "" Then
+                                        cmd2 = db.GetSqlStringCommand(SQL2)
+                                        cmd2.CommandTimeout = 100000000
+                                    End If
+                                    If SQL2 = "" OrElse (db.ExecuteNonQuery(cmd2, tr) = cont_reg_a) Then
                                         Dim valor As Integer = 1
                                         If SQL4 <> "" Then
                                             cmd3 = db.GetSqlStringCommand(SQL4)
