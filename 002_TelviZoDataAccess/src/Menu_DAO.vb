@@ -53,7 +53,7 @@ Public Class Menu_DAO
             If bAuMo Then
               ' The new number is the highest idmenu plus one, read inside the transaction. For
               ' example, a highest id of 41 gives 42, and an empty table gives 1.
-              _sql = "SELECT TOP 1 idmenu FROM sys_menus ORDER BY idmenu DESC"
+              _sql = "SELECT TOP 1 idmenu FROM sys_menus WITH (UPDLOCK, HOLDLOCK) ORDER BY idmenu DESC"
               _Command = _Database.GetSqlStringCommand(_sql)
               _Command.CommandTimeout = 100000000
               Using _Reader As Common.DbDataReader = _Database.ExecuteReader(_Command, _Transaccion)
