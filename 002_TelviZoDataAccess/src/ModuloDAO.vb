@@ -173,7 +173,7 @@ Public Class ModuloDAO
     End Function
     Public Shared Function AccesosPrograma(ByVal IDPrograma As String) As DataTable
         Dim BD As New SqlDatabase(General.Conexion)
-        Dim TSQL As String = "SELECT A.idacceso FROM erp_programas P LEFT JOIN erp_programa_acceso A ON P.idprograma=A.idprograma WHERE P.idprograma=@idprograma"
+        Dim TSQL As String = "SELECT A.idacceso FROM erp_programas P INNER JOIN erp_programa_acceso A ON P.idprograma=A.idprograma WHERE P.idprograma=@idprograma"
         Dim cm As DbCommand = BD.GetSqlStringCommand(TSQL)
         BD.AddInParameter(cm, "@idprograma", DbType.String, If(IDPrograma, String.Empty))
         Dim DT As New DataTable
