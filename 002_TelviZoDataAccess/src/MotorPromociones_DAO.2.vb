@@ -69,7 +69,8 @@ Partial Public Class MotorPromociones_DAO
                                      " DELETE PROMOCION_MOTOR_PRODUCTOS WHERE IDMOTOR = " & BE.IDMOTOR & ";" & vbCrLf & _
                                      " DELETE PROMOCION_MOTOR_PRODUCTOS_2 WHERE IDMOTOR = " & BE.IDMOTOR & ";" & vbCrLf & _
                                      " DELETE PROMOCION_MOTOR_COMBO WHERE IDMOTOR = " & BE.IDMOTOR & ";" & vbCrLf & _
-                                     " DELETE PROMOCION_MOTOR_FORMA_PAGO WHERE IDMOTOR = " & BE.IDMOTOR & ";"
+                                     " DELETE PROMOCION_MOTOR_FORMA_PAGO WHERE IDMOTOR = " & BE.IDMOTOR & ";" & vbCrLf & _
+                                     " DELETE PROMOCION_MOTOR_GRUPO WHERE IDMOTOR = " & BE.IDMOTOR & ";"
                         objetoCommand = BaseDatos.GetSqlStringCommand(mensaje)
                         BaseDatos.AddInParameter(objetoCommand, "@DESCRIPCION", DbType.String, BE.DESCRIPCION)
                         BaseDatos.AddInParameter(objetoCommand, "@CODIGO_ESTADO", DbType.String, BE.CODIGO_ESTADO)
