@@ -391,7 +391,7 @@ Partial Public Class MotorPromociones_DAO
                    ", PMS.IDEMPRESA" & vbCrLf &
                    ", PMS.IDSUCURSAL" & vbCrLf &
                    " FROM PROMOCION_MOTOR_SUCURSALES PMS WITH (NOLOCK) " & vbCrLf &
-                   " WHERE PMS.IDMOTOR in (@1)"
+                   " WHERE ',' + REPLACE(@1, ' ', '') + ',' LIKE '%,' + CAST(PMS.IDMOTOR AS VARCHAR(20)) + ',%'"
 
         Dim accesoDatos As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(BusinessEntities.General.Conexion())
         comando = accesoDatos.GetSqlStringCommand(sSQL)
@@ -399,7 +399,7 @@ Partial Public Class MotorPromociones_DAO
 
             comando.CommandTimeout = 100000000
 
-            comando.Parameters.Add(New SqlParameter("@1", SqlDbType.Int))
+            comando.Parameters.Add(New SqlParameter("@1", SqlDbType.VarChar, -1))
             comando.Parameters("@1").Value = IdMotors
 
             resultados = accesoDatos.ExecuteDataSet(comando).Tables(0)
@@ -519,7 +519,7 @@ Partial Public Class MotorPromociones_DAO
     End Function
 
     ''' <summary>
-    ''' Returns category and line rows without DESCUENTO. IdMotors is sent as an Int parameter.
+    ''' Returns category and line rows without DESCUENTO. IdMotors is a comma-separated list of ids.
     ''' </summary>
     Public Function TraerCategoriasLineasPorMotorIds(ByVal IdMotors As String) As DataTable
 
@@ -533,7 +533,7 @@ Partial Public Class MotorPromociones_DAO
                    ", PMCL.IDCATEGORIA" & vbCrLf &
                    ", PMCL.IDLINEA" & vbCrLf &
                    " FROM PROMOCION_MOTOR_CATEGORIAS_LINEAS PMCL WITH (NOLOCK) " & vbCrLf &
-                   " WHERE PMCL.IDMOTOR in( @1 )"
+                   " WHERE ',' + REPLACE(@1, ' ', '') + ',' LIKE '%,' + CAST(PMCL.IDMOTOR AS VARCHAR(20)) + ',%'"
 
         Dim accesoDatos As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(BusinessEntities.General.Conexion())
         comando = accesoDatos.GetSqlStringCommand(sSQL)
@@ -541,7 +541,7 @@ Partial Public Class MotorPromociones_DAO
 
             comando.CommandTimeout = 100000000
 
-            comando.Parameters.Add(New SqlParameter("@1", SqlDbType.Int))
+            comando.Parameters.Add(New SqlParameter("@1", SqlDbType.VarChar, -1))
             comando.Parameters("@1").Value = IdMotors
 
             resultados = accesoDatos.ExecuteDataSet(comando).Tables(0)
