@@ -140,15 +140,15 @@ Partial Public Class MotorPromociones_DAO
 
                         ' When no header row has this IDMOTOR, the update is rolled back and False
                         ' is returned.
-                        If Rows > 0 Then
-                            Tx.Commit()
-                            Return True
-                        Else
+                        If Rows <= 0 Then
                             Tx.Rollback()
                             Return False
                         End If
 
                     Next
+
+                    Tx.Commit()
+                    Return dtPromo.Rows.Count > 0
 
                 Catch ex As Exception
                     Tx.Rollback()
@@ -226,14 +226,14 @@ Partial Public Class MotorPromociones_DAO
             "SELECT PMC.IDMOTOR FROM PROMOCION_MOTOR_CABECERA PMC (NOLOCK)  " & vbCrLf &
             "JOIN PROMOCION_MOTOR_TIPO_PROMOCION TP (NOLOCK) ON PMC.IDTIPO_PROMOCION = TP.IDTIPO_PROMOCION  " & vbCrLf &
             "WHERE PMC.CODIGO_ESTADO = '01' AND EXISTS(SELECT 1 FROM PROMOCION_MOTOR_SUCURSALES PMS (NOLOCK)  " & vbCrLf &
-            "WHERE PMS.IDMOTOR = PMC.IDMOTOR AND PMS.IDEMPRESA = 1  AND PMS.IDSUCURSAL = @2) AND (PMC.FECHA_FIN IS NULL OR GETDATE() <= PMC.FECHA_FIN)  " & vbCrLf &
+            "WHERE PMS.IDMOTOR = PMC.IDMOTOR AND PMS.IDEMPRESA = @1  AND PMS.IDSUCURSAL = @2) AND (PMC.FECHA_FIN IS NULL OR GETDATE() <= PMC.FECHA_FIN)  " & vbCrLf &
             "AND (PMC.FECHA_INICIO IS NULL OR GETDATE() >= PMC.FECHA_INICIO)  " & vbCrLf &
             "AND TP.TIPO_PROMOCION = 'Descuento Manual' " & vbCrLf &
             "union all " & vbCrLf &
             "SELECT PMC.IDMOTOR FROM PROMOCION_MOTOR_CABECERA PMC (NOLOCK)  " & vbCrLf &
             "JOIN PROMOCION_MOTOR_TIPO_PROMOCION TP (NOLOCK) ON PMC.IDTIPO_PROMOCION = TP.IDTIPO_PROMOCION  " & vbCrLf &
             "WHERE PMC.CODIGO_ESTADO = '01' AND EXISTS(SELECT 1 FROM PROMOCION_MOTOR_SUCURSALES PMS (NOLOCK)  " & vbCrLf &
-            "WHERE PMS.IDMOTOR = PMC.IDMOTOR AND PMS.IDEMPRESA = 1  AND PMS.IDSUCURSAL = @2) AND (PMC.FECHA_FIN IS NULL OR GETDATE() <= PMC.FECHA_FIN)  " & vbCrLf &
+            "WHERE PMS.IDMOTOR = PMC.IDMOTOR AND PMS.IDEMPRESA = @1  AND PMS.IDSUCURSAL = @2) AND (PMC.FECHA_FIN IS NULL OR GETDATE() <= PMC.FECHA_FIN)  " & vbCrLf &
             "AND (PMC.FECHA_INICIO IS NULL OR GETDATE() >= PMC.FECHA_INICIO)  " & vbCrLf &
             "AND TP.TIPO_PROMOCION = 'Descuento 2do Producto' "
 
