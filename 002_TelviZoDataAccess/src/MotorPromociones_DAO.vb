@@ -29,7 +29,7 @@ Partial Public Class MotorPromociones_DAO
         If IsNothing(fechaFin) = False AndAlso fechaFin <> Nothing Then
             ' The upper bound applies to FECHA_FIN only, so a promotion is listed when it starts
             ' on or after fechaInicio and ends on or before fechaFin.
-            Sql += vbNewLine & " AND PMC.FECHA_FIN <= '" & Definiciones.MiFecha(fechaFin) & "'"
+            Sql += vbNewLine & " AND PMC.FECHA_FIN < '" & Definiciones.MiFecha(fechaFin.Date.AddDays(1)) & "'"
         End If
 
         dbCommand = db.GetSqlStringCommand(Sql)
@@ -66,7 +66,7 @@ Partial Public Class MotorPromociones_DAO
             Sql += vbNewLine & " AND PMC.FECHA_INICIO >= '" & Definiciones.MiFecha(fechaInicio) & "'"
         End If
         If IsNothing(fechaFin) = False AndAlso fechaFin <> Nothing Then
-            Sql += vbNewLine & " AND PMC.FECHA_FIN <= '" & Definiciones.MiFecha(fechaFin) & "'"
+            Sql += vbNewLine & " AND PMC.FECHA_FIN < '" & Definiciones.MiFecha(fechaFin.Date.AddDays(1)) & "'"
         End If
 
         dbCommand = db.GetSqlStringCommand(Sql)
