@@ -475,8 +475,10 @@ Public Class MovimientoCajaVenta_DAO
                     Next
                     Dim str As Integer = 0
                     Dim cm_docu_detalle As DbCommand
+                    Dim Secuencias_Documento As New Dictionary(Of String, Integer)
                     ' Each detail's document sequence is read before any document row is inserted,
-                    ' so it counts only rows already stored for that codigo_movimiento_caja.
+                    ' so it counts rows already stored for that codigo_movimiento_caja plus earlier
+                    ' details of this batch with the same codigo_movimiento_caja.
                     ' Document parameters are suffixed from 1 upward, and movement parameters from
                     ' 0. Each document row uses 7 suffixed parameters plus 3 shared ones.
                     For Each Detalle As Movimiento_Caja_Venta_BE In BE.Lista
@@ -497,6 +499,7 @@ Public Class MovimientoCajaVenta_DAO
                         End If
                         dr_det.Close()
                         cm_docu_detalle.Dispose()
+                        secuencia_movdoc = Util.SiguienteEnLote(Secuencias_Documento, CStr(Detalle.Codigo_Movimiento_Caja), secuencia_movdoc)
                         ' Each document row is stored with the constants 'N', 'N', '15' and '001'
                         ' for the flags, codigo_devolucion and CODIGO_FORMA_PAGOVENTA. Its total
                         ' is the detail's Importe.
@@ -531,8 +534,8 @@ Public Class MovimientoCajaVenta_DAO
                         For Each Parametro As KeyValuePair(Of String, Object) In Parametros_Documento
                             Agregar_Parametro(db, cm_docu_detalle, Parametro.Key, Parametro.Value)
                         Next
-                        tr.Commit()
-                        If db.ExecuteNonQuery(cm_docu_detalle) = str * 2 Then
+                        If db.ExecuteNonQuery(cm_docu_detalle, tr) = str * 2 Then
+                            tr.Commit()
                             Return True
                         End If
                     End If
