@@ -463,6 +463,7 @@ Public Class Movimiento_Caja_Venta_DAO
         Dim cont As Integer = 0
         Dim CodigoSecuencia As Integer = 0
         Dim CodigoDetalleMovimiento As Integer = 0
+        Dim secuenciasDetalle As New Dictionary(Of String, Integer)
 
 
         ' The base sequence is looked up with BE's bank and account. Each inserted entry takes its
@@ -543,7 +544,8 @@ Public Class Movimiento_Caja_Venta_DAO
                         CodigoDetalleMovimiento += 1
                         ' The next SECUENCIA_MOVIMIENTO is the highest for the item's cash
                         ' document plus one, or 1 when it has none. Every lookup runs before any
-                        ' row of this batch is inserted.
+                        ' row of this batch is inserted, so an earlier item of the same document
+                        ' in this batch continues the numbering instead.
                         sqlCommandDetalle = "select top 1 SECUENCIA_MOVIMIENTO from movimiento_documento_caja where codigo_empresa=@codigo_empresa and codigo_movimiento_caja=@codigo_movimiento_caja order by SECUENCIA_MOVIMIENTO desc"
 
                         sqlstringCommand2 = db.GetSqlStringCommand(sqlCommandDetalle)
@@ -559,6 +561,7 @@ Public Class Movimiento_Caja_Venta_DAO
                         End If
                         readerDetalle.Close()
                         sqlstringCommand2.Dispose()
+                        CodigoDetalleMovTMP = Util.SiguienteEnLote(secuenciasDetalle, CStr(Movimiento_Caja_Venta_BE.Codigo_Movimiento_Caja), CodigoDetalleMovTMP)
 
                         ' codigo_devolucion '15', CODIGO_FORMA_PAGOVENTA '001' and both flags 'N'
                         ' are the same for every row written here.
@@ -588,12 +591,11 @@ Public Class Movimiento_Caja_Venta_DAO
                         For Each parametro As KeyValuePair(Of String, String) In parametros2
                             AgregarParametro(db, sqlstringCommand2, parametro.Key, parametro.Value)
                         Next
-                        ' The entries are committed here, before the document batch runs. That
-                        ' batch executes without the transaction, so it is not rolled back
-                        ' together with the entries.
-                        transaction.Commit()
+                        ' The document batch runs in the same transaction, and the entries and
+                        ' documents are committed together only when it succeeds.
                         ' Success requires the reported count to be twice the number of items.
-                        If (db.ExecuteNonQuery(sqlstringCommand2) = CodigoDetalleMovimiento * 2) Then
+                        If (db.ExecuteNonQuery(sqlstringCommand2, transaction) = CodigoDetalleMovimiento * 2) Then
+                            transaction.Commit()
                             Return True
                         End If
                     End If
