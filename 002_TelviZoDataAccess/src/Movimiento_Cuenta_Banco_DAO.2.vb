@@ -43,7 +43,7 @@ Partial Public Class Movimiento_Cuenta_Banco_DAO
                     ' The next number is the highest movimiento for this company, bank and
                     ' account plus one, or 1 when there is none. For example, a last movement
                     ' of 57 gives 58.
-                    Dim ssql As String = "SELECT TOP 1 movimiento FROM movimiento_cuenta_banco  with (nolock) " _
+                    Dim ssql As String = "SELECT TOP 1 movimiento FROM movimiento_cuenta_banco  with (updlock, holdlock) " _
                     & "WHERE idempresa=@idempresa" _
                     & " AND codigo_banco=@codigo_banco" _
                     & " AND cuenta_banco=@cuenta_banco ORDER BY movimiento DESC"
