@@ -49,7 +49,7 @@ Partial Public Class Movimiento_Cuenta_Banco_DAO
                         "" & IIf(BE.Codigo_Documento = "", "NULL", "'" & EscaparSql(BE.Codigo_Documento) & "'") & "," & _
                         "" & IIf(BE.Documento = "", "NULL", "'" & EscaparSql(BE.Documento) & "'") & "," & _
                         "'N','N','" & EscaparSql(BE.Flag_Inicial) & "'," & _
-                        "'" & EscaparSql(BE.Automatico) & "','" & EscaparSql(BE.Codigo_Moneda) & " '," & _
+                        "'" & EscaparSql(BE.Automatico) & "','" & EscaparSql(BE.Codigo_Moneda) & "'," & _
                         "" & IIf(BE.Tipo_Persona = 0, "NULL", "'" & BE.Tipo_Persona & "'") & "," & _
                         "" & IIf(BE.IdPersona = 0, "NULL", "'" & BE.IdPersona & "'") & "," & _
                         "'" & EscaparSql(BE.Responsable) & "'," & _
