@@ -31,7 +31,7 @@ Partial Public Class Movimiento_Cuenta_Banco_DAO
             ' Movements are numbered per company, bank and account as the highest existing number
             ' plus one. For example, if the last one is 41, the new one is 42. The read runs
             ' inside the same transaction as the inserts.
-            Dim Sql As String = "SELECT TOP 1 movimiento FROM movimiento_cuenta_banco WHERE codigo_banco=@codigo_banco AND cuenta_banco=@cuenta_banco AND idempresa=@idempresa ORDER BY movimiento DESC"
+            Dim Sql As String = "SELECT TOP 1 movimiento FROM movimiento_cuenta_banco WITH (UPDLOCK, HOLDLOCK) WHERE codigo_banco=@codigo_banco AND cuenta_banco=@cuenta_banco AND idempresa=@idempresa ORDER BY movimiento DESC"
             Comando = db.GetSqlStringCommand(Sql)
             Comando.CommandTimeout = 100000000
             Comando.Parameters.Add(New SqlParameter("@codigo_banco", Valor(BE.Codigo_Banco)))
@@ -210,6 +210,8 @@ Partial Public Class Movimiento_Cuenta_Banco_DAO
                     Parametros.Add(New SqlParameter("@idanexo" & n, IIf(Det.IdAnexo = 0, DBNull.Value, Det.IdAnexo)))
                 Next
 
+                ' With no detail lines the movement is kept with the header alone.
+                If Correlativo = 0 Then Return Correlativo2
                 Comando2 = db.GetSqlStringCommand(Sql)
                 Comando2.CommandTimeout = 100000000
                 Comando2.Parameters.AddRange(Parametros.ToArray())
