@@ -127,10 +127,12 @@ Partial Public Class Movimiento_Cuenta_Banco_DAO
 
                                 Next
 
-                                dbCommand = db.GetSqlStringCommand(query2)
-                                dbCommand.CommandTimeout = 100000000
-                                If db.ExecuteNonQuery(dbCommand, transaction) <> cant Then
-                                    Return False
+                                If cant > 0 Then
+                                    dbCommand = db.GetSqlStringCommand(query2)
+                                    dbCommand.CommandTimeout = 100000000
+                                    If db.ExecuteNonQuery(dbCommand, transaction) <> cant Then
+                                        Return False
+                                    End If
                                 End If
                             End If
                         Else
