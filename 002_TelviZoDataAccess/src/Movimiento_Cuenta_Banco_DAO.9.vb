@@ -209,7 +209,8 @@ Partial Public Class Movimiento_Cuenta_Banco_DAO
 
                     Command = ObjDatabase.GetSqlStringCommand(Sql_Del)
                     Command.CommandTimeout = 100000000
-                    If ObjDatabase.ExecuteNonQuery(Command, transactionx) >= 1 Then
+                    If transactionx Is Nothing Then Command.Connection = IDbConnection
+                    If If(transactionx Is Nothing, Command.ExecuteNonQuery(), ObjDatabase.ExecuteNonQuery(Command, transactionx)) >= 1 Then
                         Return True
                     End If
                     Return False
