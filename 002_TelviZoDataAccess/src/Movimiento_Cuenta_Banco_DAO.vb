@@ -75,7 +75,7 @@ Partial Public Class Movimiento_Cuenta_Banco_DAO
             If Fecha_Inicio <> Date.MinValue And Fecha_Fin <> Date.MinValue Then
                 Sql = ""
                 Comando.Dispose()
-                Sql = "SELECT movimiento,ingreso_egreso,ingreso=CASE WHEN ingreso_egreso='I' THEN importe ELSE 0.0 END,egreso=CASE WHEN ingreso_egreso='E' THEN importe ELSE 0.0 END FROM movimiento_cuenta_banco  with (nolock) WHERE codigo_banco=@codigo_banco AND cuenta_banco=@cuenta_banco AND idempresa=@idempresa AND fecha<'" & Definiciones.MiFecha(Fecha_Inicio.Date) & "'"
+                Sql = "SELECT movimiento,ingreso_egreso,ingreso=CASE WHEN ingreso_egreso='I' THEN importe ELSE 0.0 END,egreso=CASE WHEN ingreso_egreso='E' THEN importe ELSE 0.0 END FROM movimiento_cuenta_banco  with (nolock) WHERE (@codigo_banco='' OR codigo_banco=@codigo_banco) AND (@cuenta_banco='' OR cuenta_banco=@cuenta_banco) AND idempresa=@idempresa AND fecha<'" & Definiciones.MiFecha(Fecha_Inicio.Date) & "'"
                 Comando = db.GetSqlStringCommand(Sql)
                 db.AddInParameter(Comando, "@codigo_banco", DbType.String, If(Codigo_Banco, ""))
                 db.AddInParameter(Comando, "@cuenta_banco", DbType.String, If(Cuenta_Banco, ""))
