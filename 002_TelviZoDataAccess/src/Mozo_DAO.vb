@@ -103,7 +103,7 @@ Public Class Mozo_DAO
                     Loop
                 End If
             End Using
-            Return codigo = 0
+            Return codigo
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
