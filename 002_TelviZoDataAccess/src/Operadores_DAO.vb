@@ -24,10 +24,11 @@ Public Class Operadores_DAO
         End Try
     End Function
     Public Shared Function Contar_Registro(ByVal idoperador As Integer) As Integer
-        Dim sSQL As String = "SELECT COUNT(idoperador) FROM m_operadores "
+        Dim sSQL As String = "SELECT COUNT(idoperador) FROM m_operadores WHERE idoperador=@idoperador"
         Dim db As New SqlDatabase(BusinessEntities.General.Conexion)
         Dim cmd As DbCommand
         cmd = db.GetSqlStringCommand(sSQL)
+        cmd.Parameters.Add(New SqlParameter("@idoperador", idoperador))
         Try
             cmd.CommandTimeout = 100000000
             Return CInt(db.ExecuteScalar(cmd))
