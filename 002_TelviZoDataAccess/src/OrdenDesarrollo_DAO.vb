@@ -70,7 +70,7 @@ Public Class OrdenDesarrollo_DAO
                                 Dim idMax As Integer
                                 ' The next idod is read on the transaction's connection before the
                                 ' insert.
-                                sql = "SELECT TOP 1 idod FROM produccion_od ORDER BY idod DESC"
+                                sql = "SELECT TOP 1 idod FROM produccion_od WITH (UPDLOCK, HOLDLOCK) ORDER BY idod DESC"
                                 Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
                                 cmd.CommandTimeout = 100000000
 
@@ -166,7 +166,7 @@ Public Class OrdenDesarrollo_DAO
                 Try
 
                     If BE.idauditoria = 0 Then
-                        BE.idauditoria = Auditoria_DAO.Nuevo("producccion_od", ocn)
+                        BE.idauditoria = Auditoria_DAO.Nuevo("produccion_od", ocn)
                     End If
                     If BE.idauditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.idauditoria, 2, BE.descripcion, ocn) = True Then
@@ -454,6 +454,10 @@ Public Class OrdenDesarrollo_DAO
                                     parametros.Add(New SqlParameter("@de" & Correcto, If(detalle.descripcion, "")))
                                     parametros.Add(New SqlParameter("@um" & Correcto, If(detalle.unimed, "")))
                                 Next
+                                If Correcto = 0 Then
+                                    ocn.Commit()
+                                    Return True
+                                End If
                                 comando1 = db.GetSqlStringCommand(sql1)
                                 comando1.CommandTimeout = 100000000
                                 comando1.Parameters.AddRange(parametros.ToArray())
