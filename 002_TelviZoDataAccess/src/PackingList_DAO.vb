@@ -46,7 +46,7 @@ Public Class PackingList_DAO
                             ' The new id is the highest existing id plus one, read inside this
                             ' transaction. If the highest is 41, the new list gets 42; an empty
                             ' table gives 1.
-                            sql = "SELECT isnull(max(idpacking),0)+1 FROM compras_packing_list_cabecera"
+                            sql = "SELECT isnull(max(idpacking),0)+1 FROM compras_packing_list_cabecera WITH (UPDLOCK, HOLDLOCK)"
                             cm = db.GetSqlStringCommand(sql)
                             ' CommandTimeout is in seconds. 100000000 seconds is about 1157 days,
                             ' so in practice these commands are never timed out by the client.
@@ -192,6 +192,7 @@ Public Class PackingList_DAO
                                 ' least one row. A failed bulk copy throws and goes to the
                                 ' rollback in the Catch.
                                 transaction.Commit()
+                                Return idPacking
 
 
                             Else
@@ -331,7 +332,7 @@ Public Class PackingList_DAO
                                     For Each row As DataRow In TBPackingDetalle.Rows
                                         cont = cont + 1
                                         row("idpacking") = BE.IdPacking
-                                        row("secuencia") = cont + 1
+                                        row("secuencia") = secuencia + cont
                                     Next
                                     TBPackingDetalle.AcceptChanges()
                                     Tablas2 = TBPackingDetalle.Copy()
@@ -471,7 +472,7 @@ Public Class PackingList_DAO
                     While dr.Read
                         be.IdPacking = IIf(IsDBNull(dr("idpacking")) = True, 0, dr("idpacking"))
                         be.IdEmpresa = IIf(IsDBNull(dr("idempresa")) = True, 0, dr("idempresa"))
-                        be.glosa = IIf(IsDBNull(dr("glosa")) = True, 0, dr("glosa"))
+                        be.glosa = IIf(IsDBNull(dr("glosa")) = True, "", dr("glosa"))
                         be.Fecha_Emision = IIf(IsDBNull(dr("fecha_emision")) = True, Nothing, dr("fecha_emision"))
                         be.Codigo_estado = IIf(IsDBNull(dr("codigo_estado")) = True, "", dr("codigo_estado"))
                         be.IdAuditoria = IIf(IsDBNull(dr("idauditoria")) = True, 0, dr("idauditoria"))
