@@ -35,7 +35,7 @@ Public Class ParametroComercialVenta_DAO
                         "ruta_reportes,ruta_imagenes_genericos,flag_gift_card_no_bv_ft,flag_saludo_onomastico,dias_antes_onomastico,dias_despues_onomastico,flag_mostrar_imagen,codigo_adelanto_separacion " &
                         ",idempresa,idlista,idcanal,idalmacen,idprecio,flag_venta_guia, motivo_anulacion " &
                                         ",doc_ticket_boleta,doc_comprobante_factura,doc_comprobante_boleta,doc_comprobante_notacredito" &
-                        ",doc_boleta_manual,doc_ticket_factura,doc_factura_manual,doc_ticket_notacredito,doc_notacredito_manual" &
+                        ",doc_boleta_manual,doc_ticket_factura,doc_factura_manual,doc_ticket_notacredito,doc_notacredito_manual,doc_notaventa" &
                         " ,flag_pago_puntos, ruta_xls, porc_onomastico "
         ' flag_replicar_clientes_sedecentral is selected only from the local database, and it is
         ' read only under the same condition further down. Change both places together, or the
@@ -148,6 +148,7 @@ Public Class ParametroComercialVenta_DAO
 
                         beLista.Doc_ticket_notacredito = IIf(IsDBNull(lector("doc_ticket_notacredito")), "", lector("doc_ticket_notacredito"))
                         beLista.Doc_notacredito_manual = IIf(IsDBNull(lector("doc_notacredito_manual")), "", lector("doc_notacredito_manual"))
+                        beLista.Doc_notaventa = IIf(IsDBNull(lector("doc_notaventa")), "", lector("doc_notaventa"))
                         beLista.flag_pago_puntos = IIf(IsDBNull(lector("flag_pago_puntos")), "N", lector("flag_pago_puntos"))
 
                         beLista.Ruta_XLS = IIf(IsDBNull(lector("ruta_xls")), "", lector("ruta_xls"))
