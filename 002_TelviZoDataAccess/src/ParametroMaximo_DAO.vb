@@ -72,14 +72,14 @@ Public Class ParametroMaximo_DAO
                                 " FETCH NEXT FROM PRODUCTOS_HIJOS INTO @CODIGO_PRODUCTO     " & _
                                 " WHILE @@fetch_status = 0     " & _
                                 " BEGIN " & _
-                                vbTab & "   IF @CANTIDADREGISTROS>0       " & _
+                                vbTab & "   IF EXISTS(SELECT 1 FROM REPOSICIONES_TIENDA_SKU WHERE IDLOCAL=@pIdLocal AND CODIGO_PRODUCTO=@CODIGO_PRODUCTO)       " & _
                                 " BEGIN " & _
                                 vbTab & vbTab & vbTab & _
                                 " UPDATE REPOSICIONES_TIENDA_SKU " & _
                                 " SET PARAMETRO_MAXIMO= @pParametroMaximo, PARAMETRO_MINIMO=@pParametroMinimo" & _
                                 vbTab & vbTab & vbTab & " ,fecha_actualiza='" & Definiciones.MiFecha(Now) & "', usuario_actualiza='" & System.Configuration.ConfigurationManager.AppSettings("usuario_id") & "', maquina_actualiza ='" & Definiciones.Maquina() & "' " & _
                                 " " & vbTab & vbTab & vbTab & " WHERE IDLOCAL=@pIdLocal AND CODIGO_PRODUCTO=@CODIGO_PRODUCTO        End" & _
-                                " " & vbTab & "   IF @CANTIDADREGISTROS=0        " & _
+                                " " & vbTab & "   ELSE        " & _
                                 " BEGIN " & _
                                 vbTab & vbTab & vbTab & "INSERT INTO REPOSICIONES_TIENDA_SKU (" & _
                                 "            idlocal, codigo_producto, parametro_maximo,parametro_minimo, fecha_creacion,usuario_creacion,maquina_creacion, fecha_actualiza,usuario_actualiza,maquina_actualiza)" & _
