@@ -103,7 +103,7 @@ Public Class ParametroTiendaLinea_DAO
                 cn.Open()
                 Dim t As DbTransaction = cn.BeginTransaction()
                 Try
-                    sql = "UPDATE REPOSICIONES_TIENDA_SKU SET codigo_producto=@codigo_producto, parametro_maximo='" & BE.ParametroMaximo & "' WHERE idlocal='" & BE.IdLocal & "'"
+                    sql = "UPDATE REPOSICIONES_TIENDA_SKU SET parametro_maximo='" & BE.ParametroMaximo & "' WHERE idlocal='" & BE.IdLocal & "' AND codigo_producto=@codigo_producto"
                     cmd = _BaseDatos.GetSqlStringCommand(sql)
                     _BaseDatos.AddInParameter(cmd, "@codigo_producto", DbType.String, BE.Codigo_Producto)
                     cmd.CommandTimeout = 100000000
@@ -137,7 +137,7 @@ Public Class ParametroTiendaLinea_DAO
                     sqlquery = "delete REPOSICIONES_TIENDA_SKU where idlocal = '" & idlocal & "'"
                     Dim cmd = _BaseDatos.GetSqlStringCommand(sqlquery)
                     cmd.CommandTimeout = 100000000
-                    Dim stado As Boolean = _BaseDatos.ExecuteNonQuery(cmd, t) = 1
+                    Dim stado As Boolean = _BaseDatos.ExecuteNonQuery(cmd, t) > 0
                     If stado = True Then
                         t.Commit()
                         Return True
