@@ -39,8 +39,8 @@ Public Class Parametro_DAO
             End Using
             Obtener_Variable = 0
             If Convert.ToDouble(Obtener_Variable) = 0 Then
-                ' When the year has no rows, copy the previous year's rates and look up again; if
-                ' the previous year has none either, the result stays 0.
+                ' When the month has no row, copy the previous year's months that the year lacks and
+                ' look up again; if nothing is copied, the result stays 0.
                 If crearTasas(Anio) Then
                     Obtener_Variable = Obtener_Variable(Anio, Mes, Filtro)
                 End If
@@ -54,7 +54,7 @@ Public Class Parametro_DAO
     End Function
 
     ''' <summary>
-    ''' Copies every row of the previous year into anio, keeping month and rates, so anio=2025 is
+    ''' Copies each row of the previous year whose month anio does not have yet into anio, keeping month and rates, so anio=2025 is
     ''' filled from the 2024 rows. Returns True only when at least one row was inserted.
     ''' </summary>
     Public Shared Function crearTasas(anio As Integer) As Boolean
@@ -64,7 +64,7 @@ Public Class Parametro_DAO
         Dim strSQL As String
         Dim dt As New DataTable
         strSQL = "select ANIO,MES,TASA_IGV,UIT,TASA_RENTA_4TA,TASA_RETENCION_IGV,BASE_RETENCION_IGV,TASA_ITF,BASE_PERCEPCION, PORC_PERCEPCION_NORMAL, PORC_PERCEPCION_AGENTE " & _
-        "from sys_parametros where anio=@1"
+        "from sys_parametros p where anio=@1 and not exists (select 1 from sys_parametros s where s.anio=@2 and s.mes=p.mes)"
 
         Dim db As Database
         db = New SqlDatabase(BusinessEntities.General.Conexion)
@@ -74,6 +74,9 @@ Public Class Parametro_DAO
             cmd.CommandTimeout = 100000000
             cmd.Parameters.Add(New System.Data.SqlClient.SqlParameter("@1", SqlDbType.Int))
             cmd.Parameters.Item("@1").Value = anio - 1
+
+            cmd.Parameters.Add(New System.Data.SqlClient.SqlParameter("@2", SqlDbType.Int))
+            cmd.Parameters.Item("@2").Value = anio
 
             dt = db.ExecuteDataSet(cmd).Tables(0)
             strSQL = ""
@@ -96,15 +99,15 @@ Public Class Parametro_DAO
                 & "VALUES (" _
                 & "" & anio & "" _
                 & "," & IIf(IsDBNull(r.Item("MES")), "NULL", r.Item("MES")) _
-                & "," & IIf(IsDBNull(r.Item("TASA_IGV")), "NULL", r.Item("TASA_IGV")) _
-                & "," & IIf(IsDBNull(r.Item("UIT")), "NULL", r.Item("UIT")) _
-                & "," & IIf(IsDBNull(r.Item("TASA_RENTA_4TA")), "NULL", r.Item("TASA_RENTA_4TA")) _
-                & "," & IIf(IsDBNull(r.Item("TASA_RETENCION_IGV")), "NULL", r.Item("TASA_RETENCION_IGV")) _
-                & "," & IIf(IsDBNull(r.Item("BASE_RETENCION_IGV")), "NULL", r.Item("BASE_RETENCION_IGV")) _
-                & "," & IIf(IsDBNull(r.Item("TASA_ITF")), "NULL", r.Item("TASA_ITF")) _
-                & "," & IIf(IsDBNull(r.Item("BASE_PERCEPCION")), "NULL", r.Item("BASE_PERCEPCION")) _
-                & "," & IIf(IsDBNull(r.Item("PORC_PERCEPCION_NORMAL")), "NULL", r.Item("PORC_PERCEPCION_NORMAL")) _
-                & "," & IIf(IsDBNull(r.Item("PORC_PERCEPCION_AGENTE")), "NULL", r.Item("PORC_PERCEPCION_AGENTE")) _
+                & "," & Convert.ToString(IIf(IsDBNull(r.Item("TASA_IGV")), "NULL", r.Item("TASA_IGV")), System.Globalization.CultureInfo.InvariantCulture) _
+                & "," & Convert.ToString(IIf(IsDBNull(r.Item("UIT")), "NULL", r.Item("UIT")), System.Globalization.CultureInfo.InvariantCulture) _
+                & "," & Convert.ToString(IIf(IsDBNull(r.Item("TASA_RENTA_4TA")), "NULL", r.Item("TASA_RENTA_4TA")), System.Globalization.CultureInfo.InvariantCulture) _
+                & "," & Convert.ToString(IIf(IsDBNull(r.Item("TASA_RETENCION_IGV")), "NULL", r.Item("TASA_RETENCION_IGV")), System.Globalization.CultureInfo.InvariantCulture) _
+                & "," & Convert.ToString(IIf(IsDBNull(r.Item("BASE_RETENCION_IGV")), "NULL", r.Item("BASE_RETENCION_IGV")), System.Globalization.CultureInfo.InvariantCulture) _
+                & "," & Convert.ToString(IIf(IsDBNull(r.Item("TASA_ITF")), "NULL", r.Item("TASA_ITF")), System.Globalization.CultureInfo.InvariantCulture) _
+                & "," & Convert.ToString(IIf(IsDBNull(r.Item("BASE_PERCEPCION")), "NULL", r.Item("BASE_PERCEPCION")), System.Globalization.CultureInfo.InvariantCulture) _
+                & "," & Convert.ToString(IIf(IsDBNull(r.Item("PORC_PERCEPCION_NORMAL")), "NULL", r.Item("PORC_PERCEPCION_NORMAL")), System.Globalization.CultureInfo.InvariantCulture) _
+                & "," & Convert.ToString(IIf(IsDBNull(r.Item("PORC_PERCEPCION_AGENTE")), "NULL", r.Item("PORC_PERCEPCION_AGENTE")), System.Globalization.CultureInfo.InvariantCulture) _
                 & ");"
             Next
 
