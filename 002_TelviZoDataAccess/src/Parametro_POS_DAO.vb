@@ -107,9 +107,10 @@ Public Class Parametro_POS_DAO
                 ' The audit calls and the update share this transaction, so the audit trail and
                 ' the settings change are committed or discarded together.
                 Dim tx As System.Data.Common.DbTransaction = cn.BeginTransaction()
+                Dim auditoriaNueva As Boolean = (BE.IdAuditoria = 0)
                 Try
                     ' This writes the new audit id into the caller's object before the commit.
-                    ' After a rollback the object still holds that id.
+                    ' After a rollback a newly created id is cleared back to 0.
                     If BE.IdAuditoria = 0 Then BE.IdAuditoria = Auditoria_DAO.Nuevo("M_PARAMETROS", tx)
                     ' A non-positive id from Auditoria_DAO.Nuevo skips the update and ends in a
                     ' rollback.
@@ -208,11 +209,13 @@ Public Class Parametro_POS_DAO
                     ' Reached when the audit id is not positive, the audit movement was not
                     ' recorded, or the affected row count was not 1.
                     tx.Rollback()
+                    If auditoriaNueva Then BE.IdAuditoria = 0
                     Return False
                 Catch ex As Exception
                     ' The rollback must run before rethrowing. Leaving the Using block then closes
                     ' the connection.
                     tx.Rollback()
+                    If auditoriaNueva Then BE.IdAuditoria = 0
                     Throw New Exception(ex.Message)
                 End Try
             End Using
