@@ -123,6 +123,8 @@ Public Class ParametrosCompras_DAO
             "flag_atiende_oc_completo=@14 ," &
             "flag_requiere_ccproveedor=@15  " &
             ",idTipo_Costeo_importacion=@16  " &
+            ",dias_vencimiento_local=@17 " &
+            ",dias_vencimiento_exterior=@18 " &
             "where idempresa=@500 "
 
         dcParams = db.GetSqlStringCommand(sql)
@@ -170,6 +172,12 @@ Public Class ParametrosCompras_DAO
 
         dcParams.Parameters.Add(New SqlParameter("@16", SqlDbType.VarChar))
         dcParams.Parameters("@16").Value = BE.idTipo_Costeo_importacion
+
+        dcParams.Parameters.Add(New SqlParameter("@17", SqlDbType.VarChar))
+        dcParams.Parameters("@17").Value = BE.dias_vencimiento_local
+
+        dcParams.Parameters.Add(New SqlParameter("@18", SqlDbType.VarChar))
+        dcParams.Parameters("@18").Value = BE.dias_vencimiento_exterior
 
 
         dcParams.Parameters.Add(New SqlParameter("@500", SqlDbType.VarChar))
@@ -232,7 +240,8 @@ Public Class ParametrosCompras_DAO
             ' The read command is disposed before the variable is reused for the insert.
             dcParams.Dispose()
 
-            sql = "insert into compras_parametros (idparametro,idempresa) values(@1,@2) "
+            sql = "insert into compras_parametros (idparametro,idempresa) " &
+                "select isnull(max(idparametro),0)+1, @2 from compras_parametros with (updlock, holdlock) "
             dcParams = db.GetSqlStringCommand(sql)
             dcParams.Parameters.Add(New SqlParameter("@1", SqlDbType.VarChar))
             dcParams.Parameters("@1").Value = _id
