@@ -17,11 +17,12 @@ Public Class ParametrosPuntos_DAO
         Dim beParametrosPuntos_BE As New ParametrosPuntos_BE
         Dim dtParametrosPuntos As New DataTable
         Dim sqlQuery As String
-        sqlQuery = "select top 1 porcentaje_puntos,idauditoria,flag_mensaje_bienvenida,bienvenida_remitente,bienvenida_asunto,bienvenida_mensaje,smtp_servidor_saliente, smtp_puerto,smtp_usuario,smtp_clave,smtp_flag_autenticacion_ssl,smtp_email_prueba,tipo_cambio,factor_importacion  ,nombre_tarjeta from puntos_parametros where codigo_estado='01' "
+        sqlQuery = "select top 1 porcentaje_puntos,idauditoria,flag_mensaje_bienvenida,bienvenida_remitente,bienvenida_asunto,bienvenida_mensaje,smtp_servidor_saliente, smtp_puerto,smtp_usuario,smtp_clave,smtp_flag_autenticacion_ssl,smtp_email_prueba,tipo_cambio,factor_importacion  ,nombre_tarjeta from puntos_parametros where codigo_estado='01' and idempresa=@idempresa "
         Dim db As New SqlDatabase(General.Conexion())
         Dim sqlCommand As DbCommand = db.GetSqlStringCommand(sqlQuery)
         Try
             sqlCommand.CommandTimeout = 100000000
+            agregarTexto(db, sqlCommand, "@idempresa", System.Configuration.ConfigurationManager.AppSettings("idempresa"))
             dtParametrosPuntos = db.ExecuteDataSet(sqlCommand).Tables(0)
             beParametrosPuntos_BE = Util.llenaEntidad(beParametrosPuntos_BE, dtParametrosPuntos)
         Catch ex As Exception
