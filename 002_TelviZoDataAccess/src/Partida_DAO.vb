@@ -166,7 +166,7 @@ Public Class Partida_DAO
                                 Dim _Tabla As DataTable
                                 Dim Row As DataRow
                                 Dim _Valor As Integer
-                                _Ope = "SELECT partida FROM m_partidas WHERE nivel=1 "
+                                _Ope = "SELECT partida FROM m_partidas WITH (UPDLOCK, HOLDLOCK) WHERE nivel=1 "
                                 UnSQLStringCommand = EnterpriseDB.GetSqlStringCommand(_Ope)
                                 UnSQLStringCommand.CommandTimeout = 100000000
                                 _Tabla = EnterpriseDB.ExecuteDataSet(UnSQLStringCommand, UnTransaction).Tables(0)
@@ -212,7 +212,7 @@ Public Class Partida_DAO
                                 ' Siblings are the rows one level below the parent that carry the
                                 ' same parent code. The next code is computed from them inside the
                                 ' same transaction as the insert.
-                                _Ope = "SELECT partida FROM m_partidas WHERE nivel='" & _Result & "' AND partida_padre=@partida_padre "
+                                _Ope = "SELECT partida FROM m_partidas WITH (UPDLOCK, HOLDLOCK) WHERE nivel='" & _Result & "' AND partida_padre=@partida_padre "
                                 UnSQLStringCommand = EnterpriseDB.GetSqlStringCommand(_Ope)
                                 EnterpriseDB.AddInParameter(UnSQLStringCommand, "@partida_padre", DbType.String, BE.Partida_Padre)
                                 UnSQLStringCommand.CommandTimeout = 100000000
@@ -443,10 +443,10 @@ Public Class Partida_DAO
                                 _Ope = ""
                                 UnSQLStringCommand.Dispose()
                                 ' After the main update succeeds, income/expense type and
-                                ' flag_obra are copied to every code that starts with this item's
-                                ' code text. Its descendants therefore inherit them. The number of
-                                ' rows touched here is not checked.
-                                _Ope = "UPDATE m_partidas SET ingreso_egreso=@ingreso_egreso,flag_obra=@flag_obra WHERE partida LIKE @partida + '%'"
+                                ' flag_obra are copied to this item and every code that starts with
+                                ' its code followed by a dot. Its descendants therefore inherit them.
+                                ' The number of rows touched here is not checked.
+                                _Ope = "UPDATE m_partidas SET ingreso_egreso=@ingreso_egreso,flag_obra=@flag_obra WHERE partida=@partida OR partida LIKE @partida + '.%'"
                                 UnSQLStringCommand = EnterpriseDB.GetSqlStringCommand(_Ope)
                                 EnterpriseDB.AddInParameter(UnSQLStringCommand, "@ingreso_egreso", DbType.String, If(BE.Ingreso_Egreso, ""))
                                 EnterpriseDB.AddInParameter(UnSQLStringCommand, "@flag_obra", DbType.String, If(BE.Flag_Obra, ""))
