@@ -47,7 +47,7 @@ Partial Public Class Pedidos_DAO
                         cmd.CommandTimeout = 100000000
                         ' Zero or several matching rows leave the transaction uncommitted and
                         ' return False.
-                        If (db.ExecuteNonQuery(cmd) = 1) Then
+                        If (db.ExecuteNonQuery(cmd, t) = 1) Then
                             exito = True
                             ' The commit comes before the reload, so a failure while loading still
                             ' throws, but the rejection stays saved.
