@@ -107,7 +107,7 @@ Partial Public Class Pedidos_DAO
                     dbTransaction.Rollback()
                     Return False
                 Catch ex As Exception
-                    dbTransaction.Rollback()
+                    If dbTransaction.Connection IsNot Nothing Then dbTransaction.Rollback()
                     ' Callers get only the message; the original exception type is not kept.
                     Throw New Exception(ex.Message)
                 End Try
