@@ -26,6 +26,7 @@ Partial Public Class Pedidos_DAO
             Using conn
                 conn.Open()
                 Dim tran As DbTransaction = conn.BeginTransaction
+                Dim confirmado As Boolean = False
                 Try
 
                     ' Zero means the caller has no audit record yet. The new one is created on
@@ -58,6 +59,7 @@ Partial Public Class Pedidos_DAO
                                 ' idpedido, so idpedido must name the same order as IDECOMMERCE
                                 ' and IDORDER.
                                 tran.Commit()
+                                confirmado = True
 
 
                                 Dim pedidocabe As Pedidos_BE
@@ -118,7 +120,7 @@ Partial Public Class Pedidos_DAO
 
 
                 Catch ex As Exception
-                    tran.Rollback()
+                    If Not confirmado Then tran.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
             End Using
