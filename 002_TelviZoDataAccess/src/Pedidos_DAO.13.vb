@@ -35,10 +35,10 @@ Partial Public Class Pedidos_DAO
                 sql = "update pedido_cabecera set idauditoria='" & idauditoria & "',codigo_estado='10' where idpedido=" & idpedido
                 Auditoria_DAO.Nuevo_Movimientos(idauditoria, 14, "CAMBIO AL ESTADO ATENDIDO", transaction)
             ElseIf cantidad1 = 0 Then
-                sql = "update pedido_cabecera set codigo_estado='25' where idpedido=" & idpedido
+                sql = "update pedido_cabecera set idauditoria='" & idauditoria & "',codigo_estado='25' where idpedido=" & idpedido
                 Auditoria_DAO.Nuevo_Movimientos(idauditoria, 2, "REGRESO AL ESTADO APROBADO", transaction)
             ElseIf cantidad1 < cantidad2 Then
-                sql = "update pedido_cabecera set codigo_estado='37' where idpedido=" & idpedido
+                sql = "update pedido_cabecera set idauditoria='" & idauditoria & "',codigo_estado='37' where idpedido=" & idpedido
                 Auditoria_DAO.Nuevo_Movimientos(idauditoria, 2, "CAMBIO AL ESTADO PARCIAL ATENDIDO", transaction)
             End If
 
