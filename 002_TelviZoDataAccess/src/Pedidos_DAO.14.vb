@@ -186,10 +186,12 @@ Partial Public Class Pedidos_DAO
               "and a.CODIGO_ESTADO not in ('05') " & _
             " and i.IDCATEGORIA not in (8)   "
 
-        ' An unset Date equals Nothing (Date.MinValue). The range is added when either bound is
-        ' set, and both bounds are then used.
-        If desde <> Nothing Or hasta <> Nothing Then
-            sCommand &= " and a.FECHA between '" & Left(MiFecha(desde), 8) & "' and '" & Left(MiFecha(hasta), 8) & "' "
+        ' An unset Date equals Nothing (Date.MinValue). Each bound is added only when it is set.
+        If desde <> Nothing Then
+            sCommand &= " and a.FECHA >= '" & Left(MiFecha(desde), 8) & "' "
+        End If
+        If hasta <> Nothing Then
+            sCommand &= " and a.FECHA <= '" & Left(MiFecha(hasta), 8) & "' "
         End If
 
         If idpersona > 0 Then
@@ -248,10 +250,12 @@ Partial Public Class Pedidos_DAO
               "left join M_FORMAPAGO fp with (nolock) on fp.CODIGO_FORPAG=a.CODIGO_FORPAG " & _
               "left join torberio_faro_reporting..DATAMART_LOGISTICA_PRODUCTOS  dat with (nolock) on dat.codigo_producto = b.codigo_producto where 1=1 "
 
-        ' Uses the same date rule as analisisPedido: the range is added when either bound differs
-        ' from Date.MinValue.
-        If desde <> Nothing Or hasta <> Nothing Then
-            sCommand &= " and a.FECHA between '" & Left(MiFecha(desde), 8) & "' and '" & Left(MiFecha(hasta), 8) & "' "
+        ' Uses the same date rule as analisisPedido: each bound is added only when it is set.
+        If desde <> Nothing Then
+            sCommand &= " and a.FECHA >= '" & Left(MiFecha(desde), 8) & "' "
+        End If
+        If hasta <> Nothing Then
+            sCommand &= " and a.FECHA <= '" & Left(MiFecha(hasta), 8) & "' "
         End If
 
         If idpersona > 0 Then
