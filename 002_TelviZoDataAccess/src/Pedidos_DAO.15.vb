@@ -6,7 +6,7 @@ Partial Public Class Pedidos_DAO
     Public Function cambiaEstado(ByVal idpedido As Integer, ByVal idauditoria As Integer, ByVal codigo_estado As String, ByVal glosa As String, ByVal campos_adicionales As String) As Boolean
         Dim cad As String
         cad = "update pedido_cabecera set  " & IIf(campos_adicionales = Nothing, "", campos_adicionales + ", ") &
-                    "  codigo_estado = @codigo_estado where IDORDER=" & idpedido
+                    "  codigo_estado = @codigo_estado where IDPEDIDO=" & idpedido
         Dim db As New SqlDatabase(BusinessEntities.General.Conexion)
         Dim comando As DbCommand = db.GetSqlStringCommand(cad)
         db.AddInParameter(comando, "@codigo_estado", DbType.String, If(codigo_estado, ""))
