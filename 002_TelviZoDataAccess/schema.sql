@@ -6444,7 +6444,11 @@ CREATE TABLE [dbo].[compras_packing_list_orden] (
     [idorden] [int] NULL
 )
 CREATE TABLE [dbo].[costo_flete_agencia_transporte] (
-    [IDAGENCIA] [int] NULL
+    [IDAGENCIA] [int] NULL,
+    [ubigeo] [varchar](6) NULL,
+    [dias_total_entrega] [int] NULL,
+    [tarifa_base_kg] [decimal](18,4) NULL,
+    [tarifa_adicional_kg] [decimal](18,4) NULL
 )
 CREATE TABLE [dbo].[datamart_calendario] (
     [fecha] [datetime] NULL

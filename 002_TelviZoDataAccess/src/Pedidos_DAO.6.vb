@@ -18,7 +18,7 @@ Partial Public Class Pedidos_DAO
         ' One parameter set per row of TB, named by the row index. SQL Server allows 2100
         ' parameters per command, so with 6 + 5 per row TB can hold at most 418 rows (6 + 2090 =
         ' 2096).
-        vSql = vSql & " insert into reposiciones_repo_temporadas ( idagencia,ubigeo,dias_total_entrega,tarifa_base_kg,tarifa_adicional_kg) "
+        vSql = vSql & " insert into COSTO_FLETE_AGENCIA_TRANSPORTE ( idagencia,ubigeo,dias_total_entrega,tarifa_base_kg,tarifa_adicional_kg) "
         Dim n As Integer = 0
         For Each DR As DataRow In TB.Rows
             vSql = vSql & If(n = 0, " values (", ", (") & "@r_idagencia" & n & ", @r_ubigeo" & n & ", @r_dias" & n & ", @r_base" & n & ", @r_adicional" & n & ")  "
@@ -47,7 +47,7 @@ Partial Public Class Pedidos_DAO
         Next
         Try
             cmd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(cmd) = 1)
+            Return (db.ExecuteNonQuery(cmd) = 1 + n)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
