@@ -50,7 +50,7 @@ Partial Public Class Pedidos_DAO
                         dbCommand.CommandTimeout = 100000000
                         ' The two updates run as one batch, so the count covers both tables. At
                         ' least one affected row is enough to go on.
-                        ok = database.ExecuteNonQuery(dbCommand) >= 1
+                        ok = database.ExecuteNonQuery(dbCommand, trans) >= 1
 
                         If ok Then
                             Dim List As New List(Of Pedidos_BE.DetalleBE)
@@ -118,21 +118,20 @@ Partial Public Class Pedidos_DAO
                                 AgregarTransferencia(objMaestro, objDetalle, trans, SecuenciaReposiciones)
                             End If
 
-                            ' result is set before the e-mail and the commit, but any exception
+                            ' result is set before the commit and the e-mail, but any exception
                             ' after this point is rethrown by the catch, so True is returned only
                             ' once Commit has succeeded.
                             result = True
 
-                            ' The e-mail goes out before the commit. SMTP errors are swallowed
-                            ' inside enviarMail and do not block the commit, but a malformed
-                            ' address throws and skips it.
+                            trans.Commit()
+
+                            ' The e-mail goes out after the commit. SMTP errors are swallowed
+                            ' inside enviarMail, but a malformed address throws.
                             If objMaestro.CONTACTO_EMAIL <> Nothing Then
                                 Dim mensaje As String = "ESTIMADO " & objMaestro.CONTACTO_NOMBRE & vbCrLf & vbCrLf & "SU PEDIDO " & objMaestro.IDPEDIDO & " HA SIDO APROBADO" & vbCrLf & vbCrLf & vbCrLf & "SALUDOS" & vbCrLf & "IT MERCADOLUZ"
                                 Dim correlo1 As String = "[PEDIDO - #" & objMaestro.IDPEDIDO & "] - APROBADO"
                                 enviarMail(objMaestro.CONTACTO_EMAIL, correlo1, mensaje)
                             End If
-
-                            trans.Commit()
 
                         End If
 
@@ -154,8 +153,7 @@ Partial Public Class Pedidos_DAO
 
     Public Function enviarMail(ByVal Para As String, ByVal Asunto As String, ByVal Mensaje As String) As Boolean
 
-        Dim mail As New MailMessage()
-        Dim smtp As New SmtpClient()
+        Using mail As New MailMessage(), smtp As New SmtpClient()
         smtp.Credentials = New System.Net.NetworkCredential("info@mercadoluz.example", "<SMTP_PASSWORD>")
         smtp.Host = "smtp.gmail.com"
         ' Port 587 with EnableSsl upgrades the connection through STARTTLS.
@@ -178,6 +176,7 @@ Partial Public Class Pedidos_DAO
         Catch ex As SmtpException
             MessageBox.Show(ex.ToString(), "Error!", MessageBoxButtons.OK)
         End Try
+        End Using
 
     End Function
 
