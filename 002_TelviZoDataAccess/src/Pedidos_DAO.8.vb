@@ -84,10 +84,14 @@ Partial Public Class Pedidos_DAO
             ' The Collection is keyed by the category text and Add rejects a repeated key, so
             ' Contains keeps exactly one entry per category in first-seen order.
             For Each row In TB.Rows
-                codigo_empresa = row("idcategoria")
-                If Not _codigo_empresa.Contains(codigo_empresa) Then
-                    _codigo_empresa.Add(codigo_empresa, codigo_empresa)
-                End If
+                Try
+                    codigo_empresa = row("idcategoria")
+                    If Not _codigo_empresa.Contains(codigo_empresa) Then
+                        _codigo_empresa.Add(codigo_empresa, codigo_empresa)
+                    End If
+                Catch ex As Exception
+                    Console.Write(ex.Message)
+                End Try
             Next
 
         Catch ex As Exception
@@ -103,7 +107,7 @@ Partial Public Class Pedidos_DAO
             _Reposiciones_Cabecera_BE.Fecha_Emision = Now
             ' The due date is 15 days after issue. An order issued on the 1st is due on the 16th.
             _Reposiciones_Cabecera_BE.Fecha_Vence = DateAdd(DateInterval.Day, 15, Now)
-            _Reposiciones_Cabecera_BE.IdAlmacen_Origen = IIf(IsDBNull(BE.IDALMACEN), 116, BE.IDALMACEN)
+            _Reposiciones_Cabecera_BE.IdAlmacen_Origen = IIf(BE.IDALMACEN = 0, 116, BE.IDALMACEN)
             _Reposiciones_Cabecera_BE.Codigo_Estado = "01"
             _Reposiciones_Cabecera_BE.IdLocal = BE.IDLOCAL
             _Reposiciones_Cabecera_BE.Flag_Automatico = "N"
@@ -189,7 +193,7 @@ Partial Public Class Pedidos_DAO
         Next
 
 
-        Return False
+        Return resultado
 
 
     End Function
@@ -233,7 +237,7 @@ Partial Public Class Pedidos_DAO
                         _Pedidos_BE.IDAUDITORIA = IIf(IsDBNull(dataReader("idauditoria")), 0, dataReader("idauditoria"))
                         _Pedidos_BE.IDEMPRESA = IIf(IsDBNull(dataReader("idempresa")), 0, dataReader("idempresa"))
                         _Pedidos_BE.UBIGEO_DINET = IIf(IsDBNull(dataReader("ubigeo_dinet")), 0, dataReader("ubigeo_dinet"))
-                        _Pedidos_BE.IDENTIFICADO = IIf(IsDBNull(dataReader("identificado")), 0, dataReader("identificado"))
+                        _Pedidos_BE.IDENTIFICADO = IIf(IsDBNull(dataReader("identificado")), "", dataReader("identificado"))
                         _Pedidos_BE.IDINTERFACE_PEDIDO = IIf(IsDBNull(dataReader("idinterface_pedido")), 0, dataReader("idinterface_pedido"))
                         _Pedidos_BE.OBS_RECHAZADO = IIf(IsDBNull(dataReader("OBS_RECHAZADO")), "", dataReader("OBS_RECHAZADO"))
                         _Pedidos_BE.FLAG_CANJE_LETRAS = IIf(IsDBNull(dataReader("FLAG_CANJE_LETRAS")), "N", dataReader("FLAG_CANJE_LETRAS"))
