@@ -42,7 +42,7 @@ Partial Public Class Pedidos_DAO
 						' Exactly one row must change. An unknown idpedido changes none, so the
 						' audit transaction is never committed and is rolled back when the
 						' connection is disposed.
-						If db.ExecuteNonQuery(dbCommand) = 1 Then
+						If db.ExecuteNonQuery(dbCommand, tx) = 1 Then
 
 							retorno = True
 							tx.Commit()
