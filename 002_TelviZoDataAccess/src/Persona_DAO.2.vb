@@ -122,8 +122,8 @@ Partial Public Class Persona_DAO
                                 For Each oDetalleTrabLocal In BE.Locales
                                     sentenciaLocal &= "insert into m_personas_trabajador_local (idpersona,idlocal) values(" & BE.IdPersona & "," & oDetalleTrabLocal.IdLocal & "); "
                                 Next
-                                If sentenciaMarca <> "" Or sentenciaLocal <> "" Then
-                                    sentenciaRelaciones = "delete from m_personas_trabajador_marca where idpersona = " & BE.IdPersona & "; delete from m_personas_trabajador_local where idpersona = " & BE.IdPersona & ";" & sentenciaMarca & sentenciaLocal
+                                sentenciaRelaciones = "delete from m_personas_trabajador_marca where idpersona = " & BE.IdPersona & "; delete from m_personas_trabajador_local where idpersona = " & BE.IdPersona & ";" & sentenciaMarca & sentenciaLocal
+                                If sentenciaRelaciones <> "" Then
                                     oDbCommand.Dispose()
                                     oDbCommand = oDatabase.GetSqlStringCommand(sentenciaRelaciones)
                                     oDbCommand.CommandTimeout = 100000000
