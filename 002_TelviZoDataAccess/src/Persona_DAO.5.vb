@@ -98,7 +98,7 @@ Partial Public Class Persona_DAO
                             & ",codigo_ubigeo_ciudad=(case when isnull(ubigeo,'')<>''then (select codigo_ubigeo from m_ubicacion_geografica with (nolock) where TIPO_UBIGEO =2 and substring(CODIGO_UBIGEO_REAL,1,4)=SUBSTRING((select CODIGO_UBIGEO_REAL from m_ubicacion_geografica with (nolock) where CODIGO_UBIGEO=ubigeo),1,4)) else 0 end) " _
                             & ",codigo_ubigeo_distrito=ubigeo " _
                             & ",cumpleanio_dia=(case when isnull(cumpleanio,'')<>'' then (substring(cumpleanio,1,2)) else '00' end) " _
-                            & ",cumpleanio_mes=(case when isnull(cumpleanio,'')<>'' then (substring(cumpleanio,3,2)) else '' end) " _
+                            & ",cumpleanio_mes=(case when isnull(cumpleanio,'')<>'' then (substring(cumpleanio,3,2)) else '00' end) " _
                             & ",idcalificacion " _
                             & ",flag_frecuencia " _
                             & ",observacion " _
