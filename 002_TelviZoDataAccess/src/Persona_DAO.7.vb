@@ -254,7 +254,7 @@ Partial Public Class Persona_DAO
 
                                 oClienteVendedoresBE = CType(it.Current, Persona_BE.clienteVendedoresBE)
                                 pClientesVendedores.Clear()
-                                sSQL_Update_Clientes_Vendedores = "update m_personas_clientes_vendedores  set idvendedor=" & ParametroSQL(pClientesVendedores, oClienteVendedoresBE.IdVendedor) & " where IdPersona =" & ParametroSQL(pClientesVendedores, oClienteVendedoresBE.IdVendedor)
+                                sSQL_Update_Clientes_Vendedores = "update m_personas_clientes_vendedores  set idvendedor=" & ParametroSQL(pClientesVendedores, oClienteVendedoresBE.IdVendedor) & " where IdPersona =" & ParametroSQL(pClientesVendedores, BE.IdPersona)
 
                             Loop
                         End If
@@ -431,7 +431,7 @@ Partial Public Class Persona_DAO
 
                                     If sSQL_Update_Clientes_Vendedores <> "" Then
                                         oDbCommand = CrearComandoSQL(oDataBase, sSQL_Update_Clientes_Vendedores, pClientesVendedores) : oDbCommand.CommandTimeout = 100000000
-                                        rptcont = oDataBase.ExecuteNonQuery(oDbCommand, dbTransaction)
+                                        oDataBase.ExecuteNonQuery(oDbCommand, dbTransaction)
                                     End If
 
                                     If rptcont = contador_contacto Then
