@@ -57,7 +57,7 @@ Partial Public Class Persona_DAO
                     db.AddInParameter(ObjCmdPer, "@direccion", DbType.String, If(BE.Direccion, ""))
                     db.AddInParameter(ObjCmdPer, "@cumpleanio", DbType.String, If(BE.Cumpleanio, ""))
                     db.AddInParameter(ObjCmdPer, "@sexo", DbType.String, If(BE.Sexo, ""))
-                    db.AddInParameter(ObjCmdPer, "@fecha_nacimiento", DbType.String, If(Definiciones.MiFecha(BE.fecha_nac.Value), ""))
+                    db.AddInParameter(ObjCmdPer, "@fecha_nacimiento", DbType.String, If(BE.fecha_nac.HasValue, CObj(Definiciones.MiFecha(BE.fecha_nac.Value)), DBNull.Value))
                     db.AddInParameter(ObjCmdPer, "@idpersona", DbType.String, CStr(BE.IdPersona))
 
                     'se ejecuta las sentencias SQL en la base de datos
@@ -317,7 +317,7 @@ Partial Public Class Persona_DAO
     ''' </summary>
     Public Shared Function buscarPersonaEnDocumentos(ByVal idPersona As Integer) As String
 
-        Dim consulta As String = "SELECT documento=(abreviado + ' '+ a.numero_documento)  from cabecera_documento a  WITH (NOLOCK) left join documentos b  WITH (NOLOCK) on a.codigo_documento=b.codigo_documento where a.idpersona='" & idPersona & "'"
+        Dim consulta As String = "SELECT documento=(isnull(abreviado,'') + ' '+ a.numero_documento)  from cabecera_documento a  WITH (NOLOCK) left join documentos b  WITH (NOLOCK) on a.codigo_documento=b.codigo_documento where a.idpersona='" & idPersona & "'"
         Dim db As Database = New SqlDatabase(General.Conexion())
         Dim objcmd As DbCommand = db.GetSqlStringCommand(consulta)
         Dim doc As String = ""
@@ -342,7 +342,7 @@ Partial Public Class Persona_DAO
     ''' </summary>
     Public Shared Function buscarPersonaEnAlmacen(ByVal idPersona As Integer) As String
 
-        Dim consulta As String = "SELECT documento=(abreviado + ' '+ a.numero_documento)  from cabecera_kardex a  WITH (NOLOCK) left join documentos b  WITH (NOLOCK) on a.codigo_documento=b.codigo_documento where a.idpersona='" & idPersona & "'"
+        Dim consulta As String = "SELECT documento=(isnull(abreviado,'') + ' '+ a.numero_documento)  from cabecera_kardex a  WITH (NOLOCK) left join documentos b  WITH (NOLOCK) on a.codigo_documento=b.codigo_documento where a.idpersona='" & idPersona & "'"
         Dim db As Database = New SqlDatabase(General.Conexion())
         Dim objcmd As DbCommand = db.GetSqlStringCommand(consulta)
         Dim doc As String = ""
@@ -366,7 +366,7 @@ Partial Public Class Persona_DAO
 
         ' TOP 1 has no ORDER BY, so which kardex document is returned is not fixed. The number
         ' passes through dbo.formatnum with '000000'.
-        Dim consulta As String = "SELECT top 1 documento=(abreviado + ' '+ dbo.formatnum(a.numero_documento,'000000'))  from cabecera_kardex a  WITH (NOLOCK) left join documentos b  WITH (NOLOCK) on a.codigo_documento=b.codigo_documento where a.idpersona=" & idPersona
+        Dim consulta As String = "SELECT top 1 documento=(isnull(abreviado,'') + ' '+ dbo.formatnum(a.numero_documento,'000000'))  from cabecera_kardex a  WITH (NOLOCK) left join documentos b  WITH (NOLOCK) on a.codigo_documento=b.codigo_documento where a.idpersona=" & idPersona
 
         Dim db As Database = New SqlDatabase(General.Conexion())
         Dim objcmd As DbCommand = db.GetSqlStringCommand(consulta)
@@ -399,6 +399,7 @@ Partial Public Class Persona_DAO
         Try
             Using objetoConexion As DbConnection = db.CreateConnection
                 objetoConexion.Open()
+                Dim objetoTransaccion As DbTransaction = objetoConexion.BeginTransaction()
                 Try
                     'se anula la persona
                     nSqlOperacion = "delete from M_PERSONAS_LOCALES where idpersona=@1 ;" & _
@@ -417,13 +418,15 @@ Partial Public Class Persona_DAO
                     obj.Parameters("@1").Value = idpersona
                     obj.CommandTimeout = 100000000
                     'se ejecuta las sentencias SQL en la base de datos
-                    If db.ExecuteNonQuery(obj) >= 1 Then
+                    If db.ExecuteNonQuery(obj, objetoTransaccion) >= 1 Then
 
                         ' The count adds up all eight DELETEs. True can therefore come from a
                         ' related table alone, even when no m_personas row matched.
                         nResultado = True
                     End If
+                    objetoTransaccion.Commit()
                 Catch ex As Exception
+                    objetoTransaccion.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
             End Using
