@@ -253,7 +253,7 @@ Public Class Plan_Contable_DAO
                         inserta = Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, BE.TipoAnexo, DbTrans)
                         If inserta = True Then
 
-                            Sql = "SELECT TOP 1 idtipoanexo FROM plan_contable_tipoanexo ORDER BY idtipoanexo DESC"
+                            Sql = "SELECT TOP 1 idtipoanexo FROM plan_contable_tipoanexo WITH (UPDLOCK, HOLDLOCK) ORDER BY idtipoanexo DESC"
                             dbCommand = Db.GetSqlStringCommand(Sql)
                             dbCommand.CommandTimeout = 100000000
 
