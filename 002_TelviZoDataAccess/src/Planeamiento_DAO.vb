@@ -59,12 +59,12 @@ Public Class Planeamiento_DAO
         "	,nro_modelos = COUNT (distinct p.codigo_padre)" & _
         "	,nro_colores = COUNT (distinct p.COLOR)  " & _
         "	,compra = isnull(sum(ingresos),0)  " & _
-        "	,costo_unit= isnull((sum(costo_movimiento)/sum(ingresos)),0) " & _
+        "	,costo_unit= isnull((sum(costo_movimiento)/nullif(sum(ingresos),0)),0) " & _
         "	,venta_uniades= isnull(sum(cantidad),0)  " & _
         "	,venta_importe= isnull(sum(importe_subtotal),0)  " & _
         "	from #TEMPPRODUCTO p" & _
-        "	left join #DATAMART_VENTAS v on v.codigo_producto collate Modern_Spanish_CI_AS = p.CODIGO_PRODUCTO" & _
-        "	left join #LOGISTICA_MOVIMIENTOS m on m.CODIGO_PRODUCTO = p.CODIGO_PRODUCTO" & _
+        "	left join (select codigo_producto, sum(cantidad) cantidad, sum(importe_subtotal) importe_subtotal from #DATAMART_VENTAS group by codigo_producto) v on v.codigo_producto collate Modern_Spanish_CI_AS = p.CODIGO_PRODUCTO" & _
+        "	left join (select CODIGO_PRODUCTO, sum(ingresos) ingresos, sum(costo_movimiento) costo_movimiento from #LOGISTICA_MOVIMIENTOS group by CODIGO_PRODUCTO) m on m.CODIGO_PRODUCTO = p.CODIGO_PRODUCTO" & _
         "	group by p.pvp_publico " & _
         "	,p.categoria " & _
         "	,p.linea " & _
@@ -99,12 +99,12 @@ Public Class Planeamiento_DAO
         "	,p.codigo_padre" & _
         "	,p.color  " & _
         "	,compra = isnull(ingresos,0)  " & _
-        "	,costo_unit=isnull((costo_movimiento/ingresos),0) " & _
+        "	,costo_unit=isnull((costo_movimiento/nullif(ingresos,0)),0) " & _
         "	,venta_uniades=isnull(cantidad,0)  " & _
         "	,venta_importe=isnull(importe_subtotal,0)  " & _
         "	from #TEMPPRODUCTO p" & _
-        "	left join #DATAMART_VENTAS v on v.codigo_producto collate Modern_Spanish_CI_AS = p.CODIGO_PRODUCTO" & _
-        "	left join #LOGISTICA_MOVIMIENTOS m on m.CODIGO_PRODUCTO = p.CODIGO_PRODUCTO" & _
+        "	left join (select codigo_producto, sum(cantidad) cantidad, sum(importe_subtotal) importe_subtotal from #DATAMART_VENTAS group by codigo_producto) v on v.codigo_producto collate Modern_Spanish_CI_AS = p.CODIGO_PRODUCTO" & _
+        "	left join (select CODIGO_PRODUCTO, sum(ingresos) ingresos, sum(costo_movimiento) costo_movimiento from #LOGISTICA_MOVIMIENTOS group by CODIGO_PRODUCTO) m on m.CODIGO_PRODUCTO = p.CODIGO_PRODUCTO" & _
         "	order by p.pvp_publico " & _
         "	,p.categoria " & _
         "	,p.linea " & _
@@ -148,13 +148,16 @@ Public Class Planeamiento_DAO
         " inner join M_MARCAS b on a.codigo_marca= b.codigo_marca " & _
         " inner join CARACTERISTICAS_ITEMS ci on ci.iditem = a.idtemporada and ci.idcaracteristica = 1 " & _
         " inner join SYS_USUARIOS su on su.codigo_usuario = a.codigo_solicitante " & _
-        " WHERE   "
+        " WHERE 1=1  "
 
         If Fecha_Inicio <> #12:00:00 AM# And Fecha_Fin <> #12:00:00 AM# Then
-            consulta &= " a.fecha_inicio >= '" & MiFecha(Fecha_Inicio.Date) & "' AND fecha_inicio <= '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
+            consulta &= " and a.fecha_inicio >= '" & MiFecha(Fecha_Inicio.Date) & "' AND fecha_inicio <= '" & MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
         End If
 
+        If pMarca <> "" Then consulta &= " and a.codigo_marca = @marca "
+
         Dim cmd As DbCommand = db.GetSqlStringCommand(consulta)
+        If pMarca <> "" Then db.AddInParameter(cmd, "@marca", DbType.String, pMarca)
         Try
             cmd.CommandTimeout = 100000000
             Return db.ExecuteDataSet(cmd).Tables(0)
@@ -556,10 +559,10 @@ Public Class Planeamiento_DAO
 
                     dr("idplan") = IdPlan
                     dr("flag_orden_compra") = "N"
-                    dr("descripcion_ba") = "FASE 1"
+                    dr("descripcion_ba") = IIf(nfase + 1 > 3, "FASE FINAL", "FASE " & (nfase + 1).ToString)
                     dr("codigo_estado") = "03"
                     dr("idauditoria") = IdAuditoria
-                    dr("fase") = 1
+                    dr("fase") = nfase + 1
                     dr("usuario_creacion") = ConfigurationManager.AppSettings("usuario_id")
                     dr("usuario_Actualizacion") = ConfigurationManager.AppSettings("usuario_id")
 
@@ -637,7 +640,7 @@ Public Class Planeamiento_DAO
                 " left join caracteristicas_items as tipo on tipo.idcaracteristica=21 and tipo.iditem = a.idtipotrabajo  " & _
                 " left join familia_lineas as fl on fl.idlinea = a.idlinea  " & _
                 " left join almacenes al on al.idalmacen =a.idalmacen  " & _
-                " WHERE  a.idplan in( " & idplan.ToString & " ) and IDPLAN_BA in (" & idplan_ba & ")"
+                " WHERE  a.idplan in( " & idplan.ToString & " ) " & If(idplan_ba <> "", "and IDPLAN_BA in (" & idplan_ba & ")", "")
 
 
         Dim cmd As DbCommand = db.GetSqlStringCommand(CadenaSQL)
@@ -853,6 +856,10 @@ Public Class Planeamiento_DAO
                               " and idplan_ba =" & dr("idplan_ba").ToString & _
                               ";  "
                     Next
+                    If CadenaSQL = "" Then
+                        tx.Rollback()
+                        Return False
+                    End If
                     cmd = db.GetSqlStringCommand(CadenaSQL)
                     cmd.CommandTimeout = 100000000
                     Dim res As Boolean = db.ExecuteNonQuery(cmd, tx) > 0
@@ -911,7 +918,7 @@ Public Class Planeamiento_DAO
                         dr("idplan").ToString & " plan BA Id :" & dr("idplan_ba").ToString, tx) Then
                             If tipoEdicion = "PLANNER" Then
                                 CadenaSQL = CadenaSQL & " UPDATE plan_detalle SET " & _
-                                                    " nro_pi=" & AgregarParametro(parametros, IIf(dr("nro_pi").ToString = "", "NULL", dr("nro_pi").ToString)) & " " & _
+                                                    " nro_pi=" & AgregarParametro(parametros, If(dr("nro_pi").ToString = "", CObj(DBNull.Value), dr("nro_pi").ToString)) & " " & _
                                                     ", costo_fob_me_real=" & IIf(dr("costo_fob_me_real").ToString = "", "NULL", dr("costo_fob_me_real")) & _
                                     " , costo_unit_mn_real=" & IIf(dr("costo_unit_mn_real").ToString = "", "NULL", dr("costo_unit_mn_real")) & _
                                  ",idsubcategoria=" & IIf(dr("idsubcategoria").ToString = "", "NULL", dr("idsubcategoria")) & _
@@ -920,7 +927,7 @@ Public Class Planeamiento_DAO
                                     ",idcolor=" & IIf(dr("idcolor").ToString = "", "NULL", dr("idcolor")) & _
                                     ",idlinea=" & IIf(dr("idlinea").ToString = "", "NULL", dr("idlinea")) & _
                                     ",idproveedor=" & IIf(dr("idproveedor").ToString = "", "NULL", dr("idproveedor")) & _
-                                    ",codigo_padre=" & AgregarParametro(parametros, IIf(dr("codigo_padre").ToString = "", "NULL", dr("codigo_padre").ToString)) & _
+                                    ",codigo_padre=" & AgregarParametro(parametros, If(dr("codigo_padre").ToString = "", CObj(DBNull.Value), dr("codigo_padre").ToString)) & _
                                                    ",usuario_actualizacion='" & ConfigurationManager.AppSettings("usuario_id") & _
                                                   "'" & _
                                                   ",fecha_actualizacion ='" & MiFecha(Date.Now) & _
@@ -1032,7 +1039,7 @@ Public Class Planeamiento_DAO
                                          ",fecha_compra_oc=" & IIf(dr("fecha_compra_oc").ToString = "01/01/1900 12:00:00 a.m.", "NULL", "'" & MiFecha(dr("fecha_compra_oc")) & "'") & _
                                          ",fecha_ampliada=" & IIf(dr("fecha_ampliada").ToString = "01/01/1900 12:00:00 a.m.", "NULL", "'" & MiFecha(dr("fecha_ampliada")) & "'") & _
                                          ",embarque=" & IIf(dr("embarque").ToString = "01/01/1900 12:00:00 a.m.", "NULL", "'" & MiFecha(dr("embarque")) & "'") & _
-                                         ",detalle_lote=" & IIf(dr("detalle_lote").ToString = "", "NULL", dr("detalle_lote")) & _
+                                         ",detalle_lote=" & AgregarParametro(parametros, If(dr("detalle_lote").ToString = "", CObj(DBNull.Value), dr("detalle_lote").ToString)) & _
                                          ",metros=" & IIf(dr("metros").ToString = "", "NULL", dr("metros")) & _
                                          ",costo=" & IIf(dr("costo").ToString = "", "NULL", dr("costo")) & _
                                          ",idcanal=" & dr("idcanal") & _
@@ -1152,7 +1159,7 @@ Public Class Planeamiento_DAO
                                         IIf(dr("fecha_compra_oc").ToString = "", "NULL", "'" & MiFecha(IIf(dr("fecha_compra_oc").ToString = "", "01/01/1900 12:00:00 a.m.", dr("fecha_compra_oc"))) & "'") & "," & _
                                         IIf(dr("fecha_ampliada").ToString = "", "NULL", "'" & MiFecha(IIf(dr("fecha_ampliada").ToString = "", "01/01/1900 12:00:00 a.m.", dr("fecha_ampliada"))) & "'") & "," & _
                                         IIf(dr("embarque").ToString = "", "NULL", "'" & MiFecha(IIf(dr("embarque").ToString = "", "01/01/1900 12:00:00 a.m.", dr("embarque"))) & "'") & ", " & _
-                                        IIf(dr("detalle_lote").ToString = "", "NULL", dr("detalle_lote")) & "," & _
+                                        AgregarParametro(parametros, If(dr("detalle_lote").ToString = "", CObj(DBNull.Value), dr("detalle_lote").ToString)) & "," & _
                                         IIf(dr("metros").ToString = "", "NULL", dr("metros")) & "," & _
                                         IIf(dr("costo").ToString = "", "NULL", dr("costo")) & "," & _
                                         IIf(dr("costo_fob_me_real").ToString = "", "NULL", dr("costo_fob_me_real")) & "," & _
