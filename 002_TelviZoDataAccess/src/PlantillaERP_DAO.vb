@@ -33,9 +33,11 @@ Public Class PlantillaERP_DAO
         Dim db As New SqlDatabase(General.Conexion)
         Dim dbCommand As DbCommand = db.GetSqlStringCommand(strsqlstring)
 
-        ' GetTempFileName creates its own empty file. The .xml path is a second file that the
-        ' caller must remove.
-        Dim Archivo As String = My.Computer.FileSystem.GetTempFileName & ".xml"
+        ' GetTempFileName creates its own empty file, which is removed here. The .xml path is a
+        ' second file that the caller must remove.
+        Dim Temporal As String = My.Computer.FileSystem.GetTempFileName
+        Dim Archivo As String = Temporal & ".xml"
+        System.IO.File.Delete(Temporal)
 
         Try
             Using dr As DbDataReader = db.ExecuteReader(dbCommand)
@@ -77,27 +79,34 @@ Public Class PlantillaERP_DAO
 
     Public Function Agregar(BE As PlantillaERP_BE) As Boolean
 
-        Dim strsqlstring As String = "SELECT idplantilla FROM erp_plantilla_consultas ORDER BY idplantilla DESC"
+        Dim strsqlstring As String = "SELECT TOP 1 idplantilla FROM erp_plantilla_consultas WITH (UPDLOCK, HOLDLOCK) ORDER BY idplantilla DESC"
         Dim db As New SqlDatabase(General.Conexion)
         Dim dbCommand As DbCommand = db.GetSqlStringCommand(strsqlstring)
         ' The new id is the highest existing id plus one, or 1 when the table is empty.
         ' Soft-deleted rows are counted, so their ids are not reused.
         Dim IDPlantillas As Integer = 1
         Try
-            Using reader As DbDataReader = db.ExecuteReader(dbCommand)
-                If reader.HasRows Then
-                    reader.Read()
-                    IDPlantillas = reader.Item("idplantilla") + 1
-                End If
-            End Using
+            Using varConexion As DbConnection = db.CreateConnection
+                varConexion.Open()
+                Dim varTransaccion As DbTransaction = varConexion.BeginTransaction()
 
-            strsqlstring = "INSERT INTO erp_plantilla_consultas (idplantilla,idtipo,codigo_usuario,plantilla,archivo,borrado) " &
-                "VALUES (" & IDPlantillas & "," & BE.IDTipo & ",@usuario,@plantilla,@archivo,0)"
-            dbCommand = db.GetSqlStringCommand(strsqlstring)
-            db.AddInParameter(dbCommand, "@usuario", DbType.String, ConfigurationManager.AppSettings("usuarioid"))
-            db.AddInParameter(dbCommand, "@plantilla", DbType.String, BE.Plantilla)
-            db.AddInParameter(dbCommand, "@archivo", DbType.String, BE.Archivo)
-            Return db.ExecuteNonQuery(dbCommand) > 0
+                Using reader As DbDataReader = db.ExecuteReader(dbCommand, varTransaccion)
+                    If reader.HasRows Then
+                        reader.Read()
+                        IDPlantillas = reader.Item("idplantilla") + 1
+                    End If
+                End Using
+
+                strsqlstring = "INSERT INTO erp_plantilla_consultas (idplantilla,idtipo,codigo_usuario,plantilla,archivo,borrado) " &
+                    "VALUES (" & IDPlantillas & "," & BE.IDTipo & ",@usuario,@plantilla,@archivo,0)"
+                dbCommand = db.GetSqlStringCommand(strsqlstring)
+                db.AddInParameter(dbCommand, "@usuario", DbType.String, ConfigurationManager.AppSettings("usuarioid"))
+                db.AddInParameter(dbCommand, "@plantilla", DbType.String, BE.Plantilla)
+                db.AddInParameter(dbCommand, "@archivo", DbType.String, BE.Archivo)
+                Dim resultado As Boolean = db.ExecuteNonQuery(dbCommand, varTransaccion) > 0
+                varTransaccion.Commit()
+                Return resultado
+            End Using
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
