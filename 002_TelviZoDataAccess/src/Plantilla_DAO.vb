@@ -46,11 +46,12 @@ Public Class Plantilla_DAO
                 ' The audit header, the audit movement and the row change share this transaction,
                 ' so all three are committed or none are.
                 Dim objTrans As DbTransaction = objCommand.BeginTransaction
+                Dim idAuditoriaPrevio As Integer = BE.IdAuditoria
 
                 Try
                     ' A new audit header is created only when the entity has none. The id is
-                    ' written back into BE, so the caller's object keeps it even when this
-                    ' transaction is later rolled back.
+                    ' written back into BE and restored to its earlier value when this
+                    ' transaction is rolled back.
                     If BE.IdAuditoria = 0 Then BE.IdAuditoria = Auditoria_DAO.Nuevo("PLANTILLAS", objTrans)
 
                     If BE.IdAuditoria > 0 Then
@@ -61,7 +62,7 @@ Public Class Plantilla_DAO
                             Dim newIdTabla As Integer = 0
 
                             'OBTENER EL ID
-                            sql = "SELECT TOP 1 idplantilla FROM plantillas ORDER BY idplantilla DESC"
+                            sql = "SELECT TOP 1 idplantilla FROM plantillas WITH (UPDLOCK, HOLDLOCK) ORDER BY idplantilla DESC"
                             Dim cmd As DbCommand = objDB.GetSqlStringCommand(sql)
                             cmd.CommandTimeout = 100000000
                             Using drLastId As DbDataReader = objDB.ExecuteReader(cmd, objTrans)
@@ -132,6 +133,8 @@ Public Class Plantilla_DAO
                     ' Any error rolls back the whole transaction before it is rethrown.
                     objTrans.Rollback()
                     Throw New Exception(ex.Message)
+                Finally
+                    If Not Nuevo Then BE.IdAuditoria = idAuditoriaPrevio
                 End Try
             End Using
         Catch ex As Exception
@@ -187,6 +190,7 @@ Public Class Plantilla_DAO
             Using objCommand As DbConnection = objDB.CreateConnection
                 objCommand.Open()
                 Dim objTrans As DbTransaction = objCommand.BeginTransaction
+                Dim idAuditoriaPrevio As Integer = BE.IdAuditoria
 
                 Try
                     If BE.IdAuditoria = 0 Then BE.IdAuditoria = Auditoria_DAO.Nuevo("PLANTILLAS", objTrans)
@@ -233,6 +237,8 @@ Public Class Plantilla_DAO
                 Catch ex As Exception
                     objTrans.Rollback()
                     Throw New Exception(ex.Message)
+                Finally
+                    If Not Actualiza Then BE.IdAuditoria = idAuditoriaPrevio
                 End Try
             End Using
 
