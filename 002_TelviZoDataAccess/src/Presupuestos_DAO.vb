@@ -28,7 +28,7 @@ Public Class Presupuestos_DAO
     Public Shared Function Nuevo(ByVal BE As Presupuesto_BE) As Integer
         ' Codes are numbered per company and project. The next code is the highest existing one
         ' plus 1, or 1 for a project's first budget.
-        Dim Consulta As String = "SELECT TOP 1 codigo_presupuesto FROM presupuesto_cabecera WHERE codigo_empresa=@codigo_empresa AND codigo_proyecto=@codigo_proyecto ORDER BY codigo_presupuesto DESC"
+        Dim Consulta As String = "SELECT TOP 1 codigo_presupuesto FROM presupuesto_cabecera WITH (UPDLOCK, HOLDLOCK) WHERE codigo_empresa=@codigo_empresa AND codigo_proyecto=@codigo_proyecto ORDER BY codigo_presupuesto DESC"
         Dim db As New SqlDatabase(General.Conexion)
         Dim dbCommand As DbCommand = db.GetSqlStringCommand(Consulta)
         db.AddInParameter(dbCommand, "@codigo_empresa", DbType.String, System.Configuration.ConfigurationManager.AppSettings("codigo_empresa"))
