@@ -91,7 +91,7 @@ Public Class Pro_Logistica_DAO
             ' string.
             Database.AddInParameter(dbCommand, "@idempresa", DbType.String, ConfigurationManager.AppSettings.Item("codigo_empresa"))
             Database.AddInParameter(dbCommand, "@codigo_producto", DbType.String, Codigo_Producto)
-            Database.AddInParameter(dbCommand, "@idalmacen", SqlDbType.Int, Codigo_Almacen)
+            Database.AddInParameter(dbCommand, "@idalmacen", DbType.Int32, Codigo_Almacen)
             ' The time part is dropped, and the dates are sent as strings formatted by MiFecha.
             Database.AddInParameter(dbCommand, "@fechaIni", DbType.String, BusinessEntities.Definiciones.MiFecha(Fecha_Incio.Date))
             Database.AddInParameter(dbCommand, "@fechafin", DbType.String, BusinessEntities.Definiciones.MiFecha(Fecha_Fin.Date))
