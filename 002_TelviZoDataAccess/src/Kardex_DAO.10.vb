@@ -152,10 +152,10 @@ Partial Public Class Kardex_DAO
                             End If
 
                         Next
-                        ' With no detail lines the header id is returned here, so the warehouse
-                        ' document counter is not advanced for such a movement.
+                        ' With no detail lines the warehouse document counter is advanced here and
+                        ' the header id is returned; 0 is returned if the update fails.
                         If sqlCmd3 = "" Then
-                            Return Linea
+                            Return IIf(Almacen_DAO.Actualiza_Numero_Documento(IIf(BE.Codigo_Documento = "008", "S", "I"), BE.IdAlmacen, Almacen_DAO.Obtener_IdAuditoria(BE.IdAlmacen), transaction, 0), Linea, 0)
                         End If
                         Cmd2 = db.GetSqlStringCommand(sqlCmd3)
                         Cmd2.CommandTimeout = 100000000
