@@ -11,6 +11,9 @@ Partial Public Class Kardex_DAO
 
 #Region "Metodos Especificos"
 
+    ' Set while the nested call for the inverse movement runs on this thread.
+    <ThreadStatic> Private Shared guardandoMovimientoInverso As Boolean
+
     ''' <summary>
     ''' Saves a stock movement and its lines and returns the new idkardex. It returns 0 when an
     ''' insert affects nothing or a counter update fails. Errors roll back and rethrow with the
@@ -38,13 +41,6 @@ Partial Public Class Kardex_DAO
 
         Dim ITEMDOC As Kardex_BE.DetalleBE
 
-        ' BE is kept in General.BETemporal for the replenishment step at the end. Nothing here
-        ' clears it, so later calls still see it in that check. In the nested call for the inverse
-        ' movement, BEMovInverso is Nothing, so the nested call is the one that reaches that step.
-        If BE.idreposicion <> 0 Then
-            General.BETemporal = BE
-        End If
-
 
         Try
             Using CN As DbConnection = db.CreateConnection()
@@ -61,7 +57,7 @@ Partial Public Class Kardex_DAO
 
                     ' The warehouse guide code is one more than the highest in the whole table, or
                     ' 1 when the table is empty. It goes on the header and on every detail line.
-                    Dim sqlNumDoc As String = "select isnull(max(codigo_guia_almacen),0)+1 from cabecera_kardex "
+                    Dim sqlNumDoc As String = "select isnull(max(codigo_guia_almacen),0)+1 from cabecera_kardex with (updlock, holdlock) "
                     Command = db.GetSqlStringCommand(sqlNumDoc)
                     Command.CommandTimeout = 100000000
                     Dim codigo_guia_almacen As Integer = db.ExecuteScalar(Command, Trans_Kardex)
@@ -427,10 +423,13 @@ Partial Public Class Kardex_DAO
 
                         ' The last partial batch runs here, and it must affect at least one row or
                         ' the movement rolls back and returns 0. With no detail lines, or a line
-                        ' count that is an exact multiple of 250, SqlTotal is empty at this point.
-                        Command2 = db.GetSqlStringCommand(SqlTotal)
-                        Command2.CommandTimeout = 1000000000
-                        If db.ExecuteNonQuery(Command2, Trans_Kardex) >= 1 Then
+                        ' count that is an exact multiple of 250, SqlTotal is empty and nothing is
+                        ' left to run.
+                        If SqlTotal <> "" Then
+                            Command2 = db.GetSqlStringCommand(SqlTotal)
+                            Command2.CommandTimeout = 1000000000
+                        End If
+                        If SqlTotal = "" OrElse db.ExecuteNonQuery(Command2, Trans_Kardex) >= 1 Then
 
                             If BE.Codigo_Documento = "005" Or BE.Codigo_Documento = "040" Then
                                 ' The series or warehouse counter is advanced only after the
@@ -465,11 +464,18 @@ Partial Public Class Kardex_DAO
                                 End If
 
                                 ' The nested call shares Trans_Kardex, so it does not commit, and
-                                ' its own Rollback or catch would end the shared transaction. It
-                                ' returns the new idkardex, which is stored as idkardex_destino on
-                                ' this header. The inverse header already points back through
-                                ' idkardex_origen.
-                                Dim IdkardexDestinoRegistrado As Integer = Nuevo(BEMovInverso, Nothing, Nothing, Nothing, Trans_Kardex, objCola)
+                                ' its own Rollback or catch ends the shared transaction; its 0 is
+                                ' returned at once. It returns the new idkardex, which is stored as
+                                ' idkardex_destino on this header. The inverse header already points
+                                ' back through idkardex_origen.
+                                Dim IdkardexDestinoRegistrado As Integer
+                                guardandoMovimientoInverso = True
+                                Try
+                                    IdkardexDestinoRegistrado = Nuevo(BEMovInverso, Nothing, Nothing, Nothing, Trans_Kardex, objCola)
+                                Finally
+                                    guardandoMovimientoInverso = False
+                                End Try
+                                If IdkardexDestinoRegistrado = 0 Then Return 0
                                 If BEMovInverso.Detalles.Count > 0 Then General.ListaDetMQ_Valor = True
                                 sSql = "update cabecera_kardex set idkardex_destino = '" & IdkardexDestinoRegistrado & "' where idkardex='" & orden & "' and idempresa='" & IIf(BE.idempresa > 0, BE.idempresa, ConfigurationManager.AppSettings("idempresa")) & "'"
                                 Command.Dispose()
@@ -548,30 +554,31 @@ Partial Public Class Kardex_DAO
                             End If
 
                             ' Trans_Kardex is not passed to these calls, and in the outermost call
-                            ' it is already committed. Delivered quantities are taken from the
-                            ' current BE's lines, while the replenishment id comes from
-                            ' General.BETemporal.
-                            If IsNothing(BEMovInverso) And Not IsNothing(General.BETemporal) Then
-                                If General.BETemporal.Codigo_Documento = "005" And General.BETemporal.idreposicion > 0 Then
+                            ' it is already committed. The nested call for the inverse movement
+                            ' skips this step. Delivered quantities are taken from the inverse
+                            ' movement's lines when there is one, else from BE's lines, while the
+                            ' replenishment id comes from BE.
+                            If Not guardandoMovimientoInverso Then
+                                If BE.Codigo_Documento = "005" And BE.idreposicion > 0 Then
                                     Dim DETsDocumentoKardex As New List(Of Kardex_BE.DetalleBE)
                                     Dim DETsDocumentoToRepos As New ReposicionesCabecera_BE.DetalleBE
                                     Dim DETsDocumentoRepos As New List(Of ReposicionesCabecera_BE.DetalleBE)
                                     Dim CabRepos As New ReposicionesCabecera_BE
                                     Dim ItemDetalleREPO As Kardex_BE.DetalleBE
 
-                                    DETsDocumentoKardex = BE.Detalles
+                                    DETsDocumentoKardex = If(IsNothing(BEMovInverso), BE.Detalles, BEMovInverso.Detalles)
                                     For Each ItemDetalleREPO In DETsDocumentoKardex
                                         DETsDocumentoToRepos = New ReposicionesCabecera_BE.DetalleBE
-                                        DETsDocumentoToRepos.IdReposicion = General.BETemporal.idreposicion
+                                        DETsDocumentoToRepos.IdReposicion = BE.idreposicion
                                         DETsDocumentoToRepos.Codigo_Producto = ItemDetalleREPO.Codigo_Producto
                                         DETsDocumentoToRepos.Cantidad_Entregada = ItemDetalleREPO.Cantidad
                                         DETsDocumentoRepos.Add(DETsDocumentoToRepos)
                                     Next
 
-                                    CabRepos.IdReposicion = General.BETemporal.idreposicion
+                                    CabRepos.IdReposicion = BE.idreposicion
                                     CabRepos.detalle = DETsDocumentoRepos
                                     Reposiciones_DAO.ActualizaTransferencia(CabRepos)
-                                    Reposiciones_DAO.ActualizaEstadoEnvioCola(General.BETemporal.idreposicion, "42")
+                                    Reposiciones_DAO.ActualizaEstadoEnvioCola(BE.idreposicion, "42")
                                 End If
                             End If
                             Return orden
@@ -583,8 +590,9 @@ Partial Public Class Kardex_DAO
                     Return 0
                 Catch ex As Exception
                     BE.IdAuditoria = 0
-                    ' When Trans was passed in, this also rolls back the caller's work.
-                    Trans_Kardex.Rollback()
+                    ' When Trans was passed in, this also rolls back the caller's work, unless
+                    ' a nested call has already ended it.
+                    If Not IsNothing(Trans_Kardex.Connection) Then Trans_Kardex.Rollback()
                     ' Only the message is kept. The original exception's type, stack and inner
                     ' exception do not reach the caller.
                     Throw New Exception(ex.Message())

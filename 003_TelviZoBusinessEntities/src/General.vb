@@ -91,9 +91,6 @@ Public Module General
     Public TB_Acceso As DataTable
     Public TBProyectos As DataTable
 
-    ' Last stock movement saved by Kardex_DAO.Nuevo, kept for its replenishment step.
-    Public BETemporal As Kardex_BE
-
     ' Queue details gathered while documents are saved, and whether there are any.
     Public ListaDetMQ As New List(Of RabbitMQ_BE.DetalleColaBE)
     Public ListaDetMQLog As New List(Of RabbitMQ_BE.DetalleColaBE)
