@@ -21,6 +21,7 @@ Partial Public Class Kardex_DAO
         Dim cont_item As Integer = 0
         Dim idkardex As Integer = 0
         Dim numero_documento As Integer = 0
+        Dim idAuditoriaOriginal As Integer = BE.IdAuditoria
         Try
 
             Using cn As DbConnection = db.CreateConnection
@@ -67,7 +68,7 @@ Partial Public Class Kardex_DAO
                              & "idpersona,nombre,glosa,codigo_estado,codigo_moneda,flag_pos,flag_diferido,flag_rapido," _
                              & "flag_recepcionado,idmovimiento,idauditoria,codigo_documento_factura,numero_documento_factura,idempresa," _
                              & "idalmacen,idtransportista,idmaquinaria,iddistribucion,direccion_entrega,idkardex_origen,idalmacen_destino,idkardex_destino,idobra,flag_consignacion,codigo_forpag,idvendedor,idkardex_consignacion,fecha_traslado,flag_precio_imponible) " _
-                             & "VALUES (@codigo_documento,@numero_serie,'" & numero_documento & "'," & "'" & Definiciones.MiFecha(BE.Fecha.Date) & "','" & BE.Tipo_Cambio_Almacen & "'," & IIf(BE.Tipo_Persona = 0, "NULL", "'" & BE.Tipo_Persona & "'") & "," & IIf(BE.IdPersona = 0, "NULL", "'" & BE.IdPersona & "'") & ",@nombre" _
+                             & "VALUES (@codigo_documento,@numero_serie,'" & numero_documento & "'," & "'" & Definiciones.MiFecha(BE.Fecha.Date) & "','" & Convert.ToString(BE.Tipo_Cambio_Almacen, System.Globalization.CultureInfo.InvariantCulture) & "'," & IIf(BE.Tipo_Persona = 0, "NULL", "'" & BE.Tipo_Persona & "'") & "," & IIf(BE.IdPersona = 0, "NULL", "'" & BE.IdPersona & "'") & ",@nombre" _
                              & ",@glosa" _
                              & ",'10',@codigo_moneda," _
                              & "'N','N','N','N'," _
@@ -151,25 +152,25 @@ Partial Public Class Kardex_DAO
                                         & "VALUES ('" & det.Secuencia & "','" & _
                                         BE.IdMovimiento & "'," _
                                         & "'" & Definiciones.MiFecha(BE.Fecha.Date) & "','01'," _
-                                       & "'" & det.Cantidad & "','" & det.Precio_Unitario & "'," _
+                                       & "'" & Convert.ToString(det.Cantidad, System.Globalization.CultureInfo.InvariantCulture) & "','" & Convert.ToString(det.Precio_Unitario, System.Globalization.CultureInfo.InvariantCulture) & "'," _
                                        & "@codigo_producto" & cont_item & ",'N'," _
                                        & "" & IIf(det.Codigo_UniMed = "", "NULL", "@codigo_unimed" & cont_item) & "," _
-                                       & "'" & BE.Tipo_Cambio_Almacen & "','" & det.Costo_Movimiento & "'," _
+                                       & "'" & Convert.ToString(BE.Tipo_Cambio_Almacen, System.Globalization.CultureInfo.InvariantCulture) & "','" & Convert.ToString(det.Costo_Movimiento, System.Globalization.CultureInfo.InvariantCulture) & "'," _
                                        & "" & IIf(BE.Tipo_Persona = 0, "NULL", "'" & BE.Tipo_Persona & "'") & "," _
                                        & "" & IIf(BE.IdPersona = 0, "NULL", "'" & BE.IdPersona & "'") & "," _
                                & "" & IIf(det.IdOrden = 0, "NULL", "'" & det.IdOrden & "'") & "," _
-                               & "'" & det.Cantidad_Atendida_Orden_Compra & "'," _
+                               & "'" & Convert.ToString(det.Cantidad_Atendida_Orden_Compra, System.Globalization.CultureInfo.InvariantCulture) & "'," _
                                & "" & IIf(det.IdRequerimiento = 0, "NULL", "'" & det.IdRequerimiento & "'") & "," _
-                               & "'" & det.Cantidad_Atendida_Requerimiento & "'," _
+                               & "'" & Convert.ToString(det.Cantidad_Atendida_Requerimiento, System.Globalization.CultureInfo.InvariantCulture) & "'," _
                                & "" & IIf(Trim(det.Partida) = "", "NULL", "@partida" & cont_item) & "," _
                                 & "'" & idkardex & "'," _
                         & "" & IIf(det.Idsolicitud = 0, "NULL", det.Idsolicitud) & "," _
-                        & "'" & det.Precio_venta & "'," _
+                        & "'" & Convert.ToString(det.Precio_venta, System.Globalization.CultureInfo.InvariantCulture) & "'," _
                         & "" & IIf(det.Idmaquinaria = 0, "NULL", det.Idmaquinaria) & ", " _
-                        & "'" & det.Porc_descuento & "'," _
-                                & "'" & det.Importe_subtotal & "'," _
-                                & "'" & det.Importe_impuesto & "'," _
-                                & "'" & det.Importe_total & "'); "
+                        & "'" & Convert.ToString(det.Porc_descuento, System.Globalization.CultureInfo.InvariantCulture) & "'," _
+                                & "'" & Convert.ToString(det.Importe_subtotal, System.Globalization.CultureInfo.InvariantCulture) & "'," _
+                                & "'" & Convert.ToString(det.Importe_impuesto, System.Globalization.CultureInfo.InvariantCulture) & "'," _
+                                & "'" & Convert.ToString(det.Importe_total, System.Globalization.CultureInfo.InvariantCulture) & "'); "
 
                                 Next
 
@@ -196,6 +197,7 @@ Partial Public Class Kardex_DAO
                                         ' A result of 0 from the series update undoes the header
                                         ' and details, so no number is consumed.
                                         If Documento_Serie_DAO.Actualiza_Numero_Actual(BE.Numero_Serie, BE.Codigo_Documento, numero_documento, trx, BE.idempresa, "", 0) = 0 Then
+                                            BE.IdAuditoria = idAuditoriaOriginal
                                             trx.Rollback()
                                             Return 0
                                         End If
@@ -204,6 +206,7 @@ Partial Public Class Kardex_DAO
                                         ' with the warehouse's own audit id. A False result undoes
                                         ' the whole movement.
                                         If Not Almacen_DAO.Actualiza_Numero_Documento(IIf(BE.Codigo_Documento = "008", "S", "I"), BE.IdAlmacen, Almacen_DAO.Obtener_IdAuditoria(BE.IdAlmacen), trx, 0) Then
+                                            BE.IdAuditoria = idAuditoriaOriginal
                                             trx.Rollback()
                                             Return 0
                                         End If
@@ -222,13 +225,15 @@ Partial Public Class Kardex_DAO
                     End If
 
                     ' Reached when the audit id, the audit movement, the header insert or the
-                    ' detail count fails. The caller receives 0.
+                    ' detail count fails. The caller receives 0 and BE keeps its own audit id.
+                    BE.IdAuditoria = idAuditoriaOriginal
                     trx.Rollback()
                     Return 0
 
                 Catch ex As Exception
                     ' Any exception undoes the whole transaction. Only the message is passed on,
                     ' in a new Exception.
+                    BE.IdAuditoria = idAuditoriaOriginal
                     trx.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
@@ -251,6 +256,7 @@ Partial Public Class Kardex_DAO
 
             Using cn As DbConnection = db.CreateConnection
                 cn.Open()
+                Dim trx As DbTransaction = cn.BeginTransaction()
                 Try
 
                     'insertando detalle
@@ -285,13 +291,15 @@ Partial Public Class Kardex_DAO
                     Next
 
                     'Inserta los detalles
-                    If db.ExecuteNonQuery(cmd) >= cont_item Then
-                        ' If fewer rows than details are reported, the function reaches its end
-                        ' without a Return and yields False.
+                    If db.ExecuteNonQuery(cmd, trx) >= cont_item Then
+                        trx.Commit()
                         Return True
                     End If
+                    ' Fewer rows than details: nothing is kept and the function yields False.
+                    trx.Rollback()
 
                 Catch ex As Exception
+                    trx.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
             End Using
