@@ -40,7 +40,7 @@ Partial Public Class Kardex_DAO
                         ' It is the highest existing number plus one, and IsNull makes the first
                         ' document 1. A company id of 0 falls back to the idempresa app setting,
                         ' as it does in the header insert.
-                        sql = "Select IsNull(MAX(NUMERO_DOCUMENTO),0) + 1 As numero_documento From cabecera_kardex with (nolock) WHERE idalmacen='" & SqlTexto(BE.IdAlmacen) & "' " & _
+                        sql = "Select IsNull(MAX(NUMERO_DOCUMENTO),0) + 1 As numero_documento From cabecera_kardex with (updlock, holdlock) WHERE idalmacen='" & SqlTexto(BE.IdAlmacen) & "' " & _
                         "AND CODIGO_DOCUMENTO = '" & SqlTexto(BE.Codigo_Documento) & "' " & _
                         "AND idempresa='" & IIf(BE.idempresa = 0, ConfigurationManager.AppSettings("idempresa"), BE.idempresa) & "'"
 
