@@ -48,7 +48,7 @@ Partial Public Class Kardex_DAO
                     ElseIf BE.Codigo_Documento = "008" Or BE.Codigo_Documento = "007" Then
                         ' Numbering runs per warehouse, document code and company. If the highest
                         ' number is 120, the result is 121. If no rows exist yet, it starts at 1.
-                        strSql = "Select IsNull(MAX(NUMERO_DOCUMENTO),0) + 1 As numero_documento From cabecera_kardex with (nolock) " &
+                        strSql = "Select IsNull(MAX(NUMERO_DOCUMENTO),0) + 1 As numero_documento From cabecera_kardex with (updlock, holdlock) " &
                   "WHERE idalmacen=@idalmacen " &
                   "AND CODIGO_DOCUMENTO = @codigo_documento " &
                   "AND idempresa=@idempresa"
@@ -152,8 +152,8 @@ Partial Public Class Kardex_DAO
                                       "@codigo_producto" & n_det & ",'N'," &
                                       "@codigo_unimed" & n_det & "," &
                                       "@tipo_cambio," &
-                                      det.Costo_Movimiento & "," &
-                                      det.Costo_MovimientoD & "," &
+                                      "@costo_movimiento" & n_det & "," &
+                                      "@costo_movimientod" & n_det & "," &
                                       "@tipo_persona," &
                                       "@idpersona," &
                                       "@idkardex," &
@@ -165,6 +165,8 @@ Partial Public Class Kardex_DAO
                             parametrosDetalle.Add(CrearParametro("@codigo_producto" & n_det, det.Codigo_Producto))
                             parametrosDetalle.Add(CrearParametro("@codigo_unimed" & n_det, IIf(det.Codigo_UniMed = "", DBNull.Value, det.Codigo_UniMed)))
                             parametrosDetalle.Add(CrearParametro("@flag_consignacion" & n_det, det.flag_consignacion))
+                            parametrosDetalle.Add(CrearParametro("@costo_movimiento" & n_det, det.Costo_Movimiento))
+                            parametrosDetalle.Add(CrearParametro("@costo_movimientod" & n_det, det.Costo_MovimientoD))
                         Next
 
                         ' This drops the trailing comma left by the last VALUES group.
