@@ -57,7 +57,7 @@ Public Class Modulo_Comercial_DAO
                 objConnection.Open()
                 Dim trx As DbTransaction = objConnection.BeginTransaction
                 Try
-                    sql = "select isnull(max(IDMODULO),0)+1 from PLANIFICACION_MODULO "
+                    sql = "select isnull(max(IDMODULO),0)+1 from PLANIFICACION_MODULO with (updlock, holdlock) "
                     objCommand = db.GetSqlStringCommand(sql)
                     objCommand.CommandTimeout = 100000000
                     codigo = db.ExecuteScalar(objCommand, trx)
