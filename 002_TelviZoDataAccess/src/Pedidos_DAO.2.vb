@@ -66,11 +66,11 @@ Partial Public Class Pedidos_DAO
                         IDPEDIDO = conPedidos.ExecuteScalar(cmdPedidos)
                         cmdPedidos.Dispose()
 
-                        sql = "SELECT isnull(max(numero_pedido),0) as pedido from PEDIDO_CABECERA WITH(NOLOCK) where idempresa='" & IIf(BE.IDEMPRESA = 0, System.Configuration.ConfigurationManager.AppSettings("idempresa"), BE.IDEMPRESA) & "'"
+                        sql = "SELECT isnull(max(numero_pedido),0) as pedido from PEDIDO_CABECERA WITH(UPDLOCK, HOLDLOCK) where idempresa='" & IIf(BE.IDEMPRESA = 0, System.Configuration.ConfigurationManager.AppSettings("idempresa"), BE.IDEMPRESA) & "'"
 
                         cmdPedidos = conPedidos.GetSqlStringCommand(sql)
                         cmdPedidos.CommandTimeout = 100000000
-                        cont = conPedidos.ExecuteScalar(cmdPedidos)
+                        cont = conPedidos.ExecuteScalar(cmdPedidos, transactionPed)
                         If cont = 0 Then
                             cont = 10000
                         Else
