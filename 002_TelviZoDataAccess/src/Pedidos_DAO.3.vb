@@ -147,11 +147,13 @@ strSQL = ""
                                 parametros.Add(New SqlParameter("@sku" & iI, "" & mBE.SKU_CLIENTE))
                                 parametros.Add(New SqlParameter("@obs" & iI, "" & mBE.obs))
                             Next
-                            dbCommand = baseDatos.GetSqlStringCommand(strSQL)
-                            dbCommand.CommandTimeout = 100000000
-                            dbCommand.Parameters.AddRange(parametros.ToArray())
                             Dim a1 As Integer
-                            a1 = baseDatos.ExecuteNonQuery(dbCommand, MiTran)
+                            If iI > 0 Then
+                                dbCommand = baseDatos.GetSqlStringCommand(strSQL)
+                                dbCommand.CommandTimeout = 100000000
+                                dbCommand.Parameters.AddRange(parametros.ToArray())
+                                a1 = baseDatos.ExecuteNonQuery(dbCommand, MiTran)
+                            End If
                             mensaje_transaccion = (a1 >= iI)
 
                             If mensaje_transaccion = True Then
@@ -337,11 +339,12 @@ BE.IDAUDITORIA = 0
             "LEFT JOIN CABECERA_DOCUMENTO E WITH (NOLOCK) " &
             "ON D.IDTRANSACCION = E.IDTRANSACCION " &
             "LEFT JOIN M_UBICACION_GEOGRAFICA_DINET F WITH (NOLOCK) " &
-            "ON A.UBIGEO_DINET = F.UBIGEO_DINET "
+            "ON A.UBIGEO_DINET = F.UBIGEO_DINET " &
+            "WHERE A.IDEMPRESA = @1 "
 
 
         If (desde <> Nothing) And (hasta <> Nothing) Then
-            strSQL = strSQL & " WHERE A.FECHA BETWEEN '" & MiFecha(desde).Substring(0, 8) & "' and '" & MiFecha(hasta).Substring(0, 8) & "'"
+            strSQL = strSQL & " AND A.FECHA BETWEEN '" & MiFecha(desde).Substring(0, 8) & "' and '" & MiFecha(hasta).Substring(0, 8) & "'"
         End If
 
         strSQL = strSQL &
