@@ -36,11 +36,11 @@ Partial Public Class Pedidos_DAO
 
 
                     str = "SELECT isnull(max(numero_pedido),0) as pedido" & _
-                               " from PEDIDO_CABECERA where idempresa=@idempresa"
+                               " from PEDIDO_CABECERA WITH (UPDLOCK, HOLDLOCK) where idempresa=@idempresa"
                     cmd = db.GetSqlStringCommand(str)
                     cmd.CommandTimeout = 100000000
                     AgregarParametroPedido(cmd, "@idempresa", IIf(BE.IDEMPRESA = 0, System.Configuration.ConfigurationManager.AppSettings("idempresa"), BE.IDEMPRESA))
-                    secuencia = db.ExecuteScalar(cmd)
+                    secuencia = db.ExecuteScalar(cmd, ctransx)
                     If secuencia = 0 Then
                         secuencia = 10000
                     Else
@@ -294,7 +294,7 @@ Partial Public Class Pedidos_DAO
                                 oDocumento_Transaccion_BE.nroPedido = BE.NUMERO_PEDIDO
                                 oDocumento_Transaccion_BE.IdSucursal = BE.IDSUCURSAL
                                 oDocumento_Transaccion_BE.IdAlmacen = BE.IDALMACEN
-                                oDocumento_Transaccion_BE.idempresa = 1
+                                oDocumento_Transaccion_BE.idempresa = BE.IDEMPRESA
                                 oDocumento_Transaccion_BE.IdAuditoria = BE.IDAUDITORIA
                                 oDocumento_Transaccion_BE.IdPersona = BE.IDPERSONA
                                 oDocumento_Transaccion_BE.Identidad = BE.numero_identidad
@@ -431,7 +431,7 @@ Partial Public Class Pedidos_DAO
                                     If odetalle.Flag_Inafecto = "S" Then
                                         odetalle.Importe_SubTotal = Format(o.IMPORTE, "n")
                                         odetalle.Importe_Impuesto = 0
-                                        odetalle.Importe_Total = Format(o.IMPORTE + _importe_impuesto, "n")
+                                        odetalle.Importe_Total = Format(o.IMPORTE, "n")
                                     Else
 
                                         If odetalle.Flag_Inafecto = "N" Then
