@@ -97,7 +97,7 @@ Partial Public Class Kardex_DAO
                         obj_Be.Codigo_forpag = IIf(IsDBNull(drd("codigo_forpag")), "", drd("codigo_forpag"))
                         obj_Be.Idvendedor = IIf(IsDBNull(drd("idvendedor")), 0, drd("idvendedor"))
                         obj_Be.Idconsignacion = IIf(IsDBNull(drd("idconsignacion")), 0, drd("idconsignacion"))
-                        obj_Be.Usuario_creador = IIf(IsDBNull(drd("usuario_creador")), 0, drd("usuario_creador"))
+                        obj_Be.Usuario_creador = IIf(IsDBNull(drd("usuario_creador")), "", drd("usuario_creador"))
                         obj_Be.Flag_separacion = IIf(IsDBNull(drd("flag_separacion")), "N", drd("flag_separacion"))
                         obj_Be.Codigo_produccion = IIf(IsDBNull(drd("codigo_produccion")), 0, drd("codigo_produccion"))
                         obj_Be.Idsucursal_referencia = IIf(IsDBNull(drd("idsucursal_referencia")), 0, drd("idsucursal_referencia"))
