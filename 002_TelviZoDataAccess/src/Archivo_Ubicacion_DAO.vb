@@ -26,9 +26,10 @@ Public Class Archivo_Ubicacion_DAO
     End Function
 
     Public Shared Function Contar_Registro(ByVal idubicacion As Integer) As Integer
-        Dim sql As String = "SELECT COUNT(idubicacion) FROM archivo_ubicacion "
+        Dim sql As String = "SELECT COUNT(idubicacion) FROM archivo_ubicacion WHERE idubicacion=@idubicacion"
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(SPM.General.Conexion())
         Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
+        db.AddInParameter(cmd, "@idubicacion", DbType.Int32, idubicacion)
         Try
             cmd.CommandTimeout = 100000000
             Return CInt(db.ExecuteScalar(cmd))

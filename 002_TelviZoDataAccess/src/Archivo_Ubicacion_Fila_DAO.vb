@@ -27,9 +27,10 @@ Public Class Archivo_Ubicacion_Fila_DAO
     End Function
 
     Public Shared Function Contar_Registro(ByVal idubicacion_fila As Integer) As Integer
-        Dim sql As String = "SELECT COUNT(idubicacion_fila) FROM archivo_ubicacion_fila "
+        Dim sql As String = "SELECT COUNT(idubicacion_fila) FROM archivo_ubicacion_fila WHERE idubicacion_fila=@idubicacion_fila"
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(SPM.General.Conexion())
         Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
+        db.AddInParameter(cmd, "@idubicacion_fila", DbType.Int32, idubicacion_fila)
         Try
             cmd.CommandTimeout = 100000000
             Return CInt(db.ExecuteScalar(cmd))

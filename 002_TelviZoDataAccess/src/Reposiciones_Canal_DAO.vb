@@ -22,10 +22,11 @@ Public Class Reposiciones_Canal_DAO
 
     End Function
     Public Shared Function Contar_Registro(ByVal idcanal As Integer) As Integer
-        Dim SQL As String = "SELECT COUNT(idcanal) FROM Reposiciones_Canal "
+        Dim SQL As String = "SELECT COUNT(idcanal) FROM Reposiciones_Canal WHERE idcanal=@idcanal"
 
         Dim dbSPOS As New SqlDatabase(General.Conexion)
         Dim dbc As DbCommand = dbSPOS.GetSqlStringCommand(SQL)
+        dbSPOS.AddInParameter(dbc, "@idcanal", DbType.Int32, idcanal)
         Try
             dbc.CommandTimeout = 100000000
             Return dbSPOS.ExecuteScalar(dbc)

@@ -23,9 +23,10 @@ Public Class Zonas_Comercial_DAO
     End Function
 
     Public Shared Function Contar_Registro(ByVal idZona As Integer) As Integer
-        Dim sql As String = "SELECT COUNT(idzona) FROM PLANIFICACION_ZONA "
+        Dim sql As String = "SELECT COUNT(idzona) FROM PLANIFICACION_ZONA WHERE idzona=@idzona"
         Dim db As New SqlDatabase(General.Conexion())
         Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
+        db.AddInParameter(cmd, "@idzona", DbType.Int32, idZona)
         Try
             cmd.CommandTimeout = 100000000
             Return db.ExecuteScalar(cmd)
