@@ -228,14 +228,14 @@ Public Class Programa_DAO
                                     Case DataRowState.Deleted
                                         ' The current values of a deleted DataRow cannot be read.
                                         ' RejectChanges restores the row so codigo_curso can be
-                                        ' read, which also leaves the row no longer marked Deleted
-                                        ' in TBDet.
+                                        ' read, and Delete then marks it deleted again in TBDet.
                                         drw.RejectChanges()
                                         sSQL_Det = sSQL_Det + _
                                             "DELETE FROM m_programas_cursos " _
                                             & "WHERE codigo_programa='" & BE.Codigo_Programa & "'" _
                                             & " AND codigo_curso=@codigo_curso" & totalIADU & "; "
                                         Par_Det.Add("@codigo_curso" & totalIADU, Texto_Param(drw("codigo_curso")))
+                                        drw.Delete()
                                     Case DataRowState.Modified
                                         sSQL_Det = sSQL_Det + _
                                            "UPDATE m_programas_cursos SET " _

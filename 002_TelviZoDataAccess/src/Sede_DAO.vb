@@ -207,6 +207,7 @@ Public Class Sede_DAO
                                             "DELETE FROM m_sede_ubicacion " & _
                                             "WHERE codigo_sede='" & BE.Codigo_Sede & "' AND codigo_ubicacion=@codigo_ubicacion" & nDet & "; "
                                         parametros.Add("@codigo_ubicacion" & nDet, dr("codigo_ubicacion").ToString())
+                                        dr.Delete()
                                     Case DataRowState.Modified
                                         sSQLdetalle = sSQLdetalle & _
                                                 "UPDATE m_sede_ubicacion SET " & _
