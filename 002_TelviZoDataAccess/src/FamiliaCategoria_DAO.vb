@@ -616,7 +616,9 @@ Public Class FamiliaCategoria_DAO
 
     Public Shared Function Lista_Todas_CB2(ByVal filtro As String) As DataTable
         Dim cn As New SqlDatabase(BusinessEntities.General.Conexion)
-        Dim sql As String = "select distinct idcategoria,categoria from vw_parametro_surtidos where idcategoria is not null order by categoria"
+        Dim sql As String = "select distinct idcategoria,categoria from vw_parametro_surtidos where idcategoria is not null "
+        If filtro <> "" Then sql &= " and  " & filtro
+        sql &= " order by categoria"
         Dim cmd As DbCommand
 
         cmd = cn.GetSqlStringCommand(sql)

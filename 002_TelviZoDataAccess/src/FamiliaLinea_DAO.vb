@@ -406,7 +406,9 @@ Public Class FamiliaLinea_DAO
     Public Shared Function Lista_Todas_Lineas2(ByVal filtro As String, ByVal Flag_SC As Boolean)
         Dim db As New SqlDatabase(IIf(Flag_SC = True, Configuration.ConfigurationManager.AppSettings("conexion_central"), General.Conexion))
         Dim dbCommand As DbCommand
-        Dim strQuery As String = " select distinct idlinea,linea,IDCATEGORIA from vw_parametro_surtidos with(nolock)  where idlinea is not null order by linea "
+        Dim strQuery As String = " select distinct idlinea,linea,IDCATEGORIA from vw_parametro_surtidos with(nolock)  where idlinea is not null "
+        If filtro <> "" Then strQuery &= " and  " & filtro
+        strQuery &= " order by linea "
         dbCommand = db.GetSqlStringCommand(strQuery)
         Try
             dbCommand.CommandTimeout = 100000000

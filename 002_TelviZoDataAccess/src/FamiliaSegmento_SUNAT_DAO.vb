@@ -525,7 +525,9 @@ Public Class FamiliaSegmento_SUNAT_DAO
     Public Shared Function Lista_Todas_CB2(filtro As String) As DataTable
         Dim cmd As DbCommand
         Dim db As New SqlDatabase(General.Conexion)
-        Dim strSQL As String = "select distinct idcategoria,categoria from vw_parametro_surtidos where idcategoria is not null order by categoria"
+        Dim strSQL As String = "select distinct idcategoria,categoria from vw_parametro_surtidos where idcategoria is not null "
+        If filtro <> "" Then strSQL &= " and  " & filtro
+        strSQL &= " order by categoria"
 
         cmd = db.GetSqlStringCommand(strSQL)
 
