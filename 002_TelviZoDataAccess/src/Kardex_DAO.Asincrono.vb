@@ -21,7 +21,7 @@ Partial Public Class Kardex_DAO
                 Dim idempresa As Object = IIf(cab.idempresa = 0, ConfigurationManager.AppSettings("idempresa"), cab.idempresa)
 
                 ' Exits (008) and entries (007) are numbered per warehouse, document and company.
-                oDbCommand = db.GetSqlStringCommand("SELECT ISNULL(MAX(numero_documento),0)+1 FROM cabecera_kardex WITH (nolock) " &
+                oDbCommand = db.GetSqlStringCommand("SELECT ISNULL(MAX(numero_documento),0)+1 FROM cabecera_kardex WITH (updlock, holdlock) " &
                                                     "WHERE idalmacen=@idalmacen AND codigo_documento=@codigo_documento AND idempresa=@idempresa")
                 AgregarParametro(oDbCommand, "@idalmacen", cab.IdAlmacen)
                 AgregarParametro(oDbCommand, "@codigo_documento", cab.Codigo_Documento)
