@@ -324,10 +324,10 @@ Public Class Kardex_POS_DAO
                               "','01'," & _
                               IIf(BE.Codigo_Auxiliar = 0, "NULL", "'" & BE.Codigo_Auxiliar & "'") & _
                               "," & _
-                              "'" & BE.Nombre & "','" & BE.Glosa & Documento & "','01'," & _
+                              "'" & Replace(BE.Nombre, "'", "''") & "','" & Replace(BE.Glosa & Documento, "'", "''") & "','01'," & _
                             "'" & MiFecha(Now) & "','" & ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'," & _
                             "" & _
-                            IIf(IsDBNull(Codigo_Movimiento_Caja), "NULL", "'" + CType(Codigo_Movimiento_Caja, String) + "'") & _
+                            IIf(Codigo_Movimiento_Caja = 0, "NULL", "'" + CType(Codigo_Movimiento_Caja, String) + "'") & _
                             "," + _
                             "'N','N','N'," + _
                             "" & _
@@ -511,10 +511,10 @@ Public Class Kardex_POS_DAO
                               "','01'," & _
                               IIf(BE.Codigo_Auxiliar = 0, "NULL", "'" & BE.Codigo_Auxiliar & "'") & _
                               "," & _
-                              "'" & BE.Nombre & "','" & BE.Glosa & Documento & "','01'," & _
+                              "'" & Replace(BE.Nombre, "'", "''") & "','" & Replace(BE.Glosa & Documento, "'", "''") & "','01'," & _
                             "'" & MiFecha(Now) & "','" & ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'," & _
                             "" & _
-                            IIf(IsDBNull(Codigo_Movimiento_Caja), "NULL", "'" + CType(Codigo_Movimiento_Caja, String) + "'") & _
+                            IIf(Codigo_Movimiento_Caja = 0, "NULL", "'" + CType(Codigo_Movimiento_Caja, String) + "'") & _
                             "," + _
                             "'N','N','N'," + _
                             "" & _
@@ -761,6 +761,7 @@ Public Class Kardex_POS_DAO
                     Numero_Documento = dr("numero_documento") + 1
                 End While
             Else
+                dr.Close()
                 Return 0
 
             End If
@@ -773,7 +774,7 @@ Public Class Kardex_POS_DAO
             sqlcommando1 = "" + _
             "INSERT INTO cabecera_kardex (CODIGO_EMPRESA,CODIGO_GUIA_ALMACEN,CODIGO_ALMACEN,CODIGO_DOCUMENTO,NUMERO_SERIE,NUMERO_DOCUMENTO,FECHA,TIPO_AUXILIAR,CODIGO_AUXILIAR,NOMBRE,GLOSA,CODIGO_ESTADO," + _
             "FECHA_CREACION, USUARIO_CREACION, MAQUINA_CREACION,CODIGO_MOVIMIENTO_CAJA,FLAG_POS,CODIGO_MOVIMIENTO,FLAG_DIFERIDO)" + _
-            " VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" + CType(Codigo_Guia_Almacen, String) + "','" & BE.Codigo_Almacen & "','" & BE.Codigo_Documento & "',1,'" & CType(Numero_Documento, String) & "','" & MiFecha(BE.Fecha.Date) & "','" & "01" & "','" & CType(BE.Codigo_Auxiliar, String) & "','" & "PUNTO DE VENTA" & "','" & BE.Glosa & Documento & "','01'," & _
+            " VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" + CType(Codigo_Guia_Almacen, String) + "','" & BE.Codigo_Almacen & "','" & BE.Codigo_Documento & "',1,'" & CType(Numero_Documento, String) & "','" & MiFecha(BE.Fecha.Date) & "','" & "01" & "','" & CType(BE.Codigo_Auxiliar, String) & "','" & "PUNTO DE VENTA" & "','" & Replace(BE.Glosa & Documento, "'", "''") & "','01'," & _
             "'" + MiFecha(Now) + "','" + ConfigurationManager.AppSettings("usuario_id") & "','" + Maquina() & "','" + CType(Codigo_Movimiento_Caja, String) + "','" & "N" & "','" + BE.Codigo_Movimiento + "','" & "N" & "')"
 
             sqlcommando = db.GetSqlStringCommand(sqlcommando1)
@@ -795,7 +796,7 @@ Public Class Kardex_POS_DAO
 
 
         Catch ex As Exception
-            Return 0
+            Throw New Exception(ex.Message)
         End Try
 
     End Function
@@ -836,6 +837,7 @@ Public Class Kardex_POS_DAO
                     Numero_Documento = dr("numero_documento") + 1
                 End While
             Else
+                dr.Close()
                 Return 0
             End If
             dr.Close()
@@ -868,7 +870,7 @@ Public Class Kardex_POS_DAO
                 If Codigo_Guia_Almacen_ant > 0 Then
                     cmm2 = "delete from detalle_kardex where codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa_central") & "' and codigo_almacen='" & BE.Alm_Pos & "' and codigo_guia_almacen='" & CType(Codigo_Guia_Almacen_ant, String) & "'"
                     cm2 = db.GetSqlStringCommand(cmm2)
-                    If db.ExecuteNonQuery(cm2, transaction) Then
+                    If db.ExecuteNonQuery(cm2, transaction) >= 0 Then
                         cm2.Dispose()
                         cmm2 = ""
                         cmm2 = "delete from cabecera_kardex where codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa_central") & "' and codigo_almacen='" & BE.Alm_Pos & "' and codigo_guia_almacen='" & CType(Codigo_Guia_Almacen_ant, String) & "'"
@@ -883,7 +885,7 @@ Public Class Kardex_POS_DAO
             sqlcommando1 = "" + _
             "INSERT INTO cabecera_kardex (CODIGO_EMPRESA,CODIGO_GUIA_ALMACEN,CODIGO_ALMACEN,CODIGO_DOCUMENTO,NUMERO_SERIE,NUMERO_DOCUMENTO,FECHA,TIPO_AUXILIAR,CODIGO_AUXILIAR,GLOSA,CODIGO_ESTADO," + _
             "FECHA_CREACION, USUARIO_CREACION, MAQUINA_CREACION,CODIGO_TRANSACCION_DESTINO,FLAG_POS,CODIGO_MOVIMIENTO,flag_diferido,flag_rapido,nombre)" + _
-            " VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa_central") & "','" + CType(Codigo_Guia_Almacen, String) + "','" & BE.Codigo_Almacen & "','" & BE.Codigo_Documento & "',1,'" & CType(Numero_Documento, String) & "','" & MiFecha(BE.Fecha.Date) & "','" & "01" & "','" & CType(BE.Codigo_Auxiliar, String) & "','" & BE.Glosa & Documento & "','" & BE.Codigo_Estado & "'," & _
+            " VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa_central") & "','" + CType(Codigo_Guia_Almacen, String) + "','" & BE.Codigo_Almacen & "','" & BE.Codigo_Documento & "',1,'" & CType(Numero_Documento, String) & "','" & MiFecha(BE.Fecha.Date) & "','" & "01" & "','" & CType(BE.Codigo_Auxiliar, String) & "','" & Replace(BE.Glosa & Documento, "'", "''") & "','" & BE.Codigo_Estado & "'," & _
             "'" + MiFecha(Now) + "','" + ConfigurationManager.AppSettings("usuario_id") & "','" + Maquina() + "','" + CType(Codigo_Transaccion, String) & "','" & "S" & "','" + BE.Codigo_Movimiento + "','" & "N" & "','" & "N" & "','')"
 
             sqlcommando = db.GetSqlStringCommand(sqlcommando1)
@@ -973,7 +975,7 @@ Public Class Kardex_POS_DAO
                     "INSERT INTO cabecera_kardex (CODIGO_EMPRESA,CODIGO_GUIA_ALMACEN,CODIGO_ALMACEN,CODIGO_DOCUMENTO,NUMERO_SERIE,NUMERO_DOCUMENTO,FECHA,NOMBRE,GLOSA,CODIGO_ESTADO,CODIGO_INVENTARIO,FECHA_CREACION, USUARIO_CREACION, MAQUINA_CREACION,Codigo_Movimiento,FLAG_POS,FLAG_DIFERIDO,FLAG_RAPIDO)" + _
                     " VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" + CType(Codigo_Guia_Almacen, String) + "','" & BE.Codigo_Almacen & "'," + _
                     "'" & BE.Codigo_Documento & "',1,'" & CType(Numero_Documento, String) + "','" + MiFecha(BE.Fecha.Date) + _
-                    "'," & IIf(BE.Nombre = "", "NULL", "'" + BE.Nombre + "'") & ",'" + BE.Glosa & "','01'," & IIf(BE.Codigo_Inventario = 0, "NULL", "'" + CType(BE.Codigo_Inventario, String) + "'") & "," + _
+                    "'," & IIf(BE.Nombre = "", "NULL", "'" + Replace(BE.Nombre, "'", "''") + "'") & ",'" + Replace(BE.Glosa, "'", "''") & "','01'," & IIf(BE.Codigo_Inventario = 0, "NULL", "'" + CType(BE.Codigo_Inventario, String) + "'") & "," + _
                     "'" + MiFecha(Now) + "','" + ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'," & _
                     "" & IIf(BE.Codigo_Movimiento = "", "NULL", "'" + BE.Codigo_Movimiento + "'") & ",'N','N','N')"
 
@@ -1043,18 +1045,18 @@ Public Class Kardex_POS_DAO
                                     sqlcommando0 = db.GetSqlStringCommand(sqlcommand_saldo_stock)
 
                                     If db.ExecuteNonQuery(sqlcommando0, tx) = Reg_afec_update_Almacen Then
-                                        tx.Commit()
                                         sqlcommando1 = db.GetSqlStringCommand(sqlcommand2)
-                                        If db.ExecuteNonQuery(sqlcommando1) >= Reg_afec_insert Then
+                                        If db.ExecuteNonQuery(sqlcommando1, tx) >= Reg_afec_insert Then
+                                            tx.Commit()
                                             Return Numero_Documento
                                         End If
                                     End If
 
                                 Else
 
-                                    tx.Commit()
                                     sqlcommando1 = db.GetSqlStringCommand(sqlcommand2)
-                                    If db.ExecuteNonQuery(sqlcommando1) >= Reg_afec_insert Then
+                                    If db.ExecuteNonQuery(sqlcommando1, tx) >= Reg_afec_insert Then
+                                        tx.Commit()
                                         Return Numero_Documento
                                     End If
                                 End If
@@ -1072,7 +1074,7 @@ Public Class Kardex_POS_DAO
                 End Try
             End Using
         Catch ex As Exception
-            Return 0
+            Throw New Exception(ex.Message)
         End Try
 
     End Function
@@ -1170,7 +1172,7 @@ Public Class Kardex_POS_DAO
                     "INSERT INTO cabecera_kardex (CODIGO_EMPRESA,CODIGO_GUIA_ALMACEN,CODIGO_ALMACEN,CODIGO_DOCUMENTO,NUMERO_SERIE,NUMERO_DOCUMENTO,FECHA,NOMBRE,GLOSA,CODIGO_ESTADO,CODIGO_INVENTARIO,FECHA_CREACION, USUARIO_CREACION, MAQUINA_CREACION,codigo_guia_almacen_origen,codigo_guia_almacen_destino,codigo_guia_tipo,codigo_almacen_transferencia,codigo_almacen_origen,Codigo_Movimiento,FLAG_POS,FLAG_DIFERIDO,FLAG_RAPIDO)" + _
                     " VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" + CType(Codigo_Guia_Almacen1, String) + "','" & BE.Codigo_Almacen & "'," + _
                     "'" & BE.Codigo_Documento & "',1,'" & CType(Numero_Documento1, String) + "','" + MiFecha(BE.Fecha.Date) + _
-                    "'," & IIf(BE.Nombre = "", "NULL", "'" + BE.Nombre + "'") & ",'" + BE.Glosa & "','01','" & CType(BE.Codigo_Inventario, String) & "'," + _
+                    "'," & IIf(BE.Nombre = "", "NULL", "'" + Replace(BE.Nombre, "'", "''") + "'") & ",'" + Replace(BE.Glosa, "'", "''") & "','01','" & CType(BE.Codigo_Inventario, String) & "'," + _
                     "'" + MiFecha(Now) + "','" + ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'," & _
                     "" & IIf(BE.Tipo_Mov_I_S = "I", "'" & CType(Codigo_Guia_Almacen2, String) & "'", "NULL") & "," & _
                     "" & IIf(BE.Tipo_Mov_I_S = "S", "'" & CType(Codigo_Guia_Almacen2, String) & "'", "NULL") & "," & _
@@ -1186,7 +1188,7 @@ Public Class Kardex_POS_DAO
                     "INSERT INTO cabecera_kardex (CODIGO_EMPRESA,CODIGO_GUIA_ALMACEN,CODIGO_ALMACEN,CODIGO_DOCUMENTO,NUMERO_SERIE,NUMERO_DOCUMENTO,FECHA,NOMBRE,GLOSA,CODIGO_ESTADO,CODIGO_INVENTARIO,FECHA_CREACION, USUARIO_CREACION, MAQUINA_CREACION,codigo_guia_almacen_origen,codigo_guia_almacen_destino,codigo_guia_tipo,codigo_almacen_transferencia,codigo_almacen_origen,Codigo_Movimiento,FLAG_POS,FLAG_DIFERIDO,FLAG_RAPIDO)" + _
                     " VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" + CType(Codigo_Guia_Almacen2, String) + "','" & BE.Codigo_Almacen_Transferencia & "'," + _
                     "'" & BE.Codigo_Documento_Tranferencia & "',1,'" & CType(Numero_Documento2, String) + "','" + MiFecha(BE.Fecha.Date) + _
-                    "'," & IIf(BE.Nombre = "", "NULL", "'" + BE.Nombre + "'") & ",'" + BE.Glosa & "','01','" & CType(BE.Codigo_Inventario, String) & "'," + _
+                    "'," & IIf(BE.Nombre = "", "NULL", "'" + Replace(BE.Nombre, "'", "''") + "'") & ",'" + Replace(BE.Glosa, "'", "''") & "','01','" & CType(BE.Codigo_Inventario, String) & "'," + _
                     "'" + MiFecha(Now) + "','" + ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'," + _
                     "" & IIf(BE.Tipo_Mov_I_S = "I", "NULL", "'" + CType(Codigo_Guia_Almacen1, String) + "'") & "," & _
                     "" & IIf(BE.Tipo_Mov_I_S = "S", "NULL", "'" + CType(Codigo_Guia_Almacen1, String) + "'") & "," & _
@@ -1302,7 +1304,7 @@ Public Class Kardex_POS_DAO
                 End Try
             End Using
         Catch ex As Exception
-            Return 0
+            Throw New Exception(ex.Message)
         End Try
 
     End Function
@@ -1381,9 +1383,7 @@ Public Class Kardex_POS_DAO
                 Return -1
             End If
         Catch ex As Exception
-            transaction.Rollback()
-
-            Return -1
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
