@@ -802,4 +802,739 @@ Public Class BibliotecaTests1
             "@e", CStr(empresa), "@a", almacen))
     End Sub
 
+    ' Job 20: a transfer out of one warehouse saves both headers and advances the exit counter of
+    ' the origin and the entry counter of the destination, whose number the counterpart takes.
+    <Fact>
+    Public Sub Kardex_DAO_Nuevo_Tranferencia_Ajuste_graba_la_transferencia_y_sus_contadores()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim origen As Integer = azar.Next(1000, 100000)
+        Dim destino As Integer = origen + 100000
+        SqlServerStandIn.Ejecutar("INSERT INTO almacenes_empresas (idalmacen,idempresa,num_ingreso,num_salida) VALUES (@a,@e,7,3)", "@a", origen, "@e", idempresa)
+        SqlServerStandIn.Ejecutar("INSERT INTO almacenes_empresas (idalmacen,idempresa,num_ingreso,num_salida) VALUES (@a,@e,11,5)", "@a", destino, "@e", idempresa)
+        Dim transferencia As New Kardex_BE With {.IdAlmacen = origen, .Idalmacen_destino = destino, .Tipo_movimiento = "S", .Codigo_Documento = "008",
+            .Fecha = Today, .Nombre = "TRASLADO", .Glosa = "TRANSFERENCIA", .IdMovimiento = 4,
+            .Detalles = New List(Of Kardex_BE.DetalleBE) From {New Kardex_BE.DetalleBE With {.Secuencia = 1, .Codigo_Producto = "P'01", .Cantidad = 2D, .Precio_Unitario = 5D}}}
+
+        Assert.Equal(4, Kardex_DAO.Nuevo_Tranferencia_Ajuste(transferencia))
+
+        Assert.Equal(4, CInt(SqlServerStandIn.Ejecutar("SELECT num_salida FROM almacenes_empresas WHERE idalmacen=@a AND idempresa=@e", "@a", origen, "@e", idempresa)))
+        Assert.Equal(12, CInt(SqlServerStandIn.Ejecutar("SELECT num_ingreso FROM almacenes_empresas WHERE idalmacen=@a AND idempresa=@e", "@a", destino, "@e", idempresa)))
+        Assert.Equal("008", CStr(SqlServerStandIn.Ejecutar("SELECT codigo_documento FROM cabecera_kardex WHERE codigo_almacen=@d AND codigo_empresa=@e", "@d", CStr(destino), "@e", CStr(idempresa))))
+        Assert.Equal(12, CInt(SqlServerStandIn.Ejecutar("SELECT numero_documento FROM cabecera_kardex WHERE codigo_almacen=@d AND codigo_empresa=@e", "@d", CStr(destino), "@e", CStr(idempresa))))
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_kardex WHERE codigo_producto='P''01' AND codigo_empresa=@e", "@e", CStr(idempresa))))
+    End Sub
+
+    ' Job 24: a product of a purchase order received in two warehouses gets the attended quantity
+    ' of each warehouse on its own order line.
+    <Fact>
+    Public Sub Kardex_DAO_actualizaAtencionOC_atiende_cada_almacen_de_la_orden()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idorden As Integer = azar.Next(100000, 1000000)
+        Dim almacen1 As Integer = azar.Next(1000, 100000)
+        Dim almacen2 As Integer = almacen1 + 100000
+        SqlServerStandIn.Ejecutar("INSERT INTO compras_orden_cabecera (idorden,idempresa,codigo_estado,idauditoria) VALUES (@o,@e,'31',0)", "@o", idorden, "@e", idempresa)
+        For Each almacen As Integer In {almacen1, almacen2}
+            SqlServerStandIn.Ejecutar("INSERT INTO compras_orden_detalle (idorden,codigo_producto,idalmacen,cantidad,cantidad_atendida,codigo_estado,idsolicitud) VALUES (@o,'OC1',@a,10,0,'01',0)", "@o", idorden, "@a", almacen)
+        Next
+        For Each recibido In {New With {.Almacen = almacen1, .Cantidad = 4}, New With {.Almacen = almacen2, .Cantidad = 6}}
+            SqlServerStandIn.Ejecutar("INSERT INTO cabecera_kardex (idempresa,idalmacen,codigo_estado) VALUES (@e,@a,'01')", "@e", idempresa, "@a", recibido.Almacen)
+            Dim idkardex As Integer = CInt(SqlServerStandIn.Ejecutar("SELECT MAX(idkardex) FROM cabecera_kardex WHERE idalmacen=@a", "@a", recibido.Almacen))
+            SqlServerStandIn.Ejecutar("INSERT INTO detalle_kardex (idkardex,secuencia,codigo_producto,cantidad,idorden,codigo_estado) VALUES (@k,1,'OC1',@c,@o,'01')", "@k", idkardex, "@c", recibido.Cantidad, "@o", idorden)
+        Next
+
+        Kardex_DAO.actualizaAtencionOC(idorden)
+
+        Assert.Equal(4D, CDec(SqlServerStandIn.Ejecutar("SELECT cantidad_atendida FROM compras_orden_detalle WHERE idorden=@o AND idalmacen=@a", "@o", idorden, "@a", almacen1)))
+        Assert.Equal(6D, CDec(SqlServerStandIn.Ejecutar("SELECT cantidad_atendida FROM compras_orden_detalle WHERE idorden=@o AND idalmacen=@a", "@o", idorden, "@a", almacen2)))
+    End Sub
+
+    ' Job 20: movements without lines. The first note of a code in a warehouse finds no earlier
+    ' number (0); a saved movement whose lines are all removed is saved; an old POS movement
+    ' without lines still advances the warehouse counter, so the next one takes a new number.
+    <Fact>
+    Public Sub Kardex_DAO_movimientos_sin_lineas_numeran_y_se_graban()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idmovimiento As Integer = azar.Next(1000, 100000)
+        SqlServerStandIn.Ejecutar("INSERT INTO almacenes_movimientos (idmovimiento,movimiento_almacen,entrada_salida,flag_requiere_costo) VALUES (@m,'INGRESO POR COMPRA','I','S')", "@m", idmovimiento)
+        Dim idalmacen As Integer = PrepararAlmacen(idempresa)
+
+        Assert.Equal(0, Kardex_DAO.maximoNroParte("009", idalmacen))
+
+        Dim movimiento As Kardex_BE = Ingreso(idalmacen, idmovimiento)
+        movimiento.IdKardex = Kardex_DAO.Nuevo(Ingreso(idalmacen, idmovimiento))
+        movimiento.Detalles = New List(Of Kardex_BE.DetalleBE)
+        Assert.True(Kardex_DAO.Actualiza(movimiento))
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_kardex WHERE idkardex=@k", "@k", movimiento.IdKardex)))
+
+        Dim antiguo As Kardex_BE = Ingreso(idalmacen, idmovimiento)
+        antiguo.Detalles = New List(Of Kardex_BE.DetalleBE)
+        Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
+        Using cn As Common.DbConnection = db.CreateConnection()
+            cn.Open()
+            Dim tx As Common.DbTransaction = cn.BeginTransaction()
+            Assert.True(Kardex_DAO.Nuevo_pos_antiguo(antiguo, 0, tx) > 0)
+            tx.Commit()
+        End Using
+        Assert.Equal(9, CInt(SqlServerStandIn.Ejecutar("SELECT num_ingreso FROM almacenes_empresas WHERE idalmacen=@a", "@a", idalmacen)))
+    End Sub
+
+    ' Job 20: on a machine whose culture writes decimals with a comma, a movement updated in the
+    ' caller's transaction keeps its fractional exchange rate and quantities.
+    <Fact>
+    Public Sub Kardex_DAO_Actualiza_guarda_los_decimales_en_cualquier_cultura()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idmovimiento As Integer = azar.Next(1000, 100000)
+        SqlServerStandIn.Ejecutar("INSERT INTO almacenes_movimientos (idmovimiento,movimiento_almacen,entrada_salida,flag_requiere_costo) VALUES (@m,'INGRESO POR COMPRA','I','S')", "@m", idmovimiento)
+        Dim idalmacen As Integer = PrepararAlmacen(idempresa)
+        Dim movimiento As Kardex_BE = Ingreso(idalmacen, idmovimiento)
+        movimiento.IdKardex = Kardex_DAO.Nuevo(Ingreso(idalmacen, idmovimiento))
+        movimiento.Tipo_Cambio_Almacen = 3.75D
+        movimiento.Detalles(0).Cantidad = 2.5D
+        movimiento.Detalles(0).Precio_Unitario = 10.25D
+        Dim cultura As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Try
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("es-ES")
+            Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
+            Using cn As Common.DbConnection = db.CreateConnection()
+                cn.Open()
+                Dim tx As Common.DbTransaction = cn.BeginTransaction()
+                Assert.Equal(movimiento.IdKardex, Kardex_DAO.Actualiza(movimiento, tx))
+                tx.Commit()
+            End Using
+        Finally
+            Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+
+        Assert.Equal(3.75D, CDec(SqlServerStandIn.Ejecutar("SELECT tipo_cambio_almacen FROM cabecera_kardex WHERE idkardex=@k", "@k", movimiento.IdKardex)))
+        Assert.Equal(2.5D, CDec(SqlServerStandIn.Ejecutar("SELECT cantidad FROM detalle_kardex WHERE idkardex=@k AND secuencia=1", "@k", movimiento.IdKardex)))
+        Assert.Equal(10.25D, CDec(SqlServerStandIn.Ejecutar("SELECT precio_unitario FROM detalle_kardex WHERE idkardex=@k AND secuencia=1", "@k", movimiento.IdKardex)))
+    End Sub
+
+    Private Function MovimientoSinCosto() As Integer
+        Dim idmovimiento As Integer = azar.Next(200000, 900000)
+        SqlServerStandIn.Ejecutar("INSERT INTO almacenes_movimientos (idmovimiento,movimiento_almacen,entrada_salida,flag_requiere_costo) VALUES (@m,'INGRESO POR COMPRA','I','S')", "@m", idmovimiento)
+        Return idmovimiento
+    End Function
+
+    ' Job 20: a movement of exactly 250 lines is saved with all its lines.
+    <Fact>
+    Public Sub Kardex_DAO_Nuevo_con_250_lineas_las_graba_todas()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idalmacen As Integer = PrepararAlmacen(idempresa)
+        Dim entrada As Kardex_BE = Ingreso(idalmacen, MovimientoSinCosto())
+        entrada.Detalles = Enumerable.Range(1, 250).Select(Function(i) New Kardex_BE.DetalleBE With {.Secuencia = i, .Codigo_Producto = "P" & i, .Cantidad = 1D, .Precio_Unitario = 2D}).ToList()
+
+        Dim idkardex As Integer = Kardex_DAO.Nuevo(entrada)
+
+        Assert.True(idkardex > 0)
+        Assert.Equal(250, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_kardex WHERE idkardex=@k", "@k", idkardex)))
+    End Sub
+
+    ' Job 20: a replenishment guide (005) marks its replenishment delivered; a later movement without
+    ' a replenishment leaves that replenishment as it is.
+    <Fact>
+    Public Sub Kardex_DAO_Nuevo_sin_reposicion_no_toca_la_reposicion_de_la_guia_anterior()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idalmacen As Integer = PrepararAlmacen(idempresa)
+        Dim idmovimiento As Integer = MovimientoSinCosto()
+        Dim idreposicion As Integer = azar.Next(100000, 900000)
+        SqlServerStandIn.Ejecutar("INSERT INTO documentos_series (idempresa,codigo_documento,numero_serie,numero_actual,codigo_estado,flag_transferencia_tiendas) VALUES (@e,'005',1,0,'01','N')", "@e", idempresa)
+        SqlServerStandIn.Ejecutar("INSERT INTO REPOSICIONES_CABECERA (IDREPOSICION,CODIGO_ESTADO) VALUES (@r,'10')", "@r", idreposicion)
+        SqlServerStandIn.Ejecutar("INSERT INTO REPOSICIONES_DETALLE (IDREPOSICION,IDITEM,CODIGO_PRODUCTO,CANTIDAD_ENTREGADA) VALUES (@r,1,'P001',0)", "@r", idreposicion)
+        Dim guia As Kardex_BE = Ingreso(idalmacen, idmovimiento)
+        guia.Codigo_Documento = "005"
+        guia.idempresa = idempresa
+        guia.idreposicion = idreposicion
+        Assert.True(Kardex_DAO.Nuevo(guia) > 0)
+        Assert.Equal(5D, CDec(SqlServerStandIn.Ejecutar("SELECT CANTIDAD_ENTREGADA FROM REPOSICIONES_DETALLE WHERE IDREPOSICION=@r", "@r", idreposicion)))
+
+        Dim entrada As Kardex_BE = Ingreso(idalmacen, idmovimiento)
+        entrada.Detalles(0).Cantidad = 9D
+        Assert.True(Kardex_DAO.Nuevo(entrada) > 0)
+
+        Assert.Equal(5D, CDec(SqlServerStandIn.Ejecutar("SELECT CANTIDAD_ENTREGADA FROM REPOSICIONES_DETALLE WHERE IDREPOSICION=@r", "@r", idreposicion)))
+    End Sub
+
+    ' Job 20: a movement whose inverse movement cannot advance its series returns 0 and leaves nothing.
+    <Fact>
+    Public Sub Kardex_DAO_Nuevo_con_inverso_que_no_numera_devuelve_0_sin_guardar_nada()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idalmacen As Integer = PrepararAlmacen(idempresa)
+        Dim inverso As Kardex_BE = Ingreso(idalmacen, MovimientoSinCosto())
+        inverso.Codigo_Documento = "005"
+
+        Assert.Equal(0, Kardex_DAO.Nuevo(Ingreso(idalmacen, MovimientoSinCosto()), inverso))
+
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM cabecera_kardex WHERE idalmacen=@a", "@a", idalmacen)))
+        Assert.Equal(7, CInt(SqlServerStandIn.Ejecutar("SELECT num_ingreso FROM almacenes_empresas WHERE idalmacen=@a", "@a", idalmacen)))
+    End Sub
+
+    ' Job 20: on a machine whose culture writes decimals with a comma, the POS movement and the
+    ' consignment keep their fractional costs, quantities and exchange rate.
+    <Fact>
+    Public Sub Kardex_DAO_POS_y_consignacion_guardan_los_decimales_en_cualquier_cultura()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idalmacen As Integer = PrepararAlmacen(idempresa)
+        Dim cultura As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Dim idpos, idconsignacion As Integer
+        Try
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("es-ES")
+            Dim pos As Kardex_BE = Ingreso(idalmacen, MovimientoSinCosto())
+            pos.Detalles(0).Costo_Movimiento = 2.5D
+            pos.Detalles(0).Costo_MovimientoD = 0.75D
+            Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
+            Using cn As Common.DbConnection = db.CreateConnection()
+                cn.Open()
+                Dim trx As Common.DbTransaction = cn.BeginTransaction()
+                idpos = Kardex_DAO.Nuevo_POS(pos, 0, trx)
+                trx.Commit()
+            End Using
+
+            Dim consignacion As Kardex_BE = Ingreso(idalmacen, MovimientoSinCosto())
+            consignacion.Tipo_Cambio_Almacen = 3.75D
+            consignacion.Detalles(0).Cantidad = 2.5D
+            idconsignacion = Kardex_DAO.NuevaConsignacion(consignacion)
+        Finally
+            Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+
+        Assert.Equal(2.5D, CDec(SqlServerStandIn.Ejecutar("SELECT costo_movimiento FROM detalle_kardex WHERE idkardex=@k AND secuencia=1", "@k", idpos)))
+        Assert.Equal(0.75D, CDec(SqlServerStandIn.Ejecutar("SELECT costo_movimientod FROM detalle_kardex WHERE idkardex=@k AND secuencia=1", "@k", idpos)))
+        Assert.Equal(3.75D, CDec(SqlServerStandIn.Ejecutar("SELECT tipo_cambio_almacen FROM cabecera_kardex WHERE idkardex=@k", "@k", idconsignacion)))
+        Assert.Equal(2.5D, CDec(SqlServerStandIn.Ejecutar("SELECT cantidad FROM detalle_kardex WHERE idkardex=@k AND secuencia=1", "@k", idconsignacion)))
+    End Sub
+
+    ' Job 18: a quick sale to a customer whose name holds a quote saves, its stock exit keeps the name;
+    ' a guide-style exit without cash movement (0, as Nuevo_Guia_Despacho passes) stores none.
+    <Fact>
+    Public Sub Kardex_POS_DAO_Nuevo_graba_nombre_con_apostrofo_y_sin_movimiento_de_caja()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        PrepararCaja(empresa, "01", True)
+        Dim venta As DocumentoVenta_BE = VentaRapida("P001")
+        venta.Descripcion_Auxiliar = "D'ANGELO"
+        Dim salida As Kardex_POS_BE = SalidaPos("01", "P001")
+        salida.Nombre = "D'ANGELO"
+
+        ' A failure shows a message box before it is thrown: the watcher closes it.
+        Using vigia As New TiendaDePrueba.Vigia
+            Assert.Equal("001-0000042", DocumentoVentaDAO.Nuevo(venta, salida, Nothing, Nothing, Nothing, False))
+        End Using
+        Assert.Equal("D'ANGELO", SqlServerStandIn.Ejecutar("SELECT nombre FROM cabecera_kardex WHERE codigo_empresa=@e", "@e", empresa))
+
+        Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
+        Using cn As Common.DbConnection = db.CreateConnection()
+            cn.Open()
+            Dim tx As Common.DbTransaction = cn.BeginTransaction()
+            Using vigia As New TiendaDePrueba.Vigia
+                Assert.True(Kardex_POS_DAO.Nuevo(SalidaPos("01", "P001"), 0, "", tx))
+            End Using
+            tx.Commit()
+        End Using
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM cabecera_kardex WHERE codigo_empresa=@e AND codigo_movimiento_caja IS NULL", "@e", empresa)))
+    End Sub
+
+    ' Job 18: a sale header for a warehouse without counter gives 0 and leaves the caller's
+    ' transaction usable; a central re-send whose earlier header has no lines replaces that header.
+    <Fact>
+    Public Sub Kardex_POS_DAO_NuevoVenta_Cabecera_deja_la_transaccion_y_reemplaza_la_cabecera_central()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim previa As String = ConfigurationManager.AppSettings("codigo_empresa_central")
+        ConfigurationManager.AppSettings.Set("codigo_empresa_central", empresa)
+        Try
+            Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
+            Using vigia As New TiendaDePrueba.Vigia, cn As Common.DbConnection = db.CreateConnection()
+                cn.Open()
+                Dim tx As Common.DbTransaction = cn.BeginTransaction()
+                Assert.Equal(0, Kardex_POS_DAO.NuevoVenta_Cabecera(SalidaPos("09", "P001"), 5, "001-0000005", tx))
+                Assert.Equal(0, Kardex_POS_DAO.NuevoVenta_Cabecera_SedeCentral("N", SalidaPos("09", "P001"), 5, "001-0000005", tx, General.Conexion()))
+                Assert.Equal(0, CInt(db.ExecuteScalar(db.GetSqlStringCommand("SELECT COUNT(*) FROM m_almacenes WHERE codigo_almacen='09'"), tx)))
+                tx.Rollback()
+            End Using
+
+            PrepararCaja(empresa, "01", True)
+            SqlServerStandIn.Ejecutar("INSERT INTO cabecera_kardex (codigo_empresa,codigo_guia_almacen,codigo_almacen,codigo_documento,codigo_movimiento_caja,codigo_movimiento) VALUES (@e,3,'01','002',77,'12')", "@e", empresa)
+            Dim reenvio As Kardex_POS_BE = SalidaPos("01", "P001")
+            reenvio.Alm_Pos = "01" : reenvio.Codigo_Movimiento_Caja = "77" : reenvio.Codigo_Movimiento = "12" : reenvio.Codigo_Estado = "01"
+            Using vigia As New TiendaDePrueba.Vigia, cn As Common.DbConnection = db.CreateConnection()
+                cn.Open()
+                Dim tx As Common.DbTransaction = cn.BeginTransaction()
+                Assert.Equal(4, Kardex_POS_DAO.NuevoVenta_Cabecera_SedeCentral("S", reenvio, 900, "001-0000042", tx, General.Conexion()))
+                tx.Commit()
+            End Using
+            Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM cabecera_kardex WHERE codigo_empresa=@e AND codigo_guia_almacen=3", "@e", empresa)))
+        Finally
+            ConfigurationManager.AppSettings.Set("codigo_empresa_central", previa)
+        End Try
+    End Sub
+
+    ' Job 22: a consignment settlement from the 15th to the 28th, entered on a day-first machine,
+    ' keeps its dates.
+    <Fact>
+    Public Sub Liquidaciones_DAO_nuevaLiquidacion_guarda_las_fechas_en_cualquier_cultura()
+        Dim empresa As Integer = NuevaEmpresa()
+        Dim lineas As DataTable = ComoTabla("liquidacion_detalle")
+        lineas.Columns.Add("IDEMPRESA")
+        lineas.Columns.Add("SUCURSAL")
+        lineas.Columns.Add("PRODUCTO")
+        Dim fila As DataRow = lineas.NewRow()
+        fila("FECHA") = New Date(2026, 3, 20) : fila("IDSUCURSAL") = 1 : fila("DOCUMENTO") = "F 001-000245" : fila("CODIGO_PRODUCTO") = "LQ2" : fila("CANTIDAD") = 2D
+        lineas.Rows.Add(fila)
+        Dim cultura As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Try
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("es-PE")
+            Assert.True(New Liquidaciones_DAO().nuevaLiquidacion(lineas, New Date(2026, 3, 15), New Date(2026, 3, 28), "5", "0", CStr(empresa)))
+        Finally
+            Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+
+        Dim id As Integer = CInt(lineas.Rows(0)("idliquidacion"))
+        Assert.Equal(New Date(2026, 3, 15), CDate(SqlServerStandIn.Ejecutar("SELECT fechainicio FROM liquidacion_cabecera WHERE idliquidacion=@i AND idempresa=@e", "@i", id, "@e", empresa)))
+        Assert.Equal(New Date(2026, 3, 28), CDate(SqlServerStandIn.Ejecutar("SELECT fechafin FROM liquidacion_cabecera WHERE idliquidacion=@i AND idempresa=@e", "@i", id, "@e", empresa)))
+    End Sub
+
+    ' Job 10: the quick sale prices a product that has its own row and its parent's row in the list:
+    ' the product's own price wins, and a product priced only through its parent takes the parent's.
+    <Fact>
+    Public Sub ListaPrecio_DAO_traerPrecioPorProducto_prefiere_el_precio_del_producto()
+        Dim idlista As Integer = azar.Next(100000, 999999)
+        Dim padre As String = "F" & idlista, hijo As String = "H" & idlista, hermano As String = "S" & idlista
+        SqlServerStandIn.Ejecutar("INSERT INTO m_moneda (codigo_moneda,moneda,abreviado) SELECT '01','SOLES','S/' WHERE NOT EXISTS (SELECT 1 FROM m_moneda WHERE codigo_moneda='01')")
+        SqlServerStandIn.Ejecutar("INSERT INTO lista_precios_cabecera (idlista,lista,codigo_moneda,codigo_estado) VALUES (@l,'TIENDA','01','01')", "@l", idlista)
+        SqlServerStandIn.Ejecutar("INSERT INTO PRODUCTOS (CODIGO_PRODUCTO,PRODUCTO,CODIGO_PADRE) VALUES (@h,'POLO M',@p)", "@h", hijo, "@p", padre)
+        SqlServerStandIn.Ejecutar("INSERT INTO PRODUCTOS (CODIGO_PRODUCTO,PRODUCTO,CODIGO_PADRE) VALUES (@h,'POLO L',@p)", "@h", hermano, "@p", padre)
+        SqlServerStandIn.Ejecutar("INSERT INTO lista_precios_detalle_item (idlista,idprecio,codigo_producto,precio,porc_descuento) VALUES (@l,1,@h,45,5)", "@l", idlista, "@h", hijo)
+        SqlServerStandIn.Ejecutar("INSERT INTO lista_precios_detalle_item (idlista,idprecio,codigo_producto,precio,porc_descuento) VALUES (@l,1,@p,40,0)", "@l", idlista, "@p", padre)
+
+        Dim precio As Hashtable = ListaPrecio_DAO.traerPrecioPorProducto(idlista, 1, hijo)
+        Assert.Equal(45D, CDec(precio("precio")))
+        Assert.Equal(5D, CDec(precio("porc_descuento")))
+        Assert.Equal(40D, CDec(ListaPrecio_DAO.traerPrecioPorProducto(idlista, 1, hermano)("precio")))
+    End Sub
+
+    ' Job 22: editing a list whose grid added a product (its detail row has no idlista yet) keeps the
+    ' new product's detail beside the old one.
+    <Fact>
+    Public Sub ListaPrecio_DAO_Actualiza_graba_los_productos_nuevos()
+        Dim productos As DataTable = ComoTabla("lista_precios_detalle")
+        productos.Rows.Add(productos.NewRow())
+        productos.Rows(0)("codigo_producto") = "AC1"
+        Dim precios As DataTable = ComoTabla("lista_precios_detalle_item")
+        For i As Integer = 8 To 18
+            precios.Columns.Add("descriptiva" & i).SetOrdinal(i)
+        Next
+        Dim fila As DataRow = precios.NewRow()
+        fila("idprecio") = 1 : fila("codigo_producto") = "AC1" : fila("precio") = 30D : fila("porc_descuento") = 0D
+        precios.Rows.Add(fila)
+        Dim lista As New ListaPrecio_BE With {.Lista = "CATALOGO", .Codigo_Moneda = "01", .Flag_Maestro = "N"}
+        Assert.True(ListaPrecio_DAO.nuevo(lista, precios, productos))
+        Dim idlista As Integer = CInt(precios.Rows(0)("idlista"))
+
+        ' the grid's layout of traerListaPreciosDetalleItem: 15 descriptive columns (8 to 22)
+        Dim items As DataTable = ComoTabla("lista_precios_detalle_item")
+        For i As Integer = 8 To 22
+            items.Columns.Add("descriptiva" & i).SetOrdinal(i)
+        Next
+        For Each producto As String In {"AC1", "AC2"}
+            fila = items.NewRow()
+            fila("idlista") = idlista : fila("idprecio") = 1 : fila("codigo_producto") = producto : fila("precio") = 30D : fila("porc_descuento") = 0D
+            items.Rows.Add(fila)
+        Next
+        Dim detalles As DataTable = ComoTabla("lista_precios_detalle")
+        detalles.Rows.Add(idlista, "AC1")
+        detalles.Rows.Add(DBNull.Value, "AC2")
+        lista.IdLista = idlista
+
+        Assert.True(ListaPrecio_DAO.Actualiza(lista, items, detalles))
+
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM lista_precios_detalle WHERE idlista = @l AND codigo_producto = 'AC2'", "@l", idlista)))
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM lista_precios_detalle WHERE idlista = @l", "@l", idlista)))
+    End Sub
+
+    ' Job 22: a list in soles saved under a culture with a decimal comma keeps its product and generic
+    ' prices; a product then removed from the grid and saved leaves the caller's table.
+    <Fact>
+    Public Sub Lista_Precio_DAO_Nuevo_y_Actualiza_con_coma_decimal()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        ConfigurationManager.AppSettings.Set("tipo_cambio_pos", "4")
+        Dim lista As New Lista_Precio_BE With {.Lista = "OUTLET", .Abreviado = "OUT", .Codigo_Moneda = "01", .Flag_Vigente = "S",
+            .Flag_Precio_Editable = "N", .Flag_Descuento_Editable = "N", .Flag_PuntoVenta = "S", .Flag_Exportacion = "N", .Codigo_Almacen = "01"}
+        Dim productos As DataTable = PreciosDeProducto("P001", 12.5D)
+        Dim cultura As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Try
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("es-ES")
+            Assert.True(Lista_Precio_DAO.Nuevo(lista, productos, PreciosDeProducto("G001", 12.5D), Nothing, Nothing))
+        Finally
+            Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+
+        For Each columna As String In {"codigo_producto", "codigo_generico"}
+            Assert.Equal(12.5D, CDec(SqlServerStandIn.Ejecutar("SELECT precio_unitario_mn FROM detalle_lista_precios WHERE codigo_empresa=@e AND codigo_lista=1 AND " & columna & " IS NOT NULL", "@e", empresa)))
+            Assert.Equal(3.125D, CDec(SqlServerStandIn.Ejecutar("SELECT precio_unitario_me FROM detalle_lista_precios WHERE codigo_empresa=@e AND codigo_lista=1 AND " & columna & " IS NOT NULL", "@e", empresa)))
+        Next
+
+        lista.Codigo_Lista = "1"
+        productos.AcceptChanges()
+        productos.Rows(0).Delete()
+        Assert.True(Lista_Precio_DAO.Actualiza(lista, productos, Nothing, Nothing, Nothing))
+        productos.AcceptChanges()
+        Assert.Empty(productos.Rows)
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_lista_precios WHERE codigo_empresa=@e AND codigo_lista=1 AND codigo_producto='P001'", "@e", empresa)))
+    End Sub
+
+    ' Job 22: a local list is replaced by a central list of another code: the copied rows take the
+    ' local code.
+    <Fact>
+    Public Sub Lista_Precio_DAO_Actualiza_copia_la_lista_central_con_el_codigo_local()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim central As String = ConfigurationManager.ConnectionStrings("CENTRAL").ConnectionString
+        Dim previo As String = ConfigurationManager.AppSettings("conexion_central")
+        ConfigurationManager.AppSettings.Set("conexion_central", central)
+        Try
+            SqlServerStandIn.Ejecutar("INSERT INTO detalle_lista_precios (codigo_empresa,codigo_lista,secuencia,codigo_producto,precio_unitario) VALUES (@e,3,1,'VIEJO',10)", "@e", empresa)
+            Using cn As New SqlClient.SqlConnection(central)
+                cn.Open()
+                Using cmd As New SqlClient.SqlCommand("INSERT INTO detalle_lista_precios (codigo_empresa,codigo_lista,secuencia,codigo_producto,precio_unitario) VALUES (@e,8,1,'NUEVO',25)", cn)
+                    cmd.Parameters.AddWithValue("@e", empresa)
+                    cmd.ExecuteNonQuery()
+                End Using
+            End Using
+
+            Assert.True(Lista_Precio_DAO.Actualiza(3, 8))
+
+            Assert.Equal("NUEVO", SqlServerStandIn.Ejecutar("SELECT codigo_producto FROM detalle_lista_precios WHERE codigo_empresa=@e AND codigo_lista=3", "@e", empresa))
+            Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_lista_precios WHERE codigo_empresa=@e AND codigo_lista=8", "@e", empresa)))
+        Finally
+            ConfigurationManager.AppSettings.Set("conexion_central", previo)
+        End Try
+    End Sub
+
+    ' MotorPromociones_DAO .vb/.3/.4: the manual-discount promotion of another
+    ' company than 1 is active for its branch; the status update closes every promotion it is
+    ' given; a promotion ending at 23:59:59 of the last day of the range is listed; several ids
+    ' in one string find the branches and lines of each.
+    <Fact>
+    Public Sub MotorPromociones_DAO_promociones_de_otra_empresa_y_hasta_fin_de_dia()
+        Dim empresa As Integer = azar.Next(100, 999), sucursal As Integer = azar.Next(100000, 999999)
+        Dim manual As Integer = azar.Next(2000000, 8000000), otra As Integer = manual + 1
+        SqlServerStandIn.Ejecutar("INSERT INTO promocion_motor_tipo_promocion (idtipo_promocion,glosa,tipo_promocion) VALUES (@t,'DSCTO','Descuento Manual')", "@t", manual)
+        For Each motor As Integer In {manual, otra}
+            SqlServerStandIn.Ejecutar("INSERT INTO promocion_motor_cabecera (idmotor,idtipo_promocion,descripcion,codigo_estado,fecha_inicio,fecha_fin) VALUES (@m,@t,'CYBER','01',@i,@f)",
+                                      "@m", motor, "@t", manual, "@i", Date.Today.AddDays(-5), "@f", Date.Today.AddDays(1).AddSeconds(-1))
+            SqlServerStandIn.Ejecutar("INSERT INTO promocion_motor_sucursales (idmotor,idempresa,idsucursal) VALUES (@m,@e,@s)", "@m", motor, "@e", empresa, "@s", sucursal)
+            SqlServerStandIn.Ejecutar("INSERT INTO promocion_motor_parametros (idmotor,idmotor_parametro,flag_categorias,flag_acumula_puntos,flag_lista_productos,flag_marca,flag_temporadas,flag_tipocompra,flag_lista_negra,flag_convenios,flag_tipo_compra,flag_global,flag_dni,flag_manual) " &
+                                      "VALUES (@m,@m,'S','N','N','N','N','N','N','N','N','N','N','S')", "@m", motor)
+            SqlServerStandIn.Ejecutar("INSERT INTO promocion_motor_categorias_lineas (idmotor,secuencia,idcategoria,idlinea,descuento) VALUES (@m,1,3,@m,10)", "@m", motor)
+        Next
+        Dim dao As New MotorPromociones_DAO
+
+        Assert.Equal(2, dao.TraerPromocionesDelDiaPorSucursal(empresa, sucursal).Count)
+        Assert.Equal(2, dao.TraerSucursalesPorMotorIds(manual & "," & otra).Rows.Count)
+        Assert.Equal(2, dao.TraerCategoriasLineasPorMotorIds(manual & ", " & otra).Rows.Count)
+        Dim filtro As String = "IDMOTOR IN (" & manual & "," & otra & ")"
+        Assert.Equal(2, dao.TraerTodos(Date.Today.AddDays(-5), Date.Today).Select(filtro).Length)
+        Assert.Equal(2, dao.TraerTodosQueTienenFechaFin(Date.Today.AddDays(-5), Date.Today).Select(filtro).Length)
+
+        Dim cerrar As New DataTable
+        cerrar.Columns.Add("idmotor", GetType(Integer))
+        cerrar.Rows.Add(manual)
+        cerrar.Rows.Add(otra)
+        Assert.True(dao.ActualizarEstados(cerrar))
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM promocion_motor_cabecera WHERE idmotor IN (@a,@b) AND codigo_estado='05'", "@a", manual, "@b", otra)))
+    End Sub
+
+    ' Movimiento_Cuenta_Banco_DAO .vb/.4/.5/.9: movements without detail lines
+    ' are saved; the opening balance of a range with no bank or account selected covers every
+    ' account; a cash document's movements are deleted without a caller's transaction.
+    <Fact>
+    Public Sub Movimiento_Cuenta_Banco_DAO_graba_y_anula_movimientos()
+        NuevaEmpresa()
+        Dim cuenta As String = "G5" & azar.Next(100000, 999999)
+        Dim movimiento = Function() New Movimiento_Cuenta_Banco_BE With {.Codigo_Banco = "002", .Cuenta_Banco = cuenta, .Fecha = New Date(2031, 4, 2),
+            .Ingreso_Egreso = "I", .Descripcion = "DEPOSITO", .Tipo_Cambio = 3.8D, .Importe = 100D, .Responsable = "TESORERIA", .Documento = "D",
+            .Detalles = New List(Of Movimiento_Cuenta_Banco_BE.DetalleBE)}
+        Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Using cn As Common.DbConnection = db.CreateConnection()
+            cn.Open()
+            Dim tr As Common.DbTransaction = cn.BeginTransaction()
+            Assert.Equal(1, Movimiento_Cuenta_Banco_DAO.Nuevo(movimiento(), 0, False, tr))
+            Assert.True(Movimiento_Cuenta_Banco_DAO.Nuevo(New List(Of Movimiento_Cuenta_Banco_BE) From {movimiento()}, 0, False, 0, tr))
+            tr.Commit()
+        End Using
+        SqlServerStandIn.Ejecutar("INSERT INTO movimiento_cuenta_banco (idempresa,codigo_banco,cuenta_banco,movimiento,fecha,ingreso_egreso,importe) VALUES (@e,'003','OTRA',1,@f,'I',50)",
+                                  "@e", ConfigurationManager.AppSettings("idempresa"), "@f", New Date(2031, 4, 2))
+
+        Dim lista As DataTable = Movimiento_Cuenta_Banco_DAO.Listar_Todos_Cabecera(New Date(2031, 5, 1), New Date(2031, 5, 31), 0, 0, "", "", "", "")
+        Assert.Equal(250D, CDec(lista.Rows(0)("campo_calculado")))
+
+        SqlServerStandIn.Ejecutar("UPDATE movimiento_cuenta_banco SET idtransaccion=77 WHERE idempresa=@e AND cuenta_banco=@c", "@e", ConfigurationManager.AppSettings("idempresa"), "@c", cuenta)
+        Assert.True(Movimiento_Cuenta_Banco_DAO.Elimina(77, "002", cuenta))
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM movimiento_cuenta_banco WHERE idempresa=@e AND cuenta_banco=@c", "@e", ConfigurationManager.AppSettings("idempresa"), "@c", cuenta)))
+    End Sub
+
+    ' Matricula_Curso_DAO: saving an opening whose price table holds an
+    ' unchanged, a modified and a deleted tier writes the changes, and the deleted tier stays
+    ' deleted in the caller's table.
+    <Fact>
+    Public Sub Matricula_Curso_DAO_graba_la_apertura_con_sus_tarifas()
+        NuevaEmpresa()
+        Dim tarifas As New DataTable
+        tarifas.Columns.Add("clases_mes", GetType(Integer))
+        tarifas.Columns.Add("importe_total", GetType(Decimal))
+        tarifas.Rows.Add(4, 100D)
+        tarifas.Rows.Add(8, 180D)
+        tarifas.Rows.Add(12, 250D)
+        Dim apertura As New Matricula_Curso_BE With {.Codigo_Curso = 5, .Min_Alumnos = 3, .Max_Alumnos = 20, .Codigo_Estado = "01"}
+        Assert.True(Matricula_Curso_DAO.Nuevo(apertura, tarifas))
+        tarifas.AcceptChanges()
+
+        apertura.Codigo_Matricula = "1"
+        tarifas.Rows(1)("importe_total") = 170D
+        tarifas.Rows(2).Delete()
+        Assert.True(Matricula_Curso_DAO.Actualiza(apertura, tarifas))
+
+        Assert.Equal(DataRowState.Deleted, tarifas.Rows(2).RowState)
+        Dim guardadas As String = CStr(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM matricula_curso_precio WHERE codigo_empresa=@e AND codigo_matricula=1", "@e", ConfigurationManager.AppSettings("codigo_empresa")))
+        Assert.Equal("2", guardadas)
+        Assert.Equal(170D, CDec(SqlServerStandIn.Ejecutar("SELECT importe_total FROM matricula_curso_precio WHERE codigo_empresa=@e AND codigo_matricula=1 AND clases_mes=8", "@e", ConfigurationManager.AppSettings("codigo_empresa"))))
+    End Sub
+
+    ' Jobs 5 and 31: the sale and points settings are those of the configured company, and saving the
+    ' loaded sale settings keeps the sales-note document.
+    <Fact>
+    Public Sub ParametrosComercialVenta_y_Puntos_son_los_de_la_empresa()
+        Dim idempresa As Integer = NuevaEmpresa()
+        ConfigurationManager.AppSettings.Set("idsucursal", CStr(idempresa))
+        SqlServerStandIn.Ejecutar("INSERT INTO comercial_parametros (idempresa,nombre_tienda,doc_notaventa) VALUES (@e,'TIENDA',7)", "@e", idempresa)
+        SqlServerStandIn.Ejecutar("INSERT INTO puntos_parametros (idparametro,idempresa,nombre_tarjeta,codigo_estado) VALUES (@i,@e,'OTRA','01')", "@i", idempresa * 10, "@e", idempresa + 100000)
+        SqlServerStandIn.Ejecutar("INSERT INTO puntos_parametros (idparametro,idempresa,nombre_tarjeta,codigo_estado) VALUES (@i,@e,'PROPIA','01')", "@i", idempresa * 10 + 1, "@e", idempresa)
+
+        Dim venta As ParametroComercialVenta_BE = ParametroComercialVenta_DAO.Obtener(False)
+        venta.Flag_filtro_marca = "N"
+        Assert.True(ParametroComercialVenta_DAO.Actualiza(venta, Nothing))
+
+        Assert.Equal(7, CInt(SqlServerStandIn.Ejecutar("SELECT doc_notaventa FROM comercial_parametros WHERE idempresa=@e", "@e", idempresa)))
+        Assert.Equal("PROPIA", New ParametrosPuntos_DAO().traerParametros().nombre_tarjeta)
+    End Sub
+
+    ' Job 24: the purchase settings keep the due days they are saved with, and a new packing list
+    ' gives back its id.
+    <Fact>
+    Public Sub ParametrosCompras_y_PackingList_guardan_lo_que_se_les_da()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Assert.True(ParametrosCompras_DAO.nuevo())
+        Dim compras As ParametrosCompras_BE = ParametrosCompras_DAO.Obtener()
+        compras.dias_vencimiento_local = "30"
+        compras.dias_vencimiento_exterior = "45"
+        Assert.True(ParametrosCompras_DAO.Actualiza(compras))
+        Assert.Equal("30", CStr(ParametrosCompras_DAO.Obtener().dias_vencimiento_local))
+        Assert.Equal("45", CStr(ParametrosCompras_DAO.Obtener().dias_vencimiento_exterior))
+
+        Dim packing As New PackingList_BE With {.Fecha_Emision = Today, .glosa = "EMBARQUE", .Codigo_estado = "01", .IdPersona = 1}
+        Dim idpacking As Integer = New PackingList_DAO().nuevo(packing, New DataTable, New DataTable, New DataTable)
+
+        Assert.NotEqual(0, idpacking)
+        Assert.Equal(idempresa, CInt(SqlServerStandIn.Ejecutar("SELECT idempresa FROM compras_packing_list_cabecera WHERE idpacking=@i", "@i", idpacking)))
+    End Sub
+
+    ' Job 31: a month missing in a year that has other months is copied from the previous year,
+    ' on a machine whose culture writes decimals with a comma; a month missing in both years is 0.
+    <Fact>
+    Public Sub Parametro_DAO_Obtener_Variable_copia_el_mes_que_falta()
+        Dim anio As Integer = azar.Next(3000, 9000)
+        SqlServerStandIn.Ejecutar("INSERT INTO sys_parametros (anio,mes,tasa_igv) VALUES (@a,1,18)", "@a", anio - 1)
+        SqlServerStandIn.Ejecutar("INSERT INTO sys_parametros (anio,mes,tasa_igv) VALUES (@a,2,18.5)", "@a", anio - 1)
+        SqlServerStandIn.Ejecutar("INSERT INTO sys_parametros (anio,mes,tasa_igv) VALUES (@a,1,19)", "@a", anio)
+        Dim cultura As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Try
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("es-ES")
+
+            Assert.Equal(18.5D, Parametro_DAO.Obtener_Variable(anio, 2, "tasa_igv"))
+            Assert.Equal(19D, Parametro_DAO.Obtener_Variable(anio, 1, "tasa_igv"))
+            Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM sys_parametros WHERE anio=@a AND mes=1", "@a", anio)))
+            Assert.Equal(0D, Parametro_DAO.Obtener_Variable(anio, 3, "tasa_igv"))
+        Finally
+            Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+    End Sub
+
+    ' Jobs 25 and 27: changing one product's maximum of a store with several products, and
+    ' deleting that store, work; changing item 1 leaves item 10 alone and reaches item 1.1.
+    <Fact>
+    Public Sub ParametroTiendaLinea_y_Partida_cambian_solo_sus_filas()
+        Dim idlocal As Integer = azar.Next(100000, 1000000)
+        SqlServerStandIn.Ejecutar("INSERT INTO reposiciones_tienda_sku (idlocal,codigo_producto,parametro_maximo) VALUES (@l,'A1',5)", "@l", idlocal)
+        SqlServerStandIn.Ejecutar("INSERT INTO reposiciones_tienda_sku (idlocal,codigo_producto,parametro_maximo) VALUES (@l,'B2',6)", "@l", idlocal)
+
+        Assert.True(ParametroTiendaLinea_DAO.Actualiza(New ParametroMaximo_BE With {.IdLocal = idlocal, .Codigo_Producto = "A1", .ParametroMaximo = 9}))
+        Assert.Equal(9, CInt(SqlServerStandIn.Ejecutar("SELECT parametro_maximo FROM reposiciones_tienda_sku WHERE idlocal=@l AND codigo_producto='A1'", "@l", idlocal)))
+        Assert.Equal(6, CInt(SqlServerStandIn.Ejecutar("SELECT parametro_maximo FROM reposiciones_tienda_sku WHERE idlocal=@l AND codigo_producto='B2'", "@l", idlocal)))
+        Assert.True(ParametroTiendaLinea_DAO.Eliminar(idlocal))
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM reposiciones_tienda_sku WHERE idlocal=@l", "@l", idlocal)))
+
+        Dim partida As String = CStr(azar.Next(100000, 1000000))
+        For Each codigo As String In {partida, partida & ".1", partida & "0"}
+            SqlServerStandIn.Ejecutar("INSERT INTO m_partidas (partida,partida_nombre,partida_padre,nivel,ingreso_egreso,flag_obra) VALUES (@p,'PARTIDA',@padre,@n,'I','N')",
+                                      "@p", codigo, "@padre", If(codigo.Contains("."), partida, ""), "@n", If(codigo.Contains("."), 2, 1))
+        Next
+
+        Assert.True(Partida_DAO.Actualiza(New Partida_BE With {.Partida = partida, .Partida_Nombre = "PARTIDA", .Ingreso_Egreso = "E", .Flag_Obra = "S", .Codigo_Estado = "01"}))
+        Assert.Equal("E", CStr(SqlServerStandIn.Ejecutar("SELECT ingreso_egreso FROM m_partidas WHERE partida=@p", "@p", partida & ".1")))
+        Assert.Equal("I", CStr(SqlServerStandIn.Ejecutar("SELECT ingreso_egreso FROM m_partidas WHERE partida=@p", "@p", partida & "0")))
+    End Sub
+
+    ''' <summary>An order header of the current company, without lines.</summary>
+    Private Function NuevoPedido(ByVal fecha As Date, Optional ByVal idorder As Integer = 0) As Pedidos_BE
+        Dim pedido As New Pedidos_BE With {.IDPEDIDO_TIPO = 1, .IDPERSONA = azar.Next(100000, 999999), .IDALMACEN = azar.Next(100000, 999999),
+            .IDSUCURSAL = 1, .FECHA = fecha, .FECHA_VENCIMIENTO = fecha.AddDays(10), .CODIGO_MONEDA = "01", .CODIGO_FORPAG = "001",
+            .CODIGO_DOCUMENTO_GENERAR = "067", .PORCENTAJE_IMPUESTO = 18D, .FLAG_APROBADO = "N", .IDORDER = idorder,
+            .Detalles = New List(Of Pedidos_BE.DetalleBE)}
+        Assert.True(New Pedidos_DAO().nuevo(pedido))
+        Return pedido
+    End Function
+
+    Private Shared Function LineaPedido(ByVal cantidad As Decimal) As Pedidos_BE.DetalleBE
+        Return New Pedidos_BE.DetalleBE With {.CODIGO_PRODUCTO = "G7" & cantidad, .CANTIDAD = cantidad, .PRECIO_UNITARIO = 10D,
+            .IMPORTE = 10D * cantidad, .FLAG_INAFECTO = "N", .CODIGO_ESTADO = "01", .flag_titulo = "N"}
+    End Function
+
+    ' Job 25: an order's state is changed by its id, and an order with no documents goes back
+    ' to approved under the audit record that atiendePedido creates for it.
+    <Fact>
+    Public Sub Pedidos_DAO_cambia_el_estado_y_atiende_el_pedido_por_su_id()
+        NuevaEmpresa()
+        Dim dao As New Pedidos_DAO
+        Dim pedido As Pedidos_BE = NuevoPedido(New Date(2031, 6, 3))
+
+        Assert.True(dao.cambiaEstado(pedido.IDPEDIDO, 0, "29", "ENVIO A APROBACION", Nothing))
+        Assert.Equal("29", SqlServerStandIn.Ejecutar("SELECT codigo_estado FROM pedido_cabecera WHERE idpedido=@id", "@id", pedido.IDPEDIDO))
+
+        pedido.Detalles = New List(Of Pedidos_BE.DetalleBE) From {LineaPedido(2D)}
+        Assert.True(dao.actualizar(pedido))
+        Using cn As New SqlClient.SqlConnection(General.Conexion())
+            cn.Open()
+            Dim tx As SqlClient.SqlTransaction = cn.BeginTransaction()
+            Assert.True(dao.atiendePedido(pedido.IDPEDIDO, 0, tx))
+            tx.Commit()
+        End Using
+        Assert.Equal("25", SqlServerStandIn.Ejecutar("SELECT codigo_estado FROM pedido_cabecera WHERE idpedido=@id", "@id", pedido.IDPEDIDO))
+        Assert.NotEqual(0, CInt(SqlServerStandIn.Ejecutar("SELECT ISNULL(idauditoria,0) FROM pedido_cabecera WHERE idpedido=@id", "@id", pedido.IDPEDIDO)))
+    End Sub
+
+    ' Job 25: saving an order whose lines were all removed leaves it without lines.
+    <Fact>
+    Public Sub Pedidos_DAO_actualizar_sin_lineas_quita_las_lineas()
+        NuevaEmpresa()
+        Dim dao As New Pedidos_DAO
+        Dim pedido As Pedidos_BE = NuevoPedido(New Date(2031, 6, 3))
+        pedido.Detalles = New List(Of Pedidos_BE.DetalleBE) From {LineaPedido(1D), LineaPedido(3D)}
+        Assert.True(dao.actualizar(pedido))
+
+        pedido.Detalles = New List(Of Pedidos_BE.DetalleBE)
+        Assert.True(dao.actualizar(pedido))
+
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM pedido_detalle WHERE idpedido=@id", "@id", pedido.IDPEDIDO)))
+    End Sub
+
+    ' Job 28: the e-commerce order list shows only the current company's orders, and the order
+    ' analysis given only a start date lists the orders from that date on.
+    <Fact>
+    Public Sub Pedidos_DAO_reportes_filtran_por_empresa_y_por_fecha_desde()
+        Dim dao As New Pedidos_DAO
+        Dim ajena As Integer = azar.Next(100000, 999999)
+        NuevaEmpresa()
+        Dim otro As Pedidos_BE = NuevoPedido(New Date(2031, 6, 3), ajena)
+        SqlServerStandIn.Ejecutar("INSERT INTO almacenes (idalmacen, almacen) VALUES (@a, 'ALMACEN G7')", "@a", otro.IDALMACEN)
+        SqlServerStandIn.Ejecutar("INSERT INTO pedido_detalle (idpedido, secuencia, codigo_producto, cantidad) VALUES (@id, 1, 'G7', 1)", "@id", otro.IDPEDIDO)
+        NuevaEmpresa()
+        Dim propio As Pedidos_BE = NuevoPedido(New Date(2031, 6, 3))
+
+        Dim lista As DataTable = dao.traerPedidosEC(Nothing, Nothing, "")
+        Assert.Empty(lista.Select("[NUM. PEDIDO WEB] = " & ajena))
+
+        Dim analisis As DataTable = dao.analisisPedido2(New Date(2031, 6, 1), Nothing, 0)
+        Assert.Single(analisis.Select("IDPERSONA = " & propio.IDPERSONA))
+        Assert.Empty(dao.analisisPedido2(New Date(2031, 6, 4), Nothing, 0).Select("IDPERSONA = " & propio.IDPERSONA))
+        Dim producto As String = "G7" & azar.Next(100000, 999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO productos (codigo_producto, producto, idcategoria) VALUES (@p, 'PRODUCTO G7', 2)", "@p", producto)
+        SqlServerStandIn.Ejecutar("INSERT INTO pedido_detalle (idpedido, secuencia, codigo_producto, cantidad) VALUES (@id, 1, @p, 1)", "@id", propio.IDPEDIDO, "@p", producto)
+        Assert.Single(dao.analisisPedido(New Date(2031, 6, 1), Nothing, 0, 0, 0).Select("IDPERSONA = " & propio.IDPERSONA))
+    End Sub
+
+    ''' <summary>A client written through Persona_DAO.Nuevo, with no contacts.</summary>
+    Private Function NuevoCliente() As Integer
+        Dim persona As New Persona_BE With {.Persona = "Rojas Paz Luis", .Abreviado = "LUIS", .Apellido_Paterno = "Rojas", .Apellido_Materno = "Paz",
+            .Nombres = "Luis", .Flag_PNatural = "S", .Tipo_Identidad = "01", .Numero_Identidad = CStr(azar.Next(10000000, 99999999)), .Direccion = "JR. LUNA 5",
+            .Direccion_entrega = "Jr. Luna 5", .Codigo_Estado = "01", .Flag_Multiple = "N", .Flag_Extranjero = "N", .Ubigeo = "", .Cumpleanio = "",
+            .idzona = "0", .idarea = "0", .idmodulo = "0", .flag_mailing = "S", .Contactos = New List(Of Persona_BE.ContactoBE)}
+        Return Persona_DAO.Nuevo(persona, 1)
+    End Function
+
+    ' Job 23: editing a client with a contact changes its own salesperson (Persona_DAO.7).
+    <Fact>
+    Public Sub Persona_DAO_Actualiza_cambia_el_vendedor_del_cliente()
+        Dim idpersona As Integer = NuevoCliente()
+        SqlServerStandIn.Ejecutar("INSERT INTO m_personas_clientes_vendedores (idpersona,idvendedor) VALUES (@p,5)", "@p", idpersona)
+        Dim persona As Persona_BE = Persona_DAO.Obtener(idpersona)
+        persona.Contactos = New List(Of Persona_BE.ContactoBE) From {
+            New Persona_BE.ContactoBE With {.Secuencia = 1, .Contacto = "MARIA", .Email1 = "", .Celular = ""},
+            New Persona_BE.ContactoBE With {.Secuencia = 2, .Contacto = "PEDRO", .Email1 = "", .Celular = ""}}
+        persona.ClienteVendedores = New List(Of Persona_BE.clienteVendedoresBE) From {New Persona_BE.clienteVendedoresBE With {.IdVendedor = 9}}
+
+        Assert.True(Persona_DAO.Actualiza(persona, 1))
+        Assert.Equal(9, CInt(SqlServerStandIn.Ejecutar("SELECT idvendedor FROM m_personas_clientes_vendedores WHERE idpersona=@p", "@p", idpersona)))
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM m_personas_contacto WHERE idpersona=@p", "@p", idpersona)))
+    End Sub
+
+    ' Job 23: a person without birth date or birthday is saved and read back (Persona_DAO.8, .5).
+    <Fact>
+    Public Sub Persona_DAO_Actualiza_HD_sin_fecha_de_nacimiento()
+        Dim idpersona As Integer = NuevoCliente()
+        Dim persona As Persona_BE = Persona_DAO.Obtener(idpersona)
+        persona.fecha_nac = Nothing
+        persona.Contactos = Nothing
+
+        Assert.True(Persona_DAO.Actualiza_HD(persona, 1))
+        Assert.True(IsDBNull(SqlServerStandIn.Ejecutar("SELECT fecha_nacimiento FROM m_personas WHERE idpersona=@p", "@p", idpersona)))
+        Dim leida As Persona_BE = Persona_DAO.Obtener(idpersona)
+        Assert.Equal("00", leida.Cumpleanio_dia)
+        Assert.Equal("00", leida.Cumpleanio_mes)
+    End Sub
+
+    ' Job 23: a worker whose brands and branches are all removed keeps none (Persona_DAO.2).
+    <Fact>
+    Public Sub Persona_DAO_ActualizaDatosComplementarios_quita_marcas_y_locales()
+        Dim idpersona As Integer = azar.Next(500000, 900000)
+        SqlServerStandIn.Ejecutar("INSERT INTO m_personas_trabajador (idpersona) VALUES (@p)", "@p", idpersona)
+        SqlServerStandIn.Ejecutar("INSERT INTO m_personas_trabajador_marca (idpersona,idmarca) VALUES (@p,3)", "@p", idpersona)
+        SqlServerStandIn.Ejecutar("INSERT INTO m_personas_trabajador_local (idpersona,idlocal) VALUES (@p,4)", "@p", idpersona)
+        Dim trabajador As New Persona_BE.TrabajadorBE With {.IdPersona = idpersona, .CodigoEstado = "01", .IdArea = 1, .IdCargo = 1, .IdEmpresa = 1,
+            .Genero = "M", .Flag_Egreso = "N", .FechaIngreso = Today, .FechaEgreso = Today, .Codigo_Marca = "1", .Sucursal = 1, .IdModalidad = 1,
+            .Marcas = New List(Of Persona_BE.TrabajadorBE.MarcaBE), .Locales = New List(Of Persona_BE.TrabajadorBE.LocalBE)}
+
+        Assert.True(Persona_DAO.ActualizaDatosComplementarios(trabajador))
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM m_personas_trabajador_marca WHERE idpersona=@p", "@p", idpersona)))
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM m_personas_trabajador_local WHERE idpersona=@p", "@p", idpersona)))
+    End Sub
+
+    ' Job 29: plans listed without a date range are those of the brand asked for (Planeamiento_DAO).
+    <Fact>
+    Public Sub Planeamiento_DAO_TraerPlan_sin_fechas_lista_los_planes_de_la_marca()
+        Dim marca As Integer = azar.Next(100000, 900000)
+        Dim temporada As Integer = azar.Next(100000, 900000)
+        Dim solicitante As String = "PL" & azar.Next(100000, 999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO m_estados (codigo_estado,estado) SELECT '91','PLAN' WHERE NOT EXISTS (SELECT 1 FROM m_estados WHERE codigo_estado='91')")
+        SqlServerStandIn.Ejecutar("INSERT INTO caracteristicas_items (iditem,idcaracteristica,item) VALUES (@t,1,'VERANO')", "@t", temporada)
+        SqlServerStandIn.Ejecutar("INSERT INTO sys_usuarios (codigo_usuario,nombre) VALUES (@u,'PLANNER')", "@u", solicitante)
+        For Each codigo As Integer In {marca, marca + 1}
+            SqlServerStandIn.Ejecutar("INSERT INTO m_marcas (codigo_marca,marca) VALUES (@m,'MARCA')", "@m", codigo)
+            SqlServerStandIn.Ejecutar("INSERT INTO plan_cabecera (titulo,codigo_estado,codigo_marca,fecha_inicio,codigo_solicitante,idtemporada,tipo_plan) " &
+                                      "VALUES ('PLAN','91',@m,@f,@u,@t,'1')", "@m", codigo, "@f", Today, "@u", solicitante, "@t", temporada)
+        Next
+
+        Dim planes As DataTable = New Planeamiento_DAO().TraerPlan(CStr(marca), Nothing, Nothing)
+
+        Assert.Equal(1, planes.Select("codigo_solicitante='" & solicitante & "'").Length)
+        Assert.All(planes.Rows.Cast(Of DataRow)(), Sub(fila) Assert.Equal(marca, CInt(fila("codigo_marca"))))
+    End Sub
+
 End Class
