@@ -209,7 +209,7 @@ Friend Class TipoSql
     ' Text with the month first, as SQL Server's default language (us_english, DATEFORMAT mdy) reads it.
     Private Shared ReadOnly formatosFecha As String() = {
         "yyyy-MM-dd HH:mm:ss.FFFFFFF", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-ddTHH:mm:ss.FFFFFFF", "yyyy-MM-ddTHH:mm:ss", "yyyy-MM-dd", "yyyyMMdd",
-        "yyyyMMdd HH:mm:ss.FFFFFFF", "yyyyMMdd HH:mm:ss", "yyyyMMdd HH:mm", "M/d/yyyy H:mm:ss", "M/d/yyyy h:mm:ss tt", "M/d/yyyy h:mm tt",
+        "yyyyMMdd HH:mm:ss.FFFFFFF", "yyyyMMdd HH:mm:ss:FFF", "yyyyMMdd HH:mm:ss", "yyyyMMdd HH:mm", "M/d/yyyy H:mm:ss", "M/d/yyyy h:mm:ss tt", "M/d/yyyy h:mm tt",
         "yyyy-MM-dd HH:mm", "yyyy/MM/dd", "yyyy/MM/dd HH:mm:ss.FFFFFFF", "M/d/yyyy", "M/d/yyyy H:mm:ss.FFFFFFF", "M/d/yyyy H:mm",
         "M-d-yyyy", "M.d.yyyy", "yyyy-MM-ddTHH:mm:ss.FFFFFFFK", "yyyy-MM-dd HH:mm:ss.FFFFFFFK"}
 
