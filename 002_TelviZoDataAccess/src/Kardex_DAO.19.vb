@@ -139,9 +139,9 @@ Partial Public Class Kardex_DAO
                                     Cadena_det &= "FECHA_CREACION, USUARIO_CREACION, MAQUINA_CREACION)"
                                     Cadena_det &= "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & idkardex & "','" & BE.IdAlmacen & "',"
                                     Cadena_det &= "'" & DETALLE.Secuencia & "','" & DETALLE.Idmovimiento & "','" & MiFecha(BE.Fecha.Date) & "',"
-                                    Cadena_det &= "'" & DETALLE.Cantidad & "','" & DETALLE.Precio_Unitario & "','" & Replace(DETALLE.Codigo_Producto, "'", "''") & "',"
+                                    Cadena_det &= "'" & DETALLE.Cantidad & "','" & DETALLE.Precio_Unitario & "','" & SqlTexto(DETALLE.Codigo_Producto) & "',"
                                     Cadena_det &= "'S','01',"
-                                    Cadena_det &= "" & IIf(DETALLE.Codigo_UniMed = "", "NULL", "'" & Replace(DETALLE.Codigo_UniMed, "'", "''") & "'") & ","
+                                    Cadena_det &= "" & IIf(DETALLE.Codigo_UniMed = "", "NULL", "'" & SqlTexto(DETALLE.Codigo_UniMed) & "'") & ","
                                     Cadena_det &= "'" & BE.Idalmacen_destino & "','" & DETALLE.Secuencia & "',"
                                     Cadena_det &= "'" & MiFecha(Now) & "','" & ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'); "
                                     Secuencia2 += 1
@@ -153,9 +153,9 @@ Partial Public Class Kardex_DAO
                                     Cadena2_det &= "FECHA_CREACION, USUARIO_CREACION, MAQUINA_CREACION)"
                                     Cadena2_det &= "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & idkardex_ing & "','" & BE.Idalmacen_destino & "',"
                                     Cadena2_det &= "'" & DETALLE.Secuencia & "','" & DETALLE.Idmovimiento & "','" & MiFecha(BE.Fecha.Date) & "',"
-                                    Cadena2_det &= "'" & DETALLE.Cantidad & "','" & DETALLE.Precio_Unitario & "','" & Replace(DETALLE.Codigo_Producto, "'", "''") & "',"
+                                    Cadena2_det &= "'" & DETALLE.Cantidad & "','" & DETALLE.Precio_Unitario & "','" & SqlTexto(DETALLE.Codigo_Producto) & "',"
                                     Cadena2_det &= "'S','01',"
-                                    Cadena2_det &= "" & IIf(DETALLE.Codigo_UniMed = "", "NULL", "'" & Replace(DETALLE.Codigo_UniMed, "'", "''") & "'") & ","
+                                    Cadena2_det &= "" & IIf(DETALLE.Codigo_UniMed = "", "NULL", "'" & SqlTexto(DETALLE.Codigo_UniMed) & "'") & ","
                                     Cadena2_det &= "'" & BE.IdAlmacen & "','" & DETALLE.Secuencia & "',"
                                     Cadena2_det &= "'" & MiFecha(Now) & "','" & ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'); "
 
