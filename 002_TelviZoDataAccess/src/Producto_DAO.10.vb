@@ -102,9 +102,9 @@ Partial Public Class Producto_DAO
                                     db.ExecuteNonQuery(dbCommand2, dbTransaction)
                                     sComandoDelete = ""
                                     dbCommand2.Dispose()
+                                    parametrosCompras.Clear()
                                     For Each oComprasBE In BE.Compras
-                                        parametrosCompras.Clear()
-                                        sComandoDelete = "INSERT INTO productos_compras (codigo_producto,codigo_compra) " &
+                                        sComandoDelete = sComandoDelete & "INSERT INTO productos_compras (codigo_producto,codigo_compra) " &
                                         "VALUES (" & ParametroSql(parametrosCompras, BE.Codigo_Producto) & "," &
                                         "" & ParametroSql(parametrosCompras, IIf(oComprasBE.Codigo_Compra = "", DBNull.Value, oComprasBE.Codigo_Compra)) & "); "
                                     Next
@@ -206,7 +206,7 @@ Partial Public Class Producto_DAO
                                     dbCommand3 = db.GetSqlStringCommand(sComandoDelete)
                                     dbCommand3.CommandTimeout = 100000000
                                     AgregarParametrosSql(dbCommand3, parametrosCompras)
-                                    Resultado = db.ExecuteNonQuery(dbCommand3, dbTransaction)
+                                    Resultado = If(db.ExecuteNonQuery(dbCommand3, dbTransaction) = BE.Compras.Count, 1, 0)
                                 End If
 
                                 If Resultado = 1 Then
