@@ -419,10 +419,10 @@ Partial Public Class Producto_DAO
             gc_sql = gc_sql + "AND b.codigo_categoria=@codigo_categoria "
         End If
         gc_sql = gc_sql + Definiciones.Concatenar(Codigo_Linea, "b", "codigo_linea", True, "S") + " " + Definiciones.Concatenar(Codigo_Marca, "b", "codigo_marca", True, "I") + " "
-        ' The filter must appear in both the code and the name. Even with an empty filter, LIKE
-        ' '%%' rejects null values, so limits whose product row is missing are left out.
-        gc_sql = gc_sql + "AND (a.codigo_producto LIKE '%'+@filtro+'%') "
-        gc_sql = gc_sql + "AND (b.producto LIKE '%'+@filtro+'%') "
+        ' The filter may appear in either the code or the name. An empty filter, LIKE '%%',
+        ' matches every non-null code.
+        gc_sql = gc_sql + "AND (a.codigo_producto LIKE '%'+@filtro+'%' "
+        gc_sql = gc_sql + "OR b.producto LIKE '%'+@filtro+'%') "
         gc_sql = gc_sql + "ORDER BY a.codigo_producto "
         Dim MiBaseDatos As New SqlDatabase(TelviZo.BusinessEntities.General.Conexion)
         Dim MiComando As DbCommand = MiBaseDatos.GetSqlStringCommand(gc_sql)
