@@ -298,7 +298,7 @@ Partial Public Class Producto_DAO
 
 
         Try
-            Dim scriptSQL As String = "select a.idproducto,a.codigo_producto,a.cantidad,b.codigo_unimed,b.producto from productos_receta_produccion a left join productos b on a.idproducto = b.codigo_producto where a.idproducto=@1"
+            Dim scriptSQL As String = "select a.idproducto,a.codigo_producto,a.cantidad,b.codigo_unimed,b.producto from productos_receta_produccion a left join productos b on a.codigo_producto = b.codigo_producto where a.idproducto=@1"
             Dim dbtorberio As New SqlDatabase(General.Conexion)
             Dim dbComand As System.Data.Common.DbCommand = dbtorberio.GetSqlStringCommand(scriptSQL)
             dbComand.CommandTimeout = 100000000
