@@ -274,6 +274,7 @@ Partial Public Class Producto_DAO
                             End If
 
                             If Not IDAuditoria0 = BE.IdAuditoria Then
+                                strAuditoria = ""
                                 If flagSolCodMas Then
                                     ' Row1 belongs to TBAtributos, so AgrupaCodigos always finds
                                     ' at least one matching row.
