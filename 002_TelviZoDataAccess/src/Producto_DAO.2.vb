@@ -40,7 +40,7 @@ Partial Public Class Producto_DAO
             "flag_no_kardex=isnull(a.flag_no_kardex,'N')," & _
             "ISNULL(a.codigo_barras,'NO DEFINIDO') AS codigo_barras,g.marca ," & _
             "comprador=(select nombre from sys_usuarios where codigo_usuario = e.usuario_comprador ) ," & _
-            "flag_padre=isnull(flag_padre,'S') ," & _
+            "flag_padre=isnull(flag_padre,'N') ," & _
             "a.codigo_padre ," & _
             "i.grupo ," & _
             "tipo_producto = j.descripcion,flag_solo_padre=(isnull(flag_solo_padre,'N')) "
@@ -65,7 +65,7 @@ Partial Public Class Producto_DAO
            "cast(0 as int) as idmaquinaria ," & _
            "flag_planificacion=isnull(a.flag_planificacion,'N')"
         If caracteristicas = True Then
-            Sql += ",item=(select top 1 item from caracteristicas_items  with (nolock) where iditem=i.iditem) "
+            Sql += ",item=(select top 1 item from caracteristicas_items  with (nolock) where iditem=pc.iditem) "
         End If
 
         If stock_global = True Then
@@ -98,7 +98,7 @@ Partial Public Class Producto_DAO
 
         If caracteristicas = True Then
             Sql += "" & _
-                      " left join productos_caracteristicas i  with (nolock) on a.codigo_producto = i.codigo_producto "
+                      " left join productos_caracteristicas pc  with (nolock) on a.codigo_producto = pc.codigo_producto "
         End If
 
         Sql += _
@@ -131,7 +131,7 @@ Partial Public Class Producto_DAO
         Sql += Definiciones.Concatenar(Codigo_Marca, "g", "codigo_marca", True, "I")
 
         If General.CredencialSistema = eCredencial.PuntoDeVenta Then
-            Sql += " order by cast(codigo_barras as int) asc "
+            Sql += " order by case when a.codigo_barras not like '%[^0-9]%' and len(a.codigo_barras) between 1 and 18 then cast(a.codigo_barras as bigint) end asc, a.codigo_barras asc "
         End If
 
         Dim _SqlDatabase As New SqlDatabase(Conexion)
@@ -258,7 +258,7 @@ Partial Public Class Producto_DAO
         End If
 
         If General.CredencialSistema = eCredencial.PuntoDeVenta Then
-            Sql += " order by cast(a.codigo_barras as int),a.codigo_producto asc"
+            Sql += " order by case when a.codigo_barras not like '%[^0-9]%' and len(a.codigo_barras) between 1 and 18 then cast(a.codigo_barras as bigint) end,a.codigo_barras,a.codigo_producto asc"
         End If
         Dim _SqlDatabase As New SqlDatabase(Conexion)
         Dim _SqlStringCommand As DbCommand = _SqlDatabase.GetSqlStringCommand(Sql)
