@@ -123,10 +123,9 @@ Partial Public Class Producto_DAO
                             db.AddInParameter(oCommand, "@producto2", DbType.String, "" & BE.Producto2)
                             db.AddInParameter(oCommand, "@codigo_barras", DbType.String, IIf(BE.Codigo_Barras = "", DBNull.Value, BE.Codigo_Barras))
                             db.AddInParameter(oCommand, "@flag_planificacion", DbType.String, "" & BE.Flag_planificacion)
-                            ' An empty value sends the text "NULL" as a string, not DBNull as the
-                            ' neighbouring parameters do.
-                            db.AddInParameter(oCommand, "@codigo_botella", DbType.String, "" & IIf(BE.Codigo_botella = "", "NULL", BE.Codigo_botella))
-                            db.AddInParameter(oCommand, "@codigo_caja", DbType.String, "" & IIf(BE.Codigo_caja = "", "NULL", BE.Codigo_caja))
+                            ' An empty value sends DBNull, as the neighbouring parameters do.
+                            db.AddInParameter(oCommand, "@codigo_botella", DbType.String, IIf(BE.Codigo_botella = "", DBNull.Value, BE.Codigo_botella))
+                            db.AddInParameter(oCommand, "@codigo_caja", DbType.String, IIf(BE.Codigo_caja = "", DBNull.Value, BE.Codigo_caja))
                             db.AddInParameter(oCommand, "@flag_retornable", DbType.String, IIf(BE.Flag_retornable = "", DBNull.Value, BE.Flag_retornable))
                             ' A Factor equal to its default, for example 0, is stored as NULL, not
                             ' 0.
