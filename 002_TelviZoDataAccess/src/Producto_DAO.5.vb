@@ -22,6 +22,7 @@ Partial Public Class Producto_DAO
             Using connection As DbConnection = db.CreateConnection()
                 connection.Open()
                 Dim transaction As DbTransaction = connection.BeginTransaction()
+                Dim confirmado As Boolean = False
                 Try
                     Dim dbCommand As DbCommand
                     Dim sqlCommand As String
@@ -56,8 +57,8 @@ Partial Public Class Producto_DAO
                             AgregarParametroInsercion(dbCommand, "@p16", be.Producto2)
                             AgregarParametroInsercion(dbCommand, "@p17", IIf(be.Codigo_Barras = "", DBNull.Value, be.Codigo_Barras))
                             AgregarParametroInsercion(dbCommand, "@p18", be.Flag_planificacion)
-                            AgregarParametroInsercion(dbCommand, "@p19", IIf(be.Codigo_botella = "", "NULL", be.Codigo_botella))
-                            AgregarParametroInsercion(dbCommand, "@p20", IIf(be.Codigo_caja = "", "NULL", be.Codigo_caja))
+                            AgregarParametroInsercion(dbCommand, "@p19", IIf(be.Codigo_botella = "", DBNull.Value, be.Codigo_botella))
+                            AgregarParametroInsercion(dbCommand, "@p20", IIf(be.Codigo_caja = "", DBNull.Value, be.Codigo_caja))
                             AgregarParametroInsercion(dbCommand, "@p21", IIf(be.Flag_retornable = "", DBNull.Value, be.Flag_retornable))
                             AgregarParametroInsercion(dbCommand, "@p22", IIf(be.Factor = 0, DBNull.Value, be.Factor))
                             AgregarParametroInsercion(dbCommand, "@p23", be.Flag_maquinaria)
@@ -123,6 +124,7 @@ Partial Public Class Producto_DAO
                                 ' child does not undo the parent, its technical sheet or its
                                 ' features.
                                 transaction.Commit()
+                                confirmado = True
                                 Dim objhijos As Producto_BE.HijosBE = New Producto_BE.HijosBE
                                 Dim objCaracteristicaBE_AFETAR As Producto_BE.CaracteristicasBE = New Producto_BE.CaracteristicasBE
                                 objCaracteristicaBE_AFETAR = Nothing
@@ -145,6 +147,7 @@ Partial Public Class Producto_DAO
                                     ' again, so each child carries the parent's features plus
                                     ' only its own colour item. After the loop, the last
                                     ' child's colour item is still in the list.
+                                    If objListCaracteristicasBE Is Nothing Then objListCaracteristicasBE = New List(Of Producto_BE.CaracteristicasBE)
                                     objList = objListCaracteristicasBE
                                     objList.Add(objCaracteristicaBE_AFETAR)
                                     be.Caracteristicas = objList
@@ -160,7 +163,7 @@ Partial Public Class Producto_DAO
                     transaction.Rollback()
                     Return False
                 Catch ex As Exception
-                    transaction.Rollback()
+                    If Not confirmado Then transaction.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
             End Using
@@ -212,6 +215,7 @@ Partial Public Class Producto_DAO
                         be.Codigo_Producto = objhijos.Codigo_hijo
                         be.Producto = objhijos.Descripcion
                         be.IdAuditoria = 0
+                        If objListCaracteristicasBE Is Nothing Then objListCaracteristicasBE = New List(Of Producto_BE.CaracteristicasBE)
                         objList = objListCaracteristicasBE
                         objList.Add(objCaracteristicaBE_AFETAR)
                         be.Caracteristicas = objList
