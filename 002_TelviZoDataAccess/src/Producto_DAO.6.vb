@@ -69,8 +69,8 @@ Partial Public Class Producto_DAO
                             AgregarParametroProductoTerminado(comando, "@producto2", be.Producto2)
                             AgregarParametroProductoTerminado(comando, "@codigo_barras", IIf(be.Codigo_Barras = "", DBNull.Value, be.Codigo_Barras))
                             AgregarParametroProductoTerminado(comando, "@flag_planificacion", be.Flag_planificacion)
-                            AgregarParametroProductoTerminado(comando, "@codigo_botella", IIf(be.Codigo_botella = "", "NULL", be.Codigo_botella))
-                            AgregarParametroProductoTerminado(comando, "@codigo_caja", IIf(be.Codigo_caja = "", "NULL", be.Codigo_caja))
+                            AgregarParametroProductoTerminado(comando, "@codigo_botella", IIf(be.Codigo_botella = "", DBNull.Value, be.Codigo_botella))
+                            AgregarParametroProductoTerminado(comando, "@codigo_caja", IIf(be.Codigo_caja = "", DBNull.Value, be.Codigo_caja))
                             AgregarParametroProductoTerminado(comando, "@flag_retornable", IIf(be.Flag_retornable = "", DBNull.Value, be.Flag_retornable))
                             AgregarParametroProductoTerminado(comando, "@factor", IIf(be.Factor = 0, DBNull.Value, be.Factor))
                             AgregarParametroProductoTerminado(comando, "@flag_maquinaria", be.Flag_maquinaria)
@@ -96,11 +96,13 @@ Partial Public Class Producto_DAO
                                         ' and @p2, and only @codigo_producto is a named parameter.
                                         cadena2 = cadena2 & "insert into productos_caracteristicas(codigo_producto,iditem) values(@codigo_producto," & ParametroProductoTerminado(valores_caracteristicas, carce_item.Iditem) & "); "
                                     Next
-                                    comando2 = db.GetSqlStringCommand(cadena2)
-                                    AgregarParametroProductoTerminado(comando2, "@codigo_producto", be.Codigo_Producto)
-                                    AgregarParametrosProductoTerminado(comando2, valores_caracteristicas)
-                                    comando2.CommandTimeout = 100000000
-                                    db.ExecuteNonQuery(comando2, tx)
+                                    If cadena2 <> "" Then
+                                        comando2 = db.GetSqlStringCommand(cadena2)
+                                        AgregarParametroProductoTerminado(comando2, "@codigo_producto", be.Codigo_Producto)
+                                        AgregarParametrosProductoTerminado(comando2, valores_caracteristicas)
+                                        comando2.CommandTimeout = 100000000
+                                        db.ExecuteNonQuery(comando2, tx)
+                                    End If
                                 End If
                                 ''Detalle de Lista de Precios
                                 If Not IsNothing(be.ListaPrecios) Then
@@ -196,9 +198,11 @@ Partial Public Class Producto_DAO
                                     ' lista_carac was captured before the loop, so each variant
                                     ' gets its own colour and size followed by the parent's
                                     ' characteristics, not the previous variant's list.
-                                    For Each carce_aux_item In lista_carac
-                                        lista_carac2.Add(carce_aux_item)
-                                    Next
+                                    If Not IsNothing(lista_carac) Then
+                                        For Each carce_aux_item In lista_carac
+                                            lista_carac2.Add(carce_aux_item)
+                                        Next
+                                    End If
                                     ' be is reused as the variant template and overwritten on
                                     ' every pass. After the loop it holds the last variant's code
                                     ' and name, not the parent's.
@@ -219,7 +223,7 @@ Partial Public Class Producto_DAO
                     tx.Rollback()
                     Return False
                 Catch ex As Exception
-                    tx.Rollback()
+                    If tx.Connection IsNot Nothing Then tx.Rollback()
                     ' The audit id is cleared so a retry with the same object creates a fresh
                     ' audit entry instead of reusing the rolled-back one.
                     be.IdAuditoria = 0
@@ -273,9 +277,11 @@ Partial Public Class Producto_DAO
                         lista_carac2.Add(carce_aux)
 
 
-                        For Each carce_aux_item In lista_carac
-                            lista_carac2.Add(carce_aux_item)
-                        Next
+                        If Not IsNothing(lista_carac) Then
+                            For Each carce_aux_item In lista_carac
+                                lista_carac2.Add(carce_aux_item)
+                            Next
+                        End If
                         be.Codigo_Producto = hijos.Codigo_hijo
                         be.Producto = hijos.Descripcion
                         ' The name is built as base, colour and size separated by spaces. For
@@ -287,7 +293,7 @@ Partial Public Class Producto_DAO
                     Next
                     Return True
                 Catch ex As Exception
-                    tx.Rollback()
+                    If tx.Connection IsNot Nothing Then tx.Rollback()
                     be.IdAuditoria = 0
                     Throw New Exception(ex.Message)
                 End Try
