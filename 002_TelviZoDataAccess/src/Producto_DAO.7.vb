@@ -41,6 +41,7 @@ Partial Public Class Producto_DAO
                 Dim tran As DbTransaction
 
                 tran = cnn.BeginTransaction
+                Dim tranConfirmada As Boolean = False
 
                 Try
 
@@ -84,8 +85,8 @@ Partial Public Class Producto_DAO
                             ctacon.AddInParameter(comando, "@producto2", DbType.String, TextoParametroAvio(be.Producto2))
                             ctacon.AddInParameter(comando, "@codigo_barras", DbType.String, IIf(be.Codigo_Barras = "", DBNull.Value, TextoParametroAvio(be.Codigo_Barras)))
                             ctacon.AddInParameter(comando, "@flag_planificacion", DbType.String, TextoParametroAvio(be.Flag_planificacion))
-                            ctacon.AddInParameter(comando, "@codigo_botella", DbType.String, IIf(be.Codigo_botella = "", "NULL", TextoParametroAvio(be.Codigo_botella)))
-                            ctacon.AddInParameter(comando, "@codigo_caja", DbType.String, IIf(be.Codigo_caja = "", "NULL", TextoParametroAvio(be.Codigo_caja)))
+                            ctacon.AddInParameter(comando, "@codigo_botella", DbType.String, IIf(be.Codigo_botella = "", DBNull.Value, TextoParametroAvio(be.Codigo_botella)))
+                            ctacon.AddInParameter(comando, "@codigo_caja", DbType.String, IIf(be.Codigo_caja = "", DBNull.Value, TextoParametroAvio(be.Codigo_caja)))
                             ctacon.AddInParameter(comando, "@flag_retornable", DbType.String, IIf(be.Flag_retornable = "", DBNull.Value, TextoParametroAvio(be.Flag_retornable)))
                             ctacon.AddInParameter(comando, "@factor", DbType.Decimal, IIf(be.Factor = 0, DBNull.Value, be.Factor))
                             ctacon.AddInParameter(comando, "@flag_maquinaria", DbType.String, TextoParametroAvio(be.Flag_maquinaria))
@@ -152,6 +153,7 @@ Partial Public Class Producto_DAO
                                 ' Children are saved after this commit, outside the transaction,
                                 ' so a failing child leaves the parent stored.
                                 tran.Commit()
+                                tranConfirmada = True
 
 
                                 Dim be_hijosBE As New Producto_BE.HijosBE
@@ -211,7 +213,9 @@ Partial Public Class Producto_DAO
 
                 Catch ex As Exception
 
-                    tran.Rollback()
+                    If Not tranConfirmada Then
+                        tran.Rollback()
+                    End If
                     ' Only the message is kept; the original exception type and stack trace are
                     ' lost.
                     Throw New Exception(ex.Message)
