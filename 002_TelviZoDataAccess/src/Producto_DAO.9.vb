@@ -67,7 +67,7 @@ Partial Public Class Producto_DAO
                "where x3.codigo_unimed = ( select x4.codigo_unimed from productos x4 with(nolock) where x4.codigo_producto = a.codigo_producto ) )," + _
                 "idauditoria=isnull(a.idauditoria,0),abreviado " + _
                 "FROM productos a with (nolock)" + _
-                "WHERE codigo_estado='01' and codigo_producto in (" + NombresParametros(valores.Count) + ")"
+                "WHERE codigo_estado='01' and codigo_producto in (" + If(valores.Count = 0, "NULL", NombresParametros(valores.Count)) + ")"
             Dim db As New SqlDatabase(General.Conexion)
             Dim dbCommand As DbCommand = db.GetSqlStringCommand(sql)
             For i As Integer = 0 To valores.Count - 1
@@ -115,7 +115,7 @@ Partial Public Class Producto_DAO
                 ",flag_no_kardex " + _
                 " FROM productos a with (nolock)" + _
                 " WHERE a.codigo_estado='01' " + _
-                " and a.codigo_padre  in (" + NombresParametros(valores.Count) + ")"
+                " and a.codigo_padre  in (" + If(valores.Count = 0, "NULL", NombresParametros(valores.Count)) + ")"
             Dim db As New SqlDatabase(General.Conexion)
             Dim dbCommand As DbCommand = db.GetSqlStringCommand(sql)
             For i As Integer = 0 To valores.Count - 1
