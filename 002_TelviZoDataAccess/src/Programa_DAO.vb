@@ -44,7 +44,7 @@ Public Class Programa_DAO
     Public Shared Function Nuevo(ByVal BE As Programa_BE, ByVal TBDet As DataTable) As Boolean
         ' The new program code is the highest existing code plus one, or 1 when the table is
         ' empty. For example, if the highest code is 7, the new program gets 8.
-        Dim sSQL As String = "SELECT TOP 1 codigo_programa FROM m_programas ORDER BY codigo_programa DESC"
+        Dim sSQL As String = "SELECT TOP 1 codigo_programa FROM m_programas WITH (UPDLOCK, HOLDLOCK) ORDER BY codigo_programa DESC"
         Dim db As SqlDatabase = New SqlDatabase(General.Conexion())
         Dim cmd As System.Data.Common.DbCommand = db.GetSqlStringCommand(sSQL)
         Dim totdet As Integer = 0
@@ -210,8 +210,9 @@ Public Class Programa_DAO
                             sSQL_Det = ""
                             Dim drw As DataRow
                             For Each drw In TBDet.Rows
-                                ' This counts every row of TBDet, whatever its state, and suffixes
+                                ' This counts every added, modified or deleted row of TBDet, and suffixes
                                 ' the parameter names so each statement's names are unique.
+                                If drw.RowState = DataRowState.Unchanged Then Continue For
                                 totalIADU = totalIADU + 1
                                 Select Case drw.RowState
                                     Case DataRowState.Added
@@ -259,8 +260,8 @@ Public Class Programa_DAO
                                 db.AddInParameter(cmd_Det, par.Key, DbType.String, par.Value)
                             Next
                             cmd_Det.CommandTimeout = 100000000
-                            ' Commits only when the batch affected exactly one row for each row in
-                            ' TBDet. Otherwise the whole update is rolled back and False is
+                            ' Commits only when the batch affected exactly one row for each changed
+                            ' row in TBDet. Otherwise the whole update is rolled back and False is
                             ' returned.
                             If db.ExecuteNonQuery(cmd_Det, T) = totalIADU Then
                                 T.Commit()
