@@ -40,11 +40,11 @@ Partial Public Class Provision_DAO
                                                               & "tipo_persona='" & BE.Tipo_Persona & "'," _
                                                               & "idpersona='" & BE.IdPersona & "'," _
                                                               & "codigo_documento='" & BE.Codigo_Documento & "'," _
-                                                              & "documento='" & BE.Documento & "'," _
+                                                              & "documento='" & Replace(BE.Documento, "'", "''") & "'," _
                                                               & "fecha='" & Definiciones.MiFecha(BE.Fecha.Date) & "'," _
                                                               & "vencimiento=" & IIf(BE.Vencimiento = #12:00:00 AM#, "NULL", "'" & Definiciones.MiFecha(BE.Vencimiento.Date) & "'") & "," _
                                                               & "recepcion=" & IIf(BE.Recepcion = #12:00:00 AM#, "NULL", "'" & Definiciones.MiFecha(BE.Recepcion.Date) & "'") & "," _
-                                                              & "glosa='" & BE.Glosa & "'," _
+                                                              & "glosa='" & Replace(BE.Glosa, "'", "''") & "'," _
                                                               & "tipo_cambio='" & BE.Tipo_Cambio & "'," _
                                                               & "calculo_manual='" & BE.Calculo_Manual & "'," _
                                                               & "tiene_detraccion='" & BE.Tiene_Detraccion & "'," _
@@ -83,7 +83,7 @@ Partial Public Class Provision_DAO
                                                               & "isc_dolares='" & BE.ISC_Dolares & "'," _
                                                               & "codigo_detraccion=" & IIf(BE.Codigo_Detraccion = "", "NULL", "'" & BE.Codigo_Detraccion & "'") & "," _
                                                               & "codigo_documento_ref=" & IIf(BE.Codigo_Documento_Ref = "", "NULL", "'" & BE.Codigo_Documento_Ref & "'") & "," _
-                                                              & "numero_documento_ref=" & IIf(BE.Numero_Documento_Ref = "", "NULL", "'" & BE.Numero_Documento_Ref & "'") & "," _
+                                                              & "numero_documento_ref=" & IIf(BE.Numero_Documento_Ref = "", "NULL", "'" & Replace(BE.Numero_Documento_Ref, "'", "''") & "'") & "," _
                                                               & "idprovision_ref=" & IIf(BE.IdProvision_Ref = 0, "NULL", "'" & BE.IdProvision_Ref & "'") & " " _
                                                               & "WHERE idprovision='" & BE.IdProvision & "'"
                                 dbcmd1 = db.GetSqlStringCommand(studentInsertCommandString)
@@ -248,7 +248,7 @@ Partial Public Class Provision_DAO
                                                                     & BE.IdProvision & "','" _
                                                                     & Detail.Secuencia & "'," _
                                                                     & "'" & Detail.DH & "','" _
-                                                                    & Detail.Glosa & "'," _
+                                                                    & Replace(Detail.Glosa, "'", "''") & "'," _
                                                                     & "'0.0','" _
                                                                     & Detail.Cantidad & "'," _
                                                                     & "'" & Detail.PU_Soles & "','" _
@@ -266,7 +266,7 @@ Partial Public Class Provision_DAO
                                                                     & "" & IIf(Detail.Codigo_Concepto = 0, "NULL", "'" & Detail.Codigo_Concepto & "'") & "," _
                                                                     & "" & IIf(Detail.Cuenta = "", "NULL", "'" & Detail.Cuenta & "'") & "," _
                                                                     & "" & IIf(Detail.Codigo_Documento = "", "NULL", "'" & Detail.Codigo_Documento & "'") & "," _
-                                                                    & "" & IIf(Detail.Documento = "", "NULL", "'" & Detail.Documento & "'") & "," _
+                                                                    & "" & IIf(Detail.Documento = "", "NULL", "'" & Replace(Detail.Documento, "'", "''") & "'") & "," _
                                                                     & "" & IIf(Detail.Codigo_Banco_Ref = "", "NULL", "'" & Detail.Codigo_Banco_Ref & "'") & "," _
                                                                     & "" & IIf(Detail.Cuenta_Banco_Ref = "", "NULL", "'" & Detail.Cuenta_Banco_Ref & "'") & "," _
                                                                     & "'" & Detail.Transferencia & "','" & Detail.Adelanto & "'," _
