@@ -53,8 +53,8 @@ Partial Public Class Provision_DAO
                                     ' command never times out.
                                     dbCommand.CommandTimeout = 100000000
                                     If db.ExecuteNonQuery(dbCommand, transaction) >= 1 Then
-                                        If Codigo_Estado = "05" Then
-                                            ' With status "05", the voucher just created is also
+                                        If Codigo_Estado = "05" AndAlso Not IsNothing(Be_Vou) Then
+                                            ' With status "05" and a voucher entity, the voucher just created is also
                                             ' annulled, under Be_Vou's audit id and in the same
                                             ' transaction.
                                             If Voucher_DAO.Anula(IdVoucher, Be_Vou.IdAuditoria, "LA ANULACION DEL DOCUMENTO " & Documento, transaction) Then
