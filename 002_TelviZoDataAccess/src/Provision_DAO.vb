@@ -177,8 +177,12 @@ Partial Public Class Provision_DAO
         strSQL += "ISNULL(c.flag_extranjero,'N') AS flag_extranjero,ISNULL(a.flag_por_aprobar,'N') AS flag_por_aprobar, ISNULL(a.flag_enviar_por_aprobar,'N') AS flag_enviar_por_aprobar,ISNULL(a.usuario_por_aprobar,'') AS usuario_por_aprobar,"
         strSQL += "ISNULL(a.flag_igv_no_domiciliado,'N') AS flag_igv_no_domiciliado,ruc_persona=ISNULL(c.persona,'') + ' - ' + ISNULL(c.numero_identidad,''),"
         strSQL += "ISNULL(a.flag_bloqueo_pago,'N') AS flag_bloqueo_pago, a.fecha_bloqueo_pago, a.referencia, "
-        strSQL += "dias_morosidad=CASE WHEN '" & Fecha & "'='" & Nothing & "' THEN 0 ELSE CASE WHEN ISNULL(a.vencimiento,a.fecha)>='" & MiFecha(Fecha.Date) & "' THEN 0 ELSE " & _
-                  "DATEDIFF(DAY,ISNULL(a.vencimiento,a.fecha),'" & MiFecha(Fecha.Date) & "') END END,"
+        If Fecha <> Nothing Then
+            strSQL += "dias_morosidad=CASE WHEN ISNULL(a.vencimiento,a.fecha)>='" & MiFecha(Fecha.Date) & "' THEN 0 ELSE " & _
+                      "DATEDIFF(DAY,ISNULL(a.vencimiento,a.fecha),'" & MiFecha(Fecha.Date) & "') END,"
+        Else
+            strSQL += "dias_morosidad=0,"
+        End If
         strSQL += "ISNULL(a.codigo_unico_banco,'') AS codigo_unico_banco,LTRIM(RTRIM(ISNULL(a.banco_letra,''))) AS banco_letra,ISNULL(a.idsituacion,0) AS idsituacion,ISNULL(l.situacion,'') AS situacion,"
         strSQL += "doc_origen=CASE WHEN a.idcompensacion>0 THEN 'COMPENSACION # ' + CAST(ISNULL((SELECT ISNULL(dbo.FormatNum(y.mes,'00'),'00')+'-'+ISNULL(y.codigo_libro,'000')+'-'+ISNULL(dbo.FormatNum(y.voucher,'00000'),'00000')" & _
                        "FROM cabecera_compensaciones x LEFT JOIN cabecera_voucher y ON x.idvoucher=y.idvoucher WHERE a.idcompensacion=x.idcompensacion),'00-000-00000') AS VARCHAR) " & _
