@@ -63,7 +63,7 @@ Public Class Proyecto_DAO
                     If BE.IdAuditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, BE.Proyecto, Tx) Then
 
-                            Sql = "SELECT TOP 1 idproyecto FROM proyectos ORDER BY idproyecto DESC"
+                            Sql = "SELECT TOP 1 idproyecto FROM proyectos WITH (UPDLOCK, HOLDLOCK) ORDER BY idproyecto DESC"
 
                             Dim Cmd As DbCommand = Db.GetSqlStringCommand(Sql)
                             Cmd.CommandTimeout = 100000000
