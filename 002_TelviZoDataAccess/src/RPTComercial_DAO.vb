@@ -91,7 +91,7 @@ Public Class RPTComercial_DAO
           & " WHERE 1 = 1 "
         strQuery += "	AND T1.CODIGO_DOCUMENTO IN ('001', '002', '067', '068','069')" _
        & "	AND T1.CODIGO_ESTADO IN ('03', '12')" _
-       & "	AND CONVERT(varchar(10), T1.FECHA_DOCUMENTO, 112) BETWEEN convert(varchar(10),Convert(DATE,'" & Fecha_Incio.Date & "'),112) AND convert(varchar(10),Convert(DATE,'" & Fecha_Fin.Date & "'),112)"
+       & "	AND CONVERT(varchar(10), T1.FECHA_DOCUMENTO, 112) BETWEEN convert(varchar(10),Convert(DATE,'" & BusinessEntities.Definiciones.MiFecha(Fecha_Incio.Date) & "'),112) AND convert(varchar(10),Convert(DATE,'" & BusinessEntities.Definiciones.MiFecha(Fecha_Fin.Date) & "'),112)"
 
         If filtro <> "" Then
             strQuery += filtro
@@ -147,7 +147,7 @@ Public Class RPTComercial_DAO
                                 & "  FROM CABECERA_DOCUMENTO T1 WITH(NoLock) " _
                                 & " 	    RIGHT JOIN M_SUCURSALES T2 WITH(NoLock) ON " _
                                 & " 		T1.IDSUCURSAL = T2.IDSUCURSAL" _
-                                & "	WHERE 1=1 AND T1.CODIGO_ESTADO IN('03','12') And convert(varchar(10),T1.FECHA_DOCUMENTO,112) BETWEEN convert(varchar(10),Convert(DATE,'" & Fecha_Incio.Date & "'),112) AND convert(varchar(10),Convert(DATE,'" & Fecha_Fin.Date & "'),112) "
+                                & "	WHERE 1=1 AND T1.CODIGO_ESTADO IN('03','12') And convert(varchar(10),T1.FECHA_DOCUMENTO,112) BETWEEN convert(varchar(10),Convert(DATE,'" & BusinessEntities.Definiciones.MiFecha(Fecha_Incio.Date) & "'),112) AND convert(varchar(10),Convert(DATE,'" & BusinessEntities.Definiciones.MiFecha(Fecha_Fin.Date) & "'),112) "
 
         If IdSucursal = 0 Then 'Todos las tiendas
             strQuery += " And T1.IdSucursal In(223,221,236) "
@@ -156,7 +156,7 @@ Public Class RPTComercial_DAO
         End If
         strQuery += " GROUP BY " _
                 & "CONVERT(VARCHAR(10),T1.FECHA_DOCUMENTO,103), UPPER(DATENAME(dw, CONVERT(DATE,T1.FECHA_DOCUMENTO))), T2.SUCURSAL, T2.IDSUCURSAL ORDER BY " _
-                & "CONVERT(DATE,CONVERT(VARCHAR(10),T1.FECHA_DOCUMENTO,103)) "
+                & "CONVERT(DATE,CONVERT(VARCHAR(10),T1.FECHA_DOCUMENTO,103),103) "
         Dim oDatabase As New SqlDatabase(Conexion)
         Dim oDbCommand As DbCommand = oDatabase.GetSqlStringCommand(strQuery.ToString)
 
