@@ -30,7 +30,7 @@ Public Class RabbitMQ_DAO
     Public Shared Function EstadoEjecucionColas() As Boolean
         Dim db As New SqlDatabase(General.ConexionMQ) 'conexion al servidor SQL 
         Dim cmd As DbCommand
-        Dim query As String = "select * from QUEUE_ACCESO_BD with (nolock) where ESTADO='N' "
+        Dim query As String = "update QUEUE_ACCESO_BD set ESTADO='S', NUEVA_SESSION=DATEADD(HOUR, HORA_RENOVACION, GETDATE()) where secuencia =1 and ESTADO='N' "
         cmd = db.GetSqlStringCommand(query)
 
         Using conn As DbConnection = db.CreateConnection()
@@ -40,7 +40,8 @@ Public Class RabbitMQ_DAO
             Try
                 cmd.CommandTimeout = 100000000
                 Dim resp As Boolean
-                resp = db.ExecuteScalar(cmd, oTran) = 1 Or Definiciones.Maquina() = "PC-EJEMPLO01"
+                resp = db.ExecuteNonQuery(cmd, oTran) = 1 Or Definiciones.Maquina() = "PC-EJEMPLO01"
+                oTran.Commit()
                 If resp Then
                     CambiarEjecucionColas("S")
                     Return True
