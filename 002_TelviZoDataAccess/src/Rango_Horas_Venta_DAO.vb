@@ -19,7 +19,7 @@ Public Class Rango_Horas_Venta_DAO
         db.AddInParameter(cmd, "@rango", DbType.Int32, Rango)
         Dim BE As New Rango_Horas_Venta_BE
         Try
-            Dim dr As DbDataReader = db.ExecuteReader(cmd)
+            Using dr As DbDataReader = db.ExecuteReader(cmd)
             If dr.HasRows Then
                 While dr.Read
                     BE.Rango = IIf(IsDBNull(dr("rango")), 0, dr("rango"))
@@ -30,6 +30,7 @@ Public Class Rango_Horas_Venta_DAO
                 BE.Rango = 0
                 Return BE
             End If
+            End Using
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -56,12 +57,15 @@ Public Class Rango_Horas_Venta_DAO
     Public Shared Function Nuevo(ByVal BE As Rango_Horas_Venta_BE) As Boolean
         ' The new key is the highest existing rango plus one, or 1 on an empty table; with slots 1
         ' to 7 the insert uses 8.
-        Dim sql As String = "select top 1 rango from m_rango_horas_venta order by rango desc"
+        Dim sql As String = "select top 1 rango from m_rango_horas_venta with (updlock, holdlock) order by rango desc"
         Dim db As New SqlDatabase(General.Conexion)
         Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
         Dim correlativo As Integer = 0
         Try
-            Dim dr As DbDataReader = db.ExecuteReader(cmd)
+            Using conn As DbConnection = db.CreateConnection()
+            conn.Open()
+            Using tran As DbTransaction = conn.BeginTransaction()
+            Using dr As DbDataReader = db.ExecuteReader(cmd, tran)
             If dr.HasRows Then
                 While dr.Read
                     correlativo = dr("rango") + 1
@@ -69,6 +73,7 @@ Public Class Rango_Horas_Venta_DAO
             Else
                 correlativo = 1
             End If
+            End Using
             sql = ""
             cmd.Dispose()
             sql = "insert into m_rango_horas_venta" & _
@@ -79,11 +84,14 @@ Public Class Rango_Horas_Venta_DAO
             cmd = db.GetSqlStringCommand(sql)
             db.AddInParameter(cmd, "@rango", DbType.Int32, correlativo)
             db.AddInParameter(cmd, "@desde", DbType.String, BE.Desde)
-            If db.ExecuteNonQuery(cmd) = 1 Then
+            If db.ExecuteNonQuery(cmd, tran) = 1 Then
+                tran.Commit()
                 Return True
             Else
                 Return False
             End If
+            End Using
+            End Using
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
