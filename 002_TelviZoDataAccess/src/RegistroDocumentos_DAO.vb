@@ -21,7 +21,7 @@ Public Class RegistroDocumentos_DAO
                 Dim ts As Common.DbTransaction = cn.BeginTransaction
                 Try
 
-                    Consulta = "SELECT isnull(max(idarchivo),0)+1 FROM archivo_documento_cabecera"
+                    Consulta = "SELECT isnull(max(idarchivo),0)+1 FROM archivo_documento_cabecera WITH (UPDLOCK, HOLDLOCK)"
                     Comando = BD.GetSqlStringCommand(Consulta)
                     Comando.CommandTimeout = 100000000
                     IDMenu = BD.ExecuteScalar(Comando, ts)
@@ -43,7 +43,7 @@ Public Class RegistroDocumentos_DAO
                     If Resultado Then
                         Consulta = ""
 
-                        Consulta = "SELECT isnull(max(idsecuencia),0)+1 FROM archivo_documento_detalle"
+                        Consulta = "SELECT isnull(max(idsecuencia),0)+1 FROM archivo_documento_detalle WITH (UPDLOCK, HOLDLOCK)"
                         Comando = BD.GetSqlStringCommand(Consulta)
                         Comando.CommandTimeout = 100000000
                         Dim idDetalleArchivo As Integer = BD.ExecuteScalar(Comando, ts)
@@ -66,16 +66,16 @@ Public Class RegistroDocumentos_DAO
                                     "values(" & "" &
                                     IDMenu & "," &
                                     idDetalleArchivo & "," &
-                                    IIf(IsDBNull(rowm.Item("idempresa")), "NULL", rowm.Item("idempresa")) & "," &
-                                    IIf(IsDBNull(rowm.Item("ano_documento")), "NULL", rowm.Item("ano_documento")) & "," &
-                                    IIf(IsDBNull(rowm.Item("mes_documento")), "NULL", rowm.Item("mes_documento")) & "," &
-                                    IIf(IsDBNull(rowm.Item("idsucursal")), "NULL", rowm.Item("idsucursal")) & "," &
-                                    IIf(IsDBNull(rowm.Item("idubicacion_tipo")), "NULL", rowm.Item("idubicacion_tipo")) & "," &
-                                    IIf(IsDBNull(rowm.Item("numero_serie")), "NULL", rowm.Item("numero_serie")) & "," &
-                                    IIf(IsDBNull(rowm.Item("correlativo_inicial")), "NULL", rowm.Item("correlativo_inicial")) & "," &
-                                    IIf(IsDBNull(rowm.Item("correlativo_final")), "NULL", rowm.Item("correlativo_final")) & "," &
+                                    ValorSql(rowm.Item("idempresa")) & "," &
+                                    ValorSql(rowm.Item("ano_documento")) & "," &
+                                    ValorSql(rowm.Item("mes_documento")) & "," &
+                                    ValorSql(rowm.Item("idsucursal")) & "," &
+                                    ValorSql(rowm.Item("idubicacion_tipo")) & "," &
+                                    ValorSql(rowm.Item("numero_serie")) & "," &
+                                    ValorSql(rowm.Item("correlativo_inicial")) & "," &
+                                    ValorSql(rowm.Item("correlativo_final")) & "," &
                                      "@glosa_" & idDetalleArchivo & ");"
-                            Parametros.Add(New SqlClient.SqlParameter("@glosa_" & idDetalleArchivo, IIf(IsDBNull(rowm.Item("glosa")), "NULL", rowm.Item("glosa"))))
+                            Parametros.Add(New SqlClient.SqlParameter("@glosa_" & idDetalleArchivo, IIf(IsDBNull(rowm.Item("glosa")), DBNull.Value, rowm.Item("glosa"))))
                             idDetalleArchivo += 1
                         Next
                         If Consulta <> "" Then
@@ -105,6 +105,7 @@ Public Class RegistroDocumentos_DAO
                     Throw New Exception(ex.Message)
                 End Try
             End Using
+            Return If(Resultado, IDMenu, 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -170,7 +171,7 @@ Public Class RegistroDocumentos_DAO
                         BD.ExecuteNonQuery(Comando, ts)
                         Consulta = ""
 
-                        Consulta = "SELECT isnull(max(idsecuencia),0)+1 FROM archivo_documento_detalle"
+                        Consulta = "SELECT isnull(max(idsecuencia),0)+1 FROM archivo_documento_detalle WITH (UPDLOCK, HOLDLOCK)"
                         Comando = BD.GetSqlStringCommand(Consulta)
                         Comando.CommandTimeout = 100000000
                         Dim idDetalleArchivo As Integer = BD.ExecuteScalar(Comando, ts)
@@ -194,16 +195,16 @@ Public Class RegistroDocumentos_DAO
                                         "values(" & "" &
                                         BE.IdArchivo & "," &
                                         idDetalleArchivo & "," &
-                                        IIf(IsDBNull(rowm.Item("idempresa")), "NULL", rowm.Item("idempresa")) & "," &
-                                        IIf(IsDBNull(rowm.Item("ano_documento")), "NULL", rowm.Item("ano_documento")) & "," &
-                                        IIf(IsDBNull(rowm.Item("mes_documento")), "NULL", rowm.Item("mes_documento")) & "," &
-                                        IIf(IsDBNull(rowm.Item("idsucursal")), "NULL", rowm.Item("idsucursal")) & "," &
-                                        IIf(IsDBNull(rowm.Item("idubicacion_tipo")), "NULL", rowm.Item("idubicacion_tipo")) & "," &
-                                        IIf(IsDBNull(rowm.Item("numero_serie")), "NULL", rowm.Item("numero_serie")) & "," &
-                                        IIf(IsDBNull(rowm.Item("correlativo_inicial")), "NULL", rowm.Item("correlativo_inicial")) & "," &
-                                        IIf(IsDBNull(rowm.Item("correlativo_final")), "NULL", rowm.Item("correlativo_final")) & "," &
+                                        ValorSql(rowm.Item("idempresa")) & "," &
+                                        ValorSql(rowm.Item("ano_documento")) & "," &
+                                        ValorSql(rowm.Item("mes_documento")) & "," &
+                                        ValorSql(rowm.Item("idsucursal")) & "," &
+                                        ValorSql(rowm.Item("idubicacion_tipo")) & "," &
+                                        ValorSql(rowm.Item("numero_serie")) & "," &
+                                        ValorSql(rowm.Item("correlativo_inicial")) & "," &
+                                        ValorSql(rowm.Item("correlativo_final")) & "," &
                                          "@glosa_" & idDetalleArchivo & ");"
-                                Parametros.Add(New SqlClient.SqlParameter("@glosa_" & idDetalleArchivo, IIf(IsDBNull(rowm.Item("glosa")), "NULL", rowm.Item("glosa"))))
+                                Parametros.Add(New SqlClient.SqlParameter("@glosa_" & idDetalleArchivo, IIf(IsDBNull(rowm.Item("glosa")), DBNull.Value, rowm.Item("glosa"))))
                                 idDetalleArchivo += 1
                             End If
                         Next
@@ -294,7 +295,7 @@ Public Class RegistroDocumentos_DAO
                     Consulta = "delete from archivo_documento_detalle where idarchivo=" & id & "; delete from archivo_documento_cabecera where idarchivo=" & id
                     Comando = BD.GetSqlStringCommand(Consulta)
                     Comando.CommandTimeout = 100000000
-                    Dim Resultado As Boolean = (BD.ExecuteNonQuery(Comando, ts)) > 1
+                    Dim Resultado As Boolean = (BD.ExecuteNonQuery(Comando, ts)) >= 1
                     If Resultado Then
                         ts.Commit()
                         Return True
@@ -359,5 +360,9 @@ Public Class RegistroDocumentos_DAO
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
+    End Function
+    Private Function ValorSql(ByVal valor As Object) As String
+        If IsDBNull(valor) Then Return "NULL"
+        Return "N'" & Convert.ToString(valor, System.Globalization.CultureInfo.InvariantCulture).Replace("'", "''") & "'"
     End Function
 End Class
