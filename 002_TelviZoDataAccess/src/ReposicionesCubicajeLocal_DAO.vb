@@ -44,12 +44,12 @@ Public Class ReposicionesCubicajeLocal_DAO
                 Dim ts As DbTransaction = cn.BeginTransaction
                 Try
 
-                    Sqlstr = "select isnull(max(idlocal_cubicaje),0)+1 from reposiciones_cubicaje_local  "
+                    Sqlstr = "select isnull(max(idlocal_cubicaje),0)+1 from reposiciones_cubicaje_local with (updlock, holdlock) "
 
                     Dim cmd = db.GetSqlStringCommand(Sqlstr)
                     cmd.CommandTimeout = 100000000
 
-                    flag = db.ExecuteScalar(cmd)
+                    flag = db.ExecuteScalar(cmd, ts)
                     cmd.Dispose()
 
                     Sqlstr = "INSERT INTO reposiciones_cubicaje_local " _
