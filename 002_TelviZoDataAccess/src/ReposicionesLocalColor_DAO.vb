@@ -35,10 +35,10 @@ Public Class ReposicionesLocalColor_DAO
                 cnx.Open()
                 Dim ttx As DbTransaction = cnx.BeginTransaction
                 Try
-                    sql = "select isnull(max(idlocal_color),0)+1 from reposiciones_local_color  "
+                    sql = "select isnull(max(idlocal_color),0)+1 from reposiciones_local_color with (updlock, holdlock) "
                     Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
                     cmd.CommandTimeout = 100000000
-                    idMovimiento = CInt(db.ExecuteScalar(cmd))
+                    idMovimiento = CInt(db.ExecuteScalar(cmd, ttx))
                     cmd.Dispose()
                     sql = "INSERT INTO reposiciones_local_color (idlocal_color,idlocal,idcolor,cantidad) VALUES ('" & CStr(idMovimiento) & "','" & CStr(BE.IdLocal) & "','" & CStr(BE.IdColor) & "','" & CStr(BE.Cantidad) & "')"
 
