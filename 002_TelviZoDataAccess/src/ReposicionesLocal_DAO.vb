@@ -62,7 +62,7 @@ Public Class ReposicionesLocal_DAO
 "		else  " &
 "			isnull((select CASE DIA_MARTES when -1 then 'L'  " &
 "										   when -2 then 'D' " &
-"										   when -3 then 'F' " &
+"										   when -3 then 'S' " &
 "										   when -4 then 'V' " &
 "										   when -5 then 'J' " &
 "										   when -6 then 'MI'End from REPOSICION_PARAMETRO_ROL_PEDIDO WITH (NOLOCK) where IDROL_PEDIDO =@IdRolPedido),'') " &
@@ -414,10 +414,10 @@ Public Class ReposicionesLocal_DAO
 				cn.Open()
 				Dim tr As Common.DbTransaction = cn.BeginTransaction
 				Try
-					strCommand = "select isnull(max(idlocal),0)+1 from reposiciones_local  "
+					strCommand = "select isnull(max(idlocal),0)+1 from reposiciones_local with (updlock, holdlock) "
 					dbCommand = db.GetSqlStringCommand(strCommand)
 					dbCommand.CommandTimeout = 100000000
-					ID = db.ExecuteScalar(dbCommand)
+					ID = db.ExecuteScalar(dbCommand, tr)
 					dbCommand.Dispose()
 					strCommand = "INSERT INTO reposiciones_local (idlocal,codigo,local,flag_corner,idsucursal,idpersona,cubicaje,idalmacen,prioridad,curva_minima,curva_maxima,idempresa,abreviado,forma_venta,ROL_PEDIDO,flag_reposicion,idcanal,idpersona_comprador,idpersona_supervisor,ubicacion,lead_time,metros_cuadrados,order_cycle,rol_despacho) VALUES ('" & _
 							ID & "',@codigo,@local,@flag_corner," & IIf(BE.Flag_Corner = "S", "NULL", BE.IdSucursal) & "," & BE.IdPersona & "," & _
@@ -525,7 +525,7 @@ Public Class ReposicionesLocal_DAO
 "		else  " & _
 "			(select CASE DIA_MARTES when -1 then 'L'  " & _
 "										   when -2 then 'D' " & _
-"										   when -3 then 'F' " & _
+"										   when -3 then 'S' " & _
 "										   when -4 then 'V' " & _
 "										   when -5 then 'J' " & _
 "										   when -6 then 'MI'End from REPOSICION_PARAMETRO_ROL_PEDIDO where IDROL_PEDIDO =@IdRolPedido) " & _
@@ -995,7 +995,7 @@ Public Class ReposicionesLocal_DAO
 		Dim str As String
 		str = " select IDLOCAL, LOCAL " &
 			  " from reposiciones_local with (nolock) " &
-			  " where  FLAG_CORNER = 'N' or FLAG_CD is null "
+			  " where  (FLAG_CORNER = 'N' or FLAG_CD is null) "
 		If filtro <> "" Then
 			str += " and " & filtro
 		End If
