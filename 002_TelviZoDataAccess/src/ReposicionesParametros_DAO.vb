@@ -14,7 +14,7 @@ Public Class ReposicionesParametros_DAO
 
         SQL = "select a.idparametro, a.idcaracteristica_color, b.caracteristica as color, a.idcaracteristica_talla, c.caracteristica as talla " &
             "from reposiciones_parametros a WITH(NOLOCK)  left join caracteristica b WITH(NOLOCK)  on a.idcaracteristica_color = b.idcaracteristica " &
-            "left join caracteristica c WITH(NOLOCK)  on a.idcaracteristica_talla = c.idcaracteristica "
+            "left join caracteristica c WITH(NOLOCK)  on a.idcaracteristica_talla = c.idcaracteristica where 1=1 "
 
         If Filtro <> "" Then
             SQL = SQL & "AND " & Filtro
@@ -37,7 +37,7 @@ Public Class ReposicionesParametros_DAO
         Dim SQL As String
         Dim Db As SqlDatabase
 
-        SQL = "select a.idparametro_auto, a.codigo_producto, a.idlocal, c.local, b.producto, a.metodo, a.curva_min, a.curva_max, a.observaciones from reposiciones_parametros_auto a WITH(NOLOCK) left join productos b WITH(NOLOCK)  on a.codigo_producto = b.codigo_producto left join reposiciones_local c WITH(NOLOCK)  on a.idlocal = c.idlocal"
+        SQL = "select a.idparametro_auto, a.codigo_producto, a.idlocal, c.local, b.producto, a.metodo, a.curva_min, a.curva_max, a.observaciones from reposiciones_parametros_auto a WITH(NOLOCK) left join productos b WITH(NOLOCK)  on a.codigo_producto = b.codigo_producto left join reposiciones_local c WITH(NOLOCK)  on a.idlocal = c.idlocal where 1=1 "
 
         If Filtro <> "" Then
             SQL = SQL & "AND " & Filtro
@@ -93,7 +93,7 @@ Public Class ReposicionesParametros_DAO
         Dim SQL As String
         Dim Db As SqlDatabase
 
-        SQL = "select IDCATEGORIA, PORC_S0, PORC_S1, PORC_S2, PORC_S3, PORC_S4, (PORC_S0 + PORC_S1 + PORC_S2 + PORC_S3 + PORC_S4 ) as total, CODIGO_MARCA from REPOSICION_PARAMETRO_CATEGORIA  WITH(NOLOCK) "
+        SQL = "select IDCATEGORIA, PORC_S0, PORC_S1, PORC_S2, PORC_S3, PORC_S4, (PORC_S0 + PORC_S1 + PORC_S2 + PORC_S3 + PORC_S4 ) as total, CODIGO_MARCA from REPOSICION_PARAMETRO_CATEGORIA  WITH(NOLOCK) where 1=1 "
 
         If Filtro <> "" Then
             SQL = SQL & " And " & Filtro
@@ -116,7 +116,7 @@ Public Class ReposicionesParametros_DAO
         Dim SQL As String
         Dim Db As SqlDatabase
 
-        SQL = "select IDLINEA,IDCATEGORIA, PORC_S0, PORC_S1, PORC_S2, PORC_S3, PORC_S4, (PORC_S0 + PORC_S1 + PORC_S2 + PORC_S3 + PORC_S4 ) as total, CODIGO_MARCA from REPOSICION_PARAMETRO_LINEA  WITH(NOLOCK) "
+        SQL = "select IDLINEA,IDCATEGORIA, PORC_S0, PORC_S1, PORC_S2, PORC_S3, PORC_S4, (PORC_S0 + PORC_S1 + PORC_S2 + PORC_S3 + PORC_S4 ) as total, CODIGO_MARCA from REPOSICION_PARAMETRO_LINEA  WITH(NOLOCK) where 1=1 "
 
         If Filtro <> "" Then
             SQL = SQL & " And " & Filtro
@@ -139,7 +139,7 @@ Public Class ReposicionesParametros_DAO
         Dim SQL As String
         Dim Db As SqlDatabase
 
-        SQL = "select CODIGO_MARCA from REPOSICION_PARAMETRO_MARCA  WITH(NOLOCK) "
+        SQL = "select CODIGO_MARCA from REPOSICION_PARAMETRO_MARCA  WITH(NOLOCK) where 1=1 "
 
         If Filtro <> "" Then
             SQL = SQL & " And " & Filtro
@@ -250,10 +250,10 @@ Public Class ReposicionesParametros_DAO
 
                 Try
 
-                    MSQL = "Select isnull(max(idparametro),0)+1 from reposiciones_parametros  "
+                    MSQL = "Select isnull(max(idparametro),0)+1 from reposiciones_parametros WITH(UPDLOCK, HOLDLOCK) "
                     Dbcom = Db.GetSqlStringCommand(MSQL)
                     Dbcom.CommandTimeout = 100000000
-                    i = Db.ExecuteScalar(Dbcom)
+                    i = Db.ExecuteScalar(Dbcom, tx2)
                     Dbcom.Dispose()
 
                     MSQL = "INSERT INTO reposiciones_parametros (idparametro,idcaracteristica_color,idcaracteristica_talla ) VALUES ('" &
@@ -545,7 +545,7 @@ Public Class ReposicionesParametros_DAO
                         Dbcom = Db.GetSqlStringCommand(Msql_listablanca)
                         AgregarParametros(Dbcom, IdsListaBlanca)
                         Dbcom.CommandTimeout = 100000000
-                        idfila = Db.ExecuteScalar(Dbcom)
+                        idfila = Db.ExecuteScalar(Dbcom, tx)
                         Dbcom.Dispose()
 
                         '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
@@ -557,7 +557,7 @@ Public Class ReposicionesParametros_DAO
                         MSql = "SELECT isnull(max(idlista_blanca),0)+1 FROM reposicion_parametro_lista_blanca  "
                         Dbcom = Db.GetSqlStringCommand(MSql)
                         Dbcom.CommandTimeout = 100000000
-                        idfila = Db.ExecuteScalar(Dbcom)
+                        idfila = Db.ExecuteScalar(Dbcom, tx)
                         Dbcom.Dispose()
 
                         Msql_listablanca = ""
@@ -581,7 +581,7 @@ Public Class ReposicionesParametros_DAO
                             Dbcom = Db.GetSqlStringCommand(Msql_listablanca)
                             AgregarParametros(Dbcom, ValoresListaBlanca)
                             Dbcom.CommandTimeout = 100000000
-                            idfila = Db.ExecuteScalar(Dbcom)
+                            idfila = Db.ExecuteScalar(Dbcom, tx)
                             Dbcom.Dispose()
                         End If
 
@@ -604,7 +604,7 @@ Public Class ReposicionesParametros_DAO
                         Dbcom = Db.GetSqlStringCommand(Msql_listablanca)
                         AgregarParametros(Dbcom, New Dictionary(Of String, Object) From {{"@periodo", rowROL.Item("periodo")}})
                         Dbcom.CommandTimeout = 100000000
-                        idfila = Db.ExecuteScalar(Dbcom)
+                        idfila = Db.ExecuteScalar(Dbcom, tx)
                         Dbcom.Dispose()
 
                         '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
@@ -635,7 +635,7 @@ Public Class ReposicionesParametros_DAO
                             Dbcom = Db.GetSqlStringCommand(Msql_listablanca)
                             AgregarParametros(Dbcom, ValoresRol)
                             Dbcom.CommandTimeout = 100000000
-                            idfila = Db.ExecuteScalar(Dbcom)
+                            idfila = Db.ExecuteScalar(Dbcom, tx)
                             Dbcom.Dispose()
                         End If
 
@@ -704,7 +704,7 @@ Public Class ReposicionesParametros_DAO
                     Dbcom = Db.GetSqlStringCommand(Msql_listablanca)
                     AgregarParametros(Dbcom, IdsListaBlanca)
                     Dbcom.CommandTimeout = 100000000
-                    idfila = Db.ExecuteScalar(Dbcom)
+                    idfila = Db.ExecuteScalar(Dbcom, tx)
                     Dbcom.Dispose()
 
                     '''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
@@ -716,7 +716,7 @@ Public Class ReposicionesParametros_DAO
                     Msql = "SELECT isnull(max(idlista_blanca),0)+1 FROM reposicion_parametro_lista_blanca  "
                     Dbcom = Db.GetSqlStringCommand(Msql)
                     Dbcom.CommandTimeout = 100000000
-                    idfila = Db.ExecuteScalar(Dbcom)
+                    idfila = Db.ExecuteScalar(Dbcom, tx)
                     Dbcom.Dispose()
 
                     Msql_listablanca = ""
@@ -738,7 +738,7 @@ Public Class ReposicionesParametros_DAO
                         Dbcom = Db.GetSqlStringCommand(Msql_listablanca)
                         AgregarParametros(Dbcom, ValoresListaBlanca)
                         Dbcom.CommandTimeout = 100000000
-                        idfila = Db.ExecuteScalar(Dbcom)
+                        idfila = Db.ExecuteScalar(Dbcom, tx)
                         Dbcom.Dispose()
                     End If
 
