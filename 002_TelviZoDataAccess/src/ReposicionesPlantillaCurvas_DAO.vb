@@ -30,10 +30,10 @@ Public Class ReposicionesPlantillaCurvas_DAO
 				Dim tr = cn.BeginTransaction
 				Try
 
-					query = "select isnull(max(idcurva),0)+1 from reposiciones_plantilla_curvas"
+					query = "select isnull(max(idcurva),0)+1 from reposiciones_plantilla_curvas with (updlock, holdlock)"
 					dbCommand = db.GetSqlStringCommand(query)
 					dbCommand.CommandTimeout = 100000000
-					id = db.ExecuteScalar(dbCommand)
+					id = db.ExecuteScalar(dbCommand, tr)
 					dbCommand.Dispose()
 
 					query = "INSERT INTO reposiciones_plantilla_curvas (idcurva,idmarca,idlinea,idtalla,cantidad) VALUES (@idcurva,@idmarca,@idlinea,@idtalla,@cantidad)"
