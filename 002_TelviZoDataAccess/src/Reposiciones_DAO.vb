@@ -173,7 +173,7 @@ Public Class Reposiciones_DAO
 
 
     Public Shared Function Listar_Todos_Cabecera(ByVal fecha_inicio As Date, ByVal fecha_fin As Date, ByVal Filtro As String) As DataTable
-        Dim sql As String = "SELECT A.idreposicion, A.fecha_emision, A.fecha_vence, A.idlocal, B.local, idalmacen_origen = A.IDALMACEN_ORIGEN, almacen_origen = C.ALMACEN, idalmacen_destino = A.IDALMACEN_DESTINO, almacen_destino = D.ALMACEN, A.flag_automatico, A.idtipo, E.tipo, A.flag_enviado, oc = F.NUMERO_ORDEN, cantidad_solicitada = SUM(G.CANTIDAD), cantidad_despachada = SUM(G.CANTIDAD_DESPACHADA), A.glosa, H.estado, pe_referencia = J.ABREVIADO + ' ' + dbo.formatnum(I.NUMERO_DOCUMENTO,'0000000'), trf_referencia = A.IDREPOSICION_ORIGEN, A.codigo_estado, idauditoria = isnull(a.idauditoria, 0 ), documentoReq = (J.ABREVIADO + ' ' + dbo.FormatNum(K.NUMERO_SERIE,'000') + '-' +  dbo.FormatNum(K.NUMERO_DOCUMENTO,'0000000')), interface = L.INTERFACE, A.idrequerimiento, idinterface = ISNULL(A.IDINTERFACE,1), A.secuencia, idreposicion_origen = isnull(A.IDREPOSICION_ORIGEN,0), rol_pedido = " & _
+        Dim sql As String = "SELECT A.idreposicion, A.fecha_emision, A.fecha_vence, A.idlocal, B.local, idalmacen_origen = A.IDALMACEN_ORIGEN, almacen_origen = C.ALMACEN, idalmacen_destino = A.IDALMACEN_DESTINO, almacen_destino = D.ALMACEN, A.flag_automatico, A.idtipo, E.tipo, A.flag_enviado, oc = F.NUMERO_ORDEN, cantidad_solicitada = SUM(G.CANTIDAD), cantidad_despachada = SUM(G.CANTIDAD_DESPACHADA), A.glosa, H.estado, pe_referencia = J.ABREVIADO + ' ' + dbo.formatnum(I.NUMERO_DOCUMENTO,'0000000'), trf_referencia = A.IDREPOSICION_ORIGEN, A.codigo_estado, idauditoria = isnull(a.idauditoria, 0 ), documentoReq = (P.ABREVIADO + ' ' + dbo.FormatNum(K.NUMERO_SERIE,'000') + '-' +  dbo.FormatNum(K.NUMERO_DOCUMENTO,'0000000')), interface = L.INTERFACE, A.idrequerimiento, idinterface = ISNULL(A.IDINTERFACE,1), A.secuencia, idreposicion_origen = isnull(A.IDREPOSICION_ORIGEN,0), rol_pedido = " & _
            "( CASE ISNULL(M.FLAG_LUNES,'N') WHEN 'S' THEN 'L-' ELSE '' END ) + " & _
            "( CASE ISNULL(M.FLAG_MARTES,'N') WHEN 'S' THEN 'M-' ELSE '' END ) +" & _
            " ( CASE ISNULL(M.FLAG_MIERCOLES,'N') WHEN 'S' THEN 'MI-' ELSE '' END ) + " & _
@@ -193,15 +193,16 @@ Public Class Reposiciones_DAO
            " LEFT JOIN CABECERA_KARDEX I WITH (NOLOCK) ON ISNULL(A.IDKARDEX_ORIGEN, 0 ) = I.IDKARDEX" & _
            " LEFT JOIN DOCUMENTOS J WITH (NOLOCK) ON I.CODIGO_DOCUMENTO = J.CODIGO_DOCUMENTO" & _
            " LEFT JOIN REQUERIMIENTO_KARDEX_CABECERA K WITH (NOLOCK) ON A.IDREQUERIMIENTO = K.IDREQUERIMIENTO" & _
+           " LEFT JOIN DOCUMENTOS P WITH (NOLOCK) ON K.CODIGO_DOCUMENTO = P.CODIGO_DOCUMENTO" & _
            " LEFT JOIN REPOSICIONES_INTERFACES L WITH (NOLOCK) ON ISNULL(A.IDINTERFACE,1) = L.IDINTERFACES" & _
            " LEFT JOIN REPOSICIONES_LOCAL_RUTAS M WITH (NOLOCK) ON B.IDLOCAL = ISNULL(M.IDLOCAL,'N')" & _
            " LEFT JOIN (" & _
            " SELECT AX1.IDREPOSICION, AX1.CODIGO_ESTADO, AX1.FECHA_CREACION" & _
            " FROM CABECERA_KARDEX AX1 WITH (NOLOCK)" & _
-           " WHERE AX1.FECHA_CREACION IN (" & _
+           " WHERE AX1.CODIGO_DOCUMENTO = '005' AND AX1.FECHA_CREACION IN (" & _
            " SELECT MAX(BX1.FECHA_CREACION)" & _
            " FROM CABECERA_KARDEX BX1 WITH (NOLOCK)" & _
-           " WHERE BX1.IDREPOSICION = AX1.IDREPOSICION AND AX1.CODIGO_DOCUMENTO = '005'" & _
+           " WHERE BX1.IDREPOSICION = AX1.IDREPOSICION AND BX1.CODIGO_DOCUMENTO = '005'" & _
            " )" & _
            " ) N ON A.IDREPOSICION = N.IDREPOSICION" & _
            " LEFT JOIN M_ESTADOS O WITH (NOLOCK) ON N.CODIGO_ESTADO = O.CODIGO_ESTADO" & _
@@ -212,7 +213,7 @@ Public Class Reposiciones_DAO
             sql += " AND " & Filtro
         End If
 
-        sql += "GROUP BY A.IDREPOSICION, A.FECHA_EMISION, A.FECHA_VENCE, A.IDLOCAL, B.LOCAL, A.IDALMACEN_ORIGEN, A.IDALMACEN_DESTINO, C.ALMACEN, D.ALMACEN, A.FLAG_AUTOMATICO, A.IDTIPO, E.TIPO, A.FLAG_ENVIADO, F.NUMERO_ORDEN, A.GLOSA, H.ESTADO, I.NUMERO_DOCUMENTO, J.ABREVIADO, A.IDREPOSICION_ORIGEN, A.CODIGO_ESTADO, A.IDAUDITORIA, K.NUMERO_SERIE, K.NUMERO_DOCUMENTO, L.INTERFACE, A.IDREQUERIMIENTO, A.IDINTERFACE, A.SECUENCIA, M.FLAG_LUNES, M.FLAG_MARTES, M.FLAG_MIERCOLES, M.FLAG_JUEVES, M.FLAG_VIERNES, M.FLAG_SABADO, M.FLAG_DOMINGO, O.ESTADO, N.FECHA_CREACION, A.FLAG_REPO_AUTOMATICA "
+        sql += "GROUP BY A.IDREPOSICION, A.FECHA_EMISION, A.FECHA_VENCE, A.IDLOCAL, B.LOCAL, A.IDALMACEN_ORIGEN, A.IDALMACEN_DESTINO, C.ALMACEN, D.ALMACEN, A.FLAG_AUTOMATICO, A.IDTIPO, E.TIPO, A.FLAG_ENVIADO, F.NUMERO_ORDEN, A.GLOSA, H.ESTADO, I.NUMERO_DOCUMENTO, J.ABREVIADO, A.IDREPOSICION_ORIGEN, A.CODIGO_ESTADO, A.IDAUDITORIA, K.NUMERO_SERIE, K.NUMERO_DOCUMENTO, P.ABREVIADO, L.INTERFACE, A.IDREQUERIMIENTO, A.IDINTERFACE, A.SECUENCIA, M.FLAG_LUNES, M.FLAG_MARTES, M.FLAG_MIERCOLES, M.FLAG_JUEVES, M.FLAG_VIERNES, M.FLAG_SABADO, M.FLAG_DOMINGO, O.ESTADO, N.FECHA_CREACION, A.FLAG_REPO_AUTOMATICA "
 
         sql += " order by 1 asc "
 
@@ -327,7 +328,7 @@ Public Class Reposiciones_DAO
             If BE.IdAuditoria > 0 Then
                 If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, BE.Glosa, transaction) = True Then
                     sql = "INSERT INTO reposiciones_cabecera (idreposicion,fecha_emision,fecha_vence,idalmacen_origen,idalmacen_destino,idlocal,flag_automatico,usuario_creacion,maquina_creacion,fecha_creacion,idtipo,codigo_estado,idauditoria,idempresa,idrequerimiento,idinterface,secuencia,glosa) " & _
-                          "VALUES ('" & newId & "',GETDATE(),DATEADD(DAY,4,GETDATE())," & IIf(BE.IdAlmacen_Origen = 0, "NULL", BE.IdAlmacen_Origen) & "," & IIf(BE.IdAlmacen_Destino = 0, "NULL", BE.IdAlmacen_Destino) & ",'" & BE.IdLocal & "',@flag_automatico,@usuario_creacion,@maquina_creacion,'" & MiFecha(BE.Fecha_Creacion) & "','" & BE.IdTipo & "',@codigo_estado, " & BE.IdAuditoria & "," & BE.IdEmpresa & ",'" & IIf(BE.IdRequerimiento = 0, "NULL", BE.IdRequerimiento) & "','" & IIf(BE.IdInterface = 0, "NULL", BE.IdInterface) & "','" & IIf(BE.Secuencia = 0, "NULL", BE.Secuencia) & "',@glosa" & ")"
+                          "VALUES ('" & newId & "',GETDATE(),DATEADD(DAY,4,GETDATE())," & IIf(BE.IdAlmacen_Origen = 0, "NULL", BE.IdAlmacen_Origen) & "," & IIf(BE.IdAlmacen_Destino = 0, "NULL", BE.IdAlmacen_Destino) & ",'" & BE.IdLocal & "',@flag_automatico,@usuario_creacion,@maquina_creacion,'" & MiFecha(BE.Fecha_Creacion) & "','" & BE.IdTipo & "',@codigo_estado, " & BE.IdAuditoria & "," & BE.IdEmpresa & "," & IIf(BE.IdRequerimiento = 0, "NULL", BE.IdRequerimiento) & "," & IIf(BE.IdInterface = 0, "NULL", BE.IdInterface) & "," & IIf(BE.Secuencia = 0, "NULL", BE.Secuencia) & ",@glosa" & ")"
 
                     cmd = db.GetSqlStringCommand(sql)
                     db.AddInParameter(cmd, "@flag_automatico", DbType.String, If(BE.Flag_Automatico, ""))
@@ -370,7 +371,7 @@ Public Class Reposiciones_DAO
             If BE.IdAuditoria > 0 Then
                 If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, BE.Glosa, transaction) = True Then
                     sql = "INSERT INTO reposiciones_cabecera (idreposicion,fecha_emision,fecha_vence,idalmacen_origen,idalmacen_destino,idlocal,flag_automatico,usuario_creacion,maquina_creacion,fecha_creacion,idtipo,codigo_estado,idauditoria,idempresa,idrequerimiento,idinterface,secuencia,glosa) " & _
-                          "VALUES ('" & newId & "',GETDATE(),DATEADD(DAY,4,GETDATE())," & IIf(BE.IdAlmacen_Origen = 0, "NULL", BE.IdAlmacen_Origen) & "," & IIf(BE.IdAlmacen_Destino = 0, "NULL", BE.IdAlmacen_Destino) & ",'" & BE.IdLocal & "',@flag_automatico,@usuario_creacion,@maquina_creacion,'" & MiFecha(BE.Fecha_Creacion) & "','" & BE.IdTipo & "',@codigo_estado, " & BE.IdAuditoria & "," & BE.IdEmpresa & ",'" & IIf(BE.IdRequerimiento = 0, "NULL", BE.IdRequerimiento) & "','" & IIf(BE.IdInterface = 0, "NULL", BE.IdInterface) & "','" & IIf(BE.Secuencia = 0, "NULL", BE.Secuencia) & "',@glosa" & ")"
+                          "VALUES ('" & newId & "',GETDATE(),DATEADD(DAY,4,GETDATE())," & IIf(BE.IdAlmacen_Origen = 0, "NULL", BE.IdAlmacen_Origen) & "," & IIf(BE.IdAlmacen_Destino = 0, "NULL", BE.IdAlmacen_Destino) & ",'" & BE.IdLocal & "',@flag_automatico,@usuario_creacion,@maquina_creacion,'" & MiFecha(BE.Fecha_Creacion) & "','" & BE.IdTipo & "',@codigo_estado, " & BE.IdAuditoria & "," & BE.IdEmpresa & "," & IIf(BE.IdRequerimiento = 0, "NULL", BE.IdRequerimiento) & "," & IIf(BE.IdInterface = 0, "NULL", BE.IdInterface) & "," & IIf(BE.Secuencia = 0, "NULL", BE.Secuencia) & ",@glosa" & ")"
 
                     cmd = db.GetSqlStringCommand(sql)
                     db.AddInParameter(cmd, "@flag_automatico", DbType.String, If(BE.Flag_Automatico, ""))
@@ -701,7 +702,7 @@ Public Class Reposiciones_DAO
                         BE.IdSucursal = CInt(IIf(IsDBNull(dr("idsucursal")), 0, dr("idsucursal")))
                         BE.IdPersona = CInt(IIf(IsDBNull(dr("idpersona")), 0, dr("idpersona")))
                         BE.IdAlmacen = CInt(IIf(IsDBNull(dr("idalmacen")), 0, dr("idalmacen")))
-                        BE.Prioridad = CInt(IIf(IsDBNull(dr("prioridad")), "", dr("prioridad")))
+                        BE.Prioridad = CInt(IIf(IsDBNull(dr("prioridad")), 0, dr("prioridad")))
                         BE.Curva_Minima = CInt(IIf(IsDBNull(dr("curva_minima")), 0, dr("curva_minima")))
                         BE.Curva_Maxima = CInt(IIf(IsDBNull(dr("curva_maxima")), 0, dr("curva_maxima")))
                         BE.IdEmpresa = CInt(IIf(IsDBNull(dr("idempresa")), 0, dr("idempresa")))
@@ -729,7 +730,7 @@ Public Class Reposiciones_DAO
             Using dr As DbDataReader = db.ExecuteReader(cmd)
                 If dr.HasRows Then
                     While dr.Read()
-                        BE.IdLocal = idreposicion
+                        BE.IdReposicion = idreposicion
                         BE.Codigo_Estado = CStr(IIf(IsDBNull(dr("codigo_estado")), "", dr("codigo_estado")))
                     End While
                 End If
@@ -1204,6 +1205,8 @@ Public Class Reposiciones_DAO
             Return dt
         Catch ex As Exception
             Throw New Exception(ex.Message)
+        Finally
+            con.Dispose()
         End Try
     End Function
     Public Shared Function ActualizaSqlCompact(ByVal queue As String, ByVal IDORDER As String, ByVal group As String) As Boolean
@@ -1226,6 +1229,9 @@ Public Class Reposiciones_DAO
             resp = True
         Catch ex As Exception
             resp = False
+        Finally
+            If command IsNot Nothing Then command.Dispose()
+            con.Dispose()
         End Try
         Return resp
     End Function
@@ -1247,6 +1253,8 @@ Public Class Reposiciones_DAO
             resp = True
         Catch ex As Exception
             resp = False
+        Finally
+            con.Dispose()
         End Try
         Return resp
     End Function
@@ -1284,7 +1292,7 @@ Public Class Reposiciones_DAO
                         For Each reg As ReposicionesDetalle_BE In BEDet
                             reg.IdReposicion = newId
                         Next
-                        If Nuevo_Detalle(BEDet) = True Then
+                        If Nuevo_DetalleListaTrx(BEDet, transaction) = True Then
                             transaction.Commit()
                             Return True
                         End If
@@ -1298,6 +1306,24 @@ Public Class Reposiciones_DAO
             Throw New Exception(ex.Message)
         End Try
     End Function
+    Private Shared Function Nuevo_DetalleListaTrx(ByVal listaDet As List(Of ReposicionesDetalle_BE), ByVal transaction As DbTransaction) As Boolean
+        Dim db As New SqlDatabase(General.Conexion)
+        Dim cmd As DbCommand = db.GetSqlStringCommand("select isnull(max(iditem),0)+1 from reposiciones_detalle  ")
+        cmd.CommandTimeout = 100000000
+        Dim newId As Integer = CType(db.ExecuteScalar(cmd, transaction), Integer)
+        cmd.Dispose()
+        Dim sql As String = ""
+        For Each c As ReposicionesDetalle_BE In listaDet
+            newId = newId + 1
+            sql += "INSERT INTO reposiciones_detalle (idreposicion,iditem,codigo_producto,cantidad,cantidad_atendida,cantidad_asignada,cantidad_entregada,cantidad_despachada) " & _
+                  "VALUES ('" & c.IdReposicion & "','" & newId & "','" & Replace(c.Codigo_Producto, "'", "''") & "'," & c.Cantidad & "," & c.Cantidad_Atendida & "," & c.Cantidad_Asignada & "," & c.Cantidad_Entregada & ", NULL);"
+        Next
+        If sql = "" Then Return False
+        cmd = db.GetSqlStringCommand(sql)
+        cmd.CommandTimeout = 100000000
+        Return db.ExecuteNonQuery(cmd, transaction) >= 1
+    End Function
+
     Public Shared Function transferenciasCD(desde As DateTime, hasta As DateTime, filtro As String) As DataTable
         Dim sql As String = "select a.idreposicion, a.fecha_emision, a.fecha_vence,a.idlocal, b.local, isnull(a.idalmacen_origen,case b.idempresa when 3 then 22 else 1 end) as idalmacen_origen,almacen_origen = ( select almacen from almacenes with (nolock) where idalmacen = isnull(a.idalmacen_origen,case b.idempresa when 3 then 22 else 1 end) ),a.idalmacen_destino,almacen_destino = ( select almacen from almacenes with (nolock) where idalmacen = a.idalmacen_destino ),a.flag_automatico, a.idtipo, c.tipo, a.flag_enviado,(select sum(cantidad) from reposiciones_detalle with (nolock) where idreposicion = a.idreposicion) as 'cantidad_solicitada',(select sum(cantidad_despachada) from reposiciones_detalle with (nolock) where idreposicion = a.idreposicion) as 'cantidad_despachada',a.glosa, ( select estado from m_estados with (nolock) where codigo_estado = a.codigo_estado ) as estado ,a.codigo_estado ,idsucursal_destino=(select top 1 idsucursal from m_sucursales with (nolock) where idempresa =" & ConfigurationManager.AppSettings("idempresa") & " and idalmacen=a.idalmacen_destino) ,idpersona = ( case isnull(a.idrequerimiento,0) when 0 then b.idpersona else ISNULL( ( select ax.IDPERSONA_CLIENTE from REQUERIMIENTO_KARDEX_CABECERA ax with (nolock) where ax.idrequerimiento = a.idrequerimiento ), b.idpersona )  end  ) ,idmovimiento = ( case isnull(a.idrequerimiento,0) when 0 then '17' else ( select ax.idtipo_transferencia from REQUERIMIENTO_KARDEX_CABECERA ax with (nolock) where ax.idrequerimiento = a.idrequerimiento )  end  ) ,flag_requerimiento = ( case isnull(a.idrequerimiento,0) when 0 then 'N' else 'S' end  ) ,dir_cliente_req = isnull(( case isnull(a.idrequerimiento,0) when 0 then '' else ( select bx.direccion_entrega from m_personas bx with (nolock) where bx.idpersona in ( select ax.idpersona_cliente from REQUERIMIENTO_KARDEX_CABECERA ax with (nolock) where ax.idrequerimiento = a.idrequerimiento ) ) end  ), '' ) " & _
         " from reposiciones_cabecera a with (nolock)" & _

@@ -11,6 +11,7 @@ Imports Mono.Data.Sqlite
 Namespace System.Data.SqlServerCe
 
     Public Class SqlCeConnection
+        Implements IDisposable
 
         Private _connectionString As String = ""
         Friend Inner As SqliteConnection
@@ -30,6 +31,10 @@ Namespace System.Data.SqlServerCe
             Inner = New SqliteConnection("Data Source=" & archivo & ";Version=3")
             Inner.Open()
             If nuevo Then AplicarEsquema(archivo)
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            If Inner IsNot Nothing Then Inner.Dispose()
         End Sub
 
         ''' <summary>The file named by "Data Source" (|DataDirectory| is the program's data folder).</summary>
@@ -69,6 +74,7 @@ Namespace System.Data.SqlServerCe
     End Class
 
     Public Class SqlCeCommand
+        Implements IDisposable
 
         Friend ReadOnly Inner As SqliteCommand
         Private ReadOnly _parameters As SqlCeParameterCollection
@@ -87,6 +93,10 @@ Namespace System.Data.SqlServerCe
         Public Function ExecuteNonQuery() As Integer
             Return Inner.ExecuteNonQuery()
         End Function
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Inner.Dispose()
+        End Sub
 
     End Class
 
