@@ -141,7 +141,7 @@ Public Class Reposiciones_SOQ_DAO
                     Sqlstr = "UPDATE REPOSICIONES_TIENDA_SKU " _
                             & "SET codigo_producto=@codigo_producto, " _
                             & "parametro_maximo='" & BE.ParametroMaximo & "' " _
-                            & "WHERE idlocal='" & BE.IdLocal & "'"
+                            & "WHERE idlocal='" & BE.IdLocal & "' and codigo_producto=@codigo_producto"
 
                     Dim cmd = db.GetSqlStringCommand(Sqlstr)
                     db.AddInParameter(cmd, "@codigo_producto", DbType.String, If(BE.Codigo_Producto, ""))
@@ -179,7 +179,7 @@ Public Class Reposiciones_SOQ_DAO
                     Dim cmd = db.GetSqlStringCommand(Sqlstr)
                     cmd.CommandTimeout = 100000000
 
-                    If db.ExecuteNonQuery(cmd, ts) = 1 Then
+                    If db.ExecuteNonQuery(cmd, ts) >= 1 Then
                         ts.Commit()
                         Return True
                     Else
