@@ -116,7 +116,7 @@ Public Class Requerimiento_Kardex_DAO
                                                        , .Usuario_Maquina = Maquina(), .Fecha_Creacion = Now _
                                                        , .IdInterface = BE.Idinterface _
                                                        , .IdRequerimiento = BE.IdRequerimiento _
-                                                       , .Secuencia = 1 _
+                                                       , .Secuencia = secuencia _
                                                        , .Glosa = BE.Obs _
                                                        , .NroItem = BE.NroItems _
                                                        }
@@ -130,7 +130,7 @@ Public Class Requerimiento_Kardex_DAO
                     bedetU = New ReposicionesDetalle_BE
                     seqID += 1
 
-                    If (seqID <= BE.NroItems) Then
+                    If (BE.NroItems <= 0 Or seqID <= BE.NroItems) Then
                         bedetU.IdReposicion = idtrf
                         bedetU.IdItem = seqID
                         bedetU.Codigo_Producto = bedetA.Codigo_Producto
@@ -194,7 +194,7 @@ Public Class Requerimiento_Kardex_DAO
                                                        , .Usuario_Maquina = Maquina(), .Fecha_Creacion = Now _
                                                        , .IdInterface = BE.Idinterface _
                                                        , .IdRequerimiento = BE.IdRequerimiento _
-                                                       , .Secuencia = 1 _
+                                                       , .Secuencia = secuencia _
                                                        , .Glosa = BE.Obs _
                                                        , .NroItem = BE.NroItems _
                                                        }
@@ -246,7 +246,7 @@ Public Class Requerimiento_Kardex_DAO
                     If BE.IdAuditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, BE.Obs, tr) Then
 
-                            strsql = "SELECT TOP 1 idrequerimiento FROM requerimiento_kardex_cabecera With(NoLock) ORDER BY idrequerimiento DESC"
+                            strsql = "SELECT TOP 1 idrequerimiento FROM requerimiento_kardex_cabecera With(UpdLock, HoldLock) ORDER BY idrequerimiento DESC"
                             cmd = db.GetSqlStringCommand(strsql)
                             cmd.CommandTimeout = 100000000
                             Using dr As DbDataReader = db.ExecuteReader(cmd, tr)
@@ -621,7 +621,11 @@ Public Class Requerimiento_Kardex_DAO
                                     Next
                                     be.Detalles = lstDetalle
                                     trx2 = trx.BeginTransaction
-                                    AgregarTransferenciaV2(be, be.Detalles, trx2, SEQ)
+                                    If Not AgregarTransferenciaV2(be, be.Detalles, trx2, SEQ) Then
+                                        trx2.Rollback()
+                                        tr.Rollback()
+                                        Return False
+                                    End If
                                     trx2.Commit()
                                 End If
                                 tr.Commit()
@@ -642,6 +646,8 @@ Public Class Requerimiento_Kardex_DAO
             End Using
         Catch ex As Exception
             Throw New Exception(ex.Message)
+        Finally
+            trx.Dispose()
         End Try
 
     End Function
@@ -1087,7 +1093,11 @@ Public Class Requerimiento_Kardex_DAO
                             cmd.Dispose()
                             For Each BEdet In BE.Detalles
                                 trx2 = trx.BeginTransaction
-                                AgregarTransferencia(BE, BEdet, trx2, codigoTransferencia)
+                                If Not AgregarTransferencia(BE, BEdet, trx2, codigoTransferencia) Then
+                                    If trx2.Connection IsNot Nothing Then trx2.Rollback()
+                                    tr.Rollback()
+                                    Return False
+                                End If
                                 trx2.Commit()
                             Next
                             tr.Commit()
@@ -1106,6 +1116,8 @@ Public Class Requerimiento_Kardex_DAO
             End Using
         Catch ex As Exception
             Throw New Exception(ex.Message)
+        Finally
+            trx.Dispose()
         End Try
     End Function
 End Class
