@@ -21,7 +21,7 @@ Public Class Rpt_Contabilidad_DAO
                             " FROM detalle_voucher a LEFT JOIN cabecera_voucher c ON a.idvoucher=c.idvoucher LEFT JOIN m_moneda b ON ISNULL(c.codigo_moneda,CASE WHEN ISNULL(c.moneda,'S')='S' THEN '01' ELSE '02' END)=b.codigo_moneda LEFT JOIN libro_contable d ON c.codigo_libro=d.codigo_libro" & _
                             " LEFT JOIN plan_contable_empresa_anio z ON z.idempresa=c.idempresa AND c.anio=z.anio" & _
                             " LEFT JOIN plan_contable e ON a.cuenta=e.cuenta AND z.idplancontable=e.idplancontable LEFT JOIN documentos h ON a.codigo_documento=h.codigo_documento LEFT JOIN m_personas i ON a.idpersona=i.idpersona " & _
-                            "WHERE a.idvoucher=@P_IDVOUCHER group by c.anulado,a.dh,c.codigo_libro,d.descripcion,c.anio,c.mes,c.voucher,c.fecha,b.moneda,a.cuenta,a.analitico,h.abreviado,a.documento,a.glosa,e.descripcion,i.persona,a.centro_costo,c.glosa,c.tipo_cambio,c.idprovision--,a.secuencia,a.secuencia_origen,a.centro_costo ORDER BY ISNULL(a.dh,'D')"
+                            "WHERE a.idvoucher=@P_IDVOUCHER group by c.anulado,a.dh,c.codigo_libro,d.descripcion,c.anio,c.mes,c.voucher,c.fecha,b.moneda,a.cuenta,a.analitico,h.abreviado,a.documento,a.glosa,e.descripcion,i.persona,a.centro_costo,c.glosa,c.tipo_cambio,c.idprovision/*,a.secuencia,a.secuencia_origen,a.centro_costo*/ ORDER BY ISNULL(a.dh,'D')"
         Dim cmd As Common.DbCommand
         Dim db As New SqlDatabase(BusinessEntities.General.Conexion())
         cmd = db.GetSqlStringCommand(sSql)
