@@ -107,7 +107,7 @@ Public Class Rpt_Ventas_Caja_DAO
             ' sample totals add up: 168 + 32 = 200, which equals line totals 100 + 100.
             Fila = Cl_Tab_Permiso.NewRow()
             Fila.Item("documento") = "001-00002578"
-            ' Now gives a different date on each preview. Nothing else depends on it.
+            ' Now gives a different date on each preview. The second row copies it.
             Fila.Item("fecha") = Now
             Fila.Item("descripcion_auxiliar") = "CARLOS RAMIREZ SOTO"
             Fila.Item("identidad_auxiliar") = "12345678901"
@@ -131,7 +131,7 @@ Public Class Rpt_Ventas_Caja_DAO
 
             Fila = Cl_Tab_Permiso.NewRow()
             Fila.Item("documento") = "001-00002578"
-            Fila.Item("fecha") = Now
+            Fila.Item("fecha") = Cl_Tab_Permiso.Rows(0).Item("fecha")
             Fila.Item("descripcion_auxiliar") = "CARLOS RAMIREZ SOTO"
             Fila.Item("identidad_auxiliar") = "12345678901"
             Fila.Item("direccion_auxiliar") = "AV. Los Pinos 123"
