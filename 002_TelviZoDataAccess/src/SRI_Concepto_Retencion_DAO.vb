@@ -60,6 +60,7 @@ Public Class SRI_Concepto_Retencion_DAO
             Using Conn As DbConnection = db.CreateConnection
                 Conn.Open()
                 Dim Transaccion As DbTransaction = Conn.BeginTransaction()
+                Dim NuevaAuditoria As Boolean = (BE.IdAuditoria = 0)
                 Try
                     Dim resultado As String = ""
                     Dim cmd As DbCommand
@@ -89,11 +90,13 @@ Public Class SRI_Concepto_Retencion_DAO
                         End If
                     End If
                     Transaccion.Rollback()
+                    If NuevaAuditoria Then BE.IdAuditoria = 0
                     Return False
                 Catch ex As Exception
                     ' Rolling back before rethrowing undoes the audit header and movement already
                     ' written in this transaction.
                     Transaccion.Rollback()
+                    If NuevaAuditoria Then BE.IdAuditoria = 0
                     Throw New Exception(ex.Message)
                 End Try
             End Using
@@ -148,6 +151,7 @@ Public Class SRI_Concepto_Retencion_DAO
             Using Conn As DbConnection = db.CreateConnection
                 Conn.Open()
                 Dim Transaccion As DbTransaction = Conn.BeginTransaction()
+                Dim NuevaAuditoria As Boolean = (BE.IdAuditoria = 0)
                 Try
                     Dim cmd As DbCommand
                     If BE.IdAuditoria = 0 Then BE.IdAuditoria = Auditoria_DAO.Nuevo("SRI_T3_CONCEPTO_RETENCION", Transaccion)
@@ -173,9 +177,11 @@ Public Class SRI_Concepto_Retencion_DAO
                         End If
                     End If
                     Transaccion.Rollback()
+                    If NuevaAuditoria Then BE.IdAuditoria = 0
                     Return False
                 Catch ex As Exception
                     Transaccion.Rollback()
+                    If NuevaAuditoria Then BE.IdAuditoria = 0
                     Throw New Exception(ex.Message)
                 End Try
             End Using
