@@ -47,7 +47,7 @@ Public Class SRI_Sustento_Comprobante_DAO
                             ' The cast makes the ordering numeric. With "99" and "100" present, a
                             ' text sort would pick "99" as the highest. Any code that is not
                             ' numeric makes the cast fail, which rolls everything back.
-                            Query = "SELECT TOP 1 CAST(codigo_sustento AS INT) AS codigo_sustento FROM sri_t5_sustento_comprobante ORDER BY CAST(codigo_sustento AS INT) DESC"
+                            Query = "SELECT TOP 1 CAST(codigo_sustento AS INT) AS codigo_sustento FROM sri_t5_sustento_comprobante WITH (UPDLOCK, HOLDLOCK) ORDER BY CAST(codigo_sustento AS INT) DESC"
                             cmd = db.GetSqlStringCommand(Query)
                             cmd.CommandTimeout = 100000000
                             ' Passing Transaccion runs the read on the transaction's connection,
