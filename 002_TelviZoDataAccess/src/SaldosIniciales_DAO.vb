@@ -80,7 +80,7 @@ Public Class SaldosIniciales_DAO
         Db.AddInParameter(cmd, "@codigo_producto", DbType.String, Codigo_Producto)
         Dim be As New SaldosIniciales_BE
         Try
-            Dim dr As DbDataReader = Db.ExecuteReader(cmd)
+            Using dr As DbDataReader = Db.ExecuteReader(cmd)
             If dr.HasRows Then
                 ' If the key matched more than one row, each row overwrites the fields and the
                 ' last one read is returned.
@@ -99,6 +99,7 @@ Public Class SaldosIniciales_DAO
             Else
                 be.Codigo_Producto = ""
             End If
+            End Using
 
             Return be
         Catch ex As Exception
