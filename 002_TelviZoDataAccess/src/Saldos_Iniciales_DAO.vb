@@ -77,7 +77,7 @@ Public Class Saldos_Iniciales_DAO
         db.AddInParameter(cmd, "@codigo_producto", DbType.String, Codigo_Producto)
         Dim BE As New Saldos_Iniciales_BE
         Try
-            Dim dr As DbDataReader = db.ExecuteReader(cmd)
+            Using dr As DbDataReader = db.ExecuteReader(cmd)
             If dr.HasRows Then
                 While dr.Read
                     BE.Codigo_Almacen = IIf(IsDBNull(dr("codigo_almacen")), "", dr("codigo_almacen"))
@@ -91,6 +91,7 @@ Public Class Saldos_Iniciales_DAO
                 BE.Codigo_Producto = ""
                 Return BE
             End If
+            End Using
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
