@@ -462,7 +462,7 @@ Partial Public Class Seguridad_DAO
             Dim lstDetalle As New List(Of Erp_Programa_BE.DetalleBE)
             obj.Codigo = General.ePrograma.LIQUIDACION_Analisis_Distribucion
             obj.IdModulo = General.eModulo.DISTRIBUCION
-            obj.Programa = "LIQUIDACIÓN - TRANSFERENCIA DE CHEQUES"
+            obj.Programa = "LIQUIDACIÓN - ANÁLISIS DE DISTRIBUCIÓN"
             obj.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(obj.Codigo, obj.IdModulo)
             objDetalle = New Erp_Programa_BE.DetalleBE
             objDetalle.IdAcceso = Definiciones.eTipoAcceso.Leer
@@ -539,7 +539,7 @@ Partial Public Class Seguridad_DAO
             Dim lstDetalle As New List(Of Erp_Programa_BE.DetalleBE)
             obj.Codigo = General.ePrograma.Liquidacion_RegistroDepositosGarantia
             obj.IdModulo = General.eModulo.DISTRIBUCION
-            obj.Programa = "DOCUMENTOS - REGISTRO DE COMODATO"
+            obj.Programa = "DOCUMENTOS - REGISTRO DE DEPÓSITOS EN GARANTÍA"
             obj.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(obj.Codigo, obj.IdModulo)
             objDetalle = New Erp_Programa_BE.DetalleBE
             objDetalle.IdAcceso = Definiciones.eTipoAcceso.Leer
