@@ -363,7 +363,7 @@ Partial Public Class Seguridad_DAO
             Dim _Detalles As List(Of Erp_Programa_BE.DetalleBE)
             _Detalles = New List(Of Erp_Programa_BE.DetalleBE)
 
-            _Programa.Codigo = ePrograma.SerieDocumentos
+            _Programa.Codigo = ePrograma.Productos
             _Programa.IdModulo = eModulo.DISTRIBUCION
             _Programa.Programa = "MANTENIMIENTO - PRODUCTOS"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
@@ -524,9 +524,9 @@ Partial Public Class Seguridad_DAO
             Dim _Detalles As List(Of Erp_Programa_BE.DetalleBE)
             _Detalles = New List(Of Erp_Programa_BE.DetalleBE)
 
-            _Programa.Codigo = ePrograma.TipoPrecio
+            _Programa.Codigo = ePrograma.eMan_TipoCambio
             _Programa.IdModulo = eModulo.DISTRIBUCION
-            _Programa.Programa = "MANTENIMIENTO - TIPO DE PRECIOS"
+            _Programa.Programa = "MANTENIMIENTO - TIPO DE CAMBIO"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
             Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
