@@ -556,7 +556,7 @@ Partial Public Class Seguridad_DAO
 
             oPrg.Codigo = General.ePrograma.tipoCambioPosOnline
             oPrg.IdModulo = General.eModulo.pos_online
-            oPrg.Programa = "MANTENIMIENTO - TIPO DE PRECIO"
+            oPrg.Programa = "MANTENIMIENTO - TIPO DE CAMBIO"
             oPrg.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(oPrg.Codigo, oPrg.IdModulo)
 
             'CONSULTAR
@@ -614,7 +614,7 @@ Partial Public Class Seguridad_DAO
             Dim oPrgDet As Erp_Programa_BE.DetalleBE
             Dim list As New List(Of Erp_Programa_BE.DetalleBE)
 
-            oPrg.Codigo = General.ePrograma.tipoCambioPosOnline
+            oPrg.Codigo = General.ePrograma.p6134_Mnt_FormaPago
             oPrg.IdModulo = General.eModulo.pos_online
             oPrg.Programa = "MANTENIMIENTO - FORMA PAGO"
             oPrg.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(oPrg.Codigo, oPrg.IdModulo)
