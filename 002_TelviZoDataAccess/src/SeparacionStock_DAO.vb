@@ -114,12 +114,12 @@ Public Class SeparacionStock_DAO
                 Try
 
 
-                    sqlstr = "select isnull(max(IDSEPARACION),0)+1 from SEPARACION_CABECERA with(nolock)"
+                    sqlstr = "select isnull(max(IDSEPARACION),0)+1 from SEPARACION_CABECERA with(updlock, holdlock)"
                     cmd = db.GetSqlStringCommand(sqlstr)
                     cmd.CommandTimeout = 100000000
                     id = db.ExecuteScalar(cmd, tran)
 
-                    sqlstr = "select isnull(max(IDSECUENCIA),0)+1 from SEPARACION_DETALLE with(nolock)"
+                    sqlstr = "select isnull(max(IDSECUENCIA),0)+1 from SEPARACION_DETALLE with(updlock, holdlock)"
                     cmd = db.GetSqlStringCommand(sqlstr)
                     cmd.CommandTimeout = 100000000
                     detalle_id = db.ExecuteScalar(cmd, tran)
@@ -223,7 +223,7 @@ Public Class SeparacionStock_DAO
                                 db.ExecuteNonQuery(cmd, tran)
                                 cmd.Dispose()
 
-                                sqlstr = "select isnull(max(IDSECUENCIA),0)+1 from SEPARACION_DETALLE with(nolock)"
+                                sqlstr = "select isnull(max(IDSECUENCIA),0)+1 from SEPARACION_DETALLE with(updlock, holdlock)"
                                 cmd = db.GetSqlStringCommand(sqlstr)
                                 cmd.CommandTimeout = 100000000
                                 detalle_id = db.ExecuteScalar(cmd, tran)
@@ -239,12 +239,14 @@ Public Class SeparacionStock_DAO
                                     End If
                                 Next
 
-                                cmd = db.GetSqlStringCommand(sqlstr)
-                                cmd.CommandTimeout = 100000000
-                                For Each parametro As KeyValuePair(Of String, Object) In parametros
-                                    db.AddInParameter(cmd, parametro.Key, DbType.String, parametro.Value)
-                                Next
-                                If db.ExecuteNonQuery(cmd, tran) >= 1 Then
+                                If sqlstr <> "" Then
+                                    cmd = db.GetSqlStringCommand(sqlstr)
+                                    cmd.CommandTimeout = 100000000
+                                    For Each parametro As KeyValuePair(Of String, Object) In parametros
+                                        db.AddInParameter(cmd, parametro.Key, DbType.String, parametro.Value)
+                                    Next
+                                End If
+                                If sqlstr = "" OrElse db.ExecuteNonQuery(cmd, tran) >= 1 Then
                                     tran.Commit()
                                     Actualizar = True
                                 Else
