@@ -49,7 +49,7 @@ Public Class SeriesDocumento_DAO
  & "       COUNT(*) as 'Total', " _
  & "       ROUND((CAST(COUNT(*) AS decimal) / 6),2) as 'Promedio', " _
  & "       'Serie Manual' = ISNULL(( " _
- & "                                 SELECT X1.NUMERO_SERIE " _
+ & "                                 SELECT MIN(X1.NUMERO_SERIE) " _
  & "                                   FROM DOCUMENTOS_SERIES X1 WITH (NOLOCK) " _
  & "                                   WHERE X1.CODIGO_DOCUMENTO = '001' " _
  & "                                   AND X1.IDEMPRESA = 1 " _
@@ -68,7 +68,7 @@ Public Class SeriesDocumento_DAO
  & "       COUNT(*) as 'Total', " _
  & "       ROUND((CAST(COUNT(*) AS decimal) / 6),2) as 'Promedio', " _
  & "       'Serie Manual' = ISNULL(( " _
- & "                                 SELECT X1.NUMERO_SERIE " _
+ & "                                 SELECT MIN(X1.NUMERO_SERIE) " _
  & "                                   FROM DOCUMENTOS_SERIES X1 WITH (NOLOCK) " _
  & "                                   WHERE X1.CODIGO_DOCUMENTO = '002' " _
  & "                                   AND X1.IDEMPRESA = 1 " _
@@ -87,7 +87,7 @@ Public Class SeriesDocumento_DAO
  & "       COUNT(*) as 'Total', " _
  & "       ROUND((CAST(COUNT(*) AS decimal) / 6),2) as 'Promedio', " _
  & "       'Serie Manual' = ISNULL(( " _
- & "                                 SELECT X1.NUMERO_SERIE " _
+ & "                                 SELECT MIN(X1.NUMERO_SERIE) " _
  & "                                   FROM DOCUMENTOS_SERIES X1 WITH (NOLOCK) " _
  & "                                   WHERE X1.CODIGO_DOCUMENTO = '003' " _
  & "                                   AND X1.IDEMPRESA = 1 " _
@@ -106,7 +106,7 @@ Public Class SeriesDocumento_DAO
  & "       COUNT(*) as 'Total', " _
  & "       ROUND((CAST(COUNT(*) AS decimal) / 6),2) as 'Promedio', " _
  & "       'Serie Manual' = ISNULL(( " _
- & "                                 SELECT X1.NUMERO_SERIE " _
+ & "                                 SELECT MIN(X1.NUMERO_SERIE) " _
  & "                                   FROM DOCUMENTOS_SERIES X1 WITH (NOLOCK) " _
  & "                                   WHERE X1.CODIGO_DOCUMENTO = '004' " _
  & "                                   AND X1.IDEMPRESA = 1 " _
