@@ -28,13 +28,14 @@ Public Class Transformaciones_DAO
                         ' Movement type 1 marks creation, and only the first 100 characters of Obs
                         ' go into the audit text.
                         If Auditoria_DAO.Nuevo_Movimientos(BE.Idauditoria, 1, Microsoft.VisualBasic.Left(BE.Obs, 100), tran) = True Then
-                            sSql = "SELECT max(idtransformacion) FROM TRANSFORMACIONES_KARDEX "
+                            sSql = "SELECT max(idtransformacion) FROM TRANSFORMACIONES_KARDEX WITH (UPDLOCK, HOLDLOCK) "
                             cmd = oDatabase.GetSqlStringCommand(sSql)
                             cmd.CommandTimeout = &H5F5E100
                             ' MAX returns NULL on an empty table, so the first document gets
                             ' number 1000 and later ones get the current maximum plus one, e.g.
                             ' 1047 becomes 1048.
-                            numeracion = IIf(IsDBNull(oDatabase.ExecuteScalar(cmd)), 0, oDatabase.ExecuteScalar(cmd))
+                            Dim maximo As Object = oDatabase.ExecuteScalar(cmd, tran)
+                            numeracion = IIf(IsDBNull(maximo), 0, maximo)
                             If numeracion = 0 Then
                                 numeracion = 1000
                             Else
@@ -116,21 +117,23 @@ Public Class Transformaciones_DAO
                     ' Deleted rows count toward filas, so an empty Detalles list still commits
                     ' when the document had lines before, and the document is left with no lines.
                     If BE.Idauditoria = 0 Then
-                        BE.Idauditoria = Auditoria_DAO.Nuevo(" ", tran)
+                        BE.Idauditoria = Auditoria_DAO.Nuevo("TRANSFORMACIONES_KARDEX", tran)
                     End If
                     If BE.Idauditoria > 0 Then
-                        ' Movement type 2 marks an edit. Only fecha and glosa change on the
+                        ' Movement type 2 marks an edit. Only fecha, glosa and idauditoria change on the
                         ' header; almacen and tipo_cambio keep their stored values.
                         If Auditoria_DAO.Nuevo_Movimientos(BE.Idauditoria, 2, "", tran) = True Then
-                            sSql = "update TRANSFORMACIONES_KARDEX set fecha=@1,glosa=@2 where idtransformacion=@3"
+                            sSql = "update TRANSFORMACIONES_KARDEX set fecha=@1,glosa=@2,idauditoria=@4 where idtransformacion=@3"
                             cmd = oDatabase.GetSqlStringCommand(sSql)
                             cmd.CommandTimeout = &H5F5E100
                             cmd.Parameters.Add(New SqlParameter("@1", SqlDbType.VarChar))
-                            cmd.Parameters("@1").Value = BusinessEntities.Definiciones.MiFecha(BE.Fecha_emision)
+                            cmd.Parameters("@1").Value = Microsoft.VisualBasic.Left(BusinessEntities.Definiciones.MiFecha(BE.Fecha_emision), 8)
                             cmd.Parameters.Add(New SqlParameter("@2", SqlDbType.VarChar))
                             cmd.Parameters("@2").Value = IIf(BE.Obs = Nothing, DBNull.Value, BE.Obs)
                             cmd.Parameters.Add(New SqlParameter("@3", SqlDbType.Int))
                             cmd.Parameters("@3").Value = BE.Idtransformacion
+                            cmd.Parameters.Add(New SqlParameter("@4", SqlDbType.Int))
+                            cmd.Parameters("@4").Value = BE.Idauditoria
 
                             ' If no header row matches Idtransformacion, nothing is deleted or
                             ' inserted and the result is False.
