@@ -46,13 +46,13 @@ Public Class TarjetaTipo_DAO
                         If resp = True Then
                             ' The next id is the current maximum plus one, and an empty table
                             ' gives 1 through isnull. For example, a max of 7 gives 8.
-                            sSQL = "SELECT isnull(max(idtipotarjeta),0)+1 from TARJETA_TIPO "
+                            sSQL = "SELECT isnull(max(idtipotarjeta),0)+1 from TARJETA_TIPO with (updlock, holdlock) "
                             dbcommand = db.GetSqlStringCommand(sSQL)
                             ' CommandTimeout is in seconds, so this value sets no practical limit.
                             dbcommand.CommandTimeout = 100000000
 
-                            ' This query is executed without tc.
-                            id = db.ExecuteScalar(dbcommand)
+                            ' This query is executed within tc.
+                            id = db.ExecuteScalar(dbcommand, tc)
                             dbcommand.Dispose()
 
                             sSQL = "insert into TARJETA_TIPO(idtipotarjeta,nombre,color,importe,porc_descuento,codigo_estado,flag_dscto_primera_compra) values (@1,@2,@3,@4,@5,@6,@7)"
@@ -126,6 +126,8 @@ Public Class TarjetaTipo_DAO
                 Dim tc As DbTransaction
                 tc = cn.BeginTransaction
 
+                Dim idauditoriaInicial As Integer = BE.idauditoria
+
                 Try
                     If BE.idauditoria = 0 Then BE.idauditoria = Auditoria_DAO.Nuevo("TARJETA_TIPO", tc)
                     If BE.idauditoria > 0 Then
@@ -165,6 +167,7 @@ Public Class TarjetaTipo_DAO
                     End If
                 Catch ex As Exception
                     tc.Rollback()
+                    BE.idauditoria = idauditoriaInicial
                     Throw New Exception(ex.Message)
                 End Try
 
