@@ -20,10 +20,10 @@ Public Class TicketRecaudacion_DAO
 				Dim objtrans As DbTransaction = conexion.BeginTransaction()
 				Try
 
-					sql = "SELECT isnull(max(idticket),0)+1 as ticket from TICKET_RECAUDACION_CABECERA"
+					sql = "SELECT isnull(max(idticket),0)+1 as ticket from TICKET_RECAUDACION_CABECERA WITH (UPDLOCK, HOLDLOCK)"
 					dbCommand = db.GetSqlStringCommand(sql)
 					dbCommand.CommandTimeout = 100000000
-					ultimo = db.ExecuteScalar(dbCommand)
+					ultimo = db.ExecuteScalar(dbCommand, objtrans)
 					dbCommand.Dispose()
 
 					BE.IDTICKET = ultimo
@@ -76,8 +76,14 @@ Public Class TicketRecaudacion_DAO
 								objtrans.Rollback()
 							End If
 
+						Else
+							ultimo = 0
+							objtrans.Rollback()
 						End If
 
+					Else
+						ultimo = 0
+						objtrans.Rollback()
 					End If
 
 				Catch ex As Exception
@@ -169,6 +175,7 @@ Public Class TicketRecaudacion_DAO
 		Catch ex As Exception
 			Throw New Exception(ex.Message)
 		End Try
+		Return If(MySqlExec, 1, 0)
 
 	End Function
 
@@ -187,10 +194,10 @@ Public Class TicketRecaudacion_DAO
 				Dim objtrans As DbTransaction = conexion.BeginTransaction()
 				Try
 
-					sql = "SELECT isnull(max(idticket),0)+1 as ticket from TICKET_RECAUDACION_CABECERA"
+					sql = "SELECT isnull(max(idticket),0)+1 as ticket from TICKET_RECAUDACION_CABECERA WITH (UPDLOCK, HOLDLOCK)"
 					dbCommand = db.GetSqlStringCommand(sql)
 					dbCommand.CommandTimeout = 100000000
-					ultimo = db.ExecuteScalar(dbCommand)
+					ultimo = db.ExecuteScalar(dbCommand, objtrans)
 					dbCommand.Dispose()
 
 					BE.IDTICKET = ultimo
@@ -242,8 +249,14 @@ Public Class TicketRecaudacion_DAO
 								objtrans.Rollback()
 							End If
 
+						Else
+							ultimo = 0
+							objtrans.Rollback()
 						End If
 
+					Else
+						ultimo = 0
+						objtrans.Rollback()
 					End If
 
 				Catch ex As Exception
