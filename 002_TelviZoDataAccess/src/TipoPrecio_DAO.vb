@@ -21,6 +21,7 @@ Public Class TipoPrecio_DAO
         Dim sSQL As String = ""
         Dim resultado As Boolean = False
         Dim id As Integer = 0
+        Dim idAuditoriaPrevia As Integer = be.Idauditoria
         Try
             Using cn As Common.DbConnection = db.CreateConnection
                 cn.Open()
@@ -36,7 +37,7 @@ Public Class TipoPrecio_DAO
                            
                             ' The highest existing idprecio plus one gives the new id; an empty
                             ' table gives 1. For example, a top value of 12 gives 13.
-                            sSQL = "SELECT TOP 1 idprecio FROM m_precios order by idprecio desc "
+                            sSQL = "SELECT TOP 1 idprecio FROM m_precios with (updlock, holdlock) order by idprecio desc "
                             dbCommand = db.GetSqlStringCommand(sSQL)
 
                             dbCommand.CommandTimeout = 100000000
@@ -88,12 +89,14 @@ Public Class TipoPrecio_DAO
                     ' The rollback discards the audit header and movement created in this
                     ' transaction.
                     tc.Rollback()
+                    be.Idauditoria = idAuditoriaPrevia
                     Throw New Exception(ex.Message)
                 End Try
             End Using
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
+        If Not resultado Then be.Idauditoria = idAuditoriaPrevia
         Return resultado
 
     End Function
@@ -120,11 +123,11 @@ Public Class TipoPrecio_DAO
                     While dr.Read
 
 
-                        ' NULL columns are given 0 here, not "".
-                        be.Descripcion = IIf(IsDBNull(dr("descripcion")), 0, dr("descripcion"))
+                        ' NULL text columns are given "" here; NULL numeric columns are given 0.
+                        be.Descripcion = IIf(IsDBNull(dr("descripcion")), "", dr("descripcion"))
 
-                        be.Identificador = IIf(IsDBNull(dr("identificador")), 0, dr("identificador"))
-                        be.Impuesto = IIf(IsDBNull(dr("incluye_impuesto")), 0, dr("incluye_impuesto"))
+                        be.Identificador = IIf(IsDBNull(dr("identificador")), "", dr("identificador"))
+                        be.Impuesto = IIf(IsDBNull(dr("incluye_impuesto")), "", dr("incluye_impuesto"))
                         be.Idauditoria = IIf(IsDBNull(dr("idauditoria")), 0, dr("idauditoria"))
                         be.Idprecio = IIf(IsDBNull(dr("idprecio")), 0, dr("idprecio"))
                     End While
@@ -161,6 +164,7 @@ Public Class TipoPrecio_DAO
         Dim sSQL As String = ""
         Dim db As New SqlDatabase(General.Conexion())
         Dim dbCommand As Common.DbCommand
+        Dim idAuditoriaPrevia As Integer = be.Idauditoria
         Try
             Using cn As Common.DbConnection = db.CreateConnection
                 cn.Open()
@@ -168,8 +172,8 @@ Public Class TipoPrecio_DAO
                 tc = cn.BeginTransaction
                 Try
                     ' A header is created only when the caller passes 0, and it is registered
-                    ' under "ALMACENES".
-                    If be.Idauditoria = 0 Then be.Idauditoria = Auditoria_DAO.Nuevo("ALMACENES", tc)
+                    ' under "M_PRECIOS".
+                    If be.Idauditoria = 0 Then be.Idauditoria = Auditoria_DAO.Nuevo("M_PRECIOS", tc)
                     If be.Idauditoria > 0 Then
                         Dim resp As Boolean = Auditoria_DAO.Nuevo_Movimientos(be.Idauditoria, 2, be.Descripcion, tc)
                         If resp = True Then
@@ -197,9 +201,11 @@ Public Class TipoPrecio_DAO
                     ' Reached when the header could not be created, the movement failed or no row
                     ' matched. Rolling back removes the audit entries written above.
                     tc.Rollback()
+                    be.Idauditoria = idAuditoriaPrevia
                     Return False
                 Catch ex As Exception
                     tc.Rollback()
+                    be.Idauditoria = idAuditoriaPrevia
                     Throw New Exception(ex.Message)
                 End Try
             End Using
