@@ -314,7 +314,7 @@ Public Class Tipo_Cambio_DAO
         ' TOP 1 with fecha descending leaves at most one row, the latest date among the matches.
         strCmd = "SELECT TOP 1 a.fecha,a.codigo_moneda,a.tipo_cambio_comercial,a.codigo_moneda_cambio,b.moneda,c.moneda as moneda_cambio,a.tc_compra,a.tc_venta " & _
                 "FROM tipo_cambio a with (nolock) LEFT JOIN m_moneda b with (nolock) ON a.codigo_moneda=b.codigo_moneda LEFT JOIN m_moneda c with (nolock) ON a.codigo_moneda_cambio=c.codigo_moneda " & _
-                "WHERE YEAR(a.fecha)=@anio OR YEAR(a.fecha)=@anio_anterior AND a.codigo_moneda='02' order by a.fecha desc "
+                "WHERE (YEAR(a.fecha)=@anio OR YEAR(a.fecha)=@anio_anterior) AND a.codigo_moneda='02' order by a.fecha desc "
 
         'Realizamos la conexión física con la base de datos
         Dim db As Database = New Sql.SqlDatabase(General.Conexion)
