@@ -30,10 +30,11 @@ Public Class Tipo_Identidad_DAO
             Using Conn As DbConnection = db.CreateConnection
                 Conn.Open()
                 Dim ConnTx As DbTransaction = Conn.BeginTransaction
+                Dim AuditoriaCreada As Boolean = (BE.IdAuditoria = 0)
                 Try
                     ' An IdAuditoria of 0 means there is no audit header yet, so one is created
-                    ' inside this transaction. BE keeps the new id even if the transaction later
-                    ' rolls back.
+                    ' inside this transaction. If the transaction later rolls back, BE is set
+                    ' back to 0.
                     If BE.IdAuditoria = 0 Then BE.IdAuditoria = Auditoria_DAO.Nuevo("M_TIPOIDENTIDAD", ConnTx)
                     If BE.IdAuditoria > 0 Then
 
@@ -47,7 +48,7 @@ Public Class Tipo_Identidad_DAO
                             ' one, padded to at least two digits. For example, a highest code of
                             ' "07" gives "08", and "99" gives "100". Every stored code must be
                             ' numeric text, or the CAST fails and the whole insert is rolled back.
-                            sqlStr = "SELECT TOP 1 CAST(tipo_identidad AS INT) AS tipo_identidad FROM m_tipoidentidad ORDER BY CAST(tipo_identidad AS INT) DESC"
+                            sqlStr = "SELECT TOP 1 CAST(tipo_identidad AS INT) AS tipo_identidad FROM m_tipoidentidad WITH (UPDLOCK, HOLDLOCK) ORDER BY CAST(tipo_identidad AS INT) DESC"
                             Dim dbCommand As DbCommand = db.GetSqlStringCommand(sqlStr)
                             dbCommand.CommandTimeout = 100000000
 
@@ -95,12 +96,14 @@ Public Class Tipo_Identidad_DAO
                     ' the row count was not 1. The audit rows are discarded together with the
                     ' change.
                     ConnTx.Rollback()
+                    If AuditoriaCreada Then BE.IdAuditoria = 0
                     Return False
 
                 Catch ex As Exception
                     ' Rolls back before rethrowing, so no audit rows remain from a failed save.
                     ' Only the message of the original exception is carried on.
                     ConnTx.Rollback()
+                    If AuditoriaCreada Then BE.IdAuditoria = 0
                     Throw New Exception(ex.Message)
                 End Try
             End Using
@@ -149,6 +152,7 @@ Public Class Tipo_Identidad_DAO
             Using Conn As DbConnection = db.CreateConnection
                 Conn.Open()
                 Dim ConnTx As DbTransaction = Conn.BeginTransaction
+                Dim AuditoriaCreada As Boolean = (BE.IdAuditoria = 0)
                 Try
 
                     If BE.IdAuditoria = 0 Then BE.IdAuditoria = Auditoria_DAO.Nuevo("M_TIPOIDENTIDAD", ConnTx)
@@ -180,10 +184,12 @@ Public Class Tipo_Identidad_DAO
                     End If
 
                     ConnTx.Rollback()
+                    If AuditoriaCreada Then BE.IdAuditoria = 0
                     Return False
 
                 Catch ex As Exception
                     ConnTx.Rollback()
+                    If AuditoriaCreada Then BE.IdAuditoria = 0
                     Throw New Exception(ex.Message)
                 End Try
             End Using
