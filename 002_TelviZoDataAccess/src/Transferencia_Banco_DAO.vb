@@ -90,7 +90,7 @@ Public Class Transferencia_Banco_DAO
                                 ' The next code is the company's highest code plus one, read
                                 ' inside the transaction. For example, a highest code of 41 gives
                                 ' 42, and a company with no transfers starts at 1.
-                                ssql = "SELECT TOP 1 codigo_transferencia FROM transferencia_banco WHERE idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' ORDER BY codigo_transferencia DESC"
+                                ssql = "SELECT TOP 1 codigo_transferencia FROM transferencia_banco WITH (UPDLOCK, HOLDLOCK) WHERE idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' ORDER BY codigo_transferencia DESC"
                                 dbcmd = db.GetSqlStringCommand(ssql)
                                 dbcmd.CommandTimeout = 100000000
                                 Using dr As Common.DbDataReader = db.ExecuteReader(dbcmd, trans)
