@@ -40,18 +40,23 @@ Public Class Ubicacion_DAO
 
         Dim strSQL As String
 
-        strSQL = "SELECT TOP 1 codigo_ubicacion FROM m_ubicaciones ORDER BY codigo_ubicacion DESC"
+        strSQL = "SELECT TOP 1 codigo_ubicacion FROM m_ubicaciones WITH (UPDLOCK, HOLDLOCK) ORDER BY codigo_ubicacion DESC"
 
         oDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(TelviZo.BusinessEntities.General.Conexion())
         oDbCommand = oDatabase.GetSqlStringCommand(strSQL)
 
         Dim codigo As Integer = 0
+        Dim oDbConnection As System.Data.Common.DbConnection = Nothing
+        Dim oDbTransaction As System.Data.Common.DbTransaction
 
         Try
 
             oDbCommand.CommandTimeout = 100000000
 
-            oDbDataReader = oDatabase.ExecuteReader(oDbCommand)
+            oDbConnection = oDatabase.CreateConnection()
+            oDbConnection.Open()
+            oDbTransaction = oDbConnection.BeginTransaction()
+            oDbDataReader = oDatabase.ExecuteReader(oDbCommand, oDbTransaction)
             Using (oDbDataReader)
                 If (oDbDataReader.HasRows) Then
                     While oDbDataReader.Read()
@@ -79,11 +84,15 @@ Public Class Ubicacion_DAO
             oDatabase.AddInParameter(oDbCommand, "@codigo_estado", DbType.String, If(BE.Codigo_Estado, ""))
             oDatabase.AddInParameter(oDbCommand, "@puerto_impresion", DbType.String, If(BE.Puerto_Impresion, ""))
             oDbCommand.CommandTimeout = 100000000
-            Return oDatabase.ExecuteNonQuery(oDbCommand) = 1
+            Dim filas As Integer = oDatabase.ExecuteNonQuery(oDbCommand, oDbTransaction)
+            oDbTransaction.Commit()
+            Return filas = 1
 
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
+        Finally
+            If oDbConnection IsNot Nothing Then oDbConnection.Dispose()
         End Try
 
 
