@@ -19,7 +19,7 @@ Public Class Usuario_DAO
                "FROM sys_usuarios a with (nolock) " & _
                "LEFT JOIN erp_grupo_usuario b with (nolock) ON a.codigo_usuario=b.codigo_usuario " & _
                "LEFT JOIN erp_grupos c with (nolock) ON b.idgrupo=c.idgrupo " & _
-               "WHERE a.codigo_estado<>'05' AND a.codigo_usuario<>'Q' AND c.idestado<>'5'"
+               "WHERE a.codigo_estado<>'05' AND a.codigo_usuario<>'Q' AND ISNULL(c.idestado,'')<>'5'"
 
         Dim db As New SqlDatabase(General.Conexion)
         Dim cmd As DbCommand = db.GetSqlStringCommand(sSQL)
