@@ -71,7 +71,7 @@ Public Class Util
                 For Each p2 In BEClone.GetType().GetProperties
                     If p.Name = p2.Name Then
                         Try
-                            If p.GetValue(BE, Nothing) = Nothing Then
+                            If p.GetValue(BE, Nothing) Is Nothing Then
                                 p2.SetValue(BEClone, Nothing, Nothing)
                             Else
                                 p2.SetValue(BEClone, p.GetValue(BE, Nothing), Nothing)
