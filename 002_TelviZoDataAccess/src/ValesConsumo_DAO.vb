@@ -28,7 +28,7 @@ Public Class ValesConsumo_DAO
 
                     BE.idauditoria = 0
 
-                    id = "SELECT isnull(max(idvale),0)+1 FROM vales_consumo "
+                    id = "SELECT isnull(max(idvale),0)+1 FROM vales_consumo WITH (UPDLOCK, HOLDLOCK) "
                     cmd = db.GetSqlStringCommand(id)
                     cmd.CommandTimeout = 100000000
                     nuevo_id = CInt(db.ExecuteScalar(cmd, mitrans))
@@ -75,11 +75,11 @@ Public Class ValesConsumo_DAO
                         Return_Global = True
                     Else
                         Return_Global = False
-                        mitrans.Rollback()
+                        If IsNothing(trans) Then mitrans.Rollback()
                     End If
                 Catch ex As Exception
                     Return_Global = False
-                    mitrans.Rollback()
+                    If IsNothing(trans) Then mitrans.Rollback()
                     Throw New System.Exception(ex.Message)
                 End Try
             End Using
@@ -119,6 +119,7 @@ Public Class ValesConsumo_DAO
                                 ",codigo_estado=@codigo_estado " & _
                                 ",fecha_emision='" & Left(Definiciones.MiFecha(BE.fecha_emision), 8) & "' " & _
                                 ",fecha_caducidad='" & Left(Definiciones.MiFecha(BE.fecha_caducidad), 8) & "' " & _
+                                ",idauditoria='" & BE.idauditoria & "' " & _
                                 "WHERE idvale='" & BE.idvale & "'"
                             cmd = db.GetSqlStringCommand(id)
                             cmd.CommandTimeout = 100000000
@@ -347,8 +348,7 @@ Public Class ValesConsumo_DAO
         sql = "select idvale,numero_vale,idpersona,acreedor,importe,flag_automatico ,porc_vale, idmotivo,codigo_moneda,idauditoria, " & _
         "isnull(idtransaccion_aplicacion,0) as idtransaccion_aplicacion, " & _
         "tienda_aplicacion = ( " & _
-        "case idtransaccion_aplicacion " & _
-        "when null then '' " & _
+        "case when idtransaccion_aplicacion is null then '' " & _
         "else " & _
         "( " & _
         "select a.nombre_tienda " & _
@@ -358,8 +358,7 @@ Public Class ValesConsumo_DAO
         "end " & _
         "), " & _
         "documento_aplicacion = ( " & _
-        "case idtransaccion_aplicacion " & _
-        "when null then '' " & _
+        "case when idtransaccion_aplicacion is null then '' " & _
         "else ( " & _
         "select (case c.codigo_documento " & _
         "when '001' then 'FT' " & _
