@@ -22,10 +22,10 @@ Public Function nuevo(ByVal BE As ValesMotivo_BE) As Boolean
                     If BE.idauditoria > 0 Then
                         Dim resultadoAuditoria As Boolean = Auditoria_DAO.Nuevo_Movimientos(BE.idauditoria, 1, "", trans)
                         If resultadoAuditoria Then
-                            sql = "SELECT isnull(max(idmotivo),0)+1 FROM vales_motivos  "
+                            sql = "SELECT isnull(max(idmotivo),0)+1 FROM vales_motivos WITH (UPDLOCK, HOLDLOCK) "
                             cmd = db.GetSqlStringCommand(sql)
                             cmd.CommandTimeout = 100000000
-                            cantidad_rows = CInt(db.ExecuteScalar(cmd))
+                            cantidad_rows = CInt(db.ExecuteScalar(cmd, trans))
                             cmd.Dispose()
                             sql = "insert into vales_motivos (idmotivo,motivo,codigo_estado,idauditoria) values(@1,@2,@3,@4);"
                             cmd = db.GetSqlStringCommand(sql)
@@ -76,7 +76,7 @@ Public Function actualizar(ByVal BE As ValesMotivo_BE) As Boolean
                     If BE.idauditoria > 0 Then
                         Dim resultadoAuditoria As Boolean = Auditoria_DAO.Nuevo_Movimientos(BE.idauditoria, 2, "", trans)
                         If resultadoAuditoria Then
-                            sql = "UPDATE vales_motivos SET idmotivo=@1,motivo=@2,codigo_estado=@3 WHERE idmotivo=@1"
+                            sql = "UPDATE vales_motivos SET idmotivo=@1,motivo=@2,codigo_estado=@3,idauditoria=@4 WHERE idmotivo=@1"
                             cmd = db.GetSqlStringCommand(sql)
                             cmd.CommandTimeout = 100000000
                             cmd.Parameters.Add(New SqlClient.SqlParameter("@1", SqlDbType.Int))
@@ -85,6 +85,8 @@ Public Function actualizar(ByVal BE As ValesMotivo_BE) As Boolean
                             cmd.Parameters("@1").Value = BE.idmotivo
                             cmd.Parameters("@2").Value = If(BE.motivo, "")
                             cmd.Parameters("@3").Value = If(BE.codigo_estado, "")
+                            cmd.Parameters.Add(New SqlClient.SqlParameter("@4", SqlDbType.Int))
+                            cmd.Parameters("@4").Value = BE.idauditoria
                             resultadoAuditoria = db.ExecuteNonQuery(cmd, trans) = 1
                             If resultadoAuditoria Then
                                 trans.Commit()
