@@ -42,13 +42,16 @@ Public Class Vendedor_DAO
         Dim dbCommand As System.Data.Common.DbCommand
         Dim Codigo As Integer
         Dim Consulta As String = "SELECT TOP 1 codigo_vendedor " _
-                                 & "FROM m_vendedores WHERE codigo_empresa='" & Configuration.ConfigurationManager.AppSettings.Item(IIf(Flag_SC, "codigo_empresa_central", "codigo_empresa")) & "' " _
+                                 & "FROM m_vendedores WITH (UPDLOCK, HOLDLOCK) WHERE codigo_empresa='" & Configuration.ConfigurationManager.AppSettings.Item(IIf(Flag_SC, "codigo_empresa_central", "codigo_empresa")) & "' " _
                                  & "ORDER BY codigo_vendedor DESC"
         
         dbCommand = db.GetSqlStringCommand(Consulta)
         Try
             dbCommand.CommandTimeout = 100000000
-            Using dr As System.Data.Common.DbDataReader = db.ExecuteReader(dbCommand)
+            Using cn As System.Data.Common.DbConnection = db.CreateConnection()
+            cn.Open()
+            Using tr As System.Data.Common.DbTransaction = cn.BeginTransaction()
+            Using dr As System.Data.Common.DbDataReader = db.ExecuteReader(dbCommand, tr)
                 With dr
                     If .HasRows Then
                         While .Read()
@@ -84,13 +87,17 @@ Public Class Vendedor_DAO
             db.AddInParameter(dbCommand, "@codigo_estado", DbType.String, If(BE.Codigo_Estado, ""))
 
             dbCommand.CommandTimeout = 100000000
+            Dim Filas As Integer = db.ExecuteNonQuery(dbCommand, tr)
+            tr.Commit()
             ' The new code is returned only when exactly one row went in; 0 means nothing was
             ' inserted.
-            If db.ExecuteNonQuery(dbCommand) = 1 Then
+            If Filas = 1 Then
                 Return Codigo
             Else
                 Return 0
             End If
+            End Using
+            End Using
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
