@@ -7,8 +7,8 @@ Imports Newtonsoft.Json
 Public Class Venta_DAO
     Public Shared Function Listar_Ranking_Ventas(Fecha_Inicio As Date, Fecha_Fin As Date, Top As Integer, Importe_Cantidad As String, Asc_Desc As String, idempresa As Integer, idalmacen As Integer, idsucursal As Integer, categorias As String, flag_padre As String) As DataTable
         Dim Str_Sql As String = "SELECT TOP " & Top & " " _
-            & "codigo_producto=(case when @flag_padre='S' then b.codigo_padre else a.codigo_producto end) " _
-            & ",producto=(select  producto from productos with(nolock) where codigo_producto=(case when @flag_padre='S' then b.codigo_padre else a.codigo_producto end)) " _
+            & "codigo_producto=" & IIf(flag_padre = "S", "b.codigo_padre", "a.codigo_producto") & " " _
+            & ",producto=(select  producto from productos with(nolock) where codigo_producto=" & IIf(flag_padre = "S", "b.codigo_padre", "a.codigo_producto") & ") " _
             & ",SUM(a.cantidad * CASE WHEN i.codigo_documento='003' THEN -1 ELSE 1 END) AS cantidad" _
             & ",SUM(a.importe_total * CASE WHEN i.codigo_documento='003' THEN -1 ELSE 1 END) AS importe_total" _
             & ",SUM(a.cantidad * ((a.porc_descuento/100) * a.precio_unitario) * CASE WHEN i.codigo_documento='003' THEN -1 ELSE 1 END) AS dscto" _
@@ -51,16 +51,25 @@ Public Class Venta_DAO
         End If
 
         If categorias <> "" Then
-            Str_Sql = Str_Sql & " and  b.idcategoria in (" & categorias & ") "
+            Dim Marcadores As New List(Of String)
+            For Indice As Integer = 0 To categorias.Split(","c).Length - 1
+                Marcadores.Add("@categoria" & Indice)
+            Next
+            Str_Sql = Str_Sql & " and  b.idcategoria in (" & String.Join(",", Marcadores) & ") "
         End If
 
-        Str_Sql += " GROUP BY " & IIf(flag_padre = "S", "b.flag_padre", "a.codigo_producto") & ",b.codigo_padre,c.categoria,d.linea,e.marca," _
+        Str_Sql += " GROUP BY " & IIf(flag_padre = "S", "b.codigo_padre", "a.codigo_producto,b.codigo_padre") & ",c.categoria,d.linea,e.marca," _
             & "b.codigo_barras,a.codigo_unimed,factor,coleccion " _
-            & "ORDER BY " & IIf(Importe_Cantidad = "I", "4", "5") & " " & IIf(Asc_Desc = "A", "ASC", "DESC") & ""
+            & "ORDER BY " & IIf(Importe_Cantidad = "I", "4", "3") & " " & IIf(Asc_Desc = "A", "ASC", "DESC") & ""
 
         Dim db As SqlDatabase = New SqlDatabase(TelviZo.BusinessEntities.General.Conexion())
         Dim Cmd As DbCommand = db.GetSqlStringCommand(Str_Sql)
-        db.AddInParameter(Cmd, "@flag_padre", DbType.String, If(flag_padre, ""))
+        If categorias <> "" Then
+            Dim Valores As String() = categorias.Split(","c)
+            For Indice As Integer = 0 To Valores.Length - 1
+                db.AddInParameter(Cmd, "@categoria" & Indice, DbType.String, Valores(Indice).Trim().Trim("'"c))
+            Next
+        End If
         Dim Table As New DataTable
         Dim Columna As New DataColumn
         Dim contador As Integer = 0
@@ -166,6 +175,7 @@ Public Class Venta_DAO
               & ",b.codigo_padre " _
               & ",j.porc_impuesto " _
               & ",costo_venta=isnull((select top 1 costo_unitario from vista_costos_sku with (nolock) where codigo_producto=b.codigo_producto and idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "'),0)*cantidad " _
+              & ",documento=p.abreviado +' '+ dbo.formatnum(j.numero_serie,'000') +'-'+ dbo.formatnum(j.numero_documento,'0000000') " _
               & ",a.precio_unitario " _
               & ",j.flag_precio_imponible " _
               & ",p.flag_notacredito " _
@@ -223,7 +233,6 @@ Public Class Venta_DAO
                         Fila_Descuento.Item("linea") = "DESCUENTO"
                         Fila_Descuento.Item("sublinea") = "DESCUENTO"
                         Fila_Descuento.Item("cantidad") = 0
-                        Fila_Descuento.Item("forma_pago") = Fila.Item("forma_pago")
 
                         Fila_Descuento.Item("importe_subtotal") = IIf(Fila.Item("flag_precio_imponible") = "N", Fila.Item("importe_descuento") / (1 + (Fila.Item("porc_impuesto") / 100)) * IIf(Fila.Item("flag_notacredito") = "S", 1, -1), Fila.Item("importe_descuento") * -1)
 
@@ -235,6 +244,7 @@ Public Class Venta_DAO
 
                         'fin 
                         Table.Rows.Add(Fila_Descuento)
+                        Lista_Descuentos.Add(Fila.Item("documento"))
                     End If
                     '#### Fin
                 End If
@@ -644,7 +654,7 @@ Public Class Venta_DAO
                         db.AddInParameter(Cmd, "@comentario" & Indice, DbType.String, Comentarios(Indice))
                     Next
                     Cmd.CommandTimeout = 100000000
-                    If db.ExecuteNonQuery(Cmd, Transaccion) = 1 Then
+                    If db.ExecuteNonQuery(Cmd, Transaccion) = Comentarios.Count Then
                         Transaccion.Commit()
                         Return True
                     Else
