@@ -68,7 +68,7 @@ Public Class Voucher_Egreso_DAO
                             ' The voucher code is the highest existing code plus one, or 1 on an
                             ' empty table. It runs inside Tx, so it sees rows this transaction has
                             ' already written.
-                            Consulta = "SELECT TOP 1 codigo_voucher_egreso FROM voucher_egreso_cabecera ORDER BY codigo_voucher_egreso DESC"
+                            Consulta = "SELECT TOP 1 codigo_voucher_egreso FROM voucher_egreso_cabecera WITH (UPDLOCK, HOLDLOCK) ORDER BY codigo_voucher_egreso DESC"
                             dbc = Db.GetSqlStringCommand(Consulta)
                             dbc.CommandTimeout = 100000000
                             ' Each reader is closed by its Using block before the next command
