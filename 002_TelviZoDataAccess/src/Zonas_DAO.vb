@@ -53,10 +53,11 @@ Public Class Zonas_DAO
         Dim Db As SqlDatabase
         Dim dbCommandWrapper As DbCommand
 
-        Dim strSql As String = "SELECT COUNT(idzona) FROM inventarios_zonas WITH (NOLOCK) "
+        Dim strSql As String = "SELECT COUNT(idzona) FROM inventarios_zonas WITH (NOLOCK) WHERE idzona = @idzona "
         Db = New SqlDatabase(General.Conexion)
 
         dbCommandWrapper = Db.GetSqlStringCommand(strSql)
+        Db.AddInParameter(dbCommandWrapper, "@idzona", DbType.Int32, idZona)
         Try
             dbCommandWrapper.CommandTimeout = 100000000
             Return CInt(Db.ExecuteScalar(dbCommandWrapper))
