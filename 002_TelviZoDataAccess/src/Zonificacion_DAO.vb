@@ -53,7 +53,7 @@ Public Class Zonificacion_DAO
 
                 Try
                     'TRAER EL CORRELATIVO NUMERICO
-                    sql = "SELECT TOP 1 idzona from distribucion_zonas order by idzona desc  "
+                    sql = "SELECT TOP 1 idzona from distribucion_zonas WITH (UPDLOCK, HOLDLOCK) order by idzona desc  "
                     cmd = db.GetSqlStringCommand(sql)
                     cmd.CommandTimeout = 100000000
                     ' The read takes the same transaction as the insert, since every command on a
@@ -77,8 +77,8 @@ Public Class Zonificacion_DAO
 
                     cmd.Dispose()
                     sql = "insert into distribucion_zonas(idzona,zona) values(@1,@2)"
-                    cmd.CommandTimeout = 100000000
                     cmd = db.GetSqlStringCommand(sql)
+                    cmd.CommandTimeout = 100000000
                     cmd.Parameters.Add(New SqlParameter("@1", SqlDbType.Int))
                     cmd.Parameters("@1").Value = codigo
                     cmd.Parameters.Add(New SqlParameter("@2", SqlDbType.VarChar))
@@ -270,7 +270,7 @@ Public Class Zonificacion_DAO
 
                 Try
                     'TRAER EL CORRELATIVO NUMERICO
-                    sql = "SELECT TOP 1 idruta from DISTRIBUCION_RUTAS order by idruta desc  "
+                    sql = "SELECT TOP 1 idruta from DISTRIBUCION_RUTAS WITH (UPDLOCK, HOLDLOCK) order by idruta desc  "
                     cmd = db.GetSqlStringCommand(sql)
                     cmd.CommandTimeout = 100000000
                     Using dr As DbDataReader = db.ExecuteReader(cmd, trans)
@@ -289,8 +289,8 @@ Public Class Zonificacion_DAO
 
                     cmd.Dispose()
                     sql = "insert into DISTRIBUCION_RUTAS(idruta,ruta) values(@1,@2)"
-                    cmd.CommandTimeout = 100000000
                     cmd = db.GetSqlStringCommand(sql)
+                    cmd.CommandTimeout = 100000000
                     cmd.Parameters.Add(New SqlParameter("@1", SqlDbType.Int))
                     cmd.Parameters("@1").Value = codigo
                     cmd.Parameters.Add(New SqlParameter("@2", SqlDbType.VarChar))
@@ -395,7 +395,7 @@ Public Class Zonificacion_DAO
 
                 Try
                     'TRAER EL CORRELATIVO NUMERICO
-                    sql = "SELECT TOP 1 idmodulo from DISTRIBUCION_MODULOS order by idmodulo desc  "
+                    sql = "SELECT TOP 1 idmodulo from DISTRIBUCION_MODULOS WITH (UPDLOCK, HOLDLOCK) order by idmodulo desc  "
                     cmd = db.GetSqlStringCommand(sql)
                     cmd.CommandTimeout = 100000000
                     Using dr As DbDataReader = db.ExecuteReader(cmd, trans)
@@ -413,8 +413,8 @@ Public Class Zonificacion_DAO
 
                     cmd.Dispose()
                     sql = "insert into DISTRIBUCION_MODULOS(idmodulo,modulo) values(@1,@2)"
-                    cmd.CommandTimeout = 100000000
                     cmd = db.GetSqlStringCommand(sql)
+                    cmd.CommandTimeout = 100000000
                     cmd.Parameters.Add(New SqlParameter("@1", SqlDbType.Int))
                     cmd.Parameters("@1").Value = codigo
                     cmd.Parameters.Add(New SqlParameter("@2", SqlDbType.VarChar))
