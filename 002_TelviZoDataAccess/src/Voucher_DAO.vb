@@ -135,7 +135,7 @@ Public Class Voucher_DAO
                     BE.IdAuditoria = Auditoria_DAO.Nuevo("CABECERA_VOUCHER", transaction)
                     If BE.IdAuditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, TelviZo.DataAccess.Auditoria_DAO.Accion.NUEVO_VOUCHER, BE.Glosa, transaction) Then
-                            Query = "SELECT TOP 1 ISNULL(voucher,0) AS voucher FROM cabecera_voucher WHERE anio='" & BE.Anio & "' AND mes='" & BE.Mes & "' AND idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND codigo_libro='" & Escapar(BE.Codigo_Libro) & "' AND ISNULL(voucher,0)>0 ORDER BY voucher DESC"
+                            Query = "SELECT TOP 1 ISNULL(voucher,0) AS voucher FROM cabecera_voucher WITH (UPDLOCK, HOLDLOCK) WHERE anio='" & BE.Anio & "' AND mes='" & BE.Mes & "' AND idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND codigo_libro='" & Escapar(BE.Codigo_Libro) & "' AND ISNULL(voucher,0)>0 ORDER BY voucher DESC"
                             dbCommand = db.GetSqlStringCommand(Query)
                             dbCommand.CommandTimeout = 100000000
                             Using dr As Common.DbDataReader = db.ExecuteReader(dbCommand, transaction)
@@ -297,7 +297,7 @@ Public Class Voucher_DAO
                     BE.IdAuditoria = Auditoria_DAO.Nuevo("CABECERA_VOUCHER", transaction)
                     If BE.IdAuditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, TelviZo.DataAccess.Auditoria_DAO.Accion.NUEVO_VOUCHER, BE.Glosa, transaction) Then
-                            Query = "SELECT TOP 1 ISNULL(voucher,0) AS voucher FROM cabecera_voucher WHERE anio='" & BE.Anio & "' AND mes='" & BE.Mes & "' AND idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND codigo_libro='" & Escapar(BE.Codigo_Libro) & "' AND ISNULL(voucher,0)>0 ORDER BY voucher DESC"
+                            Query = "SELECT TOP 1 ISNULL(voucher,0) AS voucher FROM cabecera_voucher WITH (UPDLOCK, HOLDLOCK) WHERE anio='" & BE.Anio & "' AND mes='" & BE.Mes & "' AND idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND codigo_libro='" & Escapar(BE.Codigo_Libro) & "' AND ISNULL(voucher,0)>0 ORDER BY voucher DESC"
                             dbCommand = db.GetSqlStringCommand(Query)
                             dbCommand.CommandTimeout = 100000000
                             Using dr As Common.DbDataReader = db.ExecuteReader(dbCommand, transaction)
@@ -419,7 +419,7 @@ Public Class Voucher_DAO
                                     dbCommanddetalle = db.GetSqlStringCommand(QueryDetalle)
                                     dbCommanddetalle.CommandTimeout = 100000000
                                     If db.ExecuteScalar(dbCommanddetalle, transaction) = 0 Then
-                                        transaction.Commit()
+                                        If tiene_transaction Then transaction.Commit()
 
                                         Return idvoucher
                                     End If
@@ -461,7 +461,7 @@ Public Class Voucher_DAO
                     BE.IdAuditoria = Auditoria_DAO.Nuevo("CABECERA_VOUCHER", transaction)
                     If BE.IdAuditoria > 0 Then
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, TelviZo.DataAccess.Auditoria_DAO.Accion.NUEVO_VOUCHER, BE.Glosa, transaction) Then
-                            Query = "SELECT TOP 1 ISNULL(voucher,0) AS voucher FROM cabecera_voucher WHERE anio='" & BE.Anio & "' AND mes='" & BE.Mes & "' AND idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND codigo_libro='" & Escapar(BE.Codigo_Libro) & "' AND ISNULL(voucher,0)>0 ORDER BY voucher DESC"
+                            Query = "SELECT TOP 1 ISNULL(voucher,0) AS voucher FROM cabecera_voucher WITH (UPDLOCK, HOLDLOCK) WHERE anio='" & BE.Anio & "' AND mes='" & BE.Mes & "' AND idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND codigo_libro='" & Escapar(BE.Codigo_Libro) & "' AND ISNULL(voucher,0)>0 ORDER BY voucher DESC"
                             dbCommand = db.GetSqlStringCommand(Query)
                             dbCommand.CommandTimeout = 100000000
                             Using dr As Common.DbDataReader = db.ExecuteReader(dbCommand, transaction)
@@ -583,7 +583,7 @@ Public Class Voucher_DAO
                                     dbCommanddetalle = db.GetSqlStringCommand(QueryDetalle)
                                     dbCommanddetalle.CommandTimeout = 100000000
                                     If db.ExecuteScalar(dbCommanddetalle, transaction) = 0 Then
-                                        transaction.Commit()
+                                        If tiene_transaction Then transaction.Commit()
 
                                         Return idvoucher
                                     End If
@@ -620,7 +620,7 @@ Public Class Voucher_DAO
             BE.IdAuditoria = Auditoria_DAO.Nuevo("CABECERA_VOUCHER", transaction)
             If BE.IdAuditoria > 0 Then
                 If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, TelviZo.DataAccess.Auditoria_DAO.Accion.NUEVO_VOUCHER, BE.Glosa, transaction) Then
-                    Query = "SELECT TOP 1 ISNULL(voucher,0) AS voucher FROM cabecera_voucher WHERE anio='" & BE.Anio & "' AND mes='" & BE.Mes & "' AND idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND codigo_libro='" & Escapar(BE.Codigo_Libro) & "' AND ISNULL(voucher,0)>0 ORDER BY voucher DESC"
+                    Query = "SELECT TOP 1 ISNULL(voucher,0) AS voucher FROM cabecera_voucher WITH (UPDLOCK, HOLDLOCK) WHERE anio='" & BE.Anio & "' AND mes='" & BE.Mes & "' AND idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND codigo_libro='" & Escapar(BE.Codigo_Libro) & "' AND ISNULL(voucher,0)>0 ORDER BY voucher DESC"
                     dbCommand = db.GetSqlStringCommand(Query)
                     dbCommand.CommandTimeout = 100000000
                     Using dr As Common.DbDataReader = db.ExecuteReader(dbCommand, transaction)
@@ -996,6 +996,10 @@ Public Class Voucher_DAO
                                     dr2.Item("idproyecto") = IIf(item.IdProyecto = 0, DBNull.Value, item.IdProyecto)
                                     dr2.Item("secuencia_origen") = item.Secuencia
                                     dr2.Item("idanexo") = IIf(item.IdAnexo = 0, DBNull.Value, item.IdAnexo)
+                                    dr2.Item("area_trabajo") = IIf(item.Area_trabajo = 0, DBNull.Value, item.Area_trabajo)
+                                    dr2.Item("area_trabajo_gasto_aprobacion") = IIf(item.Area_Trabajo_Gasto_Aprobacion = 0, DBNull.Value, item.Area_Trabajo_Gasto_Aprobacion)
+                                    dr2.Item("codigo_usuario_gasto_aprobacion") = IIf(item.Codigo_Usuario_Gasto_Aprobacion = "", DBNull.Value, item.Codigo_Usuario_Gasto_Aprobacion)
+                                    dr2.Item("codigo_producto") = IIf(item.Codigo_producto = "", DBNull.Value, item.Codigo_producto)
                                     DT.Rows.Add(dr2)
                                 Next
                                 DT.AcceptChanges()
@@ -1087,7 +1091,7 @@ Public Class Voucher_DAO
                                     "fecha_vencimiento," &
                                     "idproyecto," &
                                     "secuencia_origen," &
-                                    "idanexo) " &
+                                    "idanexo,area_trabajo,area_trabajo_gasto_aprobacion,codigo_usuario_gasto_aprobacion,codigo_producto) " &
                                     "VALUES " &
                                     "(" &
                                     "'" & BE.IdVoucher & "'," &
@@ -1111,7 +1115,11 @@ Public Class Voucher_DAO
                                     "" & IIf(item.Fecha_Vencimiento = Nothing, "NULL", "'" & Definiciones.MiFecha(item.Fecha_Vencimiento.Date) & "'") & "," &
                                     "" & IIf(item.IdProyecto = 0, "NULL", "'" & item.IdProyecto & "'") & "," &
                                     "'" & item.Secuencia & "'," &
-                                    "" & IIf(item.IdAnexo = 0, "NULL", "'" & item.IdAnexo & "'") & "); "
+                                    "" & IIf(item.IdAnexo = 0, "NULL", "'" & item.IdAnexo & "'") & "," &
+                                    "" & IIf(item.Area_trabajo = 0, "NULL", "'" & item.Area_trabajo & "'") & "," &
+                                    "" & IIf(item.Area_Trabajo_Gasto_Aprobacion = 0, "NULL", "'" & item.Area_Trabajo_Gasto_Aprobacion & "'") & "," &
+                                    "" & IIf(item.Codigo_Usuario_Gasto_Aprobacion = "", "NULL", "'" & Escapar(item.Codigo_Usuario_Gasto_Aprobacion) & "'") & "," &
+                                    "" & IIf(item.Codigo_producto = "", "NULL", "'" & Escapar(item.Codigo_producto) & "'") & "); "
                         Next
                         dbCommanddetalle = db.GetSqlStringCommand(QueryDetalle)
                         dbCommanddetalle.CommandTimeout = 100000000
@@ -1249,9 +1257,11 @@ Public Class Voucher_DAO
     Public Shared Function buscarSaldoAnticipo(ByVal anio As Integer, cuenta As String, analitico As String) As Decimal
         Dim dbCommand As Common.DbCommand
         Dim _Saldo As Decimal = 0
-        Dim Query As String = "select saldo= (sum(importe_soles * case when b.DH='D' then 1 else -1 end))*-1 from cabecera_voucher a inner join detalle_voucher b on a.idvoucher = b.idvoucher  where year(getdate())=a.anio and cuenta=@2 and analitico=@3 and anulado='N' "
+        Dim Query As String = "select saldo= (sum(importe_soles * case when b.DH='D' then 1 else -1 end))*-1 from cabecera_voucher a inner join detalle_voucher b on a.idvoucher = b.idvoucher  where @1=a.anio and cuenta=@2 and analitico=@3 and anulado='N' "
         Dim db As Database = New SqlDatabase(General.Conexion)
         dbCommand = db.GetSqlStringCommand(Query)
+        dbCommand.Parameters.Add(New SqlClient.SqlParameter("@1", SqlDbType.Int))
+        dbCommand.Parameters("@1").Value = anio
         dbCommand.Parameters.Add(New SqlClient.SqlParameter("@2", SqlDbType.VarChar))
         dbCommand.Parameters("@2").Value = cuenta
         dbCommand.Parameters.Add(New SqlClient.SqlParameter("@3", SqlDbType.VarChar))
@@ -1291,7 +1301,7 @@ Public Class Voucher_DAO
                     dbCommanddetalle.CommandTimeout = 100000000
                     DT = db.ExecuteDataSet(dbCommanddetalle, transaction).Tables(0)
 
-                    Query = "SELECT TOP 1 ISNULL(voucher,0) AS voucher FROM cabecera_voucher WHERE anio='" & BE.Anio & "' AND mes='" & BE.Mes & "' AND idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND codigo_libro='" & Escapar(BE.Codigo_Libro) & "' AND ISNULL(voucher,0)>0 ORDER BY voucher DESC"
+                    Query = "SELECT TOP 1 ISNULL(voucher,0) AS voucher FROM cabecera_voucher WITH (UPDLOCK, HOLDLOCK) WHERE anio='" & BE.Anio & "' AND mes='" & BE.Mes & "' AND idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND codigo_libro='" & Escapar(BE.Codigo_Libro) & "' AND ISNULL(voucher,0)>0 ORDER BY voucher DESC"
                     dbCommand = db.GetSqlStringCommand(Query)
                     dbCommand.CommandTimeout = 100000000
                     Using dr As Common.DbDataReader = db.ExecuteReader(dbCommand, transaction)
