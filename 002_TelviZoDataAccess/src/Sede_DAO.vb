@@ -46,7 +46,7 @@ Public Class Sede_DAO
 
     Public Shared Function Nuevo(ByVal BE As Sede_BE, ByVal TBDet As DataTable) As Boolean
         'Obtiene el nuevo código de sedes
-        Dim sSql As String = "SELECT TOP 1 codigo_sede FROM m_sedes ORDER BY codigo_sede DESC"
+        Dim sSql As String = "SELECT TOP 1 codigo_sede FROM m_sedes WITH (UPDLOCK, HOLDLOCK) ORDER BY codigo_sede DESC"
         Dim db As New SqlDatabase(Conexion)
         Dim com As System.Data.Common.DbCommand = db.GetSqlStringCommand(sSql)
         Dim nDet As Integer = 0
@@ -188,6 +188,7 @@ Public Class Sede_DAO
 
                             sSQLdetalle = ""
                             For Each dr As DataRow In TBDet.Rows
+                                If dr.RowState = DataRowState.Unchanged Then Continue For
                                 nDet += 1
                                 Select Case dr.RowState
                                     Case DataRowState.Added
