@@ -59,10 +59,10 @@ Public Class Produccion_DAO
                             ' The next code is the highest existing one plus 1, and 1 on an empty
                             ' table because of ISNULL; with a highest code of 57 the new order
                             ' gets 58.
-                            sql = "SELECT isnull(max(codigo_produccion),0)+1 FROM CABECERA_PRODUCCION  "
+                            sql = "SELECT isnull(max(codigo_produccion),0)+1 FROM CABECERA_PRODUCCION WITH (UPDLOCK, HOLDLOCK) "
                             cmd = db.GetSqlStringCommand(sql)
                             cmd.CommandTimeout = 100000000
-                            codigo = db.ExecuteScalar(cmd)
+                            codigo = db.ExecuteScalar(cmd, dbt)
                             cmd.Dispose()
 
                             ' CODIGO_EMPRESA is the idempresa app setting with a leading "0"
@@ -181,8 +181,9 @@ Public Class Produccion_DAO
                                 ' ExecuteNonQuery returns the rows affected by the whole batch,
                                 ' one per insert, so this check needs at least one row per detail;
                                 ' with three details it needs 3 or more. Otherwise id is reset to
-                                ' 0, so the caller gets 0 and nothing is kept.
-                                If db.ExecuteNonQuery(cmd, dbt) >= cont Then
+                                ' 0, so the caller gets 0 and nothing is kept. An order without
+                                ' details runs no batch and keeps its header.
+                                If cont = 0 OrElse db.ExecuteNonQuery(cmd, dbt) >= cont Then
                                     dbt.Commit()
                                 Else
                                     id = 0
@@ -556,9 +557,9 @@ Public Class Produccion_DAO
                                     "CODIGO_ESTADO,idfase," & _
                                     "Fecha_Inicio_Fase," & _
                                     "NUMERO_LOTES,TIPO_CAMBIO," & _
-                                    "GASTOS_MENSUALES_MN=isnull(GASTOS_MENSUALES_MN,0),GASTOS_MENSUALES_ME=ISNULL(GASTOS_MENSUALES_MN,0),COSTO_DIRECTO_ME=ISNULL(GASTOS_MENSUALES_MN,0),COSTO_INDIRECTO_ME=ISNULL(GASTOS_MENSUALES_MN,0)," & _
+                                    "GASTOS_MENSUALES_MN=isnull(GASTOS_MENSUALES_MN,0),GASTOS_MENSUALES_ME=ISNULL(GASTOS_MENSUALES_ME,0),COSTO_DIRECTO_ME=ISNULL(COSTO_DIRECTO_ME,0),COSTO_INDIRECTO_ME=ISNULL(COSTO_INDIRECTO_ME,0)," & _
                                     "FECHA_TERMINO_PROYECTADO,OBS=isnull(obs,'')," & _
-                                    "COSTO_DIRECTO_MN=ISNULL(GASTOS_MENSUALES_MN,0),COSTO_INDIRECTO_MN=ISNULL(GASTOS_MENSUALES_MN,0),FLAG_GASTOFABRIL=ISNULL(FLAG_GASTOFABRIL,'')," & _
+                                    "COSTO_DIRECTO_MN=ISNULL(COSTO_DIRECTO_MN,0),COSTO_INDIRECTO_MN=ISNULL(COSTO_INDIRECTO_MN,0),FLAG_GASTOFABRIL=ISNULL(FLAG_GASTOFABRIL,'')," & _
                                     "IDPERSONA,IDOT,IDEMPRESA,ISNULL(IDAUDITORIA,0) " & _
                                     ",IdFase " & _
                                 "from CABECERA_PRODUCCION " & _
@@ -589,7 +590,7 @@ Public Class Produccion_DAO
     ''' </summary>
     Public Function traerTodos(ByVal desde As Date, ByVal hasta As Date) As DataTable
         Dim sql As String = "SELECT CODIGO_PRODUCCION,TIPO_AUXILIAR,CODIGO_AUXILIAR,FECHA_INICIO,FECHA_CIERRE,COSTO_DIRECTO," &
-                            "COSTO_INDIRECTO,PRODUCCION,DIAS_FASE=(select datediff(day,getdate(),fecha) from  PRODUCCION_FASES_MOVIMIENTO where idot=125 and Idfase_Anterior=0),RESPONSABLE=(select responsable from fase_responsable with (nolock) where idresponsable=a.idresponsable) ," &
+                            "COSTO_INDIRECTO,PRODUCCION,DIAS_FASE=(select datediff(day,getdate(),max(fecha)) from  PRODUCCION_FASES_MOVIMIENTO where idot=a.idot and Idfase_Anterior=0),RESPONSABLE=(select responsable from fase_responsable with (nolock) where idresponsable=a.idresponsable) ," &
                             "GLOSA,a.CODIGO_ESTADO,fecha_inicio_fase,NUMERO_LOTES,TIPO_CAMBIO,IMPRESION,GASTOS_MENSUALES_MN,GASTOS_MENSUALES_ME," &
                             "COSTO_DIRECTO_ME,COSTO_INDIRECTO_ME,FECHA_TERMINO_PROYECTADO,OBS,COSTO_DIRECTO_MN,COSTO_INDIRECTO_MN,CODIGO_PLANTA,ANIO,a.ORDEN,CODIGO_TIPO_PRODUCCION," &
                             "a.USUARIO_CREACION,FECHA_EXTORNO,FLAG_GASTOFABRIL,a.IDPERSONA,a.IDOT " &
@@ -853,7 +854,7 @@ Public Class Produccion_DAO
     ''' <summary>
     ''' Records service costs in produccion_costos for BE.IDOT under an audit record. nro_item
     ''' continues after the highest existing item of that order, so with items 1 to 4 present the
-    ''' first new one is 5. Returns True only when the statement affects exactly one row.
+    ''' first new one is 5. Returns True only when one row is inserted per service.
     ''' </summary>
     Public Function actualizarConsumo(ByVal BE As Produccion_BE) As Boolean
         Dim db As New SqlDatabase(General.Conexion)
@@ -888,21 +889,28 @@ Public Class Produccion_DAO
                             cmd.Parameters("@1").Value = BE.IDOT
                             id = db.ExecuteScalar(cmd)
                             cmd.Dispose()
+                            Dim cont = 0
+                            sql = ""
                             For Each dealleBE In BE.Servicios
                                 id = id + 1
-                                sql = "insert into produccion_costos(idot ,codigo_empresa,codigo_produccion,nro_item,fecha,precio_unitario,cantidad,tipo_cambio,idorden,codigo_producto) " & _
-                                        "values(" & BE.IDOT & ",@codigo_empresa," & BE.CODIGO_PRODUCCION & "," & id & ",'" & Definiciones.MiFecha(dealleBE.fecha) & "',@precio_unitario,@cantidad,@tipo_cambio,@idorden,@codigo_producto);"
+                                cont += 1
+                                sql &= "insert into produccion_costos(idot ,codigo_empresa,codigo_produccion,nro_item,fecha,precio_unitario,cantidad,tipo_cambio,idorden,codigo_producto) " & _
+                                        "values(" & BE.IDOT & ",@codigo_empresa," & BE.CODIGO_PRODUCCION & "," & id & ",'" & Definiciones.MiFecha(dealleBE.fecha) & "',@precio_unitario" & cont & ",@cantidad" & cont & ",@tipo_cambio" & cont & ",@idorden" & cont & ",@codigo_producto" & cont & ");"
                             Next
 
                             cmd = db.GetSqlStringCommand(sql)
                             cmd.CommandTimeout = 100000000
                             db.AddInParameter(cmd, "@codigo_empresa", DbType.String, If(BE.CODIGO_EMPRESA, ""))
-                            db.AddInParameter(cmd, "@idorden", DbType.String, If(dealleBE.idorden, ""))
-                            db.AddInParameter(cmd, "@codigo_producto", DbType.String, If(dealleBE.codigo_producto, ""))
-                            db.AddInParameter(cmd, "@precio_unitario", DbType.String, Valor(dealleBE.precio_unitario))
-                            db.AddInParameter(cmd, "@cantidad", DbType.String, Valor(dealleBE.cantidad))
-                            db.AddInParameter(cmd, "@tipo_cambio", DbType.String, Valor(dealleBE.tipo_Cambio))
-                            rpta = db.ExecuteNonQuery(cmd, dbt) = 1
+                            Dim item = 0
+                            For Each dealleBE In BE.Servicios
+                                item += 1
+                                db.AddInParameter(cmd, "@idorden" & item, DbType.String, If(dealleBE.idorden, ""))
+                                db.AddInParameter(cmd, "@codigo_producto" & item, DbType.String, If(dealleBE.codigo_producto, ""))
+                                db.AddInParameter(cmd, "@precio_unitario" & item, DbType.String, Valor(dealleBE.precio_unitario))
+                                db.AddInParameter(cmd, "@cantidad" & item, DbType.String, Valor(dealleBE.cantidad))
+                                db.AddInParameter(cmd, "@tipo_cambio" & item, DbType.String, Valor(dealleBE.tipo_Cambio))
+                            Next
+                            rpta = db.ExecuteNonQuery(cmd, dbt) = cont
                             If rpta Then
                                 dbt.Commit()
                                 Return True
