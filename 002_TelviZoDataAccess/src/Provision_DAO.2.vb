@@ -36,11 +36,11 @@ Partial Public Class Provision_DAO
                                "maquina_creacion,idauditoria,flag_cancelado_detraccion,neto_pagar_soles,neto_pagar_dolares,flag_noigv,isc_soles,isc_dolares,codigo_detraccion,codigo_banco,cuenta_banco,secuencia,cheque,idfinanciamiento) " & _
                                "VALUES ('" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "'," & _
                                         "'" & f.Tipo_Persona & "','" & f.IdPersona & "'," & _
-                                        "'" & f.Codigo_Documento & "','" & f.Documento & "'," & _
+                                        "'" & f.Codigo_Documento & "','" & Replace(f.Documento, "'", "''") & "'," & _
                                         "'" & Definiciones.MiFecha(f.Fecha.Date) & "'," & _
                                         "" & IIf(f.Vencimiento = Nothing, "NULL", "'" & Definiciones.MiFecha(f.Vencimiento.Date) & "'") & "," & _
                                         "" & IIf(f.Recepcion = Nothing, "NULL", "'" & Definiciones.MiFecha(f.Recepcion.Date) & "'") & "," & _
-                                        "'" & f.Glosa & "','" & f.Tipo_Cambio & "','" & f.Tiene_Detraccion & "'," & _
+                                        "'" & Replace(f.Glosa, "'", "''") & "','" & f.Tipo_Cambio & "','" & f.Tiene_Detraccion & "'," & _
                                         "'" & f.Porcentaje_Detraccion & "','" & f.Detraccion_Soles & "'," & _
                                         "'" & f.Detraccion_Dolares & "','0.0'," & _
                                         "'" & f.Valor_Venta_Soles & "','" & f.Valor_Venta_Dolares & "'," & _
@@ -62,9 +62,9 @@ Partial Public Class Provision_DAO
                                          "'0.0','N','09'," & _
                                          "'" & f.Flag_Fondo_Garantia & "','" & f.Anio_Contable & "','" & f.Mes_Contable & "'," & _
                                          "" & IIf(f.Codigo_Documento_Ref = "", "NULL", "'" & f.Codigo_Documento_Ref & "'") & "," & _
-                                         "" & IIf(f.Numero_Documento_Ref = "", "NULL", "'" & f.Numero_Documento_Ref & "'") & "," & _
+                                         "" & IIf(f.Numero_Documento_Ref = "", "NULL", "'" & Replace(f.Numero_Documento_Ref, "'", "''") & "'") & "," & _
                                          "" & IIf(f.IdProvision_Ref = Nothing, "NULL", "'" & f.IdProvision_Ref & "'") & "," & _
-                                         "'N','S','S','" & f.Obs_Aprobado & "'," & _
+                                         "'N','S','S','" & Replace(f.Obs_Aprobado, "'", "''") & "'," & _
                                          "" & IIf(f.Codigo_Recepcion = Nothing, "NULL", "'" & f.Codigo_Recepcion & "'") & "," & _
                                          "'" & Definiciones.MiFecha(Now) & "','" & System.Configuration.ConfigurationManager.AppSettings("usuario_id") & "'," & _
                                         "'" & Definiciones.Maquina & "'," & _
@@ -122,7 +122,7 @@ Partial Public Class Provision_DAO
                                     "idanexo," & _
                                     "redondeo_soles,redondeo_dolares) " & _
                                     "VALUES ('" & NumeroDetalle & "','" & it.Secuencia & "'," & _
-                                        "'" & it.DH & "','" & it.Glosa & "'," & _
+                                        "'" & it.DH & "','" & Replace(it.Glosa, "'", "''") & "'," & _
                                         "'0.0','" & it.Cantidad & "'," & _
                                         "'" & it.PU_Soles & "','" & it.PU_Dolares & "'," & _
                                         "'" & it.Importe_Soles & "','" & it.Importe_Dolares & "'," & _
@@ -135,9 +135,9 @@ Partial Public Class Provision_DAO
                                        "'" & it.Tipo_Calculo & "','0.0','0.0'," & _
                                        "" & IIf(it.Partida = "", "NULL", "'" & it.Partida & "'") & "," & _
                                         "" & IIf(it.Codigo_Concepto = Nothing, "NULL", "'" & it.Codigo_Concepto & "'") & "," & _
-                                        "" & IIf(it.Cuenta = "", "NULL", "'" & it.Cuenta & "'") & "," & _
+                                        "" & IIf(it.Cuenta = "", "NULL", "'" & Replace(it.Cuenta, "'", "''") & "'") & "," & _
                                         "" & IIf(it.Codigo_Documento = "", "NULL", "'" & it.Codigo_Documento & "'") & "," & _
-                                        "" & IIf(it.Documento = "", "NULL", "'" & it.Documento & "'") & "," & _
+                                        "" & IIf(it.Documento = "", "NULL", "'" & Replace(it.Documento, "'", "''") & "'") & "," & _
                                          "" & IIf(it.Codigo_Banco_Ref = "", "NULL", "'" & it.Codigo_Banco_Ref & "'") & "," & _
                                         "" & IIf(it.Cuenta_Banco_Ref = "", "NULL", "'" & it.Cuenta_Banco_Ref & "'") & "," & _
                                         "'" & it.Transferencia & "','" & it.Adelanto & "'," & _
