@@ -46,7 +46,7 @@ Public Class Zonas_Comercial_DAO
                 cn.Open()
                 Dim trans As DbTransaction = cn.BeginTransaction
                 Try
-                    sql = "select isnull(max(idzona),0)+1 from PLANIFICACION_ZONA "
+                    sql = "select isnull(max(idzona),0)+1 from PLANIFICACION_ZONA WITH (UPDLOCK, HOLDLOCK) "
                     cmd = db.GetSqlStringCommand(sql)
                     cmd.CommandTimeout = 100000000
                     cantidad_rows = CInt(db.ExecuteScalar(cmd, trans))
