@@ -122,8 +122,10 @@ Public Class TomaInventario_DAO
                             ' This is reached when the header insert did not affect exactly one
                             ' row, or when the line count did not match.
                             dbTransaction.Rollback()
+                            BE.Idauditoria = 0
                             Return False
                         End If
+                        BE.Idauditoria = 0
                     End If
                 Catch ex As Exception
                     dbTransaction.Rollback()
