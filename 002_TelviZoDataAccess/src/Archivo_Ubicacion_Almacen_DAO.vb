@@ -33,11 +33,12 @@ Public Class Archivo_Ubicacion_Almacen_DAO
     Public Shared Function Contar_Registro(ByVal idubicacion_almacen As Integer) As Integer
         Dim db As DataBase
         Dim cmd As DbCommand
-        Dim sql As String = "SELECT COUNT(idubicacion_almacen) FROM archivo_ubicacion_almacen "
+        Dim sql As String = "SELECT COUNT(idubicacion_almacen) FROM archivo_ubicacion_almacen WHERE idubicacion_almacen=@idubicacion_almacen"
 
         db = New SqlDatabase(General.Conexion)
 
         cmd = db.GetSqlStringCommand(sql)
+        db.AddInParameter(cmd, "@idubicacion_almacen", DbType.Int32, idubicacion_almacen)
         Try
             cmd.CommandTimeout = 100000000
             Return db.ExecuteScalar(cmd)

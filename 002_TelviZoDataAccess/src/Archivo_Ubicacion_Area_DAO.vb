@@ -33,11 +33,12 @@ Public Class Archivo_Ubicacion_Area_DAO
     Public Shared Function Contar_Registro(ByVal idubicacion_area As Integer) As Integer
         Dim db As DataBase
         Dim cmd As DbCommand
-        Dim sql As String = "SELECT COUNT(idubicacion_area) FROM archivo_ubicacion_area "
+        Dim sql As String = "SELECT COUNT(idubicacion_area) FROM archivo_ubicacion_area WHERE idubicacion_area=@idubicacion_area"
 
         db = New SqlDatabase(General.Conexion)
 
         cmd = db.GetSqlStringCommand(sql)
+        db.AddInParameter(cmd, "@idubicacion_area", DbType.Int32, idubicacion_area)
         Try
             cmd.CommandTimeout = 100000000
             Return db.ExecuteScalar(cmd)
