@@ -113,8 +113,8 @@ Public Class Parametro_DAO
 
             If strSQL <> "" Then
                 cmd.Dispose()
-                cmd.CommandTimeout = 100000000
                 cmd = db.GetSqlStringCommand(strSQL)
+                cmd.CommandTimeout = 100000000
                 ' For the whole batch, this counts the rows affected by all the INSERTs together.
                 If db.ExecuteNonQuery(cmd) >= 1 Then
                     resp = True
