@@ -1,5 +1,7 @@
 Imports ClosedXML.Excel
+Imports Microsoft.Practices.EnterpriseLibrary.Data.Sql
 Imports System.Configuration
+Imports System.Data.Common
 Imports System.Globalization
 Imports System.IO
 Imports System.Threading
@@ -1535,6 +1537,476 @@ Public Class BibliotecaTests1
 
         Assert.Equal(1, planes.Select("codigo_solicitante='" & solicitante & "'").Length)
         Assert.All(planes.Rows.Cast(Of DataRow)(), Sub(fila) Assert.Equal(marca, CInt(fila("codigo_marca"))))
+    End Sub
+
+    ' Job 30: the advance balance is that of the year asked for, not of the current year (Voucher_DAO).
+    <Fact>
+    Public Sub VoucherDAO_buscarSaldoAnticipo_lee_el_anio_pedido()
+        Dim cuenta As String = "T" & azar.Next(100000, 999999)
+        Dim pasado As Integer = azar.Next(100000000, 999999999)
+        Dim actual As Integer = pasado + 1
+        SqlServerStandIn.Ejecutar("INSERT INTO cabecera_voucher (idvoucher,idempresa,anio,mes,anulado) VALUES (@p,1,2020,5,'N'),(@a,1,@y,1,'N')", "@p", pasado, "@a", actual, "@y", Today.Year)
+        SqlServerStandIn.Ejecutar("INSERT INTO detalle_voucher (idvoucher,cuenta,analitico,dh,importe_soles) VALUES (@p,@c,'A1','H',150),(@p,@c,'A1','D',50),(@a,@c,'A1','H',30)", "@p", pasado, "@a", actual, "@c", cuenta)
+
+        Assert.Equal(100D, Voucher_DAO.buscarSaldoAnticipo(2020, cuenta, "A1"))
+        Assert.Equal(30D, Voucher_DAO.buscarSaldoAnticipo(Today.Year, cuenta, "A1"))
+    End Sub
+
+    ' Job 30: a transfer read by id carries its own id, and a local with no priority reads as 0 (Reposiciones_DAO).
+    <Fact>
+    Public Sub Reposiciones_DAO_lee_la_transferencia_por_id_y_el_local_sin_prioridad()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idreposicion As Integer = azar.Next(500000, 900000)
+        Dim idlocal As Integer = azar.Next(500000, 900000)
+        SqlServerStandIn.Ejecutar("INSERT INTO reposiciones_cabecera (idreposicion,codigo_estado,idempresa) VALUES (@r,'01',@e)", "@r", idreposicion, "@e", idempresa)
+        SqlServerStandIn.Ejecutar("INSERT INTO reposiciones_local (idlocal,codigo,local,idempresa) VALUES (@l,'L1','LOCAL SIN PRIORIDAD',@e)", "@l", idlocal, "@e", idempresa)
+
+        Dim transferencia As ReposicionesCabecera_BE = Reposiciones_DAO.traerTRFPorID(idreposicion)
+        Dim local As ReposicionesLocal_BE = Reposiciones_DAO.Obtener(idlocal)
+
+        Assert.Equal(idreposicion, transferencia.IdReposicion)
+        Assert.Equal("01", transferencia.Codigo_Estado)
+        Assert.Equal("LOCAL SIN PRIORIDAD", local.Local)
+        Assert.Equal("0", local.Prioridad)
+    End Sub
+
+    ' Job 30: a transfer header with no requirement, interface or sequence is saved with those columns NULL (Reposiciones_DAO).
+    <Fact>
+    Public Sub Reposiciones_DAO_Nuevo_Cabeceratrx_sin_requerimiento_graba_la_cabecera()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim glosa As String = "TRF " & azar.Next(100000, 999999)
+        Dim cabecera As New ReposicionesCabecera_BE With {.Codigo_Estado = "01", .IdLocal = 1, .Flag_Automatico = "S", .IdEmpresa = idempresa, .IdTipo = 3,
+                                                         .Usuario_Creacion = "PRUEBAS", .Usuario_Maquina = "PC", .Fecha_Creacion = Now, .Glosa = glosa}
+        Dim detalle As New ReposicionesDetalle_BE With {.Codigo_Producto = "P001", .Cantidad = "2", .Cantidad_Atendida = 2D}
+        Dim db As New SqlDatabase(General.Conexion())
+        Dim idreposicion As Integer
+        Using cn As DbConnection = db.CreateConnection()
+            cn.Open()
+            Dim tran As DbTransaction = cn.BeginTransaction()
+            idreposicion = Reposiciones_DAO.Nuevo_Cabeceratrx(cabecera, tran, detalle)
+            tran.Commit()
+        End Using
+
+        Assert.True(idreposicion > 0)
+        Assert.Equal(glosa, CStr(SqlServerStandIn.Ejecutar("SELECT glosa FROM reposiciones_cabecera WHERE idreposicion=@r AND idrequerimiento IS NULL AND secuencia IS NULL", "@r", idreposicion)))
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM reposiciones_detalle WHERE idreposicion=@r", "@r", idreposicion)))
+    End Sub
+
+    ' Job 30: an edited transformation keeps the date form the search compares and is linked to its new audit record (Transformaciones_DAO).
+    <Fact>
+    Public Sub Transformaciones_DAO_actualizar_guarda_la_fecha_buscable_y_la_auditoria()
+        Dim fecha As Date = New Date(2034, 1, 1).AddDays(azar.Next(0, 3000))
+        Dim documento As New TransformacionesBE With {.Fecha_emision = fecha, .Obs = "TRANSFORMACION", .Idalmacen = 1, .Tipo_cambio = 3.7D,
+            .Detalles = New List(Of TransformacionesBE.DetalleBE) From {
+                New TransformacionesBE.DetalleBE With {.Codigo_producto = "P001", .Entrada_salida = "S", .Secuencia = 1, .Cantidad = 2D, .Costo_unitario = 5D, .Fecha_entrada = fecha, .Flag_servicio = "N"}}}
+        Dim dao As New Transformaciones_DAO()
+        documento.Idtransformacion = dao.nuevo(documento)
+        Dim editado As Date = fecha.AddDays(1).AddHours(10).AddMinutes(30)
+        documento.Fecha_emision = editado
+        documento.Idauditoria = 0
+
+        Assert.True(dao.actualizar(documento))
+
+        Dim lista As DataTable = dao.traerTransformaciones(editado.Date, editado.Date)
+        Assert.Contains(documento.Idtransformacion, lista.Rows.Cast(Of DataRow)().Select(Function(f) CInt(f("idtransformacion"))))
+        Assert.Equal(documento.Idauditoria, CInt(SqlServerStandIn.Ejecutar("SELECT idauditoria FROM transformaciones_kardex WHERE idtransformacion=@t", "@t", documento.Idtransformacion)))
+    End Sub
+
+    ' Job 30: editing a separation so that no line keeps a quantity saves the header and leaves no lines (SeparacionStock_DAO).
+    <Fact>
+    Public Sub SeparacionStock_DAO_Actualizar_sin_cantidades_graba_la_edicion()
+        Dim glosa As String = "SEP " & azar.Next(100000, 999999)
+        Dim separacion As New SeparacionStock_BE With {.IDSEPARACION_TIPO = 1, .GLOSA = glosa, .IDORDEN = 1, .NUMERO_ORDEN = "1", .CODIGO_ESTADO = "01", .FECHA_EMISION = Today}
+        Dim lineas As New DataTable
+        lineas.Columns.Add("CODIGO_PRODUCTO", GetType(String))
+        lineas.Columns.Add("PRODUCTO", GetType(String))
+        lineas.Columns.Add("CANTIDAD", GetType(Decimal))
+        lineas.Columns.Add("IDORDEN", GetType(Integer))
+        lineas.Rows.Add("P001", "PRODUCTO 1", 3D, 1)
+        Assert.True(SeparacionStock_DAO.Nuevo(separacion, lineas))
+        separacion.IDSEPARACION = CInt(SqlServerStandIn.Ejecutar("SELECT idseparacion FROM separacion_cabecera WHERE glosa=@g", "@g", glosa))
+        separacion.GLOSA = glosa & " EDITADA"
+        lineas.Rows(0)("CANTIDAD") = 0D
+
+        Assert.True(SeparacionStock_DAO.Actualizar(separacion, lineas))
+
+        Assert.Equal(glosa & " EDITADA", CStr(SqlServerStandIn.Ejecutar("SELECT glosa FROM separacion_cabecera WHERE idseparacion=@s", "@s", separacion.IDSEPARACION)))
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM separacion_detalle WHERE idseparacion=@s", "@s", separacion.IDSEPARACION)))
+    End Sub
+
+    ' Job 30: a product update keeps every purchase code of its list, not only the last one (Producto_DAO.10).
+    <Fact>
+    Public Sub Producto_DAO_Actualiza_graba_todos_los_codigos_de_compra()
+        NuevaEmpresa()
+        Dim codigo As String = "PA" & azar.Next(100000, 999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO productos (codigo_producto,producto,codigo_estado) VALUES (@c,'POLO','01')", "@c", codigo)
+        Dim producto As New Producto_BE With {.Codigo_Producto = codigo, .Producto = "POLO PIMA", .Codigo_Estado = "01", .Flag_Padre = "N",
+            .Compras = New List(Of Producto_BE.CompraBE) From {New Producto_BE.CompraBE With {.Codigo_Compra = "C1-" & codigo},
+                                                               New Producto_BE.CompraBE With {.Codigo_Compra = "C2-" & codigo}}}
+
+        Assert.True(Producto_DAO.Actualiza(producto))
+
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM productos_compras WHERE codigo_producto=@c AND codigo_compra IN (@a,@b)", "@c", codigo, "@a", "C1-" & codigo, "@b", "C2-" & codigo)))
+    End Sub
+
+    ' Job 30: parents and their children saved without bottle or box code, with an empty or missing
+    ' feature list, are all written and keep those codes NULL (Producto_DAO.4, .5, .6).
+    <Fact>
+    Public Sub Producto_DAO_altas_con_hijos_sin_botella_ni_caracteristicas_graban_todo()
+        NuevaEmpresa()
+        Dim padre As String = "PT" & azar.Next(100000, 999999)
+        Dim tela As String = "TE" & azar.Next(100000, 999999)
+        Dim terminado As New Producto_BE With {.Codigo_Producto = padre, .Producto = "CASACA", .Codigo_Estado = "01", .Flag_Padre = "S",
+            .Caracteristicas = New List(Of Producto_BE.CaracteristicasBE),
+            .Hijos = New List(Of Producto_BE.HijosBE) From {New Producto_BE.HijosBE With {.Codigo_hijo = padre & "1", .Descripcion = "CASACA ROJA M", .Iditem_color = 5, .Iditem_talla = 6}}}
+        Dim telaBE As New Producto_BE With {.Codigo_Producto = tela, .Producto = "JERSEY", .Codigo_Estado = "01", .Flag_Padre = "S",
+            .Hijos = New List(Of Producto_BE.HijosBE) From {New Producto_BE.HijosBE With {.Codigo_hijo = tela & "1", .Descripcion = "JERSEY AZUL", .Iditem_color = 7}}}
+
+        Assert.True(Producto_DAO.nuevoProductoTerminado(terminado))
+        Assert.True(Producto_DAO.nuevaTela(telaBE))
+
+        For Each c As String In {padre, padre & "1", tela, tela & "1"}
+            Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM productos WHERE codigo_producto=@c AND codigo_botella IS NULL AND codigo_caja IS NULL", "@c", c)))
+        Next
+    End Sub
+
+    ' Job 30: a sede whose locations are listed back unchanged but one is renamed is saved (Sede_DAO).
+    <Fact>
+    Public Sub Sede_DAO_Actualiza_con_ubicaciones_sin_cambios_graba_la_modificada()
+        Dim sede As String = CStr(azar.Next(100000, 999999))
+        SqlServerStandIn.Ejecutar("INSERT INTO m_sedes (codigo_sede,sede,codigo_estado) VALUES (@s,'NORTE','01')", "@s", sede)
+        SqlServerStandIn.Ejecutar("INSERT INTO m_sede_ubicacion (codigo_sede,codigo_ubicacion,ubicacion,abreviado,codigo_estado) VALUES (@s,1,'ALMACEN','ALM','01')", "@s", sede)
+        SqlServerStandIn.Ejecutar("INSERT INTO m_sede_ubicacion (codigo_sede,codigo_ubicacion,ubicacion,abreviado,codigo_estado) VALUES (@s,2,'TIENDA','TDA','01')", "@s", sede)
+        Dim ubicaciones As DataTable = Sede_DAO.Listar_Todos_Detalles(CInt(sede))
+        ubicaciones.Select("codigo_ubicacion=2")(0)("ubicacion") = "TIENDA 2"
+
+        Assert.True(Sede_DAO.Actualiza(New Sede_BE With {.Codigo_Sede = sede, .Sede = "NORTE", .Codigo_Estado = "01"}, ubicaciones))
+
+        Assert.Equal("TIENDA 2", SqlServerStandIn.Ejecutar("SELECT ubicacion FROM m_sede_ubicacion WHERE codigo_sede=@s AND codigo_ubicacion=2", "@s", sede))
+    End Sub
+
+    ' Job 30: a recipe lists each component with its own name, and the product listing with
+    ' characteristics runs and shows a null parent flag as "N" (Producto_DAO.12, .2).
+    <Fact>
+    Public Sub Producto_DAO_receta_y_listado_con_caracteristicas_muestran_cada_producto()
+        NuevaEmpresa()
+        Dim codigo As String = "PR" & azar.Next(100000, 999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO productos (codigo_producto,producto,codigo_estado) VALUES (@c,'PAN','01')", "@c", codigo)
+        SqlServerStandIn.Ejecutar("INSERT INTO productos (codigo_producto,producto,codigo_estado,flag_padre) VALUES (@c,'HARINA','01','N')", "@c", codigo & "H")
+        SqlServerStandIn.Ejecutar("INSERT INTO productos_receta_produccion (idproducto,codigo_producto,cantidad) VALUES (@c,@h,2)", "@c", codigo, "@h", codigo & "H")
+
+        Assert.Equal("HARINA", Producto_DAO.traerReceta(codigo).Rows(0)("producto"))
+        Dim listado As DataTable = Producto_DAO.Listar_Todos(codigo, Definiciones.eTipoBusqueda.Codigo_Producto, "", "", "", False, "", True)
+        Assert.Equal("N", CStr(listado.Select("codigo_producto='" & codigo & "'")(0)("flag_padre")))
+    End Sub
+
+    ' Job 30: an order without products is saved, read back with its own costs and listed with its own phase days (Produccion_DAO).
+    <Fact>
+    Public Sub ProduccionDAO_graba_la_orden_sin_productos_y_la_lee_con_sus_costos()
+        Dim dao As New Produccion_DAO
+        Dim inicio As Date = New Date(2500, 1, 1).AddDays(azar.Next(0, 30000))
+        Dim orden As New Produccion_BE With {.TIPO_AUXILIAR = "01", .CODIGO_AUXILIAR = "A" & azar.Next(100000, 999999), .FECHA_INICIO = inicio,
+            .FECHA_CIERRE = inicio.AddDays(30), .PRODUCCION = "80", .CODIGO_ESTADO = "06", .IdFase = 1, .Fecha_Inicio_Fase = "#12:00:00 AM#",
+            .FECHA_TERMINO_PROYECTADO = "#12:00:00 AM#", .FECHA_CIERRE_USER = "#12:00:00 AM#", .FECHA_EXTORNO = "20310331", .TIPO_CAMBIO = 3.8D,
+            .GASTOS_MENSUALES_MN = 100D, .GASTOS_MENSUALES_ME = 26D, .COSTO_DIRECTO_ME = 5D, .COSTO_INDIRECTO_ME = 6D,
+            .COSTO_DIRECTO_MN = 19D, .COSTO_INDIRECTO_MN = 23D, .DETALLES = New List(Of Produccion_BE.DetalleBE)}
+
+        Dim idot As Integer = dao.nuevo(orden)
+
+        Assert.True(idot > 0)
+        Dim leida As Produccion_BE = dao.traerPorID(idot)
+        Assert.Equal(100D, leida.GASTOS_MENSUALES_MN)
+        Assert.Equal(26D, leida.GASTOS_MENSUALES_ME)
+        Assert.Equal(5D, leida.COSTO_DIRECTO_ME)
+        Assert.Equal(6D, leida.COSTO_INDIRECTO_ME)
+        Assert.Equal(19D, leida.COSTO_DIRECTO_MN)
+        Assert.Equal(23D, leida.COSTO_INDIRECTO_MN)
+        For Each dias As Integer In {10, 3}
+            SqlServerStandIn.Ejecutar("INSERT INTO produccion_fases_movimiento (idot,idfase,fecha,Idfase_Anterior) VALUES (@i,1,@f,0)", "@i", idot, "@f", Today.AddDays(-dias))
+        Next
+        Dim fila As DataRow = dao.traerTodos(inicio, inicio).Select("IDOT = " & idot)(0)
+        Assert.Equal(3, Math.Abs(CInt(fila("DIAS_FASE"))))
+    End Sub
+
+    ' Job 30: the consumption of an order with two services stores both cost rows with their own prices (Produccion_DAO).
+    <Fact>
+    Public Sub ProduccionDAO_actualizarConsumo_graba_cada_servicio()
+        Dim idot As Integer = azar.Next(1000000, 9000000)
+        Dim orden As New Produccion_BE With {.IDOT = idot, .CODIGO_PRODUCCION = "7", .CODIGO_EMPRESA = "01", .Servicios = New List(Of Produccion_BE.DetalleOS) From {
+            New Produccion_BE.DetalleOS With {.fecha = New Date(2031, 5, 2), .precio_unitario = 4.5D, .cantidad = 10D, .tipo_Cambio = 3.8D, .idorden = "11", .codigo_producto = "CORTE"},
+            New Produccion_BE.DetalleOS With {.fecha = New Date(2031, 5, 3), .precio_unitario = 2D, .cantidad = 20D, .tipo_Cambio = 3.8D, .idorden = "12", .codigo_producto = "COSTURA"}}}
+
+        Assert.True(New Produccion_DAO().actualizarConsumo(orden))
+
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM produccion_costos WHERE idot=@i", "@i", idot)))
+        Assert.Equal(4.5D, CDec(SqlServerStandIn.Ejecutar("SELECT precio_unitario FROM produccion_costos WHERE idot=@i AND codigo_producto='CORTE'", "@i", idot)))
+    End Sub
+
+    ' Job 30: the latest dollar rate of the year is returned even when another currency has a later rate (Tipo_Cambio_DAO).
+    <Fact>
+    Public Sub TipoCambioDAO_Listar_Ultimo_TC_da_el_ultimo_tipo_del_dolar()
+        Dim anio As Integer = azar.Next(2200, 2499)
+        SqlServerStandIn.Ejecutar("INSERT INTO tipo_cambio (codigo_moneda,fecha,codigo_moneda_cambio,tc_compra,tc_venta,tipo_cambio_comercial) VALUES ('02',@f,'01',3.5,3.75,3.7)", "@f", New Date(anio, 6, 1))
+        SqlServerStandIn.Ejecutar("INSERT INTO tipo_cambio (codigo_moneda,fecha,codigo_moneda_cambio,tc_compra,tc_venta,tipo_cambio_comercial) VALUES ('03',@f,'01',4.1,4.2,4.15)", "@f", New Date(anio, 6, 2))
+
+        Dim ultimo As DataTable = Tipo_Cambio_DAO.Listar_Ultimo_TC(anio)
+
+        Assert.Equal("02", CStr(ultimo.Rows(0)("codigo_moneda")))
+        Assert.Equal(3.75D, CDec(ultimo.Rows(0)("tc_venta")))
+    End Sub
+
+    ' Job 30: a clone gets the list and the empty text of the entity it copies (Util).
+    <Fact>
+    Public Sub Util_clonaEntidad_copia_listas_y_textos_vacios()
+        Dim orden As New Produccion_BE With {.GLOSA = "", .PRODUCCION = "80", .DETALLES = New List(Of Produccion_BE.DetalleBE) From {New Produccion_BE.DetalleBE With {.CODIGO_PRODUCTO = "POLO-S"}}}
+
+        Dim copia As Produccion_BE = Util.clonaEntidad(orden, New Produccion_BE)
+
+        Assert.Equal("80", copia.PRODUCCION)
+        Assert.Equal("", copia.GLOSA)
+        Assert.Same(orden.DETALLES, copia.DETALLES)
+    End Sub
+
+    ''' <summary>A payable document of one line whose texts carry an apostrophe.</summary>
+    Private Function ProvisionConApostrofo(ByVal documento As String) As Provision_BE
+        Return New Provision_BE With {.Tipo_Persona = 1, .IdPersona = 1, .Codigo_Documento = "01", .Documento = documento, .Fecha = Today,
+            .Glosa = "COMPRA A D'ONOFRIO", .Obs_Aprobado = "VISTO D'ARCY", .Tipo_Cambio = 3D, .Tiene_Detraccion = "N", .Calculo_Manual = "N",
+            .Codigo_Moneda = "01", .Moneda = "S", .Flag_Fondo_Garantia = "N", .Aplicar_Retencion = "N", .Flag_NoIGV = "N", .Anio_Contable = 2031, .Mes_Contable = 5,
+            .Detalles = New List(Of Provision_BE.DetalleBE) From {
+                New Provision_BE.DetalleBE With {.Secuencia = 1, .DH = "D", .Glosa = "CAFE D'ORO " & documento, .Cantidad = 1D, .Tipo_Calculo = "N",
+                                                 .Transferencia = "N", .Adelanto = "N", .Analitico_Contable = "", .Tipo_Persona = "1", .IdPersona = 1}}}
+    End Function
+
+    ' Job 30: a payable document whose description, observation and line text carry an apostrophe is saved as typed (Provision_DAO.2).
+    <Fact>
+    Public Sub Provision_DAO_Nuevo_graba_textos_con_apostrofo()
+        NuevaEmpresa()
+        Dim documento As String = "F1-" & azar.Next(100000, 999999)
+
+        Using cnx As Common.DbConnection = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion).CreateConnection()
+            cnx.Open()
+            Dim tr As Common.DbTransaction = cnx.BeginTransaction()
+            Assert.True(Provision_DAO.Nuevo(New List(Of Provision_BE) From {ProvisionConApostrofo(documento)}, 0, 0, False, tr))
+            tr.Commit()
+        End Using
+
+        Assert.Equal("VISTO D'ARCY", CStr(SqlServerStandIn.Ejecutar("SELECT obs_aprobado FROM cabecera_provision WHERE documento=@d AND glosa='COMPRA A D''ONOFRIO'", "@d", documento)))
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_provision WHERE glosa=@g", "@g", "CAFE D'ORO " & documento)))
+    End Sub
+
+    ' Job 30: editing a payable document keeps a description and a line text that carry an apostrophe (Provision_DAO.6).
+    <Fact>
+    Public Sub Provision_DAO_Actualiza_graba_textos_con_apostrofo()
+        NuevaEmpresa()
+        Dim idprovision As Integer = azar.Next(500000, 900000)
+        SqlServerStandIn.Ejecutar("INSERT INTO cabecera_provision (idprovision,glosa) VALUES (@p,'ANTES')", "@p", idprovision)
+        Dim provision As Provision_BE = ProvisionConApostrofo("F2-1")
+        provision.IdProvision = idprovision
+
+        Assert.True(Provision_DAO.Actualiza(provision, Nothing))
+        Assert.Equal("COMPRA A D'ONOFRIO", CStr(SqlServerStandIn.Ejecutar("SELECT glosa FROM cabecera_provision WHERE idprovision=@p", "@p", idprovision)))
+        Assert.Equal("CAFE D'ORO F2-1", CStr(SqlServerStandIn.Ejecutar("SELECT glosa FROM detalle_provision WHERE idprovision=@p", "@p", idprovision)))
+    End Sub
+
+    ' Job 30: an annulled document without a voucher moves to another period (Provision_DAO.7).
+    <Fact>
+    Public Sub Provision_DAO_Cambio_Periodo_sin_voucher_de_un_anulado_cambia_el_periodo()
+        NuevaEmpresa()
+        Dim idprovision As Integer = azar.Next(500000, 900000)
+        SqlServerStandIn.Ejecutar("INSERT INTO cabecera_provision (idprovision,anio_contable,mes_contable,codigo_estado) VALUES (@p,2031,5,'05')", "@p", idprovision)
+
+        Assert.True(Provision_DAO.Cambio_Periodo(idprovision, 0, "F3-1", 0, 0, Nothing, 2031, 6, "CAMBIO", "05"))
+        Assert.Equal(6, CInt(SqlServerStandIn.Ejecutar("SELECT mes_contable FROM cabecera_provision WHERE idprovision=@p", "@p", idprovision)))
+    End Sub
+
+    ' Job 30: the replenishment parameter lists filtered by a condition return the rows that match (ReposicionesParametros_DAO).
+    <Fact>
+    Public Sub ReposicionesParametros_DAO_Listar_con_filtro_devuelve_las_filas_que_cumplen()
+        Dim marca As Integer = azar.Next(100000, 900000)
+        SqlServerStandIn.Ejecutar("INSERT INTO reposicion_parametro_marca (codigo_marca) VALUES (@m)", "@m", marca)
+        SqlServerStandIn.Ejecutar("INSERT INTO REPOSICION_PARAMETRO_CATEGORIA (idcategoria,codigo_marca,porc_s0,porc_s1,porc_s2,porc_s3,porc_s4) VALUES (7,@m,10,20,30,40,0)", "@m", marca)
+        SqlServerStandIn.Ejecutar("INSERT INTO REPOSICION_PARAMETRO_LINEA (idlinea,idcategoria,codigo_marca,porc_s0,porc_s1,porc_s2,porc_s3,porc_s4) VALUES (3,7,@m,50,50,0,0,0)", "@m", marca)
+        SqlServerStandIn.Ejecutar("INSERT INTO reposiciones_parametros_auto (idparametro_auto,codigo_producto,idlocal,metodo) VALUES (@m,'P1',1,'CURVA')", "@m", marca)
+
+        Assert.Equal(1, ReposicionesParametros_DAO.Listar_Parametro_Marcas("codigo_marca=" & marca).Rows.Count)
+        Assert.Equal(100D, CDec(ReposicionesParametros_DAO.Listar_Parametro_Categorias("codigo_marca=" & marca).Rows(0)("total")))
+        Assert.Equal(3, CInt(ReposicionesParametros_DAO.Listar_Parametro_Lineas("codigo_marca=" & marca).Rows(0)("idlinea")))
+        Assert.Equal("CURVA", ReposicionesParametros_DAO.Listar_Todos_Auto("a.idparametro_auto=" & marca).Rows(0)("metodo"))
+    End Sub
+
+    ' Job 30: two manual-discount authorizations saved together are both kept (Venta_DAO).
+    <Fact>
+    Public Sub Venta_DAO_Grabar_Autorizacion_Descuento_Manual_graba_todas_las_filas()
+        Dim idpersona As Integer = azar.Next(100000, 900000)
+        Dim autorizaciones As New DataTable
+        For Each columna As String In {"IDSUCURSAL", "IDVENDEDOR", "IDPERSONA", "IDTRANSACCION"}
+            autorizaciones.Columns.Add(columna, GetType(Integer))
+        Next
+        autorizaciones.Columns.Add("COMENTARIO", GetType(String))
+        autorizaciones.Rows.Add(1, 0, idpersona, 0, "PRIMERA")
+        autorizaciones.Rows.Add(1, 0, idpersona, 0, "SEGUNDA")
+
+        Assert.True(Venta_DAO.Grabar_Autorizacion_Descuento_Manual(autorizaciones))
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM descuentos_manuales_historial WHERE idpersona=@p", "@p", idpersona)))
+    End Sub
+
+    ' Job 30: a sale with a discount on its header and two lines gets one discount row (Venta_DAO).
+    <Fact>
+    Public Sub Venta_DAO_AnalisisDistribucion_agrega_un_descuento_por_documento()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim producto As String = "AD" & azar.Next(100000, 999999)
+        Dim fecha As New Date(2031, 5, 20)
+        SqlServerStandIn.Ejecutar("INSERT INTO documentos (codigo_documento,documento,abreviado,flag_venta,flag_notacredito,codigo_estado) SELECT 'D30','BOLETA','BV','S','N','01' WHERE NOT EXISTS (SELECT 1 FROM documentos WHERE codigo_documento='D30')")
+        SqlServerStandIn.Ejecutar("INSERT INTO productos (codigo_producto,producto) VALUES (@c,'POLO')", "@c", producto)
+        Dim idtransaccion As Integer = CInt(SqlServerStandIn.Ejecutar(
+            "INSERT INTO cabecera_documento (idempresa,idsucursal,codigo_documento,numero_serie,numero_documento,fecha_documento,codigo_estado,importe_descuento,porc_impuesto,flag_pos,flag_precio_imponible) " &
+            "VALUES (@e,1,'D30',1,15,@f,'01',10,18,'N','S'); SELECT CAST(SCOPE_IDENTITY() AS int)", "@e", idempresa, "@f", fecha))
+        For secuencia As Integer = 1 To 2
+            SqlServerStandIn.Ejecutar("INSERT INTO detalle_documento (idtransaccion,secuencia,codigo_producto,cantidad,precio_unitario,porc_descuento,importe_subtotal,importe_total,flag_inafecto) " &
+                                      "VALUES (@t,@s,@c,1,59,0,50,59,'N')", "@t", idtransaccion, "@s", secuencia, "@c", producto)
+        Next
+
+        Dim analisis As DataTable = Venta_DAO.AnalisisDistribucion(fecha, fecha, "")
+
+        Assert.Equal(2, analisis.Select("codigo_producto='" & producto & "'").Length)
+        Assert.Single(analisis.Select("codigo_producto='DESCUENTO'"))
+        Assert.Equal(-10D, CDec(analisis.Select("codigo_producto='DESCUENTO'")(0)("importe_total")))
+    End Sub
+
+    ' Job 30: a program updated with one course added next to an unchanged one keeps both (Programa_DAO).
+    <Fact>
+    Public Sub Programa_DAO_Actualiza_agrega_un_curso_junto_a_uno_sin_cambios()
+        Dim codigo As Integer = azar.Next(100000, 900000)
+        SqlServerStandIn.Ejecutar("INSERT INTO m_programas (codigo_programa,programa,codigo_estado) VALUES (@p,'INGLES','01')", "@p", CStr(codigo))
+        SqlServerStandIn.Ejecutar("INSERT INTO m_programas_cursos (codigo_programa,codigo_curso,curso,abreviado) VALUES (@p,1,'BASICO','B')", "@p", CStr(codigo))
+        Dim cursos As DataTable = Programa_DAO.Listar_Todos_Detalles(codigo)
+        cursos.Rows.Add(0, "AVANZADO", "A")
+
+        Assert.True(Programa_DAO.Actualiza(New Programa_BE With {.Codigo_Programa = CStr(codigo), .Programa = "INGLES", .Codigo_Estado = "01"}, cursos))
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM m_programas_cursos WHERE codigo_programa=@p", "@p", CStr(codigo))))
+    End Sub
+
+    ' Job 30: a ticket with no lines is not saved, so no id comes back; a ticket update reports the row it changed (TicketRecaudacion_DAO).
+    <Fact>
+    Public Sub TicketRecaudacion_DAO_devuelve_solo_lo_que_guardo()
+        Dim dao As New TicketRecaudacion_DAO
+        Dim vacio As New TicketRecaudacion_BE With {.IDSUCURSAL = 1, .IDVENDEDOR = 1, .IDPERSONA = 1, .IMPORTE = 118D, .EAN = "E" & azar.Next(100000, 999999),
+                                                    .CODIGO_ESTADO = "03", .TIPO = "T", .detalles = New List(Of TicketRecaudacion_BE.DetalleBE)}
+        Dim conLinea As New TicketRecaudacion_BE With {.IDSUCURSAL = 1, .IDVENDEDOR = 1, .IDPERSONA = 1, .IMPORTE = 118D, .EAN = "E" & azar.Next(100000, 999999),
+                                                       .CODIGO_ESTADO = "03", .TIPO = "T", .detalles = New List(Of TicketRecaudacion_BE.DetalleBE) From {
+                New TicketRecaudacion_BE.DetalleBE With {.CODIGO_PRODUCTO = "P1", .CANTIDAD = 2D, .PRECIO_UNITARIO = 59D, .IMPORTE_TOTAL = 118D, .GLOSA_DESCUENTO = ""}}}
+
+        Assert.Equal(0, dao.nuevo(vacio))
+        Dim idticket As Integer = dao.nuevo(conLinea)
+        Assert.True(idticket > 0)
+        Assert.Equal(1, dao.actualizar(idticket, 5, 2, 777))
+        Assert.Equal("12", SqlServerStandIn.Ejecutar("SELECT codigo_estado FROM ticket_recaudacion_cabecera WHERE idticket=@t", "@t", idticket))
+    End Sub
+
+    ' Job 30: the shop payments report runs under a day/month culture over a whole month (RPTComercial_DAO).
+    <Fact>
+    Public Sub RPTComercial_DAO_RptPagoTienda_cubre_el_mes_en_cultura_dia_mes()
+        Dim sucursal As Integer = azar.Next(100000, 999999)
+        Dim transaccion As Integer = CInt(SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento (idempresa,idsucursal,codigo_documento,numero_serie,numero_documento,fecha_documento,importe_total,codigo_estado) " &
+                                  "VALUES (1,@s,'068',1,13,@f,118,'03'); SELECT CAST(SCOPE_IDENTITY() AS int)", "@s", sucursal, "@f", New Date(2031, 4, 13)))
+        SqlServerStandIn.Ejecutar("INSERT INTO movimiento_documento (idtransaccion,movimiento,codigo_forma_pagoventa,importe) VALUES (@t,1,'001',118)", "@t", transaccion)
+        Dim cultura As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Dim tabla As DataTable
+        Try
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("es-PE")
+            tabla = New RPTComercial_DAO().RptPagoTienda(" AND T1.idsucursal = " & sucursal, New Date(2031, 4, 1), New Date(2031, 4, 30))
+        Finally
+            Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+
+        Assert.Equal(transaccion, Assert.Single(tabla.Rows.Cast(Of DataRow)())("IDTRANSACCION"))
+    End Sub
+
+    ' Job 30: updating a reason read without its audit id links the row to the audit record the update opened (ValesMotivo_DAO).
+    <Fact>
+    Public Sub ValesMotivo_DAO_actualizar_guarda_la_auditoria_nueva()
+        Dim dao As New ValesMotivo_DAO
+        Dim motivo As New ValesMotivo_BE With {.motivo = "CANJE", .codigo_estado = "01"}
+        Assert.True(dao.nuevo(motivo))
+        Dim idmotivo As Integer = CInt(SqlServerStandIn.Ejecutar("SELECT idmotivo FROM vales_motivos WHERE idauditoria=@a", "@a", motivo.idauditoria))
+
+        Dim cambio As New ValesMotivo_BE With {.idmotivo = idmotivo, .motivo = "CANJE TIENDA", .codigo_estado = "01"}
+        Assert.True(dao.actualizar(cambio))
+
+        Assert.Equal(cambio.idauditoria, CInt(SqlServerStandIn.Ejecutar("SELECT idauditoria FROM vales_motivos WHERE idmotivo=@m", "@m", idmotivo)))
+    End Sub
+
+    ' Job 30: an update that finds no row rolls back and leaves no audit id of the undone work on the entity (Tipo_Identidad_DAO).
+    <Fact>
+    Public Sub Tipo_Identidad_DAO_Actualiza_fallido_no_guarda_la_auditoria_deshecha()
+        Dim tipo As New Tipo_Identidad_BE With {.Tipo_Identidad = "X" & azar.Next(1, 9), .Identidad = "PASAPORTE", .Abreviado = "PAS", .Codigo_Estado = "01", .Flag_Validacion = "N"}
+
+        Assert.False(Tipo_Identidad_DAO.Actualiza(tipo))
+        Assert.Equal(0, tipo.IdAuditoria)
+    End Sub
+
+    ''' <summary>The detail grid of a filed document: one row with the given note.</summary>
+    Private Function DetalleArchivo(ByVal glosa As Object) As DataTable
+        Dim detalle As New DataTable
+        For Each columna As String In {"idempresa", "ano_documento", "mes_documento", "idsucursal", "idubicacion_tipo", "numero_serie", "correlativo_inicial", "correlativo_final"}
+            detalle.Columns.Add(columna, GetType(Integer))
+        Next
+        detalle.Columns.Add("glosa", GetType(String))
+        detalle.Rows.Add(1, 2031, 5, 1, 1, 3, 100, 150, glosa)
+        Return detalle
+    End Function
+
+    ' Job 30: a new filed document returns its id, and a detail row without a note stores NULL, not
+    ' the text "NULL" (RegistroDocumentos_DAO).
+    <Fact>
+    Public Sub RegistroDocumentos_DAO_nuevo_devuelve_el_id_y_graba_la_glosa_nula()
+        Dim documento As New RegistroDocumentos_BE With {.IdArea = azar.Next(100000, 999999), .Fecha_Registro = Today, .Fecha_Vencimiento = Today.AddYears(1), .glosa = "CAJA 7"}
+
+        Dim id As Integer = New RegistroDocumentos_DAO().nuevo(documento, DetalleArchivo(DBNull.Value))
+
+        Assert.Equal(documento.IdArea, CInt(SqlServerStandIn.Ejecutar("SELECT idarea FROM archivo_documento_cabecera WHERE idarchivo=@id", "@id", id)))
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM archivo_documento_detalle WHERE idarchivo=@id AND glosa IS NULL AND numero_serie=3", "@id", id)))
+    End Sub
+
+    ' Job 30: a filed document with no detail rows can be deleted (RegistroDocumentos_DAO).
+    <Fact>
+    Public Sub RegistroDocumentos_DAO_eliminar_borra_el_documento_sin_detalles()
+        Dim id As Integer = azar.Next(100000000, 999999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO archivo_documento_cabecera (idarchivo,idarea,glosa) VALUES (@id,1,'SIN DETALLE')", "@id", id)
+
+        Assert.True(New RegistroDocumentos_DAO().eliminar(id))
+
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM archivo_documento_cabecera WHERE idarchivo=@id", "@id", id)))
+    End Sub
+
+    ' Job 30: in a store with several products, the maximum of one product changes only that row, and
+    ' deleting the store removes all its rows (Reposiciones_SOQ_DAO).
+    <Fact>
+    Public Sub Reposiciones_SOQ_DAO_Actualiza_y_Eliminar_en_tienda_con_varios_productos()
+        Dim idlocal As Integer = azar.Next(100000000, 999999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO reposiciones_tienda_sku (idlocal,codigo_producto,parametro_maximo) VALUES (@l,'P001',5),(@l,'P002',7)", "@l", idlocal)
+
+        Assert.True(Reposiciones_SOQ_DAO.Actualiza(New ParametroMaximo_BE With {.IdLocal = idlocal, .Codigo_Producto = "P002", .ParametroMaximo = 9}))
+        Assert.Equal(5D, CDec(SqlServerStandIn.Ejecutar("SELECT parametro_maximo FROM reposiciones_tienda_sku WHERE idlocal=@l AND codigo_producto='P001'", "@l", idlocal)))
+        Assert.Equal(9D, CDec(SqlServerStandIn.Ejecutar("SELECT parametro_maximo FROM reposiciones_tienda_sku WHERE idlocal=@l AND codigo_producto='P002'", "@l", idlocal)))
+
+        Assert.True(Reposiciones_SOQ_DAO.Eliminar(idlocal))
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM reposiciones_tienda_sku WHERE idlocal=@l", "@l", idlocal)))
+    End Sub
+
+    ' Job 30: updating a voucher links it to the audit header created for the update (ValesConsumo_DAO).
+    <Fact>
+    Public Sub ValesConsumo_DAO_actualizar_graba_la_auditoria_del_vale()
+        Dim vale As New ValesConsumo_BE With {.acreedor = "ANA TORRES", .importe = 20D, .idmotivo = 1, .codigo_moneda = "01", .codigo_estado = "01",
+                                              .fecha_emision = Today, .fecha_caducidad = Today.AddDays(30)}
+        ValesConsumo_DAO.nuevo(vale)
+        vale.idvale = CInt(vale.numero_vale)
+        vale.importe = 25D
+
+        Assert.True(New ValesConsumo_DAO().actualizar(vale))
+
+        Assert.True(vale.idauditoria > 0)
+        Assert.Equal(vale.idauditoria, CInt(SqlServerStandIn.Ejecutar("SELECT idauditoria FROM vales_consumo WHERE idvale=@id", "@id", vale.idvale)))
     End Sub
 
 End Class
