@@ -272,14 +272,14 @@ Public Class Sucursal_DAO
                             cmd = db.GetSqlStringCommand(strSQL)
                             ' SQL Server converts each varchar parameter to the type of its column
                             ' when the insert runs.
-                            AgregarParametroTextoNulable(cmd, "@fecha_inicio", be.FECHA_INICIO)
-                            AgregarParametroTextoNulable(cmd, "@longitud_x", be.LONGITUD_X)
-                            AgregarParametroTextoNulable(cmd, "@latitud_y", be.LATITUD_Y)
-                            AgregarParametroTextoNulable(cmd, "@flag_filtro_marca", be.flag_filtro_marca)
-                            AgregarParametroTextoNulable(cmd, "@flag_factura_electronica", be.flag_factura_electronica)
-                            AgregarParametroTextoNulable(cmd, "@idtipo_sucursal", be.idtipo_sucursal)
-                            AgregarParametroTextoNulable(cmd, "@flag_matricial", be.flag_matricial)
-                            AgregarParametroTextoNulable(cmd, "@flag_consignacion", be.FLAG_CONSIGNACION)
+                            AgregarParametroTexto(cmd, "@fecha_inicio", CStr(IIf(IsDBNull(be.FECHA_INICIO), "NULL", be.FECHA_INICIO)))
+                            AgregarParametroTexto(cmd, "@longitud_x", CStr(IIf(IsDBNull(be.LONGITUD_X), "NULL", be.LONGITUD_X)))
+                            AgregarParametroTexto(cmd, "@latitud_y", CStr(IIf(IsDBNull(be.LATITUD_Y), "NULL", be.LATITUD_Y)))
+                            AgregarParametroTexto(cmd, "@flag_filtro_marca", CStr(IIf(IsDBNull(be.flag_filtro_marca), "NULL", be.flag_filtro_marca)))
+                            AgregarParametroTexto(cmd, "@flag_factura_electronica", CStr(IIf(IsDBNull(be.flag_factura_electronica), "NULL", be.flag_factura_electronica)))
+                            AgregarParametroTexto(cmd, "@idtipo_sucursal", CStr(IIf(IsDBNull(be.idtipo_sucursal), "NULL", be.idtipo_sucursal)))
+                            AgregarParametroTexto(cmd, "@flag_matricial", CStr(IIf(IsDBNull(be.flag_matricial), "NULL", be.flag_matricial)))
+                            AgregarParametroTexto(cmd, "@flag_consignacion", CStr(IIf(IsDBNull(be.FLAG_CONSIGNACION), "NULL", be.FLAG_CONSIGNACION)))
                             AgregarParametroTexto(cmd, "@sucursal", be.sucursal)
                             AgregarParametroTexto(cmd, "@abreviado", be.abreviado)
                             AgregarParametroTexto(cmd, "@codigo_estado", be.codigo_estado)
@@ -456,14 +456,14 @@ Public Class Sucursal_DAO
                                         & " delete M_SUCURSALES_CUENTA_BANCO  WHERE IDSUCURSAL = " & be.idsucursal _
                                         & " delete M_SUCURSALES_USUARIO_TIENDA  WHERE IDSUCURSAL = " & be.idsucursal
                             cmd = db.GetSqlStringCommand(strSQL)
-                            AgregarParametroTextoNulable(cmd, "@fecha_inicio", be.FECHA_INICIO)
-                            AgregarParametroTextoNulable(cmd, "@longitud_x", be.LONGITUD_X)
-                            AgregarParametroTextoNulable(cmd, "@latitud_y", be.LATITUD_Y)
-                            AgregarParametroTextoNulable(cmd, "@flag_filtro_marca", be.flag_filtro_marca)
-                            AgregarParametroTextoNulable(cmd, "@flag_factura_electronica", be.flag_factura_electronica)
-                            AgregarParametroTextoNulable(cmd, "@flag_matricial", be.flag_matricial)
-                            AgregarParametroTextoNulable(cmd, "@flag_consignacion", be.FLAG_CONSIGNACION)
-                            AgregarParametroTextoNulable(cmd, "@idtipo_sucursal", be.idtipo_sucursal)
+                            AgregarParametroTexto(cmd, "@fecha_inicio", CStr(IIf(IsDBNull(be.FECHA_INICIO), "NULL", be.FECHA_INICIO)))
+                            AgregarParametroTexto(cmd, "@longitud_x", CStr(IIf(IsDBNull(be.LONGITUD_X), "NULL", be.LONGITUD_X)))
+                            AgregarParametroTexto(cmd, "@latitud_y", CStr(IIf(IsDBNull(be.LATITUD_Y), "NULL", be.LATITUD_Y)))
+                            AgregarParametroTexto(cmd, "@flag_filtro_marca", CStr(IIf(IsDBNull(be.flag_filtro_marca), "NULL", be.flag_filtro_marca)))
+                            AgregarParametroTexto(cmd, "@flag_factura_electronica", CStr(IIf(IsDBNull(be.flag_factura_electronica), "NULL", be.flag_factura_electronica)))
+                            AgregarParametroTexto(cmd, "@flag_matricial", CStr(IIf(IsDBNull(be.flag_matricial), "NULL", be.flag_matricial)))
+                            AgregarParametroTexto(cmd, "@flag_consignacion", CStr(IIf(IsDBNull(be.FLAG_CONSIGNACION), "NULL", be.FLAG_CONSIGNACION)))
+                            AgregarParametroTexto(cmd, "@idtipo_sucursal", CStr(IIf(IsDBNull(be.idtipo_sucursal), "NULL", be.idtipo_sucursal)))
                             AgregarParametroTexto(cmd, "@sucursal", be.sucursal)
                             AgregarParametroTexto(cmd, "@abreviado", be.abreviado)
                             AgregarParametroTexto(cmd, "@codigo_estado", be.codigo_estado)
@@ -940,14 +940,5 @@ Public Class Sucursal_DAO
     Private Shared Sub AgregarParametroTexto(ByVal cmd As System.Data.Common.DbCommand, ByVal nombre As String, ByVal valor As String)
         cmd.Parameters.Add(New SqlParameter(nombre, SqlDbType.VarChar))
         cmd.Parameters(nombre).Value = If(valor, "")
-    End Sub
-
-    Private Shared Sub AgregarParametroTextoNulable(ByVal cmd As System.Data.Common.DbCommand, ByVal nombre As String, ByVal valor As Object)
-        cmd.Parameters.Add(New SqlParameter(nombre, SqlDbType.VarChar))
-        If IsDBNull(valor) Then
-            cmd.Parameters(nombre).Value = DBNull.Value
-        Else
-            cmd.Parameters(nombre).Value = If(CStr(valor), "")
-        End If
     End Sub
 End Class
