@@ -968,7 +968,7 @@ Public Class OrdenDistribucion_DAO
                                 " left join m_marcas i on d.codigo_marca=i.codigo_marca" & _
                                 " where a.codigo_estado<>'05' and  a.iddistribucion=" & iddistribucion & _
                                 " and a.idempresa=" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & _
-                                " group by b.codigo_producto ,d.producto ,e.abreviado ,d.codigo_unimed ,d.producto2 ,i.marca ,d.codigo_barras order by case when d.codigo_barras not like '%[^0-9]%' and len(d.codigo_barras) between 1 and 18 then cast(d.codigo_barras as bigint) end,d.codigo_barras,b.codigo_producto asc "
+                                " group by b.codigo_producto ,d.producto ,e.abreviado ,d.codigo_unimed ,d.producto2 ,i.marca ,d.codigo_barras order by " & Producto_DAO.OrdenCodigoBarras("d.codigo_barras") & ",b.codigo_producto asc "
 
         Dim db As New SqlDatabase(General.Conexion)
         Dim oCmd As DbCommand = db.GetSqlStringCommand(query)

@@ -131,7 +131,7 @@ Partial Public Class Producto_DAO
         Sql += Definiciones.Concatenar(Codigo_Marca, "g", "codigo_marca", True, "I")
 
         If General.CredencialSistema = eCredencial.PuntoDeVenta Then
-            Sql += " order by case when a.codigo_barras not like '%[^0-9]%' and len(a.codigo_barras) between 1 and 18 then cast(a.codigo_barras as bigint) end asc, a.codigo_barras asc "
+            Sql += " order by " & OrdenCodigoBarras("a.codigo_barras") & " "
         End If
 
         Dim _SqlDatabase As New SqlDatabase(Conexion)
@@ -258,7 +258,7 @@ Partial Public Class Producto_DAO
         End If
 
         If General.CredencialSistema = eCredencial.PuntoDeVenta Then
-            Sql += " order by case when a.codigo_barras not like '%[^0-9]%' and len(a.codigo_barras) between 1 and 18 then cast(a.codigo_barras as bigint) end,a.codigo_barras,a.codigo_producto asc"
+            Sql += " order by " & OrdenCodigoBarras("a.codigo_barras") & ",a.codigo_producto asc"
         End If
         Dim _SqlDatabase As New SqlDatabase(Conexion)
         Dim _SqlStringCommand As DbCommand = _SqlDatabase.GetSqlStringCommand(Sql)
@@ -285,6 +285,14 @@ Partial Public Class Producto_DAO
             Throw New Exception(ex.Message)
         End Try
 
+    End Function
+
+    ''' <summary>
+    ''' ORDER BY terms for a barcode column: digit-only codes of up to 18 digits sort as numbers, then
+    ''' every code as text, so a 13-digit or non-numeric code needs no failing cast to int.
+    ''' </summary>
+    Friend Shared Function OrdenCodigoBarras(ByVal columna As String) As String
+        Return "case when " & columna & " not like '%[^0-9]%' and len(" & columna & ") between 1 and 18 then cast(" & columna & " as bigint) end," & columna
     End Function
 
 End Class

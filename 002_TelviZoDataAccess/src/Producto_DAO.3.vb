@@ -134,7 +134,7 @@ Partial Public Class Producto_DAO
         End If
 
         If General.CredencialSistema = eCredencial.Dalremex Then
-            Consulta = Consulta & " order by case when a.codigo_barras not like '%[^0-9]%' and len(a.codigo_barras) between 1 and 18 then cast(a.codigo_barras as bigint) end,a.codigo_barras,a.codigo_producto asc"
+            Consulta = Consulta & " order by " & OrdenCodigoBarras("a.codigo_barras") & ",a.codigo_producto asc"
         End If
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(BusinessEntities.General.Conexion)
