@@ -527,32 +527,13 @@ Public Class Reposiciones_DAO
 
     Public Shared Function Nuevo_Detalle(ByVal listaDet As List(Of ReposicionesDetalle_BE)) As Boolean
         Dim db As New SqlDatabase(General.Conexion)
-        Dim newId As Integer
-        Dim sql As String = ""
-        Dim c As New ReposicionesDetalle_BE
         Try
             Using Connection As DbConnection = db.CreateConnection
                 Connection.Open()
                 Dim transaction As DbTransaction = Connection.BeginTransaction
                 Try
-                    sql = "select isnull(max(iditem),0)+1 from reposiciones_detalle  "
-                    Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
-
-                    cmd.CommandTimeout = 100000000
-                    newId = CType(db.ExecuteScalar(cmd), Integer)
-                    cmd.Dispose()
-                    sql = ""
                     If listaDet.Count = 0 Then Exit Try
-                    For Each c In listaDet
-                        newId = newId + 1
-                        sql += "INSERT INTO reposiciones_detalle (idreposicion,iditem,codigo_producto,cantidad,cantidad_atendida,cantidad_asignada,cantidad_entregada,cantidad_despachada) " & _
-                              "VALUES ('" & c.IdReposicion & "','" & newId & "','" & Replace(c.Codigo_Producto, "'", "''") & "'," & c.Cantidad & "," & c.Cantidad_Atendida & "," & c.Cantidad_Asignada & "," & c.Cantidad_Entregada & ", NULL);"
-                    Next
-
-
-                    cmd = db.GetSqlStringCommand(sql)
-                    cmd.CommandTimeout = 100000000
-                    If db.ExecuteNonQuery(cmd, transaction) >= 1 Then
+                    If Nuevo_DetalleListaTrx(listaDet, transaction) Then
                         transaction.Commit()
                         Return True
                     Else
