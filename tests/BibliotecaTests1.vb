@@ -1539,7 +1539,7 @@ Public Class BibliotecaTests1
         Assert.All(planes.Rows.Cast(Of DataRow)(), Sub(fila) Assert.Equal(marca, CInt(fila("codigo_marca"))))
     End Sub
 
-    ' Job 30: the advance balance is that of the year asked for, not of the current year (Voucher_DAO).
+    ' Job 27: the advance balance is that of the year asked for, not of the current year (Voucher_DAO).
     <Fact>
     Public Sub VoucherDAO_buscarSaldoAnticipo_lee_el_anio_pedido()
         Dim cuenta As String = "T" & azar.Next(100000, 999999)
@@ -1552,7 +1552,7 @@ Public Class BibliotecaTests1
         Assert.Equal(30D, Voucher_DAO.buscarSaldoAnticipo(Today.Year, cuenta, "A1"))
     End Sub
 
-    ' Job 30: a transfer read by id carries its own id, and a local with no priority reads as 0 (Reposiciones_DAO).
+    ' Job 25: a transfer read by id carries its own id, and a local with no priority reads as 0 (Reposiciones_DAO).
     <Fact>
     Public Sub Reposiciones_DAO_lee_la_transferencia_por_id_y_el_local_sin_prioridad()
         Dim idempresa As Integer = NuevaEmpresa()
@@ -1570,7 +1570,7 @@ Public Class BibliotecaTests1
         Assert.Equal("0", local.Prioridad)
     End Sub
 
-    ' Job 30: a transfer header with no requirement, interface or sequence is saved with those columns NULL (Reposiciones_DAO).
+    ' Job 25: a transfer header with no requirement, interface or sequence is saved with those columns NULL (Reposiciones_DAO).
     <Fact>
     Public Sub Reposiciones_DAO_Nuevo_Cabeceratrx_sin_requerimiento_graba_la_cabecera()
         Dim idempresa As Integer = NuevaEmpresa()
@@ -1592,7 +1592,7 @@ Public Class BibliotecaTests1
         Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM reposiciones_detalle WHERE idreposicion=@r", "@r", idreposicion)))
     End Sub
 
-    ' Job 30: an edited transformation keeps the date form the search compares and is linked to its new audit record (Transformaciones_DAO).
+    ' Job 20: an edited transformation keeps the date form the search compares and is linked to its new audit record (Transformaciones_DAO).
     <Fact>
     Public Sub Transformaciones_DAO_actualizar_guarda_la_fecha_buscable_y_la_auditoria()
         Dim fecha As Date = New Date(2034, 1, 1).AddDays(azar.Next(0, 3000))
@@ -1612,7 +1612,7 @@ Public Class BibliotecaTests1
         Assert.Equal(documento.Idauditoria, CInt(SqlServerStandIn.Ejecutar("SELECT idauditoria FROM transformaciones_kardex WHERE idtransformacion=@t", "@t", documento.Idtransformacion)))
     End Sub
 
-    ' Job 30: editing a separation so that no line keeps a quantity saves the header and leaves no lines (SeparacionStock_DAO).
+    ' Job 20: editing a separation so that no line keeps a quantity saves the header and leaves no lines (SeparacionStock_DAO).
     <Fact>
     Public Sub SeparacionStock_DAO_Actualizar_sin_cantidades_graba_la_edicion()
         Dim glosa As String = "SEP " & azar.Next(100000, 999999)
@@ -1634,7 +1634,7 @@ Public Class BibliotecaTests1
         Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM separacion_detalle WHERE idseparacion=@s", "@s", separacion.IDSEPARACION)))
     End Sub
 
-    ' Job 30: a product update keeps every purchase code of its list, not only the last one (Producto_DAO.10).
+    ' Job 21: a product update keeps every purchase code of its list, not only the last one (Producto_DAO.10).
     <Fact>
     Public Sub Producto_DAO_Actualiza_graba_todos_los_codigos_de_compra()
         NuevaEmpresa()
@@ -1649,7 +1649,7 @@ Public Class BibliotecaTests1
         Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM productos_compras WHERE codigo_producto=@c AND codigo_compra IN (@a,@b)", "@c", codigo, "@a", "C1-" & codigo, "@b", "C2-" & codigo)))
     End Sub
 
-    ' Job 30: parents and their children saved without bottle or box code, with an empty or missing
+    ' Job 21: parents and their children saved without bottle or box code, with an empty or missing
     ' feature list, are all written and keep those codes NULL (Producto_DAO.4, .5, .6).
     <Fact>
     Public Sub Producto_DAO_altas_con_hijos_sin_botella_ni_caracteristicas_graban_todo()
@@ -1670,7 +1670,7 @@ Public Class BibliotecaTests1
         Next
     End Sub
 
-    ' Job 30: a sede whose locations are listed back unchanged but one is renamed is saved (Sede_DAO).
+    ' Job 31: a sede whose locations are listed back unchanged but one is renamed is saved (Sede_DAO).
     <Fact>
     Public Sub Sede_DAO_Actualiza_con_ubicaciones_sin_cambios_graba_la_modificada()
         Dim sede As String = CStr(azar.Next(100000, 999999))
@@ -1685,7 +1685,7 @@ Public Class BibliotecaTests1
         Assert.Equal("TIENDA 2", SqlServerStandIn.Ejecutar("SELECT ubicacion FROM m_sede_ubicacion WHERE codigo_sede=@s AND codigo_ubicacion=2", "@s", sede))
     End Sub
 
-    ' Job 30: a recipe lists each component with its own name, and the product listing with
+    ' Job 21: a recipe lists each component with its own name, and the product listing with
     ' characteristics runs and shows a null parent flag as "N" (Producto_DAO.12, .2).
     <Fact>
     Public Sub Producto_DAO_receta_y_listado_con_caracteristicas_muestran_cada_producto()
@@ -1700,7 +1700,7 @@ Public Class BibliotecaTests1
         Assert.Equal("N", CStr(listado.Select("codigo_producto='" & codigo & "'")(0)("flag_padre")))
     End Sub
 
-    ' Job 30: an order without products is saved, read back with its own costs and listed with its own phase days (Produccion_DAO).
+    ' Job 29: an order without products is saved, read back with its own costs and listed with its own phase days (Produccion_DAO).
     <Fact>
     Public Sub ProduccionDAO_graba_la_orden_sin_productos_y_la_lee_con_sus_costos()
         Dim dao As New Produccion_DAO
@@ -1728,7 +1728,7 @@ Public Class BibliotecaTests1
         Assert.Equal(3, Math.Abs(CInt(fila("DIAS_FASE"))))
     End Sub
 
-    ' Job 30: the consumption of an order with two services stores both cost rows with their own prices (Produccion_DAO).
+    ' Job 29: the consumption of an order with two services stores both cost rows with their own prices (Produccion_DAO).
     <Fact>
     Public Sub ProduccionDAO_actualizarConsumo_graba_cada_servicio()
         Dim idot As Integer = azar.Next(1000000, 9000000)
@@ -1742,7 +1742,7 @@ Public Class BibliotecaTests1
         Assert.Equal(4.5D, CDec(SqlServerStandIn.Ejecutar("SELECT precio_unitario FROM produccion_costos WHERE idot=@i AND codigo_producto='CORTE'", "@i", idot)))
     End Sub
 
-    ' Job 30: the latest dollar rate of the year is returned even when another currency has a later rate (Tipo_Cambio_DAO).
+    ' Job 31: the latest dollar rate of the year is returned even when another currency has a later rate (Tipo_Cambio_DAO).
     <Fact>
     Public Sub TipoCambioDAO_Listar_Ultimo_TC_da_el_ultimo_tipo_del_dolar()
         Dim anio As Integer = azar.Next(2200, 2499)
@@ -1755,7 +1755,7 @@ Public Class BibliotecaTests1
         Assert.Equal(3.75D, CDec(ultimo.Rows(0)("tc_venta")))
     End Sub
 
-    ' Job 30: a clone gets the list and the empty text of the entity it copies (Util).
+    ' Job 16: a clone gets the list and the empty text of the entity it copies (Util).
     <Fact>
     Public Sub Util_clonaEntidad_copia_listas_y_textos_vacios()
         Dim orden As New Produccion_BE With {.GLOSA = "", .PRODUCCION = "80", .DETALLES = New List(Of Produccion_BE.DetalleBE) From {New Produccion_BE.DetalleBE With {.CODIGO_PRODUCTO = "POLO-S"}}}
@@ -1777,7 +1777,7 @@ Public Class BibliotecaTests1
                                                  .Transferencia = "N", .Adelanto = "N", .Analitico_Contable = "", .Tipo_Persona = "1", .IdPersona = 1}}}
     End Function
 
-    ' Job 30: a payable document whose description, observation and line text carry an apostrophe is saved as typed (Provision_DAO.2).
+    ' Job 27: a payable document whose description, observation and line text carry an apostrophe is saved as typed (Provision_DAO.2).
     <Fact>
     Public Sub Provision_DAO_Nuevo_graba_textos_con_apostrofo()
         NuevaEmpresa()
@@ -1794,7 +1794,7 @@ Public Class BibliotecaTests1
         Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_provision WHERE glosa=@g", "@g", "CAFE D'ORO " & documento)))
     End Sub
 
-    ' Job 30: editing a payable document keeps a description and a line text that carry an apostrophe (Provision_DAO.6).
+    ' Job 27: editing a payable document keeps a description and a line text that carry an apostrophe (Provision_DAO.6).
     <Fact>
     Public Sub Provision_DAO_Actualiza_graba_textos_con_apostrofo()
         NuevaEmpresa()
@@ -1808,7 +1808,7 @@ Public Class BibliotecaTests1
         Assert.Equal("CAFE D'ORO F2-1", CStr(SqlServerStandIn.Ejecutar("SELECT glosa FROM detalle_provision WHERE idprovision=@p", "@p", idprovision)))
     End Sub
 
-    ' Job 30: an annulled document without a voucher moves to another period (Provision_DAO.7).
+    ' Job 27: an annulled document without a voucher moves to another period (Provision_DAO.7).
     <Fact>
     Public Sub Provision_DAO_Cambio_Periodo_sin_voucher_de_un_anulado_cambia_el_periodo()
         NuevaEmpresa()
@@ -1819,7 +1819,7 @@ Public Class BibliotecaTests1
         Assert.Equal(6, CInt(SqlServerStandIn.Ejecutar("SELECT mes_contable FROM cabecera_provision WHERE idprovision=@p", "@p", idprovision)))
     End Sub
 
-    ' Job 30: the replenishment parameter lists filtered by a condition return the rows that match (ReposicionesParametros_DAO).
+    ' Job 25: the replenishment parameter lists filtered by a condition return the rows that match (ReposicionesParametros_DAO).
     <Fact>
     Public Sub ReposicionesParametros_DAO_Listar_con_filtro_devuelve_las_filas_que_cumplen()
         Dim marca As Integer = azar.Next(100000, 900000)
@@ -1834,7 +1834,7 @@ Public Class BibliotecaTests1
         Assert.Equal("CURVA", ReposicionesParametros_DAO.Listar_Todos_Auto("a.idparametro_auto=" & marca).Rows(0)("metodo"))
     End Sub
 
-    ' Job 30: two manual-discount authorizations saved together are both kept (Venta_DAO).
+    ' Job 18: two manual-discount authorizations saved together are both kept (Venta_DAO).
     <Fact>
     Public Sub Venta_DAO_Grabar_Autorizacion_Descuento_Manual_graba_todas_las_filas()
         Dim idpersona As Integer = azar.Next(100000, 900000)
@@ -1850,7 +1850,7 @@ Public Class BibliotecaTests1
         Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM descuentos_manuales_historial WHERE idpersona=@p", "@p", idpersona)))
     End Sub
 
-    ' Job 30: a sale with a discount on its header and two lines gets one discount row (Venta_DAO).
+    ' Job 18: a sale with a discount on its header and two lines gets one discount row (Venta_DAO).
     <Fact>
     Public Sub Venta_DAO_AnalisisDistribucion_agrega_un_descuento_por_documento()
         Dim idempresa As Integer = NuevaEmpresa()
@@ -1873,7 +1873,7 @@ Public Class BibliotecaTests1
         Assert.Equal(-10D, CDec(analisis.Select("codigo_producto='DESCUENTO'")(0)("importe_total")))
     End Sub
 
-    ' Job 30: a program updated with one course added next to an unchanged one keeps both (Programa_DAO).
+    ' Job 32: a program updated with one course added next to an unchanged one keeps both (Programa_DAO).
     <Fact>
     Public Sub Programa_DAO_Actualiza_agrega_un_curso_junto_a_uno_sin_cambios()
         Dim codigo As Integer = azar.Next(100000, 900000)
@@ -1886,7 +1886,7 @@ Public Class BibliotecaTests1
         Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM m_programas_cursos WHERE codigo_programa=@p", "@p", CStr(codigo))))
     End Sub
 
-    ' Job 30: a ticket with no lines is not saved, so no id comes back; a ticket update reports the row it changed (TicketRecaudacion_DAO).
+    ' Job 18: a ticket with no lines is not saved, so no id comes back; a ticket update reports the row it changed (TicketRecaudacion_DAO).
     <Fact>
     Public Sub TicketRecaudacion_DAO_devuelve_solo_lo_que_guardo()
         Dim dao As New TicketRecaudacion_DAO
@@ -1903,7 +1903,7 @@ Public Class BibliotecaTests1
         Assert.Equal("12", SqlServerStandIn.Ejecutar("SELECT codigo_estado FROM ticket_recaudacion_cabecera WHERE idticket=@t", "@t", idticket))
     End Sub
 
-    ' Job 30: the shop payments report runs under a day/month culture over a whole month (RPTComercial_DAO).
+    ' Job 28: the shop payments report runs under a day/month culture over a whole month (RPTComercial_DAO).
     <Fact>
     Public Sub RPTComercial_DAO_RptPagoTienda_cubre_el_mes_en_cultura_dia_mes()
         Dim sucursal As Integer = azar.Next(100000, 999999)
@@ -1922,7 +1922,7 @@ Public Class BibliotecaTests1
         Assert.Equal(transaccion, Assert.Single(tabla.Rows.Cast(Of DataRow)())("IDTRANSACCION"))
     End Sub
 
-    ' Job 30: updating a reason read without its audit id links the row to the audit record the update opened (ValesMotivo_DAO).
+    ' Job 18: updating a reason read without its audit id links the row to the audit record the update opened (ValesMotivo_DAO).
     <Fact>
     Public Sub ValesMotivo_DAO_actualizar_guarda_la_auditoria_nueva()
         Dim dao As New ValesMotivo_DAO
@@ -1936,7 +1936,7 @@ Public Class BibliotecaTests1
         Assert.Equal(cambio.idauditoria, CInt(SqlServerStandIn.Ejecutar("SELECT idauditoria FROM vales_motivos WHERE idmotivo=@m", "@m", idmotivo)))
     End Sub
 
-    ' Job 30: an update that finds no row rolls back and leaves no audit id of the undone work on the entity (Tipo_Identidad_DAO).
+    ' Job 23: an update that finds no row rolls back and leaves no audit id of the undone work on the entity (Tipo_Identidad_DAO).
     <Fact>
     Public Sub Tipo_Identidad_DAO_Actualiza_fallido_no_guarda_la_auditoria_deshecha()
         Dim tipo As New Tipo_Identidad_BE With {.Tipo_Identidad = "X" & azar.Next(1, 9), .Identidad = "PASAPORTE", .Abreviado = "PAS", .Codigo_Estado = "01", .Flag_Validacion = "N"}
@@ -1956,7 +1956,7 @@ Public Class BibliotecaTests1
         Return detalle
     End Function
 
-    ' Job 30: a new filed document returns its id, and a detail row without a note stores NULL, not
+    ' Job 27: a new filed document returns its id, and a detail row without a note stores NULL, not
     ' the text "NULL" (RegistroDocumentos_DAO).
     <Fact>
     Public Sub RegistroDocumentos_DAO_nuevo_devuelve_el_id_y_graba_la_glosa_nula()
@@ -1968,7 +1968,7 @@ Public Class BibliotecaTests1
         Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM archivo_documento_detalle WHERE idarchivo=@id AND glosa IS NULL AND numero_serie=3", "@id", id)))
     End Sub
 
-    ' Job 30: a filed document with no detail rows can be deleted (RegistroDocumentos_DAO).
+    ' Job 27: a filed document with no detail rows can be deleted (RegistroDocumentos_DAO).
     <Fact>
     Public Sub RegistroDocumentos_DAO_eliminar_borra_el_documento_sin_detalles()
         Dim id As Integer = azar.Next(100000000, 999999999)
@@ -1979,7 +1979,7 @@ Public Class BibliotecaTests1
         Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM archivo_documento_cabecera WHERE idarchivo=@id", "@id", id)))
     End Sub
 
-    ' Job 30: in a store with several products, the maximum of one product changes only that row, and
+    ' Job 25: in a store with several products, the maximum of one product changes only that row, and
     ' deleting the store removes all its rows (Reposiciones_SOQ_DAO).
     <Fact>
     Public Sub Reposiciones_SOQ_DAO_Actualiza_y_Eliminar_en_tienda_con_varios_productos()
@@ -1994,7 +1994,7 @@ Public Class BibliotecaTests1
         Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM reposiciones_tienda_sku WHERE idlocal=@l", "@l", idlocal)))
     End Sub
 
-    ' Job 30: updating a voucher links it to the audit header created for the update (ValesConsumo_DAO).
+    ' Job 18: updating a voucher links it to the audit header created for the update (ValesConsumo_DAO).
     <Fact>
     Public Sub ValesConsumo_DAO_actualizar_graba_la_auditoria_del_vale()
         Dim vale As New ValesConsumo_BE With {.acreedor = "ANA TORRES", .importe = 20D, .idmotivo = 1, .codigo_moneda = "01", .codigo_estado = "01",
