@@ -364,7 +364,7 @@ Partial Public Class EntityMapper
         If Existe_Tabla("M_UBICACION_GEOGRAFICA") = 0 Then
             Return True
         Else
-            ' Same behaviour as step 3: repeated on every call, and False when no row has
+            ' Same behaviour as Registro_Update_M_Ubicacion_Geografica_3: repeated on every call, and False when no row has
             ' codigo_ubigeo '1660'.
             Dim Query As String = "UPDATE m_ubicacion_geografica SET capital='SAN ISIDRO' WHERE codigo_ubigeo='1660'"
 
