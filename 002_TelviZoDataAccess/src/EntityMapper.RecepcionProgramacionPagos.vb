@@ -46,7 +46,7 @@ Partial Public Class EntityMapper
             ' therefore waits as long as other sessions keep the table locked against the schema
             ' change.
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             ' totalresult is an Integer returned from a Boolean function, and Option Strict Off
             ' converts it implicitly: nonzero becomes True and 0 becomes False. ExecuteNonQuery
             ' reports -1 for an ALTER TABLE, so a successful change returns True.
@@ -84,7 +84,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -113,7 +113,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -143,7 +143,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -172,7 +172,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -202,7 +202,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -231,7 +231,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -261,7 +261,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -290,7 +290,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -320,7 +320,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -350,7 +350,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -379,7 +379,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -408,7 +408,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -440,7 +440,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -470,7 +470,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -500,7 +500,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -530,7 +530,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -559,7 +559,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -588,7 +588,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -617,7 +617,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -648,7 +648,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -678,7 +678,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -708,7 +708,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -737,7 +737,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -766,7 +766,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -804,7 +804,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -835,7 +835,7 @@ Partial Public Class EntityMapper
 
         Try
             Cmd.CommandTimeout = 100000000
-            totalresult = db.ExecuteNonQuery(CType(Cmd, DbCommand))
+            totalresult = db.ExecuteNonQuery(Cmd)
             Return totalresult
         Catch ex As Exception
             Throw New Exception(ex.Message)

@@ -38,7 +38,7 @@ Partial Public Class EntityMapper
                 ' Any other failure, such as a value whose type does not fit the property, is
                 ' rethrown carrying only the column name. The original message and exception
                 ' type are dropped.
-                Throw New Exception(dr.GetName(i).ToString())
+                Throw New Exception(dr.GetName(i))
             End Try
         Next i
 
