@@ -22,7 +22,6 @@ Partial Public Class EntityMapper
         If Existe_Tabla("BANDEJA_APROBACION_CABECERA") > 0 Then
             Return True
         Else
-            Dim CadenaConexion As String = BusinessEntities.General.Conexion()
             Dim query As String
             ' The key is all five id and code columns with no identity, so the caller must supply
             ' idbandeja. The same document can appear in several trays only under different
@@ -51,7 +50,7 @@ Partial Public Class EntityMapper
             Dim database As SqlDatabase
             Dim command As System.Data.Common.DbCommand
 
-            database = New SqlDatabase(CadenaConexion)
+            database = New SqlDatabase(BusinessEntities.General.Conexion())
             command = database.GetSqlStringCommand(query)
             Try
                 ' CommandTimeout is in seconds. 100,000,000 s is about 1,157 days, so the DDL
@@ -79,7 +78,6 @@ Partial Public Class EntityMapper
         If Existe_Tabla("BANDEJA_APROBACION_DETALLE") > 0 Then
             Return True
         Else
-            Dim CadenaConexion As String = BusinessEntities.General.Conexion()
             Dim query As String
             ' secuencia is an IDENTITY shared by the whole table and does not restart per
             ' idbandeja. For example, tray 1 may hold 1 and 2, and tray 2 then gets 3. Inserts
@@ -103,7 +101,7 @@ Partial Public Class EntityMapper
             Dim database As SqlDatabase
             Dim command As System.Data.Common.DbCommand
 
-            database = New SqlDatabase(CadenaConexion)
+            database = New SqlDatabase(BusinessEntities.General.Conexion())
             command = database.GetSqlStringCommand(query)
             Try
                 command.CommandTimeout = 100000000
@@ -125,13 +123,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("flag_maquinaria", "productos") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table productos add flag_maquinaria char(1) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -151,13 +148,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("idmaquinaria", "requerimiento_kardex_detalle") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table requerimiento_kardex_detalle add idmaquinaria int "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -177,13 +173,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("idproyecto", "compras_orden_cabecera") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table compras_orden_cabecera add idproyecto int "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -204,13 +199,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("flag_complementarios", "compras_orden_detalle") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table compras_orden_detalle add flag_complementarios char(1) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -230,13 +224,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("idmovimiento_cheques", "INVENTARIOS_ORDEN_DISTRIBUCION_CABECERA") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table INVENTARIOS_ORDEN_DISTRIBUCION_CABECERA add idmovimiento_cheques int "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -252,7 +245,6 @@ Partial Public Class EntityMapper
         If Existe_Campo("cuenta_banco_cheques", "INVENTARIOS_ORDEN_DISTRIBUCION_CABECERA") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         ' char(3) pads shorter values with spaces: 'AB' is stored as 'AB ' and reads back into
@@ -260,7 +252,7 @@ Partial Public Class EntityMapper
         query = "alter table INVENTARIOS_ORDEN_DISTRIBUCION_CABECERA add cuenta_banco_cheques char(3) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -276,13 +268,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("codigo_banco_cheques", "INVENTARIOS_ORDEN_DISTRIBUCION_CABECERA") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table INVENTARIOS_ORDEN_DISTRIBUCION_CABECERA add codigo_banco_cheques char(3) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -301,7 +292,6 @@ Partial Public Class EntityMapper
         If Existe_Tabla("COMPRAS_ORDEN_DETALLE_CENTROCOSTO") > 0 Then
             Return True
         Else
-            Dim CadenaConexion As String = BusinessEntities.General.Conexion()
             Dim query As String
             ' Each order line can have several cost-centre rows, because the IDENTITY secuencia
             ' makes every key unique. The table does not check that the porcentaje values for one
@@ -331,7 +321,7 @@ Partial Public Class EntityMapper
             Dim database As SqlDatabase
             Dim command As System.Data.Common.DbCommand
 
-            database = New SqlDatabase(CadenaConexion)
+            database = New SqlDatabase(BusinessEntities.General.Conexion())
             command = database.GetSqlStringCommand(query)
             Try
                 command.CommandTimeout = 100000000
@@ -352,13 +342,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("flag_transferido", "cheques_recibidos") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table cheques_recibidos add flag_transferido char(1) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -374,7 +363,6 @@ Partial Public Class EntityMapper
         If Existe_Campo("codigo_banco", "cheques_recibidos") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         ' char(3) pads shorter codes with trailing spaces, as with the bank columns on
@@ -382,7 +370,7 @@ Partial Public Class EntityMapper
         query = "alter table cheques_recibidos add codigo_banco char(3) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -398,13 +386,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("cuenta_banco", "cheques_recibidos") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table cheques_recibidos add cuenta_banco char(3) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -424,13 +411,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("flag_consignacion", "cabecera_kardex") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table cabecera_kardex add flag_consignacion char(1) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -446,13 +432,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("flag_consignacion", "ALMACENES_MOVIMIENTOS") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table ALMACENES_MOVIMIENTOS add flag_consignacion char(1) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -468,7 +453,6 @@ Partial Public Class EntityMapper
         If Existe_Campo("porc_descuento", "detalle_kardex") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         ' decimal(12,2) keeps two decimals, so 12.345 is stored as 12.35, and the largest value is
@@ -476,7 +460,7 @@ Partial Public Class EntityMapper
         query = "alter table detalle_kardex add porc_descuento decimal(12,2) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -492,13 +476,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("importe_subtotal", "detalle_kardex") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table detalle_kardex add importe_subtotal decimal(12,2) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -514,13 +497,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("importe_impuesto", "detalle_kardex") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table detalle_kardex add importe_impuesto decimal(12,2) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -536,13 +518,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("importe_total", "detalle_kardex") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table detalle_kardex add importe_total decimal(12,2) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -558,13 +539,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("flag_inafecto", "detalle_kardex") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table detalle_kardex add flag_inafecto char(1) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -583,7 +563,6 @@ Partial Public Class EntityMapper
         If Existe_Tabla("SYS_PARAMETROS_COMERCIAL") > 0 Then
             Return True
         Else
-            Dim CadenaConexion As String = BusinessEntities.General.Conexion()
             Dim query As String
             ' [dbo].[FLAG] is a user-defined type, so the CREATE fails unless that type already
             ' exists in the database. REDONDEA_IGV and the two FLAG_ASIENTO columns are NOT NULL
@@ -607,7 +586,7 @@ Partial Public Class EntityMapper
             Dim database As SqlDatabase
             Dim command As System.Data.Common.DbCommand
 
-            database = New SqlDatabase(CadenaConexion)
+            database = New SqlDatabase(BusinessEntities.General.Conexion())
             command = database.GetSqlStringCommand(query)
             Try
                 command.CommandTimeout = 100000000
@@ -624,13 +603,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("flag_consignacion", "cabecera_documento") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table cabecera_documento add flag_consignacion char(1) "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
@@ -650,7 +628,6 @@ Partial Public Class EntityMapper
         If Existe_Tabla("ALMACENES_TOPES") > 0 Then
             Return True
         Else
-            Dim CadenaConexion As String = BusinessEntities.General.Conexion()
             Dim query As String
             ' One batch: the CREATE, then the primary key, then two foreign keys; T-SQL needs no
             ' separator between them. The foreign keys need ALMACENES.IDALMACEN and
@@ -677,7 +654,7 @@ Partial Public Class EntityMapper
             Dim database As SqlDatabase
             Dim command As System.Data.Common.DbCommand
 
-            database = New SqlDatabase(CadenaConexion)
+            database = New SqlDatabase(BusinessEntities.General.Conexion())
             command = database.GetSqlStringCommand(query)
             Try
                 command.CommandTimeout = 100000000
@@ -698,13 +675,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("mes_gasto", "compras_orden_cabecera") > 0 Then
             Return True
         End If
-        Dim CadenaConexion As String = BusinessEntities.General.Conexion()
         Dim query As String
 
         query = "alter table compras_orden_cabecera add mes_gasto int "
         Dim database As SqlDatabase
         Dim command As System.Data.Common.DbCommand
-        database = New SqlDatabase(CadenaConexion)
+        database = New SqlDatabase(BusinessEntities.General.Conexion())
         command = database.GetSqlStringCommand(query)
         Try
             command.CommandTimeout = 100000000
