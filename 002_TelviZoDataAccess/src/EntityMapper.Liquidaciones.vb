@@ -9,7 +9,7 @@ Partial Public Class EntityMapper
     ''' one person hold several accounts, each told apart by SECUENCIA.
     ''' </summary>
     Public Shared Function Tabla_Add_M_Personas_Cuenta_Banco() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         ' A positive result from Existe_Tabla counts as present, and the routine returns True
@@ -54,14 +54,14 @@ Partial Public Class EntityMapper
 
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             ' CommandTimeout is in seconds. 100,000,000 s is about 1,157 days, so a statement
             ' waiting on locks or working through a large table is not cut off.
-            strCommand.CommandTimeout = 100000000
+            cmd.CommandTimeout = 100000000
             ' ExecuteNonQuery returns -1 for DDL, which reports no affected rows, so a completed
             ' statement yields True. A failure arrives as an exception, never as False.
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             ' Only the message is kept. Callers get a plain Exception, so a catch on SqlException
             ' or its error number will not match, and the original stack trace is lost.
@@ -75,7 +75,7 @@ Partial Public Class EntityMapper
     ''' without change when the column is already there.
     ''' </summary>
     Public Shared Function Campo_Add_Flag_Detraccion_M_Personas_Cuenta_Banco() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("FLAG_DETRACCION", "M_PERSONAS_CUENTA_BANCO") > 0 Then
@@ -87,10 +87,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table M_PERSONAS_CUENTA_BANCO add FLAG_DETRACCION char(1)"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -101,7 +101,7 @@ Partial Public Class EntityMapper
     ''' recorded before the upgrade have no company.
     ''' </summary>
     Public Shared Function Campo_Add_IdEmpresa_Movimiento_Provision() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("IDEMPRESA", "MOVIMIENTO_PROVISION") > 0 Then
@@ -111,10 +111,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table MOVIMIENTO_PROVISION add IDEMPRESA int"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -126,7 +126,7 @@ Partial Public Class EntityMapper
     ''' IDLIQUIDACION may appear once for each company.
     ''' </summary>
     Public Shared Function Tabla_Add_Liquidaciones_Cabecera() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Tabla("LIQUIDACIONES_CABECERA") > 0 Then
@@ -168,10 +168,10 @@ Partial Public Class EntityMapper
            " ALTER TABLE [LIQUIDACIONES_CABECERA] CHECK CONSTRAINT [R_439]"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -181,7 +181,7 @@ Partial Public Class EntityMapper
     ''' IDPROYECTO is a nullable int with no foreign key, so any integer is accepted.
     ''' </summary>
     Public Shared Function Campo_Add_IdProyecto_Liquidaciones_Cabecera() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("IDPROYECTO", "LIQUIDACIONES_CABECERA") > 0 Then
@@ -191,10 +191,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table LIQUIDACIONES_CABECERA add IDPROYECTO int"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -205,7 +205,7 @@ Partial Public Class EntityMapper
     ''' anything bigger raises an arithmetic overflow on write.
     ''' </summary>
     Public Shared Function Campo_Add_Importe_Liquidaciones_Cabecera() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("IMPORTE", "LIQUIDACIONES_CABECERA") > 0 Then
@@ -216,10 +216,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table LIQUIDACIONES_CABECERA add IMPORTE decimal(12,2)"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -231,7 +231,7 @@ Partial Public Class EntityMapper
     ''' company, since the key is (IDLIQUIDACION, IDEMPRESA, LIQUIDACION_ITEM).
     ''' </summary>
     Public Shared Function Tabla_Add_Liquidaciones_Detalle() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Tabla("LIQUIDACIONES_DETALLE") > 0 Then
@@ -300,10 +300,10 @@ Partial Public Class EntityMapper
            " ALTER TABLE [LIQUIDACIONES_DETALLE] CHECK CONSTRAINT [R_443]"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -314,7 +314,7 @@ Partial Public Class EntityMapper
     ''' CUENTA is free text up to 20 characters and is not checked against any account table.
     ''' </summary>
     Public Shared Function Campo_Add_Cuenta_Liquidaciones_Detalle() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("CUENTA", "LIQUIDACIONES_DETALLE") > 0 Then
@@ -324,10 +324,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table LIQUIDACIONES_DETALLE add CUENTA varchar(20)"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -337,7 +337,7 @@ Partial Public Class EntityMapper
     ''' PARTIDA holds up to 30 characters. Longer values fail on write rather than being cut.
     ''' </summary>
     Public Shared Function Campo_Add_Partida_Liquidaciones_Detalle() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("PARTIDA", "LIQUIDACIONES_DETALLE") > 0 Then
@@ -347,10 +347,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table LIQUIDACIONES_DETALLE add PARTIDA varchar(30)"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -360,7 +360,7 @@ Partial Public Class EntityMapper
     ''' CODIGO_CONCEPTO is a nullable int with no foreign key.
     ''' </summary>
     Public Shared Function Campo_Add_Codigo_Concepto_Liquidaciones_Detalle() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("CODIGO_CONCEPTO", "LIQUIDACIONES_DETALLE") > 0 Then
@@ -370,10 +370,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table LIQUIDACIONES_DETALLE add CODIGO_CONCEPTO int"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -384,7 +384,7 @@ Partial Public Class EntityMapper
     ''' ANALITICO_CONTABLE holds up to 20 characters and is not checked against any table.
     ''' </summary>
     Public Shared Function Campo_Add_Analitico_Contable_Liquidaciones_Detalle() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("ANALITICO_CONTABLE", "LIQUIDACIONES_DETALLE") > 0 Then
@@ -394,10 +394,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table LIQUIDACIONES_DETALLE add ANALITICO_CONTABLE varchar(20)"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -407,7 +407,7 @@ Partial Public Class EntityMapper
     ''' DTC uses the same decimal(12,2) range as IMPORTE, up to 9,999,999,999.99.
     ''' </summary>
     Public Shared Function Campo_Add_DTC_Liquidaciones_Detalle() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("DTC", "LIQUIDACIONES_DETALLE") > 0 Then
@@ -417,10 +417,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table LIQUIDACIONES_DETALLE add DTC decimal(12,2)"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -432,7 +432,7 @@ Partial Public Class EntityMapper
     ''' includes IDEMPRESA, so this value alone does not pick out one header across companies.
     ''' </summary>
     Public Shared Function Campo_Add_IdLiquidacion_Cabecera_Voucher() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("IDLIQUIDACION", "CABECERA_VOUCHER") > 0 Then
@@ -442,10 +442,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table CABECERA_VOUCHER add IDLIQUIDACION int"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -456,7 +456,7 @@ Partial Public Class EntityMapper
     ''' together with the company.
     ''' </summary>
     Public Shared Function Campo_Add_IdLiquidacion_Movimiento_Provision() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("IDLIQUIDACION", "MOVIMIENTO_PROVISION") > 0 Then
@@ -466,10 +466,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table MOVIMIENTO_PROVISION add IDLIQUIDACION int"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -481,7 +481,7 @@ Partial Public Class EntityMapper
     ''' NULL.
     ''' </summary>
     Public Shared Function Campo_Add_IdLiquidacion_Detalle_Chequera_Item() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("IDLIQUIDACION", "DETALLE_CHEQUERA_ITEM") > 0 Then
@@ -491,10 +491,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table DETALLE_CHEQUERA_ITEM add IDLIQUIDACION int"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -505,7 +505,7 @@ Partial Public Class EntityMapper
     ''' M_PERSONAS.
     ''' </summary>
     Public Shared Function Campo_Add_IdPersona_Liquidaciones_Cabecera() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("IDPERSONA", "LIQUIDACIONES_CABECERA") > 0 Then
@@ -515,10 +515,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table LIQUIDACIONES_CABECERA add IDPERSONA int"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -529,7 +529,7 @@ Partial Public Class EntityMapper
     ''' against M_TIPO_PERSONA.
     ''' </summary>
     Public Shared Function Campo_Add_Tipo_Persona_Liquidaciones_Cabecera() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("TIPO_PERSONA", "LIQUIDACIONES_CABECERA") > 0 Then
@@ -539,10 +539,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table LIQUIDACIONES_CABECERA add TIPO_PERSONA int"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -553,7 +553,7 @@ Partial Public Class EntityMapper
     ''' it, not = or ORDER BY.
     ''' </summary>
     Public Shared Function Campo_Add_GLosa_Detalle_Documento() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("GLOSA", "DETALLE_DOCUMENTO") > 0 Then
@@ -563,10 +563,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table DETALLE_DOCUMENTO add GLOSA text"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -577,7 +577,7 @@ Partial Public Class EntityMapper
     ''' NULL in it.
     ''' </summary>
     Public Shared Function Campo_Add_Flag_Afecta_Inventario_Cabecera_Documento() As Boolean
-        Dim strCommand As DbCommand
+        Dim cmd As DbCommand
         Dim strSQL As String
 
         If Existe_Campo("FLAG_AFECTA_INVENTARIO", "CABECERA_DOCUMENTO") > 0 Then
@@ -587,10 +587,10 @@ Partial Public Class EntityMapper
         strSQL = "alter table CABECERA_DOCUMENTO add FLAG_AFECTA_INVENTARIO char(1)"
 
         Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
-        strCommand = db.GetSqlStringCommand(strSQL)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
-            strCommand.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(strCommand) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try

@@ -15,17 +15,17 @@ Partial Public Class EntityMapper
 
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
         ' The foreign keys need PLAN_CONTABLE_TIPOANEXO, M_ESTADOS and AUDITORIA_TABLA to exist
         ' before this runs, or the batch raises an error. IDANEXO is an identity column, so
         ' inserts must leave it out and read the generated value back.
-        pcommand = "CREATE TABLE [PLAN_CONTABLE_ANEXO]( [IDTIPOANEXO] [int] NOT NULL,[ANEXO] [varchar](200) NULL,[ABREVIADO] [varchar](40) NULL,[CODIGO_ESTADO] [char](2) NULL,[IDAUDITORIA] [int] NULL,[IDANEXO] [int] IDENTITY(1,1) NOT NULL,CONSTRAINT [XPKPLAN_CONTABLE_ANEXO] PRIMARY KEY CLUSTERED ( [IDANEXO] ASC ) ) ON [PRIMARY] ALTER TABLE [PLAN_CONTABLE_ANEXO]  WITH CHECK ADD  CONSTRAINT [R_456] FOREIGN KEY([IDTIPOANEXO]) REFERENCES [PLAN_CONTABLE_TIPOANEXO]([IDTIPOANEXO]) ALTER TABLE [PLAN_CONTABLE_ANEXO] CHECK CONSTRAINT [R_456] ALTER TABLE [PLAN_CONTABLE_ANEXO]  WITH CHECK ADD  CONSTRAINT [R_457] FOREIGN KEY([CODIGO_ESTADO]) REFERENCES [M_ESTADOS]([CODIGO_ESTADO]) ALTER TABLE [PLAN_CONTABLE_ANEXO] CHECK CONSTRAINT [R_457] ALTER TABLE [PLAN_CONTABLE_ANEXO]  WITH CHECK ADD  CONSTRAINT [R_458] FOREIGN KEY([IDAUDITORIA]) REFERENCES [AUDITORIA_TABLA]([IDAUDITORIA]) ALTER TABLE [PLAN_CONTABLE_ANEXO] CHECK CONSTRAINT [R_458]"
+        strSQL = "CREATE TABLE [PLAN_CONTABLE_ANEXO]( [IDTIPOANEXO] [int] NOT NULL,[ANEXO] [varchar](200) NULL,[ABREVIADO] [varchar](40) NULL,[CODIGO_ESTADO] [char](2) NULL,[IDAUDITORIA] [int] NULL,[IDANEXO] [int] IDENTITY(1,1) NOT NULL,CONSTRAINT [XPKPLAN_CONTABLE_ANEXO] PRIMARY KEY CLUSTERED ( [IDANEXO] ASC ) ) ON [PRIMARY] ALTER TABLE [PLAN_CONTABLE_ANEXO]  WITH CHECK ADD  CONSTRAINT [R_456] FOREIGN KEY([IDTIPOANEXO]) REFERENCES [PLAN_CONTABLE_TIPOANEXO]([IDTIPOANEXO]) ALTER TABLE [PLAN_CONTABLE_ANEXO] CHECK CONSTRAINT [R_456] ALTER TABLE [PLAN_CONTABLE_ANEXO]  WITH CHECK ADD  CONSTRAINT [R_457] FOREIGN KEY([CODIGO_ESTADO]) REFERENCES [M_ESTADOS]([CODIGO_ESTADO]) ALTER TABLE [PLAN_CONTABLE_ANEXO] CHECK CONSTRAINT [R_457] ALTER TABLE [PLAN_CONTABLE_ANEXO]  WITH CHECK ADD  CONSTRAINT [R_458] FOREIGN KEY([IDAUDITORIA]) REFERENCES [AUDITORIA_TABLA]([IDAUDITORIA]) ALTER TABLE [PLAN_CONTABLE_ANEXO] CHECK CONSTRAINT [R_458]"
 
         ' A new SqlDatabase is built from General.Conexion on each call. ExecuteNonQuery opens and
         ' closes its own connection, so no connection stays open between upgrade steps.
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             ' CommandTimeout is in seconds. 100000000 s is about 1157 days, so in effect the call
             ' waits as long as the server takes, including while it is blocked by locks on the
@@ -64,14 +64,14 @@ Partial Public Class EntityMapper
         If Existe_Campo("ANEXO_OBLIGATORIO", "PLAN_CONTABLE") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
         ' A nullable column with no default is added as a metadata change only, so it runs quickly
         ' even on a large table.
-        pcommand = "alter table PLAN_CONTABLE add ANEXO_OBLIGATORIO char(1)"
+        strSQL = "alter table PLAN_CONTABLE add ANEXO_OBLIGATORIO char(1)"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -91,12 +91,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("FLAG_MIGRADO", "PLAN_CONTABLE") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table PLAN_CONTABLE add FLAG_MIGRADO char(1)"
+        strSQL = "alter table PLAN_CONTABLE add FLAG_MIGRADO char(1)"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -113,14 +113,14 @@ Partial Public Class EntityMapper
         If Existe_Campo("IDTIPOANEXO", "PLAN_CONTABLE") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
         ' IDTIPOANEXO is added as a plain int with no foreign key to PLAN_CONTABLE_TIPOANEXO, so
         ' the database does not check its values.
-        pcommand = "alter table PLAN_CONTABLE add IDTIPOANEXO int"
+        strSQL = "alter table PLAN_CONTABLE add IDTIPOANEXO int"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -139,14 +139,14 @@ Partial Public Class EntityMapper
         If Existe_Campo("IDANEXO", "DETALLE_VOUCHER") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
         ' No foreign key to PLAN_CONTABLE_ANEXO is created, so an IDANEXO that matches no annex
         ' row is accepted. The same holds for every IDANEXO column added below.
-        pcommand = "alter table DETALLE_VOUCHER add IDANEXO int"
+        strSQL = "alter table DETALLE_VOUCHER add IDANEXO int"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -168,16 +168,16 @@ Partial Public Class EntityMapper
 
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
         ' IDMENU is not an identity column, so every insert must supply its own unique id. IDPADRE
         ' references IDMENU in the same table. A parent row must therefore be inserted before its
         ' children, top-level entries use NULL, and a menu cannot be deleted while child rows
         ' point to it.
-        pcommand = "CREATE TABLE [SYS_MENUS]( [IDMENU] [int] NOT NULL,[MENU] [varchar](100) NULL,[IDPADRE] [int] NULL,[FORMULARIO] [varchar](150) NULL,[ORDEN] [int] NULL,[CODIGO_ESTADO] [char](2) NULL,[IDPROGRAMA] [int] NULL,[IDPROYECTO] [int] NULL,[IDMODULO] [int] NULL,[FLAG_MENU] [char](1) NULL,[FLAG_OPERATIVO] [char](1) NULL,[IDAUDITORIA] [int] NULL,CONSTRAINT [PK_SYS_MENU] PRIMARY KEY CLUSTERED ( [IDMENU] ASC ) ) ON [PRIMARY] ALTER TABLE [SYS_MENUS]  WITH CHECK ADD  CONSTRAINT [FK_TORBERIO_MENUS_AUDITORIA_TABLA] FOREIGN KEY([IDAUDITORIA]) REFERENCES [AUDITORIA_TABLA]([IDAUDITORIA]) ALTER TABLE [SYS_MENUS] CHECK CONSTRAINT [FK_TORBERIO_MENUS_AUDITORIA_TABLA] ALTER TABLE [SYS_MENUS]  WITH CHECK ADD  CONSTRAINT [FK_TORBERIO_MENUS_TORBERIO_MENUS] FOREIGN KEY([IDPADRE]) REFERENCES [SYS_MENUS]([IDMENU]) ALTER TABLE [SYS_MENUS] CHECK CONSTRAINT [FK_TORBERIO_MENUS_TORBERIO_MENUS] ALTER TABLE [SYS_MENUS]  WITH CHECK ADD  CONSTRAINT [FK_SYS_MENU_M_ESTADOS] FOREIGN KEY([CODIGO_ESTADO]) REFERENCES [M_ESTADOS]([CODIGO_ESTADO]) ALTER TABLE [SYS_MENUS] CHECK CONSTRAINT [FK_SYS_MENU_M_ESTADOS]"
+        strSQL = "CREATE TABLE [SYS_MENUS]( [IDMENU] [int] NOT NULL,[MENU] [varchar](100) NULL,[IDPADRE] [int] NULL,[FORMULARIO] [varchar](150) NULL,[ORDEN] [int] NULL,[CODIGO_ESTADO] [char](2) NULL,[IDPROGRAMA] [int] NULL,[IDPROYECTO] [int] NULL,[IDMODULO] [int] NULL,[FLAG_MENU] [char](1) NULL,[FLAG_OPERATIVO] [char](1) NULL,[IDAUDITORIA] [int] NULL,CONSTRAINT [PK_SYS_MENU] PRIMARY KEY CLUSTERED ( [IDMENU] ASC ) ) ON [PRIMARY] ALTER TABLE [SYS_MENUS]  WITH CHECK ADD  CONSTRAINT [FK_TORBERIO_MENUS_AUDITORIA_TABLA] FOREIGN KEY([IDAUDITORIA]) REFERENCES [AUDITORIA_TABLA]([IDAUDITORIA]) ALTER TABLE [SYS_MENUS] CHECK CONSTRAINT [FK_TORBERIO_MENUS_AUDITORIA_TABLA] ALTER TABLE [SYS_MENUS]  WITH CHECK ADD  CONSTRAINT [FK_TORBERIO_MENUS_TORBERIO_MENUS] FOREIGN KEY([IDPADRE]) REFERENCES [SYS_MENUS]([IDMENU]) ALTER TABLE [SYS_MENUS] CHECK CONSTRAINT [FK_TORBERIO_MENUS_TORBERIO_MENUS] ALTER TABLE [SYS_MENUS]  WITH CHECK ADD  CONSTRAINT [FK_SYS_MENU_M_ESTADOS] FOREIGN KEY([CODIGO_ESTADO]) REFERENCES [M_ESTADOS]([CODIGO_ESTADO]) ALTER TABLE [SYS_MENUS] CHECK CONSTRAINT [FK_SYS_MENU_M_ESTADOS]"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -197,12 +197,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("IDANEXO", "DETALLE_PROVISION") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table DETALLE_PROVISION add IDANEXO int"
+        strSQL = "alter table DETALLE_PROVISION add IDANEXO int"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -221,12 +221,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("FLAG_NOEXTORNO", "LIBRO_CONTABLE") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table LIBRO_CONTABLE add FLAG_NOEXTORNO char(1)"
+        strSQL = "alter table LIBRO_CONTABLE add FLAG_NOEXTORNO char(1)"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -249,14 +249,14 @@ Partial Public Class EntityMapper
         If Existe_Campo("RESPONSABLE_VOUCHER_EGRESOS", "EMPRESAS") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
         ' varchar(150) limits each name to 150 characters. With SQL Server's default settings a
         ' longer value makes the insert or update fail instead of being cut.
-        pcommand = "alter table EMPRESAS add RESPONSABLE_VOUCHER_EGRESOS varchar(150)"
+        strSQL = "alter table EMPRESAS add RESPONSABLE_VOUCHER_EGRESOS varchar(150)"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -273,12 +273,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("REVISA_VOUCHER_EGRESOS", "EMPRESAS") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table EMPRESAS add REVISA_VOUCHER_EGRESOS varchar(150)"
+        strSQL = "alter table EMPRESAS add REVISA_VOUCHER_EGRESOS varchar(150)"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -295,12 +295,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("APRUEBA_VOUCHER_EGRESOS", "EMPRESAS") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table EMPRESAS add APRUEBA_VOUCHER_EGRESOS varchar(150)"
+        strSQL = "alter table EMPRESAS add APRUEBA_VOUCHER_EGRESOS varchar(150)"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -323,15 +323,15 @@ Partial Public Class EntityMapper
         If Existe_Campo("REDONDEO_SOLES", "DETALLE_CHEQUERA_ITEM") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
         ' decimal(12,2) keeps two decimal places and at most 10 digits before the point, so the
         ' largest value is 9999999999.99. Values with more decimals are rounded to two when
         ' stored.
-        pcommand = "alter table DETALLE_CHEQUERA_ITEM add REDONDEO_SOLES decimal(12,2)"
+        strSQL = "alter table DETALLE_CHEQUERA_ITEM add REDONDEO_SOLES decimal(12,2)"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -348,12 +348,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("REDONDEO_DOLARES", "DETALLE_CHEQUERA_ITEM") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table DETALLE_CHEQUERA_ITEM add REDONDEO_DOLARES decimal(12,2)"
+        strSQL = "alter table DETALLE_CHEQUERA_ITEM add REDONDEO_DOLARES decimal(12,2)"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -372,12 +372,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("IDANEXO", "MOVIMIENTO_CUENTA_BANCO_DETALLE") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table MOVIMIENTO_CUENTA_BANCO_DETALLE add IDANEXO int"
+        strSQL = "alter table MOVIMIENTO_CUENTA_BANCO_DETALLE add IDANEXO int"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -396,12 +396,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("IDANEXO", "DETALLE_CHEQUERA_ITEM") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table DETALLE_CHEQUERA_ITEM add IDANEXO int"
+        strSQL = "alter table DETALLE_CHEQUERA_ITEM add IDANEXO int"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -420,12 +420,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("IDANEXO", "FINANCIAMIENTO_DETALLE") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table FINANCIAMIENTO_DETALLE add IDANEXO int"
+        strSQL = "alter table FINANCIAMIENTO_DETALLE add IDANEXO int"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -448,12 +448,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("REDONDEO_SOLES", "DETALLE_PROVISION") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table DETALLE_PROVISION add REDONDEO_SOLES decimal(12,2)"
+        strSQL = "alter table DETALLE_PROVISION add REDONDEO_SOLES decimal(12,2)"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -470,12 +470,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("REDONDEO_DOLARES", "DETALLE_PROVISION") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table DETALLE_PROVISION add REDONDEO_DOLARES decimal(12,2)"
+        strSQL = "alter table DETALLE_PROVISION add REDONDEO_DOLARES decimal(12,2)"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -494,12 +494,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("IDTRANSACCION", "DETALLE_CHEQUERA_ITEM") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table DETALLE_CHEQUERA_ITEM add IDTRANSACCION int"
+        strSQL = "alter table DETALLE_CHEQUERA_ITEM add IDTRANSACCION int"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -523,12 +523,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("IDLIQUIDACION", "MOVIMIENTO_DOCUMENTO") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table MOVIMIENTO_DOCUMENTO add IDLIQUIDACION int"
+        strSQL = "alter table MOVIMIENTO_DOCUMENTO add IDLIQUIDACION int"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -547,12 +547,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("IDFINANCIAMIENTO", "MOVIMIENTO_DOCUMENTO") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table MOVIMIENTO_DOCUMENTO add IDFINANCIAMIENTO int"
+        strSQL = "alter table MOVIMIENTO_DOCUMENTO add IDFINANCIAMIENTO int"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -571,12 +571,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("SECUENCIA", "MOVIMIENTO_DOCUMENTO") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table MOVIMIENTO_DOCUMENTO add SECUENCIA int"
+        strSQL = "alter table MOVIMIENTO_DOCUMENTO add SECUENCIA int"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -595,12 +595,12 @@ Partial Public Class EntityMapper
         If Existe_Campo("IDEMPRESA", "MOVIMIENTO_DOCUMENTO") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table MOVIMIENTO_DOCUMENTO add IDEMPRESA int"
+        strSQL = "alter table MOVIMIENTO_DOCUMENTO add IDEMPRESA int"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -619,15 +619,15 @@ Partial Public Class EntityMapper
         If Existe_Campo("CENTRO_COSTO", "DOCUMENTOS_RECEPCION_CABECERA") > 0 Then Return True
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
         ' char(6) is fixed length. A value shorter than six characters is stored padded with
         ' trailing spaces and comes back padded when read into a .NET string, where comparison
         ' does not ignore the spaces.
-        pcommand = "alter table DOCUMENTOS_RECEPCION_CABECERA add CENTRO_COSTO char(6)"
+        strSQL = "alter table DOCUMENTOS_RECEPCION_CABECERA add CENTRO_COSTO char(6)"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer
@@ -652,12 +652,12 @@ Partial Public Class EntityMapper
 
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase
-        Dim pcommand As String
+        Dim strSQL As String
 
-        pcommand = "alter table DETALLE_CAJA_BANCO add IDPERSONA int"
+        strSQL = "alter table DETALLE_CAJA_BANCO add IDPERSONA int"
 
         db = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
-        cmd = db.GetSqlStringCommand(pcommand)
+        cmd = db.GetSqlStringCommand(strSQL)
         Try
             cmd.CommandTimeout = 100000000
             Dim nro As Integer

@@ -19,10 +19,10 @@ Partial Public Class EntityMapper
         Dim sSql As String = "alter table puntos_movimiento add IDSUCURSAL INTEGER"
         ' A new SqlDatabase is built from General.Conexion on every call. The existence check and
         ' this ALTER share no transaction, so the pair is not atomic.
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         ' CommandTimeout is in seconds. 100000000 s is about 1157 days, so an ALTER waiting on
@@ -31,7 +31,7 @@ Partial Public Class EntityMapper
             ' For DDL such as ALTER TABLE, ExecuteNonQuery returns -1 instead of a row count. A
             ' successful run therefore gives True here; only a return of exactly 0 would give
             ' False.
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             ' Callers get a plain Exception carrying only the message text, so a handler for
             ' SqlException will not match. If another session adds the column between the check
@@ -48,14 +48,14 @@ Partial Public Class EntityMapper
         ' DECIMAL(18,8) keeps 8 decimal places and 10 integer digits, so the largest value stored
         ' is 9999999999.99999999.
         Dim sSql As String = "alter table CABECERA_DOCUMENTO add PUNTOS_APLICADOS DECIMAL(18,8)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -69,14 +69,14 @@ Partial Public Class EntityMapper
         ' This column has the same DECIMAL(18,8) type as PUNTOS_APLICADOS, so earned and applied
         ' points sit at the same scale and can be subtracted without rounding.
         Dim sSql As String = "alter table CABECERA_DOCUMENTO add PUNTOS_GANADOS DECIMAL(18,8)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -90,14 +90,14 @@ Partial Public Class EntityMapper
         ' puntos_movimiento gains several INTEGER columns through separate helpers. Each runs in
         ' its own call, so if one fails, the columns added before it stay in place.
         Dim sSql As String = "alter table puntos_movimiento add IDTRANSACCION INTEGER"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -111,14 +111,14 @@ Partial Public Class EntityMapper
         ' Like the other puntos_movimiento columns, this one is nullable, and rows written before
         ' it existed read NULL.
         Dim sSql As String = "alter table puntos_movimiento add IDEMPRESA INTEGER"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -132,14 +132,14 @@ Partial Public Class EntityMapper
         ' The same column name is added to puntos_cabecera by Campo_add_IDPERSONA_puntos_cabecera.
         ' Each table is checked on its own, so adding one does not satisfy the other.
         Dim sSql As String = "alter table puntos_movimiento add IDPERSONA INTEGER"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -153,14 +153,14 @@ Partial Public Class EntityMapper
         ' The column is nullable INTEGER, so existing movimiento_documento rows have NULL here
         ' until they are updated.
         Dim sSql As String = "alter table movimiento_documento add IDVALE integer"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -174,14 +174,14 @@ Partial Public Class EntityMapper
         ' This CHAR(1) flag has no default, so existing vouchers read NULL rather than any flag
         ' value.
         Dim sSql As String = "alter table  vales_consumo add FLAG_APLICADO CHAR(1)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -194,14 +194,14 @@ Partial Public Class EntityMapper
 
         ' The column is nullable INT, and existing purchase order headers get NULL.
         Dim sSql As String = "alter table  COMPRAS_ORDEN_CABECERA add IDADJUNTAR INT"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -215,14 +215,14 @@ Partial Public Class EntityMapper
         ' The check and the ALTER both target COMPRAS_ORDEN_DETALLE, singular, even though the
         ' method name ends in DETALLES.
         Dim sSql As String = "alter table  COMPRAS_ORDEN_DETALLE add IDPROYECTO INT"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -236,14 +236,14 @@ Partial Public Class EntityMapper
         ' DECIMAL(12,2) keeps two decimals and 10 integer digits, so the maximum is 9999999999.99.
         ' The type itself does not restrict a percentage to 0 to 100.
         Dim sSql As String = "alter table COMPRAS_ORDEN_CABECERA add PORCENTAJE_AVANCE DECIMAL(12,2)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -257,14 +257,14 @@ Partial Public Class EntityMapper
         ' This has the same DECIMAL(12,2) type as PORCENTAJE_AVANCE. An amount needing more than
         ' two decimals is rounded to fit.
         Dim sSql As String = "alter table COMPRAS_ORDEN_CABECERA add IMPORTE_AVANCE DECIMAL(12,2)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -277,14 +277,14 @@ Partial Public Class EntityMapper
 
         ' This is a CHAR(1) flag on bank accounts with no default, so existing accounts read NULL.
         Dim sSql As String = "alter table m_personas_cuenta_banco add FLAG_CTS CHAR(1)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -298,14 +298,14 @@ Partial Public Class EntityMapper
         ' This is a second CHAR(1) flag on the same table. It is added independently of FLAG_CTS,
         ' so either one can exist without the other.
         Dim sSql As String = "alter table m_personas_cuenta_banco add FLAG_PROVEEDORES CHAR(1)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -318,14 +318,14 @@ Partial Public Class EntityMapper
 
         ' CCI is stored as VARCHAR(50), and a value longer than 50 characters does not fit.
         Dim sSql As String = "alter table m_personas_cuenta_banco add CCI VARCHAR(50)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -340,14 +340,14 @@ Partial Public Class EntityMapper
         ' The column is nullable INT on CABECERA_DOCUMENTO, and documents created before it
         ' existed have NULL here.
         Dim sSql As String = "alter table CABECERA_DOCUMENTO add IDVOUCHER_COBRANZA INT"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -361,14 +361,14 @@ Partial Public Class EntityMapper
 
 
         Dim sSql As String = "alter table puntos_parametros add FLAG_REDONDEO CHAR(1)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -382,14 +382,14 @@ Partial Public Class EntityMapper
         ' This CHAR(1) flag on ALMACENES_MOVIMIENTOS has no default, so earlier movements read
         ' NULL.
         Dim sSql As String = "alter table ALMACENES_MOVIMIENTOS add FLAG_PARTIDA_CONSUMO CHAR(1)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -403,14 +403,14 @@ Partial Public Class EntityMapper
         ' FLAG_REQUIERE_LOTE is also added to ALMACENES_MOVIMIENTOS by another helper. The two
         ' columns are created independently, so one can exist without the other.
         Dim sSql As String = "alter table productos add FLAG_REQUIERE_LOTE CHAR(1)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -424,14 +424,14 @@ Partial Public Class EntityMapper
         ' This is a CHAR(1) flag on purchase order lines, alongside IDPROYECTO in the same table.
         ' Each column is checked separately.
         Dim sSql As String = "alter table COMPRAS_ORDEN_DETALLE add FLAG_INVENTARIO CHAR(1)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -444,14 +444,14 @@ Partial Public Class EntityMapper
 
         ' The column is nullable INTEGER, and existing puntos_cabecera rows get NULL.
         Dim sSql As String = "alter table puntos_cabecera add IDPERSONA INTEGER"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -465,14 +465,14 @@ Partial Public Class EntityMapper
         ' CENTRO_COSTO is added as INTEGER. Existing M_PERSONAS rows read NULL until they are
         ' assigned.
         Dim sSql As String = "alter table M_PERSONAS add CENTRO_COSTO INTEGER"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -486,14 +486,14 @@ Partial Public Class EntityMapper
         ' The check passes the name in lower case while the ALTER adds MOVIMIENTO_CUENTA_BANCO in
         ' upper case.
         Dim sSql As String = "alter table movimiento_documento add MOVIMIENTO_CUENTA_BANCO INT"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -507,14 +507,14 @@ Partial Public Class EntityMapper
         ' This CHAR(1) flag is independent of the FLAG_REQUIERE_LOTE column on productos, and
         ' movements written before it existed read NULL.
         Dim sSql As String = "alter table ALMACENES_MOVIMIENTOS add FLAG_REQUIERE_LOTE CHAR(1)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -528,14 +528,14 @@ Partial Public Class EntityMapper
         ' This CHAR(1) flag on CABECERA_KARDEX has no default, so existing kardex headers read
         ' NULL.
         Dim sSql As String = "alter table CABECERA_KARDEX add FLAG_PRECIO_IMPONIBLE CHAR(1)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -550,14 +550,14 @@ Partial Public Class EntityMapper
         ' This is a CHAR(1) flag added to compras_parametros. Rows that already exist there read
         ' NULL until they are set.
         Dim sSql As String = "alter table compras_parametros add FLAG_ATIENDE_OC_COMPLETO CHAR(1)"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -570,14 +570,14 @@ Partial Public Class EntityMapper
 
         ' CODIGO_MARCA is nullable int, so branches already in m_sucursales read NULL.
         Dim sSql As String = "alter table m_sucursales add CODIGO_MARCA int"
-        Dim ds As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
+        Dim db As Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase = New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion)
 
         Dim dbCommand As System.Data.Common.DbCommand
-        dbCommand = ds.GetSqlStringCommand(sSql)
+        dbCommand = db.GetSqlStringCommand(sSql)
 
         Dim resultado As Boolean
         Try : dbCommand.CommandTimeout = 100000000
-            resultado = (ds.ExecuteNonQuery(dbCommand) <> 0)
+            resultado = (db.ExecuteNonQuery(dbCommand) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
