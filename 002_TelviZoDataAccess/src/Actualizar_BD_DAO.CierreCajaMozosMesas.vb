@@ -23,7 +23,7 @@ Partial Public Class Actualizar_BD_DAO
             ' ExecuteNonQuery returns -1 for DDL statements on SQL Server, so the comparison with
             ' 0 gives True after a successful ALTER. A failure arrives as an exception, not as
             ' False.
-            Return CInt(DB.ExecuteNonQuery(cmd)) <> 0
+            Return DB.ExecuteNonQuery(cmd) <> 0
         Catch up As Exception
             ' Only the message is kept. Callers get a plain Exception without the original type,
             ' inner exception or stack trace, so they cannot catch SqlException from these
@@ -43,7 +43,7 @@ Partial Public Class Actualizar_BD_DAO
         Dim DB As New SqlDatabase(General.Conexion) : Dim cmd As Common.DbCommand = DB.GetSqlStringCommand(sql)
         Try
             cmd.CommandTimeout = 100000000
-            Return CInt(DB.ExecuteNonQuery(cmd)) <> 0
+            Return DB.ExecuteNonQuery(cmd) <> 0
         Catch up As Exception
             Throw New Exception(up.Message)
         End Try
@@ -59,7 +59,7 @@ Partial Public Class Actualizar_BD_DAO
         Dim DB As New SqlDatabase(General.Conexion) : Dim cmd As Common.DbCommand = DB.GetSqlStringCommand(sql)
         Try
             cmd.CommandTimeout = 100000000
-            Return CInt(DB.ExecuteNonQuery(cmd)) <> 0
+            Return DB.ExecuteNonQuery(cmd) <> 0
         Catch up As Exception
             Throw New Exception(up.Message)
         End Try
@@ -93,7 +93,7 @@ Partial Public Class Actualizar_BD_DAO
         Dim DB As New SqlDatabase(General.Conexion) : Dim cmd As Common.DbCommand = DB.GetSqlStringCommand(sql)
         Try
             cmd.CommandTimeout = 100000000
-            Return CInt(DB.ExecuteNonQuery(cmd)) <> 0
+            Return DB.ExecuteNonQuery(cmd) <> 0
         Catch up As Exception
             Throw New Exception(up.Message)
         End Try
@@ -121,7 +121,7 @@ Partial Public Class Actualizar_BD_DAO
         Dim DB As New SqlDatabase(General.Conexion) : Dim cmd As Common.DbCommand = DB.GetSqlStringCommand(sql)
         Try
             cmd.CommandTimeout = 100000000
-            Return CInt(DB.ExecuteNonQuery(cmd)) <> 0
+            Return DB.ExecuteNonQuery(cmd) <> 0
         Catch up As Exception
             Throw New Exception(up.Message)
         End Try
@@ -137,7 +137,7 @@ Partial Public Class Actualizar_BD_DAO
         Dim DB As New SqlDatabase(General.Conexion) : Dim cmd As Common.DbCommand = DB.GetSqlStringCommand(sql)
         Try
             cmd.CommandTimeout = 100000000
-            Return CInt(DB.ExecuteNonQuery(cmd)) <> 0
+            Return DB.ExecuteNonQuery(cmd) <> 0
         Catch up As Exception
             Throw New Exception(up.Message)
         End Try
@@ -153,7 +153,7 @@ Partial Public Class Actualizar_BD_DAO
         Dim DB As New SqlDatabase(General.Conexion) : Dim cmd As Common.DbCommand = DB.GetSqlStringCommand(sql)
         Try
             cmd.CommandTimeout = 100000000
-            Return CInt(DB.ExecuteNonQuery(cmd)) <> 0
+            Return DB.ExecuteNonQuery(cmd) <> 0
         Catch up As Exception
             Throw New Exception(up.Message)
         End Try
@@ -169,7 +169,7 @@ Partial Public Class Actualizar_BD_DAO
         Dim DB As New SqlDatabase(General.Conexion) : Dim cmd As Common.DbCommand = DB.GetSqlStringCommand(sql)
         Try
             cmd.CommandTimeout = 100000000
-            Return CInt(DB.ExecuteNonQuery(cmd)) <> 0
+            Return DB.ExecuteNonQuery(cmd) <> 0
         Catch up As Exception
             Throw New Exception(up.Message)
         End Try
@@ -251,7 +251,7 @@ Partial Public Class Actualizar_BD_DAO
         Dim DB As New SqlDatabase(General.Conexion) : Dim cmd As Common.DbCommand = DB.GetSqlStringCommand(sql)
         Try
             cmd.CommandTimeout = 100000000
-            Return CInt(DB.ExecuteNonQuery(cmd)) <> 0
+            Return DB.ExecuteNonQuery(cmd) <> 0
         Catch up As Exception
             Throw New Exception(up.Message)
         End Try
@@ -314,7 +314,7 @@ Partial Public Class Actualizar_BD_DAO
         Dim DB As New SqlDatabase(General.Conexion) : Dim cmd As Common.DbCommand = DB.GetSqlStringCommand(sql)
         Try
             cmd.CommandTimeout = 100000000
-            Return CInt(DB.ExecuteNonQuery(cmd)) <> 0
+            Return DB.ExecuteNonQuery(cmd) <> 0
         Catch up As Exception
             Throw New Exception(up.Message)
         End Try
@@ -351,7 +351,7 @@ Partial Public Class Actualizar_BD_DAO
         Dim DB As New SqlDatabase(General.Conexion) : Dim cmd As Common.DbCommand = DB.GetSqlStringCommand(sql)
         Try
             cmd.CommandTimeout = 100000000
-            Return CInt(DB.ExecuteNonQuery(cmd)) <> 0
+            Return DB.ExecuteNonQuery(cmd) <> 0
         Catch up As Exception
             Throw New Exception(up.Message)
         End Try
@@ -392,7 +392,7 @@ Partial Public Class Actualizar_BD_DAO
         Dim DB As New SqlDatabase(General.Conexion) : Dim cmd As Common.DbCommand = DB.GetSqlStringCommand(sql)
         Try
             cmd.CommandTimeout = 100000000
-            Return CInt(DB.ExecuteNonQuery(cmd)) <> 0
+            Return DB.ExecuteNonQuery(cmd) <> 0
         Catch up As Exception
             Throw New Exception(up.Message)
         End Try
@@ -410,7 +410,7 @@ Partial Public Class Actualizar_BD_DAO
         Dim DB As New SqlDatabase(General.Conexion) : Dim cmd As Common.DbCommand = DB.GetSqlStringCommand(sql)
         Try
             cmd.CommandTimeout = 100000000
-            Return CInt(DB.ExecuteNonQuery(cmd)) <> 0
+            Return DB.ExecuteNonQuery(cmd) <> 0
         Catch up As Exception
             Throw New Exception(up.Message)
         End Try
@@ -424,7 +424,7 @@ Partial Public Class Actualizar_BD_DAO
         Dim DB As New SqlDatabase(General.Conexion) : Dim cmd As Common.DbCommand = DB.GetSqlStringCommand(sql)
         Try
             cmd.CommandTimeout = 100000000
-            Return CInt(DB.ExecuteNonQuery(cmd)) <> 0
+            Return DB.ExecuteNonQuery(cmd) <> 0
         Catch up As Exception
             Throw New Exception(up.Message)
         End Try
