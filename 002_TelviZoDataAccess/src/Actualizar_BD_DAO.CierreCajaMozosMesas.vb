@@ -24,11 +24,11 @@ Partial Public Class Actualizar_BD_DAO
             ' 0 gives True after a successful ALTER. A failure arrives as an exception, not as
             ' False.
             Return DB.ExecuteNonQuery(cmd) <> 0
-        Catch up As Exception
+        Catch ex As Exception
             ' Only the message is kept. Callers get a plain Exception without the original type,
             ' inner exception or stack trace, so they cannot catch SqlException from these
             ' routines.
-            Throw New Exception(up.Message)
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
@@ -44,8 +44,8 @@ Partial Public Class Actualizar_BD_DAO
         Try
             cmd.CommandTimeout = 100000000
             Return DB.ExecuteNonQuery(cmd) <> 0
-        Catch up As Exception
-            Throw New Exception(up.Message)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
@@ -60,8 +60,8 @@ Partial Public Class Actualizar_BD_DAO
         Try
             cmd.CommandTimeout = 100000000
             Return DB.ExecuteNonQuery(cmd) <> 0
-        Catch up As Exception
-            Throw New Exception(up.Message)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
@@ -94,8 +94,8 @@ Partial Public Class Actualizar_BD_DAO
         Try
             cmd.CommandTimeout = 100000000
             Return DB.ExecuteNonQuery(cmd) <> 0
-        Catch up As Exception
-            Throw New Exception(up.Message)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
@@ -122,8 +122,8 @@ Partial Public Class Actualizar_BD_DAO
         Try
             cmd.CommandTimeout = 100000000
             Return DB.ExecuteNonQuery(cmd) <> 0
-        Catch up As Exception
-            Throw New Exception(up.Message)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
@@ -138,8 +138,8 @@ Partial Public Class Actualizar_BD_DAO
         Try
             cmd.CommandTimeout = 100000000
             Return DB.ExecuteNonQuery(cmd) <> 0
-        Catch up As Exception
-            Throw New Exception(up.Message)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
@@ -154,8 +154,8 @@ Partial Public Class Actualizar_BD_DAO
         Try
             cmd.CommandTimeout = 100000000
             Return DB.ExecuteNonQuery(cmd) <> 0
-        Catch up As Exception
-            Throw New Exception(up.Message)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
@@ -170,8 +170,8 @@ Partial Public Class Actualizar_BD_DAO
         Try
             cmd.CommandTimeout = 100000000
             Return DB.ExecuteNonQuery(cmd) <> 0
-        Catch up As Exception
-            Throw New Exception(up.Message)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
@@ -252,8 +252,8 @@ Partial Public Class Actualizar_BD_DAO
         Try
             cmd.CommandTimeout = 100000000
             Return DB.ExecuteNonQuery(cmd) <> 0
-        Catch up As Exception
-            Throw New Exception(up.Message)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
@@ -315,8 +315,8 @@ Partial Public Class Actualizar_BD_DAO
         Try
             cmd.CommandTimeout = 100000000
             Return DB.ExecuteNonQuery(cmd) <> 0
-        Catch up As Exception
-            Throw New Exception(up.Message)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
@@ -352,8 +352,8 @@ Partial Public Class Actualizar_BD_DAO
         Try
             cmd.CommandTimeout = 100000000
             Return DB.ExecuteNonQuery(cmd) <> 0
-        Catch up As Exception
-            Throw New Exception(up.Message)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
@@ -393,8 +393,8 @@ Partial Public Class Actualizar_BD_DAO
         Try
             cmd.CommandTimeout = 100000000
             Return DB.ExecuteNonQuery(cmd) <> 0
-        Catch up As Exception
-            Throw New Exception(up.Message)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
@@ -411,8 +411,8 @@ Partial Public Class Actualizar_BD_DAO
         Try
             cmd.CommandTimeout = 100000000
             Return DB.ExecuteNonQuery(cmd) <> 0
-        Catch up As Exception
-            Throw New Exception(up.Message)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 
@@ -425,8 +425,8 @@ Partial Public Class Actualizar_BD_DAO
         Try
             cmd.CommandTimeout = 100000000
             Return DB.ExecuteNonQuery(cmd) <> 0
-        Catch up As Exception
-            Throw New Exception(up.Message)
+        Catch ex As Exception
+            Throw New Exception(ex.Message)
         End Try
     End Function
 

@@ -16,7 +16,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_factor_productos() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         ' Existe_Campo takes the column name first and the table second. A count above zero means
         ' the column is already there.
@@ -32,15 +32,15 @@ Partial Public Class Actualizar_BD_DAO
         ' connection string current at that moment.
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
             ' CommandTimeout is in seconds. 100000000 s is about 1157 days, so an ALTER on a large
             ' or locked table is not cut off by a timeout.
-            PedidoCommand.CommandTimeout = 100000000
+            cmd.CommandTimeout = 100000000
             ' ADO.NET returns -1 from ExecuteNonQuery for DDL such as ALTER TABLE, so a successful
             ' change yields True. Failures arrive as exceptions, not as False.
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             ' The caller gets a plain Exception carrying only the message text, so a handler
             ' catching SqlException further up will not match it.
@@ -52,7 +52,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_centro_costo_m_sucursales() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         ' The check and the ALTER are separate statements. Run the upgrade from one client at a
         ' time, because a second concurrent run can pass the check and then throw on the duplicate
@@ -65,11 +65,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -79,7 +79,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_idsucursal_m_personas() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("idsucursal", "m_personas") > 0 Then
             Return True
@@ -89,11 +89,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -103,7 +103,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_flag_comparativo_compras_orden_cabecera() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("flag_comparativo", "compras_orden_cabecera") > 0 Then
             Return True
@@ -113,11 +113,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -127,7 +127,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_idpersona_clientes_vendedores() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("idpersona", "clientes_vendedores") > 0 Then
             Return True
@@ -137,11 +137,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -151,7 +151,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_direccion_entrega_m_personas() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("direccion_entrega", "m_personas") > 0 Then
             Return True
@@ -161,11 +161,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -179,7 +179,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_iddistribucion_movimiento_documento() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("iddistribucion", "movimiento_documento") > 0 Then
             Return True
@@ -189,11 +189,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -203,7 +203,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_flag_retencion_movimiento_documento() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("flag_retencion", "movimiento_documento") > 0 Then
             Return True
@@ -213,11 +213,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -227,7 +227,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_documento_referencia_movimiento_documento() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("documento_referencia", "movimiento_documento") > 0 Then
             Return True
@@ -237,11 +237,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -251,7 +251,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_secuencia_compras_solicitud_detalle() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("secuencia", "compras_solicitud_detalle") > 0 Then
             Return True
@@ -261,11 +261,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -275,7 +275,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_usuario_aprobacion_acuerdo_proveedor_cabecera() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("usuario_aprobacion", "acuerdo_proveedor_cabecera") > 0 Then
             Return True
@@ -285,11 +285,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -299,7 +299,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_idempresa_m_transportistas() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("idempresa", "m_transportistas") > 0 Then
             Return True
@@ -309,11 +309,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -323,7 +323,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_idlista_m_personas_clientes_canal_venta() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("idlista", "m_personas_clientes_canal_venta") > 0 Then
             Return True
@@ -333,11 +333,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -347,7 +347,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_idprecio_m_personas_clientes_canal_venta() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("idprecio", "m_personas_clientes_canal_venta") > 0 Then
             Return True
@@ -357,11 +357,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -371,7 +371,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_iddepartamento_m_personas_distribucion() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("iddepartamento", "m_personas_distribucion") > 0 Then
             Return True
@@ -381,11 +381,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -395,7 +395,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_latitud_m_personas_distribucion() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("latitud", "m_personas_distribucion") > 0 Then
             Return True
@@ -407,11 +407,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -421,7 +421,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_longitud_m_personas_distribucion() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("longitud", "m_personas_distribucion") > 0 Then
             Return True
@@ -431,11 +431,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -449,7 +449,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Registro_Insert_guia_ingreso_documentos() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         ' Existe_registro takes the table first and a raw WHERE condition second, while
         ' Existe_Campo takes the table second. The condition is spliced in as text, so quoting
@@ -465,12 +465,12 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
+            cmd.CommandTimeout = 100000000
             ' The row count is ignored, and True is returned whenever the insert does not throw.
-            db.ExecuteNonQuery(PedidoCommand)
+            db.ExecuteNonQuery(cmd)
             Return True
         Catch ex As Exception
             Throw New Exception(ex.Message)
@@ -481,7 +481,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_partida_compras_solicitud_detalle() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("partida", "compras_solicitud_detalle") > 0 Then
             Return True
@@ -493,11 +493,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -507,7 +507,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_partida_compras_solicitud_detalle_proforma() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("partida", "compras_solicitud_detalle_proforma") > 0 Then
             Return True
@@ -517,11 +517,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -531,7 +531,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_partida_compras_proforma_comparativo_detalle() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("partida", "compras_proforma_comparativo_detalle") > 0 Then
             Return True
@@ -541,11 +541,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -555,7 +555,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_partida_compras_proforma_proveedor_detalle() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("partida", "compras_proforma_proveedor_detalle") > 0 Then
             Return True
@@ -565,11 +565,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -579,7 +579,7 @@ Partial Public Class Actualizar_BD_DAO
     Public Shared Function Campo_add_partida_compras_orden_detalle() As Boolean
         Dim cadenaSQL As String = ""
         Dim db As SqlDatabase
-        Dim PedidoCommand As DbCommand
+        Dim cmd As DbCommand
 
         If Existe_Campo("partida", "compras_orden_detalle") > 0 Then
             Return True
@@ -589,11 +589,11 @@ Partial Public Class Actualizar_BD_DAO
 
         db = New SqlDatabase(General.Conexion)
 
-        PedidoCommand = db.GetSqlStringCommand(cadenaSQL)
+        cmd = db.GetSqlStringCommand(cadenaSQL)
 
         Try
-            PedidoCommand.CommandTimeout = 100000000
-            Return db.ExecuteNonQuery(PedidoCommand) <> 0
+            cmd.CommandTimeout = 100000000
+            Return db.ExecuteNonQuery(cmd) <> 0
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try

@@ -16,11 +16,11 @@ Partial Public Class Actualizar_BD_DAO
             'Indica que la campo YA existe
             Return True
         Else
-            Dim muestraSql As String
+            Dim sql As String
             ' The check looks only at IDAUDITORIA, so the other ten columns are added only when
             ' IDAUDITORIA is missing. A table that already has IDAUDITORIA is reported as up to
             ' date whatever else it lacks. All eleven ALTER statements run as one batch.
-            muestraSql = "alter table puntos_parametros add IDAUDITORIA INT;" & _
+            sql = "alter table puntos_parametros add IDAUDITORIA INT;" & _
     "alter table puntos_parametros add FLAG_MENSAJE_BIENVENIDA CHAR(1);" & _
     "alter table puntos_parametros add BIENVENIDA_REMITENTE VARCHAR(80);" & _
     "alter table puntos_parametros add BIENVENIDA_ASUNTO VARCHAR(80);" & _
@@ -34,7 +34,7 @@ Partial Public Class Actualizar_BD_DAO
 
             'ejecutar sentencia--------------------------------------------------------------
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
 
             Try
                 ' CommandTimeout is in seconds: 100000000 / 86400 is about 1157 days, so the
@@ -60,13 +60,13 @@ Partial Public Class Actualizar_BD_DAO
             'Indica que la campo YA existe
             Return True
         Else
-            Dim muestraSql As String
+            Dim sql As String
             ' GLOSA_DETALLE takes up to 250 characters. Existing dispatch lines read NULL.
-            muestraSql = "alter table detalle_despacho add GLOSA_DETALLE VARCHAR(250)"
+            sql = "alter table detalle_despacho add GLOSA_DETALLE VARCHAR(250)"
 
             'ejecutar sentencia--------------------------------------------------------------
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
 
             Try
                 SqlStringCommand.CommandTimeout = 100000000
@@ -86,14 +86,14 @@ Partial Public Class Actualizar_BD_DAO
             'Indica que la campo YA existe
             Return True
         Else
-            Dim muestraSql As String
+            Dim sql As String
             ' decimal(12,2) keeps 10 integer digits, up to 9,999,999,999.99. Existing detail rows
             ' read NULL here.
-            muestraSql = "alter table detalle_documento add importe_percepcion decimal(12,2)"
+            sql = "alter table detalle_documento add importe_percepcion decimal(12,2)"
 
             'ejecutar sentencia--------------------------------------------------------------
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
 
             Try
                 SqlStringCommand.CommandTimeout = 100000000
@@ -113,14 +113,14 @@ Partial Public Class Actualizar_BD_DAO
             'Indica que la campo YA existe
             Return True
         Else
-            Dim muestraSql As String
+            Dim sql As String
             ' Same type as importe_percepcion, with 2 decimals, so a rate such as 2.5 is stored as
             ' 2.50.
-            muestraSql = "alter table detalle_documento add porc_percepcion decimal(12,2);"
+            sql = "alter table detalle_documento add porc_percepcion decimal(12,2);"
 
             'ejecutar sentencia--------------------------------------------------------------
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
 
             Try
                 SqlStringCommand.CommandTimeout = 100000000
@@ -140,14 +140,14 @@ Partial Public Class Actualizar_BD_DAO
             'Indica que la campo YA existe
             Return True
         Else
-            Dim muestraSql As String
+            Dim sql As String
             ' FLAG_GRAN_COMPRADOR is added with no default, so every existing company reads NULL
             ' until it is set.
-            muestraSql = "alter table EMPRESAS add FLAG_GRAN_COMPRADOR CHAR(1)"
+            sql = "alter table EMPRESAS add FLAG_GRAN_COMPRADOR CHAR(1)"
 
             'ejecutar sentencia--------------------------------------------------------------
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
 
             Try
                 SqlStringCommand.CommandTimeout = 100000000
@@ -167,12 +167,12 @@ Partial Public Class Actualizar_BD_DAO
             'Indica que la campo YA existe
             Return True
         Else
-            Dim muestraSql As String
-            muestraSql = "alter table SYS_PARAMETROS add IDAUDITORIA INT"
+            Dim sql As String
+            sql = "alter table SYS_PARAMETROS add IDAUDITORIA INT"
 
             'ejecutar sentencia--------------------------------------------------------------
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
 
             Try
                 SqlStringCommand.CommandTimeout = 100000000
@@ -192,14 +192,14 @@ Partial Public Class Actualizar_BD_DAO
             'Indica que la campo YA existe
             Return True
         Else
-            Dim muestraSql As String
+            Dim sql As String
             ' decimal(8,2) keeps 6 integer digits, up to 999,999.99. This is narrower than
             ' IMPORTE_RETENCION.
-            muestraSql = "alter table COMPRAS_ORDEN_CABECERA add PORC_RETENCION decimal(8,2)"
+            sql = "alter table COMPRAS_ORDEN_CABECERA add PORC_RETENCION decimal(8,2)"
 
             'ejecutar sentencia--------------------------------------------------------------
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
 
             Try
                 SqlStringCommand.CommandTimeout = 100000000
@@ -219,13 +219,13 @@ Partial Public Class Actualizar_BD_DAO
             'Indica que la campo YA existe
             Return True
         Else
-            Dim muestraSql As String
+            Dim sql As String
             ' decimal(18,2) keeps 16 integer digits, up to 9,999,999,999,999,999.99.
-            muestraSql = "alter table COMPRAS_ORDEN_CABECERA add IMPORTE_RETENCION decimal(18,2)"
+            sql = "alter table COMPRAS_ORDEN_CABECERA add IMPORTE_RETENCION decimal(18,2)"
 
             'ejecutar sentencia--------------------------------------------------------------
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
 
             Try
                 SqlStringCommand.CommandTimeout = 100000000
@@ -245,13 +245,13 @@ Partial Public Class Actualizar_BD_DAO
             'Indica que la campo YA existe
             Return True
         Else
-            Dim muestraSql As String
+            Dim sql As String
             ' decimal(18,8) keeps 10 integer digits and 8 decimals, up to 9,999,999,999.99999999.
-            muestraSql = "alter table DETALLE_KARDEX add COSTO_AJUSTE decimal(18,8)"
+            sql = "alter table DETALLE_KARDEX add COSTO_AJUSTE decimal(18,8)"
 
             'ejecutar sentencia--------------------------------------------------------------
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
 
             Try
                 SqlStringCommand.CommandTimeout = 100000000
@@ -273,12 +273,12 @@ Partial Public Class Actualizar_BD_DAO
             'Indica que la campo YA existe
             Return True
         Else
-            Dim muestraSql As String
-            muestraSql = "alter table DETALLE_KARDEX add COSTO_AJUSTED decimal(18,8)"
+            Dim sql As String
+            sql = "alter table DETALLE_KARDEX add COSTO_AJUSTED decimal(18,8)"
 
             'ejecutar sentencia--------------------------------------------------------------
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
 
             Try
                 SqlStringCommand.CommandTimeout = 100000000
@@ -307,9 +307,9 @@ Partial Public Class Actualizar_BD_DAO
             ' must exist before this runs, or the batch fails. WITH CHECK followed by CHECK
             ' CONSTRAINT leaves each key enabled and trusted. The table is new and empty, so there
             ' are no rows to verify. IDGRUPO has no IDENTITY, and inserts must supply it.
-            Dim muestraSql As String
+            Dim sql As String
             'comando en sql
-            muestraSql = "CREATE TABLE [dbo].[FAMILIA_GRUPOS]( " & _
+            sql = "CREATE TABLE [dbo].[FAMILIA_GRUPOS]( " & _
 "	[IDGRUPO] [int] NOT NULL, " & _
 "	[GRUPO] [varchar](100) NULL, " & _
 "	[ABREVIADO] [varchar](30) NULL, " & _
@@ -351,7 +351,7 @@ Partial Public Class Actualizar_BD_DAO
 
             'ejecutar sentencia
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
             ' One transaction, so if a later ALTER fails the created table is rolled back and the
             ' next call creates it again together with its constraints.
             Using connection As System.Data.Common.DbConnection = ObjDatabase.CreateConnection()
@@ -387,9 +387,9 @@ Partial Public Class Actualizar_BD_DAO
             ' already exist; with no NULL or NOT NULL given, it takes that type's nullability.
             ' FLAG_ADMISION_TEMPORAL defaults to 'N'. Default constraint names must be unique in
             ' the schema, so these fixed names cannot be reused on another table.
-            Dim muestraSql As String
+            Dim sql As String
             'comando en sql
-            muestraSql = "CREATE TABLE IMPORTACIONES_CABECERA ( " & _
+            sql = "CREATE TABLE IMPORTACIONES_CABECERA ( " & _
 "     IDIMPORTACION         integer  NOT NULL , " & _
 "     ANIO                  int  NULL , " & _
 "     NUMERO_IMPORTACION    int  NULL , " & _
@@ -409,7 +409,7 @@ Partial Public Class Actualizar_BD_DAO
 
             'ejecutar sentencia
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
             Try
                 SqlStringCommand.CommandTimeout = 100000000
                 'Retorna: True o False
@@ -438,9 +438,9 @@ Partial Public Class Actualizar_BD_DAO
             ' exists it returns early, and those header keys are not added here. M_MONEDA,
             ' M_PERSONAS, AUDITORIA_TABLA, M_ESTADOS, EMPRESAS and COMPRAS_ORDEN_CABECERA must
             ' already exist, or the batch fails.
-            Dim muestraSql As String
+            Dim sql As String
             'comando en sql
-            muestraSql = "CREATE TABLE IMPORTACIONES_DETALLE ( " & _
+            sql = "CREATE TABLE IMPORTACIONES_DETALLE ( " & _
 "     IDIMPORTACION         integer  NOT NULL , " & _
 "     IDIMPORTACION_DETALLE  integer  IDENTITY (1,1) , " & _
 "     CANTIDAD              decimal(18,8)  NULL , " & _
@@ -472,7 +472,7 @@ Partial Public Class Actualizar_BD_DAO
 
             'ejecutar sentencia
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
             Try
                 SqlStringCommand.CommandTimeout = 100000000
                 'Retorna: True o False
@@ -492,9 +492,9 @@ Partial Public Class Actualizar_BD_DAO
         Else
             ' The foreign keys of this table are added by Tabla_Add_IMPORTACIONES_GASTOS, not
             ' here. IDIMPORTACION_CONCEPTO has no IDENTITY, so each insert supplies its key.
-            Dim muestraSql As String
+            Dim sql As String
             'comando en sql
-            muestraSql = "CREATE TABLE IMPORTACIONES_CONCEPTOS ( " & _
+            sql = "CREATE TABLE IMPORTACIONES_CONCEPTOS ( " & _
 "     IDIMPORTACION_CONCEPTO  integer  NOT NULL , " & _
 "     CONCEPTO              varchar(100)  NULL , " & _
 "     ABREVIADO             varchar(50)  NULL , " & _
@@ -506,7 +506,7 @@ Partial Public Class Actualizar_BD_DAO
 
             'ejecutar sentencia
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
             Try
                 SqlStringCommand.CommandTimeout = 100000000
                 'Retorna: True o False
@@ -534,9 +534,9 @@ Partial Public Class Actualizar_BD_DAO
             ' added here either. CABECERA_PROVISION, M_PERSONAS, M_MONEDA, AUDITORIA_TABLA and
             ' M_ESTADOS must already exist. FLAG_AUTOMATICO defaults to 'S' when an insert omits
             ' it.
-            Dim muestraSql As String
+            Dim sql As String
             'comando en sql
-            muestraSql = "CREATE TABLE IMPORTACIONES_GASTOS ( " & _
+            sql = "CREATE TABLE IMPORTACIONES_GASTOS ( " & _
 "     IDIMPORTACION_GASTO   integer  IDENTITY (1,1) , " & _
 "     IDIMPORTACION         integer  NULL , " & _
 "     FECHA                 datetime  NULL , " & _
@@ -573,7 +573,7 @@ Partial Public Class Actualizar_BD_DAO
 
             'ejecutar sentencia
             Dim ObjDatabase As New SqlDatabase(General.Conexion)
-            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(muestraSql)
+            Dim SqlStringCommand = ObjDatabase.GetSqlStringCommand(sql)
             Try
                 SqlStringCommand.CommandTimeout = 100000000
                 'Retorna: True o False
