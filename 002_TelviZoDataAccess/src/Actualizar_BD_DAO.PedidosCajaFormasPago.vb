@@ -177,14 +177,13 @@ Partial Public Class Actualizar_BD_DAO
         Dim cmdQuery As DbCommand
         Dim db As Database
         Dim sql As String
-        Dim strAux As String
 
         ' CREATE FUNCTION must be the first statement of its batch, so it is sent alone. The
         ' result pads on the left: FormatNum(7, '000') builds '0007' and RIGHT(..., 3) gives
         ' '007'. A number longer than the format loses its leading digits: FormatNum(12345,
         ' '000') gives '345'. With the default CONCAT_NULL_YIELDS_NULL setting, a NULL @number
         ' makes the whole expression NULL, so NULL is returned.
-        strAux = "CREATE FUNCTION FormatNum (@number int,@format varchar(50)) " & _
+        sql = "CREATE FUNCTION FormatNum (@number int,@format varchar(50)) " & _
                     " " & _
                  "RETURNS varchar(50) AS " & _
                  "BEGIN " & _
@@ -192,7 +191,6 @@ Partial Public Class Actualizar_BD_DAO
                  "	SET @len = len(@format) " & _
                  "	RETURN RIGHT( @format + cast(@number AS varchar), @len)" & _
                  "End"
-        sql = strAux
 
         db = New SqlDatabase(TelviZo.BusinessEntities.General.Conexion)
 
