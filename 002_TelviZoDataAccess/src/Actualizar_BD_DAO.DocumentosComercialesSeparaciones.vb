@@ -22,7 +22,7 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         ' No default and no NOT NULL are given, so existing rows get NULL in the new column and
@@ -31,17 +31,17 @@ Partial Public Class Actualizar_BD_DAO
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
             ' The timeout is in seconds. 100,000,000 s is about 1,157 days, so a long ALTER on a
             ' large table is effectively never cut off by the client.
-            tran.CommandTimeout = 100000000
+            cmd.CommandTimeout = 100000000
             ' ExecuteNonQuery returns -1 for DDL such as ALTER TABLE or CREATE TABLE, so a
             ' successful run yields True. A failure shows up as a thrown error, not as a False
             ' result.
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             ' Callers receive a plain Exception carrying only the message text. The SqlException
             ' type, error number and inner stack trace are not passed on, so callers cannot catch
@@ -57,7 +57,7 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         ' The CREATE and the ALTERs run as one batch with no transaction. SEPARACIONES_DETALLE and
@@ -87,12 +87,12 @@ Partial Public Class Actualizar_BD_DAO
               "ALTER TABLE [dbo].[SEPARACIONES_DESPACHO] CHECK CONSTRAINT [R_79930999] "
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -103,19 +103,19 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         sql = "alter table cabecera_kardex add flag_separacion char(1) "
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -126,7 +126,7 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         ' Observations longer than 150 characters fail with a truncation error on insert or
@@ -135,12 +135,12 @@ Partial Public Class Actualizar_BD_DAO
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -151,7 +151,7 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         ' Observations longer than 150 characters fail with a truncation error on insert or
@@ -160,12 +160,12 @@ Partial Public Class Actualizar_BD_DAO
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -176,7 +176,7 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         ' char(3) is fixed width. A two-character code is stored padded with a trailing space, and
@@ -185,12 +185,12 @@ Partial Public Class Actualizar_BD_DAO
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -201,19 +201,19 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         sql = "alter table comercial_parametros add doc_boleta_manual char(3) "
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -224,19 +224,19 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         sql = "alter table comercial_parametros add doc_ticket_factura char(3) "
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -247,19 +247,19 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         sql = "alter table comercial_parametros add doc_factura_manual char(3) "
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -270,19 +270,19 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         sql = "alter table comercial_parametros add doc_ticket_notacredito char(3) "
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -293,19 +293,19 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         sql = "alter table comercial_parametros add doc_notacredito_manual char(3) "
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -316,19 +316,19 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         sql = "alter table empresas add idcolor integer "
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -339,7 +339,7 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         ' The key is (iddeposito, codigo_producto), so a product appears at most once per deposit.
@@ -360,12 +360,12 @@ Partial Public Class Actualizar_BD_DAO
               ")WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [PRIMARY] ) ON [PRIMARY] "
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -376,7 +376,7 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         ' IDCONTRATO has no IDENTITY, so every insert must supply an unused id or the primary key
@@ -391,12 +391,12 @@ Partial Public Class Actualizar_BD_DAO
               ")WITH (PAD_INDEX  = OFF, STATISTICS_NORECOMPUTE  = OFF, IGNORE_DUP_KEY = OFF, ALLOW_ROW_LOCKS  = ON, ALLOW_PAGE_LOCKS  = ON) ON [PRIMARY] ) ON [PRIMARY] TEXTIMAGE_ON [PRIMARY] "
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -407,7 +407,7 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         ' No foreign key is declared, so idkardex is not checked against CABECERA_KARDEX.
@@ -415,12 +415,12 @@ Partial Public Class Actualizar_BD_DAO
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -431,19 +431,19 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         sql = "alter table documentos add tipo_impresion char(1) "
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -454,19 +454,19 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         sql = "alter table comercial_parametros add doc_ticket char(3) "
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -477,7 +477,7 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         ' idplantilla has no IDENTITY, so inserts must supply a unique value. archivo is text and
@@ -494,12 +494,12 @@ Partial Public Class Actualizar_BD_DAO
               ") ON [PRIMARY] TEXTIMAGE_ON [PRIMARY] "
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -510,7 +510,7 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         ' SECUENCIA is in the key, so the same product of one reservation can have several return
@@ -533,12 +533,12 @@ Partial Public Class Actualizar_BD_DAO
               "ALTER TABLE [dbo].[SEPARACIONES_DEVOLUCION] CHECK CONSTRAINT [FK_SEPARACION_DEVOLUCIONES_SEPARACIONES_DETALLE] "
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -549,19 +549,19 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         sql = "alter table cabecera_documento add flag_notacredito char(1) "
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -572,19 +572,19 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         sql = "alter table compras_orden_detalle add flag_acuerdo char(1) "
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -595,7 +595,7 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         ' Nothing links this column to another kardex row by foreign key, so any integer or NULL
@@ -604,12 +604,12 @@ Partial Public Class Actualizar_BD_DAO
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -620,19 +620,19 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         sql = "alter table cabecera_documento add flag_venta_inafecta char(1) "
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -643,19 +643,19 @@ Partial Public Class Actualizar_BD_DAO
             Return True
         End If
         Dim sql As String
-        Dim tran As System.Data.Common.DbCommand
+        Dim cmd As System.Data.Common.DbCommand
         Dim db As SqlDatabase
 
         sql = "alter table cabecera_documento add flag_transferencia_gratuita char(1) "
 
 
         db = New SqlDatabase(General.Conexion)
-        tran = db.GetSqlStringCommand(sql)
+        cmd = db.GetSqlStringCommand(sql)
 
 
         Try
-            tran.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(tran) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
