@@ -30,14 +30,14 @@ Partial Public Class Actualizar_BD_DAO
                       " ) ON [PRIMARY] ALTER TABLE [AFILIADOS_VEHICULOS]  WITH CHECK ADD  CONSTRAINT [R_75] FOREIGN KEY([CODIGO_AFILIADO]) REFERENCES [AFILIADOS]([CODIGO_AFILIADO]) ALTER TABLE [AFILIADOS_VEHICULOS] CHECK CONSTRAINT [R_75] ALTER TABLE [AFILIADOS_VEHICULOS]  WITH CHECK ADD  CONSTRAINT [R_80] FOREIGN KEY([CODIGO_MARCA], [MODELO]) REFERENCES [M_MARCAS_MODELO]([CODIGO_MARCA], [MODELO]) ALTER TABLE [AFILIADOS_VEHICULOS] CHECK CONSTRAINT [R_80] ALTER TABLE [AFILIADOS_VEHICULOS]  WITH CHECK ADD  CONSTRAINT [R_81] FOREIGN KEY([CODIGO_COLOR]) REFERENCES [M_COLORES]([CODIGO_COLOR]) ALTER TABLE [AFILIADOS_VEHICULOS] CHECK CONSTRAINT [R_81] ALTER TABLE [AFILIADOS_VEHICULOS]  WITH CHECK ADD  CONSTRAINT [R_83] FOREIGN KEY([CODIGO_ESTADO]) REFERENCES [M_ESTADOS]([CODIGO_ESTADO]) ALTER TABLE [AFILIADOS_VEHICULOS] CHECK CONSTRAINT [R_83]"
 
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
             ' CommandTimeout is in seconds, and 100000000 s is roughly 1157 days, so the call
             ' waits on the server for as long as the DDL takes.
-            bd.CommandTimeout = 100000000
+            cmd.CommandTimeout = 100000000
             ' A DDL batch reports -1 affected rows rather than 0, so a successful run returns
             ' True. A failing statement raises an exception instead of returning False.
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             ' Only the message text reaches the caller. The SqlException type, its error number
             ' and the original stack trace are not carried over.
@@ -56,10 +56,10 @@ Partial Public Class Actualizar_BD_DAO
                       " ) ON [PRIMARY] ALTER TABLE [M_CAJABANCO]  WITH NOCHECK ADD FOREIGN KEY([CODIGO_ESTADO]) REFERENCES [M_ESTADOS]([CODIGO_ESTADO])"
 
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -79,10 +79,10 @@ Partial Public Class Actualizar_BD_DAO
                       " ) ON [PRIMARY] ALTER TABLE [MATRICULA_CURSO]  WITH CHECK ADD  CONSTRAINT [FK_MATRICULA_CURSO_M_ADMISION] FOREIGN KEY([CODIGO_ADMISION]) REFERENCES [M_ADMISION]([CODIGO_ADMISION]) ALTER TABLE [MATRICULA_CURSO] CHECK CONSTRAINT [FK_MATRICULA_CURSO_M_ADMISION] ALTER TABLE [MATRICULA_CURSO]  WITH CHECK ADD  CONSTRAINT [FK_MATRICULA_CURSO_M_EMPRESAS] FOREIGN KEY([CODIGO_EMPRESA]) REFERENCES [M_EMPRESAS]([CODIGO_EMPRESA]) ALTER TABLE [MATRICULA_CURSO] CHECK CONSTRAINT [FK_MATRICULA_CURSO_M_EMPRESAS] ALTER TABLE [MATRICULA_CURSO]  WITH CHECK ADD  CONSTRAINT [FK_MATRICULA_CURSO_M_PROGRAMAS] FOREIGN KEY([CODIGO_PROGRAMA]) REFERENCES [M_PROGRAMAS]([CODIGO_PROGRAMA]) ALTER TABLE [MATRICULA_CURSO] CHECK CONSTRAINT [FK_MATRICULA_CURSO_M_PROGRAMAS] ALTER TABLE [MATRICULA_CURSO]  WITH CHECK ADD  CONSTRAINT [FK_MATRICULA_CURSO_M_PROGRAMAS_CURSOS] FOREIGN KEY([CODIGO_PROGRAMA], [CODIGO_CURSO]) REFERENCES [M_PROGRAMAS_CURSOS]([CODIGO_PROGRAMA], [CODIGO_CURSO]) ALTER TABLE [MATRICULA_CURSO] CHECK CONSTRAINT [FK_MATRICULA_CURSO_M_PROGRAMAS_CURSOS] ALTER TABLE [MATRICULA_CURSO]  WITH CHECK ADD  CONSTRAINT [FK_MATRICULA_CURSO_M_SEDE_UBICACION] FOREIGN KEY([CODIGO_SEDE], [CODIGO_UBICACION]) REFERENCES [M_SEDE_UBICACION]([CODIGO_SEDE], [CODIGO_UBICACION]) ALTER TABLE [MATRICULA_CURSO] CHECK CONSTRAINT [FK_MATRICULA_CURSO_M_SEDE_UBICACION] ALTER TABLE [MATRICULA_CURSO]  WITH CHECK ADD  CONSTRAINT [FK_MATRICULA_CURSO_M_SEDES] FOREIGN KEY([CODIGO_SEDE]) REFERENCES [M_SEDES]([CODIGO_SEDE]) ALTER TABLE [MATRICULA_CURSO] CHECK CONSTRAINT [FK_MATRICULA_CURSO_M_SEDES]"
 
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -94,10 +94,10 @@ Partial Public Class Actualizar_BD_DAO
         ' The column is added as nullable, so existing enrolments hold NULL until they are set.
         Dim SQL As String = "alter table MATRICULA_CURSO add IDAUDITORIA int"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -109,10 +109,10 @@ Partial Public Class Actualizar_BD_DAO
         ' M_ESTADOS as they are in the tables created above.
         Dim SQL As String = "alter table MATRICULA_CURSO add CODIGO_ESTADO char(2)"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -130,10 +130,10 @@ Partial Public Class Actualizar_BD_DAO
                       " ) ON [PRIMARY] ALTER TABLE [MATRICULA_CURSO_PRECIO]  WITH CHECK ADD  CONSTRAINT [FK_MATRICULA_CURSO_PRECIO_M_EMPRESAS] FOREIGN KEY([CODIGO_EMPRESA]) REFERENCES [M_EMPRESAS]([CODIGO_EMPRESA]) ALTER TABLE [MATRICULA_CURSO_PRECIO] CHECK CONSTRAINT [FK_MATRICULA_CURSO_PRECIO_M_EMPRESAS] ALTER TABLE [MATRICULA_CURSO_PRECIO]  WITH CHECK ADD  CONSTRAINT [FK_MATRICULA_CURSO_PRECIO_MATRICULA_CURSO] FOREIGN KEY([CODIGO_EMPRESA], [CODIGO_MATRICULA]) REFERENCES [MATRICULA_CURSO]([CODIGO_EMPRESA], [CODIGO_MATRICULA]) ALTER TABLE [MATRICULA_CURSO_PRECIO] CHECK CONSTRAINT [FK_MATRICULA_CURSO_PRECIO_MATRICULA_CURSO]"
 
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -145,10 +145,10 @@ Partial Public Class Actualizar_BD_DAO
         ' already present hold NULL.
         Dim SQL As String = "alter table SYS_USUARIOS add IDAUDITORIA int"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -158,10 +158,10 @@ Partial Public Class Actualizar_BD_DAO
         If Existe_Campo("IDAUDITORIA", "erp_grupos") > 0 Then Return True
         Dim SQL As String = "alter table erp_grupos add IDAUDITORIA int"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -171,10 +171,10 @@ Partial Public Class Actualizar_BD_DAO
         If Existe_Campo("IDAUDITORIA", "erp_programas") > 0 Then Return True
         Dim SQL As String = "alter table erp_programas add IDAUDITORIA int"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -184,10 +184,10 @@ Partial Public Class Actualizar_BD_DAO
         If Existe_Campo("IDAUDITORIA", "erp_acceso") > 0 Then Return True
         Dim SQL As String = "alter table erp_acceso add IDAUDITORIA int"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -197,10 +197,10 @@ Partial Public Class Actualizar_BD_DAO
         If Existe_Campo("IDAUDITORIA", "M_EMPRESAS") > 0 Then Return True
         Dim SQL As String = "alter table M_EMPRESAS add IDAUDITORIA int"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -213,10 +213,10 @@ Partial Public Class Actualizar_BD_DAO
         ' NULL on rows that existed before the upgrade.
         Dim SQL As String = "alter table M_PARAMETROS add FLAG_UTILIZAR_CUENTA char(1) default 'N'"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -226,10 +226,10 @@ Partial Public Class Actualizar_BD_DAO
         If Existe_Campo("IDAUDITORIA", "M_PARAMETROS") > 0 Then Return True
         Dim SQL As String = "alter table M_PARAMETROS add IDAUDITORIA int"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -245,10 +245,10 @@ Partial Public Class Actualizar_BD_DAO
                       " ) ON [PRIMARY] ALTER TABLE [M_DISENOS]  WITH CHECK ADD FOREIGN KEY([CODIGO_ESTADO]) REFERENCES [M_ESTADOS]([CODIGO_ESTADO])"
 
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -260,10 +260,10 @@ Partial Public Class Actualizar_BD_DAO
         ' omit the column default to 'N'.
         Dim SQL As String = "alter table CABECERA_DOCUMENTO_CAJA add FLAG_DSCTO_PRECIO char(1) default 'N'"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -273,10 +273,10 @@ Partial Public Class Actualizar_BD_DAO
         If Existe_Campo("IDAUDITORIA", "CABECERA_DOCUMENTO_SEPARACION") > 0 Then Return True
         Dim SQL As String = "alter table CABECERA_DOCUMENTO_SEPARACION add IDAUDITORIA int"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -288,10 +288,10 @@ Partial Public Class Actualizar_BD_DAO
         ' movements keep NULL in CODIGO_DOCUMENTO and DOCUMENTO.
         Dim SQL As String = "alter table MOVIMIENTO_DOCUMENTO_SEPARACION add CODIGO_DOCUMENTO char(3)"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -301,10 +301,10 @@ Partial Public Class Actualizar_BD_DAO
         If Existe_Campo("DOCUMENTO", "MOVIMIENTO_DOCUMENTO_SEPARACION") > 0 Then Return True
         Dim SQL As String = "alter table MOVIMIENTO_DOCUMENTO_SEPARACION add DOCUMENTO varchar(30)"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -314,10 +314,10 @@ Partial Public Class Actualizar_BD_DAO
         If Existe_Campo("IDAUDITORIA", "PROFORMA_CABECERA") > 0 Then Return True
         Dim SQL As String = "alter table PROFORMA_CABECERA add IDAUDITORIA int"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
@@ -327,10 +327,10 @@ Partial Public Class Actualizar_BD_DAO
         If Existe_Campo("IDAUDITORIA", "PROFORMA_PROVEEDOR") > 0 Then Return True
         Dim SQL As String = "alter table PROFORMA_PROVEEDOR add IDAUDITORIA int"
         Dim db As New SqlDatabase(General.Conexion)
-        Dim bd As DbCommand = db.GetSqlStringCommand(SQL)
+        Dim cmd As DbCommand = db.GetSqlStringCommand(SQL)
         Try
-            bd.CommandTimeout = 100000000
-            Return (db.ExecuteNonQuery(bd) <> 0)
+            cmd.CommandTimeout = 100000000
+            Return (db.ExecuteNonQuery(cmd) <> 0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
