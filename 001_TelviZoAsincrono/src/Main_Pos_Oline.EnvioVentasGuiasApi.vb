@@ -500,7 +500,7 @@ Partial Public Class Main_Pos_Oline
             ' Releases a run once five minutes pass with no movement. For example, last movement
             ' at 10:00:00 and a tick at 10:05:30 gives 5.50 minutes, so the flag is cleared and a
             ' new run starts on this same tick.
-            If minutosSinMovimiento >= 5 Then
+            If minutosSinMovimiento >= MAX_MINUTOS_SIN_MOVIMIENTO Then
 
                 EscribirLogColasApi(
             "GUIAS",
@@ -731,7 +731,7 @@ Partial Public Class Main_Pos_Oline
 
             ' Same five-minute release rule as for delivery notes. A last movement at 10:00:00 and
             ' a tick at 10:05:30 gives 5.50 minutes and releases the flag.
-            If minutosSinMovimiento >= 5 Then
+            If minutosSinMovimiento >= MAX_MINUTOS_SIN_MOVIMIENTO Then
                 EscribirLogColasApi(
                     "VENTAS",
                     "WATCHDOG_LIBERA_PROCESO",

@@ -36,44 +36,43 @@ Partial Public Class Main_Pos_Oline
         If MessageBox.Show("Salir del sistema ?", "Salir", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.No Then e.Cancel = True
     End Sub
     Public Sub valida_usuario()
-        ' In DevExpress's BarItemVisibility, 0 is Always and 1 is Never, so a denied menu
-        ' permission hides the button.
-        btnVentaRapida.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6057_Pto_Pedido, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnListaVentas.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6058_Pto_LstPedido, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnMovimientoCaja.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6059_Pto_MovCaja, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnCierreCaja.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6060_Pto_CieCaja, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnGiftCard.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6129_Pto_GiftCard, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
+        ' A denied menu permission hides the button.
+        btnVentaRapida.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6057_Pto_Pedido, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnListaVentas.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6058_Pto_LstPedido, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnMovimientoCaja.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6059_Pto_MovCaja, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnCierreCaja.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6060_Pto_CieCaja, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnGiftCard.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6129_Pto_GiftCard, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
 
 
-        btnNotaCredito.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6061_Pto_NotaCredito, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnDevolucionDinero.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6062_Pto_DevDinero, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnStockDocumentos.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6065_Pto_LstAtencion, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
+        btnNotaCredito.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6061_Pto_NotaCredito, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnDevolucionDinero.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6062_Pto_DevDinero, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnStockDocumentos.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6065_Pto_LstAtencion, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
 
-        btnAnalisisVenta.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6066_Analisis_Ventas, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnVentaVenderes.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6067_Venta_Por_Vendedor, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnRankingProducto.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6068_Ranking_Productos, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnRankingCliente.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6069_Ranking_Clientes, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
+        btnAnalisisVenta.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6066_Analisis_Ventas, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnVentaVenderes.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6067_Venta_Por_Vendedor, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnRankingProducto.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6068_Ranking_Productos, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnRankingCliente.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6069_Ranking_Clientes, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
 
         'meta
-        btnAvanceMeta.Visibility = IIf(BL.UsuarioBL.EsAccesible(6148, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
+        btnAvanceMeta.Visibility = IIf(BL.UsuarioBL.EsAccesible(6148, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
 
         'Analisis de Venta
-        btnAnalisisVenta2.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6066_Analisis_Ventas, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnVentaVendedor2.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6067_Venta_Por_Vendedor, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnRankingproductos2.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6068_Ranking_Productos, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnRankingCliente2.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6069_Ranking_Clientes, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
+        btnAnalisisVenta2.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6066_Analisis_Ventas, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnVentaVendedor2.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6067_Venta_Por_Vendedor, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnRankingproductos2.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6068_Ranking_Productos, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnRankingCliente2.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6069_Ranking_Clientes, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
 
-        btnEntreTiendas.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6146_Seguimiento_TRF, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
+        btnEntreTiendas.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6146_Seguimiento_TRF, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
 
-        btnSerieDocumento.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6130_Mnt_SerieDoc, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnListaPrecios.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6131_Mnt_LisPrecios, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnTipoPrecio.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6132_Mnt_TipPrecios, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnTipoCambio.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6133_Mnt_TipCambio, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnFormaPago.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6134_Mnt_FormaPago, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnVendedores.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6135_Mnt_Vendedor, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnProveedores.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p5016_mnt_proveedor, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnProductos.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6137_Mnt_Producto, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
-        btnParametros.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6138_Mnt_Parametro, BE.Definiciones.eTipoAcceso.Menu) = True, 0, 1)
+        btnSerieDocumento.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6130_Mnt_SerieDoc, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnListaPrecios.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6131_Mnt_LisPrecios, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnTipoPrecio.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6132_Mnt_TipPrecios, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnTipoCambio.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6133_Mnt_TipCambio, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnFormaPago.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6134_Mnt_FormaPago, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnVendedores.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6135_Mnt_Vendedor, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnProveedores.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p5016_mnt_proveedor, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnProductos.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6137_Mnt_Producto, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
+        btnParametros.Visibility = IIf(BL.UsuarioBL.EsAccesible(BE.General.ePrograma.p6138_Mnt_Parametro, BE.Definiciones.eTipoAcceso.Menu) = True, BarItemVisibility.Always, BarItemVisibility.Never)
     End Sub
 
     Public Sub Inicio()
