@@ -25,8 +25,6 @@ Partial Public Class Main_Pos_Oline
     ''' </summary>
     Private Function EnviarVentaApi(venta As QueueMqPendiente, apiToken As String) As QueueApiResponse
 
-        Dim url As String = API_URL_VENTAS
-
         Try
             Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
 
@@ -58,7 +56,7 @@ Partial Public Class Main_Pos_Oline
 
             Dim jsonBody As String = requestBody.ToString(Formatting.None)
 
-            Dim responseText As String = PostJson(url, jsonBody)
+            Dim responseText As String = PostJson(API_URL_VENTAS, jsonBody)
 
             ' The raw reply is logged before parsing, so replies that cannot be parsed can still
             ' be inspected.
@@ -196,7 +194,6 @@ Partial Public Class Main_Pos_Oline
     End Function
 
     Private Function EnviarGuiaApi(guia As QueueMqPendiente, apiToken As String) As QueueApiResponse
-        Dim url As String = API_URL_GUIAS
 
         Try
             Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
@@ -231,7 +228,7 @@ Partial Public Class Main_Pos_Oline
 
             Dim jsonBody As String = requestBody.ToString(Formatting.None)
 
-            Dim responseText As String = PostJson(url, jsonBody)
+            Dim responseText As String = PostJson(API_URL_GUIAS, jsonBody)
 
             EscribirLogColasApi(
                 "GUIAS",
