@@ -281,7 +281,7 @@ Public Class Main_Inicio
     Private Sub Inicio_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
     End Sub
 
-    Public Sub Hilo2()
+    Public Sub LeerColasSegundoPlano()
         ' RunWorkerAsync throws if the worker is still running, so a tick that arrives during a
         ' run is dropped.
         If BackgroundWorker1.IsBusy Then
@@ -478,7 +478,7 @@ Public Class Main_Inicio
     ''' interval and starts the timer again.
     ''' </summary>
     Private Sub Timer1_Tick(sender As Object, e As EventArgs) Handles Timer1.Tick
-        Hilo2()
+        LeerColasSegundoPlano()
     End Sub
 
     ''' <summary>

@@ -84,7 +84,7 @@ Partial Public Class Main_Pos_Oline
         End If
     End Sub
 
-    Public Sub Prmtro()
+    Public Sub Tasa_IGV()
         Dim TB_Tasa_IGV As New DataTable
         TB_Tasa_IGV = Parametro_BL.Lista_CB_Tasa_IGV()
         Dim DR() As DataRow
@@ -106,7 +106,7 @@ Partial Public Class Main_Pos_Oline
         System.Configuration.ConfigurationManager.AppSettings.Set("flag_numerador_caja", BE_Parametros_Empresa.Item("flag_numerador_caja"))
     End Sub
 
-    Public Sub paramEmpresa()
+    Public Sub motivoAnulacionPos()
         Dim BE_Parametros_Pto_Vta As New ParametroComercialVenta_BE()
         BE_Parametros_Pto_Vta = ParametroComercialVenta_BL.Obtener(False)
         System.Configuration.ConfigurationManager.AppSettings.Set("motivo_anulacion_pos", BE_Parametros_Pto_Vta.Motivo_Anulacion)
@@ -234,7 +234,7 @@ Partial Public Class Main_Pos_Oline
         Dim TARJETAS_LOCAL As String = ConfigurationManager.AppSettings("TARJETASPATH")
         Dim CERTIFICADO_LOCAL As String = ConfigurationManager.AppSettings("CERTIFICADOPATH")
         Dim filename As String = String.Empty
-        Dim TB_Forma_Pago_Fake As DataTable
+        Dim TB_Forma_Pago_Imagen As DataTable
         Dim TB_Forma_Pago As DataTable = BLFormaPagoComercial.Listar_Todos_Tarjetas_Credito("", "")
         If Not System.IO.Directory.Exists(TARJETAS_LOCAL) Then
             System.IO.Directory.CreateDirectory(TARJETAS_LOCAL)
@@ -246,11 +246,11 @@ Partial Public Class Main_Pos_Oline
             If Exist = False Then
                 ' Image bytes are read with a second query filtered to this one payment code.
                 ' Rows(0) requires that query to return the row.
-                TB_Forma_Pago_Fake = BLFormaPagoComercial.Listar_Todos_Tarjetas_Credito("S", " codigo_forma_pagoventa ='" & dr.Item("codigo_forma_pagoventa") & "'")
-                filename = TB_Forma_Pago_Fake.Rows(0).Item("codigo_forma_pagoventa").ToString() & ".jpg"
+                TB_Forma_Pago_Imagen = BLFormaPagoComercial.Listar_Todos_Tarjetas_Credito("S", " codigo_forma_pagoventa ='" & dr.Item("codigo_forma_pagoventa") & "'")
+                filename = TB_Forma_Pago_Imagen.Rows(0).Item("codigo_forma_pagoventa").ToString() & ".jpg"
                 ' A card with a null image gets no file, so it is queried again on every later
                 ' run.
-                If Not IsDBNull(TB_Forma_Pago_Fake.Rows(0).Item("imagen")) Then System.IO.File.WriteAllBytes(TARJETAS_LOCAL + "\\" + filename, TB_Forma_Pago_Fake.Rows(0).Item("imagen"))
+                If Not IsDBNull(TB_Forma_Pago_Imagen.Rows(0).Item("imagen")) Then System.IO.File.WriteAllBytes(TARJETAS_LOCAL + "\\" + filename, TB_Forma_Pago_Imagen.Rows(0).Item("imagen"))
             End If
         Next
 

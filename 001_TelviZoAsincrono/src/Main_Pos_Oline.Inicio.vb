@@ -142,9 +142,9 @@ Partial Public Class Main_Pos_Oline
             Pto_Vta() ' Punto de Venta
             Lista_Precios()
             Caja_Reg() ' Caja Registradora y Tipo Caja
-            Prmtro()
+            Tasa_IGV()
             parametrosEmpresa()
-            paramEmpresa()
+            motivoAnulacionPos()
             parametrosPuntos()
             PromocionesCampanias()
             Liquidaciones()

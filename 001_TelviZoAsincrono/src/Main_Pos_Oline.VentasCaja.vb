@@ -26,12 +26,12 @@ Partial Public Class Main_Pos_Oline
             ' form is opened and the method stops.
             AlertControl1.Show(Me, "Error", "No ha inicializado ninguna Caja", "error", My.Resources.problema)
 
-            Dim frm3 As New Mantenimientos.Win.Man_Caja_Registradora
+            Dim frmCajas As New Mantenimientos.Win.Man_Caja_Registradora
 
-            If frm3.Visible Then
-                frm3.Focus()
+            If frmCajas.Visible Then
+                frmCajas.Focus()
             Else
-                frm3.Show()
+                frmCajas.Show()
             End If
 
             Return
