@@ -8,7 +8,7 @@ Imports SPM
 
 Partial Public Class Seguridad_DAO
 
-#Region "Requerimiento id 44336"
+#Region "PROGRAMAS DE AUDITORIA DE INVENTARIOS"
 
     ''' <summary>
     ''' Registers or updates the inventory audit entry for final vs initial balance per warehouse.
@@ -245,7 +245,7 @@ Partial Public Class Seguridad_DAO
 
 #End Region
 
-#Region "Requerimiento id 44569"
+#Region "PROGRAMAS DE LIQUIDACION Y DOCUMENTOS DE DISTRIBUCION"
 
     ''' <summary>
     ''' First of the distribution entries. They use the DISTRIBUCION module, so a code already
