@@ -28,9 +28,9 @@ Partial Public Class Seguridad_DAO
             ' another module is a separate catalogue entry.
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             ' The list is attached as a whole, so the rights sent are exactly the ones added
             ' above.
             _Programa.Detalles = _Detalles
@@ -64,9 +64,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "INVENTARIOS - ENTRATA CON OC"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -92,9 +92,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "INVENTARIOS - PARTE DE ENTRADA"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -120,9 +120,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "INVENTARIOS - GUÍA DE INGRESO"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -148,9 +148,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "INVENTARIOS - GUÍA DE REMISION"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -176,9 +176,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "INVENTARIOS - PARTE DE SALIDA"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -204,9 +204,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "INVENTARIOS - DEVOLUCION"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -232,9 +232,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "INVENTARIOS - ORDEN DE DISTRIBUCIÓN"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -260,9 +260,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "INVENTARIOS - ANÁLISIS DE LIQUIDACIÓN"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -288,9 +288,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "INVENTARIOS - ANÁLISIS DE STOCK"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -316,9 +316,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "INVENTARIOS - STOCK"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -344,9 +344,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "MANTENIMIENTO - SERIE DOCUMENTOS"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -430,9 +430,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "MANTENIMIENTO - CLIENTES"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -505,9 +505,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "MANTENIMIENTO - TIPO DE PRECIOS"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -529,9 +529,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "MANTENIMIENTO - TIPO DE CAMBIO"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -557,9 +557,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "MANTENIMIENTO - VENDEDORES"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -585,9 +585,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "MANTENIMIENTO - FORMA DE PAGO"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)
@@ -613,9 +613,9 @@ Partial Public Class Seguridad_DAO
             _Programa.Programa = "MANTENIMIENTO - ZONAS"
             _Programa.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(_Programa.Codigo, _Programa.IdModulo)
 
-            Dim _Detalle5 As New Erp_Programa_BE.DetalleBE
-            _Detalle5.IdAcceso = eTipoAcceso.Visualizar
-            _Detalles.Add(_Detalle5)
+            Dim _Detalle As New Erp_Programa_BE.DetalleBE
+            _Detalle.IdAcceso = eTipoAcceso.Visualizar
+            _Detalles.Add(_Detalle)
             _Programa.Detalles = _Detalles
             If _Programa.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(_Programa)

@@ -20,7 +20,7 @@ Partial Public Class Seguridad_DAO
         Try
             Dim objE As New Erp_Programa_BE
             Dim objD As Erp_Programa_BE.DetalleBE
-            Dim objLista01 As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
+            Dim objLista As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
 
             objE.Codigo = ePrograma.PROGRAMACION_TRANSFERENCIA '2088
             objE.IdModulo = eModulo.FINANZAS
@@ -34,44 +34,44 @@ Partial Public Class Seguridad_DAO
             ' with the last IdAcceso assigned.
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.CREAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.LEER
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.MODIFICAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ELIMINAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ANULAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.AUTORIZAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.REVERTIR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.IMPRIMIR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.EXPORTAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             ' Detalles receives the whole list built above, so the update branch is handed the
             ' complete set of accesses for the screen, not only those added since it was first
             ' registered.
-            objE.Detalles = objLista01
+            objE.Detalles = objLista
             ' Any IdPrograma not above zero counts as unregistered and leads to an insert. A
             ' positive value leads to an update of that screen, so a second run takes the update
             ' branch instead of inserting again.
@@ -97,7 +97,7 @@ Partial Public Class Seguridad_DAO
         Try
             Dim objE As New Erp_Programa_BE
             Dim objD As Erp_Programa_BE.DetalleBE
-            Dim objLista01 As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
+            Dim objLista As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
 
             objE.Codigo = ePrograma.REQUERIMIENTO_KARDEX '2089
             objE.IdModulo = eModulo.LOGISTICA
@@ -106,44 +106,44 @@ Partial Public Class Seguridad_DAO
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.CREAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.LEER
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.MODIFICAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             ' The requirement and document screens grant ELIMINAR_X_REFERENCIA where the transfer
             ' screen grants ELIMINAR.
             objD.IdAcceso = eTipoAcceso.ELIMINAR_X_REFERENCIA
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ANULAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.AUTORIZAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.VER_DETALLE
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.IMPRIMIR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             ' CONTROL_PENDIENTES appears only on the two requirements register screens.
             objD.IdAcceso = eTipoAcceso.CONTROL_PENDIENTES
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
-            objE.Detalles = objLista01
+            objE.Detalles = objLista
             If objE.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(objE)
             Else
@@ -162,7 +162,7 @@ Partial Public Class Seguridad_DAO
         Try
             Dim objE As New Erp_Programa_BE
             Dim objD As Erp_Programa_BE.DetalleBE
-            Dim objLista01 As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
+            Dim objLista As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
 
             objE.Codigo = ePrograma.REQUERIMIENTO_KARDEX '2089
             objE.IdModulo = eModulo.OBRA
@@ -171,41 +171,41 @@ Partial Public Class Seguridad_DAO
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.CREAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.LEER
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.MODIFICAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ELIMINAR_X_REFERENCIA
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ANULAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.AUTORIZAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.VER_DETALLE
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.IMPRIMIR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.CONTROL_PENDIENTES
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
-            objE.Detalles = objLista01
+            objE.Detalles = objLista
             If objE.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(objE)
             Else
@@ -224,7 +224,7 @@ Partial Public Class Seguridad_DAO
         Try
             Dim objE As New Erp_Programa_BE
             Dim objD As Erp_Programa_BE.DetalleBE
-            Dim objLista01 As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
+            Dim objLista As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
 
             objE.Codigo = ePrograma.RECEPCION_REQUERIMIENTO_KARDEX '2090
             objE.IdModulo = eModulo.LOGISTICA
@@ -233,35 +233,35 @@ Partial Public Class Seguridad_DAO
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.CREAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ANULAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.AUTORIZAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.IMPRIMIR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             ' JUSTIFICAR, INICIALIZAR_ESTADO and RECOMPRA appear only on the reception screens:
             ' the two requirement receptions and the FINANZAS reception of programmed documents.
             objD.IdAcceso = eTipoAcceso.JUSTIFICAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.INICIALIZAR_ESTADO
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.RECOMPRA
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
-            objE.Detalles = objLista01
+            objE.Detalles = objLista
             If objE.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(objE)
             Else
@@ -279,7 +279,7 @@ Partial Public Class Seguridad_DAO
         Try
             Dim objE As New Erp_Programa_BE
             Dim objD As Erp_Programa_BE.DetalleBE
-            Dim objLista01 As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
+            Dim objLista As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
 
             objE.Codigo = ePrograma.RECEPCION_REQUERIMIENTO_KARDEX '2090
             objE.IdModulo = eModulo.OBRA
@@ -288,33 +288,33 @@ Partial Public Class Seguridad_DAO
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.CREAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ANULAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.AUTORIZAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.IMPRIMIR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.JUSTIFICAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.INICIALIZAR_ESTADO
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.RECOMPRA
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
-            objE.Detalles = objLista01
+            objE.Detalles = objLista
             If objE.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(objE)
             Else
@@ -332,7 +332,7 @@ Partial Public Class Seguridad_DAO
         Try
             Dim objE As New Erp_Programa_BE
             Dim objD As Erp_Programa_BE.DetalleBE
-            Dim objLista01 As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
+            Dim objLista As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
 
             objE.Codigo = ePrograma.DOCUMENTOS_RECEPCIONADOS '2091
             objE.IdModulo = eModulo.OBRA
@@ -341,30 +341,30 @@ Partial Public Class Seguridad_DAO
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.CREAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.LEER
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.MODIFICAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ELIMINAR_X_REFERENCIA
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ANULAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.AUTORIZAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
 
-            objE.Detalles = objLista01
+            objE.Detalles = objLista
             If objE.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(objE)
             Else
@@ -382,7 +382,7 @@ Partial Public Class Seguridad_DAO
         Try
             Dim objE As New Erp_Programa_BE
             Dim objD As Erp_Programa_BE.DetalleBE
-            Dim objLista01 As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
+            Dim objLista As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
 
             objE.Codigo = ePrograma.DOCUMENTOS_RECEPCIONADOS '2091
             objE.IdModulo = eModulo.LOGISTICA
@@ -391,29 +391,29 @@ Partial Public Class Seguridad_DAO
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.CREAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.LEER
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.MODIFICAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ELIMINAR_X_REFERENCIA
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ANULAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.AUTORIZAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
-            objE.Detalles = objLista01
+            objE.Detalles = objLista
             If objE.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(objE)
             Else
@@ -432,7 +432,7 @@ Partial Public Class Seguridad_DAO
         Try
             Dim objE As New Erp_Programa_BE
             Dim objD As Erp_Programa_BE.DetalleBE
-            Dim objLista01 As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
+            Dim objLista As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
 
             objE.Codigo = ePrograma.PROGRAMACION_DOCUMENTOS_RECEPCIONADOS '2092
             objE.IdModulo = eModulo.OBRA
@@ -441,41 +441,41 @@ Partial Public Class Seguridad_DAO
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.CREAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.LEER
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.MODIFICAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ELIMINAR_X_REFERENCIA
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ANULAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.AUTORIZAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.VER_DETALLE
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.PROGRAMAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.IMPRIMIR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
-            objE.Detalles = objLista01
+            objE.Detalles = objLista
             If objE.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(objE)
             Else
@@ -493,7 +493,7 @@ Partial Public Class Seguridad_DAO
         Try
             Dim objE As New Erp_Programa_BE
             Dim objD As Erp_Programa_BE.DetalleBE
-            Dim objLista01 As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
+            Dim objLista As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
 
             objE.Codigo = ePrograma.PROGRAMACION_DOCUMENTOS_RECEPCIONADOS '2092
             objE.IdModulo = eModulo.LOGISTICA
@@ -502,41 +502,41 @@ Partial Public Class Seguridad_DAO
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.CREAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.LEER
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.MODIFICAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ELIMINAR_X_REFERENCIA
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ANULAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.AUTORIZAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.VER_DETALLE
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.PROGRAMAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.IMPRIMIR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
-            objE.Detalles = objLista01
+            objE.Detalles = objLista
             If objE.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(objE)
             Else
@@ -555,7 +555,7 @@ Partial Public Class Seguridad_DAO
         Try
             Dim objE As New Erp_Programa_BE
             Dim objD As Erp_Programa_BE.DetalleBE
-            Dim objLista01 As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
+            Dim objLista As List(Of Erp_Programa_BE.DetalleBE) = New List(Of Erp_Programa_BE.DetalleBE)
 
             objE.Codigo = ePrograma.RECEPCION_DOCUMENTOS_PROGRAMADOS '2093
             objE.IdModulo = eModulo.FINANZAS
@@ -564,34 +564,34 @@ Partial Public Class Seguridad_DAO
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.CREAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.ANULAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.AUTORIZAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.IMPRIMIR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.JUSTIFICAR
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.INICIALIZAR_ESTADO
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
             objD = New Erp_Programa_BE.DetalleBE
             objD.IdAcceso = eTipoAcceso.RECOMPRA
-            objLista01.Add(objD)
+            objLista.Add(objD)
 
 
-            objE.Detalles = objLista01
+            objE.Detalles = objLista
             If objE.IdPrograma > 0 Then
                 Return Erp_Programa_DAO.Actualiza(objE)
             Else
