@@ -15,9 +15,9 @@ Partial Public Class Documento_Transaccion_DAO
         Dim db As SqlDatabase = New SqlDatabase(General.Conexion)
         Count = 0
 
-        Dim somefailure As Boolean
+        Dim loteEnviado As Boolean
         Dim SecuenciaCab As Integer = 0
-        Dim indwrite As Integer = 0
+        Dim lineasEnLote As Integer = 0
         Dim i As Integer = 0
         Dim SecuenciaLinea As String
         Dim strsql As String
@@ -154,7 +154,7 @@ Partial Public Class Documento_Transaccion_DAO
                                 For Each BE_D As Documento_Transaccion_BE.DetalleBE In BE.Detalles
 
                                     SecuenciaCab = SecuenciaCab + 1
-                                    indwrite = indwrite + 1
+                                    lineasEnLote = lineasEnLote + 1
                                     SecuenciaLinea = SecuenciaLinea & "INSERT INTO detalle_documento (" & "codigo_empresa" & _
                                                                                 ",codigo_transaccion" & _
                                                                                 ",idtransaccion,secuencia," & _
@@ -219,17 +219,17 @@ Partial Public Class Documento_Transaccion_DAO
                                                 "" & "); "
 
                                     If BE.Detalles.Count > 1000 Then
-                                        If indwrite = 1000 Then
+                                        If lineasEnLote = 1000 Then
                                             DbCommand1 = db.GetSqlStringCommand(SecuenciaLinea)
                                             DbCommand1.CommandTimeout = 100000000
                                             db.ExecuteNonQuery(DbCommand1, cm)
 
                                             SecuenciaLinea = Nothing
-                                            indwrite = 0
+                                            lineasEnLote = 0
                                             DbCommand1.Dispose()
-                                            somefailure = True
+                                            loteEnviado = True
                                         Else
-                                            somefailure = False
+                                            loteEnviado = False
                                         End If
 
                                     End If
@@ -240,7 +240,7 @@ Partial Public Class Documento_Transaccion_DAO
                                 If Not lineasOk Then
                                     DbCommand1 = db.GetSqlStringCommand(SecuenciaLinea)
                                     DbCommand1.CommandTimeout = 100000000
-                                    lineasOk = (db.ExecuteNonQuery(DbCommand1, cm) = indwrite Or somefailure = True)
+                                    lineasOk = (db.ExecuteNonQuery(DbCommand1, cm) = lineasEnLote Or loteEnviado = True)
                                 End If
                                 If lineasOk Then
                                     If Documento_Serie_DAO.Actualiza_Numero_Actual(BE.Numero_Serie, BE.Codigo_Documento, BE.Numero_Documento, cm, BE.idempresa, "", 0) Then

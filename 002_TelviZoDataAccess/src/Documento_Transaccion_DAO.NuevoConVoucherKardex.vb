@@ -9,11 +9,11 @@ Partial Public Class Documento_Transaccion_DAO
 
     Public Shared Function Nuevo(ByVal BE As Documento_Transaccion_BE, ByVal Be_Vou As Voucher_BE, ByVal BE_Kardex As Kardex_BE) As Integer
         Dim db As SqlDatabase = New SqlDatabase(General.Conexion)
-        Dim dbTrans As DbCommand
+        Dim cmd As DbCommand
         Dim sSQL As String
-        Dim cAct As Integer = 0
+        Dim nIdTransaccion As Integer = 0
         Dim idDetalleOK As Integer = 0
-        Dim idDetalle As Integer = 0
+        Dim idKardex As Integer = 0
         Dim idVoucher As Integer = 0
         Try
             Using dbCnx As DbConnection = db.CreateConnection()
@@ -171,54 +171,54 @@ Partial Public Class Documento_Transaccion_DAO
                               "'" & BE.Flag_Calculo_Manual & "','" & BE.Importe_Neto_Cobrar & "'," & _
                               "'" & "S" & "')"
 
-                            dbTrans = db.GetSqlStringCommand(sSQL)
-                            dbTrans.CommandTimeout = 100000000
-                            db.AddInParameter(dbTrans, "@codigo_documento", DbType.String, "" & BE.Codigo_Documento)
-                            db.AddInParameter(dbTrans, "@autorizacion", DbType.String, "" & BE.Autorizacion)
-                            db.AddInParameter(dbTrans, "@numero_documento", DbType.String, "" & BE.Numero_Documento)
-                            db.AddInParameter(dbTrans, "@codigo_moneda", DbType.String, "" & BE.Codigo_Moneda)
-                            db.AddInParameter(dbTrans, "@direccion_entrega", DbType.String, "" & BE.Direccion_Entrega)
-                            db.AddInParameter(dbTrans, "@codigo_forpag", DbType.String, "" & BE.Codigo_ForPag)
-                            db.AddInParameter(dbTrans, "@documento_referencia", DbType.String, "" & BE.Documento_Referencia)
-                            db.AddInParameter(dbTrans, "@nombre", DbType.String, "" & BE.Nombre)
-                            db.AddInParameter(dbTrans, "@direccion", DbType.String, "" & BE.Direccion)
-                            db.AddInParameter(dbTrans, "@telefono", DbType.String, "" & BE.Telefono)
-                            db.AddInParameter(dbTrans, "@correo_electronico", DbType.String, "" & BE.Correo_Electronico)
-                            db.AddInParameter(dbTrans, "@identidad", DbType.String, "" & BE.Identidad)
-                            db.AddInParameter(dbTrans, "@codigo_documento_pos", DbType.String, "" & BE.Codigo_Documento_Pos)
-                            db.AddInParameter(dbTrans, "@usuario_creacion", DbType.String, "" & IIf(BE.Usuario_Creacion = "", ConfigurationManager.AppSettings("usuario_id"), BE.Usuario_Creacion))
-                            db.AddInParameter(dbTrans, "@maquina_creacion", DbType.String, "" & IIf(BE.Maquina_Creacion = "", Maquina(), BE.Maquina_Creacion))
-                            db.AddInParameter(dbTrans, "@codigo_cars", DbType.String, "" & BE.Codigo_Cars)
-                            db.AddInParameter(dbTrans, "@codigo_detraccion", DbType.String, "" & BE.Codigo_Detraccion)
-                            If db.ExecuteNonQuery(dbTrans, dbTx) >= 1 Then
-                                dbTrans.Dispose()
+                            cmd = db.GetSqlStringCommand(sSQL)
+                            cmd.CommandTimeout = 100000000
+                            db.AddInParameter(cmd, "@codigo_documento", DbType.String, "" & BE.Codigo_Documento)
+                            db.AddInParameter(cmd, "@autorizacion", DbType.String, "" & BE.Autorizacion)
+                            db.AddInParameter(cmd, "@numero_documento", DbType.String, "" & BE.Numero_Documento)
+                            db.AddInParameter(cmd, "@codigo_moneda", DbType.String, "" & BE.Codigo_Moneda)
+                            db.AddInParameter(cmd, "@direccion_entrega", DbType.String, "" & BE.Direccion_Entrega)
+                            db.AddInParameter(cmd, "@codigo_forpag", DbType.String, "" & BE.Codigo_ForPag)
+                            db.AddInParameter(cmd, "@documento_referencia", DbType.String, "" & BE.Documento_Referencia)
+                            db.AddInParameter(cmd, "@nombre", DbType.String, "" & BE.Nombre)
+                            db.AddInParameter(cmd, "@direccion", DbType.String, "" & BE.Direccion)
+                            db.AddInParameter(cmd, "@telefono", DbType.String, "" & BE.Telefono)
+                            db.AddInParameter(cmd, "@correo_electronico", DbType.String, "" & BE.Correo_Electronico)
+                            db.AddInParameter(cmd, "@identidad", DbType.String, "" & BE.Identidad)
+                            db.AddInParameter(cmd, "@codigo_documento_pos", DbType.String, "" & BE.Codigo_Documento_Pos)
+                            db.AddInParameter(cmd, "@usuario_creacion", DbType.String, "" & IIf(BE.Usuario_Creacion = "", ConfigurationManager.AppSettings("usuario_id"), BE.Usuario_Creacion))
+                            db.AddInParameter(cmd, "@maquina_creacion", DbType.String, "" & IIf(BE.Maquina_Creacion = "", Maquina(), BE.Maquina_Creacion))
+                            db.AddInParameter(cmd, "@codigo_cars", DbType.String, "" & BE.Codigo_Cars)
+                            db.AddInParameter(cmd, "@codigo_detraccion", DbType.String, "" & BE.Codigo_Detraccion)
+                            If db.ExecuteNonQuery(cmd, dbTx) >= 1 Then
+                                cmd.Dispose()
 
                                 sSQL = ""
                                 sSQL = "SELECT @@IDENTITY"
-                                dbTrans = db.GetSqlStringCommand(sSQL)
-                                dbTrans.CommandTimeout = 100000000
-                                cAct = CInt(db.ExecuteScalar(dbTrans, dbTx))
-                                idVoucher = Voucher_DAO.Nuevo(Be_Vou, 0, 0, "", "", 0, 0, cAct, 0, 0, 0, 0, False, 0, dbTx, dbCnx, 0, 0, 0, 0, 0)
+                                cmd = db.GetSqlStringCommand(sSQL)
+                                cmd.CommandTimeout = 100000000
+                                nIdTransaccion = CInt(db.ExecuteScalar(cmd, dbTx))
+                                idVoucher = Voucher_DAO.Nuevo(Be_Vou, 0, 0, "", "", 0, 0, nIdTransaccion, 0, 0, 0, 0, False, 0, dbTx, dbCnx, 0, 0, 0, 0, 0)
 
                                 If idVoucher > 0 Or (idVoucher = 0 And IsNothing(Be_Vou) = True) Then
-                                    dbTrans.Dispose()
+                                    cmd.Dispose()
                                     sSQL = ""
                                     sSQL = "UPDATE cabecera_documento SET " & _
                                        "idvoucher=" & IIf(idVoucher = 0, "NULL", "'" & idVoucher & "'") & " " & _
-                                       "WHERE idtransaccion='" & cAct & "'"
-                                    dbTrans = db.GetSqlStringCommand(sSQL)
-                                    dbTrans.CommandTimeout = 100000000
-                                    If db.ExecuteNonQuery(dbTrans, dbTx) >= 1 Then
-                                        idDetalle = Kardex_DAO.Nuevo(BE_Kardex, cAct, dbTx)
-                                        If idDetalle > 0 Or (idDetalle = 0 And IsNothing(BE_Kardex) = True) Then
-                                            dbTrans.Dispose()
+                                       "WHERE idtransaccion='" & nIdTransaccion & "'"
+                                    cmd = db.GetSqlStringCommand(sSQL)
+                                    cmd.CommandTimeout = 100000000
+                                    If db.ExecuteNonQuery(cmd, dbTx) >= 1 Then
+                                        idKardex = Kardex_DAO.Nuevo(BE_Kardex, nIdTransaccion, dbTx)
+                                        If idKardex > 0 Or (idKardex = 0 And IsNothing(BE_Kardex) = True) Then
+                                            cmd.Dispose()
                                             sSQL = ""
                                             sSQL = "UPDATE cabecera_documento SET " & _
-                                            "idkardex=" & IIf(idDetalle = 0, "NULL", "'" & idDetalle & "'") & " " & _
-                                            "WHERE idtransaccion='" & cAct & "'"
-                                            dbTrans = db.GetSqlStringCommand(sSQL)
-                                            dbTrans.CommandTimeout = 100000000
-                                            If db.ExecuteNonQuery(dbTrans, dbTx) >= 1 Then
+                                            "idkardex=" & IIf(idKardex = 0, "NULL", "'" & idKardex & "'") & " " & _
+                                            "WHERE idtransaccion='" & nIdTransaccion & "'"
+                                            cmd = db.GetSqlStringCommand(sSQL)
+                                            cmd.CommandTimeout = 100000000
+                                            If db.ExecuteNonQuery(cmd, dbTx) >= 1 Then
                                                 Dim detSQLFinal As String = ""
                                                 Dim filasDetalle As Integer = 0
                                                 For Each Det As Documento_Transaccion_BE.DetalleBE In BE.Detalles
@@ -250,7 +250,7 @@ Partial Public Class Documento_Transaccion_DAO
                                                     "area_trabajo_gasto_aprobacion," & _
                                                     "codigo_usuario_gasto_aprobacion," & _
                                                     "dh,referencia_detalle) " & _
-                                                    "VALUES ('" & cAct & "','" & Det.Secuencia & "'," & _
+                                                    "VALUES ('" & nIdTransaccion & "','" & Det.Secuencia & "'," & _
                                                     "@codigo_producto,'" & Det.Cantidad & "'," & _
                                                     "'" & Det.Precio_Unitario & "','" & Det.Porc_Descuento & "'," & _
                                                     "'" & Det.Importe_Total & "','" & "01" & "'," & _
@@ -276,25 +276,25 @@ Partial Public Class Documento_Transaccion_DAO
                                                     "" & IIf(Det.Codigo_Usuario_Gasto_Aprobacion = "", "NULL", "@codigo_usuario_gasto_aprobacion") & "," & _
                                                     "@dh,@referencia_detalle); "
 
-                                                    dbTrans = db.GetSqlStringCommand(detSQLFinal)
-                                                    dbTrans.CommandTimeout = 100000000
-                                                    db.AddInParameter(dbTrans, "@codigo_producto", DbType.String, "" & Det.Codigo_Producto)
-                                                    db.AddInParameter(dbTrans, "@codigo_unimed", DbType.String, "" & Det.Codigo_UniMed)
-                                                    db.AddInParameter(dbTrans, "@placa_afiliado", DbType.String, "" & Det.Placa_Afiliado)
-                                                    db.AddInParameter(dbTrans, "@cuenta", DbType.String, "" & Det.Cuenta)
-                                                    db.AddInParameter(dbTrans, "@partida", DbType.String, "" & Det.Partida)
-                                                    db.AddInParameter(dbTrans, "@centro_costo", DbType.String, "" & Det.Centro_Costo)
-                                                    db.AddInParameter(dbTrans, "@codigo_usuario_gasto_aprobacion", DbType.String, "" & Det.Codigo_Usuario_Gasto_Aprobacion)
-                                                    db.AddInParameter(dbTrans, "@dh", DbType.String, "" & Det.DH)
-                                                    db.AddInParameter(dbTrans, "@referencia_detalle", DbType.String, "" & Det.Referencia_Detalle)
-                                                    filasDetalle += db.ExecuteNonQuery(dbTrans, dbTx)
-                                                    dbTrans.Dispose()
+                                                    cmd = db.GetSqlStringCommand(detSQLFinal)
+                                                    cmd.CommandTimeout = 100000000
+                                                    db.AddInParameter(cmd, "@codigo_producto", DbType.String, "" & Det.Codigo_Producto)
+                                                    db.AddInParameter(cmd, "@codigo_unimed", DbType.String, "" & Det.Codigo_UniMed)
+                                                    db.AddInParameter(cmd, "@placa_afiliado", DbType.String, "" & Det.Placa_Afiliado)
+                                                    db.AddInParameter(cmd, "@cuenta", DbType.String, "" & Det.Cuenta)
+                                                    db.AddInParameter(cmd, "@partida", DbType.String, "" & Det.Partida)
+                                                    db.AddInParameter(cmd, "@centro_costo", DbType.String, "" & Det.Centro_Costo)
+                                                    db.AddInParameter(cmd, "@codigo_usuario_gasto_aprobacion", DbType.String, "" & Det.Codigo_Usuario_Gasto_Aprobacion)
+                                                    db.AddInParameter(cmd, "@dh", DbType.String, "" & Det.DH)
+                                                    db.AddInParameter(cmd, "@referencia_detalle", DbType.String, "" & Det.Referencia_Detalle)
+                                                    filasDetalle += db.ExecuteNonQuery(cmd, dbTx)
+                                                    cmd.Dispose()
                                                 Next
 
                                                 If filasDetalle = idDetalleOK Then
                                                     If Documento_Serie_DAO.Actualiza_Numero_Actual(BE.Numero_Serie, BE.Codigo_Documento, Documento_Serie_DAO.Obtener_Variable(BE.Numero_Serie, BE.Codigo_Documento, "idauditoria"), BE.Numero_Documento, dbTx) Then
                                                         dbTx.Commit()
-                                                        Return cAct
+                                                        Return nIdTransaccion
                                                     End If
                                                 End If
                                             End If

@@ -227,12 +227,12 @@ Partial Public Class Documento_Transaccion_DAO
                 Dim _Queja As New SPM.GenerarPDF
 
                 _Queja.fnGeneraPDF(NOMBREARCHIVO, ds)
-                Dim _GnerarXML As New SPM.GenerarXML
+                Dim _GenerarXML As New SPM.GenerarXML
 
                 Dim _XML As String = System.Configuration.ConfigurationManager.AppSettings("XML").ToString
-                _GnerarXML.fnXmL(NOMBREARCHIVO, ds)
+                _GenerarXML.fnXmL(NOMBREARCHIVO, ds)
 
-                Dim _Resumenes As SPM.cArchivoHDoc = _GnerarXML.ActualizarZIP_BD(NOMBREARCHIVO, ds)
+                Dim _Resumenes As SPM.cArchivoHDoc = _GenerarXML.ActualizarZIP_BD(NOMBREARCHIVO, ds)
                 sql = "Insert Into torberio_cpe.dbo.HDocumento   	(IDDocumento,   	cFechaEmision,   	vcFirmaDigital, 	    vcFR_SIG, 	    vcRazonSocialEmisor,  	    vcNombreComercialEmisor, 	    cRucEmisor,  	    cTipoDocumentoEmisor,  	    cNumeroDocumento, 	    cCodigoTipoNota, 	    vcRucAdquiriente, 	    cTipoDocumentoAdquiriente,	    vcRazonSocialAdquiriente,	    vcMotivoSustento,	    cCodigoTipoMontoGravado,	    vcMontoGravado,	    cCodigoTipoMontoInafecto,	    vcMontoInafecto,	    cCodigoTipoMontoExonerado,	    vcMontoExonerado,	    cCodigoTipoMontoGratuito,	    vcMontoGratuito,	    vcImporteTotal,	    vcSerieNumeroDocumentoModifica,	    vcTipoDocumentoModifica,	    cTipoMoneda,	    cVersionUBL,	    cVersionEstructuraDocumento, 	    cEstado,							    dtFechaCreacion,	    dtFechaProceso,	    dtFechaEnvioEMail,	    vcNomArchivo,	    vcDireccionAdquiriente, 	    vcOtrosCargos, 	    cCodigoTipoMontoDescuento,	    vcMontoDescuento,	    cUbigeo,	    cResumen,	    cAnulado,	    nTipCam,	    Porc_Impuesto,ArchivoZIP,ArchivoXML,ArchivoPDF, vcOrdenCompra)	Values	(" & HDocumento.IDDocumento & ",	" & _
                                  "	CONVERT(DATE,'" & HDocumento.cFechaEmision & "'),	" & _
                                  "'" & HDocumento.vcFR_SIG.Trim.Trim & "',	" & _

@@ -19,9 +19,9 @@ Partial Public Class Documento_Transaccion_DAO
         Dim cmdX As System.Data.Common.DbCommand
         Dim SQLString As String
         Dim ITEMS As Integer = 0
-        Dim Id_Indexador As Integer = 0
+        Dim nIdTransaccion As Integer = 0
         Dim MiCodigo_Transaccion As Integer
-        Dim oVoucherMaxReg As Integer = 0
+        Dim idVoucher As Integer = 0
         Dim IdKardex As Integer = 0
         Dim bkardex As Kardex_BE
         Dim bkardexd As Kardex_BE.DetalleBE
@@ -107,13 +107,13 @@ Partial Public Class Documento_Transaccion_DAO
                     SQLString = "SELECT @@IDENTITY"
                     cmdX = db.GetSqlStringCommand(SQLString)
                     cmdX.CommandTimeout = 100000000
-                    Id_Indexador = db.ExecuteScalar(cmdX, transaction)
+                    nIdTransaccion = db.ExecuteScalar(cmdX, transaction)
 
-                    BE.IdTransaccion = Id_Indexador
+                    BE.IdTransaccion = nIdTransaccion
                     If CredencialSistema = eCredencial.SPOS2 Then
                         If BEMovimiento.Count > 0 Then
                             If BEMovimiento(0).flag_predeterminado = "S" Then
-                                BEMovimiento(0).idtransaccion = Id_Indexador
+                                BEMovimiento(0).idtransaccion = nIdTransaccion
                                 BEMovimiento(0).idauditoria = BE.IdAuditoria
 
                                 Documento_Transaccion_DAO.Nuevo_Movimiento(BEMovimiento, 0, 0, 0, 0, False, transaction)
@@ -123,7 +123,7 @@ Partial Public Class Documento_Transaccion_DAO
 
                         If Not IsNothing(BEMovimiento) AndAlso BEMovimiento.Count > 0 Then
                             If BE.idcanal = 9 Then
-                                BEMovimiento(0).idtransaccion = Id_Indexador
+                                BEMovimiento(0).idtransaccion = nIdTransaccion
                                 BEMovimiento(0).idauditoria = BE.IdAuditoria
                                 BEMovimiento(0).codigo_transaccion = MiCodigo_Transaccion
                             End If
@@ -132,14 +132,14 @@ Partial Public Class Documento_Transaccion_DAO
                     End If
 
                     If Not IsNothing(Be_Vou) Then
-                        oVoucherMaxReg = Voucher_DAO.Nuevo(Be_Vou, 0, 0, "", "", 0, 0, Id_Indexador, 0, 0, 0, 0, False, transaction)
+                        idVoucher = Voucher_DAO.Nuevo(Be_Vou, 0, 0, "", "", 0, 0, nIdTransaccion, 0, 0, 0, 0, False, transaction)
                     End If
                     'Actualiza Voucher
-                    If oVoucherMaxReg > 0 Or (oVoucherMaxReg = 0 And IsNothing(Be_Vou)) Then
+                    If idVoucher > 0 Or (idVoucher = 0 And IsNothing(Be_Vou)) Then
                         cmdX.Dispose()
                         SQLString = ""
-                        SQLString = "UPDATE cabecera_documento SET idvoucher=" & IIf(oVoucherMaxReg = 0, "NULL", "'" & oVoucherMaxReg & "'") & " " & _
-                                                "WHERE idtransaccion='" & Id_Indexador & "'"
+                        SQLString = "UPDATE cabecera_documento SET idvoucher=" & IIf(idVoucher = 0, "NULL", "'" & idVoucher & "'") & " " & _
+                                                "WHERE idtransaccion='" & nIdTransaccion & "'"
                         cmdX = db.GetSqlStringCommand(SQLString)
                         cmdX.CommandTimeout = 100000000
                         If db.ExecuteNonQuery(cmdX, transaction) >= 1 Then
@@ -364,7 +364,7 @@ Partial Public Class Documento_Transaccion_DAO
                                     For Each kar In listakas_consig
                                         bkardex = New Kardex_BE
                                         bkardex = kar
-                                        bkardex.Idtransaccion = Id_Indexador
+                                        bkardex.Idtransaccion = nIdTransaccion
                                         bkardex.IdAlmacen = IdAlmacen_venta
                                         bkardex.Idalmacen_destino = 0
                                         bkardex.Codigo_Documento = "008"
@@ -386,7 +386,7 @@ Partial Public Class Documento_Transaccion_DAO
 
                                         bkardexd.Valor_manual = "N"
 
-                                        bkardexd.idtransaccion = Id_Indexador
+                                        bkardexd.idtransaccion = nIdTransaccion
 
                                         subtotal = b.Importe_SubTotal * (kd.Costo_porcentaje / 100)
 
@@ -408,7 +408,7 @@ Partial Public Class Documento_Transaccion_DAO
 
                                     '****************************INSERTANDO CABERA DEL KARDEX*********************************************
 
-                                    IdKardex = Kardex_DAO.Nuevo_Online(BE_Kardex, Id_Indexador, transaction, Nothing)
+                                    IdKardex = Kardex_DAO.Nuevo_Online(BE_Kardex, nIdTransaccion, transaction, Nothing)
 
                                     listakas = New List(Of Kardex_BE)
                                     listakasd = New List(Of Kardex_BE.DetalleBE)
@@ -428,7 +428,7 @@ Partial Public Class Documento_Transaccion_DAO
                                 For Each kar In listakas_consig
                                     bkardex = New Kardex_BE
                                     bkardex = kar
-                                    bkardex.Idtransaccion = Id_Indexador
+                                    bkardex.Idtransaccion = nIdTransaccion
                                     bkardex.IdAlmacen = IdAlmacen_venta
                                     bkardex.Codigo_Documento = "008"
 
@@ -448,7 +448,7 @@ Partial Public Class Documento_Transaccion_DAO
                                 For Each det In BE_Kardex.Detalles
                                     bkardexd = New Kardex_BE.DetalleBE
                                     bkardexd = det
-                                    bkardexd.idtransaccion = Id_Indexador
+                                    bkardexd.idtransaccion = nIdTransaccion
                                     bkardexd.Valor_manual = "N"
 
                                     bkardexd.IdPersona = pers_consignacion
@@ -475,7 +475,7 @@ Partial Public Class Documento_Transaccion_DAO
                                 BE_Kardex = listakas(0)
                                 BE_Kardex.Detalles = listakasd
                                 '****************************INSERTANDO CABERA DEL KARDEX*********************************************
-                                IdKardex = Kardex_DAO.Nuevo_Online(BE_Kardex, Id_Indexador, transaction, Nothing)
+                                IdKardex = Kardex_DAO.Nuevo_Online(BE_Kardex, nIdTransaccion, transaction, Nothing)
 
                                 listakas = New List(Of Kardex_BE)
                                 listakasd = New List(Of Kardex_BE.DetalleBE)
@@ -487,7 +487,7 @@ Partial Public Class Documento_Transaccion_DAO
                                 cmdX.Dispose()
                                 SQLString = ""
                                 SQLString = "UPDATE cabecera_documento SET idkardex=" & IIf(IdKardex = 0, "NULL", "'" & IdKardex & "'") & " " & _
-                                                        "WHERE idtransaccion='" & Id_Indexador & "'"
+                                                        "WHERE idtransaccion='" & nIdTransaccion & "'"
                                 cmdX = db.GetSqlStringCommand(SQLString)
                                 cmdX.CommandTimeout = 100000000
                                 If db.ExecuteNonQuery(cmdX, transaction) >= 1 Then
@@ -499,7 +499,7 @@ Partial Public Class Documento_Transaccion_DAO
                                     For Each b In BE.Detalles
                                         ITEMS += 1
                                         SQLString_S = SQLString_S + (" (" & "'0" & IIf(BE.idempresa = 0, System.Configuration.ConfigurationManager.AppSettings("idempresa"), BE.idempresa) & "'" & "," & _
-                                            "" & "'" & MiCodigo_Transaccion & "'" & "," & "'" & Id_Indexador & "','" & b.Secuencia & "'," & _
+                                            "" & "'" & MiCodigo_Transaccion & "'" & "," & "'" & nIdTransaccion & "','" & b.Secuencia & "'," & _
                                             "" & "@codigo_producto" & ITEMS & ",'" & b.Cantidad & "'," & _
                                             "" & "'" & b.Precio_Unitario & "','" & b.Porc_Descuento & "'," & _
                                             "" & "'" & b.Importe_Total & "','01'," & _
@@ -558,7 +558,7 @@ Partial Public Class Documento_Transaccion_DAO
                                             Dim fila As Integer = 0
                                             For Each b In BE.Detalles
                                                 fila += 1
-                                                If b.idkardex <> 0 Then SQLString = SQLString & "INSERT INTO detalle_kardex_facturacion (idtransaccion,idkardex,codigo_producto,cantidad) values(" & Id_Indexador & "," & b.idkardex & ",@codigo_producto" & fila & ",'" & b.Cantidad & "');"
+                                                If b.idkardex <> 0 Then SQLString = SQLString & "INSERT INTO detalle_kardex_facturacion (idtransaccion,idkardex,codigo_producto,cantidad) values(" & nIdTransaccion & "," & b.idkardex & ",@codigo_producto" & fila & ",'" & b.Cantidad & "');"
                                             Next
 
 
@@ -578,8 +578,8 @@ Partial Public Class Documento_Transaccion_DAO
                                         dt_pedido.AcceptChanges()
 
                                         For Each b In BE.Detalles
-                                            Dim filles As DataRow() = dt_pedido.Select("idpedido='" & b.idpedido & "'")
-                                            If filles.Count = 0 Then
+                                            Dim filas As DataRow() = dt_pedido.Select("idpedido='" & b.idpedido & "'")
+                                            If filas.Count = 0 Then
                                                 Dim drpedido As DataRow = dt_pedido.NewRow()
                                                 drpedido("idpedido") = b.idpedido
                                                 dt_pedido.Rows.Add(drpedido)
@@ -613,30 +613,30 @@ Partial Public Class Documento_Transaccion_DAO
 
                                             Dim ValesConsumo_Local As New ValesConsumo_BE
 
-                                            Dim vales_Locall As List(Of Documento_Transaccion_BE.Vales_AplicadosBE) = JsonConvert.DeserializeObject(Of List(Of Documento_Transaccion_BE.Vales_AplicadosBE))(BE.Vales)
+                                            Dim vales_Local As List(Of Documento_Transaccion_BE.Vales_AplicadosBE) = JsonConvert.DeserializeObject(Of List(Of Documento_Transaccion_BE.Vales_AplicadosBE))(BE.Vales)
 
                                             Dim oMotorPromocion_DAO As New MotorPromociones_DAO
 
-                                            Dim obecabera As New DocumentoVenta_BE.CabeceraDocumentoDetalleDescuento
+                                            Dim descuentoDetalle As New DocumentoVenta_BE.CabeceraDocumentoDetalleDescuento
                                             Dim dttabla As New DataTable
 
                                             dttabla = oMotorPromocion_DAO.TraerDatosVistaValesArrowON("")
 
-                                            For Each item In vales_Locall
+                                            For Each item In vales_Local
 
                                                 If dttabla.Select("NUMERO_VALE='" & item.numero_vale & "'").Count > 0 Then
                                                     Dim dr() As DataRow = dttabla.Select("NUMERO_VALE='" & item.numero_vale & "'")
                                                     For Each drow As DataRow In dr
                                                         If drow("FLAG_GENERICO") = "S" Then
-                                                            obecabera.idmotor = Integer.Parse(drow("IDMOTOR").ToString)
-                                                            obecabera.idtransaccion = BE.IdTransaccion
-                                                            obecabera.importe_descuento = item.importe_aplicado
-                                                            obecabera.importe_descuento1 = item.importe_aplicado
-                                                            obecabera.PROCENTAJE1 = Decimal.Parse(drow("PORC_VALE").ToString)
-                                                            obecabera.importe_descuento2 = 0
-                                                            obecabera.PROCENTAJE2 = 0
-                                                            obecabera.cantidad = 0
-                                                            DocumentoVentaDAO.InsertCabeceraDocumentoDetalleDsto(obecabera, transaction)
+                                                            descuentoDetalle.idmotor = Integer.Parse(drow("IDMOTOR").ToString)
+                                                            descuentoDetalle.idtransaccion = BE.IdTransaccion
+                                                            descuentoDetalle.importe_descuento = item.importe_aplicado
+                                                            descuentoDetalle.importe_descuento1 = item.importe_aplicado
+                                                            descuentoDetalle.PROCENTAJE1 = Decimal.Parse(drow("PORC_VALE").ToString)
+                                                            descuentoDetalle.importe_descuento2 = 0
+                                                            descuentoDetalle.PROCENTAJE2 = 0
+                                                            descuentoDetalle.cantidad = 0
+                                                            DocumentoVentaDAO.InsertCabeceraDocumentoDetalleDsto(descuentoDetalle, transaction)
                                                         End If
                                                     Next
 
@@ -655,7 +655,7 @@ Partial Public Class Documento_Transaccion_DAO
                                     End If
 
 
-                                    Return Id_Indexador
+                                    Return nIdTransaccion
                                 End If
                             End If
                         End If
