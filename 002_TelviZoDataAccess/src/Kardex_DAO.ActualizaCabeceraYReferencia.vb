@@ -203,7 +203,7 @@ Partial Public Class Kardex_DAO
         Dim cmd As DbCommand
         Dim cmdd As DbCommand
         Dim str As String
-        Dim sse As String
+        Dim sqlDetalle As String
         Dim k As Integer = 0
         Dim prms As New List(Of SqlParameter)
 
@@ -291,12 +291,12 @@ Partial Public Class Kardex_DAO
                                 ' Every existing line of the movement is removed before
                                 ' reinsertion. The delete count is not checked, because the header
                                 ' may have had no lines.
-                                sse = "DELETE FROM detalle_kardex WHERE idkardex='" & BE.IdKardex & "'"
+                                sqlDetalle = "DELETE FROM detalle_kardex WHERE idkardex='" & BE.IdKardex & "'"
 
-                                cmdd = dp.GetSqlStringCommand(sse)
+                                cmdd = dp.GetSqlStringCommand(sqlDetalle)
                                 cmdd.CommandTimeout = 100000000
                                 dp.ExecuteNonQuery(cmdd, tr)
-                                sse = ""
+                                sqlDetalle = ""
 
                                 cmdd.Dispose()
 
@@ -306,7 +306,7 @@ Partial Public Class Kardex_DAO
                                 ' of its own.
                                 For Each de In BE.Detalles
                                     k += 1
-                                    sse &= "INSERT INTO detalle_kardex (" &
+                                    sqlDetalle &= "INSERT INTO detalle_kardex (" &
                                     "secuencia" &
                                     ",idmovimiento," &
                                     "fecha" &
@@ -358,7 +358,7 @@ Partial Public Class Kardex_DAO
                                     prms.Add(New SqlParameter("@gu" & k, SqlDbType.VarChar) With {.Value = If(de.Idguia, "")})
 
                                 Next
-                                cmdd = dp.GetSqlStringCommand(sse)
+                                cmdd = dp.GetSqlStringCommand(sqlDetalle)
                                 cmdd.CommandTimeout = 100000000
                                 For Each prm As SqlParameter In prms
                                     cmdd.Parameters.Add(prm)

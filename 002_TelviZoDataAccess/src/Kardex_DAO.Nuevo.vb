@@ -216,7 +216,7 @@ Partial Public Class Kardex_DAO
 
                         SqlTotal = ""
                         ''------------------'''''''''''''''''''''''''
-                        Dim CostoSolres As String = ""
+                        Dim CostoSoles As String = ""
                         Dim sSql_costoSoles As String = ""
 
                         sSql = "SELECT flag_requiere_costo FROM ALMACENES_MOVIMIENTOS where IDMOVIMIENTO =" & BE.IdMovimiento

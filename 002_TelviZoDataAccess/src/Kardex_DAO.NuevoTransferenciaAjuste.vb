@@ -172,7 +172,7 @@ Partial Public Class Kardex_DAO
                             ElseIf BE.Tipo_movimiento = "I" Then
                                 Cadena_alma = "update almacenes_empresas set num_ingreso=num_ingreso+1 where idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' and idalmacen='" & BE.IdAlmacen & "'"
                             End If
-                            Dim comando8 As DbCommand = database.GetSqlStringCommand(Cadena_alma)
+                            Dim comandoAlma As DbCommand = database.GetSqlStringCommand(Cadena_alma)
 
                             If BE.Tipo_movimiento = "S" Then
 
@@ -180,10 +180,10 @@ Partial Public Class Kardex_DAO
                             ElseIf BE.Tipo_movimiento = "I" Then
                                 Cadena2_alma = "update almacenes_empresas set num_salida=num_salida+1 where idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' and idalmacen='" & BE.Idalmacen_destino & "'"
                             End If
-                            Dim comando6 As DbCommand = database.GetSqlStringCommand(Cadena2_alma)
+                            Dim comando2Alma As DbCommand = database.GetSqlStringCommand(Cadena2_alma)
 
-                            If database.ExecuteNonQuery(comando8, Tran) = 1 Then
-                                If database.ExecuteNonQuery(comando6, Tran) = 1 Then
+                            If database.ExecuteNonQuery(comandoAlma, Tran) = 1 Then
+                                If database.ExecuteNonQuery(comando2Alma, Tran) = 1 Then
 
                                     If Cadena_det = "" Then
                                         Tran.Commit()

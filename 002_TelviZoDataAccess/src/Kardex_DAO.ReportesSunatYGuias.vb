@@ -304,16 +304,16 @@ Partial Public Class Kardex_DAO
 
             Using sqlcn = sqldb.CreateConnection
                 sqlcn.Open()
-                Dim transacction As System.Data.Common.DbTransaction = sqlcn.BeginTransaction
+                Dim transaccion As System.Data.Common.DbTransaction = sqlcn.BeginTransaction
 
                 Try
                     dbCommand = sqldb.GetSqlStringCommand(cmdtexto)
                     sqldb.AddInParameter(dbCommand, "@idalmacen", DbType.String, IdAlmacen & ",")
                     dbCommand.CommandTimeout = 100000000
-                    Dim Result As Integer = sqldb.ExecuteNonQuery(dbCommand, transacction)
+                    Dim Result As Integer = sqldb.ExecuteNonQuery(dbCommand, transaccion)
 
                     If Result >= 1 Then
-                        transacction.Commit()
+                        transaccion.Commit()
                         Dim dsx As DataSet = sqldb.ExecuteDataSet(dbCommand)
                         Return dsx.Tables(0)
                     Else
