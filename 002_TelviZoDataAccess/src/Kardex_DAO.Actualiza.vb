@@ -213,7 +213,7 @@ Partial Public Class Kardex_DAO
                                                    unDetalle.Cantidad_Atendida_Requerimiento & "'," & _
                                                    "@partida" & secuencia & ",'" & _
                                                    BE.IdKardex & "'," & _
-                                                   IIf(Trim(CType(unDetalle.Idmaquinaria, String)) = "", "NULL", "'" & unDetalle.Idmaquinaria & "'") & ", " & _
+                                                   IIf(Trim(unDetalle.Idmaquinaria) = "", "NULL", "'" & unDetalle.Idmaquinaria & "'") & ", " & _
                                                    "@glosa_detalle" & secuencia & "," & _
                                                    IIf(Trim(BE.Codigo_guia_alamcen) = 0, "NULL", "'" & BE.Codigo_guia_alamcen & "'") & ", " & _
                                                    "@codigo_almacen, " & _

@@ -182,9 +182,9 @@ Partial Public Class Kardex_DAO
                                 "WHERE idkardex='" & BE.IdKardex & "'"
             cmd = db.GetSqlStringCommand(Sql)
             cmd.CommandTimeout = 100000000
-            db.AddInParameter(cmd, "@nombre", DbType.String, If(CStr(BE.Nombre), ""))
-            db.AddInParameter(cmd, "@glosa", DbType.String, If(CStr(BE.Glosa), ""))
-            db.AddInParameter(cmd, "@codigo_moneda", DbType.String, If(CStr(BE.Codigo_Moneda), ""))
+            db.AddInParameter(cmd, "@nombre", DbType.String, If(BE.Nombre, ""))
+            db.AddInParameter(cmd, "@glosa", DbType.String, If(BE.Glosa, ""))
+            db.AddInParameter(cmd, "@codigo_moneda", DbType.String, If(BE.Codigo_Moneda, ""))
             ' The parameter is added even when the SQL writes NULL, and If() turns Nothing into
             ' "".
             db.AddInParameter(cmd, "@codigo_documento_factura", DbType.String, If(BE.Codigo_Documento_Factura, ""))
