@@ -149,8 +149,7 @@ Partial Public Class Documento_Transaccion_DAO
                                 "" & IIf(item.secuencia = 0, "NULL", "'" & item.secuencia & "'") & "," & _
                                  "'"
                     ' Only the date part of item.fecha is stored; the time of day is dropped.
-                    Dim dtTransaccion As DateTime = item.fecha
-                    ssql = ssql & Definiciones.MiFecha(dtTransaccion.Date) & "'" & _
+                    ssql = ssql & Definiciones.MiFecha(item.fecha.Date) & "'" & _
                                 ",'" & item.importe & "'," & _
                                 "'" & item.importe_mn & "'" & _
                                 ",'" & item.importe_me & "'," & _
