@@ -1277,8 +1277,8 @@ CREATE TABLE [dbo].[QUEUE_MQ] (
 )
 GO
 
--- Library jobs 17 to 24 (users, POS sales, queue control, inventory, products, price lists,
--- persons, purchase orders): the tables and columns their DAO calls read and write. Types as the
+-- Users, POS sales, queue control, inventory, products, price lists,
+-- persons, purchase orders: the tables and columns their DAO calls read and write. Types as the
 -- schema-upgrade routines create them (Actualizar_BD_DAO / EntityMapper), else as the entities hold them.
 CREATE TABLE [dbo].[erp_usuario_proyecto] (
     [codigo_usuario] [varchar](15) NULL,
@@ -2065,8 +2065,8 @@ CREATE TABLE [dbo].[COMPRAS_ORDEN_DETALLE_DIST_UNIDADES] (
 )
 GO
 
--- Library jobs 25 to 32 (orders, cash and bank, accounting, reports, production, settings,
--- help desk). Audit states, and the columns the orders carry beyond those of the tables created
+-- Orders, cash and bank, accounting, reports, production, settings,
+-- help desk: audit states, and the columns the orders carry beyond those of the tables created
 -- above.
 CREATE TABLE [dbo].[AUDITORIA_ESTADOS] (
     [IDESTADO] [int] NOT NULL,
@@ -2399,7 +2399,7 @@ ALTER TABLE [dbo].[MOVIMIENTO_DOCUMENTO] ADD [FLAG_DEVOLUCION_DINERO] [char](1) 
 ALTER TABLE [dbo].[GIFT_POS] ADD [CODIGO_MOVIMIENTO_CAJA] [int] NULL
 GO
 
--- Library job(s) 13, 15, 20, 23, 24, 32: data-update campaign, schema upgrade, warehouses and inventory audits, persons
+-- Data-update campaign, schema upgrade, warehouses and inventory audits, persons
 -- and auxiliaries, supplier agreements and purchase analysis, approvals, attachments, audits, file locations, areas
 -- (DAO classes A..B: ActualizacionDatos_DAO, Actualizar_BD_DAO, AcuerdoProveedor_DAO, Adjuntar_DAO, Admision_DAO, Agente_*,
 -- Almacen*_DAO, AnalisisCompras_DAO, Aprobaciones_DAO, Archivo_Ubicacion*_DAO, Area*_DAO, Auditor*_DAO, Auxiliar_DAO,
@@ -2705,7 +2705,7 @@ CREATE TABLE [dbo].[ALMACENES_SALDO_INICIAL_ANIO] (
 )
 GO
 
--- Library job(s) 6, 18, 20, 21, 23-29, 31, 32: tables and columns named by the SQL of the DAO classes C...
+-- Tables and columns named by the SQL of the DAO classes C...
 -- (CuentaBanco_DAO.Nuevo of the cash-register setup, Caja_Banco*, Cambio_Dinero_Caja, Chequera, Cierre*, Compensacion,
 -- Cuenta_*, Centro_Costo, Concepto*, Con_*, Consultas*, Compra_Orden, Compra_Solicitud, Comodato, Consignacion*,
 -- Configuracion, Contratos, ...), each given every column that any statement of the library names for it
@@ -4510,7 +4510,7 @@ CREATE TABLE [dbo].[vw_stockalafecha] (
 )
 GO
 
--- Library job(s) 18, 19, 15, 30: sales documents and POS, async sales queue, schema upgrade (EntityMapper
+-- Sales documents and POS, async sales queue, schema upgrade (EntityMapper
 -- Tabla_Add_*/Campo_Add_*), spreadsheet import (DAO classes D..H: DocumentoVentaDAO, DocumentoVentaAsincronoDAO,
 -- Documento_Caja_DAO, EntityMapper, Excel_DAO, Familia*_DAO, Firmas_DAO, Foto_Produccion_DAO, General_DAO, Gift_*, ...)
 CREATE TABLE [dbo].[CABECERA_DOCUMENTO_CAJA_HISTORIAL] (
@@ -6361,7 +6361,7 @@ CREATE TABLE [dbo].[TRANSFERENCIA_BANCO] (
 )
 GO
 
--- Library jobs 20, 21, 22, 23, 24, 25, 27, 29, 31, 32: tables and columns named by the SQL of the DAO classes I..P
+-- Tables and columns named by the SQL of the DAO classes I..P
 -- (Impresoras_DAO, Kardex_DAO, Kardex_POS_DAO, Marca_DAO, Membresia_DAO, MotorPromociones_DAO, Parametro*_DAO,
 -- Pedidos_DAO, Persona_DAO, Producto*_DAO, Provision_DAO, Incidentes_DAO and the rest of that range); views read
 -- by that SQL (vw_*) are plain tables of the columns read from them.
@@ -7281,7 +7281,7 @@ CREATE TABLE [dbo].[vista_talleres] (
 )
 GO
 
--- Library jobs 17-29, 31, 32: tables and columns that the DAO classes Q..Z name, each with every column the library's SQL
+-- Tables and columns that the DAO classes Q..Z name, each with every column the library's SQL
 -- names for it (RabbitMQ_DAO, Reposiciones*, Requerimiento_Kardex_DAO, Rpt_*, RPTComercial_DAO, RPT_Produccion_DAO, SRI_*, Saldos*,
 -- Sede*, Seguridad_DAO, Separaciones_DAO, SeparacionStock_DAO, Serie*, SkuClientes_DAO, Sucursal*, TRANSFORMACIONES_DAO, TarjetaTipo_DAO,
 -- Telas_DAO, Temporada_DAO, TicketRecaudacion_DAO, Tipo*, TomaInventario_DAO, Transferencia_Banco_DAO, Transportista_DAO, Ubicacion_DAO,
@@ -7753,7 +7753,7 @@ CREATE TABLE [dbo].[USUARIOS_VERSIONES] (
 )
 GO
 
--- Library jobs 21, 22: the views and staging tables read with SELECT * or loaded by SqlBulkCopy from the caller's table (MotorPromociones_DAO, Producto_DAO)
+-- The views and staging tables read with SELECT * or loaded by SqlBulkCopy from the caller's table (MotorPromociones_DAO, Producto_DAO)
 CREATE TABLE [dbo].[VW_VALES_ARROW_ON] (
     [NUMERO_VALE] [varchar](20) NULL,
     [IDMOTOR] [int] NULL,
