@@ -14,7 +14,7 @@ Partial Public Class Documento_Transaccion_DAO
     ''' Sales per product for one seller over a date range, split into cash, credit and promotion
     ''' amounts and quantities, with the product's commission and factor.
     ''' </summary>
-    Public Shared Function ComisionesPorVendedorPorFechas(ByVal idvedendor As Integer, ByVal desde As DateTime, ByVal hasta As DateTime) As System.Data.DataTable
+    Public Shared Function ComisionesPorVendedorPorFechas(ByVal idvendedor As Integer, ByVal desde As DateTime, ByVal hasta As DateTime) As System.Data.DataTable
         ' Each column is a separate correlated subquery per product. contado, credito and
         ' promocion sum only payment codes '001', '002' and '003'. The total columns sum every
         ' payment code, so a total can exceed the three buckets added together.
@@ -70,7 +70,7 @@ Partial Public Class Documento_Transaccion_DAO
             ' effectively never times out.
             dbCommand.CommandTimeout = 100000000
             dbCommand.Parameters.Add(New SqlParameter("@1", SqlDbType.Int))
-            dbCommand.Parameters("@1").Value = idvedendor
+            dbCommand.Parameters("@1").Value = idvendedor
             dbCommand.Parameters.Add(New SqlParameter("@2", SqlDbType.VarChar))
             ' Only the first eight characters of MiFecha's result are sent, compared as text.
             ' BETWEEN includes both bounds.
@@ -85,10 +85,10 @@ Partial Public Class Documento_Transaccion_DAO
         End Try
     End Function
     ''' <summary>
-    ''' Same report as ComisionesPorVendedorPorFechas, but the value passed as idvedendor is matched
+    ''' Same report as ComisionesPorVendedorPorFechas, but the value passed as idvendedor is matched
     ''' against c.idpersona rather than c.idvendedor.
     ''' </summary>
-    Public Shared Function recordPorClientesPorFechas(ByVal idvedendor As Integer, ByVal desde As DateTime, ByVal hasta As DateTime) As System.Data.DataTable
+    Public Shared Function recordPorClientesPorFechas(ByVal idvendedor As Integer, ByVal desde As DateTime, ByVal hasta As DateTime) As System.Data.DataTable
         Dim strSQL As String = "SELECT  b.producto,b.codigo_producto ,b.codigo_unimed,unidad_medida=u.abreviado,b.comision,factor   " &
         ",importe_contado=isnull((select sum(isnull(a.importe_total,0))                      " &
         "from detalle_documento a  with(nolock)                       " &
@@ -139,7 +139,7 @@ Partial Public Class Documento_Transaccion_DAO
         Try
             dbCommand.CommandTimeout = 100000000
             dbCommand.Parameters.Add(New SqlParameter("@1", SqlDbType.Int))
-            dbCommand.Parameters("@1").Value = idvedendor
+            dbCommand.Parameters("@1").Value = idvendedor
             dbCommand.Parameters.Add(New SqlParameter("@2", SqlDbType.VarChar))
             dbCommand.Parameters("@2").Value = Left(MiFecha(desde), 8)
             dbCommand.Parameters.Add(New SqlParameter("@3", SqlDbType.VarChar))

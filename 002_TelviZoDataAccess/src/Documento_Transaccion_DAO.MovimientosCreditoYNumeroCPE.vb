@@ -282,7 +282,7 @@ Partial Public Class Documento_Transaccion_DAO
         Return Documento_Referencia_Cadena
     End Function
 
-    Public Shared Function ObtenetCPE(ByVal BE As Documento_Transaccion_BE) As List(Of Byte())
+    Public Shared Function ObtenerCPE(ByVal BE As Documento_Transaccion_BE) As List(Of Byte())
         Dim Lista As New List(Of Byte())
 
         Dim Serie_SUNAT As String = BE.Codigo_Documento_SUNAT

@@ -363,7 +363,7 @@ Partial Public Class Documento_Transaccion_DAO
 
                                         ' objCola must be supplied when flag_cola_pedido is "S".
                                         ' It is called late-bound, and Nothing makes the call
-                                        ' throw and the whole save roll back. ObtenetCPE must
+                                        ' throw and the whole save roll back. ObtenerCPE must
                                         ' return at least two byte arrays.
                                         If BE.flag_cola_pedido = "S" Then
                                             Dim DetalleColaArrow As New List(Of RabbitMQ_BE.DetalleColaPedidoArrowBE)
@@ -373,7 +373,7 @@ Partial Public Class Documento_Transaccion_DAO
                                             ' document type of this document.
                                             nomArchivoPDF = ConcatenarNumeroDocumento(BE.Numero_Serie, BE.Numero_Documento, BE.Codigo_Documento)
                                             Dim enviar As New Utilitarios.GenerarPDF
-                                            lstPedfac = ObtenetCPE(BE)
+                                            lstPedfac = ObtenerCPE(BE)
 
                                             DetalleColaArrow = ColaPedidoArrow(BE_Kardex, nomArchivoPDF, BE.nroPedido, lstPedfac(0), lstPedfac(1))
 

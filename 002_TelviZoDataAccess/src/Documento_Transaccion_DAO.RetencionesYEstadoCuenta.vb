@@ -9,9 +9,9 @@ Imports Utilitarios
 Imports TelviZo.BusinessEntities.Documento_Transaccion_BE
 Partial Public Class Documento_Transaccion_DAO
 
-    Public Shared Function traerRetencion(idtranasaccion As Integer) As TelviZo.BusinessEntities.Retencion_BE
+    Public Shared Function traerRetencion(idtransaccion As Integer) As TelviZo.BusinessEntities.Retencion_BE
 
-        Dim Sql As String = "select idretencion, a.idtransaccion, a.numero_establecimiento, punto_emision, numero_retencion, a.autorizacion, rubro, a.importe, porcentaje,importe_documento=c.importe_total,b.movimiento from retencion_documento a left join movimiento_documento b on a.idtransaccion = b.idtransaccion left join cabecera_documento c on a.idtransaccion = c.idtransaccion where a.idtransaccion = " & idtranasaccion & " and flag_retencion = 'S' "
+        Dim Sql As String = "select idretencion, a.idtransaccion, a.numero_establecimiento, punto_emision, numero_retencion, a.autorizacion, rubro, a.importe, porcentaje,importe_documento=c.importe_total,b.movimiento from retencion_documento a left join movimiento_documento b on a.idtransaccion = b.idtransaccion left join cabecera_documento c on a.idtransaccion = c.idtransaccion where a.idtransaccion = " & idtransaccion & " and flag_retencion = 'S' "
 
         Dim db As New SqlDatabase(General.Conexion)
         Dim dbCommand As DbCommand = db.GetSqlStringCommand(Sql)
