@@ -207,8 +207,8 @@ Partial Public Class DocumentoVentaDAO
             Dt.AcceptChanges()
             ' Change rows are removed after folding. If a session has no '001' row, its change
             ' amount is dropped with them.
-            Dim filas300 As DataRow() = Dt.Select("codigo_forma_pagoventa='000'")
-            For Each Row As DataRow In filas300
+            Dim filasVuelto As DataRow() = Dt.Select("codigo_forma_pagoventa='000'")
+            For Each Row As DataRow In filasVuelto
                 Row.Delete()
             Next
 
