@@ -129,8 +129,8 @@ Partial Public Class Pedidos_DAO
                             ' inside enviarMail, but a malformed address throws.
                             If objMaestro.CONTACTO_EMAIL <> Nothing Then
                                 Dim mensaje As String = "ESTIMADO " & objMaestro.CONTACTO_NOMBRE & vbCrLf & vbCrLf & "SU PEDIDO " & objMaestro.IDPEDIDO & " HA SIDO APROBADO" & vbCrLf & vbCrLf & vbCrLf & "SALUDOS" & vbCrLf & "IT MERCADOLUZ"
-                                Dim correlo1 As String = "[PEDIDO - #" & objMaestro.IDPEDIDO & "] - APROBADO"
-                                enviarMail(objMaestro.CONTACTO_EMAIL, correlo1, mensaje)
+                                Dim asunto As String = "[PEDIDO - #" & objMaestro.IDPEDIDO & "] - APROBADO"
+                                enviarMail(objMaestro.CONTACTO_EMAIL, asunto, mensaje)
                             End If
 
                         End If

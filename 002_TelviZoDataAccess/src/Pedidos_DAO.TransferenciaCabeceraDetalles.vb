@@ -98,10 +98,10 @@ Partial Public Class Pedidos_DAO
             Console.Write(ex.Message)
         End Try
 
-        Dim IDRE As New Integer
+        Dim idReposicion As New Integer
         ' The table holds at most one row, so this loop runs no more than once per call.
         For Each DR As DataRow In TB_STOCK_LOCAL.Rows
-            IDRE = 0
+            idReposicion = 0
 
             _Reposiciones_Cabecera_BE.IdReposicion = 0
             _Reposiciones_Cabecera_BE.Fecha_Emision = Now
@@ -137,10 +137,10 @@ Partial Public Class Pedidos_DAO
                     cont = cont + 1
                 Next
                 If cont > 0 Then
-                    IDRE = Reposiciones_DAO.Nuevo_Cabecera(_Reposiciones_Cabecera_BE)
+                    idReposicion = Reposiciones_DAO.Nuevo_Cabecera(_Reposiciones_Cabecera_BE)
                 End If
 
-                If IDRE <> 0 And cont > 0 Then
+                If idReposicion <> 0 And cont > 0 Then
                     Dim item As Integer = 0
                     Dim detalles As New List(Of ReposicionesDetalle_BE)
 
@@ -153,7 +153,7 @@ Partial Public Class Pedidos_DAO
                         ' 1. Numbering then resumes at 2, so the new header again fills to 30. For
                         ' example, 65 rows give headers of 30, 30 and 5 lines.
                         If item <= 30 Then
-                            _Reposiciones_Detalle_BE.IdReposicion = IDRE
+                            _Reposiciones_Detalle_BE.IdReposicion = idReposicion
                             _Reposiciones_Detalle_BE.IdItem = item
                             _Reposiciones_Detalle_BE.Codigo_Producto = fila("codigo_producto").ToString().ToUpper()
                             _Reposiciones_Detalle_BE.Cantidad = fila("cantidad")
@@ -163,12 +163,12 @@ Partial Public Class Pedidos_DAO
                             _Reposiciones_Detalle_BE.Cantidad_Despachada = 0
                             detalles.Add(_Reposiciones_Detalle_BE)
                         Else
-                            ' The collected lines still carry the previous IDRE, so they must be
+                            ' The collected lines still carry the previous idReposicion, so they must be
                             ' saved before Nuevo_Cabecera replaces it.
                             resultado = Reposiciones_DAO.Nuevo_Detalle(detalles)
-                            IDRE = Reposiciones_DAO.Nuevo_Cabecera(_Reposiciones_Cabecera_BE)
+                            idReposicion = Reposiciones_DAO.Nuevo_Cabecera(_Reposiciones_Cabecera_BE)
                             detalles.Clear()
-                            _Reposiciones_Detalle_BE.IdReposicion = IDRE
+                            _Reposiciones_Detalle_BE.IdReposicion = idReposicion
                             _Reposiciones_Detalle_BE.IdItem = 1
                             _Reposiciones_Detalle_BE.Codigo_Producto = fila("codigo_producto").ToString().ToUpper()
                             _Reposiciones_Detalle_BE.Cantidad = fila("cantidad")
