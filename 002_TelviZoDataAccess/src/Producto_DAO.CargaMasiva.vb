@@ -245,7 +245,7 @@ Partial Public Class Producto_DAO
         Try
             Using cn As DbConnection = db.CreateConnection
                 cn.Open()
-                Dim TRAnio As DbTransaction = cn.BeginTransaction
+                Dim TR As DbTransaction = cn.BeginTransaction
                 Try
 
 
@@ -257,7 +257,7 @@ Partial Public Class Producto_DAO
                         ' A zero id makes a new audit record inside this transaction, so each such
                         ' row gets its own id and its own movement.
                         If Row1("idauditoria") = 0 Then
-                            BE.IdAuditoria = Auditoria_DAO.Nuevo("PRODUCTOS", TRAnio)
+                            BE.IdAuditoria = Auditoria_DAO.Nuevo("PRODUCTOS", TR)
                         Else
                             BE.IdAuditoria = CInt(Row1("idauditoria"))
                         End If
@@ -280,7 +280,7 @@ Partial Public Class Producto_DAO
                                     ' at least one matching row.
                                     strAuditoria = AgrupaCodigos(TBAtributos, CInt(Row1("idauditoria")))
                                 End If
-                                Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 2, "ACTUALIZAR ATRIBUTOS " & strAuditoria, TRAnio)
+                                Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 2, "ACTUALIZAR ATRIBUTOS " & strAuditoria, TR)
                             End If
 
 
@@ -319,19 +319,19 @@ Partial Public Class Producto_DAO
                     ' When the batch affects no rows, nothing is committed. The transaction is
                     ' discarded with the connection, along with any audit records created above,
                     ' and the method returns False.
-                    If db.ExecuteNonQuery(COM, TRAnio) > 0 Then
-                        Using Bulk As New SqlBulkCopy(cn, SqlBulkCopyOptions.Default, TRAnio)
+                    If db.ExecuteNonQuery(COM, TR) > 0 Then
+                        Using Bulk As New SqlBulkCopy(cn, SqlBulkCopyOptions.Default, TR)
                             Bulk.BatchSize = 1000
                             Bulk.BulkCopyTimeout = 999999999
                             Bulk.DestinationTableName = "productos_caracteristicas"
                             Bulk.WriteToServer(TBCaracteristicas)
 
                         End Using
-                        TRAnio.Commit()
+                        TR.Commit()
                         Proceso = True
                     End If
                 Catch ex As Exception
-                    TRAnio.Rollback()
+                    TR.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
             End Using

@@ -227,8 +227,8 @@ Partial Public Class Producto_DAO
 
                                         CadenaSQL = ""
 
-                                        Dim al As Boolean
-                                        al = True
+                                        Dim primerPrecio As Boolean
+                                        primerPrecio = True
 
                                         ' The product insert has already run, so its command is
                                         ' disposed and a new one is built on the same connection
@@ -241,7 +241,7 @@ Partial Public Class Producto_DAO
                                             ' The header row in lista_precios_detalle is written
                                             ' once, using the first entry's Idlista. Later entries
                                             ' only add item rows.
-                                            If al = True Then
+                                            If primerPrecio = True Then
                                                 CadenaSQL = " insert into lista_precios_detalle(idlista,codigo_producto) " &
                                                         " values(@idlista_detalle,@codigo_producto);"
                                                 db.AddInParameter(oCommand, "@idlista_detalle", DbType.String, "" & Precios.Idlista)
@@ -260,7 +260,7 @@ Partial Public Class Producto_DAO
                                             contador += 1
 
 
-                                            al = False
+                                            primerPrecio = False
 
                                         Next
 

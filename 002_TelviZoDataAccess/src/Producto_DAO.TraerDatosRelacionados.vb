@@ -356,7 +356,7 @@ Partial Public Class Producto_DAO
 
         objDbCmq = dbTelviZo.GetSqlStringCommand(strSQL)
 
-        Dim popol As String = ""
+        Dim secuencia As String = ""
 
 
         Try
@@ -367,14 +367,14 @@ Partial Public Class Producto_DAO
 
                 If dr.HasRows Then
                     While dr.Read
-                        popol = dr("CANTIDAD")
+                        secuencia = dr("CANTIDAD")
                     End While
                 Else
-                    popol = "001"
+                    secuencia = "001"
                 End If
                 dr.Close()
             End Using
-            Return popol
+            Return secuencia
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
