@@ -169,18 +169,18 @@ Partial Public Class DocumentoVentaDAO
                         ' series 1 and reference 45 give "001-0000045". The prefix is added
                         ' when the reference code is 067 or 068, giving "F001-0000045", and for
                         ' 001 and 002, giving "0001-0000045" as their own numbers are written.
-                        .vcSerieNumeroDocumentoModifica = TipoDoc & BE.Numero_Serie_ref.ToString("000") & "-" & BE.Documento_Ref.ToString.PadLeft(7, "0"c)
+                        .vcSerieNumeroDocumentoModifica = TipoDoc & BE.Numero_Serie_ref.ToString("000") & "-" & BE.Documento_Ref.PadLeft(7, "0"c)
                     Else
-                        .vcSerieNumeroDocumentoModifica = BE.Numero_Serie_ref.ToString("000") & "-" & BE.Documento_Ref.ToString.PadLeft(7, "0"c)
+                        .vcSerieNumeroDocumentoModifica = BE.Numero_Serie_ref.ToString("000") & "-" & BE.Documento_Ref.PadLeft(7, "0"c)
                     End If
 
                 End If
 
                 If TipoDoc = "B" Then
                     If BE.Codigo_Documento_Ref = "068" Then
-                        .vcSerieNumeroDocumentoModifica = TipoDoc & BE.Numero_Serie_ref.ToString("000") & "-" & BE.Documento_Ref.ToString.PadLeft(7, "0"c)
+                        .vcSerieNumeroDocumentoModifica = TipoDoc & BE.Numero_Serie_ref.ToString("000") & "-" & BE.Documento_Ref.PadLeft(7, "0"c)
                     Else
-                        .vcSerieNumeroDocumentoModifica = BE.Numero_Serie_ref.ToString("000") & "-" & BE.Documento_Ref.ToString.PadLeft(7, "0"c)
+                        .vcSerieNumeroDocumentoModifica = BE.Numero_Serie_ref.ToString("000") & "-" & BE.Documento_Ref.PadLeft(7, "0"c)
                     End If
 
                 End If
@@ -513,9 +513,9 @@ Partial Public Class DocumentoVentaDAO
 
             Dim valoresDOC As String() = {If(ObjDOC.cFechaEmision, ""), If(ObjArchiDOC.vcFirmaDigitalHash, ""), _
                 ObjDOC.vcRazonSocialEmisor.Trim, ObjDOC.vcRazonSocialEmisor.Trim, ObjDOC.vcNombreComercialEmisor.Trim, ObjDOC.cRucEmisor.Trim, ObjDOC.cTipoDocumentoEmisor.Trim, ObjDOC.cNumeroDocumento.Trim, ObjDOC.cCodigoTipoNota.Trim, _
-                ObjDOC.vcRucAdquiriente.Trim, ObjDOC.cTipoDocumentoAdquiriente.Trim, ObjDOC.vcRazonSocialAdquiriente.Trim, ObjDOC.vcMotivoSustento.Trim, ObjDOC.cCodigoTipoMontoGravado.Trim, Convert.ToString(ObjDOC.vcMontoGravado.Trim), ObjDOC.cCodigoTipoMontoInafecto.Trim, _
-                ObjDOC.vcMontoInafecto.Trim, ObjDOC.cCodigoTipoMontoExonerado.Trim, ObjDOC.vcMontoExonerado.Trim, ObjDOC.cCodigoTipoMontoGratuito.Trim, ObjDOC.vcMontoGratuito.Trim, Convert.ToString(ObjDOC.vcImporteTotal.Trim), ObjDOC.vcSerieNumeroDocumentoModifica.Trim, ObjDOC.vcTipoDocumentoModifica.Trim, ObjDOC.cTipoMoneda.Trim, ObjDOC.cVersionUBL.Trim, _
-                ObjDOC.cVersionEstructuraDocumento.Trim, ObjDOC.cEstado.Trim, ObjDOC.vcNomArchivo.Trim, Convert.ToString(ObjDOC.vcDireccionAdquiriente).ToString, ObjDOC.vcOtrosCargos.Trim, ObjDOC.cCodigoTipoMontoDescuento.Trim, ObjDOC.vcMontoDescuento.Trim, ObjDOC.cUbigeo.Trim, ObjDOC.cResumen.Trim, ObjDOC.cAnulado.Trim, _
+                ObjDOC.vcRucAdquiriente.Trim, ObjDOC.cTipoDocumentoAdquiriente.Trim, ObjDOC.vcRazonSocialAdquiriente.Trim, ObjDOC.vcMotivoSustento.Trim, ObjDOC.cCodigoTipoMontoGravado.Trim, ObjDOC.vcMontoGravado.Trim, ObjDOC.cCodigoTipoMontoInafecto.Trim, _
+                ObjDOC.vcMontoInafecto.Trim, ObjDOC.cCodigoTipoMontoExonerado.Trim, ObjDOC.vcMontoExonerado.Trim, ObjDOC.cCodigoTipoMontoGratuito.Trim, ObjDOC.vcMontoGratuito.Trim, ObjDOC.vcImporteTotal.Trim, ObjDOC.vcSerieNumeroDocumentoModifica.Trim, ObjDOC.vcTipoDocumentoModifica.Trim, ObjDOC.cTipoMoneda.Trim, ObjDOC.cVersionUBL.Trim, _
+                ObjDOC.cVersionEstructuraDocumento.Trim, ObjDOC.cEstado.Trim, ObjDOC.vcNomArchivo.Trim, ObjDOC.vcDireccionAdquiriente.ToString, ObjDOC.vcOtrosCargos.Trim, ObjDOC.cCodigoTipoMontoDescuento.Trim, ObjDOC.vcMontoDescuento.Trim, ObjDOC.cUbigeo.Trim, ObjDOC.cResumen.Trim, ObjDOC.cAnulado.Trim, _
                 If(ObjDOC.vcOrdenCompra, "")}
 
             Dim sSQL As String = "Insert Into torberio_cpe.dbo.HDocumento " & _

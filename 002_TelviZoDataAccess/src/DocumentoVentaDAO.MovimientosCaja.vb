@@ -74,14 +74,14 @@ Partial Public Class DocumentoVentaDAO
                                   "" & IIf(mov_det.Tarjeta_Cuotas = 0, "NULL", "'" & mov_det.Tarjeta_Cuotas & "'") & "," & _
                                    "@codigo_forma_pagoventa" & secuencia & ",@codigo_moneda" & secuencia & ",'" & mov_det.Importe_Total & "'); "
 
-                        parametros.Add(New KeyValuePair(Of String, Object)("@flag_nc_otro_pos" & secuencia, CStr(mov_det.Flag_NC_Otro_Pos)))
+                        parametros.Add(New KeyValuePair(Of String, Object)("@flag_nc_otro_pos" & secuencia, mov_det.Flag_NC_Otro_Pos))
                         ' An empty string is stored as NULL rather than as an empty value. The
                         ' same applies to the NC fields below.
                         parametros.Add(New KeyValuePair(Of String, Object)("@gift_card" & secuencia, If(mov_det.Gift_Card = "", DBNull.Value, CObj(mov_det.Gift_Card))))
                         parametros.Add(New KeyValuePair(Of String, Object)("@nc_documento" & secuencia, If(mov_det.NC_Documento = "", DBNull.Value, CObj(mov_det.NC_Documento))))
                         parametros.Add(New KeyValuePair(Of String, Object)("@nc_origen" & secuencia, If(mov_det.NC_Origen = "", DBNull.Value, CObj(mov_det.NC_Origen))))
-                        parametros.Add(New KeyValuePair(Of String, Object)("@codigo_forma_pagoventa" & secuencia, CStr(mov_det.Codigo_Forma_PagoVenta)))
-                        parametros.Add(New KeyValuePair(Of String, Object)("@codigo_moneda" & secuencia, CStr(mov_det.Codigo_Moneda)))
+                        parametros.Add(New KeyValuePair(Of String, Object)("@codigo_forma_pagoventa" & secuencia, mov_det.Codigo_Forma_PagoVenta))
+                        parametros.Add(New KeyValuePair(Of String, Object)("@codigo_moneda" & secuencia, mov_det.Codigo_Moneda))
                     Next
 
                     ' Each referenced document gets its next sequence number, read inside the
@@ -134,8 +134,8 @@ Partial Public Class DocumentoVentaDAO
 
                             ' The _ref suffix with its own counter keeps these names apart from
                             ' the first batch's parameters.
-                            parametrosMov.Add(New KeyValuePair(Of String, Object)("@flag_nc_otro_pos_ref" & sec_ref, CStr(mov_det.Flag_NC_Otro_Pos)))
-                            parametrosMov.Add(New KeyValuePair(Of String, Object)("@codigo_moneda_ref" & sec_ref, CStr(mov_det.Codigo_Moneda)))
+                            parametrosMov.Add(New KeyValuePair(Of String, Object)("@flag_nc_otro_pos_ref" & sec_ref, mov_det.Flag_NC_Otro_Pos))
+                            parametrosMov.Add(New KeyValuePair(Of String, Object)("@codigo_moneda_ref" & sec_ref, mov_det.Codigo_Moneda))
 
                         End If
                     Next

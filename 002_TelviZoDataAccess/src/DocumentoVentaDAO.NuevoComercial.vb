@@ -189,8 +189,8 @@ Partial Public Class DocumentoVentaDAO
                         For Each reg As DocumentoVenta_BE.DetalleBE In BE.Detalles
                             secuencia = secuencia + 1
                             Sqlm += "('" & Idtransaccion_Venta & "','" & secuencia & "'," & "@cp" & secuencia & ",'" & reg.Cantidad & "'," & "'" & reg.Precio_Unitario & "','" & reg.Porcentaje_Descuento & "','" & reg.Importe_SubTotal & "','" & reg.Importe_Impuesto & "','" & reg.Importe_Total & "','" & reg.Cantidad_Regalo & "','" & reg.Precio_Unitario_Real & "','" & reg.Porc_Descuento_Real & "',@gd" & secuencia & ",'" & IIf(reg.flag_inafecto = Nothing, "N", reg.flag_inafecto) & "','" & IIf(reg.flag_dscto_preferencial = Nothing, "N", reg.flag_dscto_preferencial) & "'," & IIf(reg.idliquidacion = Nothing, "NULL", "'" & reg.idliquidacion & "'") & " " & ",'" & reg.Porcentaje_Descuento1 & "','" & reg.Porcentaje_Descuento2 & "','" & reg.IdMotor & "','" & reg.IdMotor2 & "'," & IIf(reg.IMPORTE_ICBPER = 0, "NULL", reg.IMPORTE_ICBPER) & "" & "),"
-                            parametros_detalle.Add(New KeyValuePair(Of String, Object)("@cp" & secuencia, Convert.ToString(reg.Codigo_Producto)))
-                            parametros_detalle.Add(New KeyValuePair(Of String, Object)("@gd" & secuencia, Convert.ToString(reg.Glosa_Descuento)))
+                            parametros_detalle.Add(New KeyValuePair(Of String, Object)("@cp" & secuencia, reg.Codigo_Producto))
+                            parametros_detalle.Add(New KeyValuePair(Of String, Object)("@gd" & secuencia, reg.Glosa_Descuento))
                         Next
 
                         Sqlm = Sqlm.Substring(0, Sqlm.Length - 1)
@@ -203,12 +203,12 @@ Partial Public Class DocumentoVentaDAO
                             For Each regM As DocumentoVenta_BE.MovimientoBE In BE.Movimientos
                                 secuencia_mov = secuencia_mov + 1
                                 Sqli += "('" & Idtransaccion_Venta & "','" & secuencia_mov & "'," & "'" & Definiciones.MiFecha(regM.Fecha.Date) & "','" & regM.Tipo_Cambio & "'," & "" & IIf(regM.Codigo_Movimiento_Caja_Ref = Nothing, "NULL", "'" & regM.Codigo_Movimiento_Caja_Ref & "'") & "" & "," & IIf(regM.Codigo_Transaccion_Ref = Nothing, "NULL", "'" & regM.Codigo_Transaccion_Ref & "'") & "" & ",'" & regM.Flag_NC_Otro_Pos & "'," & "" & IIf(regM.Gift_Card = Nothing, "NULL", "@gc" & secuencia_mov) & "" & "," & IIf(regM.Gift_Saldo = Nothing, "NULL", "'" & regM.Gift_Saldo & "'") & "" & "," & IIf(regM.Gift_Fecha = Nothing, "NULL", "'" & Definiciones.MiFecha(regM.Gift_Fecha) & "'") & "" & "," & IIf(regM.NC_Saldo = Nothing, "NULL", "'" & regM.NC_Saldo & "'") & "" & "," & IIf(regM.NC_Documento = Nothing, "NULL", "@nd" & secuencia_mov) & "" & "," & IIf(regM.NC_Fecha = Nothing, "NULL", "'" & Definiciones.MiFecha(regM.NC_Fecha) & "'") & "" & "," & IIf(regM.NC_Origen = Nothing, "NULL", "@no" & secuencia_mov) & "" & "," & IIf(regM.Tarjeta_Cuotas = Nothing, "NULL", "'" & regM.Tarjeta_Cuotas & "'") & "" & ",'" & regM.Codigo_Forma_PagoVenta & "','" & regM.Codigo_Moneda & "','" & regM.Importe_Total & "','" & regM.importe_mn & "','" & regM.importe_me & "'," & IIf(regM.Codigo_AP = Nothing, "NULL", "@ap" & secuencia_mov) & "" & ",@cb" & secuencia_mov & ",@bc" & secuencia_mov & "," & IIf(regM.idvale = Nothing, "NULL", "'" & regM.idvale & "'") & "" & "),"
-                                parametros_movimiento.Add(New KeyValuePair(Of String, Object)("@gc" & secuencia_mov, Convert.ToString(regM.Gift_Card)))
-                                parametros_movimiento.Add(New KeyValuePair(Of String, Object)("@nd" & secuencia_mov, Convert.ToString(regM.NC_Documento)))
-                                parametros_movimiento.Add(New KeyValuePair(Of String, Object)("@no" & secuencia_mov, Convert.ToString(regM.NC_Origen)))
-                                parametros_movimiento.Add(New KeyValuePair(Of String, Object)("@ap" & secuencia_mov, Convert.ToString(regM.Codigo_AP)))
-                                parametros_movimiento.Add(New KeyValuePair(Of String, Object)("@cb" & secuencia_mov, Convert.ToString(regM.Cuenta_banco)))
-                                parametros_movimiento.Add(New KeyValuePair(Of String, Object)("@bc" & secuencia_mov, Convert.ToString(regM.Codigo_banco)))
+                                parametros_movimiento.Add(New KeyValuePair(Of String, Object)("@gc" & secuencia_mov, regM.Gift_Card))
+                                parametros_movimiento.Add(New KeyValuePair(Of String, Object)("@nd" & secuencia_mov, regM.NC_Documento))
+                                parametros_movimiento.Add(New KeyValuePair(Of String, Object)("@no" & secuencia_mov, regM.NC_Origen))
+                                parametros_movimiento.Add(New KeyValuePair(Of String, Object)("@ap" & secuencia_mov, regM.Codigo_AP))
+                                parametros_movimiento.Add(New KeyValuePair(Of String, Object)("@cb" & secuencia_mov, regM.Cuenta_banco))
+                                parametros_movimiento.Add(New KeyValuePair(Of String, Object)("@bc" & secuencia_mov, regM.Codigo_banco))
 
                             Next
 
@@ -296,7 +296,7 @@ Partial Public Class DocumentoVentaDAO
                                     For Each BECabeceraDescuento In BE.Descuentos
                                         secuencia_descuento = secuencia_descuento + 1
                                         sqlDescuentos = sqlDescuentos & "insert into cabecera_documento_detalle_descuento (idtransaccion,idcampania,importe_descuento, codigo_producto, idmotor, cantidad, idmotor2,PROCENTAJE1,PROCENTAJE2,IMPORTE_DESCUENTO1,IMPORTE_DESCUENTO2) values(" & Idtransaccion_Venta & "," & BECabeceraDescuento.idcampania & "," & Convert.ToString(BECabeceraDescuento.importe_descuento, System.Globalization.CultureInfo.InvariantCulture) & ", @dcp" & secuencia_descuento & ", " & BECabeceraDescuento.idmotor & ", " & Convert.ToString(BECabeceraDescuento.cantidad, System.Globalization.CultureInfo.InvariantCulture) & ", " & BECabeceraDescuento.idmotor2 & ", " & Convert.ToString(BECabeceraDescuento.PROCENTAJE1, System.Globalization.CultureInfo.InvariantCulture) & ", " & BECabeceraDescuento.PROCENTAJE2 & ", " & Convert.ToString(BECabeceraDescuento.importe_descuento1, System.Globalization.CultureInfo.InvariantCulture) & ", " & Convert.ToString(BECabeceraDescuento.importe_descuento2, System.Globalization.CultureInfo.InvariantCulture) & " );"
-                                        parametros_descuento.Add(New KeyValuePair(Of String, Object)("@dcp" & secuencia_descuento, Convert.ToString(BECabeceraDescuento.codigo_producto)))
+                                        parametros_descuento.Add(New KeyValuePair(Of String, Object)("@dcp" & secuencia_descuento, BECabeceraDescuento.codigo_producto))
                                     Next
 
                                     cmd1 = db.GetSqlStringCommand(sqlDescuentos)
@@ -344,7 +344,7 @@ Partial Public Class DocumentoVentaDAO
 
                                     cmd2 = db.GetSqlStringCommand(Sql_Costo)
                                     cmd2.CommandTimeout = 100000000
-                                    db.AddInParameter(cmd2, "@Codigo_Producto", DbType.String, Convert.ToString(BE_Kardex_Detalle.Codigo_Producto))
+                                    db.AddInParameter(cmd2, "@Codigo_Producto", DbType.String, BE_Kardex_Detalle.Codigo_Producto)
                                     dtValor = New DataTable
                                     dtValor = db.ExecuteDataSet(cmd2, trans).Tables(0)
                                     If dtValor.Rows.Count > 0 And Not dtValor Is Nothing Then
