@@ -395,11 +395,11 @@ Partial Public Class DocumentoVentaDAO
                             If Not IsNothing(BEChic) Then
                                 DB_Puntos = New Puntos_DAO
                                 BE.Idtransaccion = Idtransaccion_Venta
-                                DB_Puntos.nuevoMovimiento(BE, 1, CType(BEChic.porcentaje, Decimal), trans)
+                                DB_Puntos.nuevoMovimiento(BE, 1, BEChic.porcentaje, trans)
 
                                 BE.Puntos_consumidos = BEChic.puntos_consumidos
 
-                                DB_Puntos.nuevoMovimiento(BE, -1, CType(BEChic.porcentaje, Decimal), trans)
+                                DB_Puntos.nuevoMovimiento(BE, -1, BEChic.porcentaje, trans)
                             End If
 
                             If Not IsNothing(BE.PromocionCruzadaBE) Then
