@@ -251,7 +251,7 @@ Partial Public Class Producto_DAO
 
                     ' Holds the previous row's audit id, so a movement is logged once for each run
                     ' of consecutive rows sharing an id.
-                    Dim IDAuditoria0 As Integer
+                    Dim IDAuditoriaAnterior As Integer
                     For Each Row1 As DataRow In TBAtributos.Rows
 
                         ' A zero id makes a new audit record inside this transaction, so each such
@@ -273,7 +273,7 @@ Partial Public Class Producto_DAO
                                 flagSolCodMas = False
                             End If
 
-                            If Not IDAuditoria0 = BE.IdAuditoria Then
+                            If Not IDAuditoriaAnterior = BE.IdAuditoria Then
                                 strAuditoria = ""
                                 If flagSolCodMas Then
                                     ' Row1 belongs to TBAtributos, so AgrupaCodigos always finds
@@ -311,7 +311,7 @@ Partial Public Class Producto_DAO
 
                         End If
 
-                        IDAuditoria0 = BE.IdAuditoria
+                        IDAuditoriaAnterior = BE.IdAuditoria
                     Next
 
                     COM = db.GetSqlStringCommand(strActualizacion)
