@@ -136,8 +136,7 @@ Partial Public Class Pedidos_DAO
                                             "," & _
                                             "'"
 
-                            Dim fe = item.fecha
-                            sql = sql & Definiciones.MiFecha(fe.Date) & "','" & item.importe & "'," & _
+                            sql = sql & Definiciones.MiFecha(item.fecha.Date) & "','" & item.importe & "'," & _
                             "'" & item.importe_mn & "'" & _
                             ",'" & item.importe_me & "'," & _
                             "'" & item.tipo_cambio & "'" & _

@@ -105,9 +105,7 @@ Partial Public Class Pedidos_DAO
                                 "'"
                             ' Only the date part of fecha is passed to MiFecha, so the time of day
                             ' is dropped.
-                            Dim fdi As Date
-                            fdi = movi.fecha
-                            sCommand = sCommand & MiFecha(fdi.Date) & "'" & ",'" & movi.importe & "'," & "'" & movi.importe_mn & "'" & ",'" & movi.importe_me & "'," &
+                            sCommand = sCommand & MiFecha(movi.fecha.Date) & "'" & ",'" & movi.importe & "'," & "'" & movi.importe_mn & "'" & ",'" & movi.importe_me & "'," &
                                 "'" & movi.tipo_cambio & "'" & ",'" & movi.dif_tc & "'," &
                                 "'" & Replace(movi.codigo_moneda, "'", "''") & "'" & ",'" & movi.idauditoria & "',"
                             ' idcompensacion, idliquidacion and idfinanciamiento are always NULL
