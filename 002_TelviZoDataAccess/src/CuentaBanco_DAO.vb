@@ -213,7 +213,7 @@ Public Class CuentaBanco_DAO
 
         Try
             cmd.CommandTimeout = 100000000
-            Tabla = CType(db.ExecuteDataSet(cmd).Tables(0), DataTable)
+            Tabla = db.ExecuteDataSet(cmd).Tables(0)
 
             column = New DataColumn()
             column.DataType = System.Type.GetType("System.Int32")
@@ -256,7 +256,7 @@ Public Class CuentaBanco_DAO
 
         Try
             cmd.CommandTimeout = 100000000
-            Tabla = CType(db.ExecuteDataSet(cmd).Tables(0), DataTable)
+            Tabla = db.ExecuteDataSet(cmd).Tables(0)
 
             column = New DataColumn()
             column.DataType = System.Type.GetType("System.Int32")
@@ -300,7 +300,7 @@ Public Class CuentaBanco_DAO
 
         Try
             cmd.CommandTimeout = 100000000
-            Tabla = CType(db.ExecuteDataSet(cmd).Tables(0), DataTable)
+            Tabla = db.ExecuteDataSet(cmd).Tables(0)
 
             Return Tabla
         Catch ex As Exception
@@ -324,7 +324,7 @@ Public Class CuentaBanco_DAO
 
         Try
             cmd.CommandTimeout = 100000000
-            Tabla = CType(db.ExecuteDataSet(cmd).Tables(0), DataTable)
+            Tabla = db.ExecuteDataSet(cmd).Tables(0)
 
             column = New DataColumn()
             column.DataType = System.Type.GetType("System.Int32")
