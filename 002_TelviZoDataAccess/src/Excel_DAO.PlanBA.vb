@@ -260,7 +260,7 @@ Partial Public Class Excel_DAO
 
                     End If
                     If oLibro.Range("S" & i).Value IsNot Nothing Then
-                        row("nro_pi") = CStr(oLibro.Range("S" & i).Value.ToString.ToUpper)
+                        row("nro_pi") = oLibro.Range("S" & i).Value.ToString.ToUpper
 
 
                     End If
@@ -310,15 +310,15 @@ Partial Public Class Excel_DAO
 
                     End If
                     If oLibro.Range("AD" & i).Value IsNot Nothing Then
-                        row("flag_core") = CStr(oLibro.Range("AD" & i).Value.ToString.ToUpper)
+                        row("flag_core") = oLibro.Range("AD" & i).Value.ToString.ToUpper
 
                     End If
                     If oLibro.Range("AE" & i).Value IsNot Nothing Then
-                        row("lifecycle") = CStr(oLibro.Range("AE" & i).Value.ToString.ToUpper)
+                        row("lifecycle") = oLibro.Range("AE" & i).Value.ToString.ToUpper
 
                     End If
                     If oLibro.Range("AF" & i).Value IsNot Nothing Then
-                        row("ranking_vta_color") = CStr(oLibro.Range("AF" & i).Value.ToString.ToUpper)
+                        row("ranking_vta_color") = oLibro.Range("AF" & i).Value.ToString.ToUpper
 
                     End If
                     If oLibro.Range("AG" & i).Value IsNot Nothing Then
