@@ -255,7 +255,7 @@ Partial Public Class Persona_DAO
                                       "IDAUDITORIA =" & BE.IdAuditoria &
                                       " where IDPERSONA = " & BE.IdPersona
                             cmd = db.GetSqlStringCommand(strSQL)
-                            db.AddInParameter(cmd, "@DNI", DbType.String, If(CStr(BE.DNI), ""))
+                            db.AddInParameter(cmd, "@DNI", DbType.String, If(BE.DNI, ""))
                             cmd.CommandTimeout = 100000000
                             If db.ExecuteNonQuery(cmd, trans) >= 1 Then
                                 trans.Commit()
@@ -298,7 +298,7 @@ Partial Public Class Persona_DAO
                                         "@DNI," &
                                         BE.IdAuditoria & "); "
                             cmd = db.GetSqlStringCommand(strSQL)
-                            db.AddInParameter(cmd, "@DNI", DbType.String, If(CStr(BE.DNI), ""))
+                            db.AddInParameter(cmd, "@DNI", DbType.String, If(BE.DNI, ""))
                             cmd.CommandTimeout = 100000000
                             If db.ExecuteNonQuery(cmd, trans) >= 1 Then
                                 trans.Commit()

@@ -34,12 +34,12 @@ Partial Public Class Persona_DAO
                             oDatabase.AddInParameter(oDbCommand, "@CodigoEstado", DbType.String, If(BE.CodigoEstado, ""))
                             oDatabase.AddInParameter(oDbCommand, "@SaludoBienvenida", DbType.String, If(BE.SaludoBienvenida, ""))
                             oDatabase.AddInParameter(oDbCommand, "@SaludoDespedida", DbType.String, If(BE.SaludoDespedida, ""))
-                            oDatabase.AddInParameter(oDbCommand, "@Genero", DbType.String, CStr(BE.Genero))
+                            oDatabase.AddInParameter(oDbCommand, "@Genero", DbType.String, BE.Genero)
                             oDatabase.AddInParameter(oDbCommand, "@UsuarioCreacion", DbType.String, If(BE.UsuarioCreacion, ""))
                             oDatabase.AddInParameter(oDbCommand, "@MaquinaCreacion", DbType.String, If(BE.MaquinaCreacion, ""))
                             oDatabase.AddInParameter(oDbCommand, "@Division", DbType.String, If(BE.Division, ""))
                             oDatabase.AddInParameter(oDbCommand, "@Gerencia", DbType.String, If(BE.Gerencia, ""))
-                            oDatabase.AddInParameter(oDbCommand, "@FlagEgreso", DbType.String, CStr(BE.Flag_Egreso))
+                            oDatabase.AddInParameter(oDbCommand, "@FlagEgreso", DbType.String, BE.Flag_Egreso)
                             oDbCommand.CommandTimeout = 100000000
                             If oDatabase.ExecuteNonQuery(oDbCommand, oDbTransaction) >= 1 Then
                                 Dim sentenciaRelaciones As String = ""
@@ -105,12 +105,12 @@ Partial Public Class Persona_DAO
                             oDatabase.AddInParameter(oDbCommand, "@CodigoEstado", DbType.String, If(BE.CodigoEstado, ""))
                             oDatabase.AddInParameter(oDbCommand, "@SaludoBienvenida", DbType.String, If(BE.SaludoBienvenida, ""))
                             oDatabase.AddInParameter(oDbCommand, "@SaludoDespedida", DbType.String, If(BE.SaludoDespedida, ""))
-                            oDatabase.AddInParameter(oDbCommand, "@Genero", DbType.String, CStr(BE.Genero))
+                            oDatabase.AddInParameter(oDbCommand, "@Genero", DbType.String, BE.Genero)
                             oDatabase.AddInParameter(oDbCommand, "@UsuarioCreacion", DbType.String, If(BE.UsuarioCreacion, ""))
                             oDatabase.AddInParameter(oDbCommand, "@MaquinaCreacion", DbType.String, If(BE.MaquinaCreacion, ""))
                             oDatabase.AddInParameter(oDbCommand, "@Division", DbType.String, If(BE.Division, ""))
                             oDatabase.AddInParameter(oDbCommand, "@Gerencia", DbType.String, If(BE.Gerencia, ""))
-                            oDatabase.AddInParameter(oDbCommand, "@FlagEgreso", DbType.String, CStr(BE.Flag_Egreso))
+                            oDatabase.AddInParameter(oDbCommand, "@FlagEgreso", DbType.String, BE.Flag_Egreso)
                             oDbCommand.CommandTimeout = 100000000
                             If oDatabase.ExecuteNonQuery(oDbCommand, oDbTransaction) = 1 Then
                                 Dim sentenciaRelaciones As String = ""
