@@ -537,7 +537,7 @@ Public Class Documento_Recepcion_DAO
                                         "detalle_impuesto,detalle_total," & _
                                         "partida) " & _
                                         "VALUES ('" & ConfigurationManager.AppSettings("idempresa") & "'," & _
-                                        "'" & CStr(BE.Codigo_Recepcion) & "','" & CStr(DE.Secuencia) & "',"
+                                        "'" & BE.Codigo_Recepcion & "','" & CStr(DE.Secuencia) & "',"
                                     Sql = Sql & "@dh" & Cantidad_Detalles & ",@glosa" & Cantidad_Detalles & ","
                                     Sql = Sql & "'0.0','" & CStr(DE.Cantidad) & "',"
                                     Sql = Sql & "'" & CStr(DE.PU_Soles) & "','" & CStr(DE.PU_Dolares) & "',"
@@ -596,7 +596,7 @@ Public Class Documento_Recepcion_DAO
                     dr("idauditoria") = Auditoria_DAO.Nuevo("DOCUMENTOS_RECEPCION_CABECERA", transaction)
                 End If
                 If dr("idauditoria") > 0 Then
-                    If Auditoria_DAO.Nuevo_Movimientos(dr("idauditoria"), 10, "PROGRAMACION DE PAGO Nº " & CStr(Numeracion_Proyecto) & " PARA EL DIA " & CStr(Fecha.Date), transaction) Then
+                    If Auditoria_DAO.Nuevo_Movimientos(dr("idauditoria"), 10, "PROGRAMACION DE PAGO Nº " & Numeracion_Proyecto & " PARA EL DIA " & CStr(Fecha.Date), transaction) Then
                         Resultado = Resultado + 1
                         Sql = Sql & "UPDATE documentos_recepcion_cabecera SET " & _
                             "idauditoria='" & dr("idauditoria") & "'," & _
