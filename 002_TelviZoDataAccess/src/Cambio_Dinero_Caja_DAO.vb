@@ -177,7 +177,7 @@ Public Class Cambio_Dinero_Caja_DAO
         AgregarParametro(db, cmd, "@codigo_empresa", "0" & System.Configuration.ConfigurationManager.AppSettings("idempresa"))
         AgregarParametro(db, cmd, "@codigo_banco", BE.Codigo_Banco)
         AgregarParametro(db, cmd, "@cuenta_banco", BE.Cuenta_Banco)
-        AgregarParametro(db, cmd, "@codigo_cambio", CStr(BE.Codigo_Cambio))
+        AgregarParametro(db, cmd, "@codigo_cambio", BE.Codigo_Cambio)
 
         Try
             cmd.CommandTimeout = 100000000
