@@ -62,8 +62,7 @@ Partial Public Class Documento_Caja_DAO
                      & "'"
                     ' Only the date part is stored in FECHA; the creation stamp further down uses
                     ' the full current time.
-                    Dim Fecha As Date = BE.Fecha
-                    Sql = Sql & Definiciones.MiFecha(Fecha.Date) & "'," _
+                    Sql = Sql & Definiciones.MiFecha(BE.Fecha.Date) & "'," _
                     & "@Codigo_Documento," _
                      & "@Documento" _
                      & ",'01'," _
