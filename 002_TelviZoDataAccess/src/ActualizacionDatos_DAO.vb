@@ -22,7 +22,7 @@ Public Class ActualizacionDatos_DAO
 
         sql = "select * from [dbo].PROMOCION_MOTOR_CABECERA with(nolock) where DESCRIPCION LIKE 'ACTUALIZACION DE DATOS ' + @MARCA + '%' AND CODIGO_ESTADO='01' "
         cmd = New SqlCommand(sql, cnn)
-        cmd.CommandType = 1
+        cmd.CommandType = CommandType.Text
         AgregarParametro(cmd, "@MARCA", BE.MARCA.Replace("exit_marca", "exit").ToUpper)
         drd = cmd.ExecuteReader
         ' When several promotions match, IDMOTOR comes from the last row read, and without ORDER
@@ -41,7 +41,7 @@ Public Class ActualizacionDatos_DAO
             ' no rows MAX is NULL and the value becomes 0.
             sql = "select MAX(SECUENCIA) + 1 AS  SECUENCIA from [dbo].PROMOCION_MOTOR_DNI with(nolock) where IDMOTOR=" & maxmotor
             cmd = New SqlCommand(sql, cnn)
-            cmd.CommandType = 1
+            cmd.CommandType = CommandType.Text
             drd = cmd.ExecuteReader
             While drd.Read
                 maxsecuencia = IIf(IsDBNull(drd!SECUENCIA), 0, drd!SECUENCIA)
@@ -50,7 +50,7 @@ Public Class ActualizacionDatos_DAO
             'MAX DE PERSONAS
             sql = "select * from [dbo].M_PERSONAS with(nolock) where NUMERO_IDENTIDAD=@NUMERO_IDENTIDAD"
             cmd = New SqlCommand(sql, cnn)
-            cmd.CommandType = 1
+            cmd.CommandType = CommandType.Text
             AgregarParametro(cmd, "@NUMERO_IDENTIDAD", BE.NUMERO_IDENTIDAD)
             drd = cmd.ExecuteReader
             While drd.Read
@@ -60,7 +60,7 @@ Public Class ActualizacionDatos_DAO
 
             sql = "select * from [dbo].PROMOCION_MOTOR_DNI with(nolock) where IDMOTOR=" & maxmotor & " and NUMERO_IDENTIDAD=@NUMERO_IDENTIDAD;"
             cmd = New SqlCommand(sql, cnn)
-            cmd.CommandType = 1
+            cmd.CommandType = CommandType.Text
             AgregarParametro(cmd, "@NUMERO_IDENTIDAD", BE.NUMERO_IDENTIDAD)
             drd = cmd.ExecuteReader
             While drd.Read
@@ -76,7 +76,7 @@ Public Class ActualizacionDatos_DAO
                 ' under that id.
                 sql = "select MAX(IDPERSONA) + 1 AS  IDPERSONA from [dbo].M_PERSONAS with(nolock)"
                 cmd = New SqlCommand(sql, cnn)
-                cmd.CommandType = 1
+                cmd.CommandType = CommandType.Text
                 drd = cmd.ExecuteReader
                 While drd.Read
                     maxpersona = IIf(IsDBNull(drd!IDPERSONA), 0, drd!IDPERSONA)
@@ -107,7 +107,7 @@ Public Class ActualizacionDatos_DAO
             End If
 
             cmd = New SqlCommand(sql, cnn)
-            cmd.CommandType = 1
+            cmd.CommandType = CommandType.Text
             AgregarParametro(cmd, "@PERSONA", BE.PERSONA)
             AgregarParametro(cmd, "@UBIGEO", BE.UBIGEO)
             AgregarParametro(cmd, "@APELLIDO_PATERNO", BE.APELLIDO_PATERNO)
