@@ -211,9 +211,9 @@ Partial Public Class Persona_DAO
     ''' </summary>
     Public Shared Function traerReferenciasPorPersona(ByVal idpersona As Integer) As Clientes_BE.ReferenciaVentasBE
 
-        Dim sqlocnsulta As String = "SELECT idpersona,primer_nombre,segundo_nombre,apellido_paterno,apellido_materno,fecha_nacimiento,observaciones FROM m_personas_representantes  WITH (NOLOCK) WHERE idpersona=" & idpersona
+        Dim sqlconsulta As String = "SELECT idpersona,primer_nombre,segundo_nombre,apellido_paterno,apellido_materno,fecha_nacimiento,observaciones FROM m_personas_representantes  WITH (NOLOCK) WHERE idpersona=" & idpersona
         Dim db As Database = New SqlDatabase(General.Conexion())
-        Dim objcmd As DbCommand = db.GetSqlStringCommand(sqlocnsulta)
+        Dim objcmd As DbCommand = db.GetSqlStringCommand(sqlconsulta)
         Dim objbe As New Clientes_BE.ReferenciaVentasBE
 
         Try
@@ -243,10 +243,10 @@ Partial Public Class Persona_DAO
     ''' </summary>
     Public Shared Function traerDistribucionPorPersona(ByVal idPersona As Integer) As Clientes_BE.DistribucionBE
 
-        Dim sqlocnsulta As String = "SELECT idpersona,idcluster,idcanal,idtipo_negocio,idtipo_cliente," & _
+        Dim sqlconsulta As String = "SELECT idpersona,idcluster,idcanal,idtipo_negocio,idtipo_cliente," & _
                             "ubigeo,idzona,idruta,idmodulo,dias_visita FROM m_personas_representantes  WITH (NOLOCK) WHERE idpersona=" & idPersona
         Dim db As Database = New SqlDatabase(General.Conexion())
-        Dim objcmd As DbCommand = db.GetSqlStringCommand(sqlocnsulta)
+        Dim objcmd As DbCommand = db.GetSqlStringCommand(sqlconsulta)
         Dim objbe As New Clientes_BE.DistribucionBE
 
         Try
@@ -279,11 +279,11 @@ Partial Public Class Persona_DAO
     ''' </summary>
     Public Shared Function traerCreditoPorPersona(ByVal idPersona As Integer) As Clientes_BE.CreditosBE
 
-        Dim sqlocnsulta As String = "SELECT idpersona,flag_aprobado,linea_credito,idgarantia,vencimiento_garantia," & _
+        Dim sqlconsulta As String = "SELECT idpersona,flag_aprobado,linea_credito,idgarantia,vencimiento_garantia," & _
                             "entidad,kardex,notario,documento_referencia,observaciones FROM m_personas_representantes  WITH (NOLOCK) WHERE idpersona=" & idPersona
 
         Dim db As Database = New SqlDatabase(General.Conexion())
-        Dim objcmd As DbCommand = db.GetSqlStringCommand(sqlocnsulta)
+        Dim objcmd As DbCommand = db.GetSqlStringCommand(sqlconsulta)
         Dim objbe As New Clientes_BE.CreditosBE
 
         Try
