@@ -19,7 +19,7 @@ Partial Public Class ConsultasVentasCaja_DAO
     Public Shared Function VentasVendedorDetalleAcumulado(ByVal Fecha_Incio As Date,
                                                           ByVal Fecha_Fin As Date,
                                                           ByVal miTienda As String) As DataTable
-        Dim queryy As String = "select Sucursal,Asesor,CodigoAsesor,sum(ImporteSubtotal) ImporteSubtotal " & vbCrLf &
+        Dim sql As String = "select Sucursal,Asesor,CodigoAsesor,sum(ImporteSubtotal) ImporteSubtotal " & vbCrLf &
 ", sum(ImporteTotal) ImporteTotal, sum(Tickets) as Tickets, sum(TicketPromedio) TicketPromedio " & vbCrLf &
 ", sum(UnidadesVendidas) as UnidadesVendidas, sum([Und/Ticket]) as [Und/Ticket] " & vbCrLf &
 " from (" & vbCrLf &
@@ -65,24 +65,24 @@ Partial Public Class ConsultasVentasCaja_DAO
         ' "N" covers every store whose brand matches the configured store's brand. Any other
         ' value, including empty, limits the report to the configured store.
         If miTienda = "N" Then
-            queryy = queryy & vbCrLf & " and a.idsucursal in ( select s1.idsucursal from m_sucursales s1 with (nolock) where s1.codigo_marca in ( select s2.codigo_marca from m_sucursales s2 with (nolock) where s2.idsucursal = '" & ConfigurationManager.AppSettings("idsucursal") & "' ) ) "
+            sql = sql & vbCrLf & " and a.idsucursal in ( select s1.idsucursal from m_sucursales s1 with (nolock) where s1.codigo_marca in ( select s2.codigo_marca from m_sucursales s2 with (nolock) where s2.idsucursal = '" & ConfigurationManager.AppSettings("idsucursal") & "' ) ) "
         Else
-            queryy = queryy & vbCrLf & " and a.idsucursal = '" & ConfigurationManager.AppSettings("idsucursal") & "' "
+            sql = sql & vbCrLf & " and a.idsucursal = '" & ConfigurationManager.AppSettings("idsucursal") & "' "
         End If
         ' TicketPromedio and Und/Ticket are added up across days here, so they are sums of
         ' daily values, not period averages: daily averages of 50.00 and 70.00 give 120.00.
-        queryy = queryy & vbCrLf &
+        sql = sql & vbCrLf &
                 "GROUP BY B.DOCUMENTO_IDENTIDAD, A.FECHA_DOCUMENTO, B.VENDEDOR, A.idsucursal, XX.cant, YY.IMPORTE_TOTAL, ZZ.CANTIDAD, B.IDVENDEDOR  ) tt " &
         " group by Sucursal,Asesor,CodigoAsesor" &
         " ORDER BY 1, 2 "
         Dim db As SqlDatabase = New SqlDatabase(General.Conexion())
-        Dim query As System.Data.Common.DbCommand = db.GetSqlStringCommand(queryy)
+        Dim cmd As System.Data.Common.DbCommand = db.GetSqlStringCommand(sql)
         ' CommandTimeout is in seconds. 100000000 seconds is over three years, so the query
         ' practically never times out.
-        query.CommandTimeout = 100000000
+        cmd.CommandTimeout = 100000000
         Dim DtDatos As New DataTable
         Try
-            DtDatos = db.ExecuteDataSet(query).Tables(0)
+            DtDatos = db.ExecuteDataSet(cmd).Tables(0)
             ' Marks every row Unchanged, so the table reports no pending changes.
             DtDatos.AcceptChanges()
         Catch ex As Exception
@@ -104,7 +104,7 @@ Partial Public Class ConsultasVentasCaja_DAO
                                                       ByVal horaFin As String) As DataTable
         ' The hour filter is built separately for each subquery, which is why the query text
         ' is assembled in pieces.
-        Dim queryy As String = "SELECT " & vbCrLf &
+        Dim sql As String = "SELECT " & vbCrLf &
 "Sucursal=(select sucursal from m_sucursales with(nolock) where idempresa ='" & ConfigurationManager.AppSettings("idempresa") & "' and idsucursal=isnull(a.idsucursal,1) ), " & vbCrLf &
 "Asesor = ISNULL(b.vendedor,'NO DEFINIDO'), " & vbCrLf &
 "'CodigoAsesor' = b.idvendedor, " & vbCrLf &
@@ -128,22 +128,22 @@ Partial Public Class ConsultasVentasCaja_DAO
             ' example, "08" and "14" keep 08:00:00 through 14:59:59, while "9" would sort
             ' after "10". With an hour range the date bound ends at Fecha_Fin.Date itself;
             ' without one it ends at 23:59 of Fecha_Fin.
-            queryy = queryy & " where fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date) & "' and  convert(varchar, fecha_creacion,108)>=@horaIni + ':00:00' and "
+            sql = sql & " where fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date) & "' and  convert(varchar, fecha_creacion,108)>=@horaIni + ':00:00' and "
             ' For strings VB treats Nothing and "" as equal, so an empty or missing horaFin
             ' runs the range to 23:59:59.
             If horaFin <> Nothing Then
-                queryy = queryy & " convert(varchar,fecha_creacion,108)<=@horaFin + ':59:59'"
+                sql = sql & " convert(varchar,fecha_creacion,108)<=@horaFin + ':59:59'"
             Else
-                queryy = queryy & " convert(varchar,fecha_creacion,108)<='23:59:59' "
+                sql = sql & " convert(varchar,fecha_creacion,108)<='23:59:59' "
             End If
         Else
-            queryy = queryy & " where fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
+            sql = sql & " where fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
         End If
 
         ' Every derived table and the outer WHERE repeat the same date, hour and status
         ' filters. The joins match on day, store, seller and hour, so a filter changed in one
         ' place must be changed in all five.
-        queryy = queryy & vbCrLf &
+        sql = sql & vbCrLf &
 "              and idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND codigo_estado<>'05' AND isnull(FLAG_SALDO_ANTERIOR,'N')='N' AND CODIGO_DOCUMENTO NOT IN ('003','026','069') " & vbCrLf &
 "              group by fecha_documento,idvendedor,idsucursal ,datepart (HOUR, fecha_creacion ) " & vbCrLf &
 ") x " & vbCrLf &
@@ -154,17 +154,17 @@ Partial Public Class ConsultasVentasCaja_DAO
 "  from cabecera_documento with(nolock) "
 
         If horaIni <> "" Then
-            queryy = queryy & " where fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date) & "' and  convert(varchar, fecha_creacion,108)>=@horaIni + ':00:00' and "
+            sql = sql & " where fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date) & "' and  convert(varchar, fecha_creacion,108)>=@horaIni + ':00:00' and "
             If horaFin <> Nothing Then
-                queryy = queryy & " convert(varchar,fecha_creacion,108)<=@horaFin + ':59:59'"
+                sql = sql & " convert(varchar,fecha_creacion,108)<=@horaFin + ':59:59'"
             Else
-                queryy = queryy & " convert(varchar,fecha_creacion,108)<='23:59:59' "
+                sql = sql & " convert(varchar,fecha_creacion,108)<='23:59:59' "
             End If
         Else
-            queryy = queryy & " where fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
+            sql = sql & " where fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
         End If
 
-        queryy = queryy & " and idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND codigo_estado<>'05' " & vbCrLf &
+        sql = sql & " and idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND codigo_estado<>'05' " & vbCrLf &
 "  AND codigo_estado<>'05' AND isnull(FLAG_SALDO_ANTERIOR,'N')='N' " & vbCrLf &
 "  group by fecha_documento,idsucursal,IDVENDEDOR ,datepart (HOUR, fecha_creacion ) " & vbCrLf &
 ") YY on a.idsucursal=yy.idsucursal and a.IDVENDEDOR=yy.IDVENDEDOR and a.fecha_documento = yy.fecha_documento  and datepart (HOUR, a.fecha_creacion )=  yy.fecha_creacion " & vbCrLf &
@@ -175,16 +175,16 @@ Partial Public Class ConsultasVentasCaja_DAO
 "      from DETALLE_DOCUMENTO x1 with(nolock) " & vbCrLf &
 "      inner join cabecera_documento x2 with(nolock) on x1.IDTRANSACCION=x2.IDTRANSACCION "
         If horaIni <> "" Then
-            queryy = queryy & " where x2.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date) & "' and  convert(varchar,x2.fecha_creacion,108)>=@horaIni + ':00:00' and "
+            sql = sql & " where x2.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date) & "' and  convert(varchar,x2.fecha_creacion,108)>=@horaIni + ':00:00' and "
             If horaFin <> Nothing Then
-                queryy = queryy & " convert(varchar,x2.fecha_creacion,108)<=@horaFin + ':59:59'"
+                sql = sql & " convert(varchar,x2.fecha_creacion,108)<=@horaFin + ':59:59'"
             Else
-                queryy = queryy & " convert(varchar,x2.fecha_creacion,108)<='23:59:59' "
+                sql = sql & " convert(varchar,x2.fecha_creacion,108)<='23:59:59' "
             End If
         Else
-            queryy = queryy & " where x2.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
+            sql = sql & " where x2.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
         End If
-        queryy = queryy & " and x2.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND x2.codigo_estado<>'05' " & vbCrLf &
+        sql = sql & " and x2.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND x2.codigo_estado<>'05' " & vbCrLf &
 "      AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO NOT IN ('003','026','069') " & vbCrLf &
 "      group by fecha_documento, idsucursal,IDVENDEDOR , datepart (HOUR, x2.fecha_creacion)  " & vbCrLf &
 " union all " & vbCrLf &
@@ -192,16 +192,16 @@ Partial Public Class ConsultasVentasCaja_DAO
 " 	    from DETALLE_DOCUMENTO x1 with(nolock) " & vbCrLf &
 " 	    inner join cabecera_documento x2 with(nolock) on x1.IDTRANSACCION=x2.IDTRANSACCION "
         If horaIni <> "" Then
-            queryy = queryy & " where x2.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date) & "' and  convert(varchar,x2.fecha_creacion,108)>=@horaIni + ':00:00' and "
+            sql = sql & " where x2.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date) & "' and  convert(varchar,x2.fecha_creacion,108)>=@horaIni + ':00:00' and "
             If horaFin <> Nothing Then
-                queryy = queryy & " convert(varchar,x2.fecha_creacion,108)<=@horaFin + ':59:59'"
+                sql = sql & " convert(varchar,x2.fecha_creacion,108)<=@horaFin + ':59:59'"
             Else
-                queryy = queryy & " convert(varchar,x2.fecha_creacion,108)<='23:59:59' "
+                sql = sql & " convert(varchar,x2.fecha_creacion,108)<='23:59:59' "
             End If
         Else
-            queryy = queryy & " where x2.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
+            sql = sql & " where x2.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
         End If
-        queryy = queryy & " 	     and x2.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND x2.codigo_estado<>'05' " & vbCrLf &
+        sql = sql & " 	     and x2.idempresa='" & ConfigurationManager.AppSettings("idempresa") & "' AND x2.codigo_estado<>'05' " & vbCrLf &
 " 	    AND isnull(x2.FLAG_SALDO_ANTERIOR,'N')='N' AND x2.CODIGO_DOCUMENTO IN ('003','026','069') " & vbCrLf &
 " 	    group by fecha_documento,idsucursal,IDVENDEDOR ,IDVENDEDOR ,datepart (HOUR, x2.fecha_creacion)  " & vbCrLf &
 ") Y " & vbCrLf &
@@ -214,40 +214,40 @@ Partial Public Class ConsultasVentasCaja_DAO
 "isnull(a.FLAG_SALDO_ANTERIOR,'N')='N' and "
 
         If horaIni <> "" Then
-            queryy = queryy & " a.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date) & "' and  convert(varchar,a.fecha_creacion,108)>=@horaIni + ':00:00' and "
+            sql = sql & " a.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date) & "' and  convert(varchar,a.fecha_creacion,108)>=@horaIni + ':00:00' and "
             If horaFin <> Nothing Then
-                queryy = queryy & " convert(varchar,a.fecha_creacion,108)<=@horaFin + ':59:59'"
+                sql = sql & " convert(varchar,a.fecha_creacion,108)<=@horaFin + ':59:59'"
             Else
-                queryy = queryy & " convert(varchar,a.fecha_creacion,108)<='23:59:59' "
+                sql = sql & " convert(varchar,a.fecha_creacion,108)<='23:59:59' "
             End If
         Else
-            queryy = queryy & "  a.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
+            sql = sql & "  a.fecha_documento BETWEEN '" & Definiciones.MiFecha(Fecha_Incio.Date) & "' AND '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' "
         End If
 
         ' Same store scope rule as the period report: "N" selects the whole brand, anything
         ' else selects only the configured store.
         If miTienda = "N" Then
-            queryy = queryy & vbCrLf & " and a.idsucursal in ( select s1.idsucursal from m_sucursales s1 with (nolock) where s1.codigo_marca in ( select s2.codigo_marca from m_sucursales s2 with (nolock) where s2.idsucursal = '" & ConfigurationManager.AppSettings("idsucursal") & "' ) ) "
+            sql = sql & vbCrLf & " and a.idsucursal in ( select s1.idsucursal from m_sucursales s1 with (nolock) where s1.codigo_marca in ( select s2.codigo_marca from m_sucursales s2 with (nolock) where s2.idsucursal = '" & ConfigurationManager.AppSettings("idsucursal") & "' ) ) "
         Else
-            queryy = queryy & vbCrLf & " and a.idsucursal = '" & ConfigurationManager.AppSettings("idsucursal") & "'"
+            sql = sql & vbCrLf & " and a.idsucursal = '" & ConfigurationManager.AppSettings("idsucursal") & "'"
         End If
-        queryy = queryy & vbCrLf &
+        sql = sql & vbCrLf &
                 "GROUP BY B.DOCUMENTO_IDENTIDAD, A.FECHA_DOCUMENTO, B.VENDEDOR, A.idsucursal, XX.cant, YY.IMPORTE_TOTAL, ZZ.CANTIDAD, B.IDVENDEDOR ,  datepart (HOUR, a.fecha_creacion )" &
         " ORDER BY 4,11,1, 2  "
         Dim db As SqlDatabase = New SqlDatabase(General.Conexion())
-        Dim query As System.Data.Common.DbCommand = db.GetSqlStringCommand(queryy)
+        Dim cmd As System.Data.Common.DbCommand = db.GetSqlStringCommand(sql)
         ' This must test the same conditions as the query text. @horaIni and @horaFin are
         ' declared only when the SQL uses them, and horaFin is ignored when horaIni is empty.
         If horaIni <> "" Then
-            db.AddInParameter(query, "@horaIni", DbType.String, horaIni)
+            db.AddInParameter(cmd, "@horaIni", DbType.String, horaIni)
             If horaFin <> Nothing Then
-                db.AddInParameter(query, "@horaFin", DbType.String, horaFin)
+                db.AddInParameter(cmd, "@horaFin", DbType.String, horaFin)
             End If
         End If
-        query.CommandTimeout = 100000000
+        cmd.CommandTimeout = 100000000
         Dim DtDatos As New DataTable
         Try
-            DtDatos = db.ExecuteDataSet(query).Tables(0)
+            DtDatos = db.ExecuteDataSet(cmd).Tables(0)
             DtDatos.AcceptChanges()
         Catch ex As Exception
             Throw New Exception(ex.Message)
