@@ -10,7 +10,7 @@ Public Class Documento_Caja_Historial_DAO
     Public Shared Function Nuevo(ByVal BE As Documento_Caja_Historial_BE, ByVal transaction As System.Data.Common.DbTransaction) As Boolean
         Dim db As New SqlDatabase(BusinessEntities.General.Conexion)
         Dim command As System.Data.Common.DbCommand
-        Dim slq As String
+        Dim sql As String
         Dim historial As Integer
         Dim Nro_Registros As Integer = 0
         Dim parametros As New List(Of KeyValuePair(Of String, Object))
@@ -19,12 +19,12 @@ Public Class Documento_Caja_Historial_DAO
 
             ' ORDER BY DESC with TOP 1 returns the highest version so far. Running it in the same
             ' transaction lets it see versions written earlier in that transaction.
-            slq = "SELECT TOP 1 historial FROM cabecera_documento_caja_historial" _
+            sql = "SELECT TOP 1 historial FROM cabecera_documento_caja_historial" _
             & " WHERE codigo_movimiento_caja=@codigo_movimiento_caja" _
             & " AND codigo_empresa=@codigo_empresa" _
             & " ORDER BY historial DESC"
 
-            command = db.GetSqlStringCommand(slq)
+            command = db.GetSqlStringCommand(sql)
             command.CommandTimeout = 100000000
             Parametro(db, command, "@codigo_movimiento_caja", BE.Codigo_Movimiento_Caja)
             ' The company code comes from application settings, not from BE, and every row written
@@ -45,9 +45,9 @@ Public Class Documento_Caja_Historial_DAO
             End Using
             command.Dispose()
 
-            slq = ""
+            sql = ""
             ' tipo_auxiliar is always stored as the fixed value '01', whatever BE holds.
-            slq = _
+            sql = _
 "INSERT INTO cabecera_documento_caja_historial (codigo_empresa,codigo_movimiento_caja,historial,codigo_movimiento_caja_ref,codigo_transaccion_ref,fecha,codigo_documento,documento,tipo_auxiliar,igv_adelantado,codigo_auxiliar,descripcion_auxiliar,identidad_auxiliar,codigo_moneda,porcentaje_impuesto, importe_subtotal,importe_impuesto,importe_descuento,importe_total,codigo_estado,codigo_transaccion,codigo_banco,cuenta_banco,fecha_creacion,usuario_creacion,maquina_creacion,tipo_cambio,porcentaje_descuento,flag_otrolocal,flag_docmanual,total_afecto,total_inAfecto,importe_acuenta,importe_inafecto,importe_afecto,flag_adelanto,flag_venta_personal,flag_enviado,codigo_vendedor_caja,flag_delivery,motivo_anulacion,codigo_gift,flag_modificado,flag_reimpreso,flag_anulado,flag_eliminado) " _
 & "VALUES (@codigo_empresa,@codigo_movimiento_caja," _
 & "@historial," _
@@ -71,7 +71,7 @@ Public Class Documento_Caja_Historial_DAO
 & "@flag_modificado,@flag_reimpreso," _
 & "@flag_anulado,@flag_eliminado)"
 
-            command = db.GetSqlStringCommand(slq)
+            command = db.GetSqlStringCommand(sql)
             command.CommandTimeout = 100000000
             Parametro(db, command, "@codigo_empresa", Configuration.ConfigurationManager.AppSettings("codigo_empresa"))
             Parametro(db, command, "@codigo_movimiento_caja", BE.Codigo_Movimiento_Caja)
@@ -126,14 +126,14 @@ Public Class Documento_Caja_Historial_DAO
 
                 ' All payment lines go into one batch of INSERT statements, sent to the server in
                 ' a single command.
-                slq = ""
+                sql = ""
                 For Each _movimiento As Documento_Caja_Historial_BE.MovimientoHistorialBE In BE.Movimientos_Historial
                     Nro_Registros += 1
                     ' The line number is appended to each per-line parameter name so names stay
                     ' unique within the batch. For example, the second line uses @fecha2 and
                     ' @importe_total2.
                     Dim n As String = CStr(Nro_Registros)
-                    slq = slq + _
+                    sql = sql + _
                 "INSERT INTO movimiento_documento_caja_historial (" _
                       & "codigo_empresa," _
                       & "codigo_movimiento_caja,historial,secuencia_movimiento," _
@@ -195,9 +195,9 @@ Public Class Documento_Caja_Historial_DAO
                 Next
 
                 ' With no payment lines, the header alone counts as a complete save.
-                If slq = "" Then Return True
+                If sql = "" Then Return True
 
-                command = db.GetSqlStringCommand(slq)
+                command = db.GetSqlStringCommand(sql)
                 command.CommandTimeout = 100000000
                 ' These values are the same for every line. They are added once without a suffix,
                 ' and every INSERT in the batch refers to them.
