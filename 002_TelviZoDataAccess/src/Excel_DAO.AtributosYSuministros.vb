@@ -93,8 +93,8 @@ Partial Public Class Excel_DAO
             ' Only the first worksheet of the workbook is read.
             oSheet = oBooks(1).Sheets(1)
 
-            Dim sww As Boolean = True
-            Do While sww = True
+            Dim continuar As Boolean = True
+            Do While continuar = True
                 ' Row 1 holds headers. The counter starts at 1 and is raised before each read, so
                 ' data begins at row 2.
                 fila = fila + 1
@@ -183,10 +183,10 @@ Partial Public Class Excel_DAO
             oSheet = oBooks(1).Sheets(1)
 
 
-            Dim sww As Boolean = True
+            Dim continuar As Boolean = True
             Dim nro_linea As Integer = 1
 
-            Do While sww = True
+            Do While continuar = True
                 nro_linea = nro_linea + 1
                 If oSheet.Range("A" & nro_linea).Value = Nothing Then Exit Do
 
