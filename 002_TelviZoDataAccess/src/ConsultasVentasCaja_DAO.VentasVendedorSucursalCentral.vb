@@ -106,19 +106,19 @@ Partial Public Class ConsultasVentasCaja_DAO
         mySql += "ORDER BY 1, 2 "
 
         Dim ObjSqldb As New SqlDatabase(General.Conexion)
-        Dim Sqdcm As System.Data.Common.DbCommand = ObjSqldb.GetSqlStringCommand(mySql)
+        Dim cmd As System.Data.Common.DbCommand = ObjSqldb.GetSqlStringCommand(mySql)
         ' A missing app setting becomes an empty string, so the query returns no rows instead of
         ' failing.
-        ObjSqldb.AddInParameter(Sqdcm, "@idempresa", DbType.AnsiString, If(ConfigurationManager.AppSettings("idempresa"), ""))
-        ObjSqldb.AddInParameter(Sqdcm, "@idsucursal", DbType.AnsiString, If(ConfigurationManager.AppSettings("idsucursal"), ""))
-        ObjSqldb.AddInParameter(Sqdcm, "@FechaInicio", DbType.AnsiString, MiFecha(Fecha_Incio.Date))
+        ObjSqldb.AddInParameter(cmd, "@idempresa", DbType.AnsiString, If(ConfigurationManager.AppSettings("idempresa"), ""))
+        ObjSqldb.AddInParameter(cmd, "@idsucursal", DbType.AnsiString, If(ConfigurationManager.AppSettings("idsucursal"), ""))
+        ObjSqldb.AddInParameter(cmd, "@FechaInicio", DbType.AnsiString, MiFecha(Fecha_Incio.Date))
         ' The end date is moved to 23:59 so BETWEEN includes documents from the last day.
-        ObjSqldb.AddInParameter(Sqdcm, "@FechaFin", DbType.AnsiString, MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)))
-        Sqdcm.CommandTimeout = 100000000
+        ObjSqldb.AddInParameter(cmd, "@FechaFin", DbType.AnsiString, MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)))
+        cmd.CommandTimeout = 100000000
         Dim DTDatos As New DataTable
         Try
 
-            DTDatos = ObjSqldb.ExecuteDataSet(Sqdcm).Tables(0)
+            DTDatos = ObjSqldb.ExecuteDataSet(cmd).Tables(0)
 
             DTDatos.AcceptChanges()
         Catch ex As Exception
@@ -226,16 +226,16 @@ Partial Public Class ConsultasVentasCaja_DAO
         mySql += "and c.codigo_producto<>'' "
 
         Dim ObjSqldb As New SqlDatabase(General.Conexion)
-        Dim Sqdcm As System.Data.Common.DbCommand = ObjSqldb.GetSqlStringCommand(mySql)
-        ObjSqldb.AddInParameter(Sqdcm, "@idempresa", DbType.AnsiString, If(ConfigurationManager.AppSettings("idempresa"), ""))
-        ObjSqldb.AddInParameter(Sqdcm, "@FechaInicio", DbType.AnsiString, MiFecha(Fecha_Incio.Date))
-        ObjSqldb.AddInParameter(Sqdcm, "@FechaFin", DbType.AnsiString, MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)))
-        Sqdcm.CommandTimeout = 100000000
+        Dim cmd As System.Data.Common.DbCommand = ObjSqldb.GetSqlStringCommand(mySql)
+        ObjSqldb.AddInParameter(cmd, "@idempresa", DbType.AnsiString, If(ConfigurationManager.AppSettings("idempresa"), ""))
+        ObjSqldb.AddInParameter(cmd, "@FechaInicio", DbType.AnsiString, MiFecha(Fecha_Incio.Date))
+        ObjSqldb.AddInParameter(cmd, "@FechaFin", DbType.AnsiString, MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)))
+        cmd.CommandTimeout = 100000000
         Dim DTDatos As New DataTable
         Dim DTDatos2 As New DataTable
         Try
 
-            DTDatos = ObjSqldb.ExecuteDataSet(Sqdcm).Tables(0)
+            DTDatos = ObjSqldb.ExecuteDataSet(cmd).Tables(0)
             DTDatos2 = DTDatos.Copy
 
             'cuando existe descuento
