@@ -164,9 +164,9 @@ Partial Public Class ConsultasVentasCaja_DAO
                     If rD("idtransaccion") = RP("idtransaccion") And rD("codigo_forma_pagoventa") = "001" And rD("codigo_moneda") = "01" Then
                         Exit For
                     ElseIf rD("idtransaccion") = RP("idtransaccion") And rD("codigo_forma_pagoventa") = "001" And rD("codigo_moneda") = "02" Then
-                        Dim XY As DataRow()
-                        XY = oData_detalle.Select("idtransaccion='" & rD("idtransaccion") & "' and codigo_moneda = '01' and codigo_forma_pagoventa = '001' ")
-                        If XY.Length > 0 Then
+                        Dim FilasSoles As DataRow()
+                        FilasSoles = oData_detalle.Select("idtransaccion='" & rD("idtransaccion") & "' and codigo_moneda = '01' and codigo_forma_pagoventa = '001' ")
+                        If FilasSoles.Length > 0 Then
                             ' A foreign cash amount is converted in place to local only when the
                             ' same transaction also has a local cash row, e.g. 10 at tipo_cambio
                             ' 3.5 becomes 35.
