@@ -202,7 +202,7 @@ Partial Public Class ConsultasStock_DAO
         Dim fi3ini As String
         Dim ff3fin As String
         Dim fi4ini As String
-        fi0ini = DateAdd(DateInterval.Day, CInt(resta), fecha_now).Date
+        fi0ini = DateAdd(DateInterval.Day, resta, fecha_now).Date
         fi1ini = DateAdd(DateInterval.Day, -7, Convert.ToDateTime(fi0ini)).Date
         ff0fin = DateAdd(DateInterval.Day, -1, Convert.ToDateTime(fi0ini)).Date
         fi2ini = DateAdd(DateInterval.Day, -7, Convert.ToDateTime(fi1ini)).Date

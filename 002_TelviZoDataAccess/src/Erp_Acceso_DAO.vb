@@ -38,7 +38,7 @@ Public Class Erp_Acceso_DAO
                 ' A null module becomes 0. An enum name has underscores shown as spaces, and a
                 ' value with no enum member prints as its number.
                 eModulo = IIf(IsDBNull(drFila("idmodulo")), 0, drFila("idmodulo"))
-                drFila("modulo") = CType(eModulo, eModulo).ToString.Replace("_", " ")
+                drFila("modulo") = eModulo.ToString.Replace("_", " ")
                 ' Rows whose module is not in the module list are dropped; a null idmodulo is
                 ' looked up as 0.
                 If dtAux.Select("idmodulo='" & IIf(IsDBNull(drFila("idmodulo")), 0, drFila("idmodulo")) & "'").Length = 0 Then
@@ -100,10 +100,10 @@ Public Class Erp_Acceso_DAO
 
             For Each drFila In dtReturn.Rows
                 eModulo = IIf(IsDBNull(drFila("idmodulo")), 0, drFila("idmodulo"))
-                drFila("modulo") = CType(eModulo, eModulo).ToString.Replace("_", " ")
+                drFila("modulo") = eModulo.ToString.Replace("_", " ")
 
                 eTipoAcceso = IIf(IsDBNull(drFila("idacceso")), 0, drFila("idacceso"))
-                drFila("acceso") = CType(eTipoAcceso, eTipoAcceso).ToString.Replace("_", " ")
+                drFila("acceso") = eTipoAcceso.ToString.Replace("_", " ")
 
                 ' The flag is true when this entry has a detail row with the same module, program
                 ' code and access type. The program list's idacceso column is compared with

@@ -383,7 +383,7 @@ Public Class FamiliaCategoria_DAO
     Public Shared Function actualizaCompradorLineas(ByVal idcategoria As String, ByVal comprador As String) As Boolean
         Dim resultado As Boolean = False
 
-        Dim cn As New SqlDatabase(BusinessEntities.General.Conexion.ToString)
+        Dim cn As New SqlDatabase(BusinessEntities.General.Conexion)
         Try
             Using _cnx As DbConnection = cn.CreateConnection
                 _cnx.Open()
@@ -412,7 +412,7 @@ Public Class FamiliaCategoria_DAO
     Public Shared Function actualizaCompradorSubLineas(ByVal idcategoria As String, ByVal comprador As String) As Boolean
         Dim resultado As Boolean = False
 
-        Dim cn As New SqlDatabase(BusinessEntities.General.Conexion.ToString)
+        Dim cn As New SqlDatabase(BusinessEntities.General.Conexion)
         Try
             Using _cnx As DbConnection = cn.CreateConnection
                 _cnx.Open()

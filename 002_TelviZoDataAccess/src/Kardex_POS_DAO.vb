@@ -652,8 +652,8 @@ Public Class Kardex_POS_DAO
                         ' NUEVO PARA VENTA CORRECTO
                         If Nuevo(BE, 0, "", Tx_anula_param_consulta_PV) Then
                             sqlcommand2 = "UPDATE cabecera_kardex SET documento_pos='PE " & _
-                            Format(CType(BE.Numero_Documento, Integer), "0000000") & "',codigo_estado='15',fecha_pos='" & MiFecha(BE.Fecha.Date) & "',almacen_pos='" & BE.Almacen & "',sucursal_pos='" & BE.Sucursal_Pos & "',id_pos='" & CType(BE.Codigo_Guia_Almacen, Integer) & "',alm_pos='" & BE.Codigo_Almacen & "',fecha_actualiza='" & MiFecha(Now) & "',usuario_actualiza='" & ConfigurationManager.AppSettings("usuario_id") & "',maquina_actualiza='" & Definiciones.Maquina & "' WHERE " & _
-                            "codigo_almacen='" & BE.Alm_Pos & "' AND codigo_guia_almacen='" & CType(BE.Id_Pos, Integer) & "' AND "
+                            Format(BE.Numero_Documento, "0000000") & "',codigo_estado='15',fecha_pos='" & MiFecha(BE.Fecha.Date) & "',almacen_pos='" & BE.Almacen & "',sucursal_pos='" & BE.Sucursal_Pos & "',id_pos='" & BE.Codigo_Guia_Almacen & "',alm_pos='" & BE.Codigo_Almacen & "',fecha_actualiza='" & MiFecha(Now) & "',usuario_actualiza='" & ConfigurationManager.AppSettings("usuario_id") & "',maquina_actualiza='" & Definiciones.Maquina & "' WHERE " & _
+                            "codigo_almacen='" & BE.Alm_Pos & "' AND codigo_guia_almacen='" & BE.Id_Pos & "' AND "
                             sqlcommand2 = sqlcommand2 & "codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa_central") & "' "
 
                             sqlcommando2 = db2.GetSqlStringCommand(sqlcommand2)

@@ -91,7 +91,7 @@ Public Class Menu_DAO
               End If
               _Database.AddInParameter(_Command, "@flag_menu", DbType.String, If(BE.Flag_Menu, ""))
               _Database.AddInParameter(_Command, "@flag_operativo", DbType.String, If(BE.Flag_Operativo, ""))
-              _Database.AddInParameter(_Command, "@idmodulo", DbType.String, If(CStr(BE.IdModulo), ""))
+              _Database.AddInParameter(_Command, "@idmodulo", DbType.String, If(BE.IdModulo, ""))
               _Database.AddInParameter(_Command, "@codigo_estado", DbType.String, If(BE.Codigo_Estado, ""))
               _Command.CommandTimeout = 100000000
               ' The transaction commits only when exactly one row changed. Otherwise the audit
@@ -196,7 +196,7 @@ Public Class Menu_DAO
               End If
               _Database.AddInParameter(_Command, "@flag_operativo", DbType.String, If(BE.Flag_Operativo, ""))
               _Database.AddInParameter(_Command, "@flag_menu", DbType.String, If(BE.Flag_Menu, ""))
-              _Database.AddInParameter(_Command, "@idmodulo", DbType.String, If(CStr(BE.IdModulo), ""))
+              _Database.AddInParameter(_Command, "@idmodulo", DbType.String, If(BE.IdModulo, ""))
               _Database.AddInParameter(_Command, "@codigo_estado", DbType.String, If(BE.Codigo_Estado, ""))
               _Command.CommandTimeout = 100000000
               ' An IdMenu with no matching row updates zero rows, so the method returns False and

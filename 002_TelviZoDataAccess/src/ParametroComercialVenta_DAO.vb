@@ -17,7 +17,7 @@ Public Class ParametroComercialVenta_DAO
         ' Flag_SC True reads the head-office database named by the conexion_central app setting.
         ' False reads the local one. IIf evaluates both arguments, so General.Conexion() runs
         ' either way.
-        db = New SqlDatabase(IIf(Flag_SC = True, CStr(System.Configuration.ConfigurationManager.AppSettings("conexion_central")), General.Conexion()))
+        db = New SqlDatabase(IIf(Flag_SC = True, System.Configuration.ConfigurationManager.AppSettings("conexion_central"), General.Conexion()))
         Dim comando As DbCommand
 
         ' Columns are read by name, so their order here is free. Each column read in the loop must
