@@ -90,7 +90,7 @@ Public Class Financiamiento_DAO
 
     Public Shared Function Nuevo(ByVal BE As Financiamiento_BE, ByVal BE_Prov_Mov As List(Of Provision_BE.MovimientoBE), ByVal Be_Vou As Voucher_BE, ByVal BE_Prov As List(Of Provision_BE), ByVal BE_Doc_Mov As List(Of Documento_Transaccion_BE.MovimientoBE)) As Integer
 
-        Dim myBaseXXX As New SqlDatabase(General.Conexion)
+        Dim db As New SqlDatabase(General.Conexion)
 
         Dim Fila As Integer = 0
         Dim Fila_Cuo As Integer = 0
@@ -100,7 +100,7 @@ Public Class Financiamiento_DAO
 
         Try
 
-            Using Conexion As DbConnection = myBaseXXX.CreateConnection()
+            Using Conexion As DbConnection = db.CreateConnection()
 
                 Conexion.Open()
 
@@ -120,10 +120,10 @@ Public Class Financiamiento_DAO
                                 '**************************'
 
                                 Dim Sql1 As String = "SELECT TOP 1 idfinanciamiento FROM financiamiento_cabecera WITH (UPDLOCK, HOLDLOCK) ORDER BY idfinanciamiento DESC"
-                                Dim cmd1 As DbCommand = myBaseXXX.GetSqlStringCommand(Sql1)
+                                Dim cmd1 As DbCommand = db.GetSqlStringCommand(Sql1)
                                 cmd1.CommandTimeout = 100000000
 
-                                Using Resultado1 As DbDataReader = myBaseXXX.ExecuteReader(cmd1, Transaccion)
+                                Using Resultado1 As DbDataReader = db.ExecuteReader(cmd1, Transaccion)
 
                                     If Resultado1.HasRows Then
                                         While Resultado1.Read
@@ -163,10 +163,10 @@ Public Class Financiamiento_DAO
                                                        "'" & BE.Tipo_Persona & "','" & BE.IdPersona & "'," & _
                                                        "'" & Replace(BE.Flag_Retencion, "'", "''") & "','" & IdVoucher & "'); "
 
-                                                Dim cmd2 As DbCommand = myBaseXXX.GetSqlStringCommand(Sql1)
+                                                Dim cmd2 As DbCommand = db.GetSqlStringCommand(Sql1)
                                                 cmd2.CommandTimeout = 100000000
 
-                                                If myBaseXXX.ExecuteNonQuery(cmd2, Transaccion) = 1 Then
+                                                If db.ExecuteNonQuery(cmd2, Transaccion) = 1 Then
 
                                                     'SEGUNDO COMANDO TRANSACCION'
                                                     '***************************'
@@ -227,15 +227,15 @@ Public Class Financiamiento_DAO
                                                                       "('" & IdFinanciamiento & "','" & Item_Cuo.Cuota & "','" & Replace(Item_Cuo.Documento, "'", "''") & "','" & Item_Cuo.Importe & "','" & Definiciones.MiFecha(Item_Cuo.Fecha_Emision.Date) & "','" & Definiciones.MiFecha(Item_Cuo.Fecha_Vence.Date) & "'); "
                                                     Next
 
-                                                    Dim cmd3 As DbCommand = myBaseXXX.GetSqlStringCommand(Sql2)
+                                                    Dim cmd3 As DbCommand = db.GetSqlStringCommand(Sql2)
                                                     cmd3.CommandTimeout = 100000000
 
-                                                    If myBaseXXX.ExecuteNonQuery(cmd3, Transaccion) = Fila Then
+                                                    If db.ExecuteNonQuery(cmd3, Transaccion) = Fila Then
 
-                                                        Dim cmd4 As DbCommand = myBaseXXX.GetSqlStringCommand(Sql3)
+                                                        Dim cmd4 As DbCommand = db.GetSqlStringCommand(Sql3)
                                                         cmd4.CommandTimeout = 100000000
 
-                                                        If Fila_Cuo = 0 OrElse myBaseXXX.ExecuteNonQuery(cmd4, Transaccion) = Fila_Cuo Then
+                                                        If Fila_Cuo = 0 OrElse db.ExecuteNonQuery(cmd4, Transaccion) = Fila_Cuo Then
                                                             Transaccion.Commit()
                                                             Return IdFinanciamiento
                                                         End If
@@ -330,7 +330,7 @@ Public Class Financiamiento_DAO
 
     Public Shared Function Actualiza(ByVal BE As Financiamiento_BE, ByVal BE_Prov_Mov As List(Of Provision_BE.MovimientoBE), ByVal Be_Vou As Voucher_BE, ByVal BE_Prov As List(Of Provision_BE), ByVal BE_Doc_Mov As List(Of Documento_Transaccion_BE.MovimientoBE)) As Boolean
 
-        Dim myBaseXXX As New SqlDatabase(General.Conexion)
+        Dim db As New SqlDatabase(General.Conexion)
 
         Dim Fila As Integer = 0
         Dim Fila_Cuo As Integer = 0
@@ -338,7 +338,7 @@ Public Class Financiamiento_DAO
 
         Try
 
-            Using Conexion As DbConnection = myBaseXXX.CreateConnection()
+            Using Conexion As DbConnection = db.CreateConnection()
 
                 Conexion.Open()
 
@@ -421,18 +421,18 @@ Public Class Financiamiento_DAO
                                                                       "idvoucher='" & BE.IdVoucher & "' " & _
                                                                       "WHERE idfinanciamiento='" & BE.IdFinanciamiento & "' "
 
-                                                            Dim cmd1 As DbCommand = myBaseXXX.GetSqlStringCommand(Sql)
+                                                            Dim cmd1 As DbCommand = db.GetSqlStringCommand(Sql)
 
                                                             cmd1.CommandTimeout = 100000000
 
-                                                            If myBaseXXX.ExecuteNonQuery(cmd1, Transaccion) = 1 Then
+                                                            If db.ExecuteNonQuery(cmd1, Transaccion) = 1 Then
 
                                                                 Sql = "DELETE FROM financiamiento_detalle WHERE idfinanciamiento='" & BE.IdFinanciamiento & "'; " & _
                                                                       "DELETE FROM financiamiento_cuotas WHERE idfinanciamiento='" & BE.IdFinanciamiento & "'; "
 
-                                                                Dim cmd2 As DbCommand = myBaseXXX.GetSqlStringCommand(Sql)
+                                                                Dim cmd2 As DbCommand = db.GetSqlStringCommand(Sql)
                                                                 cmd2.CommandTimeout = 100000000
-                                                                myBaseXXX.ExecuteNonQuery(cmd2, Transaccion)
+                                                                db.ExecuteNonQuery(cmd2, Transaccion)
 
                                                                 'TERCER COMANDO TRANSACCION'
                                                                 '**************************'
@@ -493,15 +493,15 @@ Public Class Financiamiento_DAO
                                                                                   "('" & BE.IdFinanciamiento & "','" & Item_Cuo.Cuota & "','" & Replace(Item_Cuo.Documento, "'", "''") & "','" & Item_Cuo.Importe & "','" & Definiciones.MiFecha(Item_Cuo.Fecha_Emision.Date) & "','" & Definiciones.MiFecha(Item_Cuo.Fecha_Vence.Date) & "'); "
                                                                 Next
 
-                                                                Dim cmd3 As DbCommand = myBaseXXX.GetSqlStringCommand(Sql1)
+                                                                Dim cmd3 As DbCommand = db.GetSqlStringCommand(Sql1)
                                                                 cmd3.CommandTimeout = 100000000
 
-                                                                If myBaseXXX.ExecuteNonQuery(cmd3, Transaccion) = Fila Then
+                                                                If db.ExecuteNonQuery(cmd3, Transaccion) = Fila Then
 
-                                                                    Dim cmd4 As DbCommand = myBaseXXX.GetSqlStringCommand(Sql2)
+                                                                    Dim cmd4 As DbCommand = db.GetSqlStringCommand(Sql2)
                                                                     cmd4.CommandTimeout = 100000000
 
-                                                                    If Fila_Cuo = 0 OrElse myBaseXXX.ExecuteNonQuery(cmd4, Transaccion) = Fila_Cuo Then
+                                                                    If Fila_Cuo = 0 OrElse db.ExecuteNonQuery(cmd4, Transaccion) = Fila_Cuo Then
                                                                         Transaccion.Commit()
                                                                         Return True
                                                                     End If
