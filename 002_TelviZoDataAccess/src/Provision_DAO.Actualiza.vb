@@ -10,7 +10,7 @@ Partial Public Class Provision_DAO
     Public Shared Function Actualiza(ByVal BE As Provision_BE, ByVal Be_Vou As BusinessEntities.Voucher_BE) As Boolean
         Dim db As SqlDatabase = New SqlDatabase(General.Conexion)
         Dim dbcmd1, dbcmd2, dbcmd3, dbcmd4, dbcmd5, dbcmd6 As DbCommand
-        Dim studentInsertCommandString, detailInsertCommandString, sriBEInsertCommandString, sriIvaInsertCommandString, sriReferenciaInsertCommandString, sriRetencionInsertCommandString As String
+        Dim headerCommandString, detailInsertCommandString, sriBEInsertCommandString, sriIvaInsertCommandString, sriReferenciaInsertCommandString, sriRetencionInsertCommandString As String
         Dim Filas_detalle, Filas_IVA, Filas_Referencia, Filas_Retencion As Integer
         Dim Filas_detalle_Ingresados, Filas_IVA_Ingresados, Filas_Referencia_Ingresados, Filas_Retencion_Ingresados As Integer
         Filas_detalle = 0 ' Controlar la cantidad de filas que debera tener la tabla detalle 
@@ -36,7 +36,7 @@ Partial Public Class Provision_DAO
 
                             If BE.IdVoucher > 0 Or (BE.IdVoucher = 0 And IsNothing(Be_Vou)) Then
 
-                                studentInsertCommandString = "UPDATE cabecera_provision SET " _
+                                headerCommandString = "UPDATE cabecera_provision SET " _
                                                               & "tipo_persona='" & BE.Tipo_Persona & "'," _
                                                               & "idpersona='" & BE.IdPersona & "'," _
                                                               & "codigo_documento='" & BE.Codigo_Documento & "'," _
@@ -86,21 +86,21 @@ Partial Public Class Provision_DAO
                                                               & "numero_documento_ref=" & IIf(BE.Numero_Documento_Ref = "", "NULL", "'" & Replace(BE.Numero_Documento_Ref, "'", "''") & "'") & "," _
                                                               & "idprovision_ref=" & IIf(BE.IdProvision_Ref = 0, "NULL", "'" & BE.IdProvision_Ref & "'") & " " _
                                                               & "WHERE idprovision='" & BE.IdProvision & "'"
-                                dbcmd1 = db.GetSqlStringCommand(studentInsertCommandString)
+                                dbcmd1 = db.GetSqlStringCommand(headerCommandString)
                                 dbcmd1.CommandTimeout = 100000000
 
                                 If db.ExecuteNonQuery(dbcmd1, transaction) >= 1 Then
                                     '******************************** Eliminamos todos los detalles **********************************************
-                                    studentInsertCommandString = ""
+                                    headerCommandString = ""
                                     dbcmd1.Dispose()
-                                    studentInsertCommandString = "DELETE FROM detalle_provision WHERE idprovision='" & BE.IdProvision & "'; "
+                                    headerCommandString = "DELETE FROM detalle_provision WHERE idprovision='" & BE.IdProvision & "'; "
                                     If General.CredencialSistema = General.eCredencial.Localizacion Then
-                                        studentInsertCommandString = studentInsertCommandString & "DELETE FROM cabecera_provision_sri WHERE idprovision='" & BE.IdProvision & "'; " _
+                                        headerCommandString = headerCommandString & "DELETE FROM cabecera_provision_sri WHERE idprovision='" & BE.IdProvision & "'; " _
                                                                             & "DELETE FROM cabecera_provision_sri_iva WHERE idprovision='" & BE.IdProvision & "'; " _
                                                                             & "DELETE FROM cabecera_provision_sri_referencia WHERE idprovision='" & BE.IdProvision & "'; " _
                                                                             & "DELETE FROM cabecera_provision_sri_retenciones WHERE idprovision='" & BE.IdProvision & "'; "
                                     End If
-                                    dbcmd1 = db.GetSqlStringCommand(studentInsertCommandString)
+                                    dbcmd1 = db.GetSqlStringCommand(headerCommandString)
                                     dbcmd1.CommandTimeout = 100000000
                                     db.ExecuteNonQuery(dbcmd1, transaction)
                                     '******************************** Grabamos las SRIes ***************************************************
