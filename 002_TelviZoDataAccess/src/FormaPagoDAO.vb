@@ -45,7 +45,7 @@ Public Class FormaPagoDAO
         Return db.ExecuteDataSet(cmd).Tables(0)
     End Function
     Public Shared Function nuevo(ByVal be As FormaPagoBE) As Boolean
-        Dim Island As Boolean
+        Dim Resultado As Boolean
 
         Dim db As New SqlDatabase(General.Conexion)
         Dim cmd As System.Data.Common.DbCommand
@@ -100,10 +100,10 @@ Public Class FormaPagoDAO
                         ' audit entries are rolled back as well.
                         If db.ExecuteNonQuery(cmd, T) = 1 Then
                             T.Commit()
-                            Island = True
+                            Resultado = True
                         Else
                             T.Rollback()
-                            Island = False
+                            Resultado = False
                         End If
                     Else
                         T.Rollback()
@@ -120,7 +120,7 @@ Public Class FormaPagoDAO
                 Throw New Exception(ex.Message)
             End Try
         End Using
-        Return Island
+        Return Resultado
     End Function
     Public Shared Function traerFormaPago(ByVal codigo_forpag As String) As FormaPagoBE
         Dim sql As String = "select codigo_forpag," _
