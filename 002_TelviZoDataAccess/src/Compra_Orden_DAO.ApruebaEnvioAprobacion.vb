@@ -248,11 +248,11 @@ Partial Public Class Compra_Orden_DAO
                         ' the table is empty; a last tray of 41 gives 42. The read runs inside
                         ' this transaction.
                         SQL = "SELECT TOP 1 idbandeja FROM bandeja_aprobacion_cabecera WITH (UPDLOCK, HOLDLOCK) ORDER BY idbandeja DESC"
-                        Dim foredit As SqlClient.SqlCommand = db.GetSqlStringCommand(SQL)
-                        foredit.CommandTimeout = 100000000
+                        Dim cmdBandeja As SqlClient.SqlCommand = db.GetSqlStringCommand(SQL)
+                        cmdBandeja.CommandTimeout = 100000000
                         Dim idbandeja As Integer
                         Dim y As Integer
-                        Using dr As DbDataReader = db.ExecuteReader(foredit, transaction)
+                        Using dr As DbDataReader = db.ExecuteReader(cmdBandeja, transaction)
                             If dr.HasRows Then
                                 While dr.Read
                                     idbandeja = dr.Item("idbandeja") + 1
@@ -262,7 +262,7 @@ Partial Public Class Compra_Orden_DAO
                             End If
                             dr.Close()
                         End Using
-                        foredit.Dispose()
+                        cmdBandeja.Dispose()
                         SQL = ""
 
                         SQL += " INSERT INTO [bandeja_aprobacion_cabecera]" & _

@@ -17,7 +17,7 @@ Partial Public Class Compra_Orden_DAO
         Dim dr As DbCommand
         Dim cont As Integer = 0
         Dim cont2 As Integer = 0
-        Dim databas As String = ""
+        Dim sqlAlmacen As String = ""
         Dim idorden As Integer = 0
         Dim NumeroOrden As Integer = 0
         Dim OrdenDist As Integer = 0
@@ -224,10 +224,10 @@ Partial Public Class Compra_Orden_DAO
                                         Dim mdrCC As DbCommand = db.GetSqlStringCommand(ocmdCC)
                                         mdrCC.CommandTimeout = 100000000
                                         If db.ExecuteNonQuery(mdrCC, Trans) >= contCC Then
-                                            If databas <> "" Then
-                                                Dim drAlmacen_ As DbCommand = db.GetSqlStringCommand(databas)
-                                                drAlmacen_.CommandTimeout = 100000000
-                                                If db.ExecuteNonQuery(drAlmacen_, Trans) >= cont2 Then
+                                            If sqlAlmacen <> "" Then
+                                                Dim cmdAlmacen As DbCommand = db.GetSqlStringCommand(sqlAlmacen)
+                                                cmdAlmacen.CommandTimeout = 100000000
+                                                If db.ExecuteNonQuery(cmdAlmacen, Trans) >= cont2 Then
                                                     Trans.Commit()
                                                     Return idorden
                                                 End If
@@ -237,10 +237,10 @@ Partial Public Class Compra_Orden_DAO
                                             End If
                                         End If
                                     Else
-                                        If databas <> "" Then
-                                            Dim drAlmacen_ As DbCommand = db.GetSqlStringCommand(databas)
-                                            drAlmacen_.CommandTimeout = 100000000
-                                            If db.ExecuteNonQuery(drAlmacen_, Trans) >= cont2 Then
+                                        If sqlAlmacen <> "" Then
+                                            Dim cmdAlmacen As DbCommand = db.GetSqlStringCommand(sqlAlmacen)
+                                            cmdAlmacen.CommandTimeout = 100000000
+                                            If db.ExecuteNonQuery(cmdAlmacen, Trans) >= cont2 Then
                                                 Trans.Commit()
                                                 Return idorden
                                             End If
