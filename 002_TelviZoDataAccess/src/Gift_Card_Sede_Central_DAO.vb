@@ -127,8 +127,7 @@ Public Class Gift_Card_Sede_Central_DAO
                                                 & ",@gift_card" _
                                                 & ",'" & row.Secuencia & "'," _
                                                 & "'"
-                                        Dim Expr1 = row.Fecha
-                                        sSQL1 = sSQL1 & BusinessEntities.Definiciones.MiFecha(Expr1.Date) _
+                                        sSQL1 = sSQL1 & BusinessEntities.Definiciones.MiFecha(row.Fecha.Date) _
                                                 & "'" _
                                                 & ",@gift_card," _
                                                 & "@docrefer" & secuencia_detalle & "," _
@@ -185,8 +184,7 @@ Public Class Gift_Card_Sede_Central_DAO
                                                 & ",@gift_card" _
                                                 & ",'" & row.Secuencia & "'," _
                                                 & "'"
-                                    Dim Expr1 = row.Fecha
-                                    sSQL1 = sSQL1 & BusinessEntities.Definiciones.MiFecha(Expr1.Date) _
+                                    sSQL1 = sSQL1 & BusinessEntities.Definiciones.MiFecha(row.Fecha.Date) _
                                                 & "'" _
                                                 & ",@gift_card," _
                                                 & "@docrefer" & secuencia_detalle & "," _
@@ -284,8 +282,7 @@ Public Class Gift_Card_Sede_Central_DAO
                                 ",'" & nSecuencia & "'," &
                                 "'"
 
-                            Dim exp1 = row.Fecha
-                            sSQL2 = sSQL2 & BusinessEntities.Definiciones.MiFecha(exp1.Date) &
+                            sSQL2 = sSQL2 & BusinessEntities.Definiciones.MiFecha(row.Fecha.Date) &
                                 "'," &
                                 "" &
                                  IIf(row.Codigo_Gift = 0, "NULL", "@codigo_gift" & secuencia_detalle) &
