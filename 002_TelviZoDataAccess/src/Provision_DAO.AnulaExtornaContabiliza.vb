@@ -93,14 +93,14 @@ Partial Public Class Provision_DAO
         Try
             Using Dbc_Soluto = Db_TelviZo.CreateConnection()
                 Dbc_Soluto.Open()
-                Dim odbStx = Dbc_Soluto.BeginTransaction()
+                Dim Transaccion = Dbc_Soluto.BeginTransaction()
                 Try
 
-                    If IdAuditoria = 0 Then IdAuditoria = DataAccess.Auditoria_DAO.Nuevo("CABECERA_PROVISION", odbStx)
+                    If IdAuditoria = 0 Then IdAuditoria = DataAccess.Auditoria_DAO.Nuevo("CABECERA_PROVISION", Transaccion)
 
                     If IdAuditoria > 0 Then
 
-                        If Auditoria_DAO.Nuevo_Movimientos(IdAuditoria, 5, "ANULACION DE UN DOCUMENTO", odbStx) Then
+                        If Auditoria_DAO.Nuevo_Movimientos(IdAuditoria, 5, "ANULACION DE UN DOCUMENTO", Transaccion) Then
 
                             If Not IsNothing(Be_Vou) Then
                                 IdVoucher_Anu = Voucher_DAO.Nuevo(Be_Vou,
@@ -113,7 +113,7 @@ Partial Public Class Provision_DAO
                                                                   0,
                                                                   0,
                                                                   0,
-                                                                  False, odbStx)
+                                                                  False, Transaccion)
                             End If
 
                             ' Goes on when a reversal voucher was created, or when none was
@@ -135,16 +135,16 @@ Partial Public Class Provision_DAO
                                 cmd = Db_TelviZo.GetSqlStringCommand(msgSQL)
                                 cmd.CommandTimeout = 100000000
 
-                                If Db_TelviZo.ExecuteNonQuery(cmd, odbStx) >= 1 Then
+                                If Db_TelviZo.ExecuteNonQuery(cmd, Transaccion) >= 1 Then
                                     ' Only one of the two voucher paths runs. A created reversal
                                     ' voucher commits at once, while the no-voucher path must also
                                     ' void the old voucher before committing.
                                     If Not IsNothing(Be_Vou) Then
-                                        odbStx.Commit()
+                                        Transaccion.Commit()
                                         Return True
                                     Else
-                                        If Voucher_DAO.Anula(IdVoucher, IdAuditoria_Vou, "LA ANULACION DEL DOCUMENTO " & Documento, odbStx) Then
-                                            odbStx.Commit()
+                                        If Voucher_DAO.Anula(IdVoucher, IdAuditoria_Vou, "LA ANULACION DEL DOCUMENTO " & Documento, Transaccion) Then
+                                            Transaccion.Commit()
                                             Return True
                                         End If
                                     End If
@@ -156,12 +156,12 @@ Partial Public Class Provision_DAO
 
                     ' Every path that did not commit ends here, so the audit record, the voucher
                     ' and the header update are all undone together.
-                    odbStx.Rollback()
+                    Transaccion.Rollback()
                     Return False
 
                 Catch ex As Exception
                     ' The rethrown exception carries only the original message.
-                    odbStx.Rollback()
+                    Transaccion.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
             End Using
@@ -414,21 +414,21 @@ Partial Public Class Provision_DAO
         Try
             Using Dbc_Soluto = Db_TelviZo.CreateConnection()
                 Dbc_Soluto.Open()
-                Dim odbStx = Dbc_Soluto.BeginTransaction()
+                Dim Transaccion = Dbc_Soluto.BeginTransaction()
                 Try
 
                     ' An audit id is created only when the document has none yet.
-                    If IdAuditoria = 0 Then IdAuditoria = DataAccess.Auditoria_DAO.Nuevo("CABECERA_PROVISION", odbStx)
+                    If IdAuditoria = 0 Then IdAuditoria = DataAccess.Auditoria_DAO.Nuevo("CABECERA_PROVISION", Transaccion)
 
                     If IdAuditoria > 0 Then
 
-                        If Auditoria_DAO.Nuevo_Movimientos(IdAuditoria, 22, "CONTABILIZACION", odbStx) Then
+                        If Auditoria_DAO.Nuevo_Movimientos(IdAuditoria, 22, "CONTABILIZACION", Transaccion) Then
 
                             ' An existing voucher is updated and a new one is inserted. Either way
                             ' the returned id overwrites Be_Vou.IdVoucher, and the caller's object
                             ' keeps it even after a rollback.
                             If Be_Vou.IdVoucher > 0 Then
-                                Be_Vou.IdVoucher = Voucher_DAO.Actualiza(Be_Vou, odbStx)
+                                Be_Vou.IdVoucher = Voucher_DAO.Actualiza(Be_Vou, Transaccion)
                             Else
                                 Be_Vou.IdVoucher = Voucher_DAO.Nuevo(Be_Vou,
                                                                      IdProvision,
@@ -440,7 +440,7 @@ Partial Public Class Provision_DAO
                                                                      0,
                                                                      0,
                                                                      0,
-                                                                     False, odbStx)
+                                                                     False, Transaccion)
                             End If
 
                             ' A returned id of 0 means the voucher step failed and leads to the
@@ -452,17 +452,17 @@ Partial Public Class Provision_DAO
 
                                 cmd = Db_TelviZo.GetSqlStringCommand(msgSQL)
                                 cmd.CommandTimeout = 100000000
-                                If Db_TelviZo.ExecuteNonQuery(cmd, odbStx) >= 1 Then
+                                If Db_TelviZo.ExecuteNonQuery(cmd, Transaccion) >= 1 Then
                                     ' A document already voided ('05') gets its newly posted
                                     ' voucher voided in the same transaction. Otherwise posting
                                     ' ends here.
                                     If Codigo_Estado = "05" Then
-                                        If Voucher_DAO.Anula(Be_Vou.IdVoucher, Be_Vou.IdAuditoria, "LA ANULACION DEL DOCUMENTO " & Documento, odbStx) Then
-                                            odbStx.Commit()
+                                        If Voucher_DAO.Anula(Be_Vou.IdVoucher, Be_Vou.IdAuditoria, "LA ANULACION DEL DOCUMENTO " & Documento, Transaccion) Then
+                                            Transaccion.Commit()
                                             Return True
                                         End If
                                     Else
-                                        odbStx.Commit()
+                                        Transaccion.Commit()
                                         Return True
                                     End If
                                 End If
@@ -473,11 +473,11 @@ Partial Public Class Provision_DAO
 
                     ' Reached when the audit record, the voucher step, the header update or the
                     ' voucher void failed. All of them are undone.
-                    odbStx.Rollback()
+                    Transaccion.Rollback()
                     Return False
 
                 Catch ex As Exception
-                    odbStx.Rollback()
+                    Transaccion.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
             End Using
