@@ -14,7 +14,7 @@ Partial Public Class Compra_Orden_DAO
 
     Public Shared Function Nuevo(ByVal BE As Compra_Orden_BE, Optional ByVal TBCC As DataTable = Nothing, Optional ByVal BEAdjuntar As Adjuntar_BE = Nothing) As Integer
         Dim db As New SqlDatabase(General.Conexion)
-        Dim dr As DbCommand
+        Dim cmd As DbCommand
         Dim cont As Integer = 0
         Dim cont2 As Integer = 0
         Dim sqlAlmacen As String = ""
@@ -22,7 +22,7 @@ Partial Public Class Compra_Orden_DAO
         Dim NumeroOrden As Integer = 0
         Dim OrdenDist As Integer = 0
         Dim sql As String
-        Dim contCC As Integer = 0, ocmdCC As String = ""
+        Dim contCC As Integer = 0, sqlCentroCosto As String = ""
         Try
             Using cnx As DbConnection = db.CreateConnection
                 cnx.Open()
@@ -35,9 +35,9 @@ Partial Public Class Compra_Orden_DAO
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, Microsoft.VisualBasic.Left(BE.Observacion, 100), Trans) Then
                             'buscar id 
                             sql = "SELECT TOP 1 idorden FROM compras_orden_cabecera WITH (UPDLOCK, HOLDLOCK) ORDER BY idorden DESC"
-                            dr = db.GetSqlStringCommand(sql)
-                            dr.CommandTimeout = 100000000
-                            Using drIdMax As DbDataReader = db.ExecuteReader(dr, Trans)
+                            cmd = db.GetSqlStringCommand(sql)
+                            cmd.CommandTimeout = 100000000
+                            Using drIdMax As DbDataReader = db.ExecuteReader(cmd, Trans)
                                 If drIdMax.HasRows Then
                                     While drIdMax.Read
                                         idorden = drIdMax("idorden") + 1
@@ -47,13 +47,13 @@ Partial Public Class Compra_Orden_DAO
                                 End If
                                 drIdMax.Close()
                             End Using
-                            dr.Dispose()
+                            cmd.Dispose()
                             sql = ""
                             'para el numero 
                             sql = "SELECT TOP 1 numero_orden FROM compras_orden_cabecera WITH (UPDLOCK, HOLDLOCK) WHERE idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' ORDER BY numero_orden DESC"
-                            dr = db.GetSqlStringCommand(sql)
-                            dr.CommandTimeout = 100000000
-                            Using drIdMax As DbDataReader = db.ExecuteReader(dr, Trans)
+                            cmd = db.GetSqlStringCommand(sql)
+                            cmd.CommandTimeout = 100000000
+                            Using drIdMax As DbDataReader = db.ExecuteReader(cmd, Trans)
                                 If drIdMax.HasRows Then
                                     While drIdMax.Read
                                         NumeroOrden = drIdMax("numero_orden") + 1
@@ -63,7 +63,7 @@ Partial Public Class Compra_Orden_DAO
                                 End If
                                 drIdMax.Close()
                             End Using
-                            dr.Dispose()
+                            cmd.Dispose()
                             sql = ""
                             'fin 
                             sql = "INSERT INTO compras_orden_cabecera " & _
@@ -89,15 +89,15 @@ Partial Public Class Compra_Orden_DAO
                                     "'" & SqlTexto(BE.Local_Exterior) & "','" & SqlTexto(BE.Incluye_Impuesto) & "'," & _
                                     "'" & BE.IdAuditoria & "','N','" & Replace(BE.titulo_uso, "'", "''") & "','" & Replace(BE.referencia, "'", "''") & "','" & Replace(BE.area_trabajo, "'", "''") & "'," & BE.Importe_descuento_global & ",'" & IIf(BE.Flag_comparativo = "", "N", SqlTexto(BE.Flag_comparativo)) & "'," & _
                                     "" & IIf(BE.Idproyecto = 0, "NULL", "'" & BE.Idproyecto & "'") & "," & IIf(BE.Mes_gasto = 0, "NULL", "'" & BE.Mes_gasto & "'") & ",'N'" & ",'" & SqlTexto(BE.Codigo_documento) & "'" & ",'" & BE.importe_percepcion & "'" & ",'" & BE.porc_retencion & "'" & ",'" & BE.importe_retencion & "'" & ",'" & SqlTexto(BE.Flag_PreDistribuida) & "'," & BE.IdOrden_Origen & ",'" & SqlTexto(BE.flag_sin_interface) & "'," & IIf(BE.flag_complementaria = "S", "'" & BE.flag_complementaria & "'", "NULL") & ",'" & Replace(BE.Solicitante, "'", "''") & "'," & IIf(BE.Porcentaje = 0, "NULL", "'" & BE.Porcentaje & "'") & "," & IIf(BE.IdTipo_Costeo_Importacion = 0, "NULL", "'" & BE.IdTipo_Costeo_Importacion & "'") & "," & IIf(BE.IdTipo_Embarque = 0, "NULL", "'" & BE.IdTipo_Embarque & "'") & ")"
-                            dr = db.GetSqlStringCommand(sql)
-                            dr.CommandTimeout = 100000000
-                            If db.ExecuteNonQuery(dr, Trans) = 1 Then
-                                Dim ocmdRev As String = ""
-                                Dim ocmdCostosR As String = ""
+                            cmd = db.GetSqlStringCommand(sql)
+                            cmd.CommandTimeout = 100000000
+                            If db.ExecuteNonQuery(cmd, Trans) = 1 Then
+                                Dim sqlDetalle As String = ""
+                                Dim sqlDistribucion As String = ""
                                 'det
                                 For Each row As Compra_Orden_BE.DetalleBE In BE.Detalles
                                     cont += 1
-                                    ocmdRev = ocmdRev & "INSERT INTO compras_orden_detalle " & _
+                                    sqlDetalle = sqlDetalle & "INSERT INTO compras_orden_detalle " & _
                                     "(" & _
                                     "idorden," & _
                                     "codigo_producto,idalmacen,descripcion_articulo," & _
@@ -134,7 +134,7 @@ Partial Public Class Compra_Orden_DAO
 
                                     For Each rowDist As Compra_Orden_BE.DetalleBE.DetalleDistribucionBE In row.Distribuciones
                                         OrdenDist += 1
-                                        ocmdCostosR = ocmdCostosR & "INSERT INTO compras_orden_detalle_distribucion " & _
+                                        sqlDistribucion = sqlDistribucion & "INSERT INTO compras_orden_detalle_distribucion " & _
                                         "(idorden,codigo_producto," & _
                                         "secuencia,fecha_entrega," & _
                                         "centro_costo," & _
@@ -158,16 +158,16 @@ Partial Public Class Compra_Orden_DAO
                                 'criterios
                                 If BE.Local_Exterior = "E" Then
                                     Dim crit As New Compra_Orden_BE.CriteriosExterior_BE
-                                    Dim ocmdCrit As String = ""
+                                    Dim sqlCriterios As String = ""
                                     If Not IsNothing(BE.criterios) Then
                                         For Each crit In BE.criterios
-                                            ocmdCrit = ocmdCrit & "insert into compras_orden_criterios_exterior (idorden,idcriterio,observacion,flag_impresion) values( " & idorden & "," & crit.idcriterio & ",'" & Replace(crit.observacion, "'", "''") & "','" & SqlTexto(crit.flag_impresion) & "');"
+                                            sqlCriterios = sqlCriterios & "insert into compras_orden_criterios_exterior (idorden,idcriterio,observacion,flag_impresion) values( " & idorden & "," & crit.idcriterio & ",'" & Replace(crit.observacion, "'", "''") & "','" & SqlTexto(crit.flag_impresion) & "');"
                                         Next
-                                        If ocmdCrit <> Nothing Then
-                                            dr.Dispose()
-                                            dr = db.GetSqlStringCommand(ocmdCrit)
-                                            dr.CommandTimeout = 100000000
-                                            db.ExecuteNonQuery(dr, Trans)
+                                        If sqlCriterios <> Nothing Then
+                                            cmd.Dispose()
+                                            cmd = db.GetSqlStringCommand(sqlCriterios)
+                                            cmd.CommandTimeout = 100000000
+                                            db.ExecuteNonQuery(cmd, Trans)
                                         End If
                                     End If
                                 End If
@@ -178,11 +178,11 @@ Partial Public Class Compra_Orden_DAO
                                     BE.idadjuntar = Adjuntar_DAO.Nuevo(BEAdjuntar, "COMPRAS_ORDEN_CABECERA", Trans)
                                     If BE.idadjuntar > 0 Then
 
-                                        dr.Dispose()
+                                        cmd.Dispose()
                                         Dim sqlAdjunt As String = "update compras_orden_cabecera set idadjuntar='" & BE.idadjuntar & "' where idorden='" & idorden & "'"
-                                        dr = db.GetSqlStringCommand(sqlAdjunt)
-                                        dr.CommandTimeout = 100000000
-                                        db.ExecuteNonQuery(dr, Trans)
+                                        cmd = db.GetSqlStringCommand(sqlAdjunt)
+                                        cmd.CommandTimeout = 100000000
+                                        db.ExecuteNonQuery(cmd, Trans)
 
                                     End If
                                 End If
@@ -196,7 +196,7 @@ Partial Public Class Compra_Orden_DAO
                                     For contador = 0 To filasCC.Length - 1
                                         contCC += 1
                                         Dim rowCC As DataRow = filasCC(contador)
-                                        ocmdCC = ocmdCC & "INSERT INTO compras_orden_detalle_centrocosto " & _
+                                        sqlCentroCosto = sqlCentroCosto & "INSERT INTO compras_orden_detalle_centrocosto " & _
                                         "(idorden,codigo_producto," & _
                                         "centro_costo," & _
                                         "idalmacen," & _
@@ -217,13 +217,13 @@ Partial Public Class Compra_Orden_DAO
                                 End If
                                 'fin cc
 
-                                dr = db.GetSqlStringCommand(ocmdRev)
-                                dr.CommandTimeout = 100000000
-                                If db.ExecuteNonQuery(dr, Trans) >= cont Then
-                                    If ocmdCC <> "" Then
-                                        Dim mdrCC As DbCommand = db.GetSqlStringCommand(ocmdCC)
-                                        mdrCC.CommandTimeout = 100000000
-                                        If db.ExecuteNonQuery(mdrCC, Trans) >= contCC Then
+                                cmd = db.GetSqlStringCommand(sqlDetalle)
+                                cmd.CommandTimeout = 100000000
+                                If db.ExecuteNonQuery(cmd, Trans) >= cont Then
+                                    If sqlCentroCosto <> "" Then
+                                        Dim cmdCentroCosto As DbCommand = db.GetSqlStringCommand(sqlCentroCosto)
+                                        cmdCentroCosto.CommandTimeout = 100000000
+                                        If db.ExecuteNonQuery(cmdCentroCosto, Trans) >= contCC Then
                                             If sqlAlmacen <> "" Then
                                                 Dim cmdAlmacen As DbCommand = db.GetSqlStringCommand(sqlAlmacen)
                                                 cmdAlmacen.CommandTimeout = 100000000
