@@ -103,12 +103,12 @@ Partial Public Class Lista_Precio_DAO
                         If Insertar Then
                             Cantidad_Registros += 1
                             cmd = Base_De_Datos.GetSqlStringCommand(Sql)
-                            Base_De_Datos.AddInParameter(cmd, "@codigo_empresa", DbType.String, CStr(ConfigurationManager.AppSettings("codigo_empresa")))
+                            Base_De_Datos.AddInParameter(cmd, "@codigo_empresa", DbType.String, ConfigurationManager.AppSettings("codigo_empresa"))
                             Base_De_Datos.AddInParameter(cmd, "@codigo_lista", DbType.String, CStr(BE.Codigo_Lista))
                             Base_De_Datos.AddInParameter(cmd, "@secuencia", DbType.String, CStr(Secuencia))
-                            Base_De_Datos.AddInParameter(cmd, "@codigo_producto", DbType.String, CStr(oDetalleBE.Codigo_Producto))
-                            Base_De_Datos.AddInParameter(cmd, "@flag_precio_editable", DbType.String, CStr(BE.Flag_Precio_Editable))
-                            Base_De_Datos.AddInParameter(cmd, "@flag_descuento_editable", DbType.String, CStr(BE.Flag_Descuento_Editable))
+                            Base_De_Datos.AddInParameter(cmd, "@codigo_producto", DbType.String, oDetalleBE.Codigo_Producto)
+                            Base_De_Datos.AddInParameter(cmd, "@flag_precio_editable", DbType.String, BE.Flag_Precio_Editable)
+                            Base_De_Datos.AddInParameter(cmd, "@flag_descuento_editable", DbType.String, BE.Flag_Descuento_Editable)
                             ' IIf evaluates both branches, so tipo_cambio_pos is read and
                             ' converted for every row, even when Codigo_Moneda is "01". With "01",
                             ' the price is stored as given in local currency. Otherwise it is
@@ -118,9 +118,9 @@ Partial Public Class Lista_Precio_DAO
                             ' 3.5 stores 10 here; otherwise the given price is stored unchanged as
                             ' the foreign value.
                             Base_De_Datos.AddInParameter(cmd, "@precio_publico_me", DbType.String, CStr(IIf(BE.Codigo_Moneda = "01", CStr(oDetalleBE.Precio_Publico / ConfigurationManager.AppSettings("tipo_cambio_pos")), CStr(oDetalleBE.Precio_Publico))))
-                            Base_De_Datos.AddInParameter(cmd, "@fecha_creacion", DbType.String, CStr(Definiciones.MiFecha(Now())))
-                            Base_De_Datos.AddInParameter(cmd, "@usuario_creacion", DbType.String, CStr(ConfigurationManager.AppSettings("usuario_id")))
-                            Base_De_Datos.AddInParameter(cmd, "@maquina_creacion", DbType.String, CStr(Definiciones.Maquina))
+                            Base_De_Datos.AddInParameter(cmd, "@fecha_creacion", DbType.String, Definiciones.MiFecha(Now()))
+                            Base_De_Datos.AddInParameter(cmd, "@usuario_creacion", DbType.String, ConfigurationManager.AppSettings("usuario_id"))
+                            Base_De_Datos.AddInParameter(cmd, "@maquina_creacion", DbType.String, Definiciones.Maquina)
                             cmd.CommandTimeout = 100000000
                             Filas_Insertadas += Base_De_Datos.ExecuteNonQuery(cmd, transaccion)
                             cmd.Dispose()
