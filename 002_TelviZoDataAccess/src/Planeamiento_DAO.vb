@@ -392,7 +392,7 @@ Public Class Planeamiento_DAO
 
                     cmd = db.GetSqlStringCommand(CadenaSQL)
                     cmd.CommandTimeout = 100000000
-                    db.AddInParameter(cmd, "@codigo_marca", DbType.String, CStr(BE.CODIGO_MARCA))
+                    db.AddInParameter(cmd, "@codigo_marca", DbType.String, BE.CODIGO_MARCA)
                     db.AddInParameter(cmd, "@fecha_inicio", DbType.String, MiFecha(BE.FECHA_INICIO))
                     db.AddInParameter(cmd, "@fecha_fin", DbType.String, MiFecha(BE.FECHA_FIN))
                     db.AddInParameter(cmd, "@tipo_plan", DbType.String, If(BE.TIPO_PLAN, ""))
@@ -474,7 +474,7 @@ Public Class Planeamiento_DAO
 
                     cmd = db.GetSqlStringCommand(CadenaSQL)
                     cmd.CommandTimeout = 100000000
-                    db.AddInParameter(cmd, "@codigo_marca", DbType.String, CStr(BE.CODIGO_MARCA))
+                    db.AddInParameter(cmd, "@codigo_marca", DbType.String, BE.CODIGO_MARCA)
                     db.AddInParameter(cmd, "@fecha_inicio", DbType.String, MiFecha(BE.FECHA_INICIO))
                     db.AddInParameter(cmd, "@fecha_fin", DbType.String, MiFecha(BE.FECHA_FIN))
                     db.AddInParameter(cmd, "@tipo_plan", DbType.String, If(BE.TIPO_PLAN, ""))
