@@ -190,9 +190,9 @@ Public Class Transformaciones_DAO
             cmd.Parameters.Add(New SqlParameter("@2", SqlDbType.VarChar))
             ' Appending "" turns Nothing into an empty string, so these columns never receive NULL
             ' from this method.
-            cmd.Parameters("@2").Value = CStr(item.Codigo_producto) & ""
+            cmd.Parameters("@2").Value = item.Codigo_producto & ""
             cmd.Parameters.Add(New SqlParameter("@3", SqlDbType.VarChar))
-            cmd.Parameters("@3").Value = CStr(item.Entrada_salida) & ""
+            cmd.Parameters("@3").Value = item.Entrada_salida & ""
             ' These parameters take their SQL type from the runtime value, so the types of
             ' Secuencia, Cantidad and Costo_unitario decide how they are sent.
             cmd.Parameters.Add(New SqlParameter With {.ParameterName = "@4", .Value = item.Secuencia})
@@ -203,7 +203,7 @@ Public Class Transformaciones_DAO
             ' An Idorden equal to Nothing is sent as NULL; for a numeric Idorden this includes 0.
             cmd.Parameters.Add(New SqlParameter With {.ParameterName = "@8", .Value = IIf(item.Idorden = Nothing, DBNull.Value, item.Idorden)})
             cmd.Parameters.Add(New SqlParameter("@9", SqlDbType.VarChar))
-            cmd.Parameters("@9").Value = CStr(item.Flag_servicio) & ""
+            cmd.Parameters("@9").Value = item.Flag_servicio & ""
             Return oDatabase.ExecuteNonQuery(cmd, tran)
         End Using
     End Function
