@@ -358,7 +358,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
                             oDatabase_Orig.AddInParameter(cmd, "@movil", DbType.String, If(M_Personas.Movil, ""))
                             oDatabase_Orig.AddInParameter(cmd, "@contacto", DbType.String, If(M_Personas.Contacto, ""))
                             oDatabase_Orig.AddInParameter(cmd, "@flag_extranjero", DbType.String, If(M_Personas.Flag_Extranjero, ""))
-                            oDatabase_Orig.AddInParameter(cmd, "@codigo_pais", DbType.String, If(CType(M_Personas.Codigo_Pais, String), ""))
+                            oDatabase_Orig.AddInParameter(cmd, "@codigo_pais", DbType.String, If(M_Personas.Codigo_Pais, ""))
                             oDatabase_Orig.AddInParameter(cmd, "@referencia", DbType.String, If(M_Personas.Referencia, ""))
                             oDatabase_Orig.AddInParameter(cmd, "@pagina_web", DbType.String, If(M_Personas.Pagina_WEB, ""))
                             oDatabase_Orig.AddInParameter(cmd, "@email1", DbType.String, If(M_Personas.EMail1, ""))
@@ -451,7 +451,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
                                                  ",@cargo" & rpta & ",@nextel" & rpta &
                                                  ",@ciudad" & rpta & ",@flag_compras" & rpta & "); "
 
-                                oDatabase_Orig.AddInParameter(cmdLocalLocal, "@secuencia" & rpta, DbType.String, If(CType(MPersonasC.Secuencia, String), ""))
+                                oDatabase_Orig.AddInParameter(cmdLocalLocal, "@secuencia" & rpta, DbType.String, If(MPersonasC.Secuencia, ""))
                                 oDatabase_Orig.AddInParameter(cmdLocalLocal, "@contacto" & rpta, DbType.String, If(MPersonasC.Contacto, ""))
                                 oDatabase_Orig.AddInParameter(cmdLocalLocal, "@email1" & rpta, DbType.String, If(MPersonasC.Email1, ""))
                                 oDatabase_Orig.AddInParameter(cmdLocalLocal, "@email2" & rpta, DbType.String, If(MPersonasC.Email2, ""))
