@@ -13,7 +13,7 @@ Public Class Puntos_DAO
     ''' </summary>
     Public Function nuevoMovimiento(ByVal BE As DocumentoVenta_BE, ByVal Signo As Integer, ByVal Porcentaje As Decimal, ByVal transaction As DbTransaction) As Boolean
         Dim db As New SqlDatabase(General.Conexion)
-        Dim Puntos As Decimal = IIf(Signo = 1, Math.Round(CDec(BE.Importe_Total) * Porcentaje / 100, 2), -CDec(BE.Puntos_consumidos))
+        Dim Puntos As Decimal = IIf(Signo = 1, Math.Round(BE.Importe_Total * Porcentaje / 100, 2), -CDec(BE.Puntos_consumidos))
         Dim cmd As DbCommand = db.GetSqlStringCommand("INSERT INTO puntos_movimiento (idpuntos,fecha,puntos,idtransaccion,idsucursal,idempresa,idpersona) " &
                                                      "SELECT (SELECT TOP 1 idpuntos FROM puntos_cabecera WHERE idpersona=@idpersona),GETDATE(),@puntos,@idtransaccion,@idsucursal,@idempresa,@idpersona")
         db.AddInParameter(cmd, "@idpersona", DbType.Int32, BE.Idpersona)
