@@ -319,7 +319,7 @@ Public Class Venta_DAO
               & " LEFT JOIN familia_sublineas i with(nolock)  on b.idcategoria=i.idcategoria and b.idlinea=i.idlinea and  b.idsublinea=i.idsublinea" _
               & " LEFT JOIN m_personas k with(nolock)  ON j.idpersona=k.idpersona" _
               & " WHERE j.idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' and j.codigo_estado<>'05' and j.codigo_documento<>'006' and j.fecha_documento between '" & Definiciones.MiFecha(Fecha_Inicio.Date) _
-              & "' and '" & Definiciones.MiFecha(CDate(Fecha_Fin.Date).AddHours(23).AddMinutes(59)) & "' and a.codigo_producto<>'' "
+              & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and a.codigo_producto<>'' "
 
         If filtro <> "" Then
             Str_Sql = Str_Sql & " and " & filtro
@@ -530,7 +530,7 @@ Public Class Venta_DAO
            & " inner join caracteristicas_items bx  WITH (nolock) on ax.iditem=bx.iditem" _
            & " where  idcaracteristica=(select idcaracteristica from caracteristicas  with(nolock) where identificador='TEMPORADAS') ) x on a.codigo_producto=x.codigo_producto" _
            & " WHERE j.idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' and j.codigo_estado<>'05' and j.codigo_documento<>'006' and isnull(j.FLAG_SALDO_ANTERIOR,'N')='N' and j.fecha_documento between '" & Definiciones.MiFecha(Fecha_Inicio.Date) _
-           & "' and '" & Definiciones.MiFecha(CDate(Fecha_Fin.Date).AddHours(23).AddMinutes(59)) & "' and a.codigo_producto<>'' "
+           & "' and '" & Definiciones.MiFecha(Fecha_Fin.Date.AddHours(23).AddMinutes(59)) & "' and a.codigo_producto<>'' "
 
         If filtro <> "" Then
             Str_Sql = Str_Sql & filtro
