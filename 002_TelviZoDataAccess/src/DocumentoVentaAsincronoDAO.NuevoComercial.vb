@@ -318,18 +318,18 @@ Partial Public Class DocumentoVentaAsincronoDAO
                                 If BE.CabeceraDocumentoDetalleDescuento.Count > 0 Then
 
                                     cmd.Dispose()
-                                    Dim vhecho = New DocumentoVentaAsincrono_BE.CabeceraDocumentoDetalleDescuentoBE
+                                    Dim vDescuentoBE = New DocumentoVentaAsincrono_BE.CabeceraDocumentoDetalleDescuentoBE
                                     Dim vldet As String = ""
                                     Dim vparamsDesc As New List(Of KeyValuePair(Of String, Object))
 
-                                    For Each vhecho In BE.CabeceraDocumentoDetalleDescuento
+                                    For Each vDescuentoBE In BE.CabeceraDocumentoDetalleDescuento
 
 
 
                                         ' Only the product code is a parameter here; the numeric
                                         ' values are written into the SQL text, and all rows go in
                                         ' one batch.
-                                        vldet = vldet & "insert into cabecera_documento_detalle_descuento (idtransaccion,idcampania,importe_descuento, codigo_producto, idmotor, cantidad, idmotor2,PROCENTAJE1,PROCENTAJE2,IMPORTE_DESCUENTO1,IMPORTE_DESCUENTO2) values(" & vidtransaccion & "," & vhecho.idcampania & "," & Convert.ToString(vhecho.importe_descuento, System.Globalization.CultureInfo.InvariantCulture) & ", " & AgregarParametroVenta(vparamsDesc, vhecho.codigo_producto) & ", " & vhecho.idmotor & ", " & Convert.ToString(vhecho.cantidad, System.Globalization.CultureInfo.InvariantCulture) & ", " & vhecho.idmotor2 & ", " & vhecho.PROCENTAJE1 & ", " & vhecho.PROCENTAJE2 & ", " & Convert.ToString(vhecho.importe_descuento1, System.Globalization.CultureInfo.InvariantCulture) & ", " & Convert.ToString(vhecho.importe_descuento2, System.Globalization.CultureInfo.InvariantCulture) & " );"
+                                        vldet = vldet & "insert into cabecera_documento_detalle_descuento (idtransaccion,idcampania,importe_descuento, codigo_producto, idmotor, cantidad, idmotor2,PROCENTAJE1,PROCENTAJE2,IMPORTE_DESCUENTO1,IMPORTE_DESCUENTO2) values(" & vidtransaccion & "," & vDescuentoBE.idcampania & "," & Convert.ToString(vDescuentoBE.importe_descuento, System.Globalization.CultureInfo.InvariantCulture) & ", " & AgregarParametroVenta(vparamsDesc, vDescuentoBE.codigo_producto) & ", " & vDescuentoBE.idmotor & ", " & Convert.ToString(vDescuentoBE.cantidad, System.Globalization.CultureInfo.InvariantCulture) & ", " & vDescuentoBE.idmotor2 & ", " & vDescuentoBE.PROCENTAJE1 & ", " & vDescuentoBE.PROCENTAJE2 & ", " & Convert.ToString(vDescuentoBE.importe_descuento1, System.Globalization.CultureInfo.InvariantCulture) & ", " & Convert.ToString(vDescuentoBE.importe_descuento2, System.Globalization.CultureInfo.InvariantCulture) & " );"
 
                                     Next
                                     cmd = db.GetSqlStringCommand(vldet)
