@@ -405,7 +405,7 @@ Public Class ReposicionesLocal_DAO
 		Dim db As Database = New SqlDatabase(General.Conexion)
 		Dim dbCommand As Common.DbCommand
 		Dim ID As Integer
-		Dim Mki As ReposicionesLocal_BE.MarcasPorLocalBE
+		Dim MarcaBE As ReposicionesLocal_BE.MarcasPorLocalBE
 		Dim strCommand As String = ""
 
 		Try
@@ -438,8 +438,8 @@ Public Class ReposicionesLocal_DAO
 					Dim resultado As Boolean = db.ExecuteNonQuery(dbCommand, tr) = 1
 					If resultado Then
 						Dim strCommand2 As String = ""
-						For Each Mki In BE.marcas
-							strCommand2 += "insert into reposiciones_local_marca (idlocal,codigo_marca) values(" & ID & "," & Mki.codigo_marca & "); "
+						For Each MarcaBE In BE.marcas
+							strCommand2 += "insert into reposiciones_local_marca (idlocal,codigo_marca) values(" & ID & "," & MarcaBE.codigo_marca & "); "
 						Next
 						If Not strCommand2 = "" Then
 							dbCommand.Dispose()
@@ -614,52 +614,52 @@ Public Class ReposicionesLocal_DAO
 "	     where a.idlocal = '" & idlocal & "'"
 
 		Dim dbCommand As Common.DbCommand = db.GetSqlStringCommand(strCommand)
-		Dim ui As New ReposicionesLocal_BE
+		Dim BE As New ReposicionesLocal_BE
 		Try
 			dbCommand.CommandTimeout = 100000000
 			Using dr As Common.DbDataReader = db.ExecuteReader(dbCommand)
 				If dr.HasRows Then
 					While dr.Read
-						ui.IdLocal = idlocal
-						ui.Codigo = IIf(IsDBNull(dr.Item("codigo")) = True, "", dr.Item("codigo"))
-						ui.Local = IIf(IsDBNull(dr.Item("local")) = True, "", dr.Item("local"))
-						ui.Flag_Corner = IIf(IsDBNull(dr.Item("flag_corner")) = True, "N", dr.Item("flag_corner"))
-						ui.IdSucursal = IIf(IsDBNull(dr.Item("idsucursal")) = True, 0, dr.Item("idsucursal"))
-						ui.IdPersona = IIf(IsDBNull(dr.Item("idpersona")) = True, 0, dr.Item("idpersona"))
-						ui.Cubicaje = IIf(IsDBNull(dr.Item("cubicaje")) = True, 0, dr.Item("cubicaje"))
-						ui.IdAlmacen = IIf(IsDBNull(dr.Item("idalmacen")) = True, 0, dr.Item("idalmacen"))
-						ui.Prioridad = IIf(IsDBNull(dr.Item("prioridad")) = True, "", dr.Item("prioridad"))
-						ui.Curva_Minima = IIf(IsDBNull(dr.Item("curva_minima")) = True, 0, dr.Item("curva_minima"))
-						ui.Curva_Maxima = IIf(IsDBNull(dr.Item("curva_maxima")) = True, 0, dr.Item("curva_maxima"))
-						ui.IdEmpresa = IIf(IsDBNull(dr.Item("idempresa")) = True, 0, dr.Item("idempresa"))
-						ui.Sucursal = IIf(IsDBNull(dr.Item("sucursal")) = True, "", dr.Item("sucursal"))
-						ui.Persona = IIf(IsDBNull(dr.Item("persona")) = True, "", dr.Item("persona"))
-						ui.Almacen = IIf(IsDBNull(dr.Item("almacen")) = True, "", dr.Item("almacen"))
-						ui.Empresa = IIf(IsDBNull(dr.Item("empresa")) = True, "", dr.Item("empresa"))
-						ui.Abreviado = IIf(IsDBNull(dr.Item("abreviado")) = True, "", dr.Item("abreviado"))
-						ui.forma_venta = IIf(IsDBNull(dr.Item("forma_venta")) = True, 0, dr.Item("forma_venta"))
+						BE.IdLocal = idlocal
+						BE.Codigo = IIf(IsDBNull(dr.Item("codigo")) = True, "", dr.Item("codigo"))
+						BE.Local = IIf(IsDBNull(dr.Item("local")) = True, "", dr.Item("local"))
+						BE.Flag_Corner = IIf(IsDBNull(dr.Item("flag_corner")) = True, "N", dr.Item("flag_corner"))
+						BE.IdSucursal = IIf(IsDBNull(dr.Item("idsucursal")) = True, 0, dr.Item("idsucursal"))
+						BE.IdPersona = IIf(IsDBNull(dr.Item("idpersona")) = True, 0, dr.Item("idpersona"))
+						BE.Cubicaje = IIf(IsDBNull(dr.Item("cubicaje")) = True, 0, dr.Item("cubicaje"))
+						BE.IdAlmacen = IIf(IsDBNull(dr.Item("idalmacen")) = True, 0, dr.Item("idalmacen"))
+						BE.Prioridad = IIf(IsDBNull(dr.Item("prioridad")) = True, "", dr.Item("prioridad"))
+						BE.Curva_Minima = IIf(IsDBNull(dr.Item("curva_minima")) = True, 0, dr.Item("curva_minima"))
+						BE.Curva_Maxima = IIf(IsDBNull(dr.Item("curva_maxima")) = True, 0, dr.Item("curva_maxima"))
+						BE.IdEmpresa = IIf(IsDBNull(dr.Item("idempresa")) = True, 0, dr.Item("idempresa"))
+						BE.Sucursal = IIf(IsDBNull(dr.Item("sucursal")) = True, "", dr.Item("sucursal"))
+						BE.Persona = IIf(IsDBNull(dr.Item("persona")) = True, "", dr.Item("persona"))
+						BE.Almacen = IIf(IsDBNull(dr.Item("almacen")) = True, "", dr.Item("almacen"))
+						BE.Empresa = IIf(IsDBNull(dr.Item("empresa")) = True, "", dr.Item("empresa"))
+						BE.Abreviado = IIf(IsDBNull(dr.Item("abreviado")) = True, "", dr.Item("abreviado"))
+						BE.forma_venta = IIf(IsDBNull(dr.Item("forma_venta")) = True, 0, dr.Item("forma_venta"))
 
-						ui.RolPedido = IIf(IsDBNull(dr.Item("rol_pedido")) Or dr.Item("rol_pedido") = String.Empty, "", dr.Item("rol_pedido").ToString.Substring(0, Len(IIf(IsDBNull(dr.Item("rol_pedido")) Or dr.Item("rol_pedido") = String.Empty, "-", dr.Item("rol_pedido"))) - 1))
+						BE.RolPedido = IIf(IsDBNull(dr.Item("rol_pedido")) Or dr.Item("rol_pedido") = String.Empty, "", dr.Item("rol_pedido").ToString.Substring(0, Len(IIf(IsDBNull(dr.Item("rol_pedido")) Or dr.Item("rol_pedido") = String.Empty, "-", dr.Item("rol_pedido"))) - 1))
 
-						ui.RolDespacho = IIf(IsDBNull(dr.Item("rol_despacho")) Or dr.Item("rol_despacho") = String.Empty, "", dr.Item("rol_despacho").ToString.Substring(0, Len(IIf(IsDBNull(dr.Item("rol_pedido")) Or dr.Item("rol_despacho") = String.Empty, "-", dr.Item("rol_despacho"))) - 1))
+						BE.RolDespacho = IIf(IsDBNull(dr.Item("rol_despacho")) Or dr.Item("rol_despacho") = String.Empty, "", dr.Item("rol_despacho").ToString.Substring(0, Len(IIf(IsDBNull(dr.Item("rol_pedido")) Or dr.Item("rol_despacho") = String.Empty, "-", dr.Item("rol_despacho"))) - 1))
 
-						ui.flag_reposicion = IIf(IsDBNull(dr.Item("flag_reposicion")) = True, "", dr.Item("flag_reposicion"))
+						BE.flag_reposicion = IIf(IsDBNull(dr.Item("flag_reposicion")) = True, "", dr.Item("flag_reposicion"))
 
-						ui.idcanal = IIf(IsDBNull(dr.Item("idcanal")) = True, 0, dr.Item("idcanal"))
-						ui.idpersona_comprador = IIf(IsDBNull(dr.Item("idpersona_comprador")) = True, 0, dr.Item("idpersona_comprador"))
-						ui.ubicacion = IIf(IsDBNull(dr.Item("ubicacion")) = True, "", dr.Item("ubicacion"))
+						BE.idcanal = IIf(IsDBNull(dr.Item("idcanal")) = True, 0, dr.Item("idcanal"))
+						BE.idpersona_comprador = IIf(IsDBNull(dr.Item("idpersona_comprador")) = True, 0, dr.Item("idpersona_comprador"))
+						BE.ubicacion = IIf(IsDBNull(dr.Item("ubicacion")) = True, "", dr.Item("ubicacion"))
 
-						ui.idpersona_supervisor = IIf(IsDBNull(dr.Item("idpersona_supervisor")) = True, 0, dr.Item("idpersona_supervisor"))
-						ui.lead_time = IIf(IsDBNull(dr.Item("lead_time")) = True, 0, dr.Item("lead_time"))
-						ui.metros_cuadrados = IIf(IsDBNull(dr.Item("metros_cuadrados")) = True, 0, dr.Item("metros_cuadrados"))
-						ui.order_cycle = IIf(IsDBNull(dr.Item("order_cycle")) = True, 0, dr.Item("order_cycle"))
-						ui.marca = IIf(IsDBNull(dr.Item("marca")) = True, "", dr.Item("marca"))
-						ui.flag_CD = IIf(IsDBNull(dr.Item("flag_cd")) = True, "", dr.Item("flag_cd"))
-						ui.listaprecio = IIf(IsDBNull(dr.Item("listaprecio")) = True, "", dr.Item("listaprecio"))
+						BE.idpersona_supervisor = IIf(IsDBNull(dr.Item("idpersona_supervisor")) = True, 0, dr.Item("idpersona_supervisor"))
+						BE.lead_time = IIf(IsDBNull(dr.Item("lead_time")) = True, 0, dr.Item("lead_time"))
+						BE.metros_cuadrados = IIf(IsDBNull(dr.Item("metros_cuadrados")) = True, 0, dr.Item("metros_cuadrados"))
+						BE.order_cycle = IIf(IsDBNull(dr.Item("order_cycle")) = True, 0, dr.Item("order_cycle"))
+						BE.marca = IIf(IsDBNull(dr.Item("marca")) = True, "", dr.Item("marca"))
+						BE.flag_CD = IIf(IsDBNull(dr.Item("flag_cd")) = True, "", dr.Item("flag_cd"))
+						BE.listaprecio = IIf(IsDBNull(dr.Item("listaprecio")) = True, "", dr.Item("listaprecio"))
 					End While
 				End If
 			End Using
-			Return ui
+			Return BE
 		Catch ex As Exception
 			Throw New Exception(ex.Message)
 		End Try
@@ -715,39 +715,39 @@ Public Class ReposicionesLocal_DAO
 		Dim strCommand As String = "select a.idlocal, a.codigo, a.local, a.flag_corner, a.idsucursal, b.sucursal, a.idpersona, c.persona, a.cubicaje, a.idalmacen, d.almacen, a.prioridad, a.curva_minima, a.curva_maxima, a.idempresa, e.empresa, b.codigo_marca, a.flag_outlet, a.abreviado,forma_venta, a.ROL_PEDIDO from reposiciones_local a left join m_sucursales b on a.idsucursal = b.idsucursal left join m_personas c on a.idpersona = c.idpersona left join almacenes d on a.idalmacen = d.idalmacen left join empresas e on a.idempresa = e.idempresa where a.codigo = @codigo"
 
 		Dim dbCommand As Common.DbCommand = db.GetSqlStringCommand(strCommand)
-		Dim ui As New ReposicionesLocal_BE
+		Dim BE As New ReposicionesLocal_BE
 		Try
 			dbCommand.CommandTimeout = 100000000
 			db.AddInParameter(dbCommand, "@codigo", DbType.String, If(Codigo, ""))
 			Using dr As Common.DbDataReader = db.ExecuteReader(dbCommand)
 				If dr.HasRows Then
 					While dr.Read
-						ui.IdLocal = dr.Item("idlocal")
-						ui.Codigo = Codigo
-						ui.Local = IIf(IsDBNull(dr.Item("local")) = True, "", dr.Item("local"))
-						ui.Flag_Corner = IIf(IsDBNull(dr.Item("flag_corner")) = True, "N", dr.Item("flag_corner"))
-						ui.IdSucursal = IIf(IsDBNull(dr.Item("idsucursal")) = True, 0, dr.Item("idsucursal"))
-						ui.IdPersona = IIf(IsDBNull(dr.Item("idpersona")) = True, 0, dr.Item("idpersona"))
-						ui.Cubicaje = IIf(IsDBNull(dr.Item("Cubicaje")) = True, 0, dr.Item("Cubicaje"))
-						ui.IdAlmacen = IIf(IsDBNull(dr.Item("idalmacen")) = True, 0, dr.Item("idalmacen"))
-						ui.Prioridad = IIf(IsDBNull(dr.Item("prioridad")) = True, "", dr.Item("prioridad"))
-						ui.Curva_Minima = IIf(IsDBNull(dr.Item("curva_minima")) = True, 0, dr.Item("curva_minima"))
-						ui.Curva_Maxima = IIf(IsDBNull(dr.Item("curva_maxima")) = True, 0, dr.Item("curva_maxima"))
-						ui.IdEmpresa = IIf(IsDBNull(dr.Item("idempresa")) = True, 0, dr.Item("idempresa"))
-						ui.Sucursal = IIf(IsDBNull(dr.Item("sucursal")) = True, "", dr.Item("sucursal"))
-						ui.Persona = IIf(IsDBNull(dr.Item("persona")) = True, "", dr.Item("persona"))
-						ui.Almacen = IIf(IsDBNull(dr.Item("almacen")) = True, "", dr.Item("almacen"))
-						ui.Empresa = IIf(IsDBNull(dr.Item("empresa")) = True, "", dr.Item("empresa"))
-						ui.Codigo_Marca = IIf(IsDBNull(dr.Item("codigo_marca")) = True, 0, dr.Item("codigo_marca"))
-						ui.Flag_Outlet = IIf(IsDBNull(dr.Item("flag_outlet")) = True, "", dr.Item("flag_outlet"))
-						ui.Abreviado = IIf(IsDBNull(dr.Item("abreviado")) = True, "", dr.Item("abreviado"))
-						ui.forma_venta = IIf(IsDBNull(dr.Item("forma_venta")) = True, 0, dr.Item("forma_venta"))
-						ui.RolPedido = IIf(IsDBNull(dr.Item("ROL_PEDIDO")) = True, 0, dr.Item("ROL_PEDIDO"))
+						BE.IdLocal = dr.Item("idlocal")
+						BE.Codigo = Codigo
+						BE.Local = IIf(IsDBNull(dr.Item("local")) = True, "", dr.Item("local"))
+						BE.Flag_Corner = IIf(IsDBNull(dr.Item("flag_corner")) = True, "N", dr.Item("flag_corner"))
+						BE.IdSucursal = IIf(IsDBNull(dr.Item("idsucursal")) = True, 0, dr.Item("idsucursal"))
+						BE.IdPersona = IIf(IsDBNull(dr.Item("idpersona")) = True, 0, dr.Item("idpersona"))
+						BE.Cubicaje = IIf(IsDBNull(dr.Item("Cubicaje")) = True, 0, dr.Item("Cubicaje"))
+						BE.IdAlmacen = IIf(IsDBNull(dr.Item("idalmacen")) = True, 0, dr.Item("idalmacen"))
+						BE.Prioridad = IIf(IsDBNull(dr.Item("prioridad")) = True, "", dr.Item("prioridad"))
+						BE.Curva_Minima = IIf(IsDBNull(dr.Item("curva_minima")) = True, 0, dr.Item("curva_minima"))
+						BE.Curva_Maxima = IIf(IsDBNull(dr.Item("curva_maxima")) = True, 0, dr.Item("curva_maxima"))
+						BE.IdEmpresa = IIf(IsDBNull(dr.Item("idempresa")) = True, 0, dr.Item("idempresa"))
+						BE.Sucursal = IIf(IsDBNull(dr.Item("sucursal")) = True, "", dr.Item("sucursal"))
+						BE.Persona = IIf(IsDBNull(dr.Item("persona")) = True, "", dr.Item("persona"))
+						BE.Almacen = IIf(IsDBNull(dr.Item("almacen")) = True, "", dr.Item("almacen"))
+						BE.Empresa = IIf(IsDBNull(dr.Item("empresa")) = True, "", dr.Item("empresa"))
+						BE.Codigo_Marca = IIf(IsDBNull(dr.Item("codigo_marca")) = True, 0, dr.Item("codigo_marca"))
+						BE.Flag_Outlet = IIf(IsDBNull(dr.Item("flag_outlet")) = True, "", dr.Item("flag_outlet"))
+						BE.Abreviado = IIf(IsDBNull(dr.Item("abreviado")) = True, "", dr.Item("abreviado"))
+						BE.forma_venta = IIf(IsDBNull(dr.Item("forma_venta")) = True, 0, dr.Item("forma_venta"))
+						BE.RolPedido = IIf(IsDBNull(dr.Item("ROL_PEDIDO")) = True, 0, dr.Item("ROL_PEDIDO"))
 
 					End While
 				End If
 			End Using
-			Return ui
+			Return BE
 		Catch ex As Exception
 			Throw New Exception(ex.Message)
 		End Try
@@ -757,7 +757,7 @@ Public Class ReposicionesLocal_DAO
 		Dim strCommand As String = ""
 		Dim db As Database = New SqlDatabase(General.Conexion)
 		Dim dbCommand As Common.DbCommand
-		Dim Mki As ReposicionesLocal_BE.MarcasPorLocalBE
+		Dim MarcaBE As ReposicionesLocal_BE.MarcasPorLocalBE
 		Try
 			Dim cn As Common.DbConnection = db.CreateConnection
 			Try
@@ -805,8 +805,8 @@ Public Class ReposicionesLocal_DAO
 						Dim strCommand2 As String = ""
 						Dim strCommand3 As String = ""
 						Dim strCommand4 As String = ""
-						For Each Mki In BE.marcas
-							strCommand2 += "insert into reposiciones_local_marca (idlocal,codigo_marca) values(" & BE.IdLocal & "," & Mki.codigo_marca & "); "
+						For Each MarcaBE In BE.marcas
+							strCommand2 += "insert into reposiciones_local_marca (idlocal,codigo_marca) values(" & BE.IdLocal & "," & MarcaBE.codigo_marca & "); "
 						Next
 						If Not strCommand2 = "" Then
 							strCommand4 += "delete from reposiciones_local_temporadas where idlocal=" & BE.IdLocal & "; " &
