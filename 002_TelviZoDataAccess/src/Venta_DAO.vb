@@ -202,7 +202,7 @@ Public Class Venta_DAO
         Dim Nueva_Tabla As New DataTable
         Dim Lista_Descuentos As ArrayList
         Dim Fila_Descuento As DataRow
-        Dim True_False As Boolean
+        Dim Descuento_Agregado As Boolean
         Try
             Cmd.CommandTimeout = 100000000
             Table = db.ExecuteDataSet(Cmd).Tables(0)
@@ -210,18 +210,18 @@ Public Class Venta_DAO
 
             'Quitamos los documentos que solo son de descuento
             Lista_Descuentos = New ArrayList
-            True_False = False
+            Descuento_Agregado = False
             For Each Fila As DataRow In Table.Select
                 If Math.Abs(Fila.Item("importe_descuento")) > 0 Then
                     For Each Valor As String In Lista_Descuentos
                         If Valor = Fila.Item("documento") Then
-                            True_False = True
+                            Descuento_Agregado = True
                             Exit For
                         End If
                     Next
 
-                    If True_False = True Then
-                        True_False = False
+                    If Descuento_Agregado = True Then
+                        Descuento_Agregado = False
                     Else
                         '#### Agrego la linea del Descuento
                         Fila_Descuento = Table.NewRow
@@ -336,7 +336,7 @@ Public Class Venta_DAO
         Dim Nueva_Tabla As New DataTable
         Dim Lista_Descuentos As ArrayList
         Dim Fila_Descuento As DataRow
-        Dim True_False As Boolean
+        Dim Descuento_Agregado As Boolean
         Try
             Cmd.CommandTimeout = 100000000
             Table = db.ExecuteDataSet(Cmd).Tables(0)
@@ -344,18 +344,18 @@ Public Class Venta_DAO
 
             'Quitamos los documentos que solo son de descuento
             Lista_Descuentos = New ArrayList
-            True_False = False
+            Descuento_Agregado = False
             For Each Fila As DataRow In Table.Select
                 If Math.Abs(Fila.Item("importe_descuento")) > 0 Then
                     For Each Valor As String In Lista_Descuentos
                         If Valor = Fila.Item("documento") Then
-                            True_False = True
+                            Descuento_Agregado = True
                             Exit For
                         End If
                     Next
 
-                    If True_False = True Then
-                        True_False = False
+                    If Descuento_Agregado = True Then
+                        Descuento_Agregado = False
                     Else
                         '#### Agrego la linea del Descuento
                         Fila_Descuento = Table.NewRow
@@ -553,7 +553,7 @@ Public Class Venta_DAO
         Dim Nueva_Tabla As New DataTable
         Dim Lista_Descuentos As ArrayList
         Dim Fila_Descuento As DataRow
-        Dim True_False As Boolean
+        Dim Descuento_Agregado As Boolean
         Try
             Cmd.CommandTimeout = 100000000
 
@@ -562,18 +562,18 @@ Public Class Venta_DAO
 
             'Quitamos los documentos que solo son de descuento
             Lista_Descuentos = New ArrayList
-            True_False = False
+            Descuento_Agregado = False
             For Each Fila As DataRow In Table.Select
                 If Math.Abs(Fila.Item("importe_descuento")) > 0 Then
                     For Each Valor As String In Lista_Descuentos
                         If Valor = Fila.Item("documento") Then
-                            True_False = True
+                            Descuento_Agregado = True
                             Exit For
                         End If
                     Next
 
-                    If True_False = True Then
-                        True_False = False
+                    If Descuento_Agregado = True Then
+                        Descuento_Agregado = False
                     Else
                         '#### Agrego la linea del Descuento
                         Fila_Descuento = Table.NewRow
