@@ -106,13 +106,13 @@ Partial Public Class Chequera_DAO
                                                     db.AddInParameter(cd, "@tipo_persona", DbType.String, "" & BE.Tipo_Persona)
                                                     db.AddInParameter(cd, "@idpersona", DbType.String, "" & BE.IdPersona)
                                                     If db.ExecuteNonQuery(cd, tr) = 1 Then
-                                                        Dim si As String = ""
+                                                        Dim sql_items As String = ""
                                                         Dim glosas As New List(Of String)
                                                         Dim textos As New Dictionary(Of String, String)
                                                         For Each DetBE As Chequera_BE.DetalleBE.DetalleItemBE In BE.Items
                                                             cont_d += 1
                                                             glosas.Add("" & DetBE.Glosa)
-                                                            si += "" &
+                                                            sql_items += "" &
                                                                   "INSERT INTO detalle_chequera_item (" &
                                                                   "idempresa," &
                                                                   "codigo_banco,cuenta_banco," &
@@ -175,8 +175,8 @@ Partial Public Class Chequera_DAO
 
                                                         Next
 
-                                                        If si <> "" Then
-                                                            Dim c As DbCommand = db.GetSqlStringCommand(si)
+                                                        If sql_items <> "" Then
+                                                            Dim c As DbCommand = db.GetSqlStringCommand(sql_items)
                                                             c.CommandTimeout = 100000000
                                                             For i As Integer = 0 To glosas.Count - 1
                                                                 db.AddInParameter(c, "@glosa" & (i + 1), DbType.String, glosas(i))
