@@ -860,7 +860,7 @@ Public Class Produccion_DAO
         Dim db As New SqlDatabase(General.Conexion)
         Dim cmd As DbCommand
         Dim sql As String = ""
-        Dim dealleBE = New Produccion_BE.DetalleOS
+        Dim detalleBE = New Produccion_BE.DetalleOS
         Try
 
             Using cnx As DbConnection = db.CreateConnection
@@ -891,24 +891,24 @@ Public Class Produccion_DAO
                             cmd.Dispose()
                             Dim cont = 0
                             sql = ""
-                            For Each dealleBE In BE.Servicios
+                            For Each detalleBE In BE.Servicios
                                 id = id + 1
                                 cont += 1
                                 sql &= "insert into produccion_costos(idot ,codigo_empresa,codigo_produccion,nro_item,fecha,precio_unitario,cantidad,tipo_cambio,idorden,codigo_producto) " & _
-                                        "values(" & BE.IDOT & ",@codigo_empresa," & BE.CODIGO_PRODUCCION & "," & id & ",'" & Definiciones.MiFecha(dealleBE.fecha) & "',@precio_unitario" & cont & ",@cantidad" & cont & ",@tipo_cambio" & cont & ",@idorden" & cont & ",@codigo_producto" & cont & ");"
+                                        "values(" & BE.IDOT & ",@codigo_empresa," & BE.CODIGO_PRODUCCION & "," & id & ",'" & Definiciones.MiFecha(detalleBE.fecha) & "',@precio_unitario" & cont & ",@cantidad" & cont & ",@tipo_cambio" & cont & ",@idorden" & cont & ",@codigo_producto" & cont & ");"
                             Next
 
                             cmd = db.GetSqlStringCommand(sql)
                             cmd.CommandTimeout = 100000000
                             db.AddInParameter(cmd, "@codigo_empresa", DbType.String, If(BE.CODIGO_EMPRESA, ""))
                             Dim item = 0
-                            For Each dealleBE In BE.Servicios
+                            For Each detalleBE In BE.Servicios
                                 item += 1
-                                db.AddInParameter(cmd, "@idorden" & item, DbType.String, If(dealleBE.idorden, ""))
-                                db.AddInParameter(cmd, "@codigo_producto" & item, DbType.String, If(dealleBE.codigo_producto, ""))
-                                db.AddInParameter(cmd, "@precio_unitario" & item, DbType.String, Valor(dealleBE.precio_unitario))
-                                db.AddInParameter(cmd, "@cantidad" & item, DbType.String, Valor(dealleBE.cantidad))
-                                db.AddInParameter(cmd, "@tipo_cambio" & item, DbType.String, Valor(dealleBE.tipo_Cambio))
+                                db.AddInParameter(cmd, "@idorden" & item, DbType.String, If(detalleBE.idorden, ""))
+                                db.AddInParameter(cmd, "@codigo_producto" & item, DbType.String, If(detalleBE.codigo_producto, ""))
+                                db.AddInParameter(cmd, "@precio_unitario" & item, DbType.String, Valor(detalleBE.precio_unitario))
+                                db.AddInParameter(cmd, "@cantidad" & item, DbType.String, Valor(detalleBE.cantidad))
+                                db.AddInParameter(cmd, "@tipo_cambio" & item, DbType.String, Valor(detalleBE.tipo_Cambio))
                             Next
                             rpta = db.ExecuteNonQuery(cmd, dbt) = cont
                             If rpta Then
