@@ -15,7 +15,6 @@ Partial Public Class Chequera_DAO
     Public Shared Function Cambio_Periodo(ByVal Codigo_Banco As String, ByVal Cuenta_Banco As String, ByVal Secuencia As Integer, ByVal Cheque As Integer, ByVal IdAuditoria As Integer, _
                                           ByVal IdVoucher As Integer, ByVal IdAuditoria_Vou As Integer, ByVal Be_Vou As Voucher_BE, ByVal Fecha As Date, ByVal Glosa As String, ByVal Codigo_Estado As String) As Boolean
         Dim db As New SqlDatabase(TelviZo.BusinessEntities.General.Conexion)
-        Dim msige As String = ""
         Try
             Using cn As DbConnection = db.CreateConnection
                 cn.Open()
@@ -39,8 +38,7 @@ Partial Public Class Chequera_DAO
                                     ' is dropped.
                                     Dim SQLCad As String = "UPDATE detalle_chequera SET idauditoria='" & IdAuditoria & "',fecha_emision='" & MiFecha(Fecha.Date) & "',concepto=@concepto,idvoucher='" & IdVoucher & "' WHERE idempresa=@idempresa AND codigo_banco=" & _
                                     "@codigo_banco AND cuenta_banco=@cuenta_banco AND secuencia='" & Secuencia & "' AND cheque='" & Cheque & "'; "
-                                    msige = SQLCad
-                                    Dim cmd As DbCommand = db.GetSqlStringCommand(msige)
+                                    Dim cmd As DbCommand = db.GetSqlStringCommand(SQLCad)
                                     db.AddInParameter(cmd, "@concepto", DbType.String, If(Glosa, ""))
                                     db.AddInParameter(cmd, "@idempresa", DbType.String, If(ConfigurationManager.AppSettings("idempresa"), ""))
                                     db.AddInParameter(cmd, "@codigo_banco", DbType.String, If(Codigo_Banco, ""))
@@ -186,7 +184,6 @@ Partial Public Class Chequera_DAO
     Public Shared Function ReActiva_Detalles(ByVal Codigo_Banco As String, ByVal Cuenta_Banco As String, ByVal Secuencia As Integer, ByVal Cheque As Integer, ByVal IdAuditoria As Integer, _
                                           ByVal IdVoucher As Integer) As Boolean
         Dim db As New SqlDatabase(TelviZo.BusinessEntities.General.Conexion)
-        Dim msige As String = ""
         Try
             Using cn As DbConnection = db.CreateConnection
                 cn.Open()
@@ -205,8 +202,7 @@ Partial Public Class Chequera_DAO
                                 " AND secuencia='" & Secuencia & _
                                 "' AND cheque='" & Cheque & "'; DELETE FROM detalle_chequera_item WHERE idempresa=@idempresa AND codigo_banco=" & _
                                              "@codigo_banco AND cuenta_banco=@cuenta_banco AND secuencia='" & Secuencia & "' AND cheque='" & Cheque & "'; "
-                            msige = SQLCad
-                            Dim cmd As DbCommand = db.GetSqlStringCommand(msige)
+                            Dim cmd As DbCommand = db.GetSqlStringCommand(SQLCad)
                             db.AddInParameter(cmd, "@idempresa", DbType.String, If(ConfigurationManager.AppSettings("idempresa"), ""))
                             db.AddInParameter(cmd, "@codigo_banco", DbType.String, If(Codigo_Banco, ""))
                             db.AddInParameter(cmd, "@cuenta_banco", DbType.String, If(Cuenta_Banco, ""))
