@@ -9,7 +9,7 @@ Partial Public Class MotorPromociones_DAO
         Dim dtCabecera, dtDetalleCombo As DataTable
         Dim listBE As New List(Of MotorPromociones_BE)
 
-        ' Hallazgos 27 - Vulnerabilidad alta: Reducir las consultas a la base de datos, una sola vez traer los 
+        ' Reducir las consultas a la base de datos, una sola vez traer los 
         ' productos de la promocion y los dtos fueran a utilizar el dataset completo   -[inicio]-
         dtCabecera = promData.Tables(0)
         dtDetalleCombo = promData.Tables(1)
@@ -41,7 +41,7 @@ Partial Public Class MotorPromociones_DAO
                                      Select r).FirstOrDefault()
 
 
-                ' Hallazgos 27 - Vulnerabilidad alta: Reducir las consultas a la base de datos, una sola vez traer los 
+                ' Reducir las consultas a la base de datos, una sola vez traer los 
                 ' productos de la promocion y los dtos fueran a utilizar el dataset completo   -[inicio]-
 
                 'se modifica para mintraer todoos los parametros.
