@@ -25,7 +25,7 @@ Partial Public Class Chequera_DAO
                     ' a later rollback removes it too.
                     If IdAuditoria = 0 Then IdAuditoria = Auditoria_DAO.Nuevo("DETALLE_CHEQUERA", tx)
                     If IdAuditoria > 0 Then
-                        If Auditoria_DAO.Nuevo_Movimientos(IdAuditoria, 24, "CAMBIO DE PERIODO", tx) Then
+                        If Auditoria_DAO.Nuevo_Movimientos(IdAuditoria, Auditoria_DAO.Tipo_movimiento.CAMBIO_PERIODO, "CAMBIO DE PERIODO", tx) Then
                             ' Secuencia picks the label: 0 receipt, -1, -2 and -3 their own
                             ' labels, anything else a cheque. For example, Secuencia -2 and Cheque
                             ' 15 give "EL CAMBIO DE PERIODO DEL PAGO MASIVO #15".

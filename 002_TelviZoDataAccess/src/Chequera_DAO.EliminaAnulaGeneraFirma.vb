@@ -84,7 +84,7 @@ Partial Public Class Chequera_DAO
                         ' Secuencia picks the label: 0 receipt, -1 manager's cheque, -2 mass
                         ' payment, -3 detraction payment, anything else a cheque. Genera,
                         ' Quita_Genera and the voucher void below repeat the same mapping.
-                        Dim Nuevo_Movimiento As Boolean = Auditoria_DAO.Nuevo_Movimientos(IdAuditoria, 5, "ANULACION DE UN " & IIf(Secuencia = 0, "RECIBO #", IIf(Secuencia = -1, "CHEQUE DE GERENCIA #", IIf(Secuencia = -2, "PAGO MASIVO #", IIf(Secuencia = -3, "PAGO DE DETRACCION #", "CHEQUE #")))) & Cheque, MiTransaccion)
+                        Dim Nuevo_Movimiento As Boolean = Auditoria_DAO.Nuevo_Movimientos(IdAuditoria, Auditoria_DAO.Tipo_movimiento.ANULACION, "ANULACION DE UN " & IIf(Secuencia = 0, "RECIBO #", IIf(Secuencia = -1, "CHEQUE DE GERENCIA #", IIf(Secuencia = -2, "PAGO MASIVO #", IIf(Secuencia = -3, "PAGO DE DETRACCION #", "CHEQUE #")))) & Cheque, MiTransaccion)
                         If Nuevo_Movimiento Then
 
                             'Obtenemos los Item que Pertenecen al Cheque

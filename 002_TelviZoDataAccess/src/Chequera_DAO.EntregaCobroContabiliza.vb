@@ -414,7 +414,7 @@ Partial Public Class Chequera_DAO
                     ' changes. The caller's value stays as it was.
                     If IdAuditoria = 0 Then IdAuditoria = Auditoria_DAO.Nuevo("DETALLE_CHEQUERA", Tx)
                     If IdAuditoria > 0 Then
-                        If Auditoria_DAO.Nuevo_Movimientos(IdAuditoria, 22, "CONTABILIZACION", Tx) Then
+                        If Auditoria_DAO.Nuevo_Movimientos(IdAuditoria, Auditoria_DAO.Tipo_movimiento.CONTABILIZACION, "CONTABILIZACION", Tx) Then
                             ' An existing voucher (IdVoucher > 0) is updated, and otherwise a new
                             ' one is created. Either way the result is written back to
                             ' Be_Vou.IdVoucher; a later rollback puts the previous value back.

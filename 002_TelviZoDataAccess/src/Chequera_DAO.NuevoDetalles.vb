@@ -27,7 +27,7 @@ Partial Public Class Chequera_DAO
                     End If
 
                     If BE.IdAuditoria > 0 Then
-                        If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, BE.Concepto, tr) = True Then
+                        If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, Auditoria_DAO.Tipo_movimiento.INSERT, BE.Concepto, tr) = True Then
                             If BE.Secuencia = -1 Then
                                 cheque = BE.Cheque
                             Else

@@ -122,7 +122,7 @@ Partial Public Class Chequera_DAO
                     End If
 
                     If BE.IdAuditoria > 0 Then
-                        If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, "CREACION DE CHEQUERAS", Transaccion) Then
+                        If Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, Auditoria_DAO.Tipo_movimiento.INSERT, "CREACION DE CHEQUERAS", Transaccion) Then
                             Sql = "SELECT TOP 1 secuencia FROM cabecera_chequera WHERE codigo_banco=@codigo_banco AND cuenta_banco=@cuenta_banco AND idempresa='" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "' ORDER BY secuencia DESC"
                             DbBuild = Db.GetSqlStringCommand(Sql)
                             Db.AddInParameter(DbBuild, "@codigo_banco", DbType.String, If(BE.Codigo_Banco, ""))
@@ -178,7 +178,7 @@ Partial Public Class Chequera_DAO
                                     End If
 
                                     If Det.IdAuditoria > 0 Then
-                                        If Auditoria_DAO.Nuevo_Movimientos(Det.IdAuditoria, 1, "CREACION DE CHEQUES", Transaccion) Then
+                                        If Auditoria_DAO.Nuevo_Movimientos(Det.IdAuditoria, Auditoria_DAO.Tipo_movimiento.INSERT, "CREACION DE CHEQUES", Transaccion) Then
 
                                             SqlTemp = SqlTemp + "INSERT INTO detalle_chequera (idempresa,codigo_banco,cuenta_banco,secuencia,cheque,"
                                             SqlTemp = SqlTemp + "importe,tipo_cambio,imprimio_cheque,imprimio_voucher,flag_emitido,flag_autorizado,flag_anulado,"
