@@ -525,7 +525,7 @@ Public Class BibliotecaTests1
         Assert.Equal(3, CInt(SqlServerStandIn.Ejecutar("SELECT SUM(secuencia_movimiento) FROM movimiento_documento_caja WHERE codigo_empresa=@e AND codigo_movimiento_caja=900", "@e", empresa)))
     End Sub
 
-    ' The same for payments added to a cash document (Documento_Caja_DAO.4).
+    ' The same for payments added to a cash document (Documento_Caja_DAO.NuevoMovimientoConCuotas).
     <Fact>
     Public Sub Documento_Caja_DAO_Nuevo_Movimiento_numera_los_dos_pagos_al_mismo_documento_referido()
         Dim empresa As String = CStr(NuevaEmpresa())
@@ -621,7 +621,7 @@ Public Class BibliotecaTests1
         Return documento
     End Function
 
-    ' Documento_Transaccion_DAO.21: a document without detail lines is saved, not rolled back.
+    ' Documento_Transaccion_DAO.NuevoCabeceraYDetalle: a document without detail lines is saved, not rolled back.
     <Fact>
     Public Sub Documento_Transaccion_DAO_Nuevo_graba_un_documento_sin_lineas()
         Dim documento As Documento_Transaccion_BE = NuevoDocumentoTransaccion(0)
@@ -1471,7 +1471,7 @@ Public Class BibliotecaTests1
         Return Persona_DAO.Nuevo(persona, 1)
     End Function
 
-    ' Job 23: editing a client with a contact changes its own salesperson (Persona_DAO.7).
+    ' Job 23: editing a client with a contact changes its own salesperson (Persona_DAO.Actualiza).
     <Fact>
     Public Sub Persona_DAO_Actualiza_cambia_el_vendedor_del_cliente()
         Dim idpersona As Integer = NuevoCliente()
@@ -1487,7 +1487,7 @@ Public Class BibliotecaTests1
         Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM m_personas_contacto WHERE idpersona=@p", "@p", idpersona)))
     End Sub
 
-    ' Job 23: a person without birth date or birthday is saved and read back (Persona_DAO.8, .5).
+    ' Job 23: a person without birth date or birthday is saved and read back (Persona_DAO.ActualizaHDDatosClienteYAnular, .ObtenerPersona).
     <Fact>
     Public Sub Persona_DAO_Actualiza_HD_sin_fecha_de_nacimiento()
         Dim idpersona As Integer = NuevoCliente()
@@ -1502,7 +1502,7 @@ Public Class BibliotecaTests1
         Assert.Equal("00", leida.Cumpleanio_mes)
     End Sub
 
-    ' Job 23: a worker whose brands and branches are all removed keeps none (Persona_DAO.2).
+    ' Job 23: a worker whose brands and branches are all removed keeps none (Persona_DAO.DatosComplementariosYCuentas).
     <Fact>
     Public Sub Persona_DAO_ActualizaDatosComplementarios_quita_marcas_y_locales()
         Dim idpersona As Integer = azar.Next(500000, 900000)
@@ -1634,7 +1634,7 @@ Public Class BibliotecaTests1
         Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM separacion_detalle WHERE idseparacion=@s", "@s", separacion.IDSEPARACION)))
     End Sub
 
-    ' Job 21: a product update keeps every purchase code of its list, not only the last one (Producto_DAO.10).
+    ' Job 21: a product update keeps every purchase code of its list, not only the last one (Producto_DAO.ActualizaAnular).
     <Fact>
     Public Sub Producto_DAO_Actualiza_graba_todos_los_codigos_de_compra()
         NuevaEmpresa()
@@ -1650,7 +1650,7 @@ Public Class BibliotecaTests1
     End Sub
 
     ' Job 21: parents and their children saved without bottle or box code, with an empty or missing
-    ' feature list, are all written and keep those codes NULL (Producto_DAO.4, .5, .6).
+    ' feature list, are all written and keep those codes NULL (Producto_DAO.Nuevo, .NuevaTela, .NuevoProductoTerminado).
     <Fact>
     Public Sub Producto_DAO_altas_con_hijos_sin_botella_ni_caracteristicas_graban_todo()
         NuevaEmpresa()
@@ -1686,7 +1686,7 @@ Public Class BibliotecaTests1
     End Sub
 
     ' Job 21: a recipe lists each component with its own name, and the product listing with
-    ' characteristics runs and shows a null parent flag as "N" (Producto_DAO.12, .2).
+    ' characteristics runs and shows a null parent flag as "N" (Producto_DAO.TraerDatosRelacionados, .ListarTodos).
     <Fact>
     Public Sub Producto_DAO_receta_y_listado_con_caracteristicas_muestran_cada_producto()
         NuevaEmpresa()
@@ -1777,7 +1777,7 @@ Public Class BibliotecaTests1
                                                  .Transferencia = "N", .Adelanto = "N", .Analitico_Contable = "", .Tipo_Persona = "1", .IdPersona = 1}}}
     End Function
 
-    ' Job 27: a payable document whose description, observation and line text carry an apostrophe is saved as typed (Provision_DAO.2).
+    ' Job 27: a payable document whose description, observation and line text carry an apostrophe is saved as typed (Provision_DAO.Nuevo).
     <Fact>
     Public Sub Provision_DAO_Nuevo_graba_textos_con_apostrofo()
         NuevaEmpresa()
@@ -1794,7 +1794,7 @@ Public Class BibliotecaTests1
         Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_provision WHERE glosa=@g", "@g", "CAFE D'ORO " & documento)))
     End Sub
 
-    ' Job 27: editing a payable document keeps a description and a line text that carry an apostrophe (Provision_DAO.6).
+    ' Job 27: editing a payable document keeps a description and a line text that carry an apostrophe (Provision_DAO.Actualiza).
     <Fact>
     Public Sub Provision_DAO_Actualiza_graba_textos_con_apostrofo()
         NuevaEmpresa()
@@ -1808,7 +1808,7 @@ Public Class BibliotecaTests1
         Assert.Equal("CAFE D'ORO F2-1", CStr(SqlServerStandIn.Ejecutar("SELECT glosa FROM detalle_provision WHERE idprovision=@p", "@p", idprovision)))
     End Sub
 
-    ' Job 27: an annulled document without a voucher moves to another period (Provision_DAO.7).
+    ' Job 27: an annulled document without a voucher moves to another period (Provision_DAO.CambioPeriodoPrograma).
     <Fact>
     Public Sub Provision_DAO_Cambio_Periodo_sin_voucher_de_un_anulado_cambia_el_periodo()
         NuevaEmpresa()

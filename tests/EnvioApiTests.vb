@@ -13,7 +13,7 @@ Imports Xunit
 
 ''' <summary>
 ''' Jobs 8 and 9: the point-of-sale window sends the pending QUEUE_MQ rows (sales, guides) to the
-''' central API on each tick of its timers (Main_Pos_Oline.5.vb), against the API stand-in
+''' central API on each tick of its timers (Main_Pos_Oline.EnvioVentasGuiasApi.vb), against the API stand-in
 ''' (stubs/ApiCentral) and the SQL Server stand-in, and writes each step to its daily log.
 ''' </summary>
 <Collection("Programa")>
