@@ -97,7 +97,7 @@ Public Class Cuenta_Automatica_DAO
                             command.CommandTimeout = 100000000
                             ' The commit happens only when exactly one row was inserted. Any other
                             ' count falls through to the rollback below.
-                            If CInt(db.ExecuteNonQuery(command, oT)) = 1 Then
+                            If db.ExecuteNonQuery(command, oT) = 1 Then
                                 oT.Commit()
                                 Return True
                             End If
@@ -203,7 +203,7 @@ Public Class Cuenta_Automatica_DAO
 
                             ' An insert with Cuenta Nothing stores the empty string, because of
                             ' the If() default above.
-                            If CInt(db.ExecuteNonQuery(command, oT)) = 1 Then
+                            If db.ExecuteNonQuery(command, oT) = 1 Then
                                 oT.Commit()
                                 Return True
                             End If

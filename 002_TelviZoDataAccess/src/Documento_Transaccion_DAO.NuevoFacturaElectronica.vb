@@ -286,7 +286,7 @@ Partial Public Class Documento_Transaccion_DAO
                 db.AddInParameter(command, "@9", DbType.String, If(HDocumento.vcOrdenCompra, ""))
 
                 Dim c1 As Integer = 0
-                c1 = CInt(db.ExecuteNonQuery(command, transaction))
+                c1 = db.ExecuteNonQuery(command, transaction)
                 command.Dispose()
                 If c1 > 0 And c > 0 Then
                     command = db.GetSqlStringCommand(sqlDetalle)
