@@ -1873,6 +1873,30 @@ Public Class BibliotecaTests1
         Assert.Equal(-10D, CDec(analisis.Select("codigo_producto='DESCUENTO'")(0)("importe_total")))
     End Sub
 
+    ' Job 22: a list's details are replaced by a product and a season whose codes carry an apostrophe
+    ' (Lista_Precio_DAO.ReemplazaDetalles).
+    <Fact>
+    Public Sub Lista_Precio_DAO_Actualiza_reemplaza_detalles_con_apostrofo()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim productos As New DataTable
+        For Each columna As String In {"codigo", "flag_precio_editable", "flag_descuento_editable", "flag_oferta_distribuidor", "flag_precio_oferta"}
+            productos.Columns.Add(columna, GetType(String))
+        Next
+        For Each columna As String In {"precio_unitario", "porc_descuento", "precio_oferta_distribuidor", "precio_unitario_me", "precio_unitario_mn",
+                                       "precio_oferta_distribuidor_me", "precio_publico", "porc_descuento_publico", "precio_oferta", "precio_publico_me", "precio_oferta_me"}
+            productos.Columns.Add(columna, GetType(Decimal)).DefaultValue = 10D
+        Next
+        productos.Rows.Add("D'ONOFRIO", "N", "N", "N", "N")
+        Dim temporadas As New DataTable
+        temporadas.Columns.Add("codigotemporada", GetType(String))
+        temporadas.Rows.Add("O'25")
+
+        Assert.True(Lista_Precio_DAO.Actualiza(5, productos, Nothing, Nothing, temporadas))
+
+        Assert.Equal("D'ONOFRIO", SqlServerStandIn.Ejecutar("SELECT codigo_producto FROM detalle_lista_precios WHERE codigo_empresa=@e AND codigo_lista=5", "@e", empresa))
+        Assert.Equal("O'25", SqlServerStandIn.Ejecutar("SELECT codigotemporada FROM lista_precios_descuentos_temporada WHERE codigo_empresa=@e AND codigo_lista=5", "@e", empresa))
+    End Sub
+
     ' Job 32: a program updated with one course added next to an unchanged one keeps both (Programa_DAO).
     <Fact>
     Public Sub Programa_DAO_Actualiza_agrega_un_curso_junto_a_uno_sin_cambios()

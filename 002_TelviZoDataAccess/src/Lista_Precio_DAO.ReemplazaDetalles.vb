@@ -84,16 +84,16 @@ Partial Public Class Lista_Precio_DAO
                             "flag_descuento_publico_fijo,flag_descuento_distribuidor_fijo," & _
                             "fecha_creacion,usuario_creacion,maquina_creacion) " & _
                     "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & Codigo_Lista & "'," & _
-                    "'" & secuencia & "','" & row1("codigo") & "'," & _
-                    "'01','" & row1("flag_precio_editable") & "','" & row1("flag_descuento_editable") & "'," & _
+                    "'" & secuencia & "','" & TextoSql(row1("codigo")) & "'," & _
+                    "'01','" & TextoSql(row1("flag_precio_editable")) & "','" & TextoSql(row1("flag_descuento_editable")) & "'," & _
                     "'" & row1("precio_unitario") & "'," & _
-                    "'" & row1("porc_descuento") & "','" & row1("flag_oferta_distribuidor") & "'," & _
+                    "'" & row1("porc_descuento") & "','" & TextoSql(row1("flag_oferta_distribuidor")) & "'," & _
                     "'" & row1("precio_oferta_distribuidor") & "'," & _
                     "'" & row1("precio_unitario_me") & "'," & _
                     "'" & row1("precio_unitario_mn") & "'," & _
                     "'" & row1("precio_oferta_distribuidor_me") & "'," & _
                     "'" & row1("precio_publico") & "'," & _
-                    "'" & row1("porc_descuento_publico") & "','" & row1("flag_precio_oferta") & "'," & _
+                    "'" & row1("porc_descuento_publico") & "','" & TextoSql(row1("flag_precio_oferta")) & "'," & _
                     "'" & row1("precio_oferta") & "'," & _
                     "'" & row1("precio_publico_me") & "'," & _
                     "'" & row1("precio_oferta_me") & "'," & _
@@ -126,16 +126,16 @@ Partial Public Class Lista_Precio_DAO
                             "flag_descuento_publico_fijo,flag_descuento_distribuidor_fijo," & _
                             "fecha_creacion,usuario_creacion,maquina_creacion) " & _
                     "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & Codigo_Lista & "'," & _
-                    "'" & secuencia & "','" & row1("codigo") & "'," & _
-                    "'01','" & row1("flag_precio_editable") & "','" & row1("flag_descuento_editable") & "'," & _
+                    "'" & secuencia & "','" & TextoSql(row1("codigo")) & "'," & _
+                    "'01','" & TextoSql(row1("flag_precio_editable")) & "','" & TextoSql(row1("flag_descuento_editable")) & "'," & _
                     "'" & row1("precio_unitario") & "'," & _
-                    "'" & row1("porc_descuento") & "','" & row1("flag_oferta_distribuidor") & "'," & _
+                    "'" & row1("porc_descuento") & "','" & TextoSql(row1("flag_oferta_distribuidor")) & "'," & _
                     "'" & row1("precio_oferta_distribuidor") & "'," & _
                     "'" & row1("precio_unitario_me") & "'," & _
                     "'" & row1("precio_unitario_mn") & "'," & _
                     "'" & row1("precio_oferta_distribuidor_me") & "'," & _
                     "'" & row1("precio_publico") & "'," & _
-                    "'" & row1("porc_descuento_publico") & "','" & row1("flag_precio_oferta") & "'," & _
+                    "'" & row1("porc_descuento_publico") & "','" & TextoSql(row1("flag_precio_oferta")) & "'," & _
                     "'" & row1("precio_oferta") & "'," & _
                     "'" & row1("precio_publico_me") & "'," & _
                     "'" & row1("precio_oferta_me") & "'," & _
@@ -156,7 +156,7 @@ Partial Public Class Lista_Precio_DAO
                             "porc_descuento,porc_descuento_publico," & _
                             "fecha_creacion,usuario_creacion,maquina_creacion) " & _
                     "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & Codigo_Lista & "'," & _
-                    "'" & row2("codigo_categoria") & "','" & row2("codigo_linea") & "'," & _
+                    "'" & TextoSql(row2("codigo_categoria")) & "','" & TextoSql(row2("codigo_linea")) & "'," & _
                     "'" & row2("porc_descuento") & "','" & row2("porc_descuento_publico") & "'," & _
                     "'" & MiFecha(Now) & "','" & ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'); "
                         Next
@@ -169,7 +169,7 @@ Partial Public Class Lista_Precio_DAO
                             "codigo_empresa,codigo_lista," & _
                             "codigotemporada) " & _
                     "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & Codigo_Lista & "'," & _
-                    "'" & row3("codigotemporada") & "'); "
+                    "'" & TextoSql(row3("codigotemporada")) & "'); "
                         Next
                     End If
 
