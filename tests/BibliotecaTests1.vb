@@ -1878,15 +1878,7 @@ Public Class BibliotecaTests1
     <Fact>
     Public Sub Lista_Precio_DAO_Actualiza_reemplaza_detalles_con_apostrofo()
         Dim empresa As String = CStr(NuevaEmpresa())
-        Dim productos As New DataTable
-        For Each columna As String In {"codigo", "flag_precio_editable", "flag_descuento_editable", "flag_oferta_distribuidor", "flag_precio_oferta"}
-            productos.Columns.Add(columna, GetType(String))
-        Next
-        For Each columna As String In {"precio_unitario", "porc_descuento", "precio_oferta_distribuidor", "precio_unitario_me", "precio_unitario_mn",
-                                       "precio_oferta_distribuidor_me", "precio_publico", "porc_descuento_publico", "precio_oferta", "precio_publico_me", "precio_oferta_me"}
-            productos.Columns.Add(columna, GetType(Decimal)).DefaultValue = 10D
-        Next
-        productos.Rows.Add("D'ONOFRIO", "N", "N", "N", "N")
+        Dim productos As DataTable = DetallesDeLista("D'ONOFRIO", 10D)
         Dim temporadas As New DataTable
         temporadas.Columns.Add("codigotemporada", GetType(String))
         temporadas.Rows.Add("O'25")
@@ -1895,6 +1887,46 @@ Public Class BibliotecaTests1
 
         Assert.Equal("D'ONOFRIO", SqlServerStandIn.Ejecutar("SELECT codigo_producto FROM detalle_lista_precios WHERE codigo_empresa=@e AND codigo_lista=5", "@e", empresa))
         Assert.Equal("O'25", SqlServerStandIn.Ejecutar("SELECT codigotemporada FROM lista_precios_descuentos_temporada WHERE codigo_empresa=@e AND codigo_lista=5", "@e", empresa))
+    End Sub
+
+    ''' <summary>Product rows of a price list as Lista_Precio_DAO.Actualiza (list code) reads them, one product.</summary>
+    Private Shared Function DetallesDeLista(ByVal codigo As String, ByVal precio As Decimal) As DataTable
+        Dim tabla As New DataTable
+        For Each columna As String In {"codigo", "flag_precio_editable", "flag_descuento_editable", "flag_oferta_distribuidor", "flag_precio_oferta"}
+            tabla.Columns.Add(columna, GetType(String))
+        Next
+        For Each columna As String In {"precio_unitario", "porc_descuento", "precio_oferta_distribuidor", "precio_unitario_me", "precio_unitario_mn",
+                                       "precio_oferta_distribuidor_me", "precio_publico", "porc_descuento_publico", "precio_oferta", "precio_publico_me", "precio_oferta_me"}
+            tabla.Columns.Add(columna, GetType(Decimal)).DefaultValue = precio
+        Next
+        tabla.Rows.Add(codigo, "N", "N", "N", "N")
+        Return tabla
+    End Function
+
+    ' Job 22: a list's details replaced under a culture with a decimal comma keep the product's price
+    ' and the line's discounts (Lista_Precio_DAO.ReemplazaDetalles).
+    <Fact>
+    Public Sub Lista_Precio_DAO_Actualiza_reemplaza_detalles_con_coma_decimal()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim lineas As New DataTable
+        For Each columna As String In {"codigo_categoria", "codigo_linea"}
+            lineas.Columns.Add(columna, GetType(String))
+        Next
+        For Each columna As String In {"porc_descuento", "porc_descuento_publico"}
+            lineas.Columns.Add(columna, GetType(Decimal))
+        Next
+        lineas.Rows.Add("01", "001", 12.5D, 2.5D)
+        Dim cultura As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Try
+            Thread.CurrentThread.CurrentCulture = New CultureInfo("es-ES")
+            Assert.True(Lista_Precio_DAO.Actualiza(6, DetallesDeLista("P001", 12.5D), Nothing, lineas, Nothing))
+        Finally
+            Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+
+        Assert.Equal(12.5D, CDec(SqlServerStandIn.Ejecutar("SELECT precio_unitario FROM detalle_lista_precios WHERE codigo_empresa=@e AND codigo_lista=6", "@e", empresa)))
+        Assert.Equal(12.5D, CDec(SqlServerStandIn.Ejecutar("SELECT porc_descuento FROM lista_precios_descuentos_linea WHERE codigo_empresa=@e AND codigo_lista=6", "@e", empresa)))
+        Assert.Equal(2.5D, CDec(SqlServerStandIn.Ejecutar("SELECT porc_descuento_publico FROM lista_precios_descuentos_linea WHERE codigo_empresa=@e AND codigo_lista=6", "@e", empresa)))
     End Sub
 
     ' Job 32: a program updated with one course added next to an unchanged one keeps both (Programa_DAO).

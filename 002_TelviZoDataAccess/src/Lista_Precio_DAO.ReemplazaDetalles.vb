@@ -86,17 +86,17 @@ Partial Public Class Lista_Precio_DAO
                     "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & Codigo_Lista & "'," & _
                     "'" & secuencia & "','" & TextoSql(row1("codigo")) & "'," & _
                     "'01','" & TextoSql(row1("flag_precio_editable")) & "','" & TextoSql(row1("flag_descuento_editable")) & "'," & _
-                    "'" & row1("precio_unitario") & "'," & _
-                    "'" & row1("porc_descuento") & "','" & TextoSql(row1("flag_oferta_distribuidor")) & "'," & _
-                    "'" & row1("precio_oferta_distribuidor") & "'," & _
-                    "'" & row1("precio_unitario_me") & "'," & _
-                    "'" & row1("precio_unitario_mn") & "'," & _
-                    "'" & row1("precio_oferta_distribuidor_me") & "'," & _
-                    "'" & row1("precio_publico") & "'," & _
-                    "'" & row1("porc_descuento_publico") & "','" & TextoSql(row1("flag_precio_oferta")) & "'," & _
-                    "'" & row1("precio_oferta") & "'," & _
-                    "'" & row1("precio_publico_me") & "'," & _
-                    "'" & row1("precio_oferta_me") & "'," & _
+                    "'" & NumeroSql(row1("precio_unitario")) & "'," & _
+                    "'" & NumeroSql(row1("porc_descuento")) & "','" & TextoSql(row1("flag_oferta_distribuidor")) & "'," & _
+                    "'" & NumeroSql(row1("precio_oferta_distribuidor")) & "'," & _
+                    "'" & NumeroSql(row1("precio_unitario_me")) & "'," & _
+                    "'" & NumeroSql(row1("precio_unitario_mn")) & "'," & _
+                    "'" & NumeroSql(row1("precio_oferta_distribuidor_me")) & "'," & _
+                    "'" & NumeroSql(row1("precio_publico")) & "'," & _
+                    "'" & NumeroSql(row1("porc_descuento_publico")) & "','" & TextoSql(row1("flag_precio_oferta")) & "'," & _
+                    "'" & NumeroSql(row1("precio_oferta")) & "'," & _
+                    "'" & NumeroSql(row1("precio_publico_me")) & "'," & _
+                    "'" & NumeroSql(row1("precio_oferta_me")) & "'," & _
                     "'N','N'," & _
                     "'" & MiFecha(Now) & "','" & ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'); "
 
@@ -128,17 +128,17 @@ Partial Public Class Lista_Precio_DAO
                     "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & Codigo_Lista & "'," & _
                     "'" & secuencia & "','" & TextoSql(row1("codigo")) & "'," & _
                     "'01','" & TextoSql(row1("flag_precio_editable")) & "','" & TextoSql(row1("flag_descuento_editable")) & "'," & _
-                    "'" & row1("precio_unitario") & "'," & _
-                    "'" & row1("porc_descuento") & "','" & TextoSql(row1("flag_oferta_distribuidor")) & "'," & _
-                    "'" & row1("precio_oferta_distribuidor") & "'," & _
-                    "'" & row1("precio_unitario_me") & "'," & _
-                    "'" & row1("precio_unitario_mn") & "'," & _
-                    "'" & row1("precio_oferta_distribuidor_me") & "'," & _
-                    "'" & row1("precio_publico") & "'," & _
-                    "'" & row1("porc_descuento_publico") & "','" & TextoSql(row1("flag_precio_oferta")) & "'," & _
-                    "'" & row1("precio_oferta") & "'," & _
-                    "'" & row1("precio_publico_me") & "'," & _
-                    "'" & row1("precio_oferta_me") & "'," & _
+                    "'" & NumeroSql(row1("precio_unitario")) & "'," & _
+                    "'" & NumeroSql(row1("porc_descuento")) & "','" & TextoSql(row1("flag_oferta_distribuidor")) & "'," & _
+                    "'" & NumeroSql(row1("precio_oferta_distribuidor")) & "'," & _
+                    "'" & NumeroSql(row1("precio_unitario_me")) & "'," & _
+                    "'" & NumeroSql(row1("precio_unitario_mn")) & "'," & _
+                    "'" & NumeroSql(row1("precio_oferta_distribuidor_me")) & "'," & _
+                    "'" & NumeroSql(row1("precio_publico")) & "'," & _
+                    "'" & NumeroSql(row1("porc_descuento_publico")) & "','" & TextoSql(row1("flag_precio_oferta")) & "'," & _
+                    "'" & NumeroSql(row1("precio_oferta")) & "'," & _
+                    "'" & NumeroSql(row1("precio_publico_me")) & "'," & _
+                    "'" & NumeroSql(row1("precio_oferta_me")) & "'," & _
                     "'N','N'," & _
                     "'" & MiFecha(Now) & "','" & ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'); "
 
@@ -157,7 +157,7 @@ Partial Public Class Lista_Precio_DAO
                             "fecha_creacion,usuario_creacion,maquina_creacion) " & _
                     "VALUES ('" & ConfigurationManager.AppSettings("codigo_empresa") & "','" & Codigo_Lista & "'," & _
                     "'" & TextoSql(row2("codigo_categoria")) & "','" & TextoSql(row2("codigo_linea")) & "'," & _
-                    "'" & row2("porc_descuento") & "','" & row2("porc_descuento_publico") & "'," & _
+                    "'" & NumeroSql(row2("porc_descuento")) & "','" & NumeroSql(row2("porc_descuento_publico")) & "'," & _
                     "'" & MiFecha(Now) & "','" & ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "'); "
                         Next
                     End If
