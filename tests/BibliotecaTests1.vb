@@ -1929,6 +1929,26 @@ Public Class BibliotecaTests1
         Assert.Equal(2.5D, CDec(SqlServerStandIn.Ejecutar("SELECT porc_descuento_publico FROM lista_precios_descuentos_linea WHERE codigo_empresa=@e AND codigo_lista=6", "@e", empresa)))
     End Sub
 
+    ' Job 23: a new client whose name, address, contact and legal representative carry an apostrophe is
+    ' written with them (Persona_DAO.NuevaPersona).
+    <Fact>
+    Public Sub Persona_DAO_Nuevo_graba_nombres_y_direcciones_con_apostrofo()
+        Dim persona As New Persona_BE With {.Persona = "O'Brien Rojas Ana", .Abreviado = "ANA", .Apellido_Paterno = "O'Brien", .Apellido_Materno = "Rojas",
+            .Nombres = "Ana", .Flag_PNatural = "S", .Tipo_Identidad = "01", .Numero_Identidad = CStr(azar.Next(10000000, 99999999)), .Direccion = "JR. O'HIGGINS 250",
+            .Direccion_entrega = "Jr. O'Higgins 250", .Codigo_Estado = "01", .Flag_Multiple = "N", .Flag_Extranjero = "N", .Ubigeo = "", .Cumpleanio = "",
+            .idzona = "0", .idarea = "0", .idmodulo = "0", .flag_mailing = "S",
+            .Contactos = New List(Of Persona_BE.ContactoBE) From {New Persona_BE.ContactoBE With {.Secuencia = 1, .Contacto = "D'ANGELO"}},
+            .Legales = New List(Of Persona_BE.LegalBE) From {New Persona_BE.LegalBE With {.Representante_Legal = "O'NEILL", .Direccion = "AV. O'HIGGINS 9"}}}
+
+        Dim idpersona As Integer = Persona_DAO.Nuevo(persona, 1)
+
+        Assert.True(idpersona > 0)
+        Assert.Equal("O'BRIEN ROJAS ANA", Persona_DAO.Obtener(idpersona).Persona)
+        Assert.Equal("JR. O'HIGGINS 250", Persona_DAO.Obtener(idpersona).Direccion_entrega)
+        Assert.Equal("D'ANGELO", SqlServerStandIn.Ejecutar("SELECT contacto FROM m_personas_contacto WHERE idpersona=@p", "@p", idpersona))
+        Assert.Equal("AV. O'HIGGINS 9", SqlServerStandIn.Ejecutar("SELECT direccion FROM m_personas_legal WHERE idpersona=@p", "@p", idpersona))
+    End Sub
+
     ' Job 32: a program updated with one course added next to an unchanged one keeps both (Programa_DAO).
     <Fact>
     Public Sub Programa_DAO_Actualiza_agrega_un_curso_junto_a_uno_sin_cambios()

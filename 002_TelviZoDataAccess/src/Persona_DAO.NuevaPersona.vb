@@ -17,6 +17,8 @@ Partial Public Class Persona_DAO
         Dim cuentasbanco As New Persona_BE.CuentaBancoBE()
         Dim cliente_canalventa As New Persona_BE.ClienteCanalVenta()
         Dim idpersona As Integer = 0
+        Dim pNuevo As New List(Of Object), pProveedores As New List(Of Object), pLocales As New List(Of Object), pAfiliado As New List(Of Object)
+        Dim pLegal As New List(Of Object), pContactos As New List(Of Object), pCuentasBancos As New List(Of Object)
         Dim cont_contacto As Integer = 0
         Dim nContadorCuentasBancos As Integer = 0
         Dim dbCommand As DbCommand, dbCommandLocales As DbCommand, dbCommandLegal As DbCommand, dbCommandProveedores As DbCommand
@@ -48,29 +50,29 @@ Partial Public Class Persona_DAO
                     End If
                     strSQLString = "INSERT INTO m_personas (idpersona,persona,abreviado,apellido_paterno,apellido_materno,nombres,flag_pnatural,tipo_identidad,numero_identidad,direccion,telefono,telefono2,movil,contacto,flag_extranjero,codigo_pais,referencia,pagina_web,email1,email2,flag_multiple,flag_enviado,codigo_estado,nombre_comercial,codigo_forpag,direccion_entrega,minicodigo,ubigeo,cumpleanio,idcalificacion,flag_frecuencia,centro_costo,observacion ,idzona ,idarea ,idmodulo ,flag_mailing, idsucursal_referencia, usuario_creacion, maquina_creacion, fecha_creacion,IDAGENCIA" + _
                             ", sexo, fecha_nacimiento, flag_fecha_nac " + _
-                    " ) VALUES (" & idpersona & ",'" & BE.Persona.ToUpper() & "'," & _
-                    "'" & BE.Abreviado & "','" & BE.Apellido_Paterno.ToUpper() & "'," & _
-                    "'" & BE.Apellido_Materno.ToUpper() & "','" & BE.Nombres.ToUpper() & "'," & _
-                    "'" & BE.Flag_PNatural & "','" & BE.Tipo_Identidad & "'," & _
-                    "'" & BE.Numero_Identidad & "','" & BE.Direccion & "'," & _
-                    "'" & BE.Telefono & "','" & BE.Telefono2 & "'," & _
-                    "'" & BE.Movil & "','" & BE.Contacto & "'," & _
-                    "'" & BE.Flag_Extranjero & "','" & BE.Codigo_Pais & "'," & _
-                    "'" & BE.Referencia & "','" & BE.Pagina_WEB & "'," & _
-                    "'" & BE.EMail1 & "','" & BE.EMail2 & "'," & _
-                    "'" & BE.Flag_Multiple & "','" & BE.Flag_Enviado & "'," & _
-                    "'" & BE.Codigo_Estado & "'," & _
-                    "'" & BE.Nombre_Comercial & "'," & _
-                    "'" & BE.Codigo_forpag & "'," & _
-                    "'" & BE.Direccion_entrega.ToUpper() & "'," & _
-                    "'" & BE.Minicodigo & "'," & _
-                    "(select CODIGO_UBIGEO from M_UBICACION_GEOGRAFICA where CODIGO_UBIGEO_REAL=" & IIf(BE.Ubigeo = "", "NULL", "'" & BE.Ubigeo & "'") & "),"
-                    strSQLString = strSQLString & IIf(BE.Cumpleanio = "", "NULL", "'" & BE.Cumpleanio & "'") & ","
+                    " ) VALUES (" & idpersona & "," & ParametroSQL(pNuevo, BE.Persona.ToUpper()) & "," & _
+                    ParametroSQL(pNuevo, BE.Abreviado) & "," & ParametroSQL(pNuevo, BE.Apellido_Paterno.ToUpper()) & "," & _
+                    ParametroSQL(pNuevo, BE.Apellido_Materno.ToUpper()) & "," & ParametroSQL(pNuevo, BE.Nombres.ToUpper()) & "," & _
+                    ParametroSQL(pNuevo, BE.Flag_PNatural) & "," & ParametroSQL(pNuevo, BE.Tipo_Identidad) & "," & _
+                    ParametroSQL(pNuevo, BE.Numero_Identidad) & "," & ParametroSQL(pNuevo, BE.Direccion) & "," & _
+                    ParametroSQL(pNuevo, BE.Telefono) & "," & ParametroSQL(pNuevo, BE.Telefono2) & "," & _
+                    ParametroSQL(pNuevo, BE.Movil) & "," & ParametroSQL(pNuevo, BE.Contacto) & "," & _
+                    ParametroSQL(pNuevo, BE.Flag_Extranjero) & ",'" & BE.Codigo_Pais & "'," & _
+                    ParametroSQL(pNuevo, BE.Referencia) & "," & ParametroSQL(pNuevo, BE.Pagina_WEB) & "," & _
+                    ParametroSQL(pNuevo, BE.EMail1) & "," & ParametroSQL(pNuevo, BE.EMail2) & "," & _
+                    ParametroSQL(pNuevo, BE.Flag_Multiple) & "," & ParametroSQL(pNuevo, BE.Flag_Enviado) & "," & _
+                    ParametroSQL(pNuevo, BE.Codigo_Estado) & "," & _
+                    ParametroSQL(pNuevo, BE.Nombre_Comercial) & "," & _
+                    ParametroSQL(pNuevo, BE.Codigo_forpag) & "," & _
+                    ParametroSQL(pNuevo, BE.Direccion_entrega.ToUpper()) & "," & _
+                    ParametroSQL(pNuevo, BE.Minicodigo) & "," & _
+                    "(select CODIGO_UBIGEO from M_UBICACION_GEOGRAFICA where CODIGO_UBIGEO_REAL=" & ParametroSQL(pNuevo, IIf(BE.Ubigeo = "", DBNull.Value, BE.Ubigeo)) & "),"
+                    strSQLString = strSQLString & ParametroSQL(pNuevo, IIf(BE.Cumpleanio = "", DBNull.Value, BE.Cumpleanio)) & ","
                     strSQLString = strSQLString & IIf(BE.Idcalificacion = 0, "NULL", "'" & BE.Idcalificacion & "'") & ","
-                    strSQLString = strSQLString & "'" & BE.Flag_frecuencia & "'" & ",'" & BE.centro_costo & "'" & ",'" & BE.observacion & "', "
-                    strSQLString = strSQLString & IIf(BE.idzona = "0", "NULL", "'" & BE.idzona & "'") & ","
-                    strSQLString = strSQLString & IIf(BE.idarea = "0", "NULL", "'" & BE.idarea & "'") & ","
-                    strSQLString = strSQLString & IIf(BE.idmodulo = "0", "NULL", "'" & BE.idmodulo & "'") & ",'" & BE.flag_mailing & "', " & System.Configuration.ConfigurationManager.AppSettings("idsucursal") & ",'" & System.Configuration.ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "',getdate(), " & BE.IDAGENCIA & ",'" & BE.Sexo & "',NULL,'" & IIf(BE.flag_fecha_nac = Nothing, "N", BE.flag_fecha_nac) & "' ); " & _
+                    strSQLString = strSQLString & ParametroSQL(pNuevo, BE.Flag_frecuencia) & "," & ParametroSQL(pNuevo, BE.centro_costo) & "," & ParametroSQL(pNuevo, BE.observacion) & ", "
+                    strSQLString = strSQLString & ParametroSQL(pNuevo, IIf(BE.idzona = "0", DBNull.Value, BE.idzona)) & ","
+                    strSQLString = strSQLString & ParametroSQL(pNuevo, IIf(BE.idarea = "0", DBNull.Value, BE.idarea)) & ","
+                    strSQLString = strSQLString & ParametroSQL(pNuevo, IIf(BE.idmodulo = "0", DBNull.Value, BE.idmodulo)) & "," & ParametroSQL(pNuevo, BE.flag_mailing) & ", " & System.Configuration.ConfigurationManager.AppSettings("idsucursal") & ",'" & System.Configuration.ConfigurationManager.AppSettings("usuario_id") & "','" & Maquina() & "',getdate(), " & BE.IDAGENCIA & "," & ParametroSQL(pNuevo, BE.Sexo) & ",NULL," & ParametroSQL(pNuevo, IIf(BE.flag_fecha_nac = Nothing, "N", BE.flag_fecha_nac)) & " ); " & _
                     "INSERT INTO m_personas_tipo (" & _
                     "idpersona,tipo_persona) " & _
                     "VALUES ('" & idpersona & "','" & Tipo_Persona & "'); "
@@ -78,7 +80,7 @@ Partial Public Class Persona_DAO
                     If Tipo_Persona = 1 Then
                         strSQLString = strSQLString & ";insert into m_personas_clientes(idpersona) values('" & idpersona & "')"
                     End If
-                    dbCommand = db.GetSqlStringCommand(strSQLString)
+                    dbCommand = CrearComandoSQL(db, strSQLString, pNuevo)
                     dbCommand.CommandTimeout = 100000000
 
                     If db.ExecuteNonQuery(dbCommand, trans) >= 2 Then
@@ -92,13 +94,14 @@ Partial Public Class Persona_DAO
 
                         If Not IsNothing(BE.Proveedores) Then
                             For Each Proveedor In BE.Proveedores
+                                pProveedores.Clear()
                                 sSQL_Proveedores = "INSERT INTO m_personas_proveedores " & _
                                     "(idpersona,direccion_entrega,flag_agente_retencion,flag_buen_contribuyente,flag_taller) " & _
-                                    "VALUES ('" & idpersona & "','" & _
-                                    Proveedor.Direccion_Entrega & "','" & _
-                                    Proveedor.Flag_Agente_Retencion & "','" & _
-                                    Proveedor.Flag_Buen_Contribuyente & "','" & _
-                                    Proveedor.Flag_Taller & "'); "
+                                    "VALUES ('" & idpersona & "'," & _
+                                    ParametroSQL(pProveedores, Proveedor.Direccion_Entrega) & "," & _
+                                    ParametroSQL(pProveedores, Proveedor.Flag_Agente_Retencion) & "," & _
+                                    ParametroSQL(pProveedores, Proveedor.Flag_Buen_Contribuyente) & "," & _
+                                    ParametroSQL(pProveedores, Proveedor.Flag_Taller) & "); "
                             Next
                         End If
                         If Not IsNothing(BE.Locales) Then
@@ -106,36 +109,38 @@ Partial Public Class Persona_DAO
                                 sSQL_Locales = "INSERT INTO M_PERSONAS_LOCALES (idpersona,idagencia,idzona,ubigeo,DIRECCION)" & _
                                 " VALUES ('" & idpersona & "','" & _
                                 Locales.IDAGENCIA & "','" & _
-                                Locales.IDZONA & "','" & _
-                                Locales.UBIGEO & "','" & _
-                                Locales.DIRECCION & "'); "
+                                Locales.IDZONA & "'," & _
+                                ParametroSQL(pLocales, Locales.UBIGEO) & "," & _
+                                ParametroSQL(pLocales, Locales.DIRECCION) & "); "
                             Next
                         End If
 
                         If Not IsNothing(BE.Afiliados) Then
                             For Each afiliado In BE.Afiliados
+                                pAfiliado.Clear()
                                 SQL_Afiliado = "INSERT INTO m_personas_afiliados " & _
                                     "(idpersona,contacto,fecha_inscripcion,obs) " & _
-                                    "VALUES (" & idpersona & ",'" & _
-                                    afiliado.Contacto & "','" & _
-                                    TelviZo.BusinessEntities.Definiciones.MiFecha(afiliado.Fecha_Inscripcion) & "','" & _
-                                    afiliado.Obs & "')"
+                                    "VALUES (" & idpersona & "," & _
+                                    ParametroSQL(pAfiliado, afiliado.Contacto) & ",'" & _
+                                    TelviZo.BusinessEntities.Definiciones.MiFecha(afiliado.Fecha_Inscripcion) & "'," & _
+                                    ParametroSQL(pAfiliado, afiliado.Obs) & ")"
                             Next
                         End If
 
                         If Not IsNothing(BE.Legales) Then
                             For Each Legal In BE.Legales
+                                pLegal.Clear()
                                 sSQL_Legal = "INSERT INTO m_personas_legal " & _
                                     "(idpersona,representante_legal,tipo_identidad,numero_identidad,telefono,movil,nextel,codigo_ubigeo,direccion) " & _
-                                    "VALUES ('" & idpersona & "','" & _
-                                    Legal.Representante_Legal & "','" & _
-                                    Legal.Tipo_Identidad & "','" & _
-                                    Legal.Numero_Identidad & "','" & _
-                                    Legal.Telefono & "','" & _
-                                    Legal.Movil & "','" & _
-                                    Legal.Nextel & "','" & _
-                                    Legal.Codigo_Ubigeo & "','" & _
-                                    Legal.Direccion & "')"
+                                    "VALUES ('" & idpersona & "'," & _
+                                    ParametroSQL(pLegal, Legal.Representante_Legal) & "," & _
+                                    ParametroSQL(pLegal, Legal.Tipo_Identidad) & "," & _
+                                    ParametroSQL(pLegal, Legal.Numero_Identidad) & "," & _
+                                    ParametroSQL(pLegal, Legal.Telefono) & "," & _
+                                    ParametroSQL(pLegal, Legal.Movil) & "," & _
+                                    ParametroSQL(pLegal, Legal.Nextel) & "," & _
+                                    ParametroSQL(pLegal, Legal.Codigo_Ubigeo) & "," & _
+                                    ParametroSQL(pLegal, Legal.Direccion) & ")"
                             Next
                         End If
                         If Not IsNothing(BE.ClienteVendedores) Then
@@ -160,11 +165,11 @@ Partial Public Class Persona_DAO
                                     "telefono2,direccion," & _
                                     "cargo,nextel,ciudad,flag_compras) " & _
                                     "VALUES (" & idpersona & ",'" & contactos.Secuencia & "'," & _
-                                    "'" & contactos.Contacto & "','" & contactos.Email1 & "'," & _
-                                    "'" & contactos.Email2 & "','01'," & _
-                                    "'" & contactos.Telefono & "','" & contactos.Celular & "'," & _
-                                    "'" & contactos.Telefono2 & "','" & contactos.Direccion & "'," & _
-                                    "'" & contactos.Cargo & "','" & contactos.Nextel & "','" & contactos.Ciudad & "','" & IIf(contactos.Flag_Compras = Nothing, "N", contactos.Flag_Compras) & "'); "
+                                    ParametroSQL(pContactos, contactos.Contacto) & "," & ParametroSQL(pContactos, contactos.Email1) & "," & _
+                                    ParametroSQL(pContactos, contactos.Email2) & ",'01'," & _
+                                    ParametroSQL(pContactos, contactos.Telefono) & "," & ParametroSQL(pContactos, contactos.Celular) & "," & _
+                                    ParametroSQL(pContactos, contactos.Telefono2) & "," & ParametroSQL(pContactos, contactos.Direccion) & "," & _
+                                    ParametroSQL(pContactos, contactos.Cargo) & "," & ParametroSQL(pContactos, contactos.Nextel) & "," & ParametroSQL(pContactos, contactos.Ciudad) & "," & ParametroSQL(pContactos, IIf(contactos.Flag_Compras = Nothing, "N", contactos.Flag_Compras)) & "); "
                             Next
                         End If
                         If Not IsNothing(BE.CuentasBancos) Then
@@ -177,14 +182,14 @@ Partial Public Class Persona_DAO
                                    "numero_cuenta,codigo_estado," & _
                                    "flag_detraccion,tipo_cuenta,flag_compras) " & _
                                    "VALUES (" & idpersona & ",'" & _
-                                   cuentasbanco.Secuencia & "','" & _
-                                   cuentasbanco.Codigo_Banco & "','" & _
-                                   cuentasbanco.Codigo_Moneda & "','" & _
-                                   cuentasbanco.Numero_Cuenta & "','" & _
-                                   cuentasbanco.Codigo_Estado & "','" & _
-                                   cuentasbanco.Flag_Detraccion & "','" & _
-                                   cuentasbanco.Tipo_Cuenta & "','" & _
-                                   cuentasbanco.flag_compras & "'); " 'agregando el flag_compras
+                                   cuentasbanco.Secuencia & "'," & _
+                                   ParametroSQL(pCuentasBancos, cuentasbanco.Codigo_Banco) & "," & _
+                                   ParametroSQL(pCuentasBancos, cuentasbanco.Codigo_Moneda) & "," & _
+                                   ParametroSQL(pCuentasBancos, cuentasbanco.Numero_Cuenta) & "," & _
+                                   ParametroSQL(pCuentasBancos, cuentasbanco.Codigo_Estado) & "," & _
+                                   ParametroSQL(pCuentasBancos, cuentasbanco.Flag_Detraccion) & "," & _
+                                   ParametroSQL(pCuentasBancos, cuentasbanco.Tipo_Cuenta) & "," & _
+                                   ParametroSQL(pCuentasBancos, cuentasbanco.flag_compras) & "); " 'agregando el flag_compras
                             Next
                         End If
 
@@ -208,21 +213,21 @@ Partial Public Class Persona_DAO
                         End If
                         Dim detallecod As Integer = 1
                         If sSQL_Proveedores <> "" Then
-                            dbCommandProveedores = db.GetSqlStringCommand(sSQL_Proveedores)
+                            dbCommandProveedores = CrearComandoSQL(db, sSQL_Proveedores, pProveedores)
                             dbCommandProveedores.CommandTimeout = 100000000
                             detallecod = db.ExecuteNonQuery(dbCommandProveedores, trans)
                         End If
 
                         If detallecod = 1 Then
                             If sSQL_Locales <> "" Then
-                                dbCommandLocales = db.GetSqlStringCommand(sSQL_Locales)
+                                dbCommandLocales = CrearComandoSQL(db, sSQL_Locales, pLocales)
                                 dbCommandLocales.CommandTimeout = 100000000
                                 db.ExecuteNonQuery(dbCommandLocales, trans)
                             End If
 
                             Dim detallecodAfiliado As Integer = 1
                             If SQL_Afiliado <> "" Then
-                                dbCommandAfiliados = db.GetSqlStringCommand(SQL_Afiliado)
+                                dbCommandAfiliados = CrearComandoSQL(db, SQL_Afiliado, pAfiliado)
                                 dbCommandAfiliados.CommandTimeout = 100000000
                                 detallecodAfiliado = db.ExecuteNonQuery(dbCommandAfiliados, trans)
                             End If
@@ -231,7 +236,7 @@ Partial Public Class Persona_DAO
 
                                 Dim detallecodLegal As Integer = 1
                                 If sSQL_Legal <> "" Then
-                                    dbCommandLegal = db.GetSqlStringCommand(sSQL_Legal)
+                                    dbCommandLegal = CrearComandoSQL(db, sSQL_Legal, pLegal)
                                     dbCommandLegal.CommandTimeout = 100000000
                                     detallecodLegal = db.ExecuteNonQuery(dbCommandLegal, trans)
                                 End If
@@ -244,7 +249,7 @@ Partial Public Class Persona_DAO
                                         detallecodVendedor = db.ExecuteNonQuery(dbCommandClienteVendedores, trans)
                                     End If
                                     If sSQL_Contactos <> "" Then
-                                        dbCommandcontactos = db.GetSqlStringCommand(sSQL_Contactos)
+                                        dbCommandcontactos = CrearComandoSQL(db, sSQL_Contactos, pContactos)
                                         dbCommandcontactos.CommandTimeout = 100000000
                                         detallecodVendedor = db.ExecuteNonQuery(dbCommandcontactos, trans)
                                     End If
@@ -252,7 +257,7 @@ Partial Public Class Persona_DAO
                                     If detallecodVendedor = cont_contacto Then
                                         Dim detallecodCuentasBanco As Integer = 0
                                         If sSQL_CuentasBancos <> "" Then
-                                            dbCommandCuentasBanco = db.GetSqlStringCommand(sSQL_CuentasBancos)
+                                            dbCommandCuentasBanco = CrearComandoSQL(db, sSQL_CuentasBancos, pCuentasBancos)
                                             dbCommandCuentasBanco.CommandTimeout = 100000000
                                             detallecodCuentasBanco = db.ExecuteNonQuery(dbCommandCuentasBanco, trans)
                                         End If
