@@ -246,7 +246,7 @@ Partial Public Class Persona_DAO
                                     If sSQL_clienteVendedores <> "" Then
                                         dbCommandClienteVendedores = db.GetSqlStringCommand(sSQL_clienteVendedores)
                                         dbCommandClienteVendedores.CommandTimeout = 100000000
-                                        detallecodVendedor = db.ExecuteNonQuery(dbCommandClienteVendedores, trans)
+                                        db.ExecuteNonQuery(dbCommandClienteVendedores, trans)
                                     End If
                                     If sSQL_Contactos <> "" Then
                                         dbCommandcontactos = CrearComandoSQL(db, sSQL_Contactos, pContactos)
