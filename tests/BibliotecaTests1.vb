@@ -1965,6 +1965,21 @@ Public Class BibliotecaTests1
         Assert.Equal(7, CInt(SqlServerStandIn.Ejecutar("SELECT idvendedor FROM m_personas_clientes_vendedores WHERE idpersona=@p", "@p", idpersona)))
     End Sub
 
+    ' Job 23: a new client with two branches is written with both (Persona_DAO.NuevaPersona).
+    <Fact>
+    Public Sub Persona_DAO_Nuevo_graba_todos_los_locales_del_cliente()
+        Dim persona As New Persona_BE With {.Persona = "Paz Rojas Eva", .Abreviado = "EVA", .Apellido_Paterno = "Paz", .Apellido_Materno = "Rojas",
+            .Nombres = "Eva", .Flag_PNatural = "S", .Tipo_Identidad = "01", .Numero_Identidad = CStr(azar.Next(10000000, 99999999)), .Direccion = "JR. LUNA 7",
+            .Direccion_entrega = "Jr. Luna 7", .Codigo_Estado = "01", .Flag_Multiple = "N", .Flag_Extranjero = "N", .Ubigeo = "", .Cumpleanio = "",
+            .idzona = "0", .idarea = "0", .idmodulo = "0", .flag_mailing = "S", .Contactos = New List(Of Persona_BE.ContactoBE),
+            .Locales = New List(Of Persona_BE.LocalesBE) From {New Persona_BE.LocalesBE With {.DIRECCION = "AV. UNO 1"}, New Persona_BE.LocalesBE With {.DIRECCION = "AV. DOS 2"}}}
+
+        Dim idpersona As Integer = Persona_DAO.Nuevo(persona, 1)
+
+        Assert.True(idpersona > 0)
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM M_PERSONAS_LOCALES WHERE idpersona=@p", "@p", idpersona)))
+    End Sub
+
     ' Job 32: a program updated with one course added next to an unchanged one keeps both (Programa_DAO).
     <Fact>
     Public Sub Programa_DAO_Actualiza_agrega_un_curso_junto_a_uno_sin_cambios()

@@ -106,7 +106,7 @@ Partial Public Class Persona_DAO
                         End If
                         If Not IsNothing(BE.Locales) Then
                             For Each Locales As Persona_BE.LocalesBE In BE.Locales
-                                sSQL_Locales = "INSERT INTO M_PERSONAS_LOCALES (idpersona,idagencia,idzona,ubigeo,DIRECCION)" & _
+                                sSQL_Locales = sSQL_Locales & "INSERT INTO M_PERSONAS_LOCALES (idpersona,idagencia,idzona,ubigeo,DIRECCION)" & _
                                 " VALUES ('" & idpersona & "','" & _
                                 Locales.IDAGENCIA & "','" & _
                                 Locales.IDZONA & "'," & _
