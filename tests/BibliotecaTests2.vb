@@ -281,6 +281,26 @@ Public Class BibliotecaTests2
         Assert.True(Actualizar_BD_DAO.Funcion_Add_FormatNum())
     End Sub
 
+    ' Job 15: the instalment table is created with its foreign keys where it does not exist yet.
+    <Fact>
+    Public Sub Actualizar_BD_DAO_crea_la_tabla_de_cuotas_de_caja()
+        SqlServerStandIn.Ejecutar("DROP TABLE MOVIMIENTO_CAJAVENTA_CUOTAS")
+
+        Assert.True(Actualizar_BD_DAO.Tabla_Add_Movimiento_CajaVenta_Cuotas())
+
+        Assert.Equal(1, Actualizar_BD_DAO.Existe_Tabla("MOVIMIENTO_CAJAVENTA_CUOTAS"))
+    End Sub
+
+    ' Job 15: the same for the entity mapper's upgrade step.
+    <Fact>
+    Public Sub EntityMapper_crea_la_tabla_de_cuotas_de_caja()
+        SqlServerStandIn.Ejecutar("DROP TABLE MOVIMIENTO_CAJAVENTA_CUOTAS")
+
+        Assert.True(EntityMapper.Tabla_Add_Movimiento_CajaVenta_Cuotas())
+
+        Assert.Equal(1, EntityMapper.Existe_Tabla("MOVIMIENTO_CAJAVENTA_CUOTAS"))
+    End Sub
+
     ' Job 22: a campaign's label shows its discount with the two decimals of the query's decimal(9,2).
     <Fact>
     Public Sub PromocionesCampanias_DAO_muestra_el_descuento_con_dos_decimales()

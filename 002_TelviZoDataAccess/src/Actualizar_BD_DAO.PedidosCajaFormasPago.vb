@@ -626,10 +626,10 @@ Partial Public Class Actualizar_BD_DAO
         Dim db As Database
         Dim sql As String
 
-        ' Needs M_CUENTABANCO, so Tabla_Add_M_CuentaBanco must run first. Also needs
-        ' CABECERA_DOCUMENTO_CAJA, M_MONEDA, M_FORMA_PAGOVENTA and the CODIGO2 and CODIGO3
-        ' types. CUOTA is the last key column, so one cash movement has one row per
-        ' instalment. The primary key is unnamed, so SQL Server generates its name.
+        ' Needs M_CAJABANCO (the bank is checked there, as M_CUENTABANCO's key also holds IDEMPRESA,
+        ' which this table does not have), CABECERA_DOCUMENTO_CAJA, M_MONEDA, M_FORMA_PAGOVENTA
+        ' and the CODIGO2 and CODIGO3 types. CUOTA is the last key column, so one cash movement
+        ' has one row per instalment. The primary key is unnamed, so SQL Server generates its name.
         sql = "CREATE TABLE [MOVIMIENTO_CAJAVENTA_CUOTAS]( " & _
                     "	[CODIGO_EMPRESA] [CODIGO2] NOT NULL, " & _
                     "	[CODIGO_BANCO] [CODIGO3] NOT NULL, " & _
@@ -661,8 +661,8 @@ Partial Public Class Actualizar_BD_DAO
                     "	[CUOTA] ASC " & _
                     ")) ON [PRIMARY] " & _
                     "  " & _
-                    "ALTER TABLE [MOVIMIENTO_CAJAVENTA_CUOTAS]  WITH CHECK ADD  CONSTRAINT [FK__MOVIMIENTO_CAJAV__429BCEEE] FOREIGN KEY([CODIGO_BANCO], [CUENTA_BANCO]) " & _
-                    "REFERENCES [M_CUENTABANCO]([CODIGO_BANCO], [CUENTA_BANCO]) " & _
+                    "ALTER TABLE [MOVIMIENTO_CAJAVENTA_CUOTAS]  WITH CHECK ADD  CONSTRAINT [FK__MOVIMIENTO_CAJAV__429BCEEE] FOREIGN KEY([CODIGO_BANCO]) " & _
+                    "REFERENCES [M_CAJABANCO]([CODIGO_BANCO]) " & _
                     "  " & _
                     "ALTER TABLE [MOVIMIENTO_CAJAVENTA_CUOTAS] CHECK CONSTRAINT [FK__MOVIMIENTO_CAJAV__429BCEEE] " & _
                     "  " & _

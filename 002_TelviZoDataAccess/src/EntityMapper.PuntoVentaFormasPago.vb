@@ -255,8 +255,7 @@ Partial Public Class EntityMapper
     ''' <summary>
     ''' M_CUENTABANCO is keyed by bank, company and account, and all three are needed to pick one
     ''' row. It needs M_CAJABANCO, EMPRESAS, M_MONEDA, AUDITORIA_TABLA and the alias type FLAG to
-    ''' exist. Tabla_Add_Movimiento_CajaVenta_Cuotas references this table, so this step has to run
-    ''' before it.
+    ''' exist.
     ''' </summary>
     Public Shared Function Tabla_Add_M_CuentaBanco() As Boolean
         Dim l_comando As DbCommand
@@ -324,9 +323,10 @@ Partial Public Class EntityMapper
             Return True
         End If
         ' This is the same kind of batch as M_CUENTABANCO, so a failing FOREIGN KEY leaves the
-        ' table in place and the next run skips it at the existence check. It needs M_CUENTABANCO,
-        ' CABECERA_DOCUMENTO_CAJA, M_MONEDA, M_FORMA_PAGOVENTA and the alias types CODIGO2 and
-        ' CODIGO3 to exist first.
+        ' table in place and the next run skips it at the existence check. It needs M_CAJABANCO (the
+        ' bank is checked there, as M_CUENTABANCO's key also holds IDEMPRESA, which this table does
+        ' not have), CABECERA_DOCUMENTO_CAJA, M_MONEDA, M_FORMA_PAGOVENTA and the alias types CODIGO2
+        ' and CODIGO3 to exist first.
         cadena = "CREATE TABLE [MOVIMIENTO_CAJAVENTA_CUOTAS]( [CODIGO_EMPRESA] [CODIGO2] NOT NULL," &
 "[CODIGO_BANCO] [CODIGO3] NOT NULL," &
 "[CUENTA_BANCO] [CODIGO3] NOT NULL," &
@@ -355,8 +355,8 @@ Partial Public Class EntityMapper
 "[SECUENCIA_MOVIMIENTOCAJA] ASC," &
 "[CUOTA] ASC" &
 " ) ) ON [PRIMARY]" &
-" ALTER TABLE [MOVIMIENTO_CAJAVENTA_CUOTAS]  WITH CHECK ADD  CONSTRAINT [FK__MOVIMIENTO_CAJAV__429BCEEE] FOREIGN KEY([CODIGO_BANCO], [CUENTA_BANCO])" &
-" REFERENCES [M_CUENTABANCO]([CODIGO_BANCO], [CUENTA_BANCO])" &
+" ALTER TABLE [MOVIMIENTO_CAJAVENTA_CUOTAS]  WITH CHECK ADD  CONSTRAINT [FK__MOVIMIENTO_CAJAV__429BCEEE] FOREIGN KEY([CODIGO_BANCO])" &
+" REFERENCES [M_CAJABANCO]([CODIGO_BANCO])" &
 " ALTER TABLE [MOVIMIENTO_CAJAVENTA_CUOTAS] CHECK CONSTRAINT [FK__MOVIMIENTO_CAJAV__429BCEEE]" &
 " ALTER TABLE [MOVIMIENTO_CAJAVENTA_CUOTAS]  WITH CHECK ADD  CONSTRAINT [FK__MOVIMIENTO_CAJAV__438FF327] FOREIGN KEY([CODIGO_EMPRESA], [CODIGO_MOVIMIENTO_CAJA])" &
 " REFERENCES [CABECERA_DOCUMENTO_CAJA]([CODIGO_EMPRESA], [CODIGO_MOVIMIENTO_CAJA])" &

@@ -2,7 +2,8 @@
 ' for SQLite. Declared T-SQL types are kept as the SQLite declared type text (MAX as -1), text
 ' columns get the case-insensitive TSQL collation, IDENTITY columns are filled by a trigger with
 ' the row id, a default added later (ADD DEFAULT ... FOR) is written into the stored table
-' definition, and constraints SQLite cannot add later (foreign keys, checks) are left out.
+' definition, and constraints SQLite cannot add later (foreign keys, checks) are left out (ALTER TABLE
+' refuses, as SQL Server does, a foreign key to columns that are no key of the referenced table).
 Imports System.Text.RegularExpressions
 
 Friend Module Ddl
@@ -229,7 +230,10 @@ Friend Module Ddl
                 If para > d AndAlso para + 1 < t.Count Then PonerDefecto(s, esquema, tabla, t(para + 1).Texto, t.GetRange(d + 1, para - d - 1))
                 Return
             End If
-            If j + 1 < t.Count AndAlso t(j + 1).EsAlguna("CONSTRAINT", "PRIMARY", "FOREIGN", "UNIQUE", "CHECK", "INDEX") Then Return
+            If j + 1 < t.Count AndAlso t(j + 1).EsAlguna("CONSTRAINT", "PRIMARY", "FOREIGN", "UNIQUE", "CHECK", "INDEX") Then
+                RevisarReferencia(s, t, j + 1)
+                Return
+            End If
             Dim numero As Integer = 0
             For Each el In Lexico.PartirComas(t, j + 1, t.Count)
                 numero += 1
@@ -252,6 +256,26 @@ Friend Module Ddl
             CambiarTipo(s, t, esquema, tabla, j + 2)
         End If
         ' CHECK/NOCHECK CONSTRAINT, DROP CONSTRAINT, ...: constraints other than defaults are not kept by the stand-in
+    End Sub
+
+    ''' <summary>ADD ... FOREIGN KEY (...) REFERENCES tabla (columnas): as in SQL Server, the referenced
+    ''' columns of an existing table must be its primary key or one of its unique keys, in any order.
+    ''' The foreign key itself is still not kept.</summary>
+    Private Sub RevisarReferencia(s As SesionSql, t As List(Of Token), j As Integer)
+        Dim r As Integer = t.FindIndex(j, Function(x) x.Es("REFERENCES"))
+        If r < 0 Then Return
+        Dim esquema As String = Nothing, tabla As String = Nothing
+        Dim ap As Integer = LeerNombre(t, r + 1, esquema, tabla)
+        If ap >= t.Count OrElse Not t(ap).EsSimbolo("(") Then Return
+        Dim pedidas As String = String.Join(",", Lexico.PartirComas(t, ap + 1, Lexico.Cierre(t, ap)).Select(Function(p) t(p(0)).Texto.ToLowerInvariant()).OrderBy(Function(c) c))
+        Dim esq As String = "'" & If(esquema, "main").Replace("'", "''") & "'"
+        Dim n As String = "'" & tabla.Replace("'", "''") & "', " & esq
+        Dim claves As Object = s.ConsultarSqlite("SELECT group_concat(k || ':' || lower(c), '|') FROM (SELECT '' AS k, name AS c FROM pragma_table_info(" & n & ") WHERE pk > 0 " &
+            "UNION ALL SELECT i.name, c.name FROM pragma_index_list(" & n & ") i, pragma_index_info(i.name, " & esq & ") c WHERE i.""unique"" = 1)")
+        If claves Is Nothing OrElse TypeOf claves Is DBNull Then Return ' no such table, or one without keys
+        Dim llaves = CStr(claves).Split("|"c).GroupBy(Function(x) x.Substring(0, x.IndexOf(":"c)), Function(x) x.Substring(x.IndexOf(":"c) + 1))
+        If llaves.Any(Function(g) String.Join(",", g.OrderBy(Function(c) c)) = pedidas) Then Return
+        Throw New ErrorSql(1776, "There are no primary or candidate keys in the referenced table '" & tabla & "' that match the referencing column list in the foreign key.")
     End Sub
 
     ''' <summary>ALTER COLUMN: the declared type is rewritten in the stored table definition.</summary>
