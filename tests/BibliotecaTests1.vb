@@ -394,6 +394,30 @@ Public Class BibliotecaTests1
         Assert.Equal("02", Convert.ToString(Compra_Solicitud_DAO.Listar_Todos_Detalles(solicitud.IdSolicitud).Rows.Cast(Of DataRow)().Single()("tipo_compra")))
     End Sub
 
+    ' Job 24: a purchase order's line distributions are written with the order and written again when it is edited.
+    <Fact>
+    Public Sub Compra_Orden_DAO_Nuevo_y_Actualiza_graban_las_distribuciones()
+        NuevaEmpresa()
+        Dim orden As New Compra_Orden_BE With {.IdPersona = 7, .Fecha_Emision = Today, .Fecha_Vencimiento = Today.AddDays(30), .Fecha_Entrega = Today.AddDays(10),
+            .Codigo_ForPag = "", .Codigo_Moneda = "01", .Condicion_Pago = "CREDITO 30", .Direccion_Entrega = "ALMACEN CENTRAL", .Observacion = "REPOSICION",
+            .Tipo_Cambio = 3.7D, .Porc_Impuesto = 18D, .Importe_SubTotal = 100D, .Importe_Impuesto = 18D, .Importe_Total = 118D, .Local_Exterior = "L",
+            .Incluye_Impuesto = "N", .titulo_uso = "", .referencia = "", .area_trabajo = "", .Codigo_documento = "013", .Flag_PreDistribuida = "S",
+            .Detalles = New List(Of Compra_Orden_BE.DetalleBE) From {
+                New Compra_Orden_BE.DetalleBE With {.Codigo_Producto = "P001", .idalmacen = 1, .Descripcion_Articulo = "POLO", .Marca = "", .Flag_Inafecto = "N",
+                                                    .Cantidad = 10D, .Precio_Unitario = 10D, .Precio_Total = 100D, .Codigo_UniMed = "UND", .Obs = "", .fecha_entrega = Today,
+                                                    .Distribuciones = New List(Of Compra_Orden_BE.DetalleBE.DetalleDistribucionBE) From {
+                    New Compra_Orden_BE.DetalleBE.DetalleDistribucionBE With {.Secuencia = 1, .Fecha_Entrega = Today, .IdAlmacen = 1, .Cantidad_Solicitada = 6D},
+                    New Compra_Orden_BE.DetalleBE.DetalleDistribucionBE With {.Secuencia = 2, .Fecha_Entrega = Today, .IdAlmacen = 2, .Cantidad_Solicitada = 4D}}}}}
+        orden.IdOrden = Compra_Orden_DAO.Nuevo(orden)
+        Dim cantidades = Function() Compra_Orden_DAO.Listar_Todos_Detalles_Distribuciones(orden.IdOrden, "P001").Rows.Cast(Of DataRow)().
+                                        OrderBy(Function(r) CInt(r("secuencia"))).Select(Function(r) CDec(r("cantidad_solicitada"))).ToList()
+        Assert.Equal(New List(Of Decimal) From {6D, 4D}, cantidades())
+        orden.Observacion = "REPOSICION URGENTE"
+
+        Assert.True(Compra_Orden_DAO.Actualiza(orden))
+        Assert.Equal(New List(Of Decimal) From {6D, 4D}, cantidades())
+    End Sub
+
     ' Job 31: a configuration item is written into soluflex_cpe..Configuracion inside a transaction, even when
     ' that database is first reached there, and read back.
     <Fact>

@@ -220,6 +220,11 @@ Partial Public Class Compra_Orden_DAO
                                 cmd = db.GetSqlStringCommand(sqlDetalle)
                                 cmd.CommandTimeout = 100000000
                                 If db.ExecuteNonQuery(cmd, Trans) >= cont Then
+                                    If sqlDistribucion <> "" Then
+                                        Dim cmdDistribucion As DbCommand = db.GetSqlStringCommand(sqlDistribucion)
+                                        cmdDistribucion.CommandTimeout = 100000000
+                                        db.ExecuteNonQuery(cmdDistribucion, Trans)
+                                    End If
                                     If sqlCentroCosto <> "" Then
                                         Dim cmdCentroCosto As DbCommand = db.GetSqlStringCommand(sqlCentroCosto)
                                         cmdCentroCosto.CommandTimeout = 100000000
