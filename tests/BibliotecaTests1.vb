@@ -267,6 +267,29 @@ Public Class BibliotecaTests1
         Assert.Equal(4D, CDec(partes.Rows(0)("cantidad")))
     End Sub
 
+    ' Job 20: the warehouse balances asked for one season list only the products of that season.
+    <Fact>
+    Public Sub ConsultasStock_DAO_Listar_Saldos_Almacen_filtra_por_temporada()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idalmacen As Integer = azar.Next(500000, 900000)
+        Dim verano As Integer = azar.Next(500000, 900000)
+        Dim producto As String = "TS" & azar.Next(100000, 999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO caracteristicas (idcaracteristica,caracteristica,identificador) SELECT 1,'TEMPORADA','TEMPORADAS' WHERE NOT EXISTS (SELECT 1 FROM caracteristicas WHERE idcaracteristica=1)")
+        SqlServerStandIn.Ejecutar("INSERT INTO caracteristicas_items (iditem,idcaracteristica,item) VALUES (@v,1,'VERANO'),(@i,1,'INVIERNO')", "@v", verano, "@i", verano + 1)
+        SqlServerStandIn.Ejecutar("INSERT INTO empresas (idempresa) SELECT @e WHERE NOT EXISTS (SELECT 1 FROM empresas WHERE idempresa=@e)", "@e", idempresa)
+        SqlServerStandIn.Ejecutar("INSERT INTO almacenes (idalmacen,almacen) VALUES (@a,'TIENDA')", "@a", idalmacen)
+        For i As Integer = 0 To 1
+            SqlServerStandIn.Ejecutar("INSERT INTO productos (codigo_producto,producto) VALUES (@c,'POLO')", "@c", producto & i)
+            SqlServerStandIn.Ejecutar("INSERT INTO productos_caracteristicas (codigo_producto,iditem) VALUES (@c,@t)", "@c", producto & i, "@t", verano + i)
+            SqlServerStandIn.Ejecutar("INSERT INTO vw_stockalafecha (codigo_producto,idalmacen,idempresa) VALUES (@c,@a,@e)", "@c", producto & i, "@a", idalmacen, "@e", idempresa)
+        Next
+
+        Dim saldos As DataTable = ConsultasStock_DAO.Listar_Saldos_Almacen(CStr(idalmacen), "", Nothing, {CStr(verano)}, Nothing, "", Definiciones.eTipoBusqueda.Todos, False, "S", False, False)
+
+        Assert.Equal(producto & "0", saldos.Rows.Cast(Of DataRow)().Single()("codigo_producto"))
+        Assert.Equal("VERANO", saldos.Rows(0)("temporada"))
+    End Sub
+
     ' Job 21: a new product is written with its purchase code, characteristic and list price, and read back.
     <Fact>
     Public Sub Producto_DAO_Nuevo_graba_el_producto_y_sus_precios()

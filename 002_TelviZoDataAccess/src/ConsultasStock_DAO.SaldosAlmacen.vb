@@ -53,6 +53,9 @@ Partial Public Class ConsultasStock_DAO
         End If
 
         Sql &= Concatenar(Codigo_Linea, "b", "idlinea", True, "S") & " " & Concatenar(Codigo_Marca, "b", "codigo_marca", True, "S") & " "
+        If Concatenar(Codigo_Temporada, "tx", "iditem", True, "S") <> "" Then
+            Sql &= "AND EXISTS (select 1 from productos_caracteristicas tx with (nolock) inner join caracteristicas_items ty with (nolock) on tx.iditem=ty.iditem where tx.codigo_producto=b.codigo_producto and ty.idcaracteristica=(select idcaracteristica from caracteristicas with (nolock) where identificador='TEMPORADAS') " & Concatenar(Codigo_Temporada, "tx", "iditem", True, "S") & ") "
+        End If
 
         If Filtro <> "" Then
             If Tipo_Busqueda = eTipoBusqueda.Codigo Then
