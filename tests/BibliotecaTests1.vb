@@ -290,6 +290,27 @@ Public Class BibliotecaTests1
         Assert.Equal("VERANO", saldos.Rows(0)("temporada"))
     End Sub
 
+    ' Job 18: the detailed list of products sold prices a line or a document with no discount stored
+    ' as undiscounted, instead of leaving the public price and the general total null.
+    <Fact>
+    Public Sub ConsultasVentasCaja_DAO_ProductosVendidosDetallado_sin_descuento_guardado_no_deja_nulos()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim dia As New Date(2031, 7, 8)
+        SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento_caja (codigo_empresa,codigo_movimiento_caja,fecha,codigo_documento,documento,codigo_estado,porcentaje_descuento) " &
+                                  "VALUES (@e,1,@f,'002','001-1','01',NULL),(@e,2,@f,'002','001-2','01',37.5)", "@e", empresa, "@f", dia)
+        SqlServerStandIn.Ejecutar("INSERT INTO detalle_documento_caja (codigo_empresa,codigo_movimiento_caja,codigo_detalle,codigo_producto,cantidad,precio_unitario,porcentaje_descuento,importe_total) " &
+                                  "VALUES (@e,1,1,'PA',2,100,12.5,175),(@e,2,1,'PB',1,40,NULL,25)", "@e", empresa)
+
+        Dim vendidos As DataTable = ConsultasVentasCaja_DAO.ProductosVendidosDetallado(0, dia, dia, Nothing)
+
+        Dim sinDescuentoGeneral As DataRow = vendidos.Select("codigo_producto='PA'").Single()
+        Assert.Equal(87.5D, CDec(sinDescuentoGeneral("pre_publico")))
+        Assert.Equal(175D, CDec(sinDescuentoGeneral("importe_total_general")))
+        Dim sinDescuentoDeLinea As DataRow = vendidos.Select("codigo_producto='PB'").Single()
+        Assert.Equal(40D, CDec(sinDescuentoDeLinea("pre_publico")))
+        Assert.Equal(25D, CDec(sinDescuentoDeLinea("importe_total_general")))
+    End Sub
+
     ' Job 21: a new product is written with its purchase code, characteristic and list price, and read back.
     <Fact>
     Public Sub Producto_DAO_Nuevo_graba_el_producto_y_sus_precios()
