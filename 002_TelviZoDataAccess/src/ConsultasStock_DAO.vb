@@ -320,7 +320,7 @@ Partial Public Class ConsultasStock_DAO
     ''' This costs one query per generic and one price lookup per child.
     ''' </summary>
     Public Shared Function Listar_Lista_Precio_Genericos(ByVal Codigo_Lista As Integer, ByVal Filtro As String, ByVal Tipo_Busqueda As Definiciones.eTipoBusqueda) As DataTable
-        Dim Sql_Command As String = "SELECT a.codigo_generico,b.generico " & _
+        Dim Sql_Command As String = "SELECT a.codigo_generico,b.generico,a.codigo_lista " & _
             "FROM detalle_lista_precios a  with(nolock) " & _
             "LEFT JOIN m_generico_productos b  with(nolock) ON a.codigo_empresa=b.codigo_empresa AND a.codigo_generico=b.codigo_generico " & _
             "WHERE a.codigo_generico IS NOT NULL AND a.codigo_empresa=@idempresa "
@@ -402,7 +402,7 @@ Partial Public Class ConsultasStock_DAO
                     Fila_Aux = Tb_Detalle_Return.NewRow
                     Fila_Aux("codigo_producto") = Fx2("codigo_producto")
                     Fila_Aux("producto") = Fx2("producto")
-                    Fila_Aux("precio_dolares") = Lista_Precio_DAO.Obtener_Precio_ME(Codigo_Lista, Fx2("codigo_producto"), "P")
+                    Fila_Aux("precio_dolares") = Lista_Precio_DAO.Obtener_Precio_ME(Fx("codigo_lista"), Fx2("codigo_producto"), "P")
                     ' The late-bound multiplication converts the config string to a number using
                     ' the current culture. A value of 10 at "3.75" gives 37.5.
                     Fila_Aux("precio_soles") = Fila_Aux("precio_dolares") * ConfigurationManager.AppSettings("tipo_cambio_pos")

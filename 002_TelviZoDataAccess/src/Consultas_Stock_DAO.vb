@@ -262,7 +262,7 @@ Public Class Consultas_Stock_DAO
     End Function
 
     Public Shared Function Listar_Lista_Precio_Genericos(ByVal Codigo_Lista As Integer, ByVal Filtro As String, ByVal Tipo_Busqueda As Definiciones.eTipoBusqueda) As DataTable
-        Dim Sql As String = "SELECT a.codigo_generico,b.generico " & _
+        Dim Sql As String = "SELECT a.codigo_generico,b.generico,a.codigo_lista " & _
             "FROM detalle_lista_precios a " & _
             "LEFT JOIN m_generico_productos b ON a.codigo_empresa=b.codigo_empresa AND a.codigo_generico=b.codigo_generico " & _
             "WHERE a.codigo_generico IS NOT NULL AND a.codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
@@ -338,7 +338,7 @@ Public Class Consultas_Stock_DAO
                     Dim Fila As DataRow = DT.NewRow
                     Fila("codigo_producto") = Reg_Hijo("codigo_producto")
                     Fila("producto") = Reg_Hijo("producto")
-                    Fila("precio_dolares") = Lista_Precio_DAO.Obtener_Precio_ME(Codigo_Lista, Reg_Hijo("codigo_producto"), "P")
+                    Fila("precio_dolares") = Lista_Precio_DAO.Obtener_Precio_ME(Reg_Generico("codigo_lista"), Reg_Hijo("codigo_producto"), "P")
                     Fila("precio_soles") = Fila("precio_dolares") * ConfigurationManager.AppSettings("tipo_cambio_pos")
                     Fila("ok") = False
                     Fila("cantidad") = 1
