@@ -158,6 +158,30 @@ Public Class BibliotecaTests2
         Assert.Equal(0, Plan_Contable_DAO.Contar_Registro("601", plan))
     End Sub
 
+    ' Job 22: editing a preferential discount that has no brands left saves its new category lines
+    ' and drops its former brand and feature lines.
+    <Fact>
+    Public Sub DescuentosPreferenciales_DAO_actualizar_sin_marcas_guarda_las_categorias_y_caracteristicas()
+        Dim dao As New DescuentosPreferenciales_DAO
+        Dim persona As Integer = Clave()
+        Dim descuento As New DescuentosPreferenciales_BE With {.idpersona = persona, .porc_descuento = 10D, .flag_por_tienda = "N", .codigo_estado = "01",
+            .marcas = New List(Of DescuentosPreferenciales_BE.MarcasBE) From {New DescuentosPreferenciales_BE.MarcasBE With {.codigo_marca = "7", .porc_descuento = 5D}},
+            .marca_categoria = New List(Of DescuentosPreferenciales_BE.MarcaCategoriaBE) From {New DescuentosPreferenciales_BE.MarcaCategoriaBE With {.codigo_marca = "7", .idcategoria = 1, .porc_descuento = 5D}},
+            .marca_categoria_item = New List(Of DescuentosPreferenciales_BE.MarcasCategoriaItemBE) From {New DescuentosPreferenciales_BE.MarcasCategoriaItemBE With {.IDCARACTERISTICA = 3, .IDITEM = 4}}}
+        Assert.True(dao.nuevo(descuento))
+
+        descuento.marcas.Clear()
+        descuento.marca_categoria(0).idcategoria = 2
+        descuento.marca_categoria_item.Clear()
+        Assert.True(dao.actualizar(descuento))
+
+        Dim contar = Function(tabla As String) CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM " & tabla & " WHERE idpersona=@p", "@p", persona))
+        Assert.Equal(0, contar("M_PERSONAS_DESCUENTOS_PREFERENCIALES_MARCA"))
+        Assert.Equal(0, contar("M_PERSONAS_DESCUENTOS_PREFERENCIALES_CARACTERISTICA"))
+        Assert.Equal(1, contar("M_PERSONAS_DESCUENTOS_PREFERENCIALES_MARCA_CATEGORIA"))
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT idcategoria FROM M_PERSONAS_DESCUENTOS_PREFERENCIALES_MARCA_CATEGORIA WHERE idpersona=@p", "@p", persona)))
+    End Sub
+
     Private Shared Function Cuenta(ByVal plan As Integer, ByVal numero As String, ByVal padre As String) As Plan_Contable_BE
         Return New Plan_Contable_BE With {.IdPlanContable = plan, .Cuenta = numero, .Cuenta_Padre = padre, .Descripcion = "CUENTA " & numero,
             .Flag_UltimoNivel = "S", .Monetaria = "N", .Documento_Obligatorio = "N", .Auxiliar_Obligatorio = "N", .CC_Obligatorio = "N",

@@ -169,61 +169,57 @@ Public Class DescuentosPreferenciales_DAO
                             ' False is returned.
                             ok2 = db.ExecuteNonQuery(cmd, tx) = 1
                             If ok2 Then
-                                ' Detail rows are replaced only when the brand list has entries.
-                                ' With an empty brand list, the existing brand, category and
-                                ' feature rows stay as they are, and the category and feature
-                                ' lists of the entity are not applied.
-                                If BE.marcas.Count > 0 Then
-                                    cmd.Dispose()
-                                    Dim marcas As New TelviZo.BusinessEntities.DescuentosPreferenciales_BE.MarcasBE
+                                ' The detail rows are always replaced by the three lists, so a list
+                                ' that comes empty leaves no rows of its kind.
+                                cmd.Dispose()
+                                Dim marcas As New TelviZo.BusinessEntities.DescuentosPreferenciales_BE.MarcasBE
 
-                                    Dim marca_categoria As New TelviZo.BusinessEntities.DescuentosPreferenciales_BE.MarcaCategoriaBE
-                                    Dim marca_categoria_item As TelviZo.BusinessEntities.DescuentosPreferenciales_BE.MarcasCategoriaItemBE
-                                    ' All three detail tables are cleared in one batch before the
-                                    ' inserts below, so the saved details end up exactly matching
-                                    ' the lists. Without the deletes, saving twice would duplicate
-                                    ' rows.
-                                    warningMessages = "delete from M_PERSONAS_DESCUENTOS_PREFERENCIALES_MARCA where idpersona=@idpersona; " +
-                                        " delete from M_PERSONAS_DESCUENTOS_PREFERENCIALES_MARCA_CATEGORIA where idpersona=@idpersona; " +
-                                        " delete from M_PERSONAS_DESCUENTOS_PREFERENCIALES_CARACTERISTICA where idpersona=@idpersona; "
+                                Dim marca_categoria As New TelviZo.BusinessEntities.DescuentosPreferenciales_BE.MarcaCategoriaBE
+                                Dim marca_categoria_item As TelviZo.BusinessEntities.DescuentosPreferenciales_BE.MarcasCategoriaItemBE
+                                ' All three detail tables are cleared in one batch before the
+                                ' inserts below, so the saved details end up exactly matching
+                                ' the lists. Without the deletes, saving twice would duplicate
+                                ' rows.
+                                warningMessages = "delete from M_PERSONAS_DESCUENTOS_PREFERENCIALES_MARCA where idpersona=@idpersona; " +
+                                    " delete from M_PERSONAS_DESCUENTOS_PREFERENCIALES_MARCA_CATEGORIA where idpersona=@idpersona; " +
+                                    " delete from M_PERSONAS_DESCUENTOS_PREFERENCIALES_CARACTERISTICA where idpersona=@idpersona; "
+                                cmd = db.GetSqlStringCommand(warningMessages)
+                                cmd.CommandTimeout = 100000000
+                                AgregarParametroTexto(cmd, "@idpersona", BE.idpersona)
+                                db.ExecuteNonQuery(cmd, tx)
+                                cmd.Dispose()
+
+                                warningMessages = "insert M_PERSONAS_DESCUENTOS_PREFERENCIALES_MARCA (idpersona,codigo_marca,porc_descuento) values(@idpersona,@codigo_marca,@porc_descuento); "
+                                For Each marcas In BE.marcas
                                     cmd = db.GetSqlStringCommand(warningMessages)
                                     cmd.CommandTimeout = 100000000
                                     AgregarParametroTexto(cmd, "@idpersona", BE.idpersona)
+                                    AgregarParametroTexto(cmd, "@codigo_marca", marcas.codigo_marca)
+                                    AgregarParametroTexto(cmd, "@porc_descuento", marcas.porc_descuento)
                                     db.ExecuteNonQuery(cmd, tx)
                                     cmd.Dispose()
-
-                                    warningMessages = "insert M_PERSONAS_DESCUENTOS_PREFERENCIALES_MARCA (idpersona,codigo_marca,porc_descuento) values(@idpersona,@codigo_marca,@porc_descuento); "
-                                    For Each marcas In BE.marcas
-                                        cmd = db.GetSqlStringCommand(warningMessages)
-                                        cmd.CommandTimeout = 100000000
-                                        AgregarParametroTexto(cmd, "@idpersona", BE.idpersona)
-                                        AgregarParametroTexto(cmd, "@codigo_marca", marcas.codigo_marca)
-                                        AgregarParametroTexto(cmd, "@porc_descuento", marcas.porc_descuento)
-                                        db.ExecuteNonQuery(cmd, tx)
-                                        cmd.Dispose()
-                                    Next
-                                    warningMessages = "insert into M_PERSONAS_DESCUENTOS_PREFERENCIALES_MARCA_CATEGORIA (idpersona,codigo_marca,IDCATEGORIA,porc_descuento) values(@idpersona,@codigo_marca,@idcategoria,@porc_descuento); "
-                                    For Each marca_categoria In BE.marca_categoria
-                                        cmd = db.GetSqlStringCommand(warningMessages)
-                                        cmd.CommandTimeout = 100000000
-                                        AgregarParametroTexto(cmd, "@idpersona", BE.idpersona)
-                                        AgregarParametroTexto(cmd, "@codigo_marca", marca_categoria.codigo_marca)
-                                        AgregarParametroTexto(cmd, "@idcategoria", marca_categoria.idcategoria)
-                                        AgregarParametroTexto(cmd, "@porc_descuento", marca_categoria.porc_descuento)
-                                        db.ExecuteNonQuery(cmd, tx)
-                                        cmd.Dispose()
-                                    Next
-                                    warningMessages = "insert into M_PERSONAS_DESCUENTOS_PREFERENCIALES_CARACTERISTICA (idpersona,IDCARACTERISTICA,IDCARACTERISTICA_ITEM) values(@idpersona,@idcaracteristica,@iditem); "
-                                    For Each marca_categoria_item In BE.marca_categoria_item
-                                        cmd = db.GetSqlStringCommand(warningMessages)
-                                        cmd.CommandTimeout = 100000000
-                                        AgregarParametroTexto(cmd, "@idpersona", BE.idpersona)
-                                        AgregarParametroTexto(cmd, "@idcaracteristica", marca_categoria_item.IDCARACTERISTICA)
-                                        AgregarParametroTexto(cmd, "@iditem", marca_categoria_item.IDITEM)
-                                        db.ExecuteNonQuery(cmd, tx)
-                                        cmd.Dispose()
-                                    Next
-                                End If
+                                Next
+                                warningMessages = "insert into M_PERSONAS_DESCUENTOS_PREFERENCIALES_MARCA_CATEGORIA (idpersona,codigo_marca,IDCATEGORIA,porc_descuento) values(@idpersona,@codigo_marca,@idcategoria,@porc_descuento); "
+                                For Each marca_categoria In BE.marca_categoria
+                                    cmd = db.GetSqlStringCommand(warningMessages)
+                                    cmd.CommandTimeout = 100000000
+                                    AgregarParametroTexto(cmd, "@idpersona", BE.idpersona)
+                                    AgregarParametroTexto(cmd, "@codigo_marca", marca_categoria.codigo_marca)
+                                    AgregarParametroTexto(cmd, "@idcategoria", marca_categoria.idcategoria)
+                                    AgregarParametroTexto(cmd, "@porc_descuento", marca_categoria.porc_descuento)
+                                    db.ExecuteNonQuery(cmd, tx)
+                                    cmd.Dispose()
+                                Next
+                                warningMessages = "insert into M_PERSONAS_DESCUENTOS_PREFERENCIALES_CARACTERISTICA (idpersona,IDCARACTERISTICA,IDCARACTERISTICA_ITEM) values(@idpersona,@idcaracteristica,@iditem); "
+                                For Each marca_categoria_item In BE.marca_categoria_item
+                                    cmd = db.GetSqlStringCommand(warningMessages)
+                                    cmd.CommandTimeout = 100000000
+                                    AgregarParametroTexto(cmd, "@idpersona", BE.idpersona)
+                                    AgregarParametroTexto(cmd, "@idcaracteristica", marca_categoria_item.IDCARACTERISTICA)
+                                    AgregarParametroTexto(cmd, "@iditem", marca_categoria_item.IDITEM)
+                                    db.ExecuteNonQuery(cmd, tx)
+                                    cmd.Dispose()
+                                Next
                                 tx.Commit()
                                 Return True
                             Else
