@@ -182,6 +182,33 @@ Public Class BibliotecaTests2
         Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT idcategoria FROM M_PERSONAS_DESCUENTOS_PREFERENCIALES_MARCA_CATEGORIA WHERE idpersona=@p", "@p", persona)))
     End Sub
 
+    ' Job 25: a marked cheque is transferred to the bank and the account given for it.
+    <Fact>
+    Public Sub OrdenDistribucion_DAO_transferenciaCheques_graba_la_cuenta_del_cheque()
+        Dim cheque As Integer = NuevoCheque()
+
+        Assert.True(OrdenDistribucion_DAO.transferenciaCheques(Cheques(cheque)))
+
+        Assert.Equal("002", CStr(SqlServerStandIn.Ejecutar("SELECT codigo_banco FROM cheques_recibidos WHERE idcheque=@c", "@c", cheque)).Trim())
+        Assert.Equal("C07", CStr(SqlServerStandIn.Ejecutar("SELECT cuenta_banco FROM cheques_recibidos WHERE idcheque=@c", "@c", cheque)).Trim())
+    End Sub
+
+    Private Shared Function NuevoCheque() As Integer
+        Return CInt(SqlServerStandIn.Ejecutar("INSERT INTO cheques_recibidos (idempresa,banco,importe,codigo_moneda,flag_transferido) VALUES (1,'BANCO DEL CLIENTE',500,'01','N'); " &
+                                              "SELECT CAST(SCOPE_IDENTITY() AS int)"))
+    End Function
+
+    Private Shared Function Cheques(ParamArray ids As Integer()) As DataTable
+        Dim tabla As New DataTable
+        For Each columna As String In {"ok", "idcheque", "codigo_banco", "cuenta_banco"}
+            tabla.Columns.Add(columna)
+        Next
+        For Each id As Integer In ids
+            tabla.Rows.Add("S", id, "002", "C07")
+        Next
+        Return tabla
+    End Function
+
     Private Shared Function Cuenta(ByVal plan As Integer, ByVal numero As String, ByVal padre As String) As Plan_Contable_BE
         Return New Plan_Contable_BE With {.IdPlanContable = plan, .Cuenta = numero, .Cuenta_Padre = padre, .Descripcion = "CUENTA " & numero,
             .Flag_UltimoNivel = "S", .Monetaria = "N", .Documento_Obligatorio = "N", .Auxiliar_Obligatorio = "N", .CC_Obligatorio = "N",

@@ -456,7 +456,7 @@ Public Class OrdenDistribucion_DAO
         For Each drw As DataRow In filas
 
             db.AddInParameter(oCmd, "@codigo_banco" & indice, DbType.String, drw("codigo_banco").ToString())
-            db.AddInParameter(oCmd, "@cuenta_banco" & indice, DbType.String, drw("codigo_banco").ToString())
+            db.AddInParameter(oCmd, "@cuenta_banco" & indice, DbType.String, drw("cuenta_banco").ToString())
             db.AddInParameter(oCmd, "@idcheque" & indice, DbType.String, drw("idcheque").ToString())
             indice += 1
 
