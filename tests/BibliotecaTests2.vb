@@ -193,6 +193,17 @@ Public Class BibliotecaTests2
         Assert.Equal("C07", CStr(SqlServerStandIn.Ejecutar("SELECT cuenta_banco FROM cheques_recibidos WHERE idcheque=@c", "@c", cheque)).Trim())
     End Sub
 
+    ' Job 25: transferring two marked cheques transfers both and says so.
+    <Fact>
+    Public Sub OrdenDistribucion_DAO_transferenciaCheques_de_dos_cheques_da_verdadero()
+        Dim primero As Integer = NuevoCheque()
+        Dim segundo As Integer = NuevoCheque()
+
+        Assert.True(OrdenDistribucion_DAO.transferenciaCheques(Cheques(primero, segundo)))
+
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM cheques_recibidos WHERE idcheque IN (@a,@b) AND flag_transferido='S'", "@a", primero, "@b", segundo)))
+    End Sub
+
     Private Shared Function NuevoCheque() As Integer
         Return CInt(SqlServerStandIn.Ejecutar("INSERT INTO cheques_recibidos (idempresa,banco,importe,codigo_moneda,flag_transferido) VALUES (1,'BANCO DEL CLIENTE',500,'01','N'); " &
                                               "SELECT CAST(SCOPE_IDENTITY() AS int)"))

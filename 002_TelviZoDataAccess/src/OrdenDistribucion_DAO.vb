@@ -462,7 +462,7 @@ Public Class OrdenDistribucion_DAO
 
         Next
 
-        If db.ExecuteNonQuery(oCmd) = 1 Then
+        If db.ExecuteNonQuery(oCmd) = filas.Length Then
 
             salida = True
 
