@@ -220,6 +220,30 @@ Public Class BibliotecaTests2
         Return tabla
     End Function
 
+    ' Job 18: the document list asked for a product gives the documents that have a line of it.
+    <Fact>
+    Public Sub Documento_Caja_DAO_ListaCabecera_Documento_filtra_por_producto()
+        Dim producto As String = "P" & Clave()
+        Dim sucursal As String = ConfigurationManager.AppSettings("idsucursal")
+        Try
+            ConfigurationManager.AppSettings.Set("idsucursal", "1")
+            Dim transacciones As New List(Of Integer)
+            For Each codigo As String In {producto, "P" & Clave()}
+                Dim transaccion As Integer = CInt(SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento (idempresa,idsucursal,codigo_documento,numero_serie,numero_documento,fecha_documento,nombre,codigo_estado) " &
+                                                  "VALUES (1,1,'001',1,@n,@f,'CLIENTE UNO','01'); SELECT CAST(SCOPE_IDENTITY() AS int)", "@n", Clave(), "@f", New Date(2031, 7, 4)))
+                SqlServerStandIn.Ejecutar("INSERT INTO detalle_documento (idtransaccion,secuencia,codigo_producto,cantidad) VALUES (@t,1,@p,1)", "@t", transaccion, "@p", codigo)
+                transacciones.Add(transaccion)
+            Next
+
+            Dim lista As DataTable = Documento_Caja_DAO.ListaCabecera_Documento(producto, New Date(2031, 7, 4), New Date(2031, 7, 4), "001")
+
+            Assert.Equal(1, lista.Rows.Count)
+            Assert.Equal(transacciones(0), CInt(lista.Rows(0)("idtransaccion")))
+        Finally
+            ConfigurationManager.AppSettings.Set("idsucursal", sucursal)
+        End Try
+    End Sub
+
     Private Shared Function Cuenta(ByVal plan As Integer, ByVal numero As String, ByVal padre As String) As Plan_Contable_BE
         Return New Plan_Contable_BE With {.IdPlanContable = plan, .Cuenta = numero, .Cuenta_Padre = padre, .Descripcion = "CUENTA " & numero,
             .Flag_UltimoNivel = "S", .Monetaria = "N", .Documento_Obligatorio = "N", .Auxiliar_Obligatorio = "N", .CC_Obligatorio = "N",

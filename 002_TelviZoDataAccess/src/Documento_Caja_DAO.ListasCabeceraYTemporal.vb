@@ -70,7 +70,7 @@ Partial Public Class Documento_Caja_DAO
         If codigo_documento = "003" Or codigo_documento = "069" Then Consulta = Consulta & "and a.tipo_notacredito = 1 "
         If Codigo_Producto <> "" Then
 
-            Consulta = Consulta & " and c.codigo_producto=@codigo_producto "
+            Consulta = Consulta & " and exists (select 1 from detalle_documento c where c.idtransaccion=a.idtransaccion and c.codigo_producto=@codigo_producto) "
         End If
         Dim sqldb As New SqlDatabase(General.Conexion())
         Dim cmd As DbCommand = sqldb.GetSqlStringCommand(Consulta)
