@@ -244,6 +244,20 @@ Public Class BibliotecaTests2
         End Try
     End Sub
 
+    ' Job 27: the accounts of a product line are read for the chart of accounts asked for.
+    <Fact>
+    Public Sub LineaContable_DAO_traerCuentasPorID_da_las_cuentas_del_plan_pedido()
+        Dim linea As Integer = Clave()
+        For Each plan As Integer In {1, 2}
+            SqlServerStandIn.Ejecutar("INSERT INTO M_TIPO_PRODUCTO_CUENTA_ANIO (tipo_producto,idplancontable,cuenta_vta) VALUES (@t,@p,@c)", "@t", linea, "@p", plan, "@c", "70" & plan)
+        Next
+
+        Dim cuentas As DataTable = New LineaContable_DAO().traerCuentasPorID(linea, 2)
+
+        Assert.Equal(1, cuentas.Rows.Count)
+        Assert.Equal("702", cuentas.Rows(0)("cuenta_vta"))
+    End Sub
+
     Private Shared Function Cuenta(ByVal plan As Integer, ByVal numero As String, ByVal padre As String) As Plan_Contable_BE
         Return New Plan_Contable_BE With {.IdPlanContable = plan, .Cuenta = numero, .Cuenta_Padre = padre, .Descripcion = "CUENTA " & numero,
             .Flag_UltimoNivel = "S", .Monetaria = "N", .Documento_Obligatorio = "N", .Auxiliar_Obligatorio = "N", .CC_Obligatorio = "N",

@@ -368,7 +368,7 @@ Public Class LineaContable_DAO
             Throw New Exception(ex.Message)
         End Try
     End Function
-    Public Function traerCuentasPorID(ByVal id As Integer) As DataTable
+    Public Function traerCuentasPorID(ByVal id As Integer, ByVal idplancontable As Integer) As DataTable
         Dim local As Database = New SqlDatabase(BusinessEntities.General.Conexion)
         Dim instruccion As String = "select tipo_producto," & _
                                     "cuenta_vta," & _
@@ -386,6 +386,8 @@ Public Class LineaContable_DAO
             cmd.CommandTimeout = 100000000
             cmd.Parameters.Add(New SqlParameter("@1", SqlDbType.Int))
             cmd.Parameters("@1").Value = id
+            cmd.Parameters.Add(New SqlParameter("@2", SqlDbType.Int))
+            cmd.Parameters("@2").Value = idplancontable
             Return local.ExecuteDataSet(cmd).Tables(0)
         Catch ex As Exception
             Throw New Exception(ex.Message)
