@@ -181,6 +181,35 @@ Public Class BibliotecaTests1
         Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_gift_card WHERE idempresa=@e", "@e", empresa)))
     End Sub
 
+    ' Job 18: a sale's two payments, recorded under the day's cash closing at a head office whose
+    ' payments are keyed by company and transaction (no IDTRANSACCION, the shape this routine
+    ' writes), are both written and the call reports it.
+    <Fact>
+    Public Sub Documento_Caja_Sede_Central_DAO_NuevoMovimiento_Venta_graba_los_pagos_y_devuelve_True()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim sede As String = General.Conexion().Replace("Initial Catalog=torberio;", "Initial Catalog=torberio_sede_central;")
+        Dim db As New SqlDatabase(sede)
+        Dim previa As String = ConfigurationManager.AppSettings("codigo_empresa_central")
+        ConfigurationManager.AppSettings.Set("codigo_empresa_central", empresa)
+        Try
+            db.ExecuteNonQuery(db.GetSqlStringCommand("DROP TABLE movimiento_documento"))
+            db.ExecuteNonQuery(db.GetSqlStringCommand("CREATE TABLE movimiento_documento (codigo_empresa varchar(20), codigo_transaccion int, movimiento int, fecha datetime, importe decimal(12,2), " &
+                "importe_mn decimal(12,2), importe_me decimal(12,2), tipo_cambio decimal(8,3), codigo_transaccion_ref int, codigo_estado char(2), fecha_creacion datetime, usuario_creacion varchar(50), " &
+                "maquina_creacion varchar(50), codigo_moneda char(2), glosa varchar(200), flag_contabilizado char(1), codigo_forma_pagoventa varchar(3), codigo_cierre_caja int, " &
+                "flag_cancelacion_auto char(1), flag_pos char(1), flag_migrado char(1), codigo_movimiento_caja_ref int)"))
+            Dim pago = Function(forma As String, importe As Decimal) New Documento_Caja_Sede_Central_BE.MovimientoBE With {.Fecha = Today, .Importe = importe,
+                .Importe_MN = importe, .Tipo_Cambio = 3.7D, .Codigo_Moneda = "01", .Glosa = "VENTA", .Codigo_Forma_PagoVenta = forma}
+            Dim venta As New Documento_Caja_Sede_Central_BE With {.Codigo_Transaccion = 900,
+                .Movimientos = New List(Of Documento_Caja_Sede_Central_BE.MovimientoBE) From {pago("001", 100D), pago("002", 18D)}}
+
+            Assert.True(Documento_Caja_Sede_Central_DAO.NuevoMovimiento_Venta(venta, New Cierre_Caja_BE With {.Fecha = Today, .Codigo_Punto_Emision = 1}, sede))
+
+            Assert.Equal(2, CInt(db.ExecuteScalar(db.GetSqlStringCommand("SELECT COUNT(*) FROM movimiento_documento WHERE codigo_empresa='" & empresa & "' AND codigo_transaccion=900"))))
+        Finally
+            ConfigurationManager.AppSettings.Set("codigo_empresa_central", previa)
+        End Try
+    End Sub
+
     ' Job 19: the queue run is taken by one machine only: the free control row is claimed and a
     ' second claim is refused until it is freed.
     <Fact>

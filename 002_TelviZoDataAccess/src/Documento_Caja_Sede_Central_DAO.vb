@@ -850,7 +850,6 @@ Public Class Documento_Caja_Sede_Central_DAO
                 If Flag_Contabilizacion_Auto = "N" Then
                     sql = ""
                     For Each detalle As Documento_Caja_Sede_Central_BE.MovimientoBE In BE.Movimientos
-                        mDet += 1
                         sql += "DELETE FROM movimiento_documento WHERE codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa_central") & "' and CODIGO_TRANSACCION='" & BE.Codigo_Transaccion & "' and CODIGO_CIERRE_CAJA='" & mCodigo_Cierre_Caja & "' and codigo_movimiento_caja_ref='" & detalle.Codigo_Movimiento_Caja_Ref & "' and CODIGO_FORMA_PAGOVENTA='006'; "
                     Next
                     If sql <> "" Then
