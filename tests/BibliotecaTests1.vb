@@ -210,6 +210,24 @@ Public Class BibliotecaTests1
         End Try
     End Sub
 
+    ' Job 20: a count whose header cannot be annulled leaves its stock movements as they were; with
+    ' its header it is annulled with its movements.
+    <Fact>
+    Public Sub InventarioNuevo_DAO_Anular_sin_cabecera_no_anula_los_movimientos()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        For Each guia As Integer In {5, 6}
+            SqlServerStandIn.Ejecutar("INSERT INTO cabecera_kardex (codigo_empresa,codigo_guia_almacen,codigo_almacen,codigo_inventario,codigo_estado) VALUES (@e,@g,'01','9','01')", "@e", empresa, "@g", guia)
+        Next
+
+        Assert.False(InventarioNuevo_DAO.Anular("01", 9))
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM cabecera_kardex WHERE codigo_empresa=@e AND codigo_estado='05'", "@e", empresa)))
+
+        SqlServerStandIn.Ejecutar("INSERT INTO cabecera_inventario (codigo_empresa,codigo_inventario,codigo_almacen,codigo_estado) VALUES (@e,'9','01','01')", "@e", empresa)
+        Assert.True(InventarioNuevo_DAO.Anular("01", 9))
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM cabecera_kardex WHERE codigo_empresa=@e AND codigo_estado='05'", "@e", empresa)))
+        Assert.Equal("05", SqlServerStandIn.Ejecutar("SELECT codigo_estado FROM cabecera_inventario WHERE codigo_empresa=@e", "@e", empresa))
+    End Sub
+
     ' Job 19: the queue run is taken by one machine only: the free control row is claimed and a
     ' second claim is refused until it is freed.
     <Fact>

@@ -350,6 +350,8 @@ Public Class InventarioNuevo_DAO
         Dim Consulta_Kardex As String
         Dim Comando_Kardex As DbCommand
         Dim Dt_Movimientos As DataTable
+        Dim Conexion As DbConnection
+        Dim Transaccion As DbTransaction
 
         Consulta_Cabecera = "UPDATE cabecera_inventario SET " & _
                     "codigo_estado='05'," & _
@@ -376,26 +378,39 @@ Public Class InventarioNuevo_DAO
             Base_de_Datos.AddInParameter(Comando_Detalles, "@codigo_almacen", DbType.String, If(Codigo_Almacen, ""))
             Base_de_Datos.AddInParameter(Comando_Kardex, "@codigo_almacen", DbType.String, If(Codigo_Almacen, ""))
 
-            ' These steps run without a shared transaction. Movements annulled before a False from
-            ' Kardex_POS_DAO.Anula stay annulled, and the count itself is left unchanged.
-            Dt_Movimientos = Base_de_Datos.ExecuteDataSet(Comando_Kardex).Tables(0)
-            If Dt_Movimientos.Rows.Count > 0 Then
-                For Each fila As DataRow In Dt_Movimientos.Rows
-                    If Kardex_POS_DAO.Anula(Codigo_Almacen, fila.Item("codigo_guia_almacen")) = False Then
-                        Return False
+            Conexion = Base_de_Datos.CreateConnection
+            Using Conexion
+                Conexion.Open()
+                Transaccion = Conexion.BeginTransaction
+                Try
+                    ' These steps share one transaction. A False from Kardex_POS_DAO.Anula, or a
+                    ' header that does not change, rolls back the movements already annulled.
+                    Dt_Movimientos = Base_de_Datos.ExecuteDataSet(Comando_Kardex, Transaccion).Tables(0)
+                    If Dt_Movimientos.Rows.Count > 0 Then
+                        For Each fila As DataRow In Dt_Movimientos.Rows
+                            If Kardex_POS_DAO.Anula(Codigo_Almacen, fila.Item("codigo_guia_almacen"), Transaccion) = False Then
+                                Transaccion.Rollback()
+                                Return False
+                            End If
+                        Next
+
                     End If
-                Next
 
-            End If
+                    ' The header must change exactly one row. A count with no lines is still annulled
+                    ' and returns True.
+                    If Base_de_Datos.ExecuteNonQuery(Comando_Cabecera, Transaccion) = 1 Then
+                        Base_de_Datos.ExecuteNonQuery(Comando_Detalles, Transaccion)
+                        Transaccion.Commit()
+                        Return True
+                    End If
 
-            ' The header must change exactly one row. A count with no lines is still annulled
-            ' and returns True.
-            If Base_de_Datos.ExecuteNonQuery(Comando_Cabecera) = 1 Then
-                Base_de_Datos.ExecuteNonQuery(Comando_Detalles)
-                Return True
-            End If
-
-            Return False
+                    Transaccion.Rollback()
+                    Return False
+                Catch ex As Exception
+                    Transaccion.Rollback()
+                    Throw New Exception(ex.Message)
+                End Try
+            End Using
 
         Catch ex As Exception
             Throw New Exception(ex.Message)
