@@ -210,6 +210,34 @@ Public Class BibliotecaTests1
         End Try
     End Sub
 
+    ' Job 18: a sale sent to the head office whose stock lines are refused there, after its document
+    ' was committed, fails with the refusal itself, not with a rollback of the committed document.
+    <Fact>
+    Public Sub Documento_Caja_Sede_Central_DAO_Nuevo_informa_el_error_de_las_lineas_de_kardex()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim previas As String() = {ConfigurationManager.AppSettings("codigo_empresa_central"), ConfigurationManager.AppSettings("conexion_central")}
+        ConfigurationManager.AppSettings.Set("codigo_empresa_central", empresa)
+        ConfigurationManager.AppSettings.Set("conexion_central", General.Conexion())
+        Try
+            PrepararCaja(empresa, "01", True)
+            SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento_caja (codigo_empresa,codigo_movimiento_caja,flag_enviado) VALUES (@e,77,'N')", "@e", empresa)
+            SqlServerStandIn.Ejecutar("INSERT INTO detalle_documento_caja (codigo_empresa,codigo_movimiento_caja,codigo_detalle,flag_enviado) VALUES (@e,77,1,'N')", "@e", empresa)
+            Dim documento As New Documento_Caja_Sede_Central_BE With {.Codigo_Documento = "002", .Numero_Serie = 1, .Numero_Documento = 42, .Fecha_Documento = Today,
+                .Codigo_Moneda = "01", .Nombre = "CLIENTES VARIOS", .Codigo_Estado = "01", .Codigo_Movimiento_Caja = 77, .Importe_Total = 118D,
+                .Detalles = New List(Of Documento_Caja_Sede_Central_BE.DetalleBE) From {New Documento_Caja_Sede_Central_BE.DetalleBE With {.Secuencia = 1,
+                    .Codigo_Producto = "D'ONOFRIO", .Cantidad = 2D, .Precio_Unitario = 59D, .Codigo_Almacen = "01", .Codigo_Estado = "01", .Importe_Total = 118D}}}
+
+            ' A failure shows a message box before it is thrown: the watcher closes it.
+            Using vigia As New TiendaDePrueba.Vigia
+                Dim fallo As Exception = Assert.ThrowsAny(Of Exception)(Function() Documento_Caja_Sede_Central_DAO.Nuevo("N", documento, SalidaPos("01", "D'ONOFRIO"), General.Conexion()))
+                Assert.Contains("ONOFRIO", fallo.Message)
+            End Using
+        Finally
+            ConfigurationManager.AppSettings.Set("codigo_empresa_central", previas(0))
+            ConfigurationManager.AppSettings.Set("conexion_central", previas(1))
+        End Try
+    End Sub
+
     ' Job 20: a count whose header cannot be annulled leaves its stock movements as they were; with
     ' its header it is annulled with its movements.
     <Fact>

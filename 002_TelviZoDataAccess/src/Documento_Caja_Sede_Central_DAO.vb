@@ -311,6 +311,7 @@ Public Class Documento_Caja_Sede_Central_DAO
         Dim mDet As Integer = 0
         Dim mError As String = ""
         Dim msql As String
+        Dim mConfirmado As Boolean = False
 
         Try
             Using mConexion As Common.DbConnection = db.CreateConnection
@@ -435,6 +436,7 @@ Public Class Documento_Caja_Sede_Central_DAO
                         If Documento_Caja_DAO.Actualiza_Enviado(BE.Codigo_Movimiento_Caja, mCodigo_Transaccion, mDet, mTransaccion) Then
                             mTransaccion.Commit()
                             mTransacionp.Commit()
+                            mConfirmado = True
                             If mCodigo_Kardex > 0 Then
                                 mError = "detalle kardex"
                                 If Kardex_POS_DAO.NuevoVenta_Detalle(BE_Kardex, mCodigo_Kardex, True) Then
@@ -442,14 +444,18 @@ Public Class Documento_Caja_Sede_Central_DAO
                                 End If
                             End If
                         End If
-                        mTransaccion.Rollback()
-                        mTransacionp.Rollback()
+                        If Not mConfirmado Then
+                            mTransaccion.Rollback()
+                            mTransacionp.Rollback()
+                        End If
 
                         Return False
                     Catch ex As Exception
                         MsgBox(ex.Message & "*" & ex.StackTrace & "*" & mError, , "Kardex cabecera")
-                        mTransaccion.Rollback()
-                        mTransacionp.Rollback()
+                        If Not mConfirmado Then
+                            mTransaccion.Rollback()
+                            mTransacionp.Rollback()
+                        End If
                         Throw New Exception(ex.Message)
                     End Try
                 End Using
@@ -464,6 +470,7 @@ Public Class Documento_Caja_Sede_Central_DAO
         Dim db As New SqlDatabase(General.Conexion())
         Dim dbp As New SqlDatabase(Con)
         Dim mDet As Integer = 0
+        Dim mConfirmado As Boolean = False
 
         Try
             Using mConexion As Common.DbConnection = db.CreateConnection
@@ -628,6 +635,7 @@ Public Class Documento_Caja_Sede_Central_DAO
                             If Documento_Caja_DAO.Actualiza_Enviado(BE.Codigo_Movimiento_Caja, BE.Codigo_Transaccion, Nro_Items, mTransaccion) Then
                                 mTransaccion.Commit()
                                 mTransacionp.Commit()
+                                mConfirmado = True
                                 If mCodigo_Transaccion > 0 Then
                                     If Kardex_POS_DAO.NuevoVenta_Detalle(BE_Kardex, mCodigo_Transaccion, True) Then
                                         Return True
@@ -637,13 +645,17 @@ Public Class Documento_Caja_Sede_Central_DAO
                                 End If
                             End If
                         End If
-                        mTransaccion.Rollback()
-                        mTransacionp.Rollback()
+                        If Not mConfirmado Then
+                            mTransaccion.Rollback()
+                            mTransacionp.Rollback()
+                        End If
                         Return False
 
                     Catch ex As Exception
-                        mTransaccion.Rollback()
-                        mTransacionp.Rollback()
+                        If Not mConfirmado Then
+                            mTransaccion.Rollback()
+                            mTransacionp.Rollback()
+                        End If
                         Return False
                     End Try
 
