@@ -534,6 +534,34 @@ Public Class BibliotecaTests2
         Assert.Equal("PO", fila("abreviado"))
     End Sub
 
+    ' Job 32: the detailed transfer list shows no date of an annulled destination guide (transfer
+    ' of type 6) nor of an annulled receipt at the destination (other types).
+    <Fact>
+    Public Sub Interfaces_DAO_traerInterfacesDetallado_no_muestra_la_guia_ni_el_ingreso_anulados()
+        Dim tipo6 As Integer = Clave(), otro As Integer = Clave(), destino As Integer = Clave(), anulado As New Date(2031, 6, 9)
+        SqlServerStandIn.Ejecutar("INSERT INTO reposiciones_tipo (IDTIPO,TIPO) SELECT 6,'T' WHERE NOT EXISTS (SELECT 1 FROM reposiciones_tipo WHERE IDTIPO=6)")
+        SqlServerStandIn.Ejecutar("INSERT INTO reposiciones_tipo (IDTIPO,TIPO) VALUES (@t,'R')", "@t", otro)
+        SqlServerStandIn.Ejecutar("INSERT INTO m_estados (codigo_estado,estado) SELECT '01','ACTIVO' WHERE NOT EXISTS (SELECT 1 FROM m_estados WHERE codigo_estado='01')")
+        SqlServerStandIn.Ejecutar("INSERT INTO reposiciones_local (idlocal,idalmacen,local) VALUES (@l,@a,'TIENDA')", "@l", destino, "@a", destino)
+        For Each r As Object() In {New Object() {tipo6, 6, 0}, New Object() {otro, otro, 0}, New Object() {tipo6 + 1, otro, tipo6}}
+            SqlServerStandIn.Ejecutar("INSERT INTO reposiciones_cabecera (IDREPOSICION,IDTIPO,CODIGO_ESTADO,IDALMACEN_ORIGEN,IDALMACEN_DESTINO,FECHA_EMISION,GLOSA,IDREPOSICION_ORIGEN) VALUES (@r,@t,'01',3,@d,@f,'TRF',@o)",
+                                      "@r", r(0), "@t", r(1), "@d", destino, "@f", New Date(2031, 6, 1), "@o", r(2))
+            SqlServerStandIn.Ejecutar("INSERT INTO reposiciones_detalle (IDREPOSICION,IDITEM,CANTIDAD,CANTIDAD_ENTREGADA,CANTIDAD_DESPACHADA) VALUES (@r,1,5,5,5)", "@r", r(0))
+        Next
+        ' The destination transfer's guide is annulled.
+        SqlServerStandIn.Ejecutar("INSERT INTO cabecera_kardex (idreposicion,codigo_documento,codigo_estado,fecha) VALUES (@r,'005','05',@f)", "@r", tipo6 + 1, "@f", anulado)
+        ' The other transfer's guide and transit are valid, its receipt is annulled.
+        Dim recepcion As Integer = CInt(SqlServerStandIn.Ejecutar("INSERT INTO cabecera_kardex (codigo_documento,codigo_estado,fecha) VALUES ('007','05',@f); SELECT CAST(SCOPE_IDENTITY() AS int)", "@f", anulado))
+        Dim guia As Integer = CInt(SqlServerStandIn.Ejecutar("INSERT INTO cabecera_kardex (idreposicion,codigo_documento,codigo_estado,fecha) VALUES (@r,'005','01',@f); SELECT CAST(SCOPE_IDENTITY() AS int)", "@r", otro, "@f", New Date(2031, 6, 2)))
+        SqlServerStandIn.Ejecutar("INSERT INTO cabecera_kardex (IDKARDEX_ORIGEN_TRANSITO_IDKARDEXORIGEN,idkardex_destino,codigo_documento,codigo_estado,fecha) VALUES (@g,@q,'008','01',@f)", "@g", guia, "@q", recepcion, "@f", New Date(2031, 6, 3))
+
+        Dim lista As DataTable = New Interfaces_DAO().traerInterfacesDetallado(" AND A.IDREPOSICION IN (" & tipo6 & "," & otro & ") ")
+
+        Assert.Equal(2, lista.Rows.Count)
+        Assert.True(IsDBNull(lista.Select("[NRO. TRF.] = " & tipo6)(0)("FECHA GUÍA DESTINO")))
+        Assert.True(IsDBNull(lista.Select("[NRO. TRF.] = " & otro)(0)("FECHA P.E. DESTINO")))
+    End Sub
+
     ' The accounts of a line are changed for its own category only, not for a
     ' line of another category with the same idlinea.
     <Fact>
