@@ -534,6 +534,20 @@ Public Class BibliotecaTests2
         Assert.Equal("PO", fila("abreviado"))
     End Sub
 
+    ' Job 21: a new SUNAT segment is stored under the code it is given, or else under the next
+    ' code, and that code is returned.
+    <Fact>
+    Public Sub Familia_Categoria_SegmentoSUNAT_DAO_Nuevo_graba_y_devuelve_el_codigo()
+        Dim dado As String = CStr(Clave()), nombre As String = "SEGMENTO " & Clave()
+
+        Assert.Equal(dado, Familia_Categoria_SegmentoSUNAT_DAO.Nuevo(New Familia_SegmentoSUNAT_BE With {.Codigo_Segmento = dado, .Segmento_SUNAT = nombre, .Codigo_Estado = "01"}, True))
+        Dim siguiente As String = Familia_Categoria_SegmentoSUNAT_DAO.Nuevo(New Familia_SegmentoSUNAT_BE With {.Segmento_SUNAT = nombre & " B", .Codigo_Estado = "01"}, False)
+
+        Assert.Equal(nombre, SqlServerStandIn.Ejecutar("SELECT segmento_sunat FROM FAMILIA_SEGMENTO_SUNAT WHERE codigo_segmento=@c", "@c", dado))
+        Assert.True(Val(siguiente) > Val(dado))
+        Assert.Equal(nombre & " B", SqlServerStandIn.Ejecutar("SELECT segmento_sunat FROM FAMILIA_SEGMENTO_SUNAT WHERE codigo_segmento=@c", "@c", siguiente))
+    End Sub
+
     ' Job 32: the detailed transfer list shows no date of an annulled destination guide (transfer
     ' of type 6) nor of an annulled receipt at the destination (other types).
     <Fact>

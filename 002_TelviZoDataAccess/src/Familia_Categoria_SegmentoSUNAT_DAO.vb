@@ -101,6 +101,21 @@ Public Class Familia_Categoria_SegmentoSUNAT_DAO
                     If (BE.IdAuditoria > 0) Then
                         Dim codMov As Boolean = Auditoria_DAO.Nuevo_Movimientos(BE.IdAuditoria, 1, BE.Segmento_SUNAT, tx)
                         If codMov = True Then
+                            If Cod_Def = True Then
+                                strCodigoLinea = BE.Codigo_Segmento
+                            Else
+                                strSQL = "SELECT TOP 1 CAST(codigo_segmento AS INT) AS codigo_segmento FROM FAMILIA_SEGMENTO_SUNAT WITH (UPDLOCK, HOLDLOCK) ORDER BY CAST(codigo_segmento AS INT) DESC"
+                                Dim cmdSub As System.Data.Common.DbCommand = oDatabase.GetSqlStringCommand(strSQL)
+                                cmdSub.CommandTimeout = 100000000
+                                Using drSub As System.Data.Common.DbDataReader = oDatabase.ExecuteReader(cmdSub, tx)
+                                    If drSub.Read Then
+                                        strCodigoLinea = (Val(drSub("codigo_segmento")) + 1).ToString("00")
+                                    Else
+                                        strCodigoLinea = "01"
+                                    End If
+                                End Using
+                                cmdSub.Dispose()
+                            End If
                             strSQL = "INSERT INTO FAMILIA_SEGMENTO_SUNAT (CODIGO_SEGMENTO,SEGMENTO_SUNAT,CODIGO_ESTADO,idauditoria) VALUES (@codigo_segmento,@segmento_sunat,@codigo_estado,@idauditoria)"
 
                             Dim cmd As System.Data.Common.DbCommand = oDatabase.GetSqlStringCommand(strSQL)
