@@ -329,6 +329,23 @@ Public Class BibliotecaTests1
         Assert.Equal(7, CInt(SqlServerStandIn.Ejecutar("SELECT num_ingreso FROM almacenes_empresas WHERE idalmacen=@a", "@a", idalmacen)))
     End Sub
 
+    ' Job 20: the guide data of a movement (date, document, series, number, transfer date) is written to the
+    ' replenishment header of that movement.
+    <Fact>
+    Public Sub Kardex_DAO_cambiaEstado_con_entidad_graba_la_guia_en_la_reposicion()
+        Dim idkardex As Integer = azar.Next(900000000, 999999999)
+        Dim idreposicion As Integer = azar.Next(100000, 900000)
+        SqlServerStandIn.Ejecutar("INSERT INTO REPOSICIONES_CABECERA (IDREPOSICION,CODIGO_ESTADO,idkardex) VALUES (@r,'01',@k)", "@r", idreposicion, "@k", idkardex)
+        Dim guia As New Kardex_BE With {.IdKardex = idkardex, .Fecha = New Date(2024, 3, 5), .Codigo_Documento = "005", .Numero_Serie = "2",
+                                        .Numero_Documento = 77, .Fecha_traslado = New Date(2024, 3, 6)}
+
+        Assert.True(Kardex_DAO.cambiaEstado(guia))
+
+        Assert.Equal(77, CInt(SqlServerStandIn.Ejecutar("SELECT numero_documento FROM REPOSICIONES_CABECERA WHERE IDREPOSICION=@r AND codigo_documento='005' AND numero_serie=2", "@r", idreposicion)))
+        Assert.Equal(New Date(2024, 3, 5), CDate(SqlServerStandIn.Ejecutar("SELECT fecha FROM REPOSICIONES_CABECERA WHERE IDREPOSICION=@r", "@r", idreposicion)))
+        Assert.Equal(New Date(2024, 3, 6), CDate(SqlServerStandIn.Ejecutar("SELECT fecha_traslado FROM REPOSICIONES_CABECERA WHERE IDREPOSICION=@r", "@r", idreposicion)))
+    End Sub
+
     ' Job 20: with no movement type chosen, the warehouse notes of every type are listed.
     <Fact>
     Public Sub ConsultasStock_DAO_PartesAlmacen_sin_tipo_lista_todos_los_partes()

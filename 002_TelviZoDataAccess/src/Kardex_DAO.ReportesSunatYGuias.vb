@@ -235,6 +235,18 @@ Partial Public Class Kardex_DAO
                     cadenasql = "UPDATE REPOSICIONES_CABECERA SET fecha=@2,CODIGO_DOCUMENTO=@3,numero_serie=@4 ,numero_documento=@5,fecha_traslado=@6 WHERE idkardex=@1"
                     dbCommand = sqldb.GetSqlStringCommand(cadenasql)
                     dbCommand.CommandTimeout = 100000000
+                    dbCommand.Parameters.Add(New SqlClient.SqlParameter("@1", SqlDbType.Int))
+                    dbCommand.Parameters("@1").Value = BE.IdKardex
+                    dbCommand.Parameters.Add(New SqlClient.SqlParameter("@2", SqlDbType.VarChar))
+                    dbCommand.Parameters("@2").Value = Microsoft.VisualBasic.Left(Definiciones.MiFecha(BE.Fecha), 8)
+                    dbCommand.Parameters.Add(New SqlClient.SqlParameter("@3", SqlDbType.VarChar))
+                    dbCommand.Parameters("@3").Value = BE.Codigo_Documento
+                    dbCommand.Parameters.Add(New SqlClient.SqlParameter("@4", SqlDbType.Int))
+                    dbCommand.Parameters("@4").Value = BE.Numero_Serie
+                    dbCommand.Parameters.Add(New SqlClient.SqlParameter("@5", SqlDbType.Int))
+                    dbCommand.Parameters("@5").Value = BE.Numero_Documento
+                    dbCommand.Parameters.Add(New SqlClient.SqlParameter("@6", SqlDbType.VarChar))
+                    dbCommand.Parameters("@6").Value = Microsoft.VisualBasic.Left(Definiciones.MiFecha(BE.Fecha_traslado), 8)
                     result = sqldb.ExecuteNonQuery(dbCommand, dbTransaction)
                     If result = 1 Then
                         dbTransaction.Commit()
