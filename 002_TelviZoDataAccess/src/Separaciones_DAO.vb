@@ -446,10 +446,10 @@ Public Class Separaciones_DAO
     End Function
 
     ''' <summary>
-    ''' Reads a reservation header on its own connection. When the id is not found, it returns an
-    ''' empty entity whose IDAUDITORIA is 0.
+    ''' Reads a reservation header on its own connection, or in the caller's transaction when one is
+    ''' passed. When the id is not found, it returns an empty entity whose IDAUDITORIA is 0.
     ''' </summary>
-    Public Function traerSeparacionPorID(ByVal id As Integer) As BusinessEntities.Separaciones_BE
+    Public Function traerSeparacionPorID(ByVal id As Integer, Optional ByVal transaction As System.Data.Common.DbTransaction = Nothing) As BusinessEntities.Separaciones_BE
         Dim cmd As System.Data.Common.DbCommand
         Dim db As Database = New SqlDatabase(General.Conexion)
         Dim instruccion As String = _
@@ -462,7 +462,9 @@ Public Class Separaciones_DAO
         Dim s As New BusinessEntities.Separaciones_BE
         Try
             cmd.CommandTimeout = 100000000
-            Using res As Common.DbDataReader = db.ExecuteReader(cmd)
+            ' Callers that have already changed the header in their transaction pass it, so the read
+            ' does not wait on that transaction's lock.
+            Using res As Common.DbDataReader = If(IsNothing(transaction), db.ExecuteReader(cmd), db.ExecuteReader(cmd, transaction))
                 If res.HasRows Then
 
                     While res.Read
@@ -732,7 +734,7 @@ Public Class Separaciones_DAO
 
                         If Not idseparacion_tmp = detalle.Idseparacion Then
 
-                            separaciones_be_2 = traerSeparacionPorID(detalle.Idseparacion)
+                            separaciones_be_2 = traerSeparacionPorID(detalle.Idseparacion, trans)
                             ' The transaction is passed so the dispatches inserted above count
                             ' toward cantidad_atendida.
                             tsp = totalAtencionPorID(detalle.Idseparacion, trans)
@@ -856,7 +858,7 @@ Salir:
 
 
                         If Not idseparacion_tmp = detalle.Idseparacion Then
-                            separaciones_be_2 = traerSeparacionPorID(detalle.Idseparacion)
+                            separaciones_be_2 = traerSeparacionPorID(detalle.Idseparacion, trans)
 
                             ' The transaction is passed so the returns inserted above already
                             ' lower cantidad_separacion.
