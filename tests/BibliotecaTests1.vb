@@ -67,6 +67,21 @@ Public Class BibliotecaTests1
         Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM erp_usuario_proyecto WHERE codigo_usuario=@c AND idproyecto=3", "@c", codigo)))
     End Sub
 
+    ' Job 17: the current-account, advances and management customer-ranking programs are registered
+    ' under codes of their own, so registering them leaves the comodato, cash-settlement and
+    ' management product-ranking programs as they were.
+    <Fact>
+    Public Sub Seguridad_DAO_registra_cada_programa_con_su_codigo()
+        Assert.True(Seguridad_DAO.liquidacionComodato_distribucion() And Seguridad_DAO.cuentaCorriente_Distribucion())
+        Assert.True(Seguridad_DAO.liquidacionCaja_distribucion() And Seguridad_DAO.adelantos_distribucion())
+        Assert.True(Seguridad_DAO.rankingProducto_gerencial() And Seguridad_DAO.rankingCliene_gerencial())
+        For Each programa In {General.ePrograma.LIQUIDACION_liquidacionComodato, General.ePrograma.LIQUIDACION_CuentaCorriente, General.ePrograma.LIQUIDACION_LiquidacionCaja,
+                             General.ePrograma.LIQUIDACION_Adelantos, General.ePrograma.RankingProducto_gerencial, General.ePrograma.RankingCliente_gerencial}
+            Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM erp_programas WHERE codigo=@c", "@c", CInt(programa))))
+        Next
+        Assert.Equal("LIQUIDACIÓN - LIQUIDACION COMODATO", CStr(SqlServerStandIn.Ejecutar("SELECT programa FROM erp_programas WHERE codigo=@c", "@c", CInt(General.ePrograma.LIQUIDACION_liquidacionComodato))))
+    End Sub
+
     ''' <summary>Quick sale of one line paid in cash.</summary>
     Private Function VentaRapida(ByVal producto As String) As DocumentoVenta_BE
         Dim venta As New DocumentoVenta_BE With {.Fecha = Today, .Codigo_Documento = "002", .Codigo_Banco = "01", .Cuenta_Banco = "CAJA1",

@@ -335,7 +335,7 @@ Partial Public Class Seguridad_DAO
             Dim obj As New Erp_Programa_BE
             Dim objDetalle As Erp_Programa_BE.DetalleBE
             Dim lstDetalle As New List(Of Erp_Programa_BE.DetalleBE)
-            obj.Codigo = General.ePrograma.LIQUIDACION_liquidacionComodato
+            obj.Codigo = General.ePrograma.LIQUIDACION_CuentaCorriente
             obj.IdModulo = General.eModulo.DISTRIBUCION
             obj.Programa = "LIQUIDACIÓN - CUENTA CORRIENTE"
             obj.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(obj.Codigo, obj.IdModulo)
@@ -358,7 +358,7 @@ Partial Public Class Seguridad_DAO
             Dim obj As New Erp_Programa_BE
             Dim objDetalle As Erp_Programa_BE.DetalleBE
             Dim lstDetalle As New List(Of Erp_Programa_BE.DetalleBE)
-            obj.Codigo = General.ePrograma.LIQUIDACION_LiquidacionCaja
+            obj.Codigo = General.ePrograma.LIQUIDACION_Adelantos
             obj.IdModulo = General.eModulo.DISTRIBUCION
             obj.Programa = "LIQUIDACIÓN - ADELANTOS"
             obj.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(obj.Codigo, obj.IdModulo)

@@ -61,7 +61,7 @@ Partial Public Class Seguridad_DAO
             Dim oPrgDet As Erp_Programa_BE.DetalleBE
             Dim list As New List(Of Erp_Programa_BE.DetalleBE)
 
-            oPrg.Codigo = General.ePrograma.RankingProducto_gerencial
+            oPrg.Codigo = General.ePrograma.RankingCliente_gerencial
             oPrg.IdModulo = General.eModulo.DocumentosVenta
             oPrg.Programa = "DOCUMENTOS - RANKING POR CLIENTE"
             oPrg.IdPrograma = Erp_Programa_DAO.Obtener_IdPrograma(oPrg.Codigo, oPrg.IdModulo)

@@ -618,6 +618,9 @@ Public Module General
         MANTENIMIENTO_DE_ALMACENES = 10356
         MANTENIMIENTO_DE_MOVIMIENTOS_ALMACEN = 10357
         MANTENIMIENTO_CATEGORIA_LINEA_SUBLINEA = 10358
+        LIQUIDACION_CuentaCorriente = 10359
+        LIQUIDACION_Adelantos = 10360
+        RankingCliente_gerencial = 10361
     End Enum
 
     ''' <summary>
