@@ -128,15 +128,15 @@ Partial Public Class Compra_Orden_DAO
                                                         "partida," & _
                                                         "idalmacen,idproyecto,cantidad_solicitada,idempresa,idcentrogestion" & _
                                                         ") " & _
-                                                        "VALUES ('" & BE.IdOrden & "','" & Replace(oDet.Codigo_Producto, "'", "''") & "'," & _
+                                                        "VALUES ('" & BE.IdOrden & "','" & SqlTexto(oDet.Codigo_Producto) & "'," & _
                                                         "'" & oDisDet.Secuencia & "','" & Definiciones.MiFecha(oDisDet.Fecha_Entrega.Date) & "'," & _
-                                                        "" & IIf(Trim(oDisDet.Centro_Costo) = "", "NULL", "'" & Replace(oDisDet.Centro_Costo, "'", "''") & "'") & "," & _
-                                                        "" & IIf(Trim(oDisDet.Partida) = "", "NULL", "'" & Replace(oDisDet.Partida, "'", "''") & "'") & "," & _
+                                                        "" & IIf(Trim(oDisDet.Centro_Costo) = "", "NULL", "'" & SqlTexto(oDisDet.Centro_Costo) & "'") & "," & _
+                                                        "" & IIf(Trim(oDisDet.Partida) = "", "NULL", "'" & SqlTexto(oDisDet.Partida) & "'") & "," & _
                                                         "" & IIf(oDisDet.IdAlmacen = 0, "NULL", "'" & oDisDet.IdAlmacen & "'") & "," & _
                                                         "" & IIf(oDisDet.IdProyecto = 0, "NULL", "'" & oDisDet.IdProyecto & "'") & "," & _
                                                         "'" & oDisDet.Cantidad_Solicitada & "'," & _
                                                         "" & IIf(oDisDet.IdAlmacen = 0, "NULL", "'" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "'") & "," & _
-                                                        "" & IIf(oDisDet.IdCentroGestion = "", "NULL", "'" & Replace(oDisDet.IdCentroGestion, "'", "''") & "'") & "); "
+                                                        "" & IIf(oDisDet.IdCentroGestion = "", "NULL", "'" & SqlTexto(oDisDet.IdCentroGestion) & "'") & "); "
                                     Next
                                 Next oDet
 
