@@ -204,6 +204,21 @@ Public Class BibliotecaTests2
         Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM cheques_recibidos WHERE idcheque IN (@a,@b) AND flag_transferido='S'", "@a", primero, "@b", segundo)))
     End Sub
 
+    ' Job 25: a document moved to another order, whose order detail is updated afterwards, stays
+    ' in the new order.
+    <Fact>
+    Public Sub OrdenDistribucion_DAO_actualizaKardexConNuevaOD_con_S_deja_el_documento_en_la_nueva_orden()
+        Actualizar_BD_DAO.Campo_Add_iddistribucion_cabecera_kardex()
+        Dim antigua As Integer = Clave()
+        Dim nueva As Integer = Clave()
+        SqlServerStandIn.Ejecutar("INSERT INTO inventarios_orden_distribucion_cabecera (iddistribucion,idempresa,idauditoria) VALUES (@d,1,@a)", "@d", antigua, "@a", Clave())
+        Dim kardex As Integer = CInt(SqlServerStandIn.Ejecutar("INSERT INTO cabecera_kardex (idempresa,iddistribucion) VALUES (1,@d); SELECT CAST(SCOPE_IDENTITY() AS int)", "@d", antigua))
+
+        Assert.True(OrdenDistribucion_DAO.actualizaKardexConNuevaOD(antigua, nueva, kardex, "S"))
+
+        Assert.Equal(nueva, CInt(SqlServerStandIn.Ejecutar("SELECT iddistribucion FROM cabecera_kardex WHERE idkardex=@k", "@k", kardex)))
+    End Sub
+
     Private Shared Function NuevoCheque() As Integer
         Return CInt(SqlServerStandIn.Ejecutar("INSERT INTO cheques_recibidos (idempresa,banco,importe,codigo_moneda,flag_transferido) VALUES (1,'BANCO DEL CLIENTE',500,'01','N'); " &
                                               "SELECT CAST(SCOPE_IDENTITY() AS int)"))

@@ -622,11 +622,6 @@ Public Class OrdenDistribucion_DAO
 
                         If db.ExecuteNonQuery(oCmd, tr) >= 1 Then
 
-                            If flagActualizaOD = "S" Then
-                                'no se hace commit, porque se hara el cambio en la funcion "actualizaOD"
-                                Exit Try
-                            End If
-
                             tr.Commit()
                             salida = True
 
