@@ -523,8 +523,6 @@ Public Class OrdenDistribucion_DAO
 
                 Try
 
-                    idVoucherCierreVenta = Voucher_DAO.Nuevo(BE_vou, Nothing)
-
                     If Auditoria_DAO.Nuevo_Movimientos(idauditoria, 7, "OD APROBADA", tr) Then
 
                         query = "update INVENTARIOS_ORDEN_DISTRIBUCION_CABECERA " & _
