@@ -303,7 +303,7 @@ Public Class Documento_Caja_Sede_Central_DAO
 
     Public Shared Function Nuevo(ByVal Flag_Central As String, ByVal BE As Documento_Caja_Sede_Central_BE, ByVal BE_Kardex As Kardex_POS_BE, ByVal Con As String) As Boolean
         Dim sql As String
-        sql = "select top 1 codigo_transaccion from cabecera_documento where codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa_central") & "' order by codigo_transaccion desc"
+        sql = "select top 1 codigo_transaccion from cabecera_documento WITH (UPDLOCK, HOLDLOCK) where codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa_central") & "' order by codigo_transaccion desc"
         Dim db As New SqlDatabase(General.Conexion())
         Dim dbp As New SqlDatabase(Con)
         Dim mcmd As Common.DbCommand = dbp.GetSqlStringCommand(sql)
