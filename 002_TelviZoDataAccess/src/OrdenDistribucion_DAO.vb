@@ -182,7 +182,7 @@ Public Class OrdenDistribucion_DAO
 
                         If Auditoria_DAO.Nuevo_Movimientos(be.Idauditoria, 1, be.Observacion, tr) Then
 
-                            query = "SELECT TOP 1 iddistribucion FROM inventarios_orden_distribucion_cabecera ORDER BY iddistribucion DESC"
+                            query = "SELECT TOP 1 iddistribucion FROM inventarios_orden_distribucion_cabecera WITH (UPDLOCK, HOLDLOCK) ORDER BY iddistribucion DESC"
                             oCmd = db.GetSqlStringCommand(query)
 
                             oCmd.CommandTimeout = 100000000
