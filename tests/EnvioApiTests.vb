@@ -156,6 +156,24 @@ Public Class EnvioApiTests
         Assert.Contains("PROCESO=COLAS_LOCALES | EVENTO=ERROR_GENERANDO_COLAS_LOCALES ", LineasDelLog())
     End Sub
 
+    ' Jobs 8 and 9: an item the API refuses leaves an already validated row of the same order and
+    ' queue validated, so that row is not sent again.
+    <Fact>
+    Public Sub ItemRechazadoNoDevuelveAPendienteLaFilaValidadaDeLaMismaOrden()
+        Dim ventana As Main_Pos_Oline = NuevaVentana(IniciarApi(Token))
+        For Each cola As String In {"venta_asincrona_slx", "guias_slx"}
+            Dim idorder As Long = Sembrar(cola, "[1,2]")
+            Ejecutar("INSERT INTO QUEUE_MQ ([queue],idqueue,IDORDER,IDECOMMERCE,fecha,[group],tipo,txt,MAQUINA,IDHASH,validado) " &
+                     "SELECT [queue],idqueue,IDORDER,IDECOMMERCE,fecha,[group],tipo,'{}',MAQUINA,'validada','OK' FROM QUEUE_MQ WHERE IDORDER=@id", idorder)
+
+            Tick(ventana, If(cola = "guias_slx", "Guias", "Ventas"))
+
+            Assert.Contains("EVENTO=ITEM_ERROR | COLA=" & cola & " | IDORDER=" & idorder & " ", LineasDelLog())
+            Assert.Equal("OK", CStr(Ejecutar("SELECT validado FROM QUEUE_MQ WHERE IDORDER=@id AND IDHASH='validada'", idorder)))
+            Assert.Equal("NO", CStr(Ejecutar("SELECT validado FROM QUEUE_MQ WHERE IDORDER=@id AND IDHASH<>'validada'", idorder)))
+        Next
+    End Sub
+
     ''' <summary>
     ''' A point-of-sale window whose API addresses (read from My.Settings when it is created) are
     ''' those of the server at base.

@@ -648,15 +648,16 @@ Partial Public Class Main_Pos_Oline
 
             cn.Open()
 
-            ' No VALIDADO filter here, so a row already marked 'OK' with the same IDORDER and
-            ' QUEUE would be set back to 'NO'.
+            ' The ISNULL filter touches only rows that are still pending, so a row with the same
+            ' IDORDER and QUEUE that is already marked 'OK' stays validated and is not sent again.
             Dim sql As String =
             " UPDATE QUEUE_MQ " &
             " SET " &
             " VALIDADO = 'NO', " &
             " fechaproceso = GETDATE() " &
             " WHERE IDORDER = @IDORDER " &
-            " AND QUEUE = @QUEUE "
+            " AND QUEUE = @QUEUE " &
+            " AND ISNULL(VALIDADO, 'NO') = 'NO' "
 
             Using cmd As New SqlCommand(sql, cn)
 
