@@ -418,6 +418,26 @@ Public Class BibliotecaTests1
         Assert.Equal(25D, CDec(sinDescuentoDeLinea("importe_total_general")))
     End Sub
 
+    ' Over two days the seller's average ticket and units per ticket are those of the whole range:
+    ' 180 in three tickets with six units give 60 and 2, not the daily 50 + 80 and 1 + 4.
+    <Fact>
+    Public Sub ConsultasVentasCaja_DAO_VentasVendedorDetalleAcumulado_promedia_todo_el_rango()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim vendedor As Integer = azar.Next(100000, 999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO clientes_vendedores (idvendedor,vendedor) VALUES (@v,'ANA')", "@v", vendedor)
+        For Each venta In {({1, 40, 1}), ({1, 60, 1}), ({2, 80, 4})}
+            Dim transaccion As Integer = CInt(SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento (idempresa,idsucursal,idvendedor,codigo_documento,fecha_documento,importe_subtotal,importe_total,codigo_estado) " &
+                "VALUES (@e,1,@v,'002',@f,@i,@i,'01'); SELECT CAST(SCOPE_IDENTITY() AS int)", "@e", empresa, "@v", vendedor, "@f", New Date(2031, 8, venta(0)), "@i", venta(1)))
+            SqlServerStandIn.Ejecutar("INSERT INTO detalle_documento (idtransaccion,secuencia,codigo_producto,cantidad) VALUES (@t,1,'P1',@c)", "@t", transaccion, "@c", venta(2))
+        Next
+
+        Dim fila As DataRow = ConsultasVentasCaja_DAO.VentasVendedorDetalleAcumulado(New Date(2031, 8, 1), New Date(2031, 8, 2), "S").Select("CodigoAsesor=" & vendedor).Single()
+
+        Assert.Equal(3, CInt(fila("Tickets")))
+        Assert.Equal(60D, CDec(fila("TicketPromedio")))
+        Assert.Equal(2D, CDec(fila("Und/Ticket")))
+    End Sub
+
     ' Job 21: a new product is written with its purchase code, characteristic and list price, and read back.
     <Fact>
     Public Sub Producto_DAO_Nuevo_graba_el_producto_y_sus_precios()

@@ -14,14 +14,15 @@ Partial Public Class ConsultasVentasCaja_DAO
 
     ''' <summary>
     ''' Builds one row per store and seller for the whole range. It first computes per-day
-    ''' values and then sums them in the outer query.
+    ''' values; the outer query sums the amounts, tickets and units and divides those totals for
+    ''' the average ticket and the units per ticket.
     ''' </summary>
     Public Shared Function VentasVendedorDetalleAcumulado(ByVal Fecha_Incio As Date,
                                                           ByVal Fecha_Fin As Date,
                                                           ByVal miTienda As String) As DataTable
         Dim sql As String = "select Sucursal,Asesor,CodigoAsesor,sum(ImporteSubtotal) ImporteSubtotal " & vbCrLf &
-", sum(ImporteTotal) ImporteTotal, sum(Tickets) as Tickets, sum(TicketPromedio) TicketPromedio " & vbCrLf &
-", sum(UnidadesVendidas) as UnidadesVendidas, sum([Und/Ticket]) as [Und/Ticket] " & vbCrLf &
+", sum(ImporteTotal) ImporteTotal, sum(Tickets) as Tickets, case when sum(Tickets)=0 then 0 else ROUND(CAST((sum(ImporteTotal) / sum(Tickets)) AS decimal (10,2)),2) end TicketPromedio " & vbCrLf &
+", sum(UnidadesVendidas) as UnidadesVendidas, ROUND(CAST((sum(UnidadesVendidas) * 1.0 / (case when sum(Tickets) = 0 then 1 else sum(Tickets) end)) AS decimal (10,2)),2) as [Und/Ticket] " & vbCrLf &
 " from (" & vbCrLf &
 "SELECT " & vbCrLf &
 "Sucursal=(select sucursal from m_sucursales with(nolock) where idempresa ='" & ConfigurationManager.AppSettings("idempresa") & "' and idsucursal=isnull(a.idsucursal,1) ), " & vbCrLf &
@@ -69,8 +70,8 @@ Partial Public Class ConsultasVentasCaja_DAO
         Else
             sql = sql & vbCrLf & " and a.idsucursal = '" & ConfigurationManager.AppSettings("idsucursal") & "' "
         End If
-        ' TicketPromedio and Und/Ticket are added up across days here, so they are sums of
-        ' daily values, not period averages: daily averages of 50.00 and 70.00 give 120.00.
+        ' TicketPromedio and Und/Ticket are period averages: two tickets of 50.00 on one day
+        ' and one of 80.00 on the next give 60.00, not the sum of the daily averages.
         sql = sql & vbCrLf &
                 "GROUP BY B.DOCUMENTO_IDENTIDAD, A.FECHA_DOCUMENTO, B.VENDEDOR, A.idsucursal, XX.cant, YY.IMPORTE_TOTAL, ZZ.CANTIDAD, B.IDVENDEDOR  ) tt " &
         " group by Sucursal,Asesor,CodigoAsesor" &
