@@ -438,6 +438,21 @@ Public Class BibliotecaTests1
         Assert.Equal(2D, CDec(fila("Und/Ticket")))
     End Sub
 
+    ' A kardex header with two detail lines is listed once, with the quantity of both lines.
+    <Fact>
+    Public Sub ConsultasStock_DAO_listaCabecerasPorCodigo_lista_una_vez_cada_cabecera()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim almacen As Integer = azar.Next(100000, 999999)
+        Dim idkardex As Integer = CInt(SqlServerStandIn.Ejecutar("INSERT INTO cabecera_kardex (idempresa,idalmacen,codigo_documento,numero_documento,codigo_estado,fecha) " &
+            "VALUES (@e,@a,'007',1,'01',@f); SELECT CAST(SCOPE_IDENTITY() AS int)", "@e", empresa, "@a", almacen, "@f", New Date(2031, 8, 1)))
+        SqlServerStandIn.Ejecutar("INSERT INTO detalle_kardex (idkardex,secuencia,codigo_producto,cantidad) VALUES (@k,1,'P1',2),(@k,2,'P2',3)", "@k", idkardex)
+
+        Dim fila As DataRow = Assert.Single(ConsultasStock_DAO.listaCabecerasPorCodigo(almacen, Nothing, Nothing, "").Rows.Cast(Of DataRow)())
+
+        Assert.Equal(idkardex, CInt(fila("idkardex")))
+        Assert.Equal(5D, CDec(fila("cantidad")))
+    End Sub
+
     ' Job 21: a new product is written with its purchase code, characteristic and list price, and read back.
     <Fact>
     Public Sub Producto_DAO_Nuevo_graba_el_producto_y_sus_precios()

@@ -11,7 +11,9 @@ Partial Public Class ConsultasStock_DAO
     Public Shared Function listaCabecerasPorCodigo(ByVal IdAlmacen As Integer, ByVal Fecha_Inicio As Date, ByVal Fecha_Fin As Date, ByVal Filtro As String) As DataTable
         Dim cmd As DbCommand
 
-        Dim sql As String = "SELECT a.idkardex,b.persona,a.fecha,d.abreviado AS mon,e.estado,a.codigo_estado," & _
+        ' Filtro may name detail line columns through j (for example j.codigo_producto). DISTINCT
+        ' keeps one row per header however many detail lines it has.
+        Dim sql As String = "SELECT DISTINCT a.idkardex,b.persona,a.fecha,d.abreviado AS mon,e.estado,a.codigo_estado," & _
                             "a.numero_serie,a.numero_documento,(c.abreviado + ' ' + case when a.codigo_documento='005' then dbo.FormatNum((case when a.numero_serie =0 then '' else a.numero_serie end),'000') + '-' " & _
                             " else '' end " & _
                             " +  " & _
