@@ -943,6 +943,28 @@ Public Class BibliotecaTests1
         End Try
     End Sub
 
+    ' Sales: headers in row 1 from A to X, then one row per sale until column A is empty; all
+    ' twenty sales come back.
+    <Fact>
+    Public Sub Excel_DAO_importarVentas_lee_todas_las_filas()
+        Dim archivo As String = LibroTemporal(Sub(hoja)
+                                                  For columna As Integer = 1 To 24
+                                                      hoja.Cell(1, columna).Value = "Campo " & columna
+                                                  Next
+                                                  For fila As Integer = 2 To 21
+                                                      hoja.Cell(fila, 1).Value = "F001-" & fila : hoja.Cell(fila, 2).Value = "CLIENTE " & fila
+                                                  Next
+                                              End Sub)
+        Try
+            Dim tabla As DataTable = Excel_DAO.importarVentas(archivo)
+
+            Assert.Equal(20, tabla.Rows.Count)
+            Assert.Equal("F001-21", tabla.Rows(19)("campo_1"))
+        Finally
+            File.Delete(archivo)
+        End Try
+    End Sub
+
     ' Gift_Card_Sede_Central_DAO.Nuevo_Detalle writes every movement of a sale, numbering the
     ' movements of one card one after another.
     <Fact>

@@ -255,10 +255,6 @@ Partial Public Class Excel_DAO
                 Next
                 iRow = iRow + 1
                 If i Then tableS.Rows.Add(newRow)
-                ' Reading stops after row 19, so at most 18 data rows come back.
-                If iRow = 20 Then
-                    i = False
-                End If
             End While
             Return tableS
         Catch ex As Exception
