@@ -1301,6 +1301,36 @@ Public Class BibliotecaTests1
         End Try
     End Sub
 
+    ' Job 18: in a database whose CABECERA_KARDEX has IDKARDEX as a plain column, a sale's stock
+    ' exit makes that column the identity and is written with its line.
+    <Fact>
+    Public Sub Kardex_POS_DAO_Nuevo_sin_identidad_IDKARDEX_graba_la_salida()
+        Dim local As ConnectionStringSettings = ConfigurationManager.ConnectionStrings("LOCAL")
+        Dim cadena As String = local.ConnectionString
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Try
+            local.ConnectionString = cadena.Replace("Initial Catalog=torberio;", "Initial Catalog=torberio_sin_idkardex" & azar.Next(1000, 99999) & ";")
+            SqlServerStandIn.Ejecutar("DROP TABLE CABECERA_KARDEX")
+            SqlServerStandIn.Ejecutar("CREATE TABLE CABECERA_KARDEX (IDKARDEX int NULL, codigo_empresa varchar(20), codigo_guia_almacen int, codigo_almacen varchar(10), " &
+                "codigo_documento varchar(3), numero_serie int, numero_documento int, fecha datetime, tipo_auxiliar varchar(2), codigo_auxiliar int, nombre varchar(100), " &
+                "glosa varchar(200), codigo_estado varchar(2), fecha_creacion datetime, usuario_creacion varchar(50), maquina_creacion varchar(50), codigo_movimiento_caja int, " &
+                "flag_pos char(1), flag_diferido char(1), flag_rapido char(1), id_pos int, alm_pos varchar(10), documento_pos varchar(20), fecha_pos datetime, " &
+                "almacen_pos varchar(10), codigo_movimiento varchar(3))")
+            PrepararCaja(empresa, "01", True)
+            Dim db As New Microsoft.Practices.EnterpriseLibrary.Data.Sql.SqlDatabase(General.Conexion())
+            Using vigia As New TiendaDePrueba.Vigia, cn As Common.DbConnection = db.CreateConnection()
+                cn.Open()
+                Dim tx As Common.DbTransaction = cn.BeginTransaction()
+                Assert.True(Kardex_POS_DAO.Nuevo(SalidaPos("01", "P001"), 0, "", tx))
+                tx.Commit()
+            End Using
+            Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM cabecera_kardex WHERE codigo_empresa=@e", "@e", empresa)))
+            Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM detalle_kardex WHERE codigo_empresa=@e", "@e", empresa)))
+        Finally
+            local.ConnectionString = cadena
+        End Try
+    End Sub
+
     ' Job 22: a consignment settlement from the 15th to the 28th, entered on a day-first machine,
     ' keeps its dates.
     <Fact>

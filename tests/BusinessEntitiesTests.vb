@@ -7,7 +7,9 @@ Imports Xunit
 ''' <summary>
 ''' The rules of TelviZo.BusinessEntities that the jobs rest on: the stored password form, dates in
 ''' SQL text, amounts in words, the INI file and the named connection strings.
+''' They read the process-wide connection strings that the library tests switch, hence the collection.
 ''' </summary>
+<Collection("Programa")>
 Public Class BusinessEntitiesTests
 
     ''' <summary>

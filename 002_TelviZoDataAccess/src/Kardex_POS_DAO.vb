@@ -239,6 +239,9 @@ Public Class Kardex_POS_DAO
             sqlcommand1 = "SELECT Name,is_identity,seed_value,increment_value,is_not_for_replication,last_value FROM sys.identity_columns where name='IDKARDEX'"
             sqlcommando = db.GetSqlStringCommand(sqlcommand1)
             sqlcommando.CommandTimeout = 100000000
+            ' Without an identity IDKARDEX, the plain IDKARDEX column of CABECERA_KARDEX is dropped
+            ' and added back as the identity, and the movement is then written. When there is no
+            ' column to drop, the identity column is added and the error is raised.
             Using dr As DbDataReader = db.ExecuteReader(sqlcommando, transaction)
                 If Not dr.HasRows Then
                     Dim sqlcommand_1 As String
@@ -252,7 +255,8 @@ Public Class Kardex_POS_DAO
                     sqlcommando_1 = db_1.GetSqlStringCommand(sqlcommand_1)
                     Try
                         sqlcommando_1.CommandTimeout = 100000000
-                        Return db_1.ExecuteNonQuery(sqlcommando_1) <> 0
+                        db_1.ExecuteNonQuery(sqlcommando_1)
+                        Actualizar_BD_DAO.Campo_Add_IdKardex_Cabecera_Kardex()
 
                     Catch a As Exception
                         Actualizar_BD_DAO.Campo_Add_IdKardex_Cabecera_Kardex()
@@ -426,6 +430,9 @@ Public Class Kardex_POS_DAO
             sqlcommand1 = "SELECT Name,is_identity,seed_value,increment_value,is_not_for_replication,last_value FROM sys.identity_columns where name='IDKARDEX'"
             sqlcommando = db.GetSqlStringCommand(sqlcommand1)
             sqlcommando.CommandTimeout = 100000000
+            ' Without an identity IDKARDEX, the plain IDKARDEX column of CABECERA_KARDEX is dropped
+            ' and added back as the identity, and the movement is then written. When there is no
+            ' column to drop, the identity column is added and the error is raised.
             Using dr As DbDataReader = db.ExecuteReader(sqlcommando, transaction)
                 If Not dr.HasRows Then
                     Dim sqlcommand_1 As String
@@ -439,7 +446,8 @@ Public Class Kardex_POS_DAO
                     sqlcommando_1 = db_1.GetSqlStringCommand(sqlcommand_1)
                     Try
                         sqlcommando_1.CommandTimeout = 100000000
-                        Return db_1.ExecuteNonQuery(sqlcommando_1) <> 0
+                        db_1.ExecuteNonQuery(sqlcommando_1)
+                        Actualizar_BD_DAO.Campo_Add_IdKardex_Cabecera_Kardex()
 
                     Catch a As Exception
                         Actualizar_BD_DAO.Campo_Add_IdKardex_Cabecera_Kardex()
