@@ -76,7 +76,7 @@ Partial Public Class Kardex_DAO
                             numeroDocumento = BE.Numero_Documento
                         Else
                             Dim dtCorrelativoPorSerieDocumento As New DataTable
-                            dtCorrelativoPorSerieDocumento = SeriesDocumento_DAO.buscaCorrelativoPorDocumentoPorSerie(BE.Codigo_Documento, BE.Numero_Serie, BE.idempresa)
+                            dtCorrelativoPorSerieDocumento = SeriesDocumento_DAO.buscaCorrelativoPorDocumentoPorSerie(BE.Codigo_Documento, BE.Numero_Serie, BE.idempresa, Trans_Kardex)
                             If dtCorrelativoPorSerieDocumento.Rows.Count > 0 Then
                                 numeroDocumento = dtCorrelativoPorSerieDocumento.Rows(0).Item("numero_actual") + 1
                                 FlagTransferenciaTiendas = CStr(dtCorrelativoPorSerieDocumento.Rows(0).Item("flag_transferencia_tiendas"))
@@ -100,7 +100,7 @@ Partial Public Class Kardex_DAO
                         ' Document 008 takes the next number per warehouse, document code and
                         ' company, starting at 1 when none exist. Company 0 falls back to the
                         ' idempresa app setting.
-                        sSql = "Select IsNull(MAX(NUMERO_DOCUMENTO),0) + 1 As numero_documento From cabecera_kardex WHERE idalmacen='" & BE.IdAlmacen & "' AND  CODIGO_DOCUMENTO = '" & BE.Codigo_Documento & "' " &
+                        sSql = "Select IsNull(MAX(NUMERO_DOCUMENTO),0) + 1 As numero_documento From cabecera_kardex with (updlock, holdlock) WHERE idalmacen='" & BE.IdAlmacen & "' AND  CODIGO_DOCUMENTO = '" & BE.Codigo_Documento & "' " &
                              " AND idempresa='" & IIf(BE.idempresa = 0, ConfigurationManager.AppSettings("idempresa"), BE.idempresa) & "'"
                         Command = db.GetSqlStringCommand(sSql)
                         Command.CommandTimeout = 100000000

@@ -33,7 +33,7 @@ Partial Public Class Kardex_DAO
                     strSql = ""
                     If BE.Codigo_Documento = "005" Or BE.Codigo_Documento = "035" Then
                         Dim DT_C = New DataTable
-                        DT_C = SeriesDocumento_DAO.buscaCorrelativoPorDocumentoPorSerie(BE.Codigo_Documento, BE.Numero_Serie, BE.idempresa)
+                        DT_C = SeriesDocumento_DAO.buscaCorrelativoPorDocumentoPorSerie(BE.Codigo_Documento, BE.Numero_Serie, BE.idempresa, transaction)
                         ' A number already set on the entity is kept as is and is not drawn from
                         ' the series.
                         If BE.Numero_Documento > 0 Then

@@ -26,14 +26,17 @@ Public Class SeriesDocumento_DAO
         End Try
     End Function
 
-    Public Shared Function buscaCorrelativoPorDocumentoPorSerie(ByVal codigo_documento As String, ByVal serie As Integer, Optional ByVal idempresa As Integer = 0) As DataTable
-        Dim strQuery As String = "select numero_actual,numero_items,flag_transferencia_tiendas=isnull(flag_transferencia_tiendas,'N') from documentos_series with (nolock) where codigo_documento=@codigo_documento and numero_serie='" & serie & "' and codigo_estado = '01' and idempresa='" & IIf(idempresa = 0, ConfigurationManager.AppSettings("idempresa"), idempresa) & "' "
+    Public Shared Function buscaCorrelativoPorDocumentoPorSerie(ByVal codigo_documento As String, ByVal serie As Integer, Optional ByVal idempresa As Integer = 0, Optional ByVal transaction As DbTransaction = Nothing) As DataTable
+        ' Inside a transaction the series row is locked until it ends, so two movements of the
+        ' same series cannot take the same number.
+        Dim strQuery As String = "select numero_actual,numero_items,flag_transferencia_tiendas=isnull(flag_transferencia_tiendas,'N') from documentos_series " & IIf(transaction Is Nothing, "with (nolock)", "with (updlock, holdlock)") & " where codigo_documento=@codigo_documento and numero_serie='" & serie & "' and codigo_estado = '01' and idempresa='" & IIf(idempresa = 0, ConfigurationManager.AppSettings("idempresa"), idempresa) & "' "
 
         Dim oDatabase As New SqlDatabase(Conexion)
         Dim oDbCommand As DbCommand = oDatabase.GetSqlStringCommand(strQuery)
         oDatabase.AddInParameter(oDbCommand, "@codigo_documento", DbType.String, codigo_documento)
 
         Try
+            If transaction IsNot Nothing Then Return oDatabase.ExecuteDataSet(oDbCommand, transaction).Tables(0)
             Return oDatabase.ExecuteDataSet(oDbCommand).Tables(0)
 
         Catch ex As Exception
