@@ -1331,6 +1331,32 @@ Public Class BibliotecaTests1
         End Try
     End Sub
 
+    ' Job 20: a guide whose series cannot advance is rolled back and leaves no stock message of its
+    ' line; once the series exists, the saved guide leaves its message.
+    <Fact>
+    Public Sub Kardex_DAO_Nuevo_revertido_no_deja_mensajes_de_stock()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idalmacen As Integer = PrepararAlmacen(idempresa)
+        Dim idmovimiento As Integer = MovimientoSinCosto()
+        Dim producto As String = "MQ" & azar.Next(100000, 999999)
+        Dim marca As Integer = azar.Next(100000, 999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO productos (codigo_producto,codigo_padre,idlinea,codigo_marca) VALUES (@p,@p,@m,@m)", "@p", producto, "@m", marca)
+        SqlServerStandIn.Ejecutar("INSERT INTO familia_lineas (idlinea) VALUES (@m)", "@m", marca)
+        SqlServerStandIn.Ejecutar("INSERT INTO m_marcas (codigo_marca,marca) VALUES (@m,'MARCA')", "@m", marca)
+        SqlServerStandIn.Ejecutar("INSERT INTO marca_empresas (codigo_marca,idempresa,flag_mayorista) VALUES (@m,@e,'S')", "@m", marca, "@e", idempresa)
+        SqlServerStandIn.Ejecutar("INSERT INTO almacenes_permisos_queue (idempresa,idalmacen,idmovimiento,idlista) VALUES (@e,@a,@v,1)", "@e", idempresa, "@a", idalmacen, "@v", idmovimiento)
+        Dim guia As Kardex_BE = Ingreso(idalmacen, idmovimiento)
+        guia.Codigo_Documento = "005" : guia.idempresa = idempresa : guia.flag_voucher = "S"
+        guia.Detalles = New List(Of Kardex_BE.DetalleBE) From {New Kardex_BE.DetalleBE With {.Secuencia = 1, .Codigo_Producto = producto, .Cantidad = 4D, .Precio_Unitario = 10D}}
+
+        Assert.Equal(0, Kardex_DAO.Nuevo(guia))
+        Assert.Empty(General.ListaDetMQ.Where(Function(d) d.codigo_producto = producto))
+
+        SqlServerStandIn.Ejecutar("INSERT INTO documentos_series (idempresa,codigo_documento,numero_serie,numero_actual,codigo_estado,flag_transferencia_tiendas) VALUES (@e,'005',1,0,'01','N')", "@e", idempresa)
+        Assert.True(Kardex_DAO.Nuevo(guia) > 0)
+        Assert.Equal(4, General.ListaDetMQ.Single(Function(d) d.codigo_producto = producto).cantidad)
+    End Sub
+
     ' Job 22: a consignment settlement from the 15th to the 28th, entered on a day-first machine,
     ' keeps its dates.
     <Fact>

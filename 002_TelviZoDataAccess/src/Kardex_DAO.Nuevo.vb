@@ -380,18 +380,6 @@ Partial Public Class Kardex_DAO
                                 Command2.Dispose()
                                 SqlTotal = ""
                             End If
-                            ' One message per line goes out while the lines are still being
-                            ' inserted, before the transaction ends. CInt rounds half to even, so
-                            ' a quantity of 2.5 is sent as 2 and 3.5 as 4.
-                            If BE.flag_voucher <> "N" Then
-                                EnviarColasRabbit(BE.IdAlmacen, IIf(BE.idempresa = 0,
-                                                                    ConfigurationManager.AppSettings("idempresa"),
-                                                                    BE.idempresa),
-                                                  BE.IdMovimiento,
-                                                  ITEMDOC.Codigo_Producto,
-                                                  CInt(ITEMDOC.Cantidad),
-                                                  "b.flag_mayorista='S'")
-                            End If
                         Next
 
                         '*************************************
@@ -476,7 +464,6 @@ Partial Public Class Kardex_DAO
                                     guardandoMovimientoInverso = False
                                 End Try
                                 If IdkardexDestinoRegistrado = 0 Then Return 0
-                                If BEMovInverso.Detalles.Count > 0 Then General.ListaDetMQ_Valor = True
                                 sSql = "update cabecera_kardex set idkardex_destino = '" & IdkardexDestinoRegistrado & "' where idkardex='" & orden & "' and idempresa='" & IIf(BE.idempresa > 0, BE.idempresa, ConfigurationManager.AppSettings("idempresa")) & "'"
                                 Command.Dispose()
 
@@ -552,6 +539,24 @@ Partial Public Class Kardex_DAO
 
                                 Trans_Kardex.Commit()
                             End If
+
+                            ' One message per line is gathered only once the movement is saved:
+                            ' after the commit above, or, when the caller passed Trans, once all of
+                            ' this movement is written. CInt rounds half to even, so a quantity of
+                            ' 2.5 is sent as 2 and 3.5 as 4. An inverse movement with lines always
+                            ' leaves messages to send.
+                            If BE.flag_voucher <> "N" Then
+                                For Each ITEMDOC In BE.Detalles
+                                    EnviarColasRabbit(BE.IdAlmacen, IIf(BE.idempresa = 0,
+                                                                        ConfigurationManager.AppSettings("idempresa"),
+                                                                        BE.idempresa),
+                                                      BE.IdMovimiento,
+                                                      ITEMDOC.Codigo_Producto,
+                                                      CInt(ITEMDOC.Cantidad),
+                                                      "b.flag_mayorista='S'")
+                                Next
+                            End If
+                            If Not IsNothing(BEMovInverso) AndAlso BEMovInverso.Detalles.Count > 0 Then General.ListaDetMQ_Valor = True
 
                             ' Trans_Kardex is not passed to these calls, and in the outermost call
                             ' it is already committed. The nested call for the inverse movement
