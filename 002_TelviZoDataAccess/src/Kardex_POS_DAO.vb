@@ -268,7 +268,7 @@ Public Class Kardex_POS_DAO
             sqlcommando.Dispose()
 
             sqlcommand1 = ""
-            sqlcommand1 = "SELECT TOP 1 codigo_guia_almacen FROM cabecera_kardex WHERE codigo_almacen='" & BE.Codigo_Almacen & "' AND codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' ORDER BY codigo_guia_almacen DESC"
+            sqlcommand1 = "SELECT TOP 1 codigo_guia_almacen FROM cabecera_kardex WITH (UPDLOCK, HOLDLOCK) WHERE codigo_almacen='" & BE.Codigo_Almacen & "' AND codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' ORDER BY codigo_guia_almacen DESC"
             sqlcommando = db.GetSqlStringCommand(sqlcommand1)
             sqlcommando.CommandTimeout = 100000000
             Using dr As DbDataReader = db.ExecuteReader(sqlcommando, transaction)
@@ -285,9 +285,9 @@ Public Class Kardex_POS_DAO
 
             sqlcommand1 = ""
             If BE.Tipo_Mov_I_S = "S" Then
-                sqlcommand1 = "SELECT num_salida AS numero_documento FROM m_almacenes WHERE codigo_almacen='" & BE.Codigo_Almacen & "' AND codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
+                sqlcommand1 = "SELECT num_salida AS numero_documento FROM m_almacenes WITH (UPDLOCK, HOLDLOCK) WHERE codigo_almacen='" & BE.Codigo_Almacen & "' AND codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
             ElseIf BE.Tipo_Mov_I_S = "I" Then
-                sqlcommand1 = "SELECT num_ingreso AS numero_documento FROM m_almacenes WHERE codigo_almacen='" & BE.Codigo_Almacen & "' AND codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
+                sqlcommand1 = "SELECT num_ingreso AS numero_documento FROM m_almacenes WITH (UPDLOCK, HOLDLOCK) WHERE codigo_almacen='" & BE.Codigo_Almacen & "' AND codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
             End If
             sqlcommando = db.GetSqlStringCommand(sqlcommand1)
             sqlcommando.CommandTimeout = 100000000
@@ -459,7 +459,7 @@ Public Class Kardex_POS_DAO
             sqlcommando.Dispose()
 
             sqlcommand1 = ""
-            sqlcommand1 = "SELECT TOP 1 codigo_guia_almacen FROM cabecera_kardex WHERE codigo_almacen='" & BE.Codigo_Almacen & "' AND codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' ORDER BY codigo_guia_almacen DESC"
+            sqlcommand1 = "SELECT TOP 1 codigo_guia_almacen FROM cabecera_kardex WITH (UPDLOCK, HOLDLOCK) WHERE codigo_almacen='" & BE.Codigo_Almacen & "' AND codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' ORDER BY codigo_guia_almacen DESC"
             sqlcommando = db.GetSqlStringCommand(sqlcommand1)
             sqlcommando.CommandTimeout = 100000000
             Using dr As DbDataReader = db.ExecuteReader(sqlcommando, transaction)
@@ -476,9 +476,9 @@ Public Class Kardex_POS_DAO
 
             sqlcommand1 = ""
             If BE.Tipo_Mov_I_S = "S" Then
-                sqlcommand1 = "SELECT num_salida AS numero_documento FROM m_almacenes WHERE codigo_almacen='" & BE.Codigo_Almacen & "' AND codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
+                sqlcommand1 = "SELECT num_salida AS numero_documento FROM m_almacenes WITH (UPDLOCK, HOLDLOCK) WHERE codigo_almacen='" & BE.Codigo_Almacen & "' AND codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
             ElseIf BE.Tipo_Mov_I_S = "I" Then
-                sqlcommand1 = "SELECT num_ingreso AS numero_documento FROM m_almacenes WHERE codigo_almacen='" & BE.Codigo_Almacen & "' AND codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
+                sqlcommand1 = "SELECT num_ingreso AS numero_documento FROM m_almacenes WITH (UPDLOCK, HOLDLOCK) WHERE codigo_almacen='" & BE.Codigo_Almacen & "' AND codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa") & "' "
             End If
             sqlcommando = db.GetSqlStringCommand(sqlcommand1)
             sqlcommando.CommandTimeout = 100000000
