@@ -1922,6 +1922,26 @@ Public Class BibliotecaTests1
         Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM separacion_detalle WHERE idseparacion=@s", "@s", separacion.IDSEPARACION)))
     End Sub
 
+    ' Job 21: a reservation line with two partial returns counts its reserved quantity once in the
+    ' available stock (Separaciones_DAO.traerDetalleSeparacionesPorID, .analisisSeparaciones).
+    <Fact>
+    Public Sub Separaciones_DAO_disponible_con_dos_devoluciones_cuenta_la_separacion_una_vez()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim codigo As String = "SD" & azar.Next(100000, 999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO productos (codigo_producto,producto,codigo_estado) VALUES (@c,'POLO','01')", "@c", codigo)
+        SqlServerStandIn.Ejecutar("INSERT INTO almacenes_saldos (codigo_producto,idalmacen,idempresa,stock_fecha) VALUES (@c,7,@e,100)", "@c", codigo, "@e", idempresa)
+        Dim dao As New Separaciones_DAO
+        Dim id As Integer = dao.nuevo(New Separaciones_BE With {.FECHA = Today, .IDALMACEN = 7, .GLOSA = "SEPARACION", .Responsable = "PRUEBAS",
+            .Detalles = New List(Of Separaciones_BE.DetallesBE) From {New Separaciones_BE.DetallesBE With {.Codigo_producto = codigo, .Cantidad = 10D}}})
+        For Each vez In {1, 2}
+            dao.devolucion(New Kardex_BE With {.Detalles = New List(Of Kardex_BE.DetalleBE) From {New Kardex_BE.DetalleBE With {.Idseparacion = id, .Codigo_Producto = codigo, .Cantidad = 2D}}})
+        Next
+
+        ' 100 in stock less the 10 reserved, of which 4 came back.
+        Assert.Equal(94D, CDec(dao.traerDetalleSeparacionesPorID(id).Rows(0)("disponible")))
+        Assert.Equal(94D, CDec(dao.analisisSeparaciones().Select("idseparacion=" & id)(0)("disponible")))
+    End Sub
+
     ' Job 21: a product update keeps every purchase code of its list, not only the last one (Producto_DAO.ActualizaAnular).
     <Fact>
     Public Sub Producto_DAO_Actualiza_graba_todos_los_codigos_de_compra()
