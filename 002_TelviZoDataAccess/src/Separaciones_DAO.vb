@@ -37,8 +37,9 @@ Public Class Separaciones_DAO
                         If Auditoria_DAO.Nuevo_Movimientos(BE.IDAUDITORIA, AccionDB.Insert, Left(BE.GLOSA, 100), trans) Then
                             ' The next id is the highest existing id plus one. If the highest is
                             ' 1042, the new id is 1043. An empty table starts at 1000. TOP 1 means
-                            ' the loop reads only one row.
-                            instruccion = "SELECT TOP 1  idseparacion FROM separaciones_cabecera  ORDER BY idseparacion  DESC"
+                            ' the loop reads only one row. The read holds its lock until the
+                            ' transaction ends, so a second user waits and cannot take the same id.
+                            instruccion = "SELECT TOP 1  idseparacion FROM separaciones_cabecera WITH (UPDLOCK, HOLDLOCK) ORDER BY idseparacion  DESC"
 
                             cmd = db.GetSqlStringCommand(instruccion)
                             ' The timeout is in seconds, so this value puts no practical limit on
