@@ -1942,6 +1942,17 @@ Public Class BibliotecaTests1
         Assert.Equal(94D, CDec(dao.analisisSeparaciones().Select("idseparacion=" & id)(0)("disponible")))
     End Sub
 
+    ' Job 21: a new product without bottle or box code keeps both codes NULL (ProductoNuevo_DAO.Nuevo).
+    <Fact>
+    Public Sub ProductoNuevo_DAO_Nuevo_sin_botella_ni_caja_las_deja_en_NULL()
+        NuevaEmpresa()
+        Dim codigo As String = "PN" & azar.Next(100000, 999999)
+
+        Assert.True(ProductoNuevo_DAO.Nuevo(New Producto_BE With {.Codigo_Producto = codigo, .Producto = "POLO", .Codigo_Estado = "01", .Codigo_botella = "", .Codigo_caja = ""}))
+
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM productos WHERE codigo_producto=@c AND codigo_botella IS NULL AND codigo_caja IS NULL", "@c", codigo)))
+    End Sub
+
     ' Job 21: a product update keeps every purchase code of its list, not only the last one (Producto_DAO.ActualizaAnular).
     <Fact>
     Public Sub Producto_DAO_Actualiza_graba_todos_los_codigos_de_compra()
