@@ -1953,6 +1953,23 @@ Public Class BibliotecaTests1
         Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM productos WHERE codigo_producto=@c AND codigo_botella IS NULL AND codigo_caja IS NULL", "@c", codigo)))
     End Sub
 
+    ' Job 21: a new product and its update keep every purchase code of the list, not only the last
+    ' one (ProductoNuevo_DAO.Nuevo, .Actualiza).
+    <Fact>
+    Public Sub ProductoNuevo_DAO_Nuevo_y_Actualiza_graban_todos_los_codigos_de_compra()
+        NuevaEmpresa()
+        Dim codigo As String = "PC" & azar.Next(100000, 999999)
+        Dim compras = Function(a As String, b As String) New List(Of Producto_BE.CompraBE) From {New Producto_BE.CompraBE With {.Codigo_Compra = a}, New Producto_BE.CompraBE With {.Codigo_Compra = b}}
+        Dim producto As New Producto_BE With {.Codigo_Producto = codigo, .Producto = "POLO", .Codigo_Estado = "01", .Compras = compras("C1", "C2")}
+        Dim grabadas = Function(a As String, b As String) CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM productos_compras WHERE codigo_producto=@c AND codigo_compra IN (@a,@b)", "@c", codigo, "@a", a, "@b", b))
+
+        Assert.True(ProductoNuevo_DAO.Nuevo(producto))
+        Assert.Equal(2, grabadas("C1", "C2"))
+        producto.Compras = compras("C3", "C4")
+        Assert.True(ProductoNuevo_DAO.Actualiza(producto))
+        Assert.Equal(2, grabadas("C3", "C4"))
+    End Sub
+
     ' Job 21: a product update keeps every purchase code of its list, not only the last one (Producto_DAO.ActualizaAnular).
     <Fact>
     Public Sub Producto_DAO_Actualiza_graba_todos_los_codigos_de_compra()

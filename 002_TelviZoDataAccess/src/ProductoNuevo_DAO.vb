@@ -249,7 +249,7 @@ Public Class ProductoNuevo_DAO
                                 SQL3 = ""
                                 If Not IsNothing(BE.Compras) Then
                                     For Each Compra In BE.Compras
-                                        SQL3 = "INSERT INTO productos_compras (codigo_producto,codigo_compra) VALUES ('" & Texto_Sql(BE.Codigo_Producto) & "'," & "" & IIf(Compra.Codigo_Compra = "", "NULL", "'" & Texto_Sql(Compra.Codigo_Compra) & "'") & "); "
+                                        SQL3 = SQL3 & "INSERT INTO productos_compras (codigo_producto,codigo_compra) VALUES ('" & Texto_Sql(BE.Codigo_Producto) & "'," & "" & IIf(Compra.Codigo_Compra = "", "NULL", "'" & Texto_Sql(Compra.Codigo_Compra) & "'") & "); "
                                     Next
                                 End If
                                 Resultado = 1
@@ -258,7 +258,7 @@ Public Class ProductoNuevo_DAO
                                     SQLCommand3.CommandTimeout = 100000000
                                     Resultado = Db.ExecuteNonQuery(SQLCommand3, Transaction)
                                 End If
-                                If Resultado = 1 Then
+                                If Resultado >= 1 Then
                                     Transaction.Commit()
                                     Return True
                                 End If
@@ -416,7 +416,7 @@ Public Class ProductoNuevo_DAO
                                     SQL3 = ""
                                     SQLCommand3.Dispose()
                                     For Each Compra In BE.Compras
-                                        SQL3 = "INSERT INTO productos_compras (codigo_producto,codigo_compra) VALUES ('" & Texto_Sql(BE.Codigo_Producto) & "'," & "" & IIf(Compra.Codigo_Compra = "", "NULL", "'" & Texto_Sql(Compra.Codigo_Compra) & "'") & "); "
+                                        SQL3 = SQL3 & "INSERT INTO productos_compras (codigo_producto,codigo_compra) VALUES ('" & Texto_Sql(BE.Codigo_Producto) & "'," & "" & IIf(Compra.Codigo_Compra = "", "NULL", "'" & Texto_Sql(Compra.Codigo_Compra) & "'") & "); "
                                     Next
                                 End If
                                 Resultado = 1
@@ -425,7 +425,7 @@ Public Class ProductoNuevo_DAO
                                     SQLCommand3.CommandTimeout = 100000000
                                     Resultado = Db.ExecuteNonQuery(SQLCommand3, Transaction)
                                 End If
-                                If Resultado = 1 Then
+                                If Resultado >= 1 Then
                                     Transaction.Commit()
                                     Return True
                                 End If
