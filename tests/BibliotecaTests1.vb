@@ -1970,6 +1970,19 @@ Public Class BibliotecaTests1
         Assert.Equal(2, grabadas("C3", "C4"))
     End Sub
 
+    ' Job 21: the cost-centre groups listed are the configured company's shop groups (Compra_Orden_DAO.ListarGrupo).
+    <Fact>
+    Public Sub Compra_Orden_DAO_ListarGrupo_lista_los_grupos_de_la_empresa()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idcc As Integer = azar.Next(100000, 999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO centrocosto_empresa_anio (idcentrocosto,idempresa,anio) VALUES (@c,@e,@a)", "@c", idcc, "@e", idempresa, "@a", Today.Year)
+        SqlServerStandIn.Ejecutar("INSERT INTO centrocosto (idcc,centro_costo,descripcion,flag_grupo_tienda) VALUES (@c,'G1','TIENDAS','S')", "@c", idcc)
+
+        Dim grupos As DataTable = Compra_Orden_DAO.ListarGrupo()
+
+        Assert.Equal({"G1"}, grupos.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("CENTRO_COSTO"))).ToArray())
+    End Sub
+
     ' Job 21: a product update keeps every purchase code of its list, not only the last one (Producto_DAO.ActualizaAnular).
     <Fact>
     Public Sub Producto_DAO_Actualiza_graba_todos_los_codigos_de_compra()

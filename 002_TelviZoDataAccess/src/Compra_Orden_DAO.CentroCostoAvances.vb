@@ -132,8 +132,8 @@ Partial Public Class Compra_Orden_DAO
         Dim dt As New DataTable
 
         sql = "select IDCC, CENTRO_COSTO, DESCRIPCION, CODIGO_ALTERNO, CENTRO_COSTO_PADRE, IDAUDITORIA, CODIGO_ESTADO" & _
-                " from CENTROCOSTO where IDCC =" & _
-                                ConfigurationManager.AppSettings(("idempresa")) & " AND FLAG_GRUPO_TIENDA='S'"
+                " from CENTROCOSTO where IDCC = (select idcentrocosto from centrocosto_empresa_anio where anio = year(getdate()) and idempresa=" & _
+                                ConfigurationManager.AppSettings(("idempresa")) & ") AND FLAG_GRUPO_TIENDA='S'"
 
         db = New SqlDatabase(General.Conexion)
         cmd = db.GetSqlStringCommand(sql)
