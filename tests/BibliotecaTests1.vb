@@ -1983,6 +1983,27 @@ Public Class BibliotecaTests1
         Assert.Equal({"G1"}, grupos.Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("CENTRO_COSTO"))).ToArray())
     End Sub
 
+    ' Job 21: the transfer headers and lines of an approved order are written in the caller's
+    ' transaction, so rolling it back leaves none of them (Pedidos_DAO.AgregarTransferencia).
+    <Fact>
+    Public Sub Pedidos_DAO_AgregarTransferencia_escribe_en_la_transaccion_recibida()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idpedido As Integer = azar.Next(100000, 999999)
+        Dim lineas As New DataTable
+        lineas.Columns.Add("idcategoria", GetType(Integer))
+        lineas.Columns.Add("codigo_producto", GetType(String))
+        lineas.Columns.Add("cantidad", GetType(Decimal))
+        lineas.Rows.Add(1, "P001", 2D)
+        Using cn As DbConnection = New SqlDatabase(General.Conexion()).CreateConnection()
+            cn.Open()
+            Dim trans As DbTransaction = cn.BeginTransaction()
+            Pedidos_DAO.AgregarTransferencia(New Pedidos_BE With {.IDPEDIDO = idpedido, .IDEMPRESA = idempresa, .IDLOCAL = 5, .IDINTERFACE_PEDIDO = 1}, lineas, trans, 1)
+            trans.Rollback()
+        End Using
+
+        Assert.Equal(0, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM reposiciones_cabecera WHERE idpedido=@p", "@p", idpedido)))
+    End Sub
+
     ' Job 21: a product update keeps every purchase code of its list, not only the last one (Producto_DAO.ActualizaAnular).
     <Fact>
     Public Sub Producto_DAO_Actualiza_graba_todos_los_codigos_de_compra()

@@ -137,7 +137,7 @@ Partial Public Class Pedidos_DAO
                     cont = cont + 1
                 Next
                 If cont > 0 Then
-                    idReposicion = Reposiciones_DAO.Nuevo_Cabecera(_Reposiciones_Cabecera_BE)
+                    idReposicion = Reposiciones_DAO.Nuevo_Cabecera(_Reposiciones_Cabecera_BE, transaction)
                 End If
 
                 If idReposicion <> 0 And cont > 0 Then
@@ -165,8 +165,8 @@ Partial Public Class Pedidos_DAO
                         Else
                             ' The collected lines still carry the previous idReposicion, so they must be
                             ' saved before Nuevo_Cabecera replaces it.
-                            resultado = Reposiciones_DAO.Nuevo_Detalle(detalles)
-                            idReposicion = Reposiciones_DAO.Nuevo_Cabecera(_Reposiciones_Cabecera_BE)
+                            resultado = Reposiciones_DAO.Nuevo_Detalle(detalles, transaction)
+                            idReposicion = Reposiciones_DAO.Nuevo_Cabecera(_Reposiciones_Cabecera_BE, transaction)
                             detalles.Clear()
                             _Reposiciones_Detalle_BE.IdReposicion = idReposicion
                             _Reposiciones_Detalle_BE.IdItem = 1
@@ -177,7 +177,7 @@ Partial Public Class Pedidos_DAO
                             _Reposiciones_Detalle_BE.Cantidad_Entregada = 0
                             _Reposiciones_Detalle_BE.Cantidad_Despachada = 0
                             detalles.Add(_Reposiciones_Detalle_BE)
-                            resultado = Reposiciones_DAO.Nuevo_Detalle(detalles)
+                            resultado = Reposiciones_DAO.Nuevo_Detalle(detalles, transaction)
                             detalles.Clear()
                             ' This row is already saved as item 1, so the next row in this
                             ' category becomes item 2.
@@ -186,7 +186,7 @@ Partial Public Class Pedidos_DAO
                     Next
 
                     If detalles.Count > 0 Then
-                        resultado = Reposiciones_DAO.Nuevo_Detalle(detalles)
+                        resultado = Reposiciones_DAO.Nuevo_Detalle(detalles, transaction)
                     End If
                 End If
             Next

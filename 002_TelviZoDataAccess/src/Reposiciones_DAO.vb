@@ -393,7 +393,7 @@ Public Class Reposiciones_DAO
         End Try
     End Function
 
-    Public Shared Function Nuevo_Cabecera(ByVal BE As ReposicionesCabecera_BE) As Integer
+    Public Shared Function Nuevo_Cabecera(ByVal BE As ReposicionesCabecera_BE, Optional ByVal transaccion As DbTransaction = Nothing) As Integer
         Dim db As New SqlDatabase(General.Conexion)
         Dim newId As Integer
         Dim sql As String = ""
@@ -401,13 +401,13 @@ Public Class Reposiciones_DAO
         Try
             Using Connection As DbConnection = db.CreateConnection
                 Connection.Open()
-                Dim transaction As DbTransaction = Connection.BeginTransaction
+                Dim transaction As DbTransaction = If(transaccion, Connection.BeginTransaction)
                 Try
                     sql = "select isnull(max(idreposicion),0)+1 from reposiciones_cabecera  "
                     Dim cmd As DbCommand = db.GetSqlStringCommand(sql)
 
                     cmd.CommandTimeout = 100000000
-                    newId = CType(db.ExecuteScalar(cmd), Integer)
+                    newId = CType(db.ExecuteScalar(cmd, transaction), Integer)
                     cmd.Dispose()
 
                     sql = "INSERT INTO reposiciones_cabecera (idreposicion,fecha_emision,fecha_vence,idalmacen_origen,idalmacen_destino,idlocal,flag_automatico,usuario_creacion,maquina_creacion,fecha_creacion,idtipo,codigo_estado,idauditoria,idempresa,idrequerimiento,idinterface,secuencia,glosa,idreposicion_origen,ubigeo_dinet,idpedido) " & _
@@ -423,14 +423,14 @@ Public Class Reposiciones_DAO
                     cmd.CommandTimeout = 100000000
 
                     If db.ExecuteNonQuery(cmd, transaction) = 1 Then
-                        transaction.Commit()
+                        If transaccion Is Nothing Then transaction.Commit()
                         Return newId
                     Else
-                        transaction.Rollback()
+                        If transaccion Is Nothing Then transaction.Rollback()
                         Return 0
                     End If
                 Catch ex As Exception
-                    transaction.Rollback()
+                    If transaccion Is Nothing Then transaction.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
             End Using
@@ -525,25 +525,25 @@ Public Class Reposiciones_DAO
         End Try
     End Function
 
-    Public Shared Function Nuevo_Detalle(ByVal listaDet As List(Of ReposicionesDetalle_BE)) As Boolean
+    Public Shared Function Nuevo_Detalle(ByVal listaDet As List(Of ReposicionesDetalle_BE), Optional ByVal transaccion As DbTransaction = Nothing) As Boolean
         Dim db As New SqlDatabase(General.Conexion)
         Try
             Using Connection As DbConnection = db.CreateConnection
                 Connection.Open()
-                Dim transaction As DbTransaction = Connection.BeginTransaction
+                Dim transaction As DbTransaction = If(transaccion, Connection.BeginTransaction)
                 Try
                     If listaDet.Count = 0 Then Exit Try
                     If Nuevo_DetalleListaTrx(listaDet, transaction) Then
-                        transaction.Commit()
+                        If transaccion Is Nothing Then transaction.Commit()
                         Return True
                     Else
                         MsgBox("ERROR")
-                        transaction.Rollback()
+                        If transaccion Is Nothing Then transaction.Rollback()
                         Return False
                     End If
                 Catch ex As Exception
                     MsgBox("ERROR")
-                    transaction.Rollback()
+                    If transaccion Is Nothing Then transaction.Rollback()
                     Throw New Exception(ex.Message)
                 End Try
             End Using
