@@ -121,22 +121,7 @@ Partial Public Class Compra_Orden_DAO
 
                                     For Each oDisDet As Compra_Orden_BE.DetalleBE.DetalleDistribucionBE In oDet.Distribuciones
                                         indice2 = indice2 + 1
-                                        strSQLdis = strSQLdis & "INSERT INTO compras_orden_detalle_distribucion (" & _
-                                                        "idorden,codigo_producto," & _
-                                                        "secuencia,fecha_entrega," & _
-                                                        "centro_costo," & _
-                                                        "partida," & _
-                                                        "idalmacen,idproyecto,cantidad_solicitada,idempresa,idcentrogestion" & _
-                                                        ") " & _
-                                                        "VALUES ('" & BE.IdOrden & "','" & SqlTexto(oDet.Codigo_Producto) & "'," & _
-                                                        "'" & oDisDet.Secuencia & "','" & Definiciones.MiFecha(oDisDet.Fecha_Entrega.Date) & "'," & _
-                                                        "" & IIf(Trim(oDisDet.Centro_Costo) = "", "NULL", "'" & SqlTexto(oDisDet.Centro_Costo) & "'") & "," & _
-                                                        "" & IIf(Trim(oDisDet.Partida) = "", "NULL", "'" & SqlTexto(oDisDet.Partida) & "'") & "," & _
-                                                        "" & IIf(oDisDet.IdAlmacen = 0, "NULL", "'" & oDisDet.IdAlmacen & "'") & "," & _
-                                                        "" & IIf(oDisDet.IdProyecto = 0, "NULL", "'" & oDisDet.IdProyecto & "'") & "," & _
-                                                        "'" & oDisDet.Cantidad_Solicitada & "'," & _
-                                                        "" & IIf(oDisDet.IdAlmacen = 0, "NULL", "'" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "'") & "," & _
-                                                        "" & IIf(oDisDet.IdCentroGestion = "", "NULL", "'" & SqlTexto(oDisDet.IdCentroGestion) & "'") & "); "
+                                        strSQLdis = strSQLdis & InsertDistribucion(BE.IdOrden, oDet.Codigo_Producto, oDisDet)
                                     Next
                                 Next oDet
 

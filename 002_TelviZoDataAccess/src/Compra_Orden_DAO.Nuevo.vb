@@ -12,6 +12,26 @@ Partial Public Class Compra_Orden_DAO
         Return ("" & valor).Replace("'", "''")
     End Function
 
+    ''' <summary>The insert of one line distribution of an order, as Nuevo and Actualiza write it.</summary>
+    Private Shared Function InsertDistribucion(ByVal idorden As Integer, ByVal codigo_producto As String, ByVal rowDist As Compra_Orden_BE.DetalleBE.DetalleDistribucionBE) As String
+        Return "INSERT INTO compras_orden_detalle_distribucion " & _
+            "(idorden,codigo_producto," & _
+            "secuencia,fecha_entrega," & _
+            "centro_costo," & _
+            "partida," & _
+            "idalmacen,idproyecto,cantidad_solicitada,idempresa,idcentrogestion" & _
+            ") " & _
+            "VALUES ('" & idorden & "','" & SqlTexto(codigo_producto) & "'," & _
+            "'" & SqlTexto(rowDist.Secuencia) & "','" & Definiciones.MiFecha(rowDist.Fecha_Entrega.Date) & "'," & _
+            "" & IIf(Trim(rowDist.Centro_Costo) = "", "NULL", "'" & SqlTexto(rowDist.Centro_Costo) & "'") & "," & _
+            "" & IIf(Trim(rowDist.Partida) = "", "NULL", "'" & SqlTexto(rowDist.Partida) & "'") & "," & _
+            "" & IIf(rowDist.IdAlmacen = 0, "NULL", "'" & rowDist.IdAlmacen & "'") & "," & _
+            "" & IIf(rowDist.IdProyecto = 0, "NULL", "'" & rowDist.IdProyecto & "'") & "," & _
+            "'" & rowDist.Cantidad_Solicitada & "'," & _
+            "" & IIf(rowDist.IdAlmacen = 0, "NULL", "'" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "'") & "," & _
+            "" & IIf(rowDist.IdCentroGestion = "", "NULL", "'" & SqlTexto(rowDist.IdCentroGestion) & "'") & "); "
+    End Function
+
     Public Shared Function Nuevo(ByVal BE As Compra_Orden_BE, Optional ByVal TBCC As DataTable = Nothing, Optional ByVal BEAdjuntar As Adjuntar_BE = Nothing) As Integer
         Dim db As New SqlDatabase(General.Conexion)
         Dim cmd As DbCommand
@@ -134,22 +154,7 @@ Partial Public Class Compra_Orden_DAO
 
                                     For Each rowDist As Compra_Orden_BE.DetalleBE.DetalleDistribucionBE In row.Distribuciones
                                         OrdenDist += 1
-                                        sqlDistribucion = sqlDistribucion & "INSERT INTO compras_orden_detalle_distribucion " & _
-                                        "(idorden,codigo_producto," & _
-                                        "secuencia,fecha_entrega," & _
-                                        "centro_costo," & _
-                                        "partida," & _
-                                        "idalmacen,idproyecto,cantidad_solicitada,idempresa,idcentrogestion" & _
-                                        ") " & _
-                                        "VALUES ('" & idorden & "','" & SqlTexto(row.Codigo_Producto) & "'," & _
-                                        "'" & SqlTexto(rowDist.Secuencia) & "','" & Definiciones.MiFecha(rowDist.Fecha_Entrega.Date) & "'," & _
-                                        "" & IIf(Trim(rowDist.Centro_Costo) = "", "NULL", "'" & SqlTexto(rowDist.Centro_Costo) & "'") & "," & _
-                                        "" & IIf(Trim(rowDist.Partida) = "", "NULL", "'" & SqlTexto(rowDist.Partida) & "'") & "," & _
-                                        "" & IIf(rowDist.IdAlmacen = 0, "NULL", "'" & rowDist.IdAlmacen & "'") & "," & _
-                                        "" & IIf(rowDist.IdProyecto = 0, "NULL", "'" & rowDist.IdProyecto & "'") & "," & _
-                                        "'" & rowDist.Cantidad_Solicitada & "'," & _
-                                        "" & IIf(rowDist.IdAlmacen = 0, "NULL", "'" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & "'") & "," & _
-                                        "" & IIf(rowDist.IdCentroGestion = "", "NULL", "'" & SqlTexto(rowDist.IdCentroGestion) & "'") & "); "
+                                        sqlDistribucion = sqlDistribucion & InsertDistribucion(idorden, row.Codigo_Producto, rowDist)
                                     Next
 
                                 Next
