@@ -219,6 +219,22 @@ Public Class BibliotecaTests2
         Assert.Equal(nueva, CInt(SqlServerStandIn.Ejecutar("SELECT iddistribucion FROM cabecera_kardex WHERE idkardex=@k", "@k", kardex)))
     End Sub
 
+    ' Job 25: printing the settlement of an order that is not a delivery round lists its documents
+    ' followed by the collections made on them.
+    <Fact>
+    Public Sub OrdenDistribucion_DAO_LiquidacionVentaPrint_con_reparto_N_lista_documentos_y_cobranzas()
+        Dim od As Integer = Clave()
+        Dim transaccion As Integer = CInt(SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento (idempresa,codigo_documento,numero_serie,numero_documento,fecha_documento,nombre,codigo_estado,codigo_forpag,iddistribucion) " &
+                                          "VALUES (1,'001',1,@n,@f,'CLIENTE UNO','01','002',@d); SELECT CAST(SCOPE_IDENTITY() AS int)", "@n", Clave(), "@f", New Date(2031, 7, 4), "@d", od))
+        SqlServerStandIn.Ejecutar("INSERT INTO detalle_documento (idtransaccion,secuencia,codigo_producto,cantidad,precio_unitario,importe_total) VALUES (@t,1,@p,2,10,20)", "@t", transaccion, "@p", "P" & Clave())
+        SqlServerStandIn.Ejecutar("INSERT INTO movimiento_documento (idtransaccion,movimiento,fecha,importe,documento_referencia,codigo_estado,iddistribucion,idempresa) VALUES (@t,1,@f,20,'0001','01',@d,1)", "@t", transaccion, "@f", New Date(2031, 7, 5), "@d", od)
+
+        Dim tabla As DataTable = OrdenDistribucion_DAO.LiquidacionVentaPrint(od, "N")
+
+        Assert.Equal(2, tabla.Rows.Count)
+        Assert.Equal(20D, CDec(tabla.Rows(1)("importe_cobranza")))
+    End Sub
+
     Private Shared Function NuevoCheque() As Integer
         Return CInt(SqlServerStandIn.Ejecutar("INSERT INTO cheques_recibidos (idempresa,banco,importe,codigo_moneda,flag_transferido) VALUES (1,'BANCO DEL CLIENTE',500,'01','N'); " &
                                               "SELECT CAST(SCOPE_IDENTITY() AS int)"))

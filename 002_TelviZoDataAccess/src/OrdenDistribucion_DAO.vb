@@ -921,7 +921,7 @@ Public Class OrdenDistribucion_DAO
             " left join cabecera_documento b on a.idtransaccion=b.idtransaccion " & _
             " where a.codigo_estado<>'05' and  a.iddistribucion=" & iddistribucion & " and a.idempresa=" & System.Configuration.ConfigurationManager.AppSettings("idempresa") & _
             " group by a.idtransaccion,a.fecha,a.documento_referencia,b.nombre" & ")" & _
-             " order by a.fecha_documento,a.numero_documento,d.codigo_producto asc "
+             " order by fecha_emision,numero_documento,codigo_producto asc "
         End If
 
         Dim db As New SqlDatabase(General.Conexion)
