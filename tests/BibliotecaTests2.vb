@@ -235,6 +235,25 @@ Public Class BibliotecaTests2
         Assert.Equal(20D, CDec(tabla.Rows(1)("importe_cobranza")))
     End Sub
 
+    ' Job 25: the detailed settlement of an order counts only its documents that are not annulled.
+    <Fact>
+    Public Sub OrdenDistribucion_DAO_liquidacionRepartoDetallado_no_suma_los_documentos_anulados()
+        Dim od As Integer = Clave()
+        Dim producto As String = "P" & Clave()
+        For Each documento In {New With {.estado = "01", .cantidad = 2D}, New With {.estado = "05", .cantidad = 5D}}
+            Dim transaccion As Integer = CInt(SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento (idempresa,codigo_documento,numero_serie,numero_documento,fecha_documento,nombre,codigo_estado,codigo_forpag,iddistribucion) " &
+                                              "VALUES (1,'001',1,@n,@f,'CLIENTE UNO',@e,'001',@d); SELECT CAST(SCOPE_IDENTITY() AS int)", "@n", Clave(), "@f", New Date(2031, 7, 4), "@e", documento.estado, "@d", od))
+            SqlServerStandIn.Ejecutar("INSERT INTO detalle_documento (idtransaccion,secuencia,codigo_producto,cantidad,precio_unitario,importe_total) VALUES (@t,1,@p,@c,10,@i)",
+                                      "@t", transaccion, "@p", producto, "@c", documento.cantidad, "@i", documento.cantidad * 10D)
+        Next
+
+        Dim tabla As DataTable = OrdenDistribucion_DAO.liquidacionRepartoDetallado(od)
+
+        Assert.Equal(1, tabla.Rows.Count)
+        Assert.Equal(2D, CDec(tabla.Rows(0)("cantidad_contado")))
+        Assert.Equal(20D, CDec(tabla.Rows(0)("importe_contado")))
+    End Sub
+
     Private Shared Function NuevoCheque() As Integer
         Return CInt(SqlServerStandIn.Ejecutar("INSERT INTO cheques_recibidos (idempresa,banco,importe,codigo_moneda,flag_transferido) VALUES (1,'BANCO DEL CLIENTE',500,'01','N'); " &
                                               "SELECT CAST(SCOPE_IDENTITY() AS int)"))
