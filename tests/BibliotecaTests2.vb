@@ -254,6 +254,29 @@ Public Class BibliotecaTests2
         Assert.Equal(20D, CDec(tabla.Rows(0)("importe_contado")))
     End Sub
 
+    ' Job 25: the daily cash summary of a past date gives each salesman the advances of that date's
+    ' year, not those of other years.
+    <Fact>
+    Public Sub OrdenDistribucion_DAO_resumenLiquidacionCajaDiario_da_los_adelantos_del_anio_de_la_fecha()
+        Dim vendedor As Integer = Clave()
+        Dim documento As String = "D" & Clave()
+        Dim fecha As New Date(2019, 3, Clave(1, 29))
+        Dim cuenta As String = "C" & Clave(10, 99)
+        Dim banco As String = "B" & Clave(10, 99)
+        SqlServerStandIn.Ejecutar("INSERT INTO clientes_vendedores (idvendedor,vendedor,documento_identidad) VALUES (@v,@n,@i)", "@v", vendedor, "@n", "VENDEDOR " & vendedor, "@i", documento)
+        SqlServerStandIn.Ejecutar("INSERT INTO inventarios_orden_distribucion_cabecera (iddistribucion,idempresa,idvendedor,fecha_liquidacion,total_efectivo,total_noefectivo,por_rendir,cuenta_banco,codigo_banco) " &
+                                  "VALUES (@d,1,@v,@f,100,0,0,@c,@b)", "@d", Clave(), "@v", vendedor, "@f", fecha, "@c", cuenta, "@b", banco)
+        For Each adelanto In {New With {.fecha = New Date(2019, 1, 10), .importe = 300D}, New With {.fecha = New Date(2020, 1, 10), .importe = 50D}}
+            Dim voucher As Integer = Clave()
+            SqlServerStandIn.Ejecutar("INSERT INTO cabecera_voucher (idvoucher,idempresa,anio,mes,fecha,anulado) VALUES (@id,1,@a,1,@f,'N')", "@id", voucher, "@a", adelanto.fecha.Year, "@f", adelanto.fecha)
+            SqlServerStandIn.Ejecutar("INSERT INTO detalle_voucher (idvoucher,secuencia,cuenta,analitico,dh,importe_soles) VALUES (@id,1,'122',@i,'H',@m)", "@id", voucher, "@i", documento, "@m", adelanto.importe)
+        Next
+
+        Dim fila As DataRow = OrdenDistribucion_DAO.resumenLiquidacionCajaDiario(fecha, banco, cuenta).Select("vendedor = 'VENDEDOR " & vendedor & "'")(0)
+
+        Assert.Equal(300D, CDec(fila("ADELANTOS")))
+    End Sub
+
     Private Shared Function NuevoCheque() As Integer
         Return CInt(SqlServerStandIn.Ejecutar("INSERT INTO cheques_recibidos (idempresa,banco,importe,codigo_moneda,flag_transferido) VALUES (1,'BANCO DEL CLIENTE',500,'01','N'); " &
                                               "SELECT CAST(SCOPE_IDENTITY() AS int)"))

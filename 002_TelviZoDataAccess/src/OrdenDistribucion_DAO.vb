@@ -1466,7 +1466,7 @@ Public Class OrdenDistribucion_DAO
                               ",REGULARIZACION=por_rendir " & _
                               ",ADELANTOS=(select saldo=((sum(importe_soles * case when bx.DH='D' then 1 else -1 end))*-1) " & _
                               "from cabecera_voucher ax inner join detalle_voucher bx on ax.idvoucher = bx.idvoucher " & _
-                              "where year(getdate())='" & fecha.Year & "' and cuenta='122' and analitico=a.DOCUMENTO_IDENTIDAD and anulado='N')" & _
+                              "where ax.anio=@4 and cuenta='122' and analitico=a.DOCUMENTO_IDENTIDAD and anulado='N')" & _
                               " from clientes_vendedores a with (nolock)  " & _
                               "left join inventarios_orden_distribucion_cabecera b with (nolock) on a.idvendedor=b.idvendedor" & _
                               " where b.fecha_liquidacion=@1 and cuenta_banco=@2 and codigo_banco=@3"
@@ -1483,6 +1483,9 @@ Public Class OrdenDistribucion_DAO
 
         oCmd.Parameters.Add(New SqlClient.SqlParameter("@3", SqlDbType.VarChar))
         oCmd.Parameters("@3").Value = codigo_banco
+
+        oCmd.Parameters.Add(New SqlClient.SqlParameter("@4", SqlDbType.Int))
+        oCmd.Parameters("@4").Value = fecha.Year
 
 
         Try
