@@ -1112,7 +1112,7 @@ Public Class OrdenDistribucion_DAO
                         If Auditoria_DAO.Nuevo_Movimientos(be.Idauditoria, 2, "INGRESO A CAJA", tr) Then
 
                             'CREO EL VOUCHER
-                            Voucher_DAO.Nuevo(BEVou, tr)
+                            be.Idvoucher_liquidacion = Voucher_DAO.Nuevo(BEVou, tr)
 
                             'AGREGO MOVIMIENTOS
 
@@ -1129,6 +1129,7 @@ Public Class OrdenDistribucion_DAO
                                     "' ,caja=@caja" & _
                                     " ,codigo_banco=@codigo_banco" & _
                                     " ,cuenta_banco=@cuenta_banco" & _
+                                    " ,idvoucher_liquidacion=@idvoucher_liquidacion" & _
                                     " where iddistribucion=" & be.Iddistribucion
 
 
@@ -1137,6 +1138,7 @@ Public Class OrdenDistribucion_DAO
                                 db.AddInParameter(oCmd, "@caja", DbType.String, If(be.Caja, ""))
                                 db.AddInParameter(oCmd, "@codigo_banco", DbType.String, If(be.Codigo_banco, ""))
                                 db.AddInParameter(oCmd, "@cuenta_banco", DbType.String, If(be.Cuenta_banco, ""))
+                                db.AddInParameter(oCmd, "@idvoucher_liquidacion", DbType.Int32, be.Idvoucher_liquidacion)
 
                                 If db.ExecuteNonQuery(oCmd, tr) = 1 Then
 
