@@ -2350,6 +2350,25 @@ Public Class BibliotecaTests1
         Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM M_PERSONAS_LOCALES WHERE idpersona=@p", "@p", idpersona)))
     End Sub
 
+    ' Job 23: a new client with two sales channels is written with both, and the channels of the
+    ' person whose id the entity still carries stay as they were (Persona_DAO.NuevaPersona).
+    <Fact>
+    Public Sub Persona_DAO_Nuevo_graba_todos_los_canales_de_venta_del_cliente()
+        Dim otra As Integer = azar.Next(900000000, 999999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO m_personas_clientes_canal_venta (idpersona,idcanal,flag_requiere_ubigeo) VALUES (@p,9,'N')", "@p", otra)
+        Dim persona As New Persona_BE With {.IdPersona = otra, .Persona = "Paz Rojas Eva", .Abreviado = "EVA", .Apellido_Paterno = "Paz", .Apellido_Materno = "Rojas",
+            .Nombres = "Eva", .Flag_PNatural = "S", .Tipo_Identidad = "01", .Numero_Identidad = CStr(azar.Next(10000000, 99999999)), .Direccion = "JR. LUNA 7",
+            .Direccion_entrega = "Jr. Luna 7", .Codigo_Estado = "01", .Flag_Multiple = "N", .Flag_Extranjero = "N", .Ubigeo = "", .Cumpleanio = "",
+            .idzona = "0", .idarea = "0", .idmodulo = "0", .flag_mailing = "S", .Contactos = New List(Of Persona_BE.ContactoBE),
+            .CanalVenta = New List(Of Persona_BE.ClienteCanalVenta) From {New Persona_BE.ClienteCanalVenta With {.Idcanal = 1, .flag_requiere_ubigeo = "N"}, New Persona_BE.ClienteCanalVenta With {.Idcanal = 2, .Idlista = 3, .flag_requiere_ubigeo = "S"}}}
+
+        Dim idpersona As Integer = Persona_DAO.Nuevo(persona, 1)
+
+        Assert.True(idpersona > 0)
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM m_personas_clientes_canal_venta WHERE idpersona=@p AND idcanal IN (1,2)", "@p", idpersona)))
+        Assert.Equal(1, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM m_personas_clientes_canal_venta WHERE idpersona=@p", "@p", otra)))
+    End Sub
+
     ' Job 32: a program updated with one course added next to an unchanged one keeps both (Programa_DAO).
     <Fact>
     Public Sub Programa_DAO_Actualiza_agrega_un_curso_junto_a_uno_sin_cambios()

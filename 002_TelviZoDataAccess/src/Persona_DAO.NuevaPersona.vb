@@ -8,7 +8,7 @@ Partial Public Class Persona_DAO
     Public Shared Function Nuevo(ByVal BE As Persona_BE, ByVal Tipo_Persona As Integer) As Integer
         Dim strSQLString As String
         Dim db As New SqlDatabase(General.Conexion())
-        Dim sSQL_Locales As String, sSQL_Contactos As String, sSQL_CuentasBancos As String, sSQL_Legal As String, sSQL_Proveedores As String, SQL_Afiliado As String, sSQL_clienteVendedores As String, sSQL_delClienteCanal As String
+        Dim sSQL_Locales As String, sSQL_Contactos As String, sSQL_CuentasBancos As String, sSQL_Legal As String, sSQL_Proveedores As String, SQL_Afiliado As String, sSQL_clienteVendedores As String, sSQL_delClienteCanal As String, sSQL_ClienteCanal As String
         Dim Proveedor As New Persona_BE.ProveedorBE()
         Dim afiliado As New Persona_BE.AfiliadoBE()
         Dim Legal As New Persona_BE.LegalBE()
@@ -196,18 +196,18 @@ Partial Public Class Persona_DAO
                         If Not IsNothing(BE.CanalVenta) Then
                             For Each cliente_canalventa In BE.CanalVenta
                                 If (cliente_canalventa.Idcanal <> 0) Then
-                                    sSQL_delClienteCanal = "delete from m_personas_clientes_canal_venta where idpersona=" & BE.IdPersona
+                                    sSQL_delClienteCanal = "delete from m_personas_clientes_canal_venta where idpersona=" & idpersona
                                     dbCommandCanalVenta = db.GetSqlStringCommand(sSQL_delClienteCanal)
                                     dbCommandCanalVenta.CommandTimeout = 100000000
                                     db.ExecuteNonQuery(dbCommandCanalVenta, trans)
                                     sSQL_delClienteCanal = ""
                                     dbCommandCanalVenta.Dispose()
-                                    sSQL_delClienteCanal = "insert into m_personas_clientes_canal_venta (idpersona,idcanal,idlista,idprecio,flag_requiere_ubigeo ) values(" & idpersona & "," & cliente_canalventa.Idcanal & "," & IIf(cliente_canalventa.Idlista = 0, "NULL", cliente_canalventa.Idlista) & "," & IIf(cliente_canalventa.Idprecio = 0, "NULL", cliente_canalventa.Idprecio) & ",'" & cliente_canalventa.flag_requiere_ubigeo & "')"
+                                    sSQL_ClienteCanal = sSQL_ClienteCanal & "insert into m_personas_clientes_canal_venta (idpersona,idcanal,idlista,idprecio,flag_requiere_ubigeo ) values(" & idpersona & "," & cliente_canalventa.Idcanal & "," & IIf(cliente_canalventa.Idlista = 0, "NULL", cliente_canalventa.Idlista) & "," & IIf(cliente_canalventa.Idprecio = 0, "NULL", cliente_canalventa.Idprecio) & ",'" & cliente_canalventa.flag_requiere_ubigeo & "'); "
                                 End If
                             Next
                         End If
-                        If sSQL_delClienteCanal <> "" Then
-                            dbCommandCanalVenta = db.GetSqlStringCommand(sSQL_delClienteCanal)
+                        If sSQL_ClienteCanal <> "" Then
+                            dbCommandCanalVenta = db.GetSqlStringCommand(sSQL_ClienteCanal)
                             dbCommandCanalVenta.CommandTimeout = 100000000
                             db.ExecuteNonQuery(dbCommandCanalVenta, trans)
                         End If
