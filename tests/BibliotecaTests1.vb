@@ -1942,6 +1942,26 @@ Public Class BibliotecaTests1
         Assert.Equal(94D, CDec(dao.analisisSeparaciones().Select("idseparacion=" & id)(0)("disponible")))
     End Sub
 
+    ' Job 21: a reservation dispatched by two movements, one of them annulled, counts only the
+    ' live movement's quantity as attended (Separaciones_DAO.analisisSeparaciones).
+    <Fact>
+    Public Sub Separaciones_DAO_analisisSeparaciones_no_cuenta_el_despacho_anulado()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim codigo As String = "SA" & azar.Next(100000, 999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO productos (codigo_producto,producto,codigo_estado) VALUES (@c,'POLO','01')", "@c", codigo)
+        Dim dao As New Separaciones_DAO
+        Dim id As Integer = dao.nuevo(New Separaciones_BE With {.FECHA = Today, .IDALMACEN = 7, .GLOSA = "SEPARACION", .Responsable = "PRUEBAS",
+            .Detalles = New List(Of Separaciones_BE.DetallesBE) From {New Separaciones_BE.DetallesBE With {.Codigo_producto = codigo, .Cantidad = 10D}}})
+        For Each despacho In {New With {.Estado = "01", .Cantidad = 3D}, New With {.Estado = "05", .Cantidad = 4D}}
+            Dim idkardex As Integer = CInt(SqlServerStandIn.Ejecutar("INSERT INTO cabecera_kardex (idempresa,idalmacen,codigo_documento,numero_serie,numero_documento,codigo_estado) " &
+                "VALUES (@e,7,'005',1,1,@s); SELECT CAST(SCOPE_IDENTITY() AS int)", "@e", idempresa, "@s", despacho.Estado))
+            SqlServerStandIn.Ejecutar("INSERT INTO detalle_kardex (idkardex,secuencia,codigo_producto,cantidad) VALUES (@k,1,@c,@q)", "@k", idkardex, "@c", codigo, "@q", despacho.Cantidad)
+            SqlServerStandIn.Ejecutar("INSERT INTO separaciones_despacho (idkardex,idseparacion,codigo_producto,cantidad_despacho) VALUES (@k,@s,@c,@q)", "@k", idkardex, "@s", id, "@c", codigo, "@q", despacho.Cantidad)
+        Next
+
+        Assert.Equal(3D, CDec(dao.analisisSeparaciones().Select("idseparacion=" & id)(0)("cantidad_atendida")))
+    End Sub
+
     ' Job 21: a new product without bottle or box code keeps both codes NULL (ProductoNuevo_DAO.Nuevo).
     <Fact>
     Public Sub ProductoNuevo_DAO_Nuevo_sin_botella_ni_caja_las_deja_en_NULL()

@@ -585,8 +585,8 @@ Public Class Separaciones_DAO
          ",cantidad_devuelta=isnull((select sum(cantidad_devuelta) from separaciones_devolucion x2 where x2.idseparacion=a.idseparacion and x2.codigo_producto=f.codigo_producto),0) " &
          ",cantidad_atendida=(select  sum(r.cantidad)  " &
          "             	   from  detalle_kardex r " &
-         "		               left join cabecera_kardex j on r.idkardex=j.idkardex and j.codigo_estado<>'05' " &
-         "		               where r.CODIGO_PRODUCTO = f.CODIGO_PRODUCTO  and  r.idkardex  in (select distinct idkardex from SEPARACIONES_DESPACHO where idseparacion = a.IDSEPARACION ))" &
+         "		               left join cabecera_kardex j on r.idkardex=j.idkardex " &
+         "		               where r.CODIGO_PRODUCTO = f.CODIGO_PRODUCTO  and j.codigo_estado<>'05' and  r.idkardex  in (select distinct idkardex from SEPARACIONES_DESPACHO where idseparacion = a.IDSEPARACION ))" &
          ",documento=( select top 1 case when CODIGO_DOCUMENTO='005' then 'GR' else 'PS' end+ ' ' +  dbo.formatnum(numero_serie,'000') +'-'+ dbo.formatnum(numero_documento,'000000') from cabecera_kardex where idkardex =(select distinct top 1   x.idkardex from SEPARACIONES_DESPACHO x where idseparacion = a.IDSEPARACION)) from separaciones_cabecera a " &
          "left join m_estados b on a.codigo_estado=b.codigo_estado " &
          "left join separaciones_detalle f on  a.idseparacion = f.idseparacion " &
