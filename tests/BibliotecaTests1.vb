@@ -1775,6 +1775,17 @@ Public Class BibliotecaTests1
         Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM m_personas_contacto WHERE idpersona=@p", "@p", idpersona)))
     End Sub
 
+    ' Job 23: editing a client with two sales channels keeps both (Persona_DAO.Actualiza).
+    <Fact>
+    Public Sub Persona_DAO_Actualiza_graba_todos_los_canales_de_venta_del_cliente()
+        Dim persona As Persona_BE = Persona_DAO.Obtener(NuevoCliente())
+        persona.Contactos = Nothing
+        persona.CanalVenta = New List(Of Persona_BE.ClienteCanalVenta) From {New Persona_BE.ClienteCanalVenta With {.Idcanal = 1, .flag_requiere_ubigeo = "N"}, New Persona_BE.ClienteCanalVenta With {.Idcanal = 2, .Idlista = 3, .flag_requiere_ubigeo = "S"}}
+
+        Assert.True(Persona_DAO.Actualiza(persona, 1))
+        Assert.Equal(2, CInt(SqlServerStandIn.Ejecutar("SELECT COUNT(*) FROM m_personas_clientes_canal_venta WHERE idpersona=@p", "@p", persona.IdPersona)))
+    End Sub
+
     ' Job 23: a person without birth date or birthday is saved and read back (Persona_DAO.ActualizaHDDatosClienteYAnular, .ObtenerPersona).
     <Fact>
     Public Sub Persona_DAO_Actualiza_HD_sin_fecha_de_nacimiento()

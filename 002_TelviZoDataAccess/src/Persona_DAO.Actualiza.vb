@@ -352,14 +352,13 @@ Partial Public Class Persona_DAO
                             it = BE.CanalVenta.GetEnumerator
                             Do While (it.MoveNext())
                                 oCanal = CType(it.Current, Persona_BE.ClienteCanalVenta)
-                                pCanalVenta.Clear()
-                                sSQL_Delete_Canal_Venta = _
+                                sSQL_Delete_Canal_Venta = sSQL_Delete_Canal_Venta & _
                                     "insert into m_personas_clientes_canal_venta (idpersona,idcanal,idlista,idprecio,flag_requiere_ubigeo ) " & _
                                     "values(" & ParametroSQL(pCanalVenta, BE.IdPersona) & "," & ParametroSQL(pCanalVenta, oCanal.Idcanal) & "," & _
                                     ParametroSQL(pCanalVenta, IIf(oCanal.Idlista = 0, DBNull.Value, oCanal.Idlista)) & "," & _
                                     ParametroSQL(pCanalVenta, IIf(oCanal.Idprecio = 0, DBNull.Value, oCanal.Idprecio)) & "," & _
                                     ParametroSQL(pCanalVenta, oCanal.flag_requiere_ubigeo) & _
-                                    ")"
+                                    "); "
                             Loop
                         End If
 
