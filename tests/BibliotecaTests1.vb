@@ -1357,6 +1357,23 @@ Public Class BibliotecaTests1
         Assert.Equal(4, General.ListaDetMQ.Single(Function(d) d.codigo_producto = producto).cantidad)
     End Sub
 
+    ' Job 20: a guide renumbered on a series that has no row is reported as not saved and keeps its
+    ' number; on a series at 41 it takes 42 and the series moves to 42.
+    <Fact>
+    Public Sub Kardex_DAO_ActualizaCabecera_sin_serie_no_renumera_la_guia()
+        Dim idempresa As Integer = NuevaEmpresa()
+        Dim idtransaccion As Integer = azar.Next(100000000, 999999999)
+        SqlServerStandIn.Ejecutar("INSERT INTO cabecera_kardex (idempresa,idtransaccion,codigo_documento,numero_serie,numero_documento) VALUES (@e,@t,'005',3,7)", "@e", idempresa, "@t", idtransaccion)
+
+        Assert.False(Kardex_DAO.ActualizaCabecera(idtransaccion, 1, "GUIA", 0, 3))
+        Assert.Equal(7, CInt(SqlServerStandIn.Ejecutar("SELECT numero_documento FROM cabecera_kardex WHERE idtransaccion=@t", "@t", idtransaccion)))
+
+        SqlServerStandIn.Ejecutar("INSERT INTO documentos_series (idempresa,idsucursal,codigo_documento,numero_serie,numero_actual,codigo_estado) VALUES (@e,1,'005',3,41,'01')", "@e", idempresa)
+        Assert.True(Kardex_DAO.ActualizaCabecera(idtransaccion, 1, "GUIA", 0, 3))
+        Assert.Equal(42, CInt(SqlServerStandIn.Ejecutar("SELECT numero_documento FROM cabecera_kardex WHERE idtransaccion=@t", "@t", idtransaccion)))
+        Assert.Equal(42, CInt(SqlServerStandIn.Ejecutar("SELECT numero_actual FROM documentos_series WHERE idempresa=@e AND codigo_documento='005'", "@e", idempresa)))
+    End Sub
+
     ' Job 22: a consignment settlement from the 15th to the 28th, entered on a day-first machine,
     ' keeps its dates.
     <Fact>

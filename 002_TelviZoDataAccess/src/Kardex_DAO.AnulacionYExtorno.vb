@@ -215,7 +215,7 @@ Partial Public Class Kardex_DAO
     ''' This assigns the next number of document '005' in the given series to every header with
     ''' this idtransaccion, then saves that number back to the series. For example, if the
     ''' series shows 41, the header gets 42 and the series is set to 42. If no series row
-    ''' exists, the number is 1.
+    ''' exists, the number is 1, the series update finds no row, and nothing is saved.
     ''' </summary>
     Public Shared Function ActualizaCabecera(ByVal idtransaccion As Integer, ByVal idalmacen As Integer, ByVal glosa As String, ByVal idtransportista As Integer, ByVal numero_serie As Integer) As Boolean
         Dim db As New Sql.SqlDatabase(BusinessEntities.General.Conexion)
@@ -227,9 +227,14 @@ Partial Public Class Kardex_DAO
         Dim dt As New DataTable
         Dim numero_actual As Integer
         Dim ar As Integer
+        Dim cn As Common.DbConnection = Nothing
+        Dim tx As Common.DbTransaction = Nothing
         Try
+            cn = db.CreateConnection()
+            cn.Open()
+            tx = cn.BeginTransaction
 
-            dt = SeriesDocumento_DAO.buscaCorrelativoPorDocumentoPorSerie("005", numero_serie, 0)
+            dt = SeriesDocumento_DAO.buscaCorrelativoPorDocumentoPorSerie("005", numero_serie, 0, tx)
 
             If dt.Rows.Count > 0 Then
                 numero_actual = dt.Rows(0).Item("numero_actual") + 1
@@ -255,13 +260,13 @@ Partial Public Class Kardex_DAO
             cmd.Parameters("@6").Value = ConfigurationManager.AppSettings("usuario_id")
             cmd.Parameters.Add(New SqlParameter("@7", SqlDbType.VarChar))
             cmd.Parameters("@7").Value = BusinessEntities.Definiciones.Maquina
-            ' This update and the series update run without a shared transaction.
-            resultado = db.ExecuteNonQuery(cmd)
+            ' This update and the series update run in one transaction with the locked series
+            ' read, so two saves of the same series cannot take the same number.
+            resultado = db.ExecuteNonQuery(cmd, tx)
 
 
-            ' Execution continues only when exactly one header row matched. If more rows
-            ' matched, they keep the new number but the series is not advanced and the result
-            ' is False.
+            ' Execution continues only when exactly one header row matched. Otherwise the
+            ' result is False and the header update is rolled back.
             If resultado = 1 Then
                 ar = Almacen_DAO.Obtener_IdAuditoria(idalmacen)
 
@@ -277,19 +282,24 @@ Partial Public Class Kardex_DAO
                 cmd.Parameters("@idempresa").Value = If(ConfigurationManager.AppSettings("idempresa"), "")
                 cmd.Parameters.Add(New SqlParameter("@idsucursal", SqlDbType.VarChar))
                 cmd.Parameters("@idsucursal").Value = If(ConfigurationManager.AppSettings("idsucursal"), "")
-                resultado = db.ExecuteNonQuery(cmd)
+                resultado = db.ExecuteNonQuery(cmd, tx)
 
-                ' Success requires exactly one series row to be updated.
+                ' Success requires exactly one series row to be updated; otherwise both updates
+                ' are rolled back.
                 If resultado = 1 Then
                     res = True
                 End If
             Else
                 res = False
             End If
+            If res Then tx.Commit() Else tx.Rollback()
 
 
         Catch ex As Exception
+            If tx IsNot Nothing AndAlso tx.Connection IsNot Nothing Then tx.Rollback()
             Throw New Exception(ex.Message)
+        Finally
+            If Not cn Is Nothing Then cn.Dispose()
         End Try
         Return res
 
