@@ -842,6 +842,38 @@ Public Class BibliotecaTests1
         Assert.Equal("VENTA", SqlServerStandIn.Ejecutar("SELECT glosa FROM cabecera_documento WHERE idtransaccion = @i", "@i", id))
     End Sub
 
+    ' Documento_Transaccion_DAO.Nuevo_Online_EC: a sale of two consignment products of two
+    ' consignors enters each product under its own consignor.
+    <Fact>
+    Public Sub Documento_Transaccion_DAO_Nuevo_Online_EC_ingresa_cada_consignacion_a_su_consignador()
+        Dim documento As Documento_Transaccion_BE = NuevoDocumentoTransaccion(2)
+        Dim clave As Integer = azar.Next(100000, 999999)
+        Dim sucursal As Integer = clave, almacen As Integer = clave + 1
+        SqlServerStandIn.Ejecutar("INSERT INTO m_sucursales (idsucursal,flag_consignacion,idalmacen_consignacion) VALUES (@s,'S',@a)", "@s", sucursal, "@a", almacen)
+        Dim kardex As New Kardex_BE With {.IdAlmacen = almacen + 1, .Glosa = "SALIDA POR VENTA", .Fecha = Today, .Codigo_Moneda = "01", .Numero_Serie = "1",
+            .Nombre = "CLIENTE", .Detalles = New List(Of Kardex_BE.DetalleBE)}
+        For i As Integer = 1 To 2
+            Dim producto As String = "CG" & clave & i
+            SqlServerStandIn.Ejecutar("INSERT INTO consignacion_parametro_persona (idconsignacion_parametro,idpersona,porc_asegurado) VALUES (@c,@c,50)", "@c", clave + i)
+            SqlServerStandIn.Ejecutar("INSERT INTO productos (codigo_producto,idpersona) VALUES (@p,@c)", "@p", producto, "@c", clave + i)
+            SqlServerStandIn.Ejecutar("INSERT INTO productos_caracteristicas (codigo_producto,iditem) VALUES (@p,917)", "@p", producto)
+            documento.Detalles(i - 1).Codigo_Producto = producto
+            kardex.Detalles.Add(New Kardex_BE.DetalleBE With {.Secuencia = i, .Codigo_Producto = producto, .Cantidad = 1D, .Precio_Unitario = 10D, .Codigo_UniMed = "UND"})
+        Next
+        documento.IdSucursal = sucursal
+
+        Using cnx As Common.DbConnection = New SqlDatabase(General.Conexion).CreateConnection()
+            cnx.Open()
+            Dim tr As Common.DbTransaction = cnx.BeginTransaction()
+            Assert.NotEqual(0, Documento_Transaccion_DAO.Nuevo_Online_EC(documento, Nothing, kardex, New List(Of Documento_Transaccion_BE.MovimientoBE), Nothing, tr))
+            tr.Commit()
+        End Using
+
+        For i As Integer = 1 To 2
+            Assert.Equal(clave + i, CInt(SqlServerStandIn.Ejecutar("SELECT idpersona FROM detalle_kardex WHERE codigo_producto=@p AND idmovimiento=67", "@p", "CG" & clave & i)))
+        Next
+    End Sub
+
     ' A survey answer that is written is reported as saved.
     <Fact>
     Public Sub Encuesta_DAO_GuardarRespuesta_informa_la_respuesta_grabada()

@@ -233,6 +233,7 @@ Partial Public Class Documento_Transaccion_DAO
 
                                 If dt.Rows.Count = 1 Then
                                     IdPersona_venta = Convert.ToInt32(dt.Rows(0)("IdPersona").ToString)
+                                    det.IdPersona = IdPersona_venta
                                     det.Costo_porcentaje = Convert.ToDecimal(dt.Rows(0)("Costo_porcentaje").ToString)
                                     lista_d_consig_salida.Add(det)
                                 End If
@@ -287,7 +288,6 @@ Partial Public Class Documento_Transaccion_DAO
                                         bkardexd.Valor_manual = "S"
                                         bkardexd.Costo_Movimiento = 0
                                         bkardexd.Costo_MovimientoD = 0
-                                        bkardexd.IdPersona = IdPersona_venta
                                         listakasd.Add(bkardexd)
                                     Next
 
@@ -343,7 +343,6 @@ Partial Public Class Documento_Transaccion_DAO
 
                                         bkardexd.Costo_Movimiento = subtotal
                                         bkardexd.Costo_MovimientoD = subtotalD
-                                        bkardexd.IdPersona = IdPersona_venta
                                         listakasd.Add(bkardexd)
                                     Next
 

@@ -107,7 +107,8 @@ Partial Public Class Kardex_DAO
                             "VALUES "
                         ' Movements 67, 68 and 3 write each line's own costs unquoted. Movements
                         ' 65 and 23, and all others, write 0 for both cost columns. Every line
-                        ' gets state '01' plus the header's date, person and new id.
+                        ' gets state '01' plus the header's date, person and new id; lines of 67
+                        ' and 68 that carry their own person (a consignor) keep it.
                         If BE.IdMovimiento = 65 Or BE.IdMovimiento = 23 Then
 
                             For Each DetalleBE In BE.Detalles
@@ -132,7 +133,7 @@ Partial Public Class Kardex_DAO
                                 "" & DetalleBE.Costo_Movimiento & "," & _
                                 "" & DetalleBE.Costo_MovimientoD & "," & _
                                 "" & IIf(BE.Tipo_Persona = 0, "NULL", "'" & BE.Tipo_Persona & "'") & "," & _
-                                "" & IIf(BE.IdPersona = 0, "NULL", "'" & BE.IdPersona & "'") & "," & _
+                                "" & IIf(DetalleBE.IdPersona = 0, IIf(BE.IdPersona = 0, "NULL", "'" & BE.IdPersona & "'"), "'" & DetalleBE.IdPersona & "'") & "," & _
                                 "'" & IdKardex & "'," & _
                                 "'" & SqlTexto(DetalleBE.flag_consignacion) & "'" & "),"
                             Next
