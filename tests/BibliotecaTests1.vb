@@ -253,6 +253,49 @@ Public Class BibliotecaTests1
         End Try
     End Sub
 
+    ' Job 18: when writing a sale's payments fails at the head office after the old ones were deleted
+    ' (NuevoMovimiento writes IDTRANSACCION into a payments table without it, NuevoMovimiento_Venta
+    ' leaves out the IDTRANSACCION that the default payments table requires), the payments it held
+    ' before stay as they were.
+    <Fact>
+    Public Sub Documento_Caja_Sede_Central_DAO_NuevoMovimiento_que_falla_conserva_los_pagos_anteriores()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim sede As String = General.Conexion().Replace("Initial Catalog=torberio;", "Initial Catalog=torberio_sede_pagos;")
+        Dim db As New SqlDatabase(sede)
+        Dim previa As String = ConfigurationManager.AppSettings("codigo_empresa_central")
+        ConfigurationManager.AppSettings.Set("codigo_empresa_central", empresa)
+        Try
+            db.ExecuteNonQuery(db.GetSqlStringCommand("DROP TABLE movimiento_documento"))
+            db.ExecuteNonQuery(db.GetSqlStringCommand("CREATE TABLE movimiento_documento (codigo_empresa varchar(20), codigo_transaccion int, movimiento int, fecha datetime, importe decimal(12,2), " &
+                "importe_mn decimal(12,2), importe_me decimal(12,2), tipo_cambio decimal(8,3), codigo_transaccion_ref int, codigo_estado char(2), fecha_creacion datetime, usuario_creacion varchar(50), " &
+                "maquina_creacion varchar(50), codigo_moneda char(2), glosa varchar(200), flag_contabilizado char(1), codigo_forma_pagoventa varchar(3), codigo_cierre_caja int, " &
+                "flag_cancelacion_auto char(1), flag_pos char(1), flag_migrado char(1), codigo_movimiento_caja_ref int)"))
+            db.ExecuteNonQuery(db.GetSqlStringCommand("INSERT INTO cabecera_documento (codigo_empresa,codigo_transaccion) VALUES ('" & empresa & "',900)"))
+            Dim cierre As Integer = Cierre_Caja_DAO.Nuevo(New Cierre_Caja_BE With {.Fecha = Today, .Codigo_Punto_Emision = 1}, sede)
+            db.ExecuteNonQuery(db.GetSqlStringCommand("INSERT INTO movimiento_documento (codigo_empresa,codigo_transaccion,movimiento,importe,codigo_forma_pagoventa,codigo_cierre_caja) " &
+                "VALUES ('" & empresa & "',900,1,118,'001'," & cierre & ")"))
+            Dim venta As New Documento_Caja_Sede_Central_BE With {.Codigo_Transaccion = 900,
+                .Movimientos = New List(Of Documento_Caja_Sede_Central_BE.MovimientoBE) From {New Documento_Caja_Sede_Central_BE.MovimientoBE With {.Fecha = Today,
+                    .Importe = 118D, .Importe_MN = 118D, .Tipo_Cambio = 3.7D, .Codigo_Moneda = "01", .Glosa = "VENTA", .Codigo_Forma_PagoVenta = "002"}}}
+
+            Assert.False(Documento_Caja_Sede_Central_DAO.NuevoMovimiento(venta, New Cierre_Caja_BE With {.Fecha = Today, .Codigo_Punto_Emision = 1}, sede))
+
+            Assert.Equal("001", db.ExecuteScalar(db.GetSqlStringCommand("SELECT codigo_forma_pagoventa FROM movimiento_documento WHERE codigo_empresa='" & empresa & "' AND codigo_transaccion=900")))
+
+            Dim cierreLocal As Integer = Cierre_Caja_DAO.Nuevo(New Cierre_Caja_BE With {.Fecha = Today, .Codigo_Punto_Emision = 1}, General.Conexion())
+            SqlServerStandIn.Ejecutar("INSERT INTO movimiento_documento (idtransaccion,movimiento,codigo_empresa,codigo_transaccion,importe,codigo_forma_pagoventa,codigo_cierre_caja,codigo_movimiento_caja_ref) " &
+                "VALUES (@t,1,@e,900,118,'006',@c,77)", "@t", azar.Next(100000, 999999), "@e", empresa, "@c", cierreLocal)
+            venta.Movimientos(0).Codigo_Forma_PagoVenta = "006"
+            venta.Movimientos(0).Codigo_Movimiento_Caja_Ref = 77
+
+            Assert.False(Documento_Caja_Sede_Central_DAO.NuevoMovimiento_Venta(venta, New Cierre_Caja_BE With {.Fecha = Today, .Codigo_Punto_Emision = 1}, General.Conexion()))
+
+            Assert.Equal(118D, CDec(SqlServerStandIn.Ejecutar("SELECT importe FROM movimiento_documento WHERE codigo_empresa=@e AND codigo_transaccion=900", "@e", empresa)))
+        Finally
+            ConfigurationManager.AppSettings.Set("codigo_empresa_central", previa)
+        End Try
+    End Sub
+
     ' Job 20: a count whose header cannot be annulled leaves its stock movements as they were; with
     ' its header it is annulled with its movements.
     <Fact>

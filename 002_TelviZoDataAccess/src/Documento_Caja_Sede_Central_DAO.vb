@@ -677,6 +677,8 @@ Public Class Documento_Caja_Sede_Central_DAO
         Dim mCodigo_Cierre_Caja As Integer = 0
         Dim mDet As Integer = 0
         Dim mDetRef As Integer = 0
+        Dim mConexion As Common.DbConnection = db.CreateConnection
+        Dim mTransaccion As Common.DbTransaction = Nothing
         Try
             Dim mCodigo_Transaccion As Integer
             mCodigo_Transaccion = ObTener_IdTransaccion(BE.Codigo_Transaccion, Con)
@@ -685,14 +687,16 @@ Public Class Documento_Caja_Sede_Central_DAO
                 Dim Flag_Contabilizacion_Auto As String
                 Flag_Contabilizacion_Auto = Cierre_Caja_DAO.Existe_FlagCont(mCodigo_Cierre_Caja, Con)
                 If Flag_Contabilizacion_Auto = "N" Then
+                    mConexion.Open()
+                    mTransaccion = mConexion.BeginTransaction
                     sql = "DELETE FROM movimiento_documento WHERE codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa_central") & "' and CODIGO_TRANSACCION='" & BE.Codigo_Transaccion & "' and CODIGO_CIERRE_CAJA='" & mCodigo_Cierre_Caja & "'"
                     cmd = db.GetSqlStringCommand(sql)
-                    db.ExecuteNonQuery(cmd)
+                    db.ExecuteNonQuery(cmd, mTransaccion)
                     sql = ""
                     cmd.Dispose()
                     sql = "select top 1 movimiento from movimiento_documento WHERE codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa_central") & "' and CODIGO_TRANSACCION='" & BE.Codigo_Transaccion & "' order by movimiento desc"
                     cmd = db.GetSqlStringCommand(sql)
-                    Dim dr As Common.DbDataReader = db.ExecuteReader(cmd)
+                    Dim dr As Common.DbDataReader = db.ExecuteReader(cmd, mTransaccion)
                     If dr.HasRows Then
                         While dr.Read
                             mItems = dr.Item("movimiento") + 1
@@ -706,10 +710,11 @@ Public Class Documento_Caja_Sede_Central_DAO
                     cmd.Dispose()
                     sql = "SELECT COUNT(*) FROM syscolumns WHERE name='IDTRANSACCION' AND [id]=object_id('CABECERA_DOCUMENTO')"
                     cmd = db.GetSqlStringCommand(sql)
-                    If db.ExecuteScalar(cmd) > 0 Then
+                    If db.ExecuteScalar(cmd, mTransaccion) > 0 Then
                         msql = ""
                         cmd.Dispose()
                         If mCodigo_Transaccion = 0 Then
+                            mTransaccion.Rollback()
                             NuevoMovimiento = False
                             Exit Function
                         End If
@@ -735,14 +740,14 @@ Public Class Documento_Caja_Sede_Central_DAO
                             If detalle.Codigo_Transaccion_Ref > 0 Then
                                 sqlRef = "DELETE FROM movimiento_documento WHERE codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa_central") & "' and CODIGO_TRANSACCION='" & detalle.Codigo_Transaccion_Ref & "' and CODIGO_CIERRE_CAJA='" & mCodigo_Cierre_Caja & "' and codigo_movimiento_caja_ref='" & BE.Codigo_Movimiento_Caja & "' and CODIGO_FORMA_PAGOVENTA='006' "
                                 cmdRef = db.GetSqlStringCommand(sqlRef)
-                                db.ExecuteNonQuery(cmdRef)
+                                db.ExecuteNonQuery(cmdRef, mTransaccion)
                                 sqlRef = ""
                                 cmdRef.Dispose()
                                 mDetRef += 1
                                 sqlRef = "select top 1 MOVIMIENTO from movimiento_documento where codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa_central") & "' and CODIGO_TRANSACCION='" & detalle.Codigo_Transaccion_Ref & "' order by MOVIMIENTO desc"
                                 Dim mMovRef As Integer = 0
                                 cmdRef = db.GetSqlStringCommand(sqlRef)
-                                dr = db.ExecuteReader(cmdRef)
+                                dr = db.ExecuteReader(cmdRef, mTransaccion)
                                 If dr.HasRows Then
                                     While dr.Read
                                         mMovRef = dr.Item("MOVIMIENTO") + 1
@@ -791,14 +796,14 @@ Public Class Documento_Caja_Sede_Central_DAO
                             If detalle.Codigo_Transaccion_Ref > 0 Then
                                 sqlRef = "DELETE FROM movimiento_documento WHERE codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa_central") & "' and CODIGO_TRANSACCION='" & detalle.Codigo_Transaccion_Ref & "' and CODIGO_CIERRE_CAJA='" & mCodigo_Cierre_Caja & "' and codigo_movimiento_caja_ref='" & BE.Codigo_Movimiento_Caja & "' and CODIGO_FORMA_PAGOVENTA='006' "
                                 cmdRef = db.GetSqlStringCommand(sqlRef)
-                                db.ExecuteNonQuery(cmdRef)
+                                db.ExecuteNonQuery(cmdRef, mTransaccion)
                                 sqlRef = ""
                                 cmdRef.Dispose()
                                 mDetRef += 1
                                 sqlRef = "select top 1 MOVIMIENTO from movimiento_documento where codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa_central") & "' and CODIGO_TRANSACCION='" & detalle.Codigo_Transaccion_Ref & "' order by MOVIMIENTO desc"
                                 Dim mMovRef As Integer = 0
                                 cmdRef = db.GetSqlStringCommand(sqlRef)
-                                dr = db.ExecuteReader(cmdRef)
+                                dr = db.ExecuteReader(cmdRef, mTransaccion)
                                 If dr.HasRows Then
                                     While dr.Read
                                         mMovRef = dr.Item("MOVIMIENTO") + 1
@@ -826,22 +831,28 @@ Public Class Documento_Caja_Sede_Central_DAO
 
 
                     cmd = db.GetSqlStringCommand(sql)
-                    If db.ExecuteNonQuery(cmd) >= mDet Then
+                    If db.ExecuteNonQuery(cmd, mTransaccion) >= mDet Then
                         If msql <> "" Then
                             Dim cmd3 As Common.DbCommand = db.GetSqlStringCommand(msql)
-                            If db.ExecuteNonQuery(cmd3) >= mDetRef Then
+                            If db.ExecuteNonQuery(cmd3, mTransaccion) >= mDetRef Then
+                                mTransaccion.Commit()
                                 Return True
                             End If
                         Else
+                            mTransaccion.Commit()
                             Return True
                         End If
                     End If
+                    mTransaccion.Rollback()
                     Return False
                 End If
             End If
             Return False
         Catch ex As Exception
+            If mTransaccion IsNot Nothing AndAlso mTransaccion.Connection IsNot Nothing Then mTransaccion.Rollback()
             Return False
+        Finally
+            mConexion.Close()
         End Try
     End Function
 
@@ -852,6 +863,8 @@ Public Class Documento_Caja_Sede_Central_DAO
         Dim mDet As Integer = 0
         Dim mItems As Integer = 0
         Dim mCodigo_Cierre_Caja As Integer = 0
+        Dim mConexion As Common.DbConnection = db.CreateConnection
+        Dim mTransaccion As Common.DbTransaction = Nothing
 
         Try
 
@@ -860,19 +873,21 @@ Public Class Documento_Caja_Sede_Central_DAO
                 Dim Flag_Contabilizacion_Auto As String
                 Flag_Contabilizacion_Auto = Cierre_Caja_DAO.Existe_FlagCont(mCodigo_Cierre_Caja, Con)
                 If Flag_Contabilizacion_Auto = "N" Then
+                    mConexion.Open()
+                    mTransaccion = mConexion.BeginTransaction
                     sql = ""
                     For Each detalle As Documento_Caja_Sede_Central_BE.MovimientoBE In BE.Movimientos
                         sql += "DELETE FROM movimiento_documento WHERE codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa_central") & "' and CODIGO_TRANSACCION='" & BE.Codigo_Transaccion & "' and CODIGO_CIERRE_CAJA='" & mCodigo_Cierre_Caja & "' and codigo_movimiento_caja_ref='" & detalle.Codigo_Movimiento_Caja_Ref & "' and CODIGO_FORMA_PAGOVENTA='006'; "
                     Next
                     If sql <> "" Then
                         cmd = db.GetSqlStringCommand(sql)
-                        db.ExecuteNonQuery(cmd)
+                        db.ExecuteNonQuery(cmd, mTransaccion)
                         cmd.Dispose()
                     End If
                     sql = ""
                     sql = "select top 1 movimiento from movimiento_documento WHERE codigo_empresa='" & ConfigurationManager.AppSettings("codigo_empresa_central") & "' and CODIGO_TRANSACCION='" & BE.Codigo_Transaccion & "' order by movimiento desc"
                     cmd = db.GetSqlStringCommand(sql)
-                    Dim dr As Common.DbDataReader = db.ExecuteReader(cmd)
+                    Dim dr As Common.DbDataReader = db.ExecuteReader(cmd, mTransaccion)
                     If dr.HasRows Then
                         While dr.Read
                             mItems = dr.Item("movimiento") + 1
@@ -901,16 +916,21 @@ Public Class Documento_Caja_Sede_Central_DAO
                         mItems += 1
                     Next
                     cmd = db.GetSqlStringCommand(sql)
-                    If db.ExecuteNonQuery(cmd) >= mDet Then
+                    If db.ExecuteNonQuery(cmd, mTransaccion) >= mDet Then
+                        mTransaccion.Commit()
                         Return True
                     Else
+                        mTransaccion.Rollback()
                         Return False
                     End If
                 End If
             End If
             Return False
         Catch ex As Exception
+            If mTransaccion IsNot Nothing AndAlso mTransaccion.Connection IsNot Nothing Then mTransaccion.Rollback()
             Return False
+        Finally
+            mConexion.Close()
         End Try
     End Function
 
