@@ -296,6 +296,33 @@ Public Class BibliotecaTests1
         End Try
     End Sub
 
+    ' Job 18: a credit note's lines are listed once each, with the stock of the warehouse that the
+    ' head office's own point-of-sale parameters name, whatever parameters other companies hold.
+    <Fact>
+    Public Sub Documento_Caja_Sede_Central_DAO_ListaDetalleNotaCredito_lista_cada_linea_una_vez_con_el_stock_de_su_almacen()
+        Dim otra As String = CStr(NuevaEmpresa())
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim previa As String = ConfigurationManager.AppSettings("codigo_empresa_central")
+        ConfigurationManager.AppSettings.Set("codigo_empresa_central", empresa)
+        Try
+            Dim transaccion As Integer = azar.Next(100000, 999999)
+            SqlServerStandIn.Ejecutar("INSERT INTO m_parametro_puntoventa (codigo_empresa,codigo_almacen) VALUES (@e,'01')", "@e", empresa)
+            SqlServerStandIn.Ejecutar("INSERT INTO m_parametro_puntoventa (codigo_empresa,codigo_almacen) VALUES (@e,'02')", "@e", otra)
+            SqlServerStandIn.Ejecutar("INSERT INTO m_productos (codigo_empresa,codigo_producto,producto) VALUES (@e,'NC1','POLO')", "@e", empresa)
+            SqlServerStandIn.Ejecutar("INSERT INTO saldos_almacen (codigo_empresa,codigo_almacen,codigo_producto,stock_fecha) VALUES (@e,'01','NC1',7)", "@e", empresa)
+            SqlServerStandIn.Ejecutar("INSERT INTO saldos_almacen (codigo_empresa,codigo_almacen,codigo_producto,stock_fecha) VALUES (@e,'02','NC1',3)", "@e", empresa)
+            SqlServerStandIn.Ejecutar("INSERT INTO detalle_documento (idtransaccion,secuencia,codigo_empresa,codigo_transaccion,codigo_producto,cantidad,precio_unitario,importe_total) " &
+                "VALUES (@t,1,@e,@t,'NC1',-2,-59,-118)", "@e", empresa, "@t", transaccion)
+
+            Dim lineas As DataTable = Documento_Caja_Sede_Central_DAO.ListaDetalleNotaCredito(transaccion, General.Conexion())
+
+            Assert.Equal(1, lineas.Rows.Count)
+            Assert.Equal(SqlServerStandIn.Ejecutar("SELECT stock_fecha FROM saldos_almacen WHERE codigo_empresa=@e AND codigo_almacen='01'", "@e", empresa), lineas.Rows(0)("stock"))
+        Finally
+            ConfigurationManager.AppSettings.Set("codigo_empresa_central", previa)
+        End Try
+    End Sub
+
     ' Job 20: a count whose header cannot be annulled leaves its stock movements as they were; with
     ' its header it is annulled with its movements.
     <Fact>
