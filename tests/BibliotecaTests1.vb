@@ -323,6 +323,25 @@ Public Class BibliotecaTests1
         End Try
     End Sub
 
+    ' Job 18: looking up a document header by its series and number hands its connection back, so
+    ' more lookups than the pool holds all go through.
+    <Fact>
+    Public Sub Documento_Caja_Sede_Central_DAO_ObtenerCabecera_Documento_devuelve_su_conexion()
+        Dim local As ConnectionStringSettings = ConfigurationManager.ConnectionStrings("LOCAL")
+        Dim cadena As String = local.ConnectionString
+        Dim empresa As String = CStr(NuevaEmpresa())
+        SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento (codigo_empresa,codigo_transaccion,numero_serie,numero_documento,flag_pos,flag_pos_manual,codigo_documento_pos) " &
+            "VALUES (@e,900,1,42,'S','N','002')", "@e", "0" & empresa)
+        Try
+            local.ConnectionString = cadena & ";Max Pool Size=3;Connect Timeout=5"
+            For i As Integer = 1 To 5
+                Assert.Equal(900, Documento_Caja_Sede_Central_DAO.ObtenerCabecera_Documento(1, 42, "'002'", "N", 0, General.Conexion()).Codigo_Transaccion)
+            Next
+        Finally
+            local.ConnectionString = cadena
+        End Try
+    End Sub
+
     ' Job 20: a count whose header cannot be annulled leaves its stock movements as they were; with
     ' its header it is annulled with its movements.
     <Fact>

@@ -217,28 +217,29 @@ Public Class Documento_Caja_Sede_Central_DAO
         db.AddInParameter(mCmd, "@Flag_Pos_Manual", DbType.String, If(Flag_Pos_Manual, ""))
         Dim Documento_Caja_Sede_Central_BE As New Documento_Caja_Sede_Central_BE
         Try
-            Dim dr As Common.DbDataReader = db.ExecuteReader(mCmd)
-            If dr.HasRows Then
-                While dr.Read
-                    Documento_Caja_Sede_Central_BE.Codigo_Transaccion = IIf(IsDBNull(dr.Item("codigo_transaccion")) = True, 0, dr.Item("codigo_transaccion"))
-                    Documento_Caja_Sede_Central_BE.Numero_Serie = IIf(IsDBNull(dr.Item("numero_serie")) = True, 0, dr.Item("numero_serie"))
-                    Documento_Caja_Sede_Central_BE.Numero_Documento = IIf(IsDBNull(dr.Item("numero_documento")) = True, 0, dr.Item("numero_documento"))
-                    Documento_Caja_Sede_Central_BE.Fecha_Documento = IIf(IsDBNull(dr.Item("fecha_documento")) = True, Nothing, dr.Item("fecha_documento"))
-                    Documento_Caja_Sede_Central_BE.Saldo = IIf(IsDBNull(dr.Item("saldo")) = True, 0.0, dr.Item("saldo"))
-                    Documento_Caja_Sede_Central_BE.Codigo_Estado = IIf(IsDBNull(dr.Item("codigo_estado")) = True, "", dr.Item("codigo_estado"))
-                    Documento_Caja_Sede_Central_BE.Codigo_Auxiliar = IIf(IsDBNull(dr.Item("codigo_auxiliar")) = True, 0, dr.Item("codigo_auxiliar"))
-                    Documento_Caja_Sede_Central_BE.Porc_Descuento = IIf(IsDBNull(dr.Item("porc_descuento")) = True, 0.0, dr.Item("porc_descuento"))
-                    Documento_Caja_Sede_Central_BE.Porc_Impuesto = IIf(IsDBNull(dr.Item("PORC_IMPUESTO")) = True, 0.0, dr.Item("PORC_IMPUESTO"))
-                End While
-                Return Documento_Caja_Sede_Central_BE
-            Else
-                Documento_Caja_Sede_Central_BE.Codigo_Transaccion = 0
-                Documento_Caja_Sede_Central_BE.Numero_Serie = 0
-                Documento_Caja_Sede_Central_BE.Numero_Documento = 0
-                Documento_Caja_Sede_Central_BE.Fecha_Documento = Nothing
-                Documento_Caja_Sede_Central_BE.Saldo = 0.0
-                Return Documento_Caja_Sede_Central_BE
-            End If
+            Using dr As Common.DbDataReader = db.ExecuteReader(mCmd)
+                If dr.HasRows Then
+                    While dr.Read
+                        Documento_Caja_Sede_Central_BE.Codigo_Transaccion = IIf(IsDBNull(dr.Item("codigo_transaccion")) = True, 0, dr.Item("codigo_transaccion"))
+                        Documento_Caja_Sede_Central_BE.Numero_Serie = IIf(IsDBNull(dr.Item("numero_serie")) = True, 0, dr.Item("numero_serie"))
+                        Documento_Caja_Sede_Central_BE.Numero_Documento = IIf(IsDBNull(dr.Item("numero_documento")) = True, 0, dr.Item("numero_documento"))
+                        Documento_Caja_Sede_Central_BE.Fecha_Documento = IIf(IsDBNull(dr.Item("fecha_documento")) = True, Nothing, dr.Item("fecha_documento"))
+                        Documento_Caja_Sede_Central_BE.Saldo = IIf(IsDBNull(dr.Item("saldo")) = True, 0.0, dr.Item("saldo"))
+                        Documento_Caja_Sede_Central_BE.Codigo_Estado = IIf(IsDBNull(dr.Item("codigo_estado")) = True, "", dr.Item("codigo_estado"))
+                        Documento_Caja_Sede_Central_BE.Codigo_Auxiliar = IIf(IsDBNull(dr.Item("codigo_auxiliar")) = True, 0, dr.Item("codigo_auxiliar"))
+                        Documento_Caja_Sede_Central_BE.Porc_Descuento = IIf(IsDBNull(dr.Item("porc_descuento")) = True, 0.0, dr.Item("porc_descuento"))
+                        Documento_Caja_Sede_Central_BE.Porc_Impuesto = IIf(IsDBNull(dr.Item("PORC_IMPUESTO")) = True, 0.0, dr.Item("PORC_IMPUESTO"))
+                    End While
+                    Return Documento_Caja_Sede_Central_BE
+                Else
+                    Documento_Caja_Sede_Central_BE.Codigo_Transaccion = 0
+                    Documento_Caja_Sede_Central_BE.Numero_Serie = 0
+                    Documento_Caja_Sede_Central_BE.Numero_Documento = 0
+                    Documento_Caja_Sede_Central_BE.Fecha_Documento = Nothing
+                    Documento_Caja_Sede_Central_BE.Saldo = 0.0
+                    Return Documento_Caja_Sede_Central_BE
+                End If
+            End Using
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
