@@ -342,6 +342,25 @@ Public Class BibliotecaTests1
         End Try
     End Sub
 
+    ' Job 18: reading a head-office document's id hands its connection back, so more reads than the
+    ' pool holds all go through.
+    <Fact>
+    Public Sub Documento_Caja_Sede_Central_DAO_ObTener_IdTransaccion_devuelve_su_conexion()
+        Dim empresa As String = CStr(NuevaEmpresa())
+        Dim previa As String = ConfigurationManager.AppSettings("codigo_empresa_central")
+        ConfigurationManager.AppSettings.Set("codigo_empresa_central", empresa)
+        Try
+            SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento (codigo_empresa,codigo_transaccion) VALUES (@e,900)", "@e", empresa)
+            Dim id As Integer = CInt(SqlServerStandIn.Ejecutar("SELECT idtransaccion FROM cabecera_documento WHERE codigo_empresa=@e AND codigo_transaccion=900", "@e", empresa))
+            Dim pozo As String = General.Conexion() & ";Max Pool Size=3;Connect Timeout=5"
+            For i As Integer = 1 To 5
+                Assert.Equal(id, Documento_Caja_Sede_Central_DAO.ObTener_IdTransaccion(900, pozo))
+            Next
+        Finally
+            ConfigurationManager.AppSettings.Set("codigo_empresa_central", previa)
+        End Try
+    End Sub
+
     ' Job 20: a count whose header cannot be annulled leaves its stock movements as they were; with
     ' its header it is annulled with its movements.
     <Fact>

@@ -288,12 +288,14 @@ Public Class Documento_Caja_Sede_Central_DAO
                 "' "
                 mCmd = db.GetSqlStringCommand(sql)
                 dr = db.ExecuteReader(mCmd)
-                If dr.HasRows Then
-                    While dr.Read
-                        mId = IIf(IsDBNull(dr.Item("idtransaccion")) = True, 0, dr.Item("idtransaccion"))
-                    End While
-                    Return mId
-                End If
+                Using dr
+                    If dr.HasRows Then
+                        While dr.Read
+                            mId = IIf(IsDBNull(dr.Item("idtransaccion")) = True, 0, dr.Item("idtransaccion"))
+                        End While
+                        Return mId
+                    End If
+                End Using
             End If
             mId = 0
             Return mId
