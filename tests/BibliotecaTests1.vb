@@ -323,40 +323,28 @@ Public Class BibliotecaTests1
         End Try
     End Sub
 
-    ' Job 18: looking up a document header by its series and number hands its connection back, so
-    ' more lookups than the pool holds all go through.
+    ' Job 18: the head office's header and id lookups (ObtenerCabecera_Documento, ObTener_IdTransaccion,
+    ' ObtenerCabecera) hand their connections back, so more lookups than the pool holds all go through.
     <Fact>
-    Public Sub Documento_Caja_Sede_Central_DAO_ObtenerCabecera_Documento_devuelve_su_conexion()
+    Public Sub Documento_Caja_Sede_Central_DAO_lecturas_de_cabecera_devuelven_su_conexion()
         Dim local As ConnectionStringSettings = ConfigurationManager.ConnectionStrings("LOCAL")
         Dim cadena As String = local.ConnectionString
         Dim empresa As String = CStr(NuevaEmpresa())
+        Dim previa As String = ConfigurationManager.AppSettings("codigo_empresa_central")
         SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento (codigo_empresa,codigo_transaccion,numero_serie,numero_documento,flag_pos,flag_pos_manual,codigo_documento_pos) " &
             "VALUES (@e,900,1,42,'S','N','002')", "@e", "0" & empresa)
+        SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento (codigo_empresa,codigo_transaccion) VALUES (@e,900)", "@e", empresa)
+        Dim id As Integer = CInt(SqlServerStandIn.Ejecutar("SELECT idtransaccion FROM cabecera_documento WHERE codigo_empresa=@e AND codigo_transaccion=900", "@e", empresa))
         Try
+            ConfigurationManager.AppSettings.Set("codigo_empresa_central", empresa)
             local.ConnectionString = cadena & ";Max Pool Size=3;Connect Timeout=5"
             For i As Integer = 1 To 5
                 Assert.Equal(900, Documento_Caja_Sede_Central_DAO.ObtenerCabecera_Documento(1, 42, "'002'", "N", 0, General.Conexion()).Codigo_Transaccion)
+                Assert.Equal(id, Documento_Caja_Sede_Central_DAO.ObTener_IdTransaccion(900, General.Conexion()))
+                Assert.Equal(900, Documento_Caja_Sede_Central_DAO.ObtenerCabecera(900, General.Conexion()).Codigo_Transaccion)
             Next
         Finally
             local.ConnectionString = cadena
-        End Try
-    End Sub
-
-    ' Job 18: reading a head-office document's id hands its connection back, so more reads than the
-    ' pool holds all go through.
-    <Fact>
-    Public Sub Documento_Caja_Sede_Central_DAO_ObTener_IdTransaccion_devuelve_su_conexion()
-        Dim empresa As String = CStr(NuevaEmpresa())
-        Dim previa As String = ConfigurationManager.AppSettings("codigo_empresa_central")
-        ConfigurationManager.AppSettings.Set("codigo_empresa_central", empresa)
-        Try
-            SqlServerStandIn.Ejecutar("INSERT INTO cabecera_documento (codigo_empresa,codigo_transaccion) VALUES (@e,900)", "@e", empresa)
-            Dim id As Integer = CInt(SqlServerStandIn.Ejecutar("SELECT idtransaccion FROM cabecera_documento WHERE codigo_empresa=@e AND codigo_transaccion=900", "@e", empresa))
-            Dim pozo As String = General.Conexion() & ";Max Pool Size=3;Connect Timeout=5"
-            For i As Integer = 1 To 5
-                Assert.Equal(id, Documento_Caja_Sede_Central_DAO.ObTener_IdTransaccion(900, pozo))
-            Next
-        Finally
             ConfigurationManager.AppSettings.Set("codigo_empresa_central", previa)
         End Try
     End Sub

@@ -256,16 +256,17 @@ Public Class Documento_Caja_Sede_Central_DAO
         Dim mCmd As Common.DbCommand = db.GetSqlStringCommand(sql)
         Dim Documento_Caja_Sede_Central_BE As New Documento_Caja_Sede_Central_BE
         Try
-            Dim dr As Common.DbDataReader = db.ExecuteReader(mCmd)
-            If dr.HasRows Then
-                While dr.Read
-                    Documento_Caja_Sede_Central_BE.Codigo_Transaccion = IIf(IsDBNull(dr.Item("codigo_transaccion")) = True, 0, dr.Item("codigo_transaccion"))
-                End While
-                Return Documento_Caja_Sede_Central_BE
-            Else
-                Documento_Caja_Sede_Central_BE.Codigo_Transaccion = 0
-                Return Documento_Caja_Sede_Central_BE
-            End If
+            Using dr As Common.DbDataReader = db.ExecuteReader(mCmd)
+                If dr.HasRows Then
+                    While dr.Read
+                        Documento_Caja_Sede_Central_BE.Codigo_Transaccion = IIf(IsDBNull(dr.Item("codigo_transaccion")) = True, 0, dr.Item("codigo_transaccion"))
+                    End While
+                    Return Documento_Caja_Sede_Central_BE
+                Else
+                    Documento_Caja_Sede_Central_BE.Codigo_Transaccion = 0
+                    Return Documento_Caja_Sede_Central_BE
+                End If
+            End Using
         Catch ex As Exception
             Throw New Exception(ex.Message)
         End Try
