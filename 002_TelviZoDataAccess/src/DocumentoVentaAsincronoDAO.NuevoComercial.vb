@@ -347,6 +347,8 @@ Partial Public Class DocumentoVentaAsincronoDAO
                             Dim vcabeceraKardex_aux As New DocumentoVentaAsincrono_BE.CabeceraKardexBE
                             Dim vdetalleKardex_item As New DocumentoVentaAsincrono_BE.DetalleKardexBE
                             Dim vlistidKardexCab As New List(Of Integer)
+                            ' The consignor of each consignment line, read with its percentage.
+                            Dim vkLinea As New Dictionary(Of DocumentoVentaAsincrono_BE.DetalleKardexBE, Integer)
                             ' vk2 keeps the customer id returned at 45, because BE.Idpersona is
                             ' overwritten by each stock posting below. The sale exit and paper
                             ' postings restore it from here.
@@ -470,9 +472,11 @@ Partial Public Class DocumentoVentaAsincronoDAO
                                     If dtCIPPorcentaje.Rows.Count = 1 Then
 
                                         ' vk ends up holding the IdPersona of the last matching
-                                        ' line. Every consignment posting below is made under that
-                                        ' single id, even when lines belong to different persons.
+                                        ' line, which the consignment headers below take. Each
+                                        ' line's consignment postings are made under its own
+                                        ' person, kept in vkLinea.
                                         vk = Convert.ToInt32(dtCIPPorcentaje.Rows(0).Item("IdPersona").ToString)
+                                        vkLinea(pp) = vk
                                         pp.Costo_porcentaje = Convert.ToDecimal(dtCIPPorcentaje.Rows(0).Item("Costo_porcentaje").ToString)
 
                                         vdetalleKardex.Add(pp)
@@ -551,7 +555,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
                                             vdetalleKardex_item.Valor_manual = "S"
                                             vdetalleKardex_item.Costo_Movimiento = 0
                                             vdetalleKardex_item.Costo_MovimientoD = 0
-                                            vdetalleKardex_item.IdPersona = vk
+                                            vdetalleKardex_item.IdPersona = vkLinea(vdetalleKardex_item)
                                             vdetalleKardex_Aux.Add(vdetalleKardex_item)
 
                                         Next
@@ -619,7 +623,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
 
                                             vdetalleKardex_item.Costo_Movimiento = vcosto_total
                                             vdetalleKardex_item.Costo_MovimientoD = vcostoD_total
-                                            vdetalleKardex_item.IdPersona = vk
+                                            vdetalleKardex_item.IdPersona = vkLinea(vdetalleKardex_item)
                                             vdetalleKardex_Aux.Add(vdetalleKardex_item)
 
                                         Next
@@ -745,7 +749,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
                                             vdetalleKardex_item.Costo_Movimiento = vcosto_total
 
                                             vdetalleKardex_item.Costo_MovimientoD = vcostoD_total
-                                            vdetalleKardex_item.IdPersona = vk
+                                            vdetalleKardex_item.IdPersona = vkLinea(vdetalleKardex_item)
                                             vdetalleKardex_Aux.Add(vdetalleKardex_item)
 
                                         Next
@@ -789,7 +793,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
                                             vdetalleKardex_item.Valor_manual = "S"
                                             vdetalleKardex_item.Costo_Movimiento = 0
                                             vdetalleKardex_item.Costo_MovimientoD = 0
-                                            vdetalleKardex_item.IdPersona = vk
+                                            vdetalleKardex_item.IdPersona = vkLinea(vdetalleKardex_item)
                                             vdetalleKardex_Aux.Add(vdetalleKardex_item)
 
                                         Next
@@ -843,7 +847,7 @@ Partial Public Class DocumentoVentaAsincronoDAO
                                             vdetalleKardex_item.Costo_Movimiento = vcosto_total
 
                                             vdetalleKardex_item.Costo_MovimientoD = vcostoD_total
-                                            vdetalleKardex_item.IdPersona = vk
+                                            vdetalleKardex_item.IdPersona = vkLinea(vdetalleKardex_item)
                                             vdetalleKardex_Aux.Add(vdetalleKardex_item)
 
                                         Next
