@@ -202,16 +202,11 @@ Public Class BibliotecaTests1
     <Fact>
     Public Sub Documento_Caja_Sede_Central_DAO_NuevoMovimiento_Venta_graba_los_pagos_y_devuelve_True()
         Dim empresa As String = CStr(NuevaEmpresa())
-        Dim sede As String = General.Conexion().Replace("Initial Catalog=torberio;", "Initial Catalog=torberio_sede_central;")
+        Dim sede As String = SedeConPagosSinIdTransaccion("torberio_sede_central")
         Dim db As New SqlDatabase(sede)
         Dim previa As String = ConfigurationManager.AppSettings("codigo_empresa_central")
         ConfigurationManager.AppSettings.Set("codigo_empresa_central", empresa)
         Try
-            db.ExecuteNonQuery(db.GetSqlStringCommand("DROP TABLE movimiento_documento"))
-            db.ExecuteNonQuery(db.GetSqlStringCommand("CREATE TABLE movimiento_documento (codigo_empresa varchar(20), codigo_transaccion int, movimiento int, fecha datetime, importe decimal(12,2), " &
-                "importe_mn decimal(12,2), importe_me decimal(12,2), tipo_cambio decimal(8,3), codigo_transaccion_ref int, codigo_estado char(2), fecha_creacion datetime, usuario_creacion varchar(50), " &
-                "maquina_creacion varchar(50), codigo_moneda char(2), glosa varchar(200), flag_contabilizado char(1), codigo_forma_pagoventa varchar(3), codigo_cierre_caja int, " &
-                "flag_cancelacion_auto char(1), flag_pos char(1), flag_migrado char(1), codigo_movimiento_caja_ref int)"))
             Dim pago = Function(forma As String, importe As Decimal) New Documento_Caja_Sede_Central_BE.MovimientoBE With {.Fecha = Today, .Importe = importe,
                 .Importe_MN = importe, .Tipo_Cambio = 3.7D, .Codigo_Moneda = "01", .Glosa = "VENTA", .Codigo_Forma_PagoVenta = forma}
             Dim venta As New Documento_Caja_Sede_Central_BE With {.Codigo_Transaccion = 900,
@@ -224,6 +219,19 @@ Public Class BibliotecaTests1
             ConfigurationManager.AppSettings.Set("codigo_empresa_central", previa)
         End Try
     End Sub
+
+    ' A head-office database of the given catalog whose payments table is keyed by company and
+    ' transaction, with no IDTRANSACCION. Returns its connection string.
+    Private Shared Function SedeConPagosSinIdTransaccion(ByVal catalogo As String) As String
+        Dim sede As String = General.Conexion().Replace("Initial Catalog=torberio;", "Initial Catalog=" & catalogo & ";")
+        Dim db As New SqlDatabase(sede)
+        db.ExecuteNonQuery(db.GetSqlStringCommand("DROP TABLE movimiento_documento"))
+        db.ExecuteNonQuery(db.GetSqlStringCommand("CREATE TABLE movimiento_documento (codigo_empresa varchar(20), codigo_transaccion int, movimiento int, fecha datetime, importe decimal(12,2), " &
+            "importe_mn decimal(12,2), importe_me decimal(12,2), tipo_cambio decimal(8,3), codigo_transaccion_ref int, codigo_estado char(2), fecha_creacion datetime, usuario_creacion varchar(50), " &
+            "maquina_creacion varchar(50), codigo_moneda char(2), glosa varchar(200), flag_contabilizado char(1), codigo_forma_pagoventa varchar(3), codigo_cierre_caja int, " &
+            "flag_cancelacion_auto char(1), flag_pos char(1), flag_migrado char(1), codigo_movimiento_caja_ref int)"))
+        Return sede
+    End Function
 
     ' Job 18: a sale sent to the head office whose stock lines are refused there, after its document
     ' was committed, fails with the refusal itself, not with a rollback of the committed document.
@@ -260,16 +268,11 @@ Public Class BibliotecaTests1
     <Fact>
     Public Sub Documento_Caja_Sede_Central_DAO_NuevoMovimiento_que_falla_conserva_los_pagos_anteriores()
         Dim empresa As String = CStr(NuevaEmpresa())
-        Dim sede As String = General.Conexion().Replace("Initial Catalog=torberio;", "Initial Catalog=torberio_sede_pagos;")
+        Dim sede As String = SedeConPagosSinIdTransaccion("torberio_sede_pagos")
         Dim db As New SqlDatabase(sede)
         Dim previa As String = ConfigurationManager.AppSettings("codigo_empresa_central")
         ConfigurationManager.AppSettings.Set("codigo_empresa_central", empresa)
         Try
-            db.ExecuteNonQuery(db.GetSqlStringCommand("DROP TABLE movimiento_documento"))
-            db.ExecuteNonQuery(db.GetSqlStringCommand("CREATE TABLE movimiento_documento (codigo_empresa varchar(20), codigo_transaccion int, movimiento int, fecha datetime, importe decimal(12,2), " &
-                "importe_mn decimal(12,2), importe_me decimal(12,2), tipo_cambio decimal(8,3), codigo_transaccion_ref int, codigo_estado char(2), fecha_creacion datetime, usuario_creacion varchar(50), " &
-                "maquina_creacion varchar(50), codigo_moneda char(2), glosa varchar(200), flag_contabilizado char(1), codigo_forma_pagoventa varchar(3), codigo_cierre_caja int, " &
-                "flag_cancelacion_auto char(1), flag_pos char(1), flag_migrado char(1), codigo_movimiento_caja_ref int)"))
             db.ExecuteNonQuery(db.GetSqlStringCommand("INSERT INTO cabecera_documento (codigo_empresa,codigo_transaccion) VALUES ('" & empresa & "',900)"))
             Dim cierre As Integer = Cierre_Caja_DAO.Nuevo(New Cierre_Caja_BE With {.Fecha = Today, .Codigo_Punto_Emision = 1}, sede)
             db.ExecuteNonQuery(db.GetSqlStringCommand("INSERT INTO movimiento_documento (codigo_empresa,codigo_transaccion,movimiento,importe,codigo_forma_pagoventa,codigo_cierre_caja) " &
@@ -2495,15 +2498,20 @@ Public Class BibliotecaTests1
         Assert.Equal("AV. O'HIGGINS 9", SqlServerStandIn.Ejecutar("SELECT direccion FROM m_personas_legal WHERE idpersona=@p", "@p", idpersona))
     End Sub
 
+    ' A new natural-person client with no contacts, not yet saved.
+    Private Function ClienteSinGuardar() As Persona_BE
+        Return New Persona_BE With {.Persona = "Paz Rojas Eva", .Abreviado = "EVA", .Apellido_Paterno = "Paz", .Apellido_Materno = "Rojas",
+            .Nombres = "Eva", .Flag_PNatural = "S", .Tipo_Identidad = "01", .Numero_Identidad = CStr(azar.Next(10000000, 99999999)), .Direccion = "JR. LUNA 7",
+            .Direccion_entrega = "Jr. Luna 7", .Codigo_Estado = "01", .Flag_Multiple = "N", .Flag_Extranjero = "N", .Ubigeo = "", .Cumpleanio = "",
+            .idzona = "0", .idarea = "0", .idmodulo = "0", .flag_mailing = "S", .Contactos = New List(Of Persona_BE.ContactoBE)}
+    End Function
+
     ' Job 23: a new client with a salesperson and no contacts is written with its salesperson
     ' (Persona_DAO.NuevaPersona).
     <Fact>
     Public Sub Persona_DAO_Nuevo_graba_el_cliente_con_vendedor_y_sin_contactos()
-        Dim persona As New Persona_BE With {.Persona = "Paz Rojas Eva", .Abreviado = "EVA", .Apellido_Paterno = "Paz", .Apellido_Materno = "Rojas",
-            .Nombres = "Eva", .Flag_PNatural = "S", .Tipo_Identidad = "01", .Numero_Identidad = CStr(azar.Next(10000000, 99999999)), .Direccion = "JR. LUNA 7",
-            .Direccion_entrega = "Jr. Luna 7", .Codigo_Estado = "01", .Flag_Multiple = "N", .Flag_Extranjero = "N", .Ubigeo = "", .Cumpleanio = "",
-            .idzona = "0", .idarea = "0", .idmodulo = "0", .flag_mailing = "S", .Contactos = New List(Of Persona_BE.ContactoBE),
-            .ClienteVendedores = New List(Of Persona_BE.clienteVendedoresBE) From {New Persona_BE.clienteVendedoresBE With {.IdVendedor = 7}}}
+        Dim persona As Persona_BE = ClienteSinGuardar()
+        persona.ClienteVendedores = New List(Of Persona_BE.clienteVendedoresBE) From {New Persona_BE.clienteVendedoresBE With {.IdVendedor = 7}}
 
         Dim idpersona As Integer = Persona_DAO.Nuevo(persona, 1)
 
@@ -2514,11 +2522,8 @@ Public Class BibliotecaTests1
     ' Job 23: a new client with two branches is written with both (Persona_DAO.NuevaPersona).
     <Fact>
     Public Sub Persona_DAO_Nuevo_graba_todos_los_locales_del_cliente()
-        Dim persona As New Persona_BE With {.Persona = "Paz Rojas Eva", .Abreviado = "EVA", .Apellido_Paterno = "Paz", .Apellido_Materno = "Rojas",
-            .Nombres = "Eva", .Flag_PNatural = "S", .Tipo_Identidad = "01", .Numero_Identidad = CStr(azar.Next(10000000, 99999999)), .Direccion = "JR. LUNA 7",
-            .Direccion_entrega = "Jr. Luna 7", .Codigo_Estado = "01", .Flag_Multiple = "N", .Flag_Extranjero = "N", .Ubigeo = "", .Cumpleanio = "",
-            .idzona = "0", .idarea = "0", .idmodulo = "0", .flag_mailing = "S", .Contactos = New List(Of Persona_BE.ContactoBE),
-            .Locales = New List(Of Persona_BE.LocalesBE) From {New Persona_BE.LocalesBE With {.DIRECCION = "AV. UNO 1"}, New Persona_BE.LocalesBE With {.DIRECCION = "AV. DOS 2"}}}
+        Dim persona As Persona_BE = ClienteSinGuardar()
+        persona.Locales = New List(Of Persona_BE.LocalesBE) From {New Persona_BE.LocalesBE With {.DIRECCION = "AV. UNO 1"}, New Persona_BE.LocalesBE With {.DIRECCION = "AV. DOS 2"}}
 
         Dim idpersona As Integer = Persona_DAO.Nuevo(persona, 1)
 
@@ -2532,11 +2537,9 @@ Public Class BibliotecaTests1
     Public Sub Persona_DAO_Nuevo_graba_todos_los_canales_de_venta_del_cliente()
         Dim otra As Integer = azar.Next(900000000, 999999999)
         SqlServerStandIn.Ejecutar("INSERT INTO m_personas_clientes_canal_venta (idpersona,idcanal,flag_requiere_ubigeo) VALUES (@p,9,'N')", "@p", otra)
-        Dim persona As New Persona_BE With {.IdPersona = otra, .Persona = "Paz Rojas Eva", .Abreviado = "EVA", .Apellido_Paterno = "Paz", .Apellido_Materno = "Rojas",
-            .Nombres = "Eva", .Flag_PNatural = "S", .Tipo_Identidad = "01", .Numero_Identidad = CStr(azar.Next(10000000, 99999999)), .Direccion = "JR. LUNA 7",
-            .Direccion_entrega = "Jr. Luna 7", .Codigo_Estado = "01", .Flag_Multiple = "N", .Flag_Extranjero = "N", .Ubigeo = "", .Cumpleanio = "",
-            .idzona = "0", .idarea = "0", .idmodulo = "0", .flag_mailing = "S", .Contactos = New List(Of Persona_BE.ContactoBE),
-            .CanalVenta = New List(Of Persona_BE.ClienteCanalVenta) From {New Persona_BE.ClienteCanalVenta With {.Idcanal = 1, .flag_requiere_ubigeo = "N"}, New Persona_BE.ClienteCanalVenta With {.Idcanal = 2, .Idlista = 3, .flag_requiere_ubigeo = "S"}}}
+        Dim persona As Persona_BE = ClienteSinGuardar()
+        persona.IdPersona = otra
+        persona.CanalVenta = New List(Of Persona_BE.ClienteCanalVenta) From {New Persona_BE.ClienteCanalVenta With {.Idcanal = 1, .flag_requiere_ubigeo = "N"}, New Persona_BE.ClienteCanalVenta With {.Idcanal = 2, .Idlista = 3, .flag_requiere_ubigeo = "S"}}
 
         Dim idpersona As Integer = Persona_DAO.Nuevo(persona, 1)
 
